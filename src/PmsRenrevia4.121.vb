@@ -1,0 +1,298 @@
+Option Strict Off
+Option Explicit On
+
+Imports ADODB
+Partial Public Class PmsRenrevia4
+
+    ''' <summary>
+    ''' Returns an account's net amount for cdtt through cdtt2 as text with two decimals. DC = 2
+    ''' takes ledger credits and DC = 1 takes ledger debits, each with the bill totals of the
+    ''' opposite sign. The optional recordsets are party and company tables the caller may pass to
+    ''' avoid re-querying.
+    ''' </summary>
+    Public Function MR_ReturnFreight(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
+        ' Any failed open or field read is skipped silently, so totals that were never set stay at
+        ' their earlier values.
+        On Error Resume Next
+        Dim totfreshmango, totfreshmand, sql, dummy, sqlt11, sqlt20, sqlt3, sqlt4, sqlt6, err_openbalancec11000, totdebit, err_freightp333, totcredit, totcreditb, mygrad As Object
+        Dim l_errbug As New clsPmsErrorLog
+        Dim mycn As New ADODB.Connection
+        mycn.Open(constring)
+        Dim rs As New ADODB.Recordset
+        Dim err_purchase As New ADODB.Recordset
+        Dim err_sale As New ADODB.Recordset
+        Dim err_wholesale1 As New ADODB.Recordset
+        Dim err_wholesale2 As New ADODB.Recordset
+        Dim err_transferin1 As New ADODB.Recordset
+        Dim err_transferout1 As New ADODB.Recordset
+        Dim err_giftout1 As New ADODB.Recordset
+        Dim err_purchasetot As New ADODB.Recordset
+        Dim err_purchaseb As New ADODB.Recordset
+        Dim err_stktran1 As New ADODB.Recordset
+        Dim err_stktran2 As New ADODB.Recordset
+        Dim err_mmstktran As New ADODB.Recordset
+        Dim err_stktransell As New ADODB.Recordset
+        Dim err_mtsstkout As New ADODB.Recordset
+        Dim err_purchasebtot As New ADODB.Recordset
+        Dim err_saleb As New ADODB.Recordset
+        Dim saletot As New ADODB.Recordset
+        Dim salebtot As New ADODB.Recordset
+        Dim tmptable As New ADODB.Recordset
+        Dim err_creditfreight As New ADODB.Recordset
+        Dim fromdate, todate As Date
+        Dim tottd As Double = 0
+        Dim tott As Double = 0
+        Dim totfreshmango2td As Double = 0
+        Dim totfreshmango2t As Double = 0
+        Dim netfreight As Double = 0
+
+        totfreshmango = 0
+        totfreshmand = 0
+
+        If tmptable.State = 1 Then
+            tmptable.Close()
+        End If
+        If err_creditfreight.State = 1 Then
+            err_creditfreight.Close()
+        End If
+
+        If Not IsNothing(xMytablep333) Then
+            err_creditfreight = Nothing
+            err_creditfreight = New ADODB.Recordset
+            ' The filter is set on a clone, so the caller's party recordset keeps its own filter
+            ' and position.
+            err_creditfreight = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
+            err_creditfreight.Filter = "pcode =" & acc
+        Else
+            sql = "select * from party where pcode=" & acc & " order by pname"
+            err_creditfreight = Nothing
+            err_creditfreight = New ADODB.Recordset
+            err_creditfreight.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        End If
+
+        If Not IsNothing(xMytablec11000) Then
+            tmptable = Nothing
+            tmptable = New ADODB.Recordset
+            tmptable = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
+        Else
+            sql = "select * from company"
+            tmptable = Nothing
+            tmptable = New ADODB.Recordset
+            tmptable.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        End If
+
+        ' An unknown account returns Nothing, not zero, and nothing else is read.
+        If err_creditfreight.RecordCount <= 0 Then
+            Exit Function
+        End If
+
+        '----------period to, include this day
+        todate = cdtt2
+        '------------period from
+        fromdate = tmptable.Fields("yearfrom").Value
+
+        ' A range starting before the company's year start returns the number 0, not the formatted
+        ' text the normal path returns.
+        If fromdate > cdtt Then
+            netfreight = totfreshmand
+            If mycn.State = 1 Then
+                mycn.Close()
+                mycn = Nothing
+            End If
+            MR_ReturnFreight = netfreight
+            Exit Function
+        End If
+
+        ' The year start only gates the call; the sums always start at cdtt.
+        fromdate = cdtt
+
+        ' The bill queries use dummy as both the column summed and the sign filter. It is set only
+        ' for account 10; for other accounts the column name in those queries is blank.
+        If acc = 10 Then
+            dummy = "frieght"
+        End If
+
+        If DC = 2 Then
+            ' Dates go in as text, so the current culture's short date must be dd/mm/yyyy with
+            ' two-digit day and month. Mid swaps it to #mm-dd-yyyy#, the order the # literal
+            ' reads. Between includes both end days.
+            sqlt11 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            sqlt20 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            sqlt3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            sqlt4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            sqlt6 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            ' Each inner select returns one sum, which is Null when nothing matches. The outer sum
+            ' skips those Nulls and is Null only if every part is empty.
+            sql = "select sum(mfromtot) as mfromtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & " union all " & sqlt6 & ")"
+
+            If err_purchaseb.State = 1 Then
+                err_purchaseb.Close()
+            End If
+            err_purchaseb = Nothing
+            err_purchaseb = New ADODB.Recordset
+            err_purchaseb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+
+            ' In the credit case the sale side takes values >= 0 plus positive debit-note
+            ' adjustments. The debit case below takes the rest (< 0 and <= 0), so each amount
+            ' falls in only one case.
+            sqlt11 = "select sum(sale." & dummy & ") as billtot from " & _
+                  " sale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0 "
+            ' Transfers and debit or credit notes count only when postinginaccount is true; sale,
+            ' wholesale and purchase rows are not filtered on it.
+            sqlt20 = "select sum(transferout." & dummy & ") as billtot from " & _
+                  " transferout where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0 and postinginaccount = true"
+            sqlt3 = "select sum(wholesale." & dummy & ") as billtot from " & _
+                  " wholesale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0"
+            sqlt4 = "select sum(debit.otheradj) as billtot from " & _
+                  " debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+
+            sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
+
+            If err_saleb.State = 1 Then
+                err_saleb.Close()
+            End If
+            err_saleb = Nothing
+            err_saleb = New ADODB.Recordset
+            err_saleb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+
+            ' The purchase side here takes negative values, and the debit case takes positive
+            ' ones. Zero purchase rows fall in neither, which changes no total.
+            sqlt11 = "select sum(purchase." & dummy & ") as billtot from " & _
+                           " purchase where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0"
+            sqlt20 = "select sum(transferin." & dummy & ") as billtot from " & _
+                           " transferin where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " <0 and postinginaccount = true"
+            sqlt3 = "select sum(credit.freight) as billtot from " & _
+                           " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight < 0 and postinginaccount = true "
+
+            sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
+            If err_purchasebtot.State = 1 Then
+                err_purchasebtot.Close()
+            End If
+            err_purchasebtot = Nothing
+            err_purchasebtot = New ADODB.Recordset
+            err_purchasebtot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If IsDBNull(err_purchaseb.Fields("mfromtot2").Value) = True Then
+                err_openbalancec11000 = 0
+            Else
+                ' Format with no group separator keeps the text readable by Val later. A culture
+                ' whose decimal mark is not "." would break that.
+                err_openbalancec11000 = Format(err_purchaseb.Fields("mfromtot2").Value, "#########0.00")
+            End If
+        Else
+            ' A DC other than 1 or 2 runs no query, so every total below stays at its starting
+            ' value or unread.
+            If DC = 1 Then
+                sqlt11 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+                sqlt20 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+                sqlt3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+                sqlt4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+                sqlt6 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+                sql = "select sum(mtotot) as mtotot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & _
+                    " union all " & sqlt6 & ")"
+
+                If err_purchasetot.State = 1 Then
+                    err_purchasetot.Close()
+                End If
+                err_purchasetot = Nothing
+                err_purchasetot = New ADODB.Recordset
+                err_purchasetot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+
+
+                ' In the debit case, purchase, transfer-in and credit-note freight above zero
+                ' count toward the purchase side.
+                sqlt11 = "select sum(purchase." & dummy & ") as billtot from " & _
+                         " purchase where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " > 0 "
+                sqlt20 = "select sum(transferin." & dummy & ") as billtot from " & _
+                           " transferin where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " > 0 and postinginaccount = true"
+                sqlt3 = "select sum(credit.freight) as billtot from " & _
+                         " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
+
+                If err_purchasebtot.State = 1 Then
+                    err_purchasebtot.Close()
+                End If
+                err_purchasebtot = Nothing
+                err_purchasebtot = New ADODB.Recordset
+
+                err_purchasebtot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+
+                sqlt11 = "select sum(sale." & dummy & ") as billtot from " & _
+                      " sale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0 "
+                sqlt20 = "select sum(transferout." & dummy & ") as billtot from " & _
+                      " transferout where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0 and postinginaccount = true"
+                sqlt3 = "select sum(wholesale." & dummy & ") as billtot from " & _
+                      " wholesale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0"
+                sqlt4 = "select sum(debit.otheradj) as billtot from " & _
+                      " debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
+
+                If err_saleb.State = 1 Then
+                    err_saleb.Close()
+                End If
+                err_saleb = Nothing
+                err_saleb = New ADODB.Recordset
+                err_saleb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                If IsDBNull(err_purchasetot.Fields("mtotot2").Value) = True Then
+                    totdebit = 0
+                Else
+                    ' totdebit is set only in this branch. In the credit case it stays unassigned
+                    ' and adds nothing.
+                    totdebit = Format(err_purchasetot.Fields("mtotot2").Value, "##########0.00")
+                End If
+            End If
+        End If
+
+        ' Both cases fill err_purchasebtot and err_saleb, so these reads are shared. A Null sum
+        ' counts as zero.
+        If IsDBNull(err_purchasebtot.Fields("billtot2").Value) = True Then
+            err_freightp333 = 0
+        Else
+            err_freightp333 = Format(err_purchasebtot.Fields("billtot2").Value, "#########0.00")
+        End If
+
+        If IsDBNull(err_saleb.Fields("billtot2").Value) = True Then
+            totfreshmango = 0
+        Else
+            totfreshmango = Format(err_saleb.Fields("billtot2").Value, "#########0.00")
+        End If
+
+        totcredit = 0
+        totcreditb = 0
+        mygrad = 0
+        ' The net is debits plus purchase side minus credits plus sale side. For example, in the
+        ' debit case debits 500.00, purchase side 120.00 and sale side -30.00 give 500 + 120 - (0
+        ' + -30) = 650. totfreshmand is always 0 here.
+        netfreight = Val(totdebit) + Val(totfreshmand) + Val(err_freightp333) - (Val(err_openbalancec11000) + Val(totfreshmango))
+
+        ' Everything opened on mycn is closed before the connection itself is closed.
+        If err_purchaseb.State = 1 Then
+            err_purchaseb.Close()
+        End If
+        If err_purchasetot.State = 1 Then
+            err_purchasetot.Close()
+        End If
+
+        If err_saleb.State = 1 Then
+            err_saleb.Close()
+        End If
+        If err_purchasebtot.State = 1 Then
+            err_purchasebtot.Close()
+        End If
+        If err_creditfreight.State = 1 Then
+            err_creditfreight.Close()
+        End If
+        If tmptable.State = 1 Then
+            tmptable.Close()
+        End If
+        If mycn.State = 1 Then
+            mycn.Close()
+            mycn = Nothing
+        End If
+
+        ' The result is text, for example 650 becomes "650.00". Callers that add results need Val
+        ' or a conversion.
+        MR_ReturnFreight = Format(netfreight, "########0.00")
+
+    End Function
+
+End Class

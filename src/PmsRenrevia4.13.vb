@@ -1,0 +1,136 @@
+Option Strict Off
+Option Explicit On
+Partial Public Class PmsRenrevia4
+
+    Public Sub RG_GetSaleRTaxValue(ByVal constring As Object, ByVal p_Dt1 As Object, ByVal p_Dt2 As Object, ByVal calon As Object, ByVal Series As Object, ByVal stype As Object, ByVal ttype As Object)
+        On Error Resume Next
+
+        Dim cnconnection As ADODB.Connection
+        Dim rssale As ADODB.Recordset
+        Dim rsiref As ADODB.Recordset
+        Dim rsdsum As ADODB.Recordset
+        Dim strsql As Object
+        Dim stry As Object
+
+        Dim tvato As Object
+        Dim tvtax As Object
+        Dim tvno As Object
+        Dim tvtaxa As Object
+        Dim ttam As Object
+        Dim ttaxamt As Object
+
+        Dim va As Object
+        Dim Errlog As New clsPmsErrorLog
+        Dim tab As Object
+        Dim trefno As Object
+
+        cnconnection = New ADODB.Connection
+        cnconnection.Open(constring)
+        rssale = New ADODB.Recordset
+        rsiref = New ADODB.Recordset
+        rsdsum = New ADODB.Recordset
+
+        cnconnection.Execute("delete * from temp3")
+        rssale.Open("select * from temp3", cnconnection, 3, 2)
+
+        If Series = "" Then
+            If stype = 1 Then
+                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  ORDER BY invdate"
+            ElseIf ttype = 1 Then
+                strsql = "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# ORDER BY invdate"
+            ElseIf stype = 1 And ttype = 1 Then
+                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  union " & _
+                          "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
+            End If
+        Else
+            If stype = 1 Then
+                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and  (" & Series & ") ORDER BY invdate"
+            ElseIf ttype = 1 Then
+                strsql = "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# ORDER BY invdate"
+            ElseIf stype = 1 And ttype = 1 Then
+                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (" & Series & ") union " & _
+                         "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
+            End If
+        End If
+        rsiref.Open(strsql, cnconnection, 3, ADODB.LockTypeEnum.adLockUnspecified)
+
+        Do While Not rsiref.EOF
+            If rsiref("ptype").Value = "SALE" Then
+                SK_InvTaxDetail(rsiref("invno").Value, constring, 1)
+            ElseIf rsiref("ptype").Value = "TOUT" Then
+                SK_InvTaxDetail(rsiref("invno").Value, constring, 2)
+            End If
+            If rsdsum.State = 1 Then rsdsum.Close()
+            If rsiref("ptype").Value = "SALE" Then
+                rsdsum.Open("Select * From Invtaxdetail Where Invno = '" & Replace(rsiref("invno").Value & "", "'", "''") & "' And Type = 1", cnconnection, 3)
+            Else
+                rsdsum.Open("Select * From Invtaxdetail Where Invno = '" & Replace(rsiref("invno").Value & "", "'", "''") & "' And Type = 2", cnconnection, 3)
+            End If
+
+            va = rsdsum.RecordCount
+            tvno = ""
+            tab = ""
+            trefno = ""
+            ttaxamt = 0
+            ttam = 0
+            Do While Not rsdsum.EOF
+                If rsdsum.Fields("Accountname").Value <> "" Then
+                    tvtax = rsdsum.Fields("Accountname").Value
+                Else
+                    tvtax = "BLANK"
+                End If
+                If rsdsum.Fields("TaxOnAmt").Value <> "" Then
+                    tvato = Format(rsdsum.Fields("TaxOnAmt").Value, "########0.00")
+                Else
+                    tvato = "0.00"
+                End If
+                If rsdsum.Fields("TaxAmt").Value <> "" Then
+                    tvtaxa = Format(rsdsum.Fields("TaxAmt").Value, "########0.00")
+                Else
+                    tvtaxa = "0.00"
+                End If
+                If tvno = "" Then
+                    tvno = tvtax
+                Else
+                    tvno = tvno & Chr(13) & tvtax
+                End If
+                If tab = "" Then
+                    tab = tvato
+                Else
+                    tab = tab & Chr(13) & tvato
+                End If
+                If trefno = "" Then
+                    trefno = tvtaxa
+                Else
+                    trefno = trefno & Chr(13) & tvtaxa
+                End If
+                ttaxamt = Val(ttaxamt) + Val(tvato)
+                ttam = Val(ttam) + Val(tvtaxa)
+                rsdsum.MoveNext()
+            Loop
+
+            rssale.AddNew()
+            rssale.Fields("InvNo").Value = rsiref.Fields("invno").Value
+            rssale.Fields("AccName").Value = tvno
+            rssale.Fields("AccOnAmt").Value = tab
+            rssale.Fields("AccTax").Value = trefno
+            rssale.Fields("TotalOnTaxAmt").Value = ttaxamt
+            rssale.Fields("TotalTaxAmt").Value = ttam
+            rssale.Fields("string1").Value = rsiref.Fields("ptype").Value
+
+            If rsdsum.State = 1 Then rsdsum.Close()
+
+            If rsiref("ptype").Value = "SALE" Then stry = "Distribution" Else stry = "TransferOut"
+
+            strsql = "SELECT fromno FROM adjustvalue where tono='" & Replace(rsiref("invno").Value & "", "'", "''") & "' and type=15 and totype='" & stry & "'"
+            rsdsum.Open(strsql, cnconnection, 3)
+
+            rssale("string2").Value = rsdsum.Fields("fromno").Value
+
+            rssale.Update()
+            rsiref.MoveNext()
+        Loop
+        If cnconnection.State = 1 Then cnconnection.Close()
+    End Sub
+
+End Class

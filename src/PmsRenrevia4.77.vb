@@ -1,0 +1,336 @@
+Imports ADODB
+Imports ADODB.CursorTypeEnum
+Imports ADODB.LockTypeEnum
+Imports Microsoft.VisualBasic.Compatibility
+Partial Public Class PmsRenrevia4
+
+    ''' <summary>
+    ''' Returns the net rounded-off balance of account acc from cdtt to cdtt2 as text with two
+    ''' decimals. DC picks the side: 2 totals the credit side and 1 the debit side. Any other value
+    ''' runs neither branch. The optional recordsets let a caller pass party and company tables it
+    ''' already holds, so they are not queried again for each call.
+    ''' </summary>
+    Function MR_ReturnRound_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
+        ' Any failing statement is skipped and execution goes on. A query that fails to open
+        ' leaves its later field read failing too, so that assignment is skipped and the variable
+        ' keeps its earlier value.
+        On Error Resume Next
+        Dim MR_ReturnO As New clsPmsErrorLog
+        Dim MR_addas As Object
+        Dim MR_addby As Object
+        Dim lcontyper As New ADODB.Connection
+        lcontyper.Open(constring)
+        Dim lrstmysqlp As New ADODB.Recordset, lrstmysqlpt As New ADODB.Recordset
+        Dim lrstmysqlb As New ADODB.Recordset
+        Dim lrstmysqlv As New ADODB.Recordset
+        Dim lrstmysqlj As New ADODB.Recordset
+        Dim lrstmysqlb2 As New ADODB.Recordset
+        Dim lrstmysqls As New ADODB.Recordset
+        Dim lrstmysqlv2 As New ADODB.Recordset
+        Dim lrstmysqlj2 As New ADODB.Recordset
+        Dim lrstmysqlm2 As New ADODB.Recordset
+        Dim lrstmysqlmj2 As New ADODB.Recordset
+        Dim lrstmysqlm1 As New ADODB.Recordset
+        Dim lrstmysqlp2 As New ADODB.Recordset
+        Dim lrstmysqlw As New ADODB.Recordset
+        Dim lrstmysqlwo As New ADODB.Recordset
+        Dim lrstmysqlwi As New ADODB.Recordset
+        Dim lrstmysqlwf As New ADODB.Recordset
+        Dim lrstmysqlt As New ADODB.Recordset
+        Dim lrstmysqlct As New ADODB.Recordset
+        Dim lrstmysqlm As New ADODB.Recordset, lrstmysqlmj As New ADODB.Recordset, lrstmysqlp1 As New ADODB.Recordset
+        Dim lopeningopening As Double = 0.0
+        Dim ltobeadded As Double = 0.0
+        Dim lobalser As Double = 0.0
+        Dim totalbill62 As Object = 0
+        Dim totalbill65 As Object
+        Dim tobptransfer As Object
+        Dim tobpsale As Object
+        Dim lcap As Object, lopening As Object = 0, ltransferout As Object
+        Dim ltransferin As Object, lp354 As Object, lp703 As Object
+        Dim lp702 As Object, ls101 As Object, lw401 As Object, lp354_2 As Object, lp703_2 As Object
+        Dim mybillroundedoff As Object
+        Dim lcap_2 As Object, lgrandtransferout_2 As Object, ls350001 As Object
+        Dim tobptransferin As Object, lw400001 As Object, tobpwholesale As Object
+        Dim strSQL As Object, lrstmysqlmys As New ADODB.Recordset, xcdtt As Date, xcdtt2 As Date
+
+        ' The filter is set on the clone, so the caller's recordset keeps its own filter and
+        ' position.
+        If Not IsNothing(xMytablep333) Then
+            lrstmysqlmys = Nothing
+            lrstmysqlmys = New ADODB.Recordset
+            lrstmysqlmys = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
+            lrstmysqlmys.Filter = "pcode =" & acc
+        Else
+            strSQL = "select * from party where pcode=" & acc & " order by pname"
+            lrstmysqlmys = Nothing
+            lrstmysqlmys = New ADODB.Recordset
+            lrstmysqlmys.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+        End If
+        ' Only the first company row is read, for its financial year start.
+        If Not IsNothing(xMytablec11000) Then
+            lrstmysqlct = Nothing
+            lrstmysqlct = New ADODB.Recordset
+            lrstmysqlct = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
+        Else
+            strSQL = "select * from company"
+            lrstmysqlct = Nothing
+            lrstmysqlct = New ADODB.Recordset
+            lrstmysqlct.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+        End If
+
+        With lrstmysqlmys
+            ' With no party row for acc, the function returns Nothing rather than a number.
+            If .RecordCount <= 0 Then Exit Function
+            xcdtt2 = cdtt2
+            xcdtt = lrstmysqlct.Fields("yearfrom").Value
+            ' A period that starts before the financial year returns the opening amount. That
+            ' amount is 0 in this function.
+            If xcdtt > cdtt Then
+                ltobeadded = lopening
+                If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
+                MR_ReturnRound_ORG = CDbl(ltobeadded)
+                Exit Function
+            End If
+            ' From here xcdtt is the start of the query range, not the year start.
+            xcdtt = cdtt
+            ' The bill-table queries below use this column name, and it is set only for account 8.
+            If acc = 8 Then
+                mybillroundedoff = "roundedoff"
+            End If
+            If DC = 2 Then
+                ' Each date is cut from the Date's string form by position: characters 4-5 are the
+                ' month, 1-2 the day and 7-10 the year. This assumes a dd/mm/yyyy short date and
+                ' rewrites it month first for the # literal. For example, 05/04/2024 becomes
+                ' #04-05-2024#. SUM over no matching rows gives Null, which the IsDBNull checks
+                ' below turn into 0.
+                strSQL = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                lrstmysqlm2 = Nothing
+                lrstmysqlm2 = New ADODB.Recordset
+                lrstmysqlm2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                lrstmysqlv2 = Nothing
+                lrstmysqlv2 = New ADODB.Recordset
+                lrstmysqlv2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                lrstmysqlj2 = Nothing
+                lrstmysqlj2 = New ADODB.Recordset
+                lrstmysqlj2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                ' The date filter here is on footerdetail's own mdate, not on a header table.
+                strSQL = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                lrstmysqlb2 = Nothing
+                lrstmysqlb2 = New ADODB.Recordset
+                lrstmysqlb2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                lrstmysqlmj2 = Nothing
+                lrstmysqlmj2 = New ADODB.Recordset
+                lrstmysqlmj2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                ' The bill queries have no pcode filter. They total the rounding column over every
+                ' bill in the range. Each bill table is split by sign between the two branches
+                ' with complementary conditions, so every row lands on exactly one side.
+                ' Zero-valued rows fall on the credit side for sale, purchase, transfers,
+                ' wholesale and credit notes.
+                strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >=0 "
+                lrstmysqlp = Nothing
+                lrstmysqlp = New ADODB.Recordset
+                lrstmysqlp.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <=0 "
+                lrstmysqlp2 = Nothing
+                lrstmysqlp2 = New ADODB.Recordset
+                lrstmysqlp2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                ' Transfers, credit notes and debit notes count only when postinginaccount is
+                ' true.
+                strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >=0 and postinginaccount = true"
+                lrstmysqlt = Nothing
+                lrstmysqlt = New ADODB.Recordset
+                lrstmysqlt.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <=0 and postinginaccount = true"
+                lrstmysqlm1 = Nothing
+                lrstmysqlm1 = New ADODB.Recordset
+                lrstmysqlm1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >= 0"
+                lrstmysqlw = Nothing
+                lrstmysqlw = New ADODB.Recordset
+                lrstmysqlw.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                ' The summed column is always roundedoff, while the sign condition uses
+                ' mybillroundedoff.
+                strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "<= 0 and postinginaccount = true"
+                lrstmysqls = Nothing
+                lrstmysqls = New ADODB.Recordset
+                lrstmysqls.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
+                lrstmysqlp1 = Nothing
+                lrstmysqlp1 = New ADODB.Recordset
+                lrstmysqlp1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                If IsDBNull(lrstmysqlm2.Fields("mfromtot").Value) Then
+                    MR_addas = 0
+                Else
+                    ' Format rounds to two decimals and returns text, and Val turns it back into a
+                    ' number for the total. For example, 1234.567 becomes "1234.57" and 0.5
+                    ' becomes "0.50".
+                    MR_addas = Format(lrstmysqlm2.Fields("mfromtot").Value, "##########0.00")
+                End If
+                If IsDBNull(lrstmysqlv2.Fields("vfromtot").Value) Then
+                    MR_addby = 0
+                Else
+                    MR_addby = Format(lrstmysqlv2.Fields("vfromtot").Value, "##########0.00")
+                End If
+
+                If IsDBNull(lrstmysqlj2.Fields("vfromtot").Value) Then
+                    lp354 = 0
+                Else
+                    lp354 = Format(lrstmysqlj2.Fields("vfromtot").Value, "###########0.00")
+                End If
+                If IsDBNull(lrstmysqlb2.Fields("vfromtot").Value) Then
+                    lp703 = 0
+                Else
+                    lp703 = Format(lrstmysqlb2.Fields("vfromtot").Value, "#########0.00")
+                End If
+                If IsDBNull(lrstmysqlmj2.Fields("vfromtot").Value) Then
+                    lp702 = 0
+                Else
+                    lp702 = Format(lrstmysqlmj2.Fields("vfromtot").Value, "#########0.00")
+                End If
+
+            Else
+                If DC = 1 Then
+                    strSQL = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    lrstmysqlm = Nothing
+                    lrstmysqlm = New ADODB.Recordset
+                    lrstmysqlm.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    lrstmysqlv = Nothing
+                    lrstmysqlv = New ADODB.Recordset
+                    lrstmysqlv.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    lrstmysqlj = Nothing
+                    lrstmysqlj = New ADODB.Recordset
+                    lrstmysqlj.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    lrstmysqlb = Nothing
+                    lrstmysqlb = New ADODB.Recordset
+                    lrstmysqlb.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    lrstmysqlmj = Nothing
+                    lrstmysqlmj = New ADODB.Recordset
+                    lrstmysqlmj.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <0 "
+                    lrstmysqlp = Nothing
+                    lrstmysqlp = New ADODB.Recordset
+                    lrstmysqlp.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <0 and postinginaccount = true"
+                    lrstmysqlt = Nothing
+                    lrstmysqlt = New ADODB.Recordset
+                    lrstmysqlt.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " < 0"
+                    lrstmysqlw = Nothing
+                    lrstmysqlw = New ADODB.Recordset
+                    lrstmysqlw.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
+                    lrstmysqls = Nothing
+                    lrstmysqls = New ADODB.Recordset
+                    lrstmysqls.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >0 "
+                    lrstmysqlp2 = Nothing
+                    lrstmysqlp2 = New ADODB.Recordset
+                    lrstmysqlp2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >0 and postinginaccount = true"
+                    lrstmysqlm1 = Nothing
+                    lrstmysqlm1 = New ADODB.Recordset
+                    lrstmysqlm1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "< 0 and postinginaccount = true"
+                    lrstmysqlp1 = Nothing
+                    lrstmysqlp1 = New ADODB.Recordset
+                    lrstmysqlp1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
+                    ' These five debit-side totals are added in the final sum. The five
+                    ' credit-side totals from the other branch are subtracted.
+                    If IsDBNull(lrstmysqlm.Fields("mtotot").Value) Then
+                        lcap = 0
+                    Else
+                        lcap = Format(lrstmysqlm.Fields("mtotot").Value, "##########0.00")
+                    End If
+                    If IsDBNull(lrstmysqlv.Fields("vtotot").Value) Then
+                        ltransferout = 0
+                    Else
+                        ltransferout = Format(lrstmysqlv.Fields("vtotot").Value, "#########0.00")
+                    End If
+                    If IsDBNull(lrstmysqlj.Fields("vtotot").Value) Then
+                        ltransferin = 0
+                    Else
+                        ltransferin = Format(lrstmysqlj.Fields("vtotot").Value, "########0.00")
+                    End If
+                    If IsDBNull(lrstmysqlb.Fields("vtotot").Value) Then
+                        lp354_2 = 0
+                    Else
+                        lp354_2 = Format(lrstmysqlb.Fields("vtotot").Value, "##########0.00")
+                    End If
+                    If IsDBNull(lrstmysqlmj.Fields("vtotot").Value) Then
+                        lp703_2 = 0
+                    Else
+                        lp703_2 = Format(lrstmysqlmj.Fields("vtotot").Value, "#########0.00")
+                    End If
+                End If
+            End If
+            ' Both branches open these same recordsets with opposite sign filters, so the reads
+            ' below serve either side.
+            If IsDBNull(lrstmysqlp.Fields("billtot").Value) Then
+                totalbill62 = 0
+            Else
+                totalbill62 = Format(lrstmysqlp.Fields("billtot").Value, "##########0.00")
+            End If
+            If IsDBNull(lrstmysqlp2.Fields("billtot").Value) Then
+                totalbill65 = 0
+            Else
+                totalbill65 = Format(lrstmysqlp2.Fields("billtot").Value, "###########0.00")
+            End If
+            If IsDBNull(lrstmysqlm1.Fields("billtot").Value) Then
+                tobptransfer = 0
+            Else
+                tobptransfer = Format(lrstmysqlm1.Fields("billtot").Value, "#########0.00")
+            End If
+            tobpsale = 0
+            If IsDBNull(lrstmysqlw.Fields("billtot").Value) Then
+                tobpsale = 0
+            Else
+                tobpsale = Format(lrstmysqlw.Fields("billtot").Value, "#########0.00")
+            End If
+            lcap_2 = 0
+            If IsDBNull(lrstmysqls.Fields("purtot").Value) Then
+                lcap_2 = 0
+            Else
+                lcap_2 = Format(lrstmysqls.Fields("purtot").Value, "##########0.00")
+            End If
+            If IsDBNull(lrstmysqlp1.Fields("purtot").Value) Then
+                lgrandtransferout_2 = 0
+            Else
+                lgrandtransferout_2 = Format(lrstmysqlp1.Fields("purtot").Value, "##########0.00")
+            End If
+            ls350001 = 0
+            ls350001 = 0
+            If IsDBNull(lrstmysqlt.Fields("billtot").Value) Then
+                ls101 = 0
+            Else
+                ls101 = Format(lrstmysqlt.Fields("billtot").Value, "#########0.00")
+            End If
+            tobptransferin = 0
+            lw400001 = 0
+            tobpwholesale = 0
+            lw401 = 0
+            ' Added terms are the debit-side money, voucher, journal, footer and mjournal totals,
+            ' plus credit notes, purchases and transfers-in. Subtracted terms are the credit-side
+            ' money, voucher, journal, footer and mjournal totals, plus sales, wholesale,
+            ' transfers-out and debit notes. Only the variables set by the branch that ran carry
+            ' values. As a credit-side example: money 100, voucher 50, sale rounding 0.40 and
+            ' purchase rounding -0.30 give -0.30 - (100 + 50 + 0.40) = -150.70.
+            ltobeadded = Val(lcap) + Val(ltransferout) + Val(ltransferin) + Val(lp354_2) + Val(lp703_2) _
+            + Val(tobptransferin) + Val(lw400001) + Val(lopening) + Val(lcap_2) _
+      + Val(totalbill65) + Val(tobptransfer) - (Val(MR_addas) + Val(MR_addby) + Val(lp354) + Val(lp703) + Val(lp702) + Val(totalbill62) + Val(tobpsale) + Val(ls101) + Val(ls350001) + Val(lgrandtransferout_2))
+            ' State 1 is an open connection. Only this line and the early return close it.
+            If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
+            ' The result is text such as "-150.70", not a Double.
+            MR_ReturnRound_ORG = Format(CDbl(ltobeadded), "##########0.00")
+        End With
+    End Function
+
+
+End Class
