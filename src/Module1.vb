@@ -27,6 +27,8 @@ Public Module Module1
         ' 1.  DATABASE FILE PATHS AND NAMES and CONNECTION STRING
         WArea = My.Application.Info.DirectoryPath
         WArea = "\\fileserver.example\common\Demo\Pmsw"
+        ' The PMS_WAREA setting (an environment variable) points the work area at a local folder; the share stays the default.
+        If Environ("PMS_WAREA") <> "" Then WArea = Environ("PMS_WAREA")
         ' FILE has no extension; ".accdb" is added in the connection string.
         FILE = WArea & "\pms17"
         ADOStrcnn = "Provider=Microsoft.ACE.OLEDB.12.0;" & _

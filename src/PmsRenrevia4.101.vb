@@ -1394,10 +1394,6 @@ Partial Public Class PmsRenrevia4
     ''' Men's Wear becomes Men''s Wear. Convert.ToString turns Nothing and DBNull into an empty
     ''' string, so a null value gives ''.
     ''' </summary>
-    Private Function SqlText(ByVal value As Object) As String
-        Return Convert.ToString(value).Replace("'", "''")
-    End Function
-
 #End Region
 
 End Class

@@ -6,7 +6,7 @@ Imports System.Drawing
 
 Partial Public Class PmsRenrevia4
 
-    Public Sub TrailBalanceAllWithGroupSub_stockinhand_currentasetproblem21012020(ByVal myForm As Object, ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal yearfrom As Date, ByVal gtype As Object, ByVal groupstyle() As String, ByVal ai As Object, ByVal ptype As Integer, ByVal stype As Integer, ByVal SK_FrmCusparty1 As SK_FrmCusparty)
+    Public Sub TrailBalanceAllWithGroupSub(ByVal myForm As Object, ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal yearfrom As Date, ByVal gtype As Object, ByVal groupstyle() As String, ByVal ai As Object, ByVal ptype As Integer, ByVal stype As Integer, ByVal SK_FrmCusparty1 As SK_FrmCusparty, Optional ByVal WindowRpt As Boolean = False, Optional ByVal myfrm As Object = Nothing, Optional ByVal letterflag As Integer = 0, Optional ByVal RptSelection As String = "")
         On Error Resume Next
         Dim colno, m, bal, balDr, balCr As Object
         Dim tottaxval, tottaxval2 As Double
@@ -1048,6 +1048,55 @@ Partial Public Class PmsRenrevia4
         myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format(grandCr, "########0.00"))
 
         myForm.MSHFlexGrid1.Rows = myForm.MSHFlexGrid1.Rows - 1
+
+        If WindowRpt = True Then
+            ' Window mode hands the rows shown to the print format picked in
+            ' TrailBalanceAllRptSelection: every account and total line goes to temp3 under its
+            ' group (opening Dr, opening Cr, debit, credit, closing with debit positive), and with
+            ' the drill-down format (distributionparameter 9007) the group totals go to temp1 too.
+            Dim drill As Integer = 0
+            Dim rsrpt As New ADODB.Recordset
+            rsrpt.Open("select headline10 from distributionparameter where remarksstyle=9007", dbconn, ADODB.CursorTypeEnum.adOpenStatic)
+            Do While Not rsrpt.EOF
+                If rsrpt.Fields("headline10").Value = RptSelection Then drill = 1
+                rsrpt.MoveNext()
+            Loop
+            dbconn.Execute("delete from temp3")
+            dbconn.Execute("delete from temp1")
+            Dim rstemp3 As New ADODB.Recordset
+            Dim rstemp1 As New ADODB.Recordset
+            rstemp3.Open("select * from temp3", dbconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
+            rstemp1.Open("select * from temp1", dbconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
+            Dim grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid = myForm.MSHFlexGrid1
+            groupname = ""
+            For m = 1 To grid.Rows - 1
+                ' A line with a name and no figures is a group heading.
+                If grid.TextMatrix(m, 3) & grid.TextMatrix(m, 7) & grid.TextMatrix(m, 8) = "" Then
+                    If grid.TextMatrix(m, 1) <> "" Then groupname = grid.TextMatrix(m, 1)
+                Else
+                    rstemp3.AddNew()
+                    rstemp3.Fields("pcode").Value = Val(grid.TextMatrix(m, 0))
+                    rstemp3.Fields("AccName").Value = grid.TextMatrix(m, 1)
+                    rstemp3.Fields("string1").Value = groupname
+                    rstemp3.Fields("string2").Value = grid.TextMatrix(m, 2)
+                    For k = 3 To 6
+                        rstemp3.Fields("double" & (k - 2)).Value = Val(grid.TextMatrix(m, k))
+                    Next
+                    rstemp3.Fields("double5").Value = Val(grid.TextMatrix(m, 7)) - Val(grid.TextMatrix(m, 8))
+                    rstemp3.Update()
+                    If drill = 1 And grid.TextMatrix(m, 1) = "Group Total:" Then
+                        rstemp1.AddNew()
+                        rstemp1.Fields("dstring").Value = groupname
+                        For k = 3 To 6
+                            rstemp1.Fields("Pdouble" & (k - 2)).Value = Val(grid.TextMatrix(m, k))
+                        Next
+                        rstemp1.Fields("Pdouble5").Value = Val(grid.TextMatrix(m, 7)) - Val(grid.TextMatrix(m, 8))
+                        rstemp1.Update()
+                    End If
+                End If
+            Next
+            TrailBalanceAllWithGroupPrint(RptSelection, drill)
+        End If
 
         Call JK_CloseProgressbar()
         If dbconn.State = 1 Then

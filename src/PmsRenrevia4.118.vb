@@ -9,7 +9,7 @@ Partial Public Class PmsRenrevia4
 	''' incoming minus outgoing with no opening stock. cdtt1 and cdtt2 are the inclusive start and
 	''' end dates.
 	''' </summary>
-	Public Function MR_ReturnOpeningStockValueTotal(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy) As Object
+	Public Function MR_ReturnOpeningStockValueTotal(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy As Object) As Object
 		' Every error is skipped and none reaches the caller. A failed connection or query leaves
 		' the affected total at its earlier value, usually 0, so the caller cannot tell a failure
 		' from an empty period.

@@ -276,7 +276,7 @@ nr:
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
 
-            MR_GstInputOutput(myform, constring, indstq, indsqq, cdt1, cdt2, rc, rt, LoginOperator, RptMenuPath, RptLegend, "")
+            MR_GstInputOutput(myform, constring, indstq, indsqq, cdt1, cdt2, rc, rt, "", LoginOperator, RptMenuPath, RptLegend)
 
 
             retval11.Clear()

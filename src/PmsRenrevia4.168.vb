@@ -176,7 +176,7 @@ Partial Public Class PmsRenrevia4
             DispRecord(DispStack, 9) = CStr(direct)
 
 
-            MR_STOCKRegister_Original(myform, constring, sdt, d8, cdt1, cdt2, string1, accodeStr, direct, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            MR_STOCKRegister_g20062019(myform, constring, sdt, d8, cdt1, cdt2, string1, accodeStr, direct, False, "", LoginOperator, RptMenuPath, RptLegend, letterformat)
 
 
             ' retval11 is shared, so each call replaces the previous result: key "1" holds the

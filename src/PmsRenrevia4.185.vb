@@ -3,7 +3,7 @@ Option Explicit On
 Imports VB = Microsoft.VisualBasic
 Partial Public Class PmsRenrevia4
 
-    Public Sub SalesRegister(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Integer, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
+    Public Sub SalesRegister(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Integer, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal P_InvLike As String = "")
         ' Every failing statement from here on is skipped and the next one runs. A missing field
         ' or a failed query does not stop the report; the variable or cell keeps whatever value it
         ' had before.
@@ -36,6 +36,8 @@ Partial Public Class PmsRenrevia4
         Dim j, I As Integer
         Dim nglname(), adjampt(), tempar() As Object
         Dim z As Integer
+        ' An invoice-series filter ("INVNO LIKE 'A%' OR ...") narrows every document query.
+        Dim sInvLike As String = IIf(P_InvLike = "", "", " and (" & P_InvLike & ")")
 
         Dim Re As New ADODB.Recordset
         Dim Re2 As New ADODB.Recordset
@@ -103,6 +105,7 @@ Partial Public Class PmsRenrevia4
         Rstaxpar = Nothing
         Rstaxpar = New ADODB.Recordset
         Rstaxpar.Open("select * from parameter", mycon, ADODB.CursorTypeEnum.adOpenStatic)
+        rar31.Open("select * from distributionparameter", mycon, ADODB.CursorTypeEnum.adOpenStatic)
 
         sk_StatusBar = 1
         ' This stays 1 if the parameter value cannot be read.
@@ -115,18 +118,18 @@ Partial Public Class PmsRenrevia4
             ' Both column lists must match in count and order for the UNION. Only transfers with
             ' postinginaccount = true are included, while sales are not filtered. UNION also drops
             ' rows that are exact duplicates.
-            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from sale where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#) union (select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from transferout where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "# and postinginaccount=true)) order by invdate,invno", mycon, ADODB.CursorTypeEnum.adOpenStatic)
+            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from sale where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#)" & sInvLike & " union (select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from transferout where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "# and postinginaccount=true)" & sInvLike & ") order by invdate,invno", mycon, ADODB.CursorTypeEnum.adOpenStatic)
         ElseIf P_RTYPE = 1 Then
             ReP = Nothing
             ReP = New ADODB.Recordset
             ' Within a date, sales are ordered by the numeric part of invno from position
             ' BillSeriesSize. With a size of 3, S/9 sorts before S/10, which a plain text sort
             ' would reverse.
-            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from sale where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#) order by invdate, val(mid(invno," & LTrim(Str(sk_StatusBar)) & "))", mycon, ADODB.CursorTypeEnum.adOpenStatic)
+            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from sale where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#)" & sInvLike & " order by invdate, val(mid(invno," & LTrim(Str(sk_StatusBar)) & "))", mycon, ADODB.CursorTypeEnum.adOpenStatic)
         ElseIf P_RTYPE = 2 Then
             ReP = Nothing
             ReP = New ADODB.Recordset
-            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from transferout where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#) order by invdate,invno", mycon, ADODB.CursorTypeEnum.adOpenStatic)
+            ReP.Open("select invno,invdate,pcode,amount,gross,total,prodwisediscount,frieght,remarks,roundedoff,type,cashdiscount from transferout where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#)" & sInvLike & " order by invdate,invno", mycon, ADODB.CursorTypeEnum.adOpenStatic)
         Else
             MsgBox("No Selection !!!!")
         End If
@@ -152,7 +155,7 @@ Partial Public Class PmsRenrevia4
         pa = pa + 1
         ayaz(pa) = "SALES"
         pa = pa + 1
-        If Rstaxpar.Fields("threediscount").Value = False Then
+        If Rstaxpar.Fields("threediscount").Value = True Then
             rar31.MoveFirst()
             If rar31.RecordCount > 0 Then
                 rar31.MoveFirst()
@@ -575,7 +578,7 @@ Partial Public Class PmsRenrevia4
                 VGT3 = VGT3 + intka
                 VGT4 = VGT4 + RSA
                 VTNO = VTNO + gtotdiscount1
-                j = 9
+                j = 14
             End If
             If Rsp.RecordCount > 0 Then
                 Rsp.MoveFirst()

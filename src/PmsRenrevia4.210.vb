@@ -46,7 +46,7 @@ Partial Public Class PmsRenrevia4
             S3 = s1 & " Union " & S2 & ""
         End If
 
-        If CDT = 1 Then
+        If P_CDT = 1 Then
             If S3 = "" Then
                 S3 = S1A & " UNION " & S7 & ""
             Else

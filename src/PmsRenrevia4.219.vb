@@ -69,7 +69,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(xdatetime4)
-        Sk_CashDaybook_NOV2009(myform, constring, startdate, enddate, cdt1, cdt2, xdatetime4, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        CashBookNew(myform, constring, startdate, enddate, cdt1, cdt2, True, True, False, xdatetime4, LoginOperator, RptMenuPath, RptLegend, letterformat)
         retval11.Add("1", DispStack)
         ' The array is a reference, so the entries written above already reach the caller's array.
         retval11.Add("2", DispRecord)

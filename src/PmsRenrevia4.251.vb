@@ -232,6 +232,40 @@ Partial Public Class PmsRenrevia4
 
         End Function
 
+        ''' <summary>
+        ''' Returns the balance of account acc at the start of cdtt, debit positive, by the rules of
+        ''' MR_ReturnBalance_Org worked over the tables the constructor loaded for the year start to
+        ''' the day before cdtt.
+        ''' </summary>
+        Public Function MR_ReturnBalance_ORG(ByVal acc As Integer, ByVal cdtt As Date) As Double
+            Dim f As String = "pcode=" & acc
+            Dim party() As DataRow = dtParty.Select(f)
+            If party.Length = 0 Then Return 0
+            Dim balance As Double = Val(NullHandle(party(0)("dropening"))) - Val(NullHandle(party(0)("cropening")))
+            If acc = 4 And dtprodstockopening.Rows.Count > 0 Then balance = balance + Val(Format(NullHandle(dtprodstockopening.Rows(0)("ss2")), "#########0.00"))
+            If ccdt1 >= cdtt Then Return balance
+            ' Sales, transfers out and debit notes are debits of a party of type 1 or 2; purchases,
+            ' transfers in and credit notes are its credits.
+            If Val(NullHandle(party(0)("accounttype"))) = 1 Or Val(NullHandle(party(0)("accounttype"))) = 2 Then
+                balance = balance + NullHandle(dtsale.Compute("SUM(billtot)", f)) + NullHandle(dttransferout.Compute("SUM(billtot)", f)) + NullHandle(dtdebit.Compute("SUM(purtot)", f))
+                balance = balance - NullHandle(dtpurchase.Compute("SUM(purtot)", f)) - NullHandle(dttransferin.Compute("SUM(purtot)", f)) - NullHandle(dtcredit.Compute("SUM(purtot)", f))
+            End If
+            ' The fixed accounts take the document totals of every party.
+            If acc = 2 Then balance = balance + NullHandle(dtpurchase.Compute("SUM(puractot)", "")) + NullHandle(dttransferin.Compute("SUM(puractot)", ""))
+            If acc = 3 Then balance = balance - NullHandle(dtsale.Compute("SUM(saleactot)", "")) - NullHandle(dttransferout.Compute("SUM(saleactot)", ""))
+            If acc = 7 Then balance = balance + NullHandle(dtcredit.Compute("SUM(saleactot)", ""))
+            If acc = 6 Then
+                ' Purchase other adjustments, sign dropped, stand in for the debit notes when any exist.
+                Dim adj As Object = dtpurchase.Compute("SUM(puractotOad)", "")
+                If IsDBNull(adj) Then balance = balance - NullHandle(dtdebit.Compute("SUM(puractot)", "")) Else balance = balance - Math.Abs(adj)
+            End If
+            For Each dt As DataTable In New DataTable() {dtmoneydetail_money, dtvoucherdetail_voucher, dtjournaldetail_journal, dtmjournaldetail_mjournal, dtfooterdetail}
+                Dim money As Boolean = dt Is dtmoneydetail_money
+                balance = balance + NullHandle(dt.Compute(If(money, "SUM(mtotot)", "SUM(vtotot)"), f)) - NullHandle(dt.Compute(If(money, "SUM(mfromtot)", "SUM(vfromtot)"), f))
+            Next
+            Return balance
+        End Function
+
     End Class
 
 End Class

@@ -24,7 +24,7 @@ Partial Public Class PmsRenrevia4
         Dim DisTb As New DataTable("DIS")
         Dim strQuery As String = String.Empty
         Dim MyDataAdp As OleDb.OleDbDataAdapter
-        strQuery = "select 'PUR' as TP, snoselect challanno,challandate,transport, lrno, lrdate, noofcases, rdpermitno,  orderno, VehicleNo, TransModeNo, PartyDistanceInKM, RmDate, RmTime, orderdate, Intactcase, NonIntactcase,  privatemark, bank, SOrderBy from purchase where sno in(" & snoList & ") group by sno"
+        strQuery = "select 'PUR' as TP, sno, challanno,challandate,transport, lrno, lrdate, noofcases, rdpermitno,  orderno, VehicleNo, TransModeNo, PartyDistanceInKM, RmDate, RmTime, orderdate, Intactcase, NonIntactcase,  privatemark, bank, SOrderBy from purchase where sno in(" & snoList & ") group by sno"
         MyDataAdp = New OleDb.OleDbDataAdapter(strQuery, constr)
         MyDataAdp.Fill(DisTb)
         Return DisTb

@@ -117,7 +117,7 @@ Partial Public Class PmsRenrevia4
 		DispRecord(DispStack, 6) = CStr(cdt1)
 		DispRecord(DispStack, 7) = CStr(cdt2)
 
-		DispRecord(DispStack, 7) = CStr(lgacct)
+		DispRecord(DispStack, 8) = CStr(lgacct)
 		Call JournalRegister(myform, constring, tdt1, tdt2, ryear, lgacct, letterformat)
 
 		' ListDictionary.Add raises an error on an existing key, so clearing first lets keys "1"

@@ -91,7 +91,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 6) = CStr(cdt2)
         'End of Setting
 
-        Call AccountLedgerGroupSumm_Org(myform, constring, csdate1, csdate2, cdt1, cdt2, LoginOperator,
+        Call AccountLedgerGroupSumm(myform, constring, csdate1, csdate2, cdt1, cdt2, LoginOperator,
 RptMenuPath, RptLegend)
 
         retval11.Add("1", DispStack)

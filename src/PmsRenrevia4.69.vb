@@ -543,13 +543,13 @@ Partial Public Class PmsRenrevia4
                     dateFrom = cdt1
                     dateTo = cdt2
                     amountSum = 0
-                    amount = MR_ReturnDiscount_ORG(constring, partyCode, dateFrom, dateTo, 1, rsPartyOpen, rsCompany)
+                    amount = MR_ReturnDiscount(constring, partyCode, dateFrom, dateTo, 1, rsPartyOpen, rsCompany)
                     amountSum = amountSum + amount
                     debitAmt = debitAmt + amountSum
                     balance = balance + amountSum
                     runningBal = runningBal + amountSum
                     amountSum = 0
-                    amount = MR_ReturnDiscount_ORG(constring, partyCode, dateFrom, dateTo, 2, rsPartyOpen, rsCompany)
+                    amount = MR_ReturnDiscount(constring, partyCode, dateFrom, dateTo, 2, rsPartyOpen, rsCompany)
                     amountSum = amountSum + amount
                     creditAmt = creditAmt + (amountSum * -1)
                     balance = balance - (amountSum * -1)

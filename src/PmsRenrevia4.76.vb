@@ -5,7 +5,7 @@ Partial Public Class PmsRenrevia4
     ''' outgoing value as a negative number. Any other Opy gives incoming minus outgoing without the
     ''' opening stock.
     ''' </summary>
-    Public Function MR_ReturnOpeningStockValueTotal_ORG(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy) As Object
+    Public Function MR_ReturnOpeningStockValueTotal_ORG(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy As Object) As Object
         ' Errors never stop the method, so a query that fails is passed over and the caller still
         ' gets a number. Each query is followed by erlog.CheckError with the same label, so the
         ' label alone does not tell which query it came from.

@@ -446,7 +446,7 @@ Partial Public Class PmsRenrevia4
 
                     DispRecord(DispStack, 27) = CStr(db_sdgf)
                     DispRecord(DispStack, 28) = ck_prty
-                    SalesRegisterR(myform, constring, cdt1, cdt2, hcdt1, hcdt2, ck_sale, ck_tout, ck_credit, ck_rcm, ck_debit, ck_schoff, n_par, ck_legend, ck_check, ck_vat, h_cdt1, t_prty, ck_noofcase, ck_prdet, ck_fresh, ck_nofree, ck_ptyfilter, ck_regpty, ck_unregpty, ck_vatwise, db_sdgf, ck_prty, LoginOperator, RptMenuPath, RptLegend, "", False)
+                    SalesRegisterR(myform, constring, cdt1, cdt2, hcdt1, hcdt2, ck_sale, ck_tout, ck_credit, ck_rcm, ck_debit, ck_schoff, n_par, ck_legend, ck_check, ck_vat, h_cdt1, t_prty, ck_noofcase, ck_prdet, ck_fresh, ck_nofree, ck_ptyfilter, ck_regpty, ck_unregpty, ck_vatwise, db_sdgf, ck_prty, "", LoginOperator, RptMenuPath, RptLegend, False)
                 End If
                 SK_FrmCusparty.Close()
 

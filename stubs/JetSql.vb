@@ -1,0 +1,221 @@
+' Stand-in for the Jet/ACE SQL engine that the ADODB and System.Data.OleDb stand-ins (stubs/) reach:
+' it opens the SQLite file that an ACE connection string names, translates the Jet SQL the library
+' writes into SQLite's dialect, and registers with Mono.Data.Sqlite the Jet functions that SQLite lacks.
+' Dates are stored as text 'yyyy-MM-dd HH:mm:ss' and Yes/No values as -1/0, as the schema expects.
+Imports System.Globalization
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
+
+Friend NotInheritable Class JetSql
+    Private Shared registered As Boolean
+    Private Shared ReadOnly IsoDate As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$")
+    Private Shared ReadOnly DateText As New Regex("^\s*\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(\s+\d{1,2}:\d\d(:\d\d)?(\s*[AP]M)?)?\s*$", RegexOptions.IgnoreCase)
+
+    ' Opens the database file named by "Data Source=" (the ACE provider fails when it is missing).
+    Friend Shared Function OpenDb(connectionString As String) As SqliteConnection
+        If Not registered Then
+            For Each t In GetType(JetSql).Assembly.GetTypes()
+                If t.IsSubclassOf(GetType(SqliteFunction)) Then SqliteFunction.RegisterFunction(t)
+            Next
+            registered = True
+        End If
+        Dim m = Regex.Match(If(connectionString, ""), "Data Source\s*=\s*([^;]*)", RegexOptions.IgnoreCase)
+        Dim file = m.Groups(1).Value.Trim()
+        If Not m.Success OrElse Not IO.File.Exists(file) Then Throw New InvalidOperationException("Could not find file '" & file & "'.")
+        Dim db As New SqliteConnection("Data Source=" & file & ";Version=3")
+        db.Open()
+        Return db
+    End Function
+
+    ' Makes a command for Jet SQL, binding the values to its '?' placeholders by position.
+    Friend Shared Function NewCommand(db As SqliteConnection, sql As String, values As IEnumerable) As SqliteCommand
+        Dim cmd = db.CreateCommand()
+        cmd.CommandText = Translate(sql)
+        If values IsNot Nothing Then
+            For Each v In values
+                cmd.Parameters.Add(New SqliteParameter With {.Value = ToDb(v)})
+            Next
+        End If
+        Return cmd
+    End Function
+
+    ' A parameter's value: text shaped like a date is read as Jet reads a date literal.
+    Friend Shared Function ParamValue(v As Object) As Object
+        Return If(TypeOf v Is String AndAlso DateText.IsMatch(v), ParseDate(v), v)
+    End Function
+
+    ' A value as the database stores it: dates as text, True as -1.
+    Friend Shared Function ToDb(v As Object) As Object
+        If v Is Nothing Then Return DBNull.Value
+        If TypeOf v Is Date Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        If TypeOf v Is Boolean Then Return If(CBool(v), -1, 0)
+        Return v
+    End Function
+
+    ' A value as the recordset hands it out: date text as Date (text that is no date, which Access
+    ' would not hold in a date column, as Null), Int64 as Integer where it fits.
+    Friend Shared Function FromDb(r As SqliteDataReader, i As Integer) As Object
+        Dim v As Object
+        Try
+            v = r.GetValue(i)
+        Catch ex As FormatException
+            Return If(IsDate(r.GetString(i)), CDate(r.GetString(i)), DBNull.Value)
+        End Try
+        If TypeOf v Is String AndAlso IsoDate.IsMatch(v) Then Return Date.ParseExact(v, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        If TypeOf v Is Long AndAlso Math.Abs(CLng(v)) <= Integer.MaxValue Then Return CInt(v)
+        Return v
+    End Function
+
+    ' Reads a Jet date literal: month first unless the first number can't be a month, year first
+    ' when it has four digits, two-digit years 30-99 in the 1900s; a time alone is on 30/12/1899.
+    Friend Shared Function ParseDate(text As String) As Date
+        Dim m = Regex.Match(text.Trim(), "^(?:(\d{1,4})[-/.](\d{1,2})[-/.](\d{1,4}))?\s*(?:(\d{1,2}):(\d\d)(?::(\d\d))?\s*([AP]M)?)?$", RegexOptions.IgnoreCase)
+        If Not m.Success OrElse m.Length = 0 Then Throw New FormatException("Syntax error in date '" & text & "'.")
+        Dim result As New Date(1899, 12, 30)
+        If m.Groups(1).Success Then
+            Dim a = CInt(m.Groups(1).Value), b = CInt(m.Groups(2).Value), c = CInt(m.Groups(3).Value)
+            If m.Groups(1).Value.Length = 4 Then
+                result = New Date(a, b, c)
+            Else
+                If c < 100 Then c += If(c < 30, 2000, 1900)
+                If a > 12 OrElse b > Date.DaysInMonth(c, a) Then result = New Date(c, b, a) Else result = New Date(c, a, b)
+            End If
+        End If
+        If m.Groups(4).Success Then
+            Dim h = CInt(m.Groups(4).Value)
+            If m.Groups(7).Success Then h = (h Mod 12) + If(m.Groups(7).Value.ToUpper() = "PM", 12, 0)
+            result = result.AddHours(h).AddMinutes(CInt(m.Groups(5).Value)).AddSeconds(Val(m.Groups(6).Value))
+        End If
+        Return result
+    End Function
+
+    ' Jet SQL to SQLite: #dates#, & and string +, true/false, DELETE *, isnull( and left(,
+    ' [table.column], and Val(x) compared with a quoted number.
+    Friend Shared Function Translate(sql As String) As String
+        Dim sb As New StringBuilder(), i = 0, n = sql.Length
+        Dim opened As New Stack(Of String)(), prev = "", prev2 = "", word = ""
+        While i < n
+            Dim c = sql(i), tok = c.ToString(), outText = tok
+            If c = "'"c Then
+                Dim j = i + 1
+                While j < n AndAlso (sql(j) <> "'"c OrElse (j + 1 < n AndAlso sql(j + 1) = "'"c))
+                    j += If(sql(j) = "'"c, 2, 1)
+                End While
+                outText = sql.Substring(i, Math.Min(j + 1, n) - i)
+                Dim inner = outText.Trim("'"c)
+                If prev = "=" AndAlso prev2 = ")val" AndAlso IsNumeric(inner) AndAlso CStr(Val(inner)) = inner Then outText = inner
+                tok = "'" : i = j + 1
+            ElseIf c = "#"c Then
+                Dim j = sql.IndexOf("#"c, i + 1)
+                outText = "'" & CStr(ToDb(ParseDate(sql.Substring(i + 1, j - i - 1)))) & "'"
+                tok = "'" : i = j + 1
+            ElseIf c = "["c Then
+                Dim j = sql.IndexOf("]"c, i)
+                outText = "[" & sql.Substring(i + 1, j - i - 1).Replace(".", "].[") & "]"
+                tok = "name" : i = j + 1
+            ElseIf Char.IsLetter(c) OrElse c = "_"c Then
+                Dim j = i
+                While j < n AndAlso (Char.IsLetterOrDigit(sql(j)) OrElse sql(j) = "_"c)
+                    j += 1
+                End While
+                word = sql.Substring(i, j - i).ToLowerInvariant()
+                Dim rest = sql.Substring(j).TrimStart()
+                outText = sql.Substring(i, j - i)
+                If word = "true" Then outText = "-1"
+                If word = "false" Then outText = "0"
+                If (word = "isnull" OrElse word = "left") AndAlso rest.StartsWith("(") Then outText = "jet_" & word
+                If word = "delete" AndAlso rest.StartsWith("*") Then j = sql.IndexOf("*"c, j) + 1
+                tok = word : i = j
+            ElseIf c = "<"c OrElse c = ">"c OrElse c = "="c Then
+                Dim j = i + 1
+                If j < n AndAlso (sql(j) = "="c OrElse sql(j) = ">"c) AndAlso c <> "="c Then j += 1
+                outText = sql.Substring(i, j - i) : tok = "=" : i = j
+            Else
+                If c = "&"c Then outText = "||"
+                If c = "+"c AndAlso (prev = "'" OrElse sql.Substring(i + 1).TrimStart().StartsWith("'")) Then outText = "||"
+                If c = "("c Then opened.Push(If(prev = word, word, ""))
+                If c = ")"c Then tok = ")" & If(opened.Count > 0, opened.Pop(), "")
+                i += 1
+            End If
+            sb.Append(outText)
+            If Not Char.IsWhiteSpace(c) Then prev2 = prev : prev = tok
+        End While
+        Return sb.ToString()
+    End Function
+
+    ' A function argument as Jet sees it: date text becomes a Date.
+    Friend Shared Function Arg(v As Object) As Object
+        If TypeOf v Is String AndAlso IsoDate.IsMatch(v) Then Return Date.ParseExact(v, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        Return v
+    End Function
+
+    Friend Shared Function AsDate(v As Object) As Date
+        v = Arg(v)
+        If TypeOf v Is Date Then Return v
+        If TypeOf v Is String Then Return CDate(v)
+        Return Date.FromOADate(CDbl(v))
+    End Function
+
+    Friend Shared Function Calc(name As String, a As Object()) As Object
+        If name = "jet_isnull" Then Return If(IsDBNull(a(0)), -1, 0)
+        If name = "iif" Then Return If(Not IsDBNull(a(0)) AndAlso Val(a(0)) <> 0, a(1), DBNull.Value)
+        If IsDBNull(a(0)) Then Return DBNull.Value
+        Dim x = Arg(a(0))
+        Select Case name
+            Case "val" : Return Val(CStr(x))
+            Case "ucase" : Return UCase(CStr(x))
+            Case "str" : Return Str(Val(CStr(x)))
+            Case "cstr" : Return CStr(x)
+            Case "len" : Return Len(CStr(x))
+            Case "int" : Return Math.Floor(CDbl(x))
+            Case "mid" : Return If(a.Length = 2, Mid(CStr(x), CInt(a(1))), Mid(CStr(x), CInt(a(1)), CInt(a(2))))
+            Case "jet_left" : Return Left(CStr(x), CInt(Val(a(1))))
+            Case "cdate" : Return ToDb(AsDate(x))
+            Case "month" : Return AsDate(x).Month
+            Case "year" : Return AsDate(x).Year
+            Case "format"
+                If TypeOf x Is Date Then Return CDate(x).ToString(CStr(a(1)).Replace("m", "M").Replace("Y", "y").Replace("D", "d"), CultureInfo.InvariantCulture)
+                If TypeOf x Is String Then Return x
+                Return CDbl(x).ToString(CStr(a(1)), CultureInfo.InvariantCulture)
+        End Select
+        Throw New NotSupportedException(name)
+    End Function
+End Class
+
+' The Jet functions, one class a name and number of arguments as Mono.Data.Sqlite registers them.
+Friend Class JetFunction
+    Inherits SqliteFunction
+    Private ReadOnly name As String = CType(Attribute.GetCustomAttribute(Me.GetType(), GetType(SqliteFunctionAttribute)), SqliteFunctionAttribute).Name
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return JetSql.Calc(name, args)
+    End Function
+
+    ' First and Last: the value of the first or last row of the group.
+    Public Overrides Sub [Step](args() As Object, stepNumber As Integer, ByRef contextData As Object)
+        If contextData Is Nothing OrElse name = "last" Then contextData = New Object() {args(0)}
+    End Sub
+
+    Public Overrides Function Final(contextData As Object) As Object
+        Return If(contextData Is Nothing, DBNull.Value, CType(contextData, Object())(0))
+    End Function
+End Class
+
+<SqliteFunction(Name:="val", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetVal : Inherits JetFunction : End Class
+<SqliteFunction(Name:="ucase", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetUCase : Inherits JetFunction : End Class
+<SqliteFunction(Name:="str", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetStr : Inherits JetFunction : End Class
+<SqliteFunction(Name:="cstr", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetCStr : Inherits JetFunction : End Class
+<SqliteFunction(Name:="len", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetLen : Inherits JetFunction : End Class
+<SqliteFunction(Name:="int", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetInt : Inherits JetFunction : End Class
+<SqliteFunction(Name:="mid", Arguments:=2, FuncType:=FunctionType.Scalar)> Friend Class JetMid2 : Inherits JetFunction : End Class
+<SqliteFunction(Name:="mid", Arguments:=3, FuncType:=FunctionType.Scalar)> Friend Class JetMid3 : Inherits JetFunction : End Class
+<SqliteFunction(Name:="jet_left", Arguments:=2, FuncType:=FunctionType.Scalar)> Friend Class JetLeft : Inherits JetFunction : End Class
+<SqliteFunction(Name:="jet_isnull", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetIsNull : Inherits JetFunction : End Class
+<SqliteFunction(Name:="iif", Arguments:=2, FuncType:=FunctionType.Scalar)> Friend Class JetIIf2 : Inherits JetFunction : End Class
+<SqliteFunction(Name:="cdate", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetCDate : Inherits JetFunction : End Class
+<SqliteFunction(Name:="month", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetMonth : Inherits JetFunction : End Class
+<SqliteFunction(Name:="year", Arguments:=1, FuncType:=FunctionType.Scalar)> Friend Class JetYear : Inherits JetFunction : End Class
+<SqliteFunction(Name:="format", Arguments:=2, FuncType:=FunctionType.Scalar)> Friend Class JetFormat : Inherits JetFunction : End Class
+<SqliteFunction(Name:="first", Arguments:=1, FuncType:=FunctionType.Aggregate)> Friend Class JetFirst : Inherits JetFunction : End Class
+<SqliteFunction(Name:="last", Arguments:=1, FuncType:=FunctionType.Aggregate)> Friend Class JetLast : Inherits JetFunction : End Class

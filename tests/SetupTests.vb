@@ -1,0 +1,65 @@
+Imports System.IO
+
+''' <summary>Connection setup (J83), report file check (J84) and the user log (J79).</summary>
+Public Class SetupTests
+
+    Private Shared Function WorkArea(ByVal constring As String) As String
+        Dim database As String = constring.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c)
+        Return Path.GetDirectoryName(database)
+    End Function
+
+    <Fact>
+    Public Sub LoadMain_OpensTheWorkAreaDatabase_AndCrystalDetailsComeFromTheSqlServerString()
+        Dim folder As String = WorkArea(TestDb.NewDatabase())
+        Environment.SetEnvironmentVariable("PMS_WAREA", folder)
+        Try
+            Module1.LoadMain()
+            Assert.Equal(1, CInt(Module1.G_con.State))
+            Assert.NotEqual(ConnectionState.Open, Module1.G_con1.State)
+            Dim rs As New ADODB.Recordset
+            rs.Open("select yearfrom from company", Module1.G_con, ADODB.CursorTypeEnum.adOpenStatic)
+            Assert.Equal(1, rs.RecordCount)
+            Assert.Equal({"test", "test", "server\mssql8", "tsstest"}, Module1.asDatabaseDetailForCrystalReport().ToArray())
+        Finally
+            Environment.SetEnvironmentVariable("PMS_WAREA", Nothing)
+            Module1.G_con.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReportFileCheck_CopiesFromTheDevFolderWhenMissing_AndThePrintTellsOfAFileFoundNowhere()
+        Dim folder As String = WorkArea(TestDb.NewDatabase())
+        Directory.CreateDirectory(Path.Combine(folder, "Report_Rpt"))
+        Directory.CreateDirectory(Path.Combine(folder, "Report_Rpt_Dev"))
+        IO.File.WriteAllText(Path.Combine(folder, "Report_Rpt_Dev", "TrialGroup.rpt"), "rpt")
+        Module1.WArea = folder
+        Dim report As New PmsRenrevia4
+        Assert.True(report.CheckRPTFile("TrialGroup.rpt"))
+        Assert.True(IO.File.Exists(Path.Combine(folder, "Report_Rpt", "TrialGroup.rpt")))
+        Assert.False(report.CheckRPTFile("Missing.rpt"))
+
+        DialogAnswers.Reset()
+        report.TrailBalanceAllWithGroupPrint("Missing.rpt")
+        Assert.Contains(DialogAnswers.Messages, Function(m) m.StartsWith("Report File Not Found"))
+        DialogAnswers.Reset()
+        report.TrailBalanceAllWithGroupPrint("TrialGroup.rpt")
+        Assert.Empty(DialogAnswers.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub AReportWritesItsRunIntoTheUserLogDatabase()
+        Dim constring As String = TestDb.NewDatabase()
+        Dim form = TestDb.NewForm()
+        Dim report As New PmsRenrevia4
+        report.bankreport(form, constring, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "0", "admin")
+        Dim log As New ADODB.Connection
+        log.Open(constring.Replace("pms17.accdb", "pmsur17.accdb"))
+        Dim rs As New ADODB.Recordset
+        rs.Open("select Username, Rtype, Recno from userlog", log, ADODB.CursorTypeEnum.adOpenStatic)
+        Assert.Equal(1, rs.RecordCount)
+        Assert.Equal("admin", rs.Fields("Username").Value)
+        Assert.Equal(form.Text, rs.Fields("Rtype").Value)
+        Assert.NotEqual("", form.Text)
+        log.Close()
+    End Sub
+End Class
