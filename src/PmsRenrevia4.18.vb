@@ -191,7 +191,7 @@ Partial Public Class PmsRenrevia4
             If taxaccounts = "" Then
                 taxaccounts = rstx.Fields("acc_cd").Value
             Else
-                taxaccounts = taxaccounts + "," + rstx.Fields("acc_cd").Value
+                taxaccounts = taxaccounts & "," & rstx.Fields("acc_cd").Value
             End If
             rstx.MoveNext()
         Loop

@@ -133,7 +133,7 @@ Partial Public Class PmsRenrevia4
         " Taxplan.[percent] As [percent], Taxplan.afterbefore As afterbefore," & _
         " Taxplan.LessPerOnAmt As LessPerOnAmt, Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur, party.bstno As bstno,Party.City As City,Transferoutdetail.RecPos As RecPos  ,Transferout.Total As InvTotal,Transferout.ProdWisediscount As InvDis,Transferout.cashdiscount As InvCDis,Transferout.frieght As Frieght,Transferout.OtherAdj As OtherAdj,Transferout.Roundedoff As Rndoff,Transferout.Gross As Gross,Transferoutdetail.discountper As Disper,Transferoutdetail.Amount As NAmt, taxplanstructure.GSTTYPE" & _
         " FROM ((((Transferout INNER JOIN party ON Transferout.pcode = party.pcode) INNER JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Taxplan ON Transferoutdetail.taxper = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode)" & _
-        "LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo Where " & S13 & " "
+        "LEFT JOIN taxplanstructure ON party_1.pcode = taxplanstructure.AccountNo Where " & S13 & " "
 
         S11 = "SELECT 'SALES RETURN' As Type2,'5' As Type1,'2' As Type," & S4 & " + Transferout.Invno As Invno,'BLANK' As BSr,Len(Transferout.Invno) As Linv,Format(Transferout.Invdate,'MMM YY') As SMonth,Transferout.Invdate As Invdate,Party.Pname As Party,toutreturndetail.Pno1 As Pno1,toutreturndetail.Batchno As Batchno" & _
         ",toutreturndetail.taxtype As Taxper,Taxplan.Account As Accno, party_1.pname As Accname, Taxplan.orderby As Slno," & _

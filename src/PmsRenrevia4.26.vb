@@ -386,7 +386,7 @@ Partial Public Class PmsRenrevia4
                 heading = "Cash Book New From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                 If Val(repno) = 1 Then
                     msgno = pmsSetProcess("Please Wait !!! Preparing Report.....", heading)
-                ElseIf pmsProcessStatus(pcount, heading) = True Then
+                ElseIf pmsProcessStatus(msgno, heading) = True Then
                     Exit Sub
                 End If
 

@@ -34,7 +34,7 @@ Partial Public Class PmsRenrevia4
         Dim taxonamt As Double
         Dim dpercent As Double
         Dim tdis As Double
-        Dim taxper As Double
+        Dim taxper As String
         Dim fed As Double
         Dim bqty As Double
         Dim fqty As Double

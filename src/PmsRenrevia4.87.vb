@@ -259,7 +259,7 @@ Partial Public Class PmsRenrevia4
                 cnn1.Close()
                 cnn1 = Nothing
             End If
-            ReturnOpeningStockValueTotal = returnamount
+            ReturnOpeningStockValueTotal = OpeningStockValue
             Exit Function
         End If
         ' For example, sales of 500 and breakage of 20 return -520.

@@ -56,7 +56,9 @@ Partial Public Class PmsRenrevia4
         I = 1
         cLastMan = Nothing : cLastHq = Nothing
         Do While Not rs.EOF
-            If pmsProcessStatus(cR, "") Then Exit Sub
+            ' A status call that fails (no progress window) leaves bStop False.
+            Dim bStop As Boolean = pmsProcessStatus(cR, "")
+            If bStop Then Exit Sub
             cMan = rs.Fields("Salesman").Value & ""
             cHq = rs.Fields("HQ").Value & ""
             If cMan <> cLastMan Or cHq <> cLastHq Then

@@ -86,7 +86,9 @@ Partial Public Class PmsRenrevia4
         I = 1
         cLastParty = Nothing
         Do While Not rs.EOF
-            If pmsProcessStatus(cR, "") Then Exit Sub
+            ' A status call that fails (no progress window) leaves bStop False.
+            Dim bStop As Boolean = pmsProcessStatus(cR, "")
+            If bStop Then Exit Sub
             cParty = rs.Fields("pname").Value & ""
             cInv = rs.Fields("DocType").Value & "-" & rs.Fields("DocNo").Value
             If cParty <> cLastParty Or cInv <> cLastInv Then

@@ -106,7 +106,9 @@ Partial Public Class PmsRenrevia4
             cLastInv = Nothing : cLastLine = Nothing : cLastDay = Nothing : cLastSer = Nothing
             cnt = 0 : sCnt = 0 : nSeries = 0
             Do While Not rs.EOF
-                If pmsProcessStatus(cR, "") Then Exit Sub
+                ' A status call that fails (no progress window) leaves bStop False.
+                Dim bStop As Boolean = pmsProcessStatus(cR, "")
+                If bStop Then Exit Sub
                 cInv = rs.Fields("DocNo").Value & ""
                 cDay = Format(rs.Fields("DocDate").Value, "dd/MM/yy")
                 cSer = rs.Fields("Series").Value & ""

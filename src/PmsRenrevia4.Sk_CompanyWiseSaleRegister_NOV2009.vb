@@ -58,7 +58,9 @@ Partial Public Class PmsRenrevia4
         I = 1
         cLastComp = Nothing : cLastProd = Nothing
         Do While Not rs.EOF
-            If pmsProcessStatus(cPrg, "") Then Exit Sub
+            ' A status call that fails (no progress window) leaves bStop False.
+            Dim bStop As Boolean = pmsProcessStatus(cPrg, "")
+            If bStop Then Exit Sub
             cComp = rs.Fields("Company").Value & ""
             cProd = rs.Fields("Product").Value & ""
             If cComp <> cLastComp Or cProd <> cLastProd Then

@@ -73,7 +73,9 @@ Partial Public Class PmsRenrevia4
         cLastKey = Nothing : cLastInv = Nothing : cLastLine = Nothing
         invRow = -1
         Do While Not cV.EOF
-            If pmsProcessStatus(cR, "") Then Exit Sub
+            ' A status call that fails (no progress window) leaves bStop False.
+            Dim bStop As Boolean = pmsProcessStatus(cR, "")
+            If bStop Then Exit Sub
             If iGroup = 3 Then
                 cKey = cV.Fields("Party").Value
                 If P_GPBS = 1 Then cKey = cKey & " / " & cV.Fields("BSr").Value

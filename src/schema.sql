@@ -331,7 +331,8 @@ CREATE TABLE journaldetail (
   cramount DOUBLE,
   mdate DATETIME,
   padjustment DOUBLE,
-  [type] INTEGER
+  [type] INTEGER,
+  autoinc INTEGER
 );
 CREATE TABLE levelproducts (
   pno1 INTEGER,
@@ -366,7 +367,8 @@ CREATE TABLE mjournaldetail (
   mdate DATETIME,
   [type] TEXT COLLATE NOCASE,
   padjustment DOUBLE,
-  postinginaccount BOOLEAN
+  postinginaccount BOOLEAN,
+  autoinc INTEGER
 );
 CREATE TABLE mjournalrevchargedetail (
   total DOUBLE,
@@ -407,7 +409,8 @@ CREATE TABLE moneydetail (
   mdate DATETIME,
   paid DOUBLE,
   padjustment DOUBLE,
-  [type] INTEGER
+  [type] INTEGER,
+  autoinc INTEGER
 );
 CREATE TABLE openingbalance (
   no1 TEXT COLLATE NOCASE,
@@ -1277,7 +1280,8 @@ CREATE TABLE voucherdetail (
   dramount DOUBLE,
   paid DOUBLE,
   padjustment DOUBLE,
-  [type] INTEGER
+  [type] INTEGER,
+  autoinc INTEGER
 );
 CREATE TABLE voucherrevchargedetail (
   total DOUBLE,

@@ -11,7 +11,7 @@
 --           + roundedoff
 --   credit / debit note header: amount = sum(amount), prodtax = sum(taxamount),
 --           gross = amount - lessdiscount + prodtax + roundedoff
---   money, voucher, journal, mjournal: each entry's DR total equals its CR total.
+--   money, voucher, journal, mjournal: each entry's Dr total equals its Cr total (acctype 'Dr' / 'Cr').
 
 -- Company and settings
 INSERT INTO company (companyname, companyinfo, prefix, yearfrom, yearto)
@@ -75,7 +75,7 @@ INSERT INTO party (pcode, pname, accounttype, partydistrict, city, statecode, st
 -- Tax plan GST12: sales side (applicablefor 1) posts to 21/22, purchase side (2) to 23/24,
 -- 6% each of rate less discount (taxonrate 1), each on the goods value alone (calculateon 2,
 -- taxsur 1), after the discount (afterbefore 1); taxplanaccount is the sales (3) or purchase (2)
--- account. gsttype 0 = CGST, 2 = SGST.
+-- account. gsttype 2 = CGST, 0 = SGST.
 INSERT INTO taxplan (taxname, account, [percent], orderby, afterbefore, calculateon, taxonrate, taxonfree,
   lessperonamt, reimbursable, taxsur, taxplanaccount, applicablefor, schemewisetaxplan, taxinqty) VALUES
   ('GST12', 21, 6, '1', 1, 2, 1, 0, 0, 0, 1, 3, 1, 0, 0),
@@ -83,7 +83,7 @@ INSERT INTO taxplan (taxname, account, [percent], orderby, afterbefore, calculat
   ('GST12', 23, 6, '1', 1, 2, 1, 0, 0, 0, 1, 2, 2, 0, 0),
   ('GST12', 24, 6, '2', 1, 2, 1, 0, 0, 0, 1, 2, 2, 0, 0);
 INSERT INTO taxplanstructure (structurename, gsttype, accountno) VALUES
-  ('CGST', 0, 21), ('SGST', 2, 22), ('CGST', 0, 23), ('SGST', 2, 24);
+  ('CGST', 2, 21), ('SGST', 0, 22), ('CGST', 2, 23), ('SGST', 0, 24);
 
 -- Products and opening stock (value 100 * 8 + 50 * 40 = 2800)
 INSERT INTO [unit] (unitno, unitname) VALUES (1, 'STRIP'), (2, 'BOTTLE');
@@ -131,7 +131,7 @@ INSERT INTO saledetail (invno, productpos, recpos, pno1, batchno, quantity, free
   ('SA1', 2, 2, 2, 'C1', 10, 0, 0, 60, 60, 75, 75, 600, 5, 30, 0, 0, 'GST12', 68.4, 638.4, 'MAIN'),
   ('SA2', 1, 1, 1, 'B2', 100, 0, 0, 12, 12, 15, 15, 1200, 0, 0, 0, 0, 'GST12', 144, 1344, 'MAIN');
 INSERT INTO footerdetail (mno, mdate, type, pcode, partycode, acctype, dramount, cramount, autoinc, remarks) VALUES
-  ('SA2', '2024-05-15 00:00:00', 'SALE', 32, 102, 'CR', 0, 20, 1, 'Packing');
+  ('SA2', '2024-05-15 00:00:00', 'SALE', 32, 102, 'Cr', 0, 20, 1, 'Packing');
 
 -- Transfer out (series TO) TO1: 5 x 60 = 300 + tax 36 = 336
 INSERT INTO transferout (invno, seriesname, csno, invdate, duedate, pcode, type, invtype, invoicetype, total,
@@ -163,32 +163,32 @@ INSERT INTO debitdetail (creditno, autoinc, productpos, pno1, batchno, quantity,
 INSERT INTO [money] (mno, csno, mdate, type, mop, mopno, mopdate, mopbank, moppay, cleardate, narration) VALUES
   ('R1', 1, '2024-04-20 00:00:00', 1, 'C', '', NULL, '', '', NULL, 'Cash received'),
   ('R2', 2, '2024-05-25 00:00:00', 1, 'Q', '123456', '2024-05-24 00:00:00', 'HDFC', 'Beta Stores', '2024-05-27 00:00:00', 'Cheque received');
-INSERT INTO moneydetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment) VALUES
-  ('R1', '2024-04-20 00:00:00', 1, 1, 'DR', 1000, 0, 0, 0),
-  ('R1', '2024-04-20 00:00:00', 1, 101, 'CR', 0, 1000, 1000, 0),
-  ('R2', '2024-05-25 00:00:00', 1, 11, 'DR', 500, 0, 0, 0),
-  ('R2', '2024-05-25 00:00:00', 1, 102, 'CR', 0, 500, 0, 0);
+INSERT INTO moneydetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
+  ('R1', '2024-04-20 00:00:00', 1, 1, 'Dr', 1000, 0, 0, 0, 1),
+  ('R1', '2024-04-20 00:00:00', 1, 101, 'Cr', 0, 1000, 1000, 0, 2),
+  ('R2', '2024-05-25 00:00:00', 1, 11, 'Dr', 500, 0, 0, 0, 3),
+  ('R2', '2024-05-25 00:00:00', 1, 102, 'Cr', 0, 500, 0, 0, 4);
 
 -- Payments (voucher): V1 cash 1000 to supplier 201 (against P1); V2 cheque 250 rent from the
 -- bank, not yet cleared.
 INSERT INTO voucher (mno, csno, mdate, type, mop, mopno, mopdate, mopbank, moppay, cleardate, narration) VALUES
   ('V1', 1, '2024-05-05 00:00:00', 1, 'C', '', NULL, '', '', NULL, 'Paid to supplier'),
   ('V2', 2, '2024-05-28 00:00:00', 1, 'Q', '654321', '2024-05-28 00:00:00', 'SBI', 'Landlord', NULL, 'Rent for May');
-INSERT INTO voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment) VALUES
-  ('V1', '2024-05-05 00:00:00', 1, 201, 'DR', 1000, 0, 1000, 0),
-  ('V1', '2024-05-05 00:00:00', 1, 1, 'CR', 0, 1000, 0, 0),
-  ('V2', '2024-05-28 00:00:00', 1, 31, 'DR', 250, 0, 0, 0),
-  ('V2', '2024-05-28 00:00:00', 1, 11, 'CR', 0, 250, 0, 0);
+INSERT INTO voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
+  ('V1', '2024-05-05 00:00:00', 1, 201, 'Dr', 1000, 0, 1000, 0, 1),
+  ('V1', '2024-05-05 00:00:00', 1, 1, 'Cr', 0, 1000, 0, 0, 2),
+  ('V2', '2024-05-28 00:00:00', 1, 31, 'Dr', 250, 0, 0, 0, 3),
+  ('V2', '2024-05-28 00:00:00', 1, 11, 'Cr', 0, 250, 0, 0, 4);
 
 -- Journal J1: discount 20 allowed to 101. Mjournal M1: freight 100 charged by supplier 202.
 INSERT INTO journal (mno, csno, mdate, type, narration) VALUES ('J1', 1, '2024-05-31 00:00:00', 1, 'Discount allowed');
-INSERT INTO journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment) VALUES
-  ('J1', '2024-05-31 00:00:00', 1, 9, 'DR', 20, 0, 0, 0),
-  ('J1', '2024-05-31 00:00:00', 1, 101, 'CR', 0, 20, 0, 0);
+INSERT INTO journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
+  ('J1', '2024-05-31 00:00:00', 1, 9, 'Dr', 20, 0, 0, 0, 1),
+  ('J1', '2024-05-31 00:00:00', 1, 101, 'Cr', 0, 20, 0, 0, 2);
 INSERT INTO mjournal (mno, csno, mdate, type, vouchertype, narration) VALUES ('M1', 1, '2024-04-30 00:00:00', '1', 'MJ', 'Freight bill');
-INSERT INTO mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount) VALUES
-  ('M1', '2024-04-30 00:00:00', '1', 10, 'DR', 100, 0, 0, 0, -1),
-  ('M1', '2024-04-30 00:00:00', '1', 202, 'CR', 0, 100, 0, 0, -1);
+INSERT INTO mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) VALUES
+  ('M1', '2024-04-30 00:00:00', '1', 10, 'Dr', 100, 0, 0, 0, -1, 1),
+  ('M1', '2024-04-30 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 2);
 
 -- The *_taxac views again, now with one column per tax account of this seed (see the comment
 -- above them in src/schema.sql): [21_OutputCGST], [22_OutputSGST] on the sales side,

@@ -1,0 +1,219 @@
+''' <summary>
+''' Purchase registers, credit and debit note registers (J41-J49), on the June 2024 rows of
+''' tests/seed/15_purchase.sql (the figures are worked out in its header).
+''' </summary>
+Public Class PurchaseTests
+    Private Shared ReadOnly June1 As Date = #6/1/2024#
+    Private Shared ReadOnly June30 As Date = #6/30/2024#
+    Private ReadOnly Form As Example.ReportForm = TestDb.NewForm()
+    Private ReadOnly Constring As String = TestDb.NewDatabase()
+
+    ''' <summary>Runs a _Main entry as the caller does, for June 2024, with the dialogs' answers queued by answer.</summary>
+    Private Function Run(ByVal entry As String, ByVal answer As Action) As Object
+        Dim report As New PmsRenrevia4
+        report.retval11 = New ListDictionary
+        report.crptdic = New ListDictionary
+        Dim DispRecord(100, 30) As Object
+        DialogAnswers.Reset()
+        answer()
+        Dim result As Object = CallByName(report, entry, CallType.Method, Form, Constring, True, June1, June30, 0, DispRecord, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Return result
+    End Function
+
+    Private Function Grid() As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+        Return Form.MSHFlexGrid1
+    End Function
+
+    ''' <summary>The first row whose column col reads text.</summary>
+    Private Function RowOf(ByVal text As String, Optional ByVal col As Integer = 0) As Integer
+        For r = 1 To Grid.Rows - 1
+            If Trim(Grid.TextMatrix(r, col)) = text Then Return r
+        Next
+        Assert.True(False, "no row " & text & " in column " & col)
+        Return -1
+    End Function
+
+    ''' <summary>The first column headed heading.</summary>
+    Private Function ColOf(ByVal heading As String) As Integer
+        For c = 0 To Grid.Cols - 1
+            If Trim(Grid.TextMatrix(0, c)) = heading Then Return c
+        Next
+        Assert.True(False, "no column " & heading)
+        Return -1
+    End Function
+
+    Private Function HasRow(ByVal text As String) As Boolean
+        For r = 1 To Grid.Rows - 1
+            If Trim(Grid.TextMatrix(r, 0)) = text Then Return True
+        Next
+        Return False
+    End Function
+
+    Private Function Cell(ByVal row As String, ByVal heading As String, Optional ByVal col As Integer = 0) As String
+        Return Grid.TextMatrix(RowOf(row, col), ColOf(heading))
+    End Function
+
+    ' ---- J41 Purchase register A/C ----
+
+    Private Sub AnswerPurchaseRegisterR(ByVal groups As String(), ByVal value As String, ByVal types As String(), Optional ByVal dayWise As Boolean = False,
+                                        Optional ByVal options As String() = Nothing, Optional ByVal taxQty As Boolean = False, Optional ByVal docInfo As Boolean = False)
+        DialogAnswers.PickGrids(grid1:=groups, grid2:={"REC DATE"}, grid3:={value}, grid4:=types, check1:=dayWise)
+        DialogAnswers.PickGrids(grid1:={"Input CGST", "Input SGST"}, grid2:=If(options, {"-"}), grid3:={If(docInfo, "Document Info", "-")}, check1:=taxQty)
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterAc_ShowsEachBillAndNoteWithItsNetPurchaseAndTaxPerAccount()
+        Run("PurchaseRegisterR_MAIN", Sub() AnswerPurchaseRegisterR({"PURCHASE", "TRANSFERIN"}, "NET PUR", {"CASH PURCHASE", "CREDIT PURCHASE"}))
+        Dim tax5 As Integer = ColOf("Input CGST"), tax12 As Integer = ColOf("Input SGST")
+        Dim p1 As Integer = RowOf("PUR-OM/1"), dn2 As Integer = RowOf("DBT-DN/1502"), total As Integer = RowOf("TOTAL : 6", 1)
+        Assert.Equal({"NET PUR", "950.00", "47.50", "1018.00", "50.00", "20.00"}, {Grid.TextMatrix(0, tax5 - 1), Grid.TextMatrix(p1, tax5 - 1), Grid.TextMatrix(p1, tax5), Grid.TextMatrix(p1, ColOf("GROSS")), Grid.TextMatrix(p1, ColOf("DISC")), Grid.TextMatrix(p1, ColOf("FREIGHT/OTHER ADJ"))})
+        Assert.Equal({"-190.00", "-33.60", "-223.60"}, {Grid.TextMatrix(dn2, tax12 - 1), Grid.TextMatrix(dn2, tax12), Grid.TextMatrix(dn2, ColOf("GROSS"))})
+        Assert.Equal({"1250.00", "52.50", "810.00", "134.40", "2267.40"}, {Grid.TextMatrix(total, tax5 - 1), Grid.TextMatrix(total, tax5), Grid.TextMatrix(total, tax12 - 1), Grid.TextMatrix(total, tax12), Grid.TextMatrix(total, ColOf("GROSS"))})
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterAc_OnAmountFollowsTheMrpPlan_AndZeroRatedLinesCanBeLeftOut()
+        Run("PurchaseRegisterR_MAIN", Sub() AnswerPurchaseRegisterR({"PURCHASE"}, "ON AMT", {"CASH PURCHASE", "CREDIT PURCHASE"}, options:={"WITHOUT ZERO RATED TAX"}, taxQty:=True))
+        Dim tax5 As Integer = ColOf("Input CGST"), tax12 As Integer = ColOf("Input SGST")
+        Dim p2 As Integer = RowOf("PUR-SG/4"), total As Integer = RowOf("TOTAL : 5", 1)
+        ' 5 x MRP 280 = 1400 is the amount the 12% is on; the column before the tax is the quantity.
+        Assert.Equal({"ON AMT", "QTY", "1400.00", "5.00", "168.00"}, {Grid.TextMatrix(0, tax12 - 2), Grid.TextMatrix(0, tax12 - 1), Grid.TextMatrix(p2, tax12 - 2), Grid.TextMatrix(p2, tax12 - 1), Grid.TextMatrix(p2, tax12)})
+        ' Without the zero-rated P1503 (200) and the transfer-in: 950 - 100 (debit note) on 5%;
+        ' on 12%: 1400 less the debit note's 280 (MRP x 1).
+        Assert.Equal("0.00", Grid.TextMatrix(RowOf("PUR-OM/2"), tax5 - 2))
+        Assert.Equal({"850.00", "1120.00"}, {Grid.TextMatrix(total, tax5 - 2), Grid.TextMatrix(total, tax12 - 2)})
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterAc_KeepsTheChosenPurchaseTypes_AddsDayTotals_AndDocumentDetails()
+        Run("PurchaseRegisterR_MAIN", Sub() AnswerPurchaseRegisterR({"PURCHASE"}, "PUR VAL", {"CREDIT PURCHASE"}, dayWise:=True, docInfo:=True))
+        Dim tax12 As Integer = ColOf("Input SGST")
+        Dim p2 As Integer = RowOf("PUR-SG/4")
+        Assert.Equal({"CH-8", "1000.00"}, {Grid.TextMatrix(p2, ColOf("CHALLANNO")), Grid.TextMatrix(p2, tax12 - 1)})
+        Assert.Equal("DAY TOTAL : 1", Grid.TextMatrix(p2 + 1, 1))
+        Assert.Equal("1168.00", Grid.TextMatrix(p2 + 1, ColOf("GROSS")))
+        ' Only the credit purchase and the two debit notes; no cash purchases.
+        Assert.False(HasRow("PUR-OM/1"))
+        Assert.Equal("TOTAL : 3", Grid.TextMatrix(RowOf("TOTAL : 3", 1), 1))
+    End Sub
+
+    ' ---- J42 - J46 ----
+
+    <Fact>
+    Public Sub PurchaseRegisterAccount_SplitsEachBillOverPurchaseAndTaxAccounts()
+        Run("PurchaseRegisterAccount_MAIN", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE"}, grid2:={"REC DATE"}))
+        Dim p1 As Integer = RowOf("PUR-OM/1")
+        Assert.Equal({"950.00", "47.50", "1018.00"}, {Grid.TextMatrix(p1, ColOf("Purchase A/c")), Grid.TextMatrix(p1, ColOf("Input CGST")), Grid.TextMatrix(p1, ColOf("GROSS"))})
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterMonthly_DayWiseRowsCarryEachAccountsTax_AndDebitNotesCountNegative()
+        Run("Sk_PurchaseRegister_NOV2009_Main", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE", "TRANSFERIN", "INCLUDE DEBIT NOTE"}, grid2:={"DATE WISE"}, grid3:={"DAILY"}, grid4:={"NET AMT"}))
+        Dim d5 As Integer = RowOf("05/06/24")
+        Assert.Equal({"2000.00", "47.50", "168.00", "2186.00"}, {Grid.TextMatrix(d5, ColOf("TOTAL")), Grid.TextMatrix(d5, ColOf("Input CGST")), Grid.TextMatrix(d5, ColOf("Input SGST")), Grid.TextMatrix(d5, ColOf("GROSS"))})
+        Assert.Equal({"-5.00", "-105.00"}, {Grid.TextMatrix(RowOf("25/06/24"), ColOf("Input CGST")), Grid.TextMatrix(RowOf("25/06/24"), ColOf("GROSS"))})
+        Dim total As Integer = RowOf("GRAND TOTAL :")
+        Assert.Equal({"2060.00", "52.50", "134.40"}, {Grid.TextMatrix(total, ColOf("NET AMT(T)")), Grid.TextMatrix(total, ColOf("Input CGST")), Grid.TextMatrix(total, ColOf("Input SGST"))})
+    End Sub
+
+    ' ---- J47 Credit note registers ----
+
+    <Fact>
+    Public Sub CreditNoteRegister_ListsEachCustomersNotesWithAPartyTotal()
+        Run("CreditNoteRegister_Main", Sub()
+                                           DialogAnswers.PickGrids(grid1:={"All Credit Note"}, grid3:={"-"}, grid4:={"NET SALE"})
+                                           DialogAnswers.PickGrids(grid1:={"CN/", "XN/"})
+                                       End Sub)
+        Assert.Equal({"NET SALE", "200.00", "10.00", "210.00"}, {Grid.TextMatrix(0, 3), Cell("CDT-CN/1", "NET SALE"), Cell("CDT-CN/1", "TAX"), Cell("CDT-CN/1", "GROSS")})
+        Dim kappaTotal As Integer = RowOf("PARTY TOTAL :", 0)
+        Assert.Equal({"335.00", "10.00"}, {Grid.TextMatrix(kappaTotal, 3), Grid.TextMatrix(kappaTotal, 4)})
+        Assert.Equal("450.00", Cell("GRAND TOTAL : 3", "GROSS"))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteRegister_AdjustedNotes_TaxedNotesAndSeriesNarrowTheList_AndSalesReturnsAreAdded()
+        Run("CreditNoteRegister_Main", Sub()
+                                           DialogAnswers.PickGrids(grid1:={"Unadjusted Credit Note"}, grid3:={"Incl. Return(Sales)", "Transacted Tax Only"}, grid4:={"SALE AMT"})
+                                           DialogAnswers.PickGrids(grid1:={"CN/"})
+                                       End Sub)
+        ' Unadjusted and taxed: CN/2 only (CN/1 is adjusted, XN/3 carries no tax and is of another
+        ' series); returns carry no tax, so "transacted tax only" leaves them out too.
+        Assert.Equal("GRAND TOTAL : 1", Grid.TextMatrix(RowOf("GRAND TOTAL : 1"), 0))
+        Assert.Equal("100.00", Cell("CDT-CN/2", "SALE AMT"))
+        Run("CreditNoteRegister_Main", Sub()
+                                           DialogAnswers.PickGrids(grid1:={"Adjust Credit Note"}, grid3:={"Incl. Return(Sales)"}, grid4:={"SALE AMT"})
+                                           DialogAnswers.PickGrids(grid1:={"CN/", "XN/"})
+                                       End Sub)
+        Assert.Equal({"200.00", "80.00"}, {Cell("CDT-CN/1", "SALE AMT"), Cell("SRT-S1501", "SALE AMT")})
+        Assert.Equal("GRAND TOTAL : 2", Grid.TextMatrix(RowOf("GRAND TOTAL : 2"), 0))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteRegisterBillWise_DateWiseRowsSumTheDaysNotes()
+        Run("Sk_CreditNoteRegister_NOV2009_Main", Sub()
+                                                      DialogAnswers.PickGrids(grid1:={"DATE WISE"}, grid2:={"DAILY"}, grid3:={"NET AMT"}, grid4:={"-"})
+                                                      DialogAnswers.PickGrids(grid1:={"-"}, grid2:={"-"})
+                                                  End Sub)
+        Assert.Equal({"2", "300.00", "15.00", "315.00"}, {Cell("15/06/2024", "NOTES"), Cell("15/06/2024", "NET AMT"), Cell("15/06/2024", "TAX"), Cell("15/06/2024", "NET AMT + TAX")})
+        Assert.Equal("135.00", Cell("20/06/2024", "NET AMT"))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteRegisterPartyWise_PostedRegisteredAndMonthlyChoicesApply()
+        Run("Sk_CreditNoteRegister_NOV2009_Main", Sub()
+                                                      DialogAnswers.PickGrids(grid1:={"PARTY WISE"}, grid2:={"MONTHLY"}, grid3:={"SALE AMT"}, grid4:={"INCLUDE TOUT RETURN"})
+                                                      DialogAnswers.PickGrids(grid1:={"UNREGISTERED"}, grid2:={"SUMMARY"}, grid3:={"UNPOSTED"}, grid4:={"-"})
+                                                      DialogAnswers.PickGrids(grid1:={"Lambda Chemists"})
+                                                  End Sub)
+        ' Lambda: the unposted CN/2 (100) and the transfer-out return TO1501 (60).
+        Assert.Equal({"Wai", "160.00", "5.00"}, {Cell("Lambda Chemists", "CITY"), Cell("Lambda Chemists", "SALE AMT"), Cell("Lambda Chemists", "TAX")})
+        Assert.False(HasRow("Kappa Medicals"))
+    End Sub
+
+    <Fact>
+    Public Sub PartyCreditRegister_SumsEachPartysNotesAndReturns_AboveTheGivenValue()
+        Run("Sk_PartyCreditRegister_NOV2009_Main", Sub()
+                                                       DialogAnswers.PickGrids(grid1:={"REGISTER", "UNREGISTER"}, grid2:={"INCLUDING SALES RETURN"}, grid3:={"MONTHLY"}, grid4:={"NET AMT"}, text1:="0")
+                                                       DialogAnswers.PickGrids(grid1:={"Kappa Medicals", "Lambda Chemists"}, grid2:={"SUMMARY"})
+                                                   End Sub)
+        ' Kappa: CN/1 200 + XN/3 135 + sales return 80; Lambda: CN/2 100 (no transfer-out return).
+        Assert.Equal({"415.00", "100.00"}, {Cell("Kappa Medicals", "NET AMT"), Cell("Lambda Chemists", "NET AMT")})
+        Run("Sk_PartyCreditRegister_NOV2009_Main", Sub()
+                                                       DialogAnswers.PickGrids(grid1:={"REGISTER", "UNREGISTER"}, grid2:={"INCLUDING SALES RETURN"}, grid3:={"MONTHLY"}, grid4:={"NET AMT"}, text1:="200")
+                                                       DialogAnswers.PickGrids(grid1:={"Kappa Medicals", "Lambda Chemists"}, grid2:={"DETAIL"})
+                                                   End Sub)
+        Assert.Equal("415.00", Cell("Jun 2024", "NET AMT"))
+        Assert.False(HasRow("Lambda Chemists"))
+    End Sub
+
+    ' ---- J48 Debit note registers ----
+
+    <Fact>
+    Public Sub DebitNoteRegister_ListsEachSuppliersNotes()
+        Run("DebitNoteRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"All Debit Note"}, grid3:={"-"}, grid4:={"Net Pur"}))
+        Assert.Equal({"100.00", "5.00", "105.00"}, {Cell("DBT-DN/1501", "NET PUR"), Cell("DBT-DN/1501", "TAX"), Cell("DBT-DN/1501", "GROSS")})
+        Assert.Equal({"190.00", "33.60"}, {Cell("DBT-DN/1502", "NET PUR"), Cell("DBT-DN/1502", "TAX")})
+    End Sub
+
+    <Fact>
+    Public Sub DebitNoteRegister_OnAmountIsMrpBased_AdjustedKeepsThePaidNote_AndReturnsAreAdded()
+        Run("DebitNoteRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"All Debit Note"}, grid3:={"Incl. Return(Purchase)"}, grid4:={"On Amt"}))
+        Assert.Equal({"280.00", "95.00"}, {Cell("DBT-DN/1502", "ON AMT"), Cell("PRT-P1501", "ON AMT")})
+        Run("DebitNoteRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"Adjusted Debit Note"}, grid3:={"-"}, grid4:={"Pur Amt"}))
+        Assert.Equal("100.00", Cell("DBT-DN/1501", "PUR AMT"))
+        Assert.False(HasRow("DBT-DN/1502"))
+    End Sub
+
+    <Fact>
+    Public Sub DebitNoteRegisterBillWise_ListsTheNotesWithADayTotal_AndTransferInReturns()
+        Run("Sk_DebitNoteRegister_NOV2009_Main", Sub()
+                                                     DialogAnswers.PickGrids(grid1:={"BILL WISE"}, grid2:={"MONTHLY"}, grid3:={"NET AMT"}, grid4:={"INCLUDE TIN RETURN"})
+                                                     DialogAnswers.PickGrids(grid1:={"POSTED"}, grid2:={"-"})
+                                                 End Sub)
+        ' Posted only: DN/1501 (100) and the transfer-in return of T1501 (100); DN/1502 is unposted.
+        Assert.Equal({"100.00", "Omega Suppliers"}, {Cell("DBT-DN/1501", "NET AMT"), Grid.TextMatrix(RowOf("DBT-DN/1501"), 2)})
+        Assert.Equal("200.00", Cell("Jun 2024 TOTAL :", "NET AMT"))
+        Assert.False(HasRow("DBT-DN/1502"))
+    End Sub
+End Class

@@ -1,0 +1,193 @@
+''' <summary>
+''' Sales registers and sales reports (issue 10, jobs J28-J40), run from their entry points on the seed of
+''' tests/seed/10_sales.sql: October 2024 holds the sales A001 (KAPPA, 1000 less 100 discount, CGST 81 + SGST 81,
+''' 2 free at 100), A002 (OMEGA, 500, 45 + 45), B001 (KAPPA, series B, 200, 18 + 18), the posted transfer out T001
+''' (OMEGA, 300, IGST 54), the unposted T002 (700, IGST 126) and the credit note C001 (KAPPA, 100, 9 + 9); November holds
+''' A003 (OMEGA, 400, 36 + 36).
+''' </summary>
+Public Class SalesTests
+    Private ReadOnly con As String
+    Private ReadOnly form As Example.ReportForm
+    Private ReadOnly report As PmsRenrevia4
+    Private ReadOnly records(100, 30) As Object
+
+    Public Sub New()
+        con = TestDb.NewDatabase()
+        form = TestDb.NewForm()
+        report = New PmsRenrevia4
+        report.retval11 = New ListDictionary
+        report.crptdic = New ListDictionary
+        DialogAnswers.Reset()
+    End Sub
+
+    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+        Get
+            Return form.MSHFlexGrid1
+        End Get
+    End Property
+
+    ''' <summary>The first row whose column col starts with caption.</summary>
+    Private Function RowOf(ByVal caption As String, Optional ByVal col As Integer = 0) As Integer
+        For r = 1 To Grid.Rows - 1
+            If Grid.TextMatrix(r, col).StartsWith(caption) Then Return r
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & caption & " in:" & vbLf & Dump())
+    End Function
+
+    ''' <summary>The n-th column (from 1) whose heading is heading.</summary>
+    Private Function ColOf(ByVal heading As String, Optional ByVal n As Integer = 1) As Integer
+        For c = 0 To Grid.Cols - 1
+            If Grid.TextMatrix(0, c) = heading Then
+                n -= 1
+                If n = 0 Then Return c
+            End If
+        Next
+        Throw New Xunit.Sdk.XunitException("no column " & heading & " in:" & vbLf & Dump())
+    End Function
+
+    Private Function Cell(ByVal rowCaption As String, ByVal heading As String, Optional ByVal n As Integer = 1) As String
+        Return Grid.TextMatrix(RowOf(rowCaption), ColOf(heading, n))
+    End Function
+
+    Private Function Dump() As String
+        Dim sb As New Text.StringBuilder
+        For r = 0 To Math.Min(Grid.Rows, 60) - 1
+            For c = 0 To Grid.Cols - 1
+                sb.Append(Grid.TextMatrix(r, c)).Append("|")
+            Next
+            sb.AppendLine()
+        Next
+        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
+    End Function
+
+    ' J31: the monthly register, date-wise, on amount: April and May rows per tax account.
+    <Fact>
+    Public Sub SaleRegisterMonthly()
+        DialogAnswers.Dates("01/10/2024", "30/11/2024")
+        DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "TRANSFEROUT"}, grid2:={"DATE WISE"}, grid3:={"MONTHLY"}, grid4:={"ON AMOUNT"})
+        report.Sk_SaleRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("2700.00", Cell("OCT 24", "TOTAL"))
+        Assert.Equal("144.00", Cell("OCT 24", "OUTPUT CGST 9%"))
+        Assert.Equal("1744.00", Cell("OCT 24", "ON AMT+OUTPUT CGST 9%"))
+        Assert.Equal("180.00", Cell("OCT 24", "OUTPUT IGST 18%"))
+        Assert.Equal("180.00", Cell("OCT 24", "IGST"))
+        Assert.Equal("72.00", Cell("NOV 24", "TAX(T)"))
+        Assert.Equal("540.00", Cell("GRAND TOTAL", "TAX(T)"))
+    End Sub
+
+    ' J29: the tax-wise register: one row per document, type totals, credit notes negative.
+    <Fact>
+    Public Sub SalesRegisterTaxWise()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Sale", "Transferout", "Credit Return"}, grid3:={"ON AMT"})
+        DialogAnswers.PickGrids()
+        report.SalesRegisterR_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1000.00", Cell("SALE-A001", "Sales"))
+        Assert.Equal("81.00", Cell("SALE-A001", "OUTPUT CGST 9%"))
+        Assert.Equal("981.00", Cell("SALE-A001", "On Amt.+OUTPUT CGST 9%"))
+        Assert.Equal("-9.00", Cell("CDT-C001", "OUTPUT CGST 9%"))
+        Assert.Equal("144.00", Cell("SALE TOTAL", "OUTPUT CGST 9%"))
+        Assert.Equal("300.00", Cell("GRAND TOTAL", "Stock Trs."))
+        Assert.Equal("135.00", Cell("GRAND TOTAL", "OUTPUT CGST 9%"))
+    End Sub
+
+    ' J28: the multi-discount register: sales and transfers out, tax per tax account; the second tax row of a
+    ' plan is worked on the amount plus the first row's tax (SGST 9% of 1000 + 81 - 100 = 88.29).
+    <Fact>
+    Public Sub SalesRegisterMultiDiscount()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.Pick("SALE", "TRANSFEROUT")
+        report.SalesRegister_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1000.00", Cell("SALE-TPA001", "SALES"))
+        Assert.Equal("81.00", Cell("SALE-TPA001", "OUTPUT CGST 9%"))
+        Assert.Equal("88.29", Cell("SALE-TPA001", "OUTPUT SGST 9%"))
+        Assert.Equal("300.00", Cell("TRANSFER OUT-TPT001", "STOCK TRS"))
+        Dim total = RowOf("TOTAL", 2)
+        Assert.Equal("1700.00", Grid.TextMatrix(total, ColOf("SALES")))
+        Assert.Equal("144.00", Grid.TextMatrix(total, ColOf("OUTPUT CGST 9%")))
+    End Sub
+
+    ' J34: the sale credit register keeps the bills of the series ticked.
+    <Fact>
+    Public Sub SaleCreditRegister()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"SALE"}, grid2:={"B"})
+        report.SalesCreditRegister_MAIN(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("200.00", Cell("SALE-TPB001", "SALES"))
+        Assert.Equal("18.00", Cell("SALE-TPB001", "OUTPUT CGST 9%"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("SALE-TPA001"))
+    End Sub
+
+    ' J30: one row per day, sales and transfers out of the series ticked, transacted tax accounts only.
+    <Fact>
+    Public Sub SalesRegisterDateWise()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Sale", "Transferout"}, grid2:={"A", "B", "T"}, grid3:={"On Amt"}, grid4:={"Transacted Tax Only"})
+        DialogAnswers.Pick("ALL")
+        report.SalesRegisterDateWise_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1500.00", Cell("05/10/24", "SALES"))
+        Assert.Equal("126.00", Cell("05/10/24", "OUTPUT CGST 9%"))
+        Assert.Equal("1526.00", Cell("05/10/24", "ON AMT +OUTPUT CGST 9%"))
+        Assert.Equal("300.00", Cell("07/10/24", "STOCK TRS"))
+        Assert.Equal("54.00", Cell("07/10/24", "OUTPUT IGST 18%"))
+        Assert.Equal("1700.00", Cell("TOTAL", "SALES"))
+        Assert.Equal("144.00", Cell("TOTAL", "OUTPUT CGST 9%"))
+        Assert.Equal(Grid.Cols, 6 + 3 * 5 + 10)
+    End Sub
+
+    ' J32: one row per party with its sales, transfers out (posted only) and tax per tax account.
+    <Fact>
+    Public Sub SalesRegisterPartyWise()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Registered", "Un Registered"}, grid2:={"On Amt"}, grid4:={"OUTPUT CGST 9%", "OUTPUT SGST 9%", "OUTPUT IGST 18%"}, text1:="0")
+        report.SalesRegisterParty_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1200.00", Cell("KAPPA TRADERS", "Sales"))
+        Assert.Equal("99.00", Cell("KAPPA TRADERS", "OUTPUT CGST 9%"))
+        Assert.Equal("2", Cell("KAPPA TRADERS", "No of Bills"))
+        Assert.Equal("300.00", Cell("OMEGA STORES", "Stock Trs"))
+        Assert.Equal("54.00", Cell("OMEGA STORES", "OUTPUT IGST 18%"))
+        Assert.Equal("198.00", Cell("GRAND TOTAL", "Tax(T)"))
+    End Sub
+
+    ' J32: the bills of each party under its name, with a party total.
+    <Fact>
+    Public Sub SalesRegisterPartyDetail()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Distribution", "Transferout"}, grid2:={"KAPPA TRADERS"}, grid3:={"On Amt"})
+        DialogAnswers.PickGrids()
+        report.SalesRegisterPartyDetail_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.True(RowOf("KAPPA TRADERS") < RowOf("SALE-A001"))
+        Assert.Equal("81.00", Cell("SALE-A001", "OUTPUT CGST 9%"))
+        Assert.Equal("1200.00", Cell("TOTAL", "Sales"))
+        Assert.Equal("99.00", Cell("TOTAL", "OUTPUT CGST 9%"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("OMEGA STORES"))
+    End Sub
+
+    ' J33: products under their company; the credit note counts off, the unposted transfer is left out.
+    <Fact>
+    Public Sub CompanyWiseSaleRegister()
+        DialogAnswers.Dates("01/10/2024", "30/11/2024")
+        DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "TRANSFEROUT", "INCLUDE CREDIT NOTE"}, grid2:={"HINDCO", "TATCO"}, grid4:={"ON AMT"})
+        report.Sk_CompanyWiseSaleRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("11", Cell("  SOAP", "QTY"))
+        Assert.Equal("1000.00", Cell("  SOAP", "ON AMT"))
+        Assert.Equal("180.00", Cell("  SOAP", "TAX"))
+        Assert.Equal("12", Cell("  OIL", "QTY"))
+        Assert.Equal("216.00", Cell("  OIL", "TAX"))
+        Assert.Equal("396.00", Cell("GRAND TOTAL", "TAX"))
+    End Sub
+
+    ' J37: party-wise sales of one salesman, grouped under him.
+    <Fact>
+    Public Sub SalesmanPartyProduct()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "TRANSFEROUT"}, grid2:={"RAMESH"}, grid4:={"PARTY WISE"}, check1:=True)
+        DialogAnswers.PickGrids(grid1:={"KAPPA TRADERS", "OMEGA STORES"})
+        report.SK_SalemanPartyProdReport_250310_Main_g210318(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.True(RowOf("SALESMAN : RAMESH") < RowOf("KAPPA TRADERS"))
+        Assert.Equal("12", Cell("KAPPA TRADERS", "QTY"))
+        Assert.Equal("1100.00", Cell("KAPPA TRADERS", "NET AMOUNT"))
+        Assert.Equal("1000.00", Cell("OMEGA STORES", "AMOUNT"))
+        Assert.Equal("2100.00", Cell("GRAND TOTAL", "NET AMOUNT"))
+    End Sub
+End Class
