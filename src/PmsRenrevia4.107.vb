@@ -255,7 +255,7 @@ Partial Public Class PmsRenrevia4
         ASDR = New ADODB.Recordset
         ' Money receipt lines are filtered directly on pcode, since each line carries its own
         ' party.
-        STR = "select moneydetail.* from  moneydetail where mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "# and pcode = " & LTrim(Str(PC)) & " order by [mdate],val(mno)"
+        STR = "select moneydetail.* from  moneydetail where mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "# and pcode = " & LTrim(Conversion.Str(PC)) & " order by [mdate],val(mno)"
         ASDR.Open(STR, Mycon, adOpenStatic)
         If ASDR.RecordCount > 0 Then
             ASDR.MoveFirst()
@@ -273,7 +273,7 @@ Partial Public Class PmsRenrevia4
         ' This fetches every detail line of each voucher in the range that has at least one line
         ' for PC. The lines for PC become ledger rows, and the other lines supply the
         ' counter-party name.
-        STR = "select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
+        STR = "select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Conversion.Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
         t3.Open(STR, Mycon, adOpenStatic)
         If t3.RecordCount > 0 Then
             t3.MoveFirst()
@@ -289,7 +289,7 @@ Partial Public Class PmsRenrevia4
         t2 = Nothing
         t2 = New ADODB.Recordset
 
-        STR = "select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
+        STR = "select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Conversion.Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
         t2.Open(STR, Mycon, adOpenStatic)
         If t2.RecordCount > 0 Then
             t2.MoveFirst()
@@ -305,7 +305,7 @@ Partial Public Class PmsRenrevia4
         t1 = New ADODB.Recordset
         ' For footers, the date filter sits on the detail rows themselves, because no header table
         ' is joined.
-        STR = "select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Str(PC)) & " and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
+        STR = "select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Conversion.Str(PC)) & " and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
         t1.Open(STR, Mycon, adOpenStatic)
         If t1.RecordCount > 0 Then
             t1.MoveFirst()
@@ -314,7 +314,7 @@ Partial Public Class PmsRenrevia4
         If ASMR.State = 1 Then ASMR.Close()
         ASMR = Nothing
         ASMR = New ADODB.Recordset
-        STR = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
+        STR = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Conversion.Str(PC)) & ") and  mdate between #" & (Mid(cdt1, 4, 2)) & "-" & (Mid(cdt1, 1, 2)) & "-" & (Mid(cdt1, 7, 4)) & "# and #" & (Mid(cdt2, 4, 2)) & "-" & (Mid(cdt2, 1, 2)) & "-" & (Mid(cdt2, 7, 4)) & "#) order by [mdate],val(mno)"
         ASMR.Open(STR, Mycon, adOpenStatic)
         If ASMR.RecordCount > 0 Then
             ASMR.MoveFirst()
@@ -776,7 +776,7 @@ Partial Public Class PmsRenrevia4
                                     rs1.Open(STR, Mycon, adOpenStatic)
                                     If rs1.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(X, 6, rs1.Fields("narration").Value)
-                                        If rs11.Fields("mop").Value <> "C" Then
+                                        If rs1.Fields("mop").Value <> "C" Then
                                             myform.MSHFlexGrid1.set_TextMatrix(X, 8, "No. " & LTrim(RTrim(rs1.Fields("mopno").Value)) & " Dt." & Format(rs1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs1.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs1.Fields("mopbank").Value)) & " C. Dt." & Format(rs1.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
                                     End If

@@ -220,15 +220,13 @@ Partial Public Class PmsRenrevia4
                     ' before it is summed.
                     p_cramt = Format(dbRptSales.Fields("Cramount").Value, "########0.00")
                     p_dramt = Format(dbRptSales.Fields("Dramount").Value, "########0.00")
-                    ' PPcode holds the party of the previous row of either Type, so ppp_pos is
-                    ' reset when any row starts a new party. pp_vch, used for the heading, changes
-                    ' only on Type 1 rows.
+                    ' PPcode holds the party of the previous row of either Type, so ppp_pos and
+                    ' p_openbalance are reset when any row starts a new party. pp_vch, used for the
+                    ' heading, changes only on Type 1 rows.
                     If p_Vch <> PPcode Then
                         ppp_pos = 0
+                        p_openbalance = 0
                     End If
-                    p_openbalance = 0
-                    ppp_dr = 0
-                    ppp_cr = 0
                     ' Type 0 rows never write to the grid. They only add to ppp_pos, p_openbalance
                     ' and the grand-total sums m_Total (debit) and p_PGtotal (credit). A party
                     ' with opening rows but no in-range entry gets no block, yet its openings

@@ -633,7 +633,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Row = pa
         myform.MSHFlexGrid1.Col = 2
         myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(pa, 2, "TOTAL : " & LTrim(RTrim(Str(pa - 3))))
+        myform.MSHFlexGrid1.set_TextMatrix(pa, 2, "TOTAL : " & LTrim(RTrim(Str(pa - 2))))
         myform.MSHFlexGrid1.Row = pa
         myform.MSHFlexGrid1.Col = 7
         myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow

@@ -117,7 +117,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = xprname
-        DispRecord(DispStack, 7) = CStr(xchkfree)
+        DispRecord(DispStack, 8) = CStr(xchkfree)
 
         RG_DailySaleview(Form11, constring, xyear1, xyear2, cdt1, cdt2, xprname, xchkfree, LoginOperator, "", "", 0)
         retval11.Add("1", DispStack)

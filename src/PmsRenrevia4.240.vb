@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
 
         ' The eight ? placeholders are filled by position, as four p_Dt1/p_Dt2 pairs in the order
         ' the selects appear. Union drops a product that appears in several sources.
-        strSql = "SELECT distinct product.pname, product.pno1 FROM (sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1 " & "WHERE sale.invdate Between ? And ? ORDER by product.pname" & " Union " & "SELECT distinct product.pname, product.pno1 FROM (purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1  " & "WHERE purchase.sdate Between ? And ? ORDER by product.pname" & " union " & "SELECT distinct product.pname, product.pno1 FROM (transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1 " & "WHERE transferout.invdate Between ? And ? and postinginaccount=true ORDER by product.pname" & " Union " & "SELECT distinct product.pname, product.pno1 FROM (credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1 " & "WHERE postinginaccount=true and credit.creditdate Between ? And ? ORDER by product.pname"
+        strSql = "SELECT distinct product.pname, product.pno1 FROM (sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1 " & "WHERE sale.invdate Between ? And ?" & " Union " & "SELECT distinct product.pname, product.pno1 FROM (purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1  " & "WHERE purchase.sdate Between ? And ?" & " union " & "SELECT distinct product.pname, product.pno1 FROM (transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1 " & "WHERE transferout.invdate Between ? And ? and postinginaccount=true" & " Union " & "SELECT distinct product.pname, product.pno1 FROM (credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1 " & "WHERE postinginaccount=true and credit.creditdate Between ? And ? ORDER by product.pname"
         rsTmp = Nothing
         rsTmp = New ADODB.Recordset
         RG_OpenDateWiseRs(rsTmp, lconn, strSql, p_Dt1, p_Dt2, p_Dt1, p_Dt2, p_Dt1, p_Dt2, p_Dt1, p_Dt2)
@@ -136,9 +136,9 @@ Partial Public Class PmsRenrevia4
         '-----------------
         strSql = "SELECT distinct invdate  " & _
                "FROM  sale " & _
-        "WHERE sale.invdate Between ? And ? ORDER by invdate" & _
+        "WHERE sale.invdate Between ? And ?" & _
         " Union " & _
-               "SELECT distinct invdate FROM transferout WHERE transferout.invdate Between ? And ? and postinginaccount=true ORDER by invdate" & _
+               "SELECT distinct invdate FROM transferout WHERE transferout.invdate Between ? And ? and postinginaccount=true" & _
          " Union " & _
                "SELECT distinct creditdate " & _
                " as invdate FROM credit WHERE postinginaccount=true and credit.creditdate Between ? And ?" & _

@@ -103,7 +103,8 @@ Partial Public Class PmsRenrevia4
         rsbs.Open("select * from balancesheet where accountbook = 'B' and gtype = 'G' and groupunder = 0 order by groupname", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Do While Not rsbs.EOF
             Dim k As Integer = Array.IndexOf(SingleRecord, rsbs.Fields("groupname").Value & "")
-            Dim total As Double = Val(Format(BsheetVal(rsbs.Fields("groupaccno").Value, constring) + Val(rsbs.Fields("clbalance").Value & ""), "#########0.00"))
+            Dim groupno As Object = rsbs.Fields("groupaccno").Value
+            Dim total As Double = Val(Format(BsheetVal(groupno, constring) + Val(rsbs.Fields("clbalance").Value & ""), "#########0.00"))
             If k > 0 And total <> 0 Then
                 ' Liabilities show credit balances as plain figures; assets show debit balances so.
                 If rsbs.Fields("grouptype").Value = "L" Then
@@ -113,7 +114,7 @@ Partial Public Class PmsRenrevia4
                     AccountSideRow(grid, arow, 3, rsbs.Fields("groupname").Value, total)
                     assets = assets + total
                 End If
-                BsheetRecord(constring, rsbs.Fields("groupaccno").Value, grid, arow, lrow)
+                BsheetRecord(constring, groupno, grid, arow, lrow)
             End If
             rsbs.MoveNext()
         Loop

@@ -183,6 +183,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.TextMatrix(cB, 0) = "TOTAL : "
         Else
             myform.MSHFlexGrid1.TextMatrix(cB, 0) = cCaption
+            ' Only the party summary has CITY and TIN NO before its first amount column (3).
             If cFrom = 3 Then
                 myform.MSHFlexGrid1.TextMatrix(cB, 1) = cCity
                 myform.MSHFlexGrid1.TextMatrix(cB, 2) = cTin

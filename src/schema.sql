@@ -331,7 +331,7 @@ CREATE TABLE journaldetail (
   cramount DOUBLE,
   mdate DATETIME,
   padjustment DOUBLE,
-  [type] INTEGER,
+  [type] TEXT COLLATE NOCASE,
   autoinc INTEGER
 );
 CREATE TABLE levelproducts (
@@ -409,7 +409,7 @@ CREATE TABLE moneydetail (
   mdate DATETIME,
   paid DOUBLE,
   padjustment DOUBLE,
-  [type] INTEGER,
+  [type] TEXT COLLATE NOCASE,
   autoinc INTEGER
 );
 CREATE TABLE openingbalance (
@@ -547,6 +547,10 @@ CREATE TABLE processingoutdetail (
   batchno TEXT COLLATE NOCASE,
   godownname TEXT COLLATE NOCASE
 );
+CREATE TABLE prodlevel1 (
+  sname TEXT COLLATE NOCASE,
+  sno TEXT COLLATE NOCASE
+);
 CREATE TABLE prodlevel2 (
   sname TEXT COLLATE NOCASE,
   sno TEXT COLLATE NOCASE,
@@ -609,6 +613,7 @@ CREATE TABLE purchase (
   kotamt DOUBLE,
   proddis DOUBLE,
   cashdiscountamount DOUBLE,
+  cashdiscount DOUBLE,
   prodtax DOUBLE,
   otheradj DOUBLE,
   paid DOUBLE,
@@ -1026,8 +1031,8 @@ CREATE TABLE temp3 (
   adjbillno TEXT COLLATE NOCASE,
   adjbillgross DOUBLE,
   adjamt DOUBLE,
-  adjbalance DOUBLE,
-  curbal DOUBLE,
+  adjbalance TEXT COLLATE NOCASE,
+  curbal TEXT COLLATE NOCASE,
   pcode INTEGER,
   pname TEXT COLLATE NOCASE,
   rate DOUBLE,
@@ -1104,6 +1109,7 @@ CREATE TABLE transferin (
   kotamt DOUBLE,
   proddis DOUBLE,
   cashdiscountamount DOUBLE,
+  cashdiscount DOUBLE,
   prodtax DOUBLE,
   postinginreport BOOLEAN,
   exciseamt DOUBLE,
@@ -1280,7 +1286,7 @@ CREATE TABLE voucherdetail (
   dramount DOUBLE,
   paid DOUBLE,
   padjustment DOUBLE,
-  [type] INTEGER,
+  [type] TEXT COLLATE NOCASE,
   autoinc INTEGER
 );
 CREATE TABLE voucherrevchargedetail (
@@ -1298,6 +1304,9 @@ CREATE TABLE voucherrevchargedetail (
 );
 CREATE TABLE wholesale (
   total DOUBLE,
+  frieght DOUBLE,
+  roundedoff DOUBLE,
+  cashdiscount DOUBLE,
   prodwisediscount DOUBLE,
   gross DOUBLE,
   invno TEXT COLLATE NOCASE,
@@ -1331,7 +1340,7 @@ GROUP BY pno1, batchno;
 -- account (party of accounttype 20) named <pcode>_<pname with "." as "@" and no spaces>, for
 -- example [21_OutputCGST]. In Access these were crosstab queries whose columns follow the tax
 -- accounts; SQLite has no crosstab, so the views below hold the line keys only, and a database
--- with tax accounts re-creates them with one column per account (tests/seed/00_base.sql shows
+-- with tax accounts re-creates them with one column per account (tests/seed/99_taxac.sql shows
 -- how): SUM(CASE WHEN taxplan.account = <pcode> THEN <line net amount> * taxplan.percent / 100 END)
 -- over the taxplan rows whose taxname is the line's tax plan (applicablefor 1 on the sales side,
 -- 2 on the purchase side).

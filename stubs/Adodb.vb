@@ -283,9 +283,11 @@ Namespace Global.ADODB
             Return If(current, view(pos), Nothing)
         End Function
 
+        ' Moving to the first or last row of an empty recordset fails, as in ADO.
         Public Sub MoveFirst()
             Update()
             pos = 0
+            Row()
         End Sub
 
         Public Sub MoveNext()
@@ -296,7 +298,8 @@ Namespace Global.ADODB
 
         Public Sub MoveLast()
             Update()
-            pos = view.Count - 1
+            pos = Math.Max(0, view.Count - 1)
+            Row()
         End Sub
 
         ' Criteria "column op value [and ...]" over the recordset's own columns: numbers, 'text'

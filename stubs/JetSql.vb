@@ -31,7 +31,7 @@ Friend NotInheritable Class JetSql
     ' Makes a command for Jet SQL, binding the values to its '?' placeholders by position.
     Friend Shared Function NewCommand(db As SqliteConnection, sql As String, values As IEnumerable) As SqliteCommand
         Dim cmd = db.CreateCommand()
-        cmd.CommandText = Translate(sql)
+        cmd.CommandText = DateTexts(db, Translate(sql))
         If values IsNot Nothing Then
             For Each v In values
                 cmd.Parameters.Add(New SqliteParameter With {.Value = ToDb(v)})
@@ -40,14 +40,46 @@ Friend NotInheritable Class JetSql
         Return cmd
     End Function
 
+    ' Jet turns text written to a date column (INSERT ... VALUES, UPDATE ... SET) into a date, read
+    ' as the culture reads it; here it becomes the stored 'yyyy-MM-dd HH:mm:ss' text.
+    Private Shared Function DateTexts(db As SqliteConnection, sql As String) As String
+        Dim m = Regex.Match(sql, "^\s*(insert\s+into|update)\s+\[?(\w+)\]?\s*(\((.*?)\)\s*values\s*\((.*)\)\s*$|set\s)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If Not m.Success Then Return sql
+        Dim dates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Using r = New SqliteCommand("pragma table_info([" & m.Groups(2).Value & "])", db).ExecuteReader()
+            While r.Read()
+                If CStr(r("type")).ToUpper() = "DATETIME" Then dates.Add(CStr(r("name")))
+            End While
+        End Using
+        If dates.Count = 0 Then Return sql
+        Dim asDate = Function(v As String) If(Regex.IsMatch(v, "^\s*'[^']+'\s*$") AndAlso IsDate(v.Trim().Trim("'"c)), "'" & CStr(ToDb(CDate(v.Trim().Trim("'"c)))) & "'", v)
+        If Not m.Groups(4).Success Then
+            Return Regex.Replace(sql, "(\[?(\w+)\]?\s*=\s*)('[^']*')", Function(a) a.Groups(1).Value & If(dates.Contains(a.Groups(2).Value), asDate(a.Groups(3).Value), a.Groups(3).Value))
+        End If
+        Dim cols = m.Groups(4).Value.Split(","c).Select(Function(c) c.Trim().Trim("["c, "]"c)).ToList(), values As New List(Of String), depth = 0, start = 0, text = m.Groups(5).Value, quoted = False
+        For i = 0 To text.Length
+            If i = text.Length OrElse (text(i) = ","c AndAlso depth = 0 AndAlso Not quoted) Then
+                values.Add(text.Substring(start, i - start)) : start = i + 1
+            ElseIf text(i) = "'"c Then
+                quoted = Not quoted
+            ElseIf Not quoted Then
+                depth += If(text(i) = "("c, 1, If(text(i) = ")"c, -1, 0))
+            End If
+        Next
+        If values.Count <> cols.Count Then Return sql
+        Return sql.Substring(0, m.Groups(5).Index) & String.Join(",", values.Select(Function(v, i) If(dates.Contains(cols(i)), asDate(v), v))) & sql.Substring(m.Groups(5).Index + m.Groups(5).Length)
+    End Function
+
     ' A parameter's value: text shaped like a date is read as Jet reads a date literal.
     Friend Shared Function ParamValue(v As Object) As Object
         Return If(TypeOf v Is String AndAlso DateText.IsMatch(v), ParseDate(v), v)
     End Function
 
-    ' A value as the database stores it: dates as text, True as -1.
+    ' A value as the database stores it: dates as text (VB's empty date as Access's zero date,
+    ' 30/12/1899), True as -1.
     Friend Shared Function ToDb(v As Object) As Object
         If v Is Nothing Then Return DBNull.Value
+        If TypeOf v Is Date AndAlso CDate(v).Year = 1 Then v = New Date(1899, 12, 30).Add(CDate(v).TimeOfDay)
         If TypeOf v Is Date Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         If TypeOf v Is Boolean Then Return If(CBool(v), -1, 0)
         Return v
@@ -90,11 +122,13 @@ Friend NotInheritable Class JetSql
         Return result
     End Function
 
-    ' Jet SQL to SQLite: #dates#, & and string +, true/false, DELETE *, isnull( and left(,
-    ' [table.column], and Val(x) compared with a quoted number.
+    ' Jet SQL to SQLite: #dates#, & and string +, / (in Jet never a whole-number division),
+    ' true/false, DELETE *, isnull( and left(, [table.column], Val(x) compared with a quoted
+    ' number, a UNION's SELECTs in parentheses and its ORDER BY.
     Friend Shared Function Translate(sql As String) As String
         Dim sb As New StringBuilder(), i = 0, n = sql.Length
         Dim opened As New Stack(Of String)(), prev = "", prev2 = "", word = ""
+        Dim levels As New Stack(Of Integer())({New Integer() {0, -1, -1}}) ' per parenthesis: start, UNION, ORDER BY
         While i < n
             Dim c = sql(i), tok = c.ToString(), outText = tok
             If c = "'"c Then
@@ -126,6 +160,7 @@ Friend NotInheritable Class JetSql
                 If word = "false" Then outText = "0"
                 If (word = "isnull" OrElse word = "left") AndAlso rest.StartsWith("(") Then outText = "jet_" & word
                 If word = "delete" AndAlso rest.StartsWith("*") Then j = sql.IndexOf("*"c, j) + 1
+                If word = "union" OrElse word = "order" Then levels.Peek()(If(word = "union", 1, 2)) = sb.Length
                 tok = word : i = j
             ElseIf c = "<"c OrElse c = ">"c OrElse c = "="c Then
                 Dim j = i + 1
@@ -133,16 +168,33 @@ Friend NotInheritable Class JetSql
                 outText = sql.Substring(i, j - i) : tok = "=" : i = j
             Else
                 If c = "&"c Then outText = "||"
+                If c = "/"c Then outText = "*1.0/"
                 If c = "+"c AndAlso (prev = "'" OrElse sql.Substring(i + 1).TrimStart().StartsWith("'")) Then outText = "||"
-                If c = "("c Then opened.Push(If(prev = word, word, ""))
+                ' Jet takes a SELECT of a UNION in parentheses; SQLite only takes it bare.
+                Dim bare = c = "("c AndAlso (prev = "" OrElse prev = "union" OrElse prev = "all") AndAlso Regex.IsMatch(sql.Substring(i + 1), "^\s*select\b", RegexOptions.IgnoreCase)
+                If c = "("c Then opened.Push(If(bare, "(", If(prev = word, word, "")))
                 If c = ")"c Then tok = ")" & If(opened.Count > 0, opened.Pop(), "")
+                If bare OrElse tok = ")(" Then outText = ""
+                If c = "("c Then levels.Push({sb.Length + outText.Length, -1, -1})
+                If c = ")"c AndAlso levels.Count > 1 Then SortUnion(sb, levels.Pop())
                 i += 1
             End If
             sb.Append(outText)
             If Not Char.IsWhiteSpace(c) Then prev2 = prev : prev = tok
         End While
+        SortUnion(sb, levels.Pop())
         Return sb.ToString()
     End Function
+
+    ' Jet sorts a UNION by the names of its first SELECT's columns, also where no alias is given
+    ' (money.mdate) or the table is named (order by sale.invno); SQLite only by aliases, so the
+    ' union (from level(0) on) becomes a subquery sorted by the bare column names.
+    Private Shared Sub SortUnion(sb As StringBuilder, level As Integer())
+        If level(1) < 0 OrElse level(2) < level(1) Then Return
+        Dim body = sb.ToString(level(0), level(2) - level(0)), order = sb.ToString(level(2), sb.Length - level(2))
+        sb.Length = level(0)
+        sb.Append("select * from (" & body & ") " & Regex.Replace(order, "\[?\w+\]?\.(?=\[?\w)", ""))
+    End Sub
 
     ' A function argument as Jet sees it: date text becomes a Date.
     Friend Shared Function Arg(v As Object) As Object

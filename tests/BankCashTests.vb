@@ -1,5 +1,10 @@
 ''' <summary>
-''' Bank, cash and voucher books (issue 7).
+''' Bank, cash and voucher books (issue 7, jobs J01-J03, J14-J16, J18-J21, J26, J27, J50), run from their
+''' entry points on tests/seed/00_base.sql and 40_bank.sql. April and May 2024: cash (1, opening 2000 Dr)
+''' receives R1 1000 from Alpha Traders on 20/04 and pays V1 1000 to Gamma Pharma on 05/05; State Bank
+''' (11, opening 10000 Dr) receives the cheque R2 500 from Beta Stores on 25/05 (dated 24/05, cleared
+''' 27/05) and pays the uncleared cheque V2 250 for rent on 28/05; journal J1 20 (discount to Alpha) on
+''' 31/05; mjournal M1 100 (freight from Delta Distributors, type '1') on 30/04.
 ''' </summary>
 Public Class BankCashTests
     Private ReadOnly con As String
@@ -22,103 +27,360 @@ Public Class BankCashTests
         End Get
     End Property
 
+    ''' <summary>The first row showing text in column col.</summary>
+    Private Function RowOf(ByVal text As String, Optional ByVal col As Integer = 1, Optional ByVal after As Integer = 0) As Integer
+        For r = after + 1 To Grid.Rows - 1
+            If Grid.TextMatrix(r, col).Trim() = text Then Return r
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
+    End Function
+
+    ''' <summary>The heading row of a party's block in the reconcile report.</summary>
+    Private Function Block(ByVal party As String) As Integer
+        Return Enumerable.Range(1, Grid.Rows - 2).First(Function(r) Grid.TextMatrix(r, 1) = party AndAlso Grid.TextMatrix(r + 1, 1) = "OPENING BALANCE")
+    End Function
+
+    Private Function ColOf(ByVal heading As String) As Integer
+        For c = 0 To Grid.Cols - 1
+            If Grid.TextMatrix(0, c).Trim() = heading Then Return c
+        Next
+        Throw New Xunit.Sdk.XunitException("no column " & heading & " in:" & vbLf & Dump())
+    End Function
+
+    ''' <summary>The cells of a row under the given headings.</summary>
+    Private Function Cells(ByVal row As Integer, ParamArray headings() As String) As String()
+        Return headings.Select(Function(h) CStr(Grid.TextMatrix(row, ColOf(h))).Trim()).ToArray()
+    End Function
+
     Private Function Dump() As String
         Dim sb As New Text.StringBuilder
-        sb.AppendLine(form.Text & " / " & form.Label3.Text)
-        For r = 0 To Math.Min(Grid.Rows, 80) - 1
-            sb.Append(r).Append(": ")
+        For r = 0 To Math.Min(Grid.Rows, 60) - 1
             For c = 0 To Grid.Cols - 1
                 sb.Append(Grid.TextMatrix(r, c)).Append("|")
             Next
             sb.AppendLine()
         Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & vbLf & String.Join(vbLf, DialogAnswers.Messages)
+        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
     End Function
 
-    Private Function Table(ByVal sql As String) As String
+    ''' <summary>The rows of a work table, each as its columns joined by "|".</summary>
+    Private Function Rows(ByVal sql As String) As List(Of String)
         Dim cn As New ADODB.Connection
         cn.Open(con)
         Dim rs As New ADODB.Recordset
         rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim sb As New Text.StringBuilder
+        Dim list As New List(Of String)
         Do While Not rs.EOF
-            For i = 0 To rs.Fields.Count - 1
-                sb.Append(rs.Fields(i).Value).Append("|")
-            Next
-            sb.AppendLine()
+            list.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) CStr(If(IsDBNull(rs.Fields(i).Value), "", rs.Fields(i).Value)))))
             rs.MoveNext()
         Loop
         cn.Close()
-        Return sb.ToString()
+        Return list
     End Function
 
-    Private Sub Save(ByVal name As String, ByVal text As String)
-        IO.Directory.CreateDirectory("/tmp/bankdump")
-        IO.File.WriteAllText("/tmp/bankdump/" & name & ".txt", text)
-    End Sub
-
+    ' J01: the OK run lists the bank's entries with the book balance carried from its opening and
+    ' pushes the run; a cancelled date or account dialog runs nothing.
     <Fact>
-    Public Sub X01_BankRecon()
+    Public Sub BankReconciliation_OkRunsTheReport_CancelRunsNothing()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.Pick("State Bank")
-        Dim ret = report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J01", Dump() & vbLf & (ret Is Nothing))
-    End Sub
+        Dim ret As ListDictionary = report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("10000.00 Dr", Grid.TextMatrix(RowOf("OP BALANCE :"), ColOf("BALANCE")))
+        Assert.Equal({"Beta Stores", "500.00", "", "10500.00 Dr", "27/05/24", "123456"}, Cells(RowOf("MRT-R2", ColOf("NO")), "PARTICULLARS", "DEBIT AMT", "CREDIT AMT", "BALANCE", "CLEAR DT", "CH NO"))
+        Assert.Equal({"Rent", "250.00", "10250.00 Dr"}, Cells(RowOf("VHR-V2", ColOf("NO")), "PARTICULLARS", "CREDIT AMT", "BALANCE"))
+        Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+        Assert.Equal(1, ret("1"))
+        Assert.Equal("Bank Reconcilliation|PMS|5", records(1, 0))
+        Assert.Equal("11", records(1, 7))
 
-    <Fact>
-    Public Sub X14_CashBook()
+        Dim other As New PmsRenrevia4 With {.retval11 = New ListDictionary}
+        DialogAnswers.CancelDates()
+        Assert.Null(other.BankRecon_Main(TestDb.NewForm(), con, False, Nothing, Nothing, 1, records, "admin"))
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids()
-        Dim ret = report.CashBookNew_main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J14", Dump() & vbLf & (ret Is Nothing))
+        DialogAnswers.CancelPick()
+        Assert.Null(other.BankRecon_Main(TestDb.NewForm(), con, False, Nothing, Nothing, 1, records, "admin"))
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Null(records(2, 0))
     End Sub
 
+    ' J01 rules: a cheque counts as uncleared from its cheque date until its clear date, when the
+    ' bank balance takes it; the up-country flag (Check1) leaves the uncleared totals out.
     <Fact>
-    Public Sub X14_CashDaybook()
+    Public Sub BankReconciliation_ChequeIsUnclearedUntilItsClearDate_UpcountryFlagSkipsUnclearedTotals()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        Dim ret = report.Sk_CashDaybook_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J14b", Dump() & vbLf & (ret Is Nothing))
+        DialogAnswers.Pick("State Bank")
+        report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim dateCol = ColOf("DATE")
+        Assert.Equal({"0.00", "10000.00 Dr", "500.00", "0.00"}, Cells(RowOf("24/05/24", dateCol), "CLEARED(DR)", "BAL(BANK)", "UNCL(DR)", "UNCL(CR)"))
+        Assert.Equal({"500.00", "10500.00 Dr", "0.00", "MRT-R2(500),"}, Cells(RowOf("500.00", ColOf("CLEARED(DR)")), "CLEARED(DR)", "BAL(BANK)", "UNCL(DR)", "CLEAR(DR) DETAIL"))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"State Bank"}, check1:=True)
+        report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("2", records(1, 8))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("24/05/24", dateCol))
+        Assert.Equal("10500.00 Dr", Grid.TextMatrix(RowOf("500.00", ColOf("CLEARED(DR)")), ColOf("BAL(BANK)")))
     End Sub
 
+    ' J02: one row per bank copy line, entry columns only on the first line of an entry and party,
+    ' a total for an entry with several lines, and the grand total.
     <Fact>
-    Public Sub X03_Reconcile()
+    Public Sub BankCopyReport()
+        report.bankreport(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101,102", "admin")
+        Assert.Equal({"1", "Alpha Traders", "State Bank", "1360.00", "Sent by post"}, Cells(RowOf("SA1", 8), "SNO", "PARTY NAME", "BANK NAME", "GROSS", "REMARKS"))
+        Assert.Equal({"", "", "640.50"}, Cells(RowOf("SA9", 8), "SNO", "PARTY NAME", "GROSS"))
+        Assert.Equal({"2000.50", "3", "5"}, Cells(RowOf("Total :", 2), "GROSS", "CASES", "ITEMS"))
+        Assert.Equal({"Beta Stores", "336.00"}, Cells(RowOf("TO1", 8), "PARTY NAME", "GROSS"))
+        Assert.Equal({"2336.50", "4", "6"}, Cells(RowOf("G Total :", 2), "GROSS", "CASES", "ITEMS"))
+    End Sub
+
+    ' J03: the bank's entries by clear date, the balance carried from the party's opening through
+    ' both sides, and the party total.
+    <Fact>
+    Public Sub PartyWiseReconcile()
+        report.SK_Reconcile(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "Party = 'State Bank'", "admin")
+        Assert.Equal("10000.00 DR", Grid.TextMatrix(RowOf("OPENING BALANCE"), 5))
+        Assert.Equal({"25/05/24", "Beta Stores", "500.00", "", "10500.00 DR", "123456-DT:24/05/24 -HDFC"}, Cells(RowOf("1-R2", 2), "CLEAR DATE", "PARTY / PARTICULARS", "DEBIT AMT", "CREDIT AMT", "BALANCE", "DD/CH DETAILS"))
+        Assert.Equal({"Rent", "250.00", "10250.00 DR"}, Cells(RowOf("1-V2", 2), "PARTY / PARTICULARS", "CREDIT AMT", "BALANCE"))
+        Assert.Equal({"500.00", "250.00", "10250.00 DR"}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+    End Sub
+
+    ' J03 rules: a debit entry followed by a credit one keeps the running balance (cash 2000 Dr,
+    ' +1000, -1000), and a credit opening (Gamma 300 Cr) is carried into the first entry.
+    <Fact>
+    Public Sub PartyWiseReconcile_RunningBalanceKeepsOpeningAndBothSides()
         report.SK_Reconcile(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "", "admin")
-        Save("J03", Dump())
+        Dim cash = Block("Cash")
+        Assert.Equal("2000.00 DR", Grid.TextMatrix(cash + 1, 5))
+        Assert.Equal({"1000.00", "3000.00 DR"}, Cells(RowOf("1-R1", 2, cash), "DEBIT AMT", "BALANCE"))
+        Assert.Equal({"1000.00", "2000.00 DR"}, Cells(RowOf("1-V1", 2, cash), "CREDIT AMT", "BALANCE"))
+        Assert.Equal({"1000.00", "1000.00", "2000.00 DR"}, Cells(RowOf("TOTAL :", after:=cash), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+        Dim gamma = Block("Gamma Pharma")
+        Assert.Equal("300.00 CR", Grid.TextMatrix(gamma + 1, 5))
+        Assert.Equal({"1000.00", "700.00 DR"}, Cells(RowOf("1-V1", 2, gamma), "DEBIT AMT", "BALANCE"))
     End Sub
 
+    ' J14: the cash book from its entry point, per-entry receipts and payments.
     <Fact>
-    Public Sub X16_CashFlow()
+    Public Sub CashBook()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        Dim ret = report.Sk_CashFlow_240310_main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J16", Dump() & vbLf & (ret Is Nothing))
+        DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DR Detail", "CR Detail"})
+        Dim ret As ListDictionary = report.CashBookNew_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("2000.00 Dr", Grid.TextMatrix(RowOf("OP BALANCE :"), ColOf("BALANCE")))
+        Assert.Equal({"20/04/24", "Alpha Traders", "1000.00", "3000.00 Dr.", "Pune"}, Cells(RowOf("MRT-R1", 2), "DATE", "PARTICULARS", "DEBIT AMT", "BALANCE", "CITY"))
+        Assert.Equal({"Gamma Pharma", "1000.00", "2000.00 Dr."}, Cells(RowOf("VHR-V1", 2), "PARTICULARS", "CREDIT AMT", "BALANCE"))
+        Assert.Equal({"1000.00", "1000.00", "2000.00 Dr."}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+        Assert.Equal("ACCOUNT CASHBOOK NEW|PMS|5", records(1, 0))
+        Assert.Equal(1, ret("1"))
     End Sub
 
+    ' J14 rule: with the details unticked each day's receipts and payments become one day total.
     <Fact>
-    Public Sub X18_VoucherType()
+    Public Sub CashBook_WithoutDetailShowsDayTotals()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids()
-        Dim ret = report.SK_VoucherTypeMnodetail_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J18", Dump() & vbLf & (ret Is Nothing))
+        DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"none"})
+        report.CashBookNew_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"20/04/24", "1000.00", "3000.00 Dr."}, Cells(RowOf("Day Total"), "DATE", "DEBIT AMT", "BALANCE"))
+        Dim second = Enumerable.Range(RowOf("Day Total") + 1, Grid.Rows - RowOf("Day Total") - 1).First(Function(r) Grid.TextMatrix(r, 1).Trim() = "Day Total")
+        Assert.Equal({"05/05/24", "1000.00", "2000.00 Dr."}, Cells(second, "DATE", "CREDIT AMT", "BALANCE"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("MRT-R1", 2))
     End Sub
 
+    ' J14: the cash book register runs through the same cash book with per-entry rows.
     <Fact>
-    Public Sub X50_MoneyReceipt()
+    Public Sub CashDaybookRegister()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids()
-        Dim ret = report.Sk_MoneyReceiptRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J50", Dump() & vbLf & (ret Is Nothing))
+        Dim ret As ListDictionary = report.Sk_CashDaybook_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"Alpha Traders", "1000.00", "3000.00 Dr."}, Cells(RowOf("MRT-R1", 2), "PARTICULARS", "DEBIT AMT", "BALANCE"))
+        Assert.Equal({"1000.00", "1000.00", "2000.00 Dr."}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+        Assert.Equal("CASH BOOK REGISTER|PMS|5", records(1, 0))
+        Assert.Equal(1, ret("1"))
     End Sub
 
+    ' J14: the printed cash book: one temp3 row per entry, with the opening and the totals.
     <Fact>
-    Public Sub X15_DayBook()
-        report.RG_DayBook(con, #4/1/2024#, #5/31/2024#)
-        Save("J15", Table("select * from temp3") & vbLf & "---" & vbLf & Table("select * from temp1") & String.Join(vbLf, DialogAnswers.Unanswered))
-    End Sub
-
-    <Fact>
-    Public Sub X14_CashBookPreview()
-        DialogAnswers.PickGrids()
+    Public Sub CashBookPreview()
+        DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DrDetail", "CrDetail"})
         report.RG_CashBookPreview(con, #4/1/2024#, #5/31/2024#)
-        Save("J14c", Table("select * from temp3") & String.Join(vbLf, DialogAnswers.Unanswered))
+        Assert.Equal({"MRT-R1|Alpha Traders|1000.00| |3000.00 Dr.|2000.00 Dr|1000|1000", "VHR-V1|Gamma Pharma| |1000.00|2000.00 Dr.|2000.00 Dr|1000|1000"},
+                     Rows("select adjbillno, string5, string2, string3, string4, curbal, double1, double2 from temp3 order by rate"))
+    End Sub
+
+    ' J15: the day book: documents with their tax in temp3, cash/bank/journal entries in temp1.
+    <Fact>
+    Public Sub DayBook()
+        report.RG_DayBook(con, #4/1/2024#, #5/31/2024#)
+        Assert.Equal({"Alpha Traders|SALE|1360|140.40", "Alpha Traders|CDT|67|7.20", "Gamma Pharma|PURCHASE|1792|192.00"},
+                     Rows("select string1, string2, adjbillgross, string5 from temp3 where adjbillno in ('SA1', 'P1', 'CN1') order by rate"))
+        Assert.Equal({"V2|Rent|State Bank|250|250", "R1|Cash|Alpha Traders|1000|1000", "M1|Freight|Delta Distributors|100|100"},
+                     Rows("select dstring3, dstring1, dstring5, dlong, dlong1 from temp1 where dstring3 in ('R1', 'V2', 'M1') order by dstring3 desc"))
+    End Sub
+
+    ' J16: cash flow by month.
+    <Fact>
+    Public Sub CashFlow()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        Dim ret As ListDictionary = report.Sk_CashFlow_240310_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"1000.00", "0.00", "1000.00"}, Cells(RowOf("Apr 24", 0), "IN FLOW", "OUT FLOW", "NET FLOW"))
+        Assert.Equal({"0.00", "1000.00", "-1000.00"}, Cells(RowOf("May 24", 0), "IN FLOW", "OUT FLOW", "NET FLOW"))
+        Assert.Equal({"1000.00", "1000.00", "0.00"}, Cells(RowOf("GRAND TOTAL :", 0), "IN FLOW", "OUT FLOW", "NET FLOW"))
+        Assert.Equal(" CASH FLOW ACCOUNT SPECIAL|PMS|3", records(1, 0))
+    End Sub
+
+    ' J18: the mjournal register of voucher type 1, both sides (entype 3), with totals.
+    <Fact>
+    Public Sub MultiTypeVoucherRegister()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.SK_VoucherTypeMnodetail_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"M1", "30/04/24", "100.00", "0.00", "Freight bill"}, Cells(RowOf("Delta Distributors", 2), "VOUCHER TYPE / NO", "DATE", "CR AMT", "DR AMT", "REMARKS"))
+        Assert.Equal({"0.00", "100.00"}, Cells(RowOf("Freight", 2), "CR AMT", "DR AMT"))
+        Assert.Equal({"100.00", "100.00"}, Cells(RowOf("G TOTAL :", 0), "CR AMT", "DR AMT"))
+    End Sub
+
+    ' J18, the dated copy of the register: the same lines and totals from its own body.
+    <Fact>
+    Public Sub MultiTypeVoucherRegister_DatedCopy()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.SK_VoucherTypeMnodetail_Main_g31072019(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"M1", "100.00", "0.00"}, Cells(RowOf("Delta Distributors", 2), "VOUCHER TYPE / NO", "CR AMT", "DR AMT"))
+        Assert.Equal({"100.00", "100.00"}, Cells(RowOf("GRAND TOTAL :", 0), "CR AMT", "DR AMT"))
+    End Sub
+
+    ' J19: the payment (Dr lines) and receipt (Cr lines) statements by account group head, each with
+    ' the head's brought-forward opening (Cr 50 / Dr 30).
+    <Fact>
+    Public Sub PaymentAndReceiptStatements()
+        report.MR_PaymentMjournalStatement(con, "01/04/2024", "31/05/2024")
+        Assert.Equal({"M1|Freight|TRANSPORT|100", "|BBF|TRANSPORT|50"}, Rows("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
+        Assert.Equal({"TRANSPORT|50"}, Rows("select accname, totaltaxamt from temp3"))
+        report.MR_PaymentMjournalReceiptStatement(con, "01/04/2024", "31/05/2024")
+        Assert.Equal({"M1|Delta Distributors|TRANSPORT|100", "|BBF|TRANSPORT|30"}, Rows("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
+    End Sub
+
+    ' J20: the income and expense statement by month: sales of the series, collections not
+    ' adjusted against bills, what is still due, expense bills and payments.
+    <Fact>
+    Public Sub IncomeAndExpense()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Dim ret As ListDictionary = report.MR_IncomeExpense(con)
+        Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364", "05Other Collection|Apr 24|1000", "05Other Collection|May 24|500",
+                      "07Outstanding Of Sale bills|Apr 24|360", "07Outstanding Of Sale bills|May 24|1364", "10Bills For Expense|Apr 24|100"},
+                     Rows("select dstring, dstring1, ddouble from temp1 where dstring in ('01Sale bills', '05Other Collection', '07Outstanding Of Sale bills', '10Bills For Expense') order by dstring, ddate1"))
+        Assert.Equal({"1000", "250"}, Rows("select ddouble from temp1 where dstring = '13Total Expense' order by ddate1"))
+        Assert.Equal(#5/31/2024#, ret("2"))
+    End Sub
+
+    ' J20: the detail statement: opening cash, collections and expenses split into cash and bank.
+    <Fact>
+    Public Sub IncomeAndExpenseDetail()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_IncomeExpenseDetail(con)
+        Assert.Equal({"2000"}, Rows("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND'"))
+        Assert.Equal({"CASH|1000|", "BANK||500"}, Rows("select dstring1, pdouble2, pdouble4 from temp1 where dstring = '06Total Collection' order by dstring1 desc"))
+        Assert.Equal({"1000|0|250"}, Rows("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
+    End Sub
+
+    ' J20: the statement with the expense bills listed one by one.
+    <Fact>
+    Public Sub IncomeAndExpenseDetailByBill()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_IncomeExpenseDetail_G(con)
+        Assert.Equal({"M1|Apr 24|Freight bill|100"}, Rows("select dstring3, dstring1, dstring4, ddouble from temp1 where dstring = '10Bills For Expense'"))
+        Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Rows("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
+    End Sub
+
+    ' J21: the date-wise expense statement: one row per expense bill with what is still to pay.
+    <Fact>
+    Public Sub DateWiseExpense()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Dim ret As ListDictionary = report.MR_DateWiseExpenseDetail(con)
+        Assert.Equal({"Delta Distributors|M1|Apr 24|Paid4|Freight bill|100|0|100"}, Rows("select dstring, dstring3, dstring1, dstring2, dstring4, ddouble, ddouble1, pdouble1 from temp1"))
+        Assert.Equal(#4/1/2024#, ret("1"))
+    End Sub
+    ' J21: the monthly expense statement: the expense credited to Delta Distributors in April.
+    <Fact>
+    Public Sub MonthlyExpense()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Dim ret As ListDictionary = report.MR_MonthlyExpense(con)
+        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Rows("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+        Assert.Equal(#4/1/2024#, ret("1"))
+    End Sub
+
+    ' J21, the dated copy of the monthly statement.
+    <Fact>
+    Public Sub MonthlyExpense_DatedCopy()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_MonthlyExpense_g20072019(con)
+        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Rows("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+    End Sub
+
+    ' J26: claims by supplier: a claim's lines, its total row with the settlement, the grand total;
+    ' the settled / unsettled choices keep only those claims.
+    <Fact>
+    Public Sub ClaimRegister()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Gamma Pharma", "Delta Distributors"}, grid2:={"ALL"})
+        report.SK_ClaimRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"GP/101", "PUR-P1", "24.00"}, Cells(RowOf("Damaged", 7), "PUR INVNO", "PUR SNO", "CLAIM AMT"))
+        Assert.Equal({"40.00", "Leaking strips", "40.00", "Credit note"}, Cells(RowOf("Leaking strips", 9), "CLAIM AMT", "CLAIM REMARKS", "SETTLED AMT", "SETTLED REMARKS"))
+        Assert.Equal({"TIN-TI1", "80.00", "Short supply"}, Cells(RowOf("Short", 7), "PUR SNO", "CLAIM AMT", "CLAIM REMARKS"))
+        Assert.Equal({"120.00", "40.00"}, Cells(RowOf("GRAND TOTAL :", 0), "CLAIM AMT", "SETTLED AMT"))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Gamma Pharma", "Delta Distributors"}, grid2:={"SETTLED"})
+        report.SK_ClaimRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("40.00", Grid.TextMatrix(RowOf("Leaking strips", 9), ColOf("SETTLED AMT")))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Short", 7))
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Gamma Pharma", "Delta Distributors"}, grid2:={"UNSETTLED"})
+        report.SK_ClaimRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("80.00", Grid.TextMatrix(RowOf("Short", 7), ColOf("CLAIM AMT")))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Damaged", 7))
+    End Sub
+
+    ' J27: EMI profit: principal and interest of the instalments, interest earned in proportion to
+    ' the amount received.
+    <Fact>
+    Public Sub EmiProfit()
+        DialogAnswers.Dates("01/07/2024", "31/07/2024")
+        DialogAnswers.PickGrids()
+        report.MR_EmiProfit_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"E1", "Iota Finance Client", "Camp Road", "10000.00", "1800.00", "200.00", "150.00"}, Cells(1, "EMINO", "PARTY", "ADDRESS", "LOAN AMT", "P AMOUNT", "INTEREST", "PAID"))
+        Assert.Equal("EMI PROFIT REPORT|PMS|5", records(1, 0))
+    End Sub
+
+    ' J50: money receipts by month, Dr and Cr sides, and the grand total.
+    <Fact>
+    Public Sub MoneyReceiptRegister()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"DATE WISE"}, grid2:={"MONTHLY"})
+        report.Sk_MoneyReceiptRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"1000.00", "1000.00"}, Cells(RowOf("APR 24", 0), "DR AMT", "CR AMT"))
+        Assert.Equal({"500.00", "500.00"}, Cells(RowOf("MAY 24", 0), "DR AMT", "CR AMT"))
+        Assert.Equal({"1500.00", "1500.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
+        Assert.Equal("MONEY RECEIPT REGISTER|PMS|5", records(1, 0))
+    End Sub
+
+    ' J50 rule: bill-wise, each receipt shows its Dr and Cr lines under its day, with the cheque.
+    <Fact>
+    Public Sub MoneyReceiptRegister_BillWiseShowsBothSides()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"BILL WISE"}, grid2:={"DAILY"})
+        report.Sk_MoneyReceiptRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim r2 = RowOf("MRT-R2", 0)
+        Assert.Equal("25/05/24", Grid.TextMatrix(r2 - 1, 0))
+        Assert.Equal({"State Bank", "500.00", "0.00", "NO-123456,DT-24/05/24,HDFC,Beta Stores"}, Cells(r2, "PARTY / DESCRIPTION", "DR AMT", "CR AMT", "CH/DD DETAIL"))
+        Assert.Equal({"Beta Stores", "0.00", "500.00"}, Cells(r2 + 1, "PARTY / DESCRIPTION", "DR AMT", "CR AMT"))
+        Assert.Equal({"1500.00", "1500.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
     End Sub
 End Class

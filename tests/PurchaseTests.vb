@@ -98,6 +98,16 @@ Public Class PurchaseTests
         Assert.Equal("TOTAL : 3", Grid.TextMatrix(RowOf("TOTAL : 3", 1), 1))
     End Sub
 
+    <Fact>
+    Public Sub PurchaseRegisterAcOrg_GivesTheSameRegisterThroughTheEarlierEntry()
+        Run("PurchaseRegisterR_MAIN_Org", Sub()
+                                              DialogAnswers.PickGrids(grid1:={"PURCHASE", "TRANSFERIN"}, grid2:={"REC DATE"}, grid3:={"NET PUR"}, grid4:={"CASH PURCHASE", "CREDIT PURCHASE"})
+                                              DialogAnswers.PickGrids(grid1:={"Input CGST", "Input SGST"}, grid2:={"-"})
+                                          End Sub)
+        Dim total As Integer = RowOf("TOTAL : 6", 1)
+        Assert.Equal({"52.50", "134.40", "2267.40"}, {Grid.TextMatrix(total, ColOf("Input CGST")), Grid.TextMatrix(total, ColOf("Input SGST")), Grid.TextMatrix(total, ColOf("GROSS"))})
+    End Sub
+
     ' ---- J42 - J46 ----
 
     <Fact>
@@ -105,6 +115,39 @@ Public Class PurchaseTests
         Run("PurchaseRegisterAccount_MAIN", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE"}, grid2:={"REC DATE"}))
         Dim p1 As Integer = RowOf("PUR-OM/1")
         Assert.Equal({"950.00", "47.50", "1018.00"}, {Grid.TextMatrix(p1, ColOf("Purchase A/c")), Grid.TextMatrix(p1, ColOf("Input CGST")), Grid.TextMatrix(p1, ColOf("GROSS"))})
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_SumsEachSuppliersBillsPerTaxAccount_FromTheGivenGross()
+        Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Input CGST", "Input SGST"}, text1:="0"))
+        Dim cgst As Integer = ColOf("Input CGST"), sgst As Integer = ColOf("Input SGST")
+        Dim omega As Integer = RowOf("Omega Suppliers, Pune"), sigma As Integer = RowOf("Sigma Agencies, Satara")
+        Assert.Equal({"1200.00", "50.00", "1150.00", "47.50", "1218.00"}, {Grid.TextMatrix(omega, ColOf("Purchase")), Grid.TextMatrix(omega, ColOf("Disc")), Grid.TextMatrix(omega, cgst - 1), Grid.TextMatrix(omega, cgst), Grid.TextMatrix(omega, ColOf("Gross Amt"))})
+        Assert.Equal({"1400.00", "168.00"}, {Grid.TextMatrix(sigma, sgst - 1), Grid.TextMatrix(sigma, sgst)})
+        ' "Having gross greater and equal to" 1200 keeps Omega (1218) and drops Sigma (1168).
+        Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Input CGST", "Input SGST"}, text1:="1200"))
+        Assert.Equal("1218.00", Grid.TextMatrix(RowOf("Omega Suppliers, Pune"), ColOf("Gross Amt")))
+        Assert.False(HasRow("Sigma Agencies, Satara"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterSupplierDetail_ListsEachSuppliersBillsWithASupplierTotal()
+        Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase"}, grid2:={"REC DATE"}, grid3:={"Omega Suppliers", "Sigma Agencies"}))
+        Dim cgst As Integer = ColOf("Input CGST"), sgst As Integer = ColOf("Input SGST")
+        Dim omegaTotal As Integer = RowOf("TOTAL : 2", 1), total As Integer = RowOf("GRAND TOTAL : 3", 1)
+        Assert.Equal({"950.00", "47.50"}, {Grid.TextMatrix(RowOf("PUR-OM/1"), cgst - 1), Grid.TextMatrix(RowOf("PUR-OM/1"), cgst)})
+        Assert.Equal({"1200.00", "1150.00", "47.50"}, {Grid.TextMatrix(omegaTotal, ColOf("PURCHASE")), Grid.TextMatrix(omegaTotal, cgst - 1), Grid.TextMatrix(omegaTotal, cgst)})
+        Assert.Equal({"1400.00", "168.00", "2386.00"}, {Grid.TextMatrix(total, sgst - 1), Grid.TextMatrix(total, sgst), Grid.TextMatrix(total, ColOf("GROSS"))})
+    End Sub
+
+    <Fact>
+    Public Sub SupplierWiseCommodityRegister_TotalsEachSuppliersCommodityAndItsTax()
+        Run("RG_SupplierWiseCommodityRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"Omega Suppliers", "Sigma Agencies"}, grid2:={"PURCHASE", "TRANSFERIN"}))
+        Dim cgst As Integer = ColOf("Input CGST")
+        Dim omega As Integer = RowOf("3004")
+        ' Omega: P1501 1000 - 50, P1503 200 (0%), T1501 200: tax 47.50 + 10.
+        Assert.Equal({"16", "1400.00", "1350.00", "1350.00", "57.50"}, {Grid.TextMatrix(omega, 1), Grid.TextMatrix(omega, 4), Grid.TextMatrix(omega, 6), Grid.TextMatrix(omega, cgst - 2), Grid.TextMatrix(omega, cgst)})
+        Assert.Equal({"2350.00", "225.50"}, {Cell("G.Total", "NET AMT"), Cell("G.Total", "TAX(T)")})
     End Sub
 
     <Fact>
@@ -215,5 +258,21 @@ Public Class PurchaseTests
         Assert.Equal({"100.00", "Omega Suppliers"}, {Cell("DBT-DN/1501", "NET AMT"), Grid.TextMatrix(RowOf("DBT-DN/1501"), 2)})
         Assert.Equal("200.00", Cell("Jun 2024 TOTAL :", "NET AMT"))
         Assert.False(HasRow("DBT-DN/1502"))
+    End Sub
+
+    ' ---- J49 Price-difference notes ----
+
+    <Fact>
+    Public Sub PriceDifferenceCreditNotes_ListEachCustomersProductsWithPartyTotals()
+        Run("Sk_PartyProdCreditRegister_NOV2009_Main", Sub() DialogAnswers.PickGrids(grid1:={"PRICEDIFF"}, grid2:={"Kappa Medicals", "Lambda Chemists"}, grid3:={"Gamma Pharma", "Delta Distributors"}, grid4:={"-"}))
+        Assert.Equal({"CDT-CN/1", "Paracetamol 500 Tab", "200.00", "PRICE DIFF"}, {Grid.TextMatrix(RowOf("Kappa Medicals"), 1), Grid.TextMatrix(RowOf("Kappa Medicals"), 3), Cell("Kappa Medicals", "AMT"), Cell("Kappa Medicals", "STATUS")})
+        Assert.Equal({"335.00", "435.00"}, {Cell("PARTY TOTAL :", "AMT"), Cell("GRAND TOTAL :", "AMT")})
+    End Sub
+
+    <Fact>
+    Public Sub PriceDifferenceDebitNotes_ListEachSuppliersProductsNetOfDiscount()
+        Run("Sk_PartyProdDebitRegister_NOV2009_Main", Sub() DialogAnswers.PickGrids(grid1:={"Omega Suppliers", "Sigma Agencies"}, grid2:={"PRICE DIFF"}, grid3:={"-"}))
+        Assert.Equal({"DDT-DN/1502", "190.00"}, {Grid.TextMatrix(RowOf("Sigma Agencies"), 1), Cell("Sigma Agencies", "AMT")})
+        Assert.Equal("290.00", Cell("GRAND TOTAL :", "AMT"))
     End Sub
 End Class

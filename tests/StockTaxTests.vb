@@ -1,3 +1,12 @@
+''' <summary>
+''' Stock, GST and tax jobs (issue 12: J51-J62, J68-J73) on the base seed's April and May 2024: opening
+''' stock Paracetamol (1) 100 and Cough Syrup (2) 50; purchase P1 05/04 200 x 1 at 8; sale SA1 10/04
+''' 50 (+5 free) x 1 at 12 and 10 x 2 at 60 less 30; credit CN1 18/04 5 x 1; transfer in TI1 20/04 50 x 1;
+''' transfer out TO1 25/04 5 x 2 at 60; purchase P2 10/05 20 x 2 at 40; sale SA2 15/05 100 x 1 at 12;
+''' debit DN1 20/05 10 x 1. Tax plan GST12 puts 6% on each of the accounts 21, 22 (output) and 23, 24
+''' (input). tests/seed/50_stock.sql adds the product groups, orders and quotations, August's stock-only
+''' documents, product levels and the tax plan CMP10.
+''' </summary>
 Public Class StockTaxTests
     Private ReadOnly con As String
     Private ReadOnly form As Example.ReportForm
@@ -13,79 +22,346 @@ Public Class StockTaxTests
         DialogAnswers.Reset()
     End Sub
 
+    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+        Get
+            Return form.MSHFlexGrid1
+        End Get
+    End Property
+
+    ''' <summary>The n-th row (from 1) whose column 0 starts with caption.</summary>
+    Private Function RowOf(ByVal caption As String, Optional ByVal n As Integer = 1) As Integer
+        For r = 1 To Grid.Rows - 1
+            If Grid.TextMatrix(r, 0).StartsWith(caption) Then
+                n -= 1
+                If n = 0 Then Return r
+            End If
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & caption & " in:" & vbLf & Dump())
+    End Function
+
+    Private Function ColOf(ByVal heading As String) As Integer
+        For c = 0 To Grid.Cols - 1
+            If Grid.TextMatrix(0, c).Replace(vbCr, " ") = heading Then Return c
+        Next
+        Throw New Xunit.Sdk.XunitException("no column " & heading & " in:" & vbLf & Dump())
+    End Function
+
+    Private Function Cell(ByVal rowCaption As String, ByVal heading As String, Optional ByVal n As Integer = 1) As String
+        Return Grid.TextMatrix(RowOf(rowCaption, n), ColOf(heading))
+    End Function
+
     Private Function Dump() As String
-        Dim g = form.MSHFlexGrid1
         Dim sb As New Text.StringBuilder
-        sb.AppendLine(form.Text & " / " & form.Label3.Text)
-        For r = 0 To Math.Min(g.Rows, 80) - 1
-            For c = 0 To g.Cols - 1
-                sb.Append(g.TextMatrix(r, c).Replace(vbCr, "~")).Append("|")
+        For r = 0 To Math.Min(Grid.Rows, 60) - 1
+            For c = 0 To Grid.Cols - 1
+                sb.Append(Grid.TextMatrix(r, c)).Append("|")
             Next
             sb.AppendLine()
         Next
-        Return sb.ToString() & "UNANSWERED:" & String.Join(vbLf, DialogAnswers.Unanswered) & vbLf & "MSG:" & String.Join(vbLf, DialogAnswers.Messages)
+        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
     End Function
 
-    Private Sub Save(ByVal name As String)
-        IO.File.WriteAllText("/tmp/stockdump/" & name & ".txt", Dump())
-    End Sub
-
-    <Fact> Public Sub X51()
+    ' J51: input tax of April (purchase 1600 + transfer in 400 + credit note 60 on each of the four
+    ' GST12 accounts), output tax (sale 600 + 570, transfer out 300), and the month's payable.
+    <Fact>
+    Public Sub MonthlyGstInputOutput()
         DialogAnswers.Dates("01/04/2024", "30/04/2024")
         report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J51")
+        Assert.Equal("4120.00", Cell("GRAND TOTAL", "ON AMT-APR 24"))
+        Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
+        Assert.Equal("1470.00", Cell("Output CGST", "ON AMT-APR 24", 2))
+        Assert.Equal("88.20", Cell("Output CGST", "TAX-APR 24", 2))
+        Assert.Equal("352.80", Cell("GRAND TOTAL", "TAX-APR 24", 2))
+        Assert.Equal("-143.20", Cell("MONTHLY TAX PAYABLE ", "TAX-APR 24"))
+        Assert.Equal("0.00", Cell("MONTHLY TAX PAYABLE (NET)", "TAX-APR 24"))
     End Sub
-    <Fact> Public Sub X52()
+
+    ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
+    ' 10% profit (352.80 * 100 / 110) and the rest to pay.
+    <Fact>
+    Public Sub GstSaleBasedSingleYear()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"Show Detail"}, text1:="10")
         report.MR_GstInputOutput_Main_SingleYear(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J52")
+        Assert.Equal("88.20", Cell("Output CGST", "TAX-APR 24"))
+        Assert.Equal("176.40", Cell("CGST TOTAL : ", "TAX-APR 24"))
+        Assert.Equal("5880.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
+        Assert.Equal("307.20", Cell("TOTAL OUTPUT TAX", "TAX-MAY 24"))
+        Assert.Equal("320.73", Cell("INPUT TAX (PROFIT ON 10%)", "TAX-APR 24"))
+        Assert.Equal("32.07", Cell("TAX PAYABLE", "TAX-APR 24"))
     End Sub
-    <Fact> Public Sub X59()
+
+    ' J52: with a sub-company file chosen, its sales count too (here a copy of the same data), and
+    ' without detail only the totals rows are shown; no profit percent given counts as 1%.
+    <Fact>
+    Public Sub GstSaleBasedAddsTheSubCompanyFile()
+        Dim file As String = con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c)
+        IO.File.Copy(file, IO.Path.Combine(Application.StartupPath, "stocksub.accdb"), True)
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        cn.Execute("insert into companysub (cname, sno, dbname) values ('SUB COMPANY', 1, 'stocksub')")
+        cn.Close()
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids()
+        report.MR_GstInputOutput_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("11760.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
+        Assert.Equal("705.60", Cell("TOTAL OUTPUT TAX", "TAX-APR 24"))
+        Assert.Equal("6.99", Cell("TAX PAYABLE", "TAX-APR 24"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Output CGST"))
+    End Sub
+
+    ' J53 (and BatchName for the batch heading): the purchase lots of GST12 with their closing
+    ' quantities and input tax.
+    <Fact>
+    Public Sub VatWiseProductInputCredit()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.RG_VatWise_ProductInputCredit_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("BATCH", Grid.TextMatrix(0, 7))
+        Assert.Equal("90", Cell("1", "CL QTY", 2))
+        Assert.Equal("86.40", Cell("1", "TAX AMT", 2))
+        Dim total As Integer = Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 9) = "G TOTAL")
+        Assert.Equal("245", Grid.TextMatrix(total, ColOf("PUR QTY")))
+        Assert.Equal("441.60", Grid.TextMatrix(total, ColOf("TAX AMT")))
+    End Sub
+
+    ' J54: the stock register of a product, day by day: purchases in, credit note and transfer in
+    ' as other in, sales out and the debit note as other out.
+    <Fact>
+    Public Sub StockRegister()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"})
+        DialogAnswers.PickGrids(grid2:={"Transacted"})
+        report.MR_STOCKRegister_Main_g20062019(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("100.00", Cell("05/04/24", "OP STOCK"))
+        Assert.Equal("200.00", Cell("05/04/24", "IN QTY"))
+        Assert.Equal("50.00", Cell("20/04/24", "OTHER IN "))
+        Assert.Equal("10.00", Cell("20/05/24", "OTHER OUT"))
+        Assert.Equal("195.00", Cell("31/05/24", "CLOSING STOCK"))
+    End Sub
+
+    ' J54, the register of the PHYSICAL products: GLOVES came in by the transfer TI9 of
+    ' tests/seed/50_stock.sql.
+    <Fact>
+    Public Sub StockRegisterOfPhysicalProducts()
+        DialogAnswers.Dates("01/08/2024", "31/08/2024")
+        DialogAnswers.PickGrids(grid1:={"GLOVES"}, grid2:={"Transacted"})
+        report.MR_STOCKRegister_Main_Original(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00", Cell("05/08/24", "OP STOCK"))
+        Assert.Equal("40.00", Cell("05/08/24", "OTHER IN "))
+        Assert.Equal("40.00", Cell("31/08/24", "CLOSING STOCK"))
+    End Sub
+
+    ' J56: the sale SA1 billed against quotation Q8 of order OI8 (tests/seed/50_stock.sql): 60
+    ' ordered, 50 of Paracetamol billed from MAIN.
+    <Fact>
+    Public Sub LcRegister()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"}, grid2:={"MAIN"})
+        DialogAnswers.PickGrids(grid1:={"Paracetamol 500 Tab"}, grid2:={"Alpha Traders"}, grid3:={"Transacted"})
+        report.MR_LCRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("SA1", Cell("10/04/24", "INV NO"))
+        Assert.Equal("Alpha Traders", Cell("10/04/24", "PARTY"))
+        Assert.Equal("Q8", Cell("10/04/24", "QRO NO"))
+        Assert.Equal("OI8", Cell("10/04/24", "MRO NO"))
+        Assert.Equal("60", Cell("10/04/24", "QTY"))
+        Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
+        Dim total As Integer = Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 2) = "TOTAL")
+        Assert.Equal("50", Grid.TextMatrix(total, ColOf("Paracetamol 500 Tab")))
+    End Sub
+
+    ' J57: the pack PK9 issued against quotation Q9 of order OI9 (tests/seed/50_stock.sql) takes its
+    ' 20 off the balance.
+    <Fact>
+    Public Sub ExtractOfWarehouseStockRegister()
+        DialogAnswers.Dates("01/08/2024", "31/08/2024")
+        DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids()
+        report.MR_ExtractRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("Q9", Cell("12/08/24", "QRO NO"))
+        Assert.Equal("OI9", Cell("12/08/24", "MRO NO"))
+        Assert.Equal("PK9", Cell("12/08/24", "INV NO"))
+        Assert.Equal("20", Cell("12/08/24", "QTY"))
+        Assert.Equal(Val(Cell("12/08/24", "OP BAL")) - 20, Val(Cell("12/08/24", "CLOSING QTY")))
+        Assert.Equal("MAIN", Cell("12/08/24", "GODOWN"))
+    End Sub
+
+    ' J58: the breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
+    <Fact>
+    Public Sub SalesReturnAndStockStatement()
+        DialogAnswers.Dates("01/08/2024", "31/08/2024")
+        DialogAnswers.PickGrids()
+        report.StockReconciliationAllBreakage_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("3", Cell(" 1", "G.EX/BR QTY"))
+        Assert.Equal("24.00", Cell(" 1", "G.EX/BR AMT"))
+        Assert.Equal("3", Cell(" 1", "CLOSING QTY"))
+        Assert.Equal("0", Cell(" 2", "CLOSING QTY"))
+    End Sub
+
+    ' J55: each product's closing stock on every day of the range (free units included).
+    <Fact>
+    Public Sub ProductWiseDayWiseStock()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"})
+        DialogAnswers.PickGrids(grid2:={"Transacted"})
+        report.MR_ProductWiseStock_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("100", Cell("Paracetamol", "01 Apr 24"))
+        Assert.Equal("245", Cell("Paracetamol", "10 Apr 24"))
+        Assert.Equal("300", Cell("Paracetamol", "20 Apr 24"))
+        Assert.Equal("190", Cell("TOTAL:1", "31 May 24"))
+    End Sub
+
+    ' J59: the chosen kinds only (transfer out, credit note), free units counted; each row opens with
+    ' the closing of the row above.
+    <Fact>
+    Public Sub StockProductWiseDateWise()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"TRANSFEROUT", "CREDIT"}, grid2:={"INCLUDE FREE"})
         report.RG_StockDetailProductMonth_DateWise(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J59")
+        Assert.Equal("300", Cell("10/04/24", "Paracetamol 500 Tab OP BALANCE"))
+        Assert.Equal("55", Cell("10/04/24", "Paracetamol 500 Tab SALE"))
+        Assert.Equal("5", Cell("18/04/24", "Paracetamol 500 Tab CREDIT NOTE"))
+        Assert.Equal("35", Cell("25/04/24", "Cough Syrup 100ml CL BALANCE"))
+        Assert.Equal("150", Cell("15/05/24", "Paracetamol 500 Tab CL BALANCE"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() ColOf("Paracetamol 500 Tab TRANSFERIN"))
     End Sub
-    <Fact> Public Sub X61()
+
+    ' J59: without free units, with transfer in and debit note: the other kinds leave the balance.
+    <Fact>
+    Public Sub StockProductWiseDateWiseLeavesFreeAndUnchosenKindsOut()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TRANSFERIN", "DEBIT"}, grid2:={"-"})
+        report.RG_StockDetailProductMonth_DateWise(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab SALE"))
+        Assert.Equal("50", Cell("20/04/24", "Paracetamol 500 Tab TRANSFERIN"))
+        Assert.Equal("300", Cell("20/04/24", "Paracetamol 500 Tab CL BALANCE"))
+        Assert.Equal("190", Cell("20/05/24", "Paracetamol 500 Tab CL BALANCE"))
+    End Sub
+
+    ' J60: opening, in and out per product at the transacted rates.
+    <Fact>
+    Public Sub StockSummaryOnTransactedRate()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"GROUP WISE"})
+        DialogAnswers.PickGrids(grid1:={"TABLETS"})
+        report.RG_StockSummaryTransactedRateWise(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("100.0", Cell("Paracetamol", "OP QTY"))
+        Assert.Equal("255.0", Cell("Paracetamol", "IN QTY"))
+        Assert.Equal("2060.00", Cell("Paracetamol", "IN Amt"))
+        Assert.Equal("165.0", Cell("Paracetamol", "OUT QTY"))
+        Assert.Equal("190.00", Cell("Paracetamol", "CL QTY"))
+    End Sub
+
+    ' J61: a row per date with a movement; each product's opening balance is counted afresh
+    ' (RG_ReturnPnoBal: billed units of purchases, sales, transfers out and credit notes).
+    <Fact>
+    Public Sub DateWiseProductStock()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         report.RG_DateWiseProductStock(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J61")
+        Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab SALE"))
+        Assert.Equal("250", Cell("18/04/24", "Paracetamol 500 Tab OP BALANCE"))
+        Assert.Equal("5", Cell("18/04/24", "Paracetamol 500 Tab CREDIT NOTE"))
+        Assert.Equal("35", Cell("25/04/24", "Cough Syrup 100ml CL BALANCE"))
+        Assert.Equal("155", Cell("15/05/24", "Paracetamol 500 Tab CL BALANCE"))
     End Sub
-    <Fact> Public Sub X62()
+
+    ' J62: the day's opening stock of all products (RG_GetStockDayWise), valued at the purchase rate
+    ' of each product's last stock batch: 100 x 100 (B7) + 50 x 200 (C5) + the opening SOAP 100 x 60
+    ' and OIL 100 x 70 of tests/seed/10_sales.sql; then the day's in and out.
+    <Fact>
+    Public Sub SalesAndStockStatementDateWise()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"PURCHASE RATE"}, check1:=True)
         report.RG_StockSummaryDateWise(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Save("J62")
+        Assert.Equal("350.00", Cell("05/04/24", "OP QTY"))
+        Assert.Equal("33000.00", Cell("05/04/24", "OP AMT"))
+        Assert.Equal("550.00", Cell("10/04/24", "OP QTY"))
+        Assert.Equal("65.0", Cell("10/04/24", "OUT QTY"))
+        Assert.Equal("455.00", Cell("20/05/24", "OP QTY"))
+        Assert.Equal("445", Cell("TOTAL : 8", "CL QTY"))
     End Sub
-    Private Sub Explore(ByVal name As String, ByVal run As Action)
-        DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"TABLETS"}, grid2:={"All"}) : DialogAnswers.PickGrids(grid2:={"Transacted"}) : DialogAnswers.PickGrids()
-        run()
-        Save(name)
+
+    ' J68: the tax of a line over its plan: one account, all accounts, a line discount, and a plan on
+    ' MRP x quantity (PUR12M of tests/seed/15_purchase.sql).
+    <Fact>
+    Public Sub TaxOfALine()
+        Assert.Equal(36.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "GST12", 0, 21, 0, 0, 0, 0, 0, con)))
+        Assert.Equal(144.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "GST12", 0, 0, 0, 0, 0, 0, 0, con)))
+        Assert.Equal(32.4, CDbl(report.TaxCal(12, 15, 50, 5, 10, "GST12", 0, 21, 0, 0, 0, 0, 0, con)), 6)
+        Assert.Equal(90.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "PUR12M", 0, 24, 0, 0, 0, 0, 0, con)), 6)
+        Assert.Equal(0.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "GST12", 0, 31, 0, 0, 0, 0, 0, con)))
     End Sub
-    <Fact> Public Sub X53()
-        Explore("J53", Sub() report.RG_VatWise_ProductInputCredit_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J68, the plan's rows in order: CMP10 of tests/seed/50_stock.sql taxes the free units on its first
+    ' row (660 x 10%) and the tax of that row on its second ((600 + 66) x 10%).
+    <Fact>
+    Public Sub TaxPlanRowsInOrderWithFreeUnitsAndTaxOnTax()
+        Assert.Equal(66.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 21, 0, 0, 0, 0, 0, con)), 6)
+        Assert.Equal(132.6, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 0, 0, 0, 0, 0, 0, con)), 6)
     End Sub
-    <Fact> Public Sub X54a()
-        Explore("J54a", Sub() report.MR_STOCKRegister_Main_g20062019(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J69: the invoice tax breakdown rebuilt for SA1: one row per tax account on 600 + 570.
+    <Fact>
+    Public Sub InvoiceTaxBreakdown()
+        report.SK_InvTaxDetail("SA1", con, 1)
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim rs As New ADODB.Recordset
+        rs.Open("select account, taxonamt, taxamt from invtaxdetail where invno='SA1' order by account", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Assert.Equal(4, rs.RecordCount)
+        Assert.Equal(21, CInt(rs.Fields("account").Value))
+        Assert.Equal(1170.0, CDbl(rs.Fields("taxonamt").Value), 6)
+        Assert.Equal(70.2, CDbl(rs.Fields("taxamt").Value), 6)
+        cn.Close()
     End Sub
-    <Fact> Public Sub X54b()
-        Explore("J54b", Sub() report.MR_STOCKRegister_Main_Original(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J70: the item summary strings of a sale.
+    <Fact>
+    Public Sub InvoiceItemSummary()
+        Assert.Equal("Paracetamol 500 Tab-50,Cough Syrup 100ml-10", report.Sk_InvSummaryAsString_p("SA1", "sale", Nothing, con))
+        Assert.Equal("Paracetamol 500 Tab,Cough Syrup 100ml", report.Nk_InvSummaryAsString("SA1", 1, "sale", Nothing, con))
+        Assert.Equal("50,10", report.Nk_InvSummaryAsString("SA1", 2, "sale", Nothing, con))
+        Assert.Equal("12,60", report.Nk_InvSummaryAsString("SA1", 3, "sale", Nothing, con))
     End Sub
-    <Fact> Public Sub X55()
-        Explore("J55", Sub() report.MR_ProductWiseStock_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J71: the original rate counts only under a scheme-wise tax plan.
+    <Fact>
+    Public Sub EffectiveSaleRate()
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim plain As New ADODB.Recordset
+        plain.Open("select * from taxplan where taxname='GST12'", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Assert.Equal(12.0, report.RG_GetSaleRate(10, 12, plain))
+        Dim scheme As New ADODB.Recordset
+        scheme.Open("select 2 as schemewisetaxplan", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Assert.Equal(10.0, report.RG_GetSaleRate(10, 12, scheme))
+        cn.Close()
     End Sub
-    <Fact> Public Sub X56()
-        Explore("J56", Sub() report.MR_LCRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J72: a table check through the schema and through the catalog.
+    <Fact>
+    Public Sub TableCheck()
+        Assert.True(report.MR_CheckTableExistance("sale", con))
+        Assert.False(report.MR_CheckTableExistance("nosuchtable", con))
+        Assert.True(report.MR_PMSCheckTable("SALE", con))
+        Assert.False(report.MR_PMSCheckTable("nosuchtable", con))
     End Sub
-    <Fact> Public Sub X57()
-        Explore("J57", Sub() report.MR_ExtractRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' J73: the products of the ticked level-4 rows, when USE LEVEL is ticked.
+    <Fact>
+    Public Sub ProductsByLevel()
+        DialogAnswers.PickGrids(grid1:={"PHARMA"}, grid2:={"MEDICINE"}, grid3:={"ORAL"}, grid4:={"TABLET FORM"}, check1:=True)
+        Assert.Equal("1", report.NK_CHECK_LEVEL_DIALOG(con))
+        DialogAnswers.PickGrids(grid1:={"PHARMA"}, grid2:={"MEDICINE"}, grid3:={"ORAL"}, grid4:={"TABLET FORM", "LIQUID FORM"})
+        Assert.Equal("", report.NK_CHECK_LEVEL_DIALOG(con))
+        Assert.Empty(DialogAnswers.Unanswered)
     End Sub
-    <Fact> Public Sub X58()
-        Explore("J58", Sub() report.StockReconciliationAllBreakage_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
-    End Sub
-    <Fact> Public Sub X60()
-        Explore("J60", Sub() report.RG_StockSummaryTransactedRateWise(form, con, False, Nothing, Nothing, 0, records, "admin"))
+
+    ' The opening stock of a product on a date: 100 + 200 + 50 - 55 + 5 before 1 May.
+    <Fact>
+    Public Sub OpeningStockOfAProduct()
+        Assert.Equal(300.0, CDbl(report.ReturnOpeningStock(1, #5/1/2024#, con)))
+        Assert.Equal(100.0, CDbl(report.ReturnOpeningStock(1, #4/1/2024#, con)))
     End Sub
 End Class

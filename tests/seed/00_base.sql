@@ -33,18 +33,18 @@ INSERT INTO statemaster (statecode, statename) VALUES ('27', 'Maharashtra');
 INSERT INTO godown (godownno, godownname) VALUES (1, 'MAIN');
 
 -- Account groups (groupaccount.groupaccno = party.accounttype); accountbook B = balance sheet,
--- P = trading and profit & loss.
+-- P = trading and profit & loss; grouptype A = assets (debit side), L = liabilities (credit side).
 INSERT INTO groupaccount (groupaccno, groupname, grouptype, groupunder, accountbook) VALUES
-  (1, 'Sundry Debtors', 'Dr', 0, 'B'),
-  (2, 'Sundry Creditors', 'Cr', 0, 'B'),
-  (10, 'Indirect Expenses', 'Dr', 0, 'P'),
-  (11, 'Indirect Incomes', 'Cr', 0, 'P'),
-  (12, 'Purchase Accounts', 'Dr', 0, 'P'),
-  (13, 'Sales Accounts', 'Cr', 0, 'P'),
-  (15, 'Stock-in-hand', 'Dr', 0, 'P'),
-  (16, 'Cash-in-hand', 'Dr', 0, 'B'),
-  (17, 'Bank Accounts', 'Dr', 0, 'B'),
-  (20, 'Duties & Taxes', 'Cr', 0, 'B');
+  (1, 'Sundry Debtors', 'A', 0, 'B'),
+  (2, 'Sundry Creditors', 'L', 0, 'B'),
+  (10, 'Indirect Expenses', 'A', 0, 'P'),
+  (11, 'Indirect Incomes', 'L', 0, 'P'),
+  (12, 'Purchase Accounts', 'A', 0, 'P'),
+  (13, 'Sales Accounts', 'L', 0, 'P'),
+  (15, 'Stock-in-hand', 'A', 0, 'P'),
+  (16, 'Cash-in-hand', 'A', 0, 'B'),
+  (17, 'Bank Accounts', 'A', 0, 'B'),
+  (20, 'Duties & Taxes', 'L', 0, 'B');
 
 -- Accounts. 1..10 are the fixed accounts the code names by code: 1 cash, 2 purchase,
 -- 3 sales, 4 stock, 6 purchase return (debit notes), 7 sales return (credit notes),
@@ -164,10 +164,10 @@ INSERT INTO [money] (mno, csno, mdate, type, mop, mopno, mopdate, mopbank, moppa
   ('R1', 1, '2024-04-20 00:00:00', 1, 'C', '', NULL, '', '', NULL, 'Cash received'),
   ('R2', 2, '2024-05-25 00:00:00', 1, 'Q', '123456', '2024-05-24 00:00:00', 'HDFC', 'Beta Stores', '2024-05-27 00:00:00', 'Cheque received');
 INSERT INTO moneydetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
-  ('R1', '2024-04-20 00:00:00', 1, 1, 'Dr', 1000, 0, 0, 0, 1),
-  ('R1', '2024-04-20 00:00:00', 1, 101, 'Cr', 0, 1000, 1000, 0, 2),
-  ('R2', '2024-05-25 00:00:00', 1, 11, 'Dr', 500, 0, 0, 0, 3),
-  ('R2', '2024-05-25 00:00:00', 1, 102, 'Cr', 0, 500, 0, 0, 4);
+  ('R1', '2024-04-20 00:00:00', 'MRT', 1, 'Dr', 1000, 0, 0, 0, 1),
+  ('R1', '2024-04-20 00:00:00', 'MRT', 101, 'Cr', 0, 1000, 1000, 0, 2),
+  ('R2', '2024-05-25 00:00:00', 'MRT', 11, 'Dr', 500, 0, 0, 0, 3),
+  ('R2', '2024-05-25 00:00:00', 'MRT', 102, 'Cr', 0, 500, 0, 0, 4);
 
 -- Payments (voucher): V1 cash 1000 to supplier 201 (against P1); V2 cheque 250 rent from the
 -- bank, not yet cleared.
@@ -175,57 +175,17 @@ INSERT INTO voucher (mno, csno, mdate, type, mop, mopno, mopdate, mopbank, moppa
   ('V1', 1, '2024-05-05 00:00:00', 1, 'C', '', NULL, '', '', NULL, 'Paid to supplier'),
   ('V2', 2, '2024-05-28 00:00:00', 1, 'Q', '654321', '2024-05-28 00:00:00', 'SBI', 'Landlord', NULL, 'Rent for May');
 INSERT INTO voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
-  ('V1', '2024-05-05 00:00:00', 1, 201, 'Dr', 1000, 0, 1000, 0, 1),
-  ('V1', '2024-05-05 00:00:00', 1, 1, 'Cr', 0, 1000, 0, 0, 2),
-  ('V2', '2024-05-28 00:00:00', 1, 31, 'Dr', 250, 0, 0, 0, 3),
-  ('V2', '2024-05-28 00:00:00', 1, 11, 'Cr', 0, 250, 0, 0, 4);
+  ('V1', '2024-05-05 00:00:00', 'VHR', 201, 'Dr', 1000, 0, 1000, 0, 1),
+  ('V1', '2024-05-05 00:00:00', 'VHR', 1, 'Cr', 0, 1000, 0, 0, 2),
+  ('V2', '2024-05-28 00:00:00', 'VHR', 31, 'Dr', 250, 0, 0, 0, 3),
+  ('V2', '2024-05-28 00:00:00', 'VHR', 11, 'Cr', 0, 250, 0, 0, 4);
 
 -- Journal J1: discount 20 allowed to 101. Mjournal M1: freight 100 charged by supplier 202.
 INSERT INTO journal (mno, csno, mdate, type, narration) VALUES ('J1', 1, '2024-05-31 00:00:00', 1, 'Discount allowed');
 INSERT INTO journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) VALUES
-  ('J1', '2024-05-31 00:00:00', 1, 9, 'Dr', 20, 0, 0, 0, 1),
-  ('J1', '2024-05-31 00:00:00', 1, 101, 'Cr', 0, 20, 0, 0, 2);
+  ('J1', '2024-05-31 00:00:00', 'JRL', 9, 'Dr', 20, 0, 0, 0, 1),
+  ('J1', '2024-05-31 00:00:00', 'JRL', 101, 'Cr', 0, 20, 0, 0, 2);
 INSERT INTO mjournal (mno, csno, mdate, type, vouchertype, narration) VALUES ('M1', 1, '2024-04-30 00:00:00', '1', 'MJ', 'Freight bill');
 INSERT INTO mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) VALUES
   ('M1', '2024-04-30 00:00:00', '1', 10, 'Dr', 100, 0, 0, 0, -1, 1),
   ('M1', '2024-04-30 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 2);
-
--- The *_taxac views again, now with one column per tax account of this seed (see the comment
--- above them in src/schema.sql): [21_OutputCGST], [22_OutputSGST] on the sales side,
--- [23_InputCGST], [24_InputSGST] on the purchase side; each line's net amount * 6 / 100.
-DROP VIEW sale_taxac;
-CREATE VIEW sale_taxac AS SELECT d.invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 21 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [21_OutputCGST],
-  SUM(CASE WHEN t.account = 22 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [22_OutputSGST]
-  FROM saledetail d LEFT JOIN taxplan t ON t.taxname = d.taxper AND t.applicablefor = 1
-  GROUP BY d.invno, d.pno1, d.batchno, d.productpos;
-DROP VIEW tout_taxac;
-CREATE VIEW tout_taxac AS SELECT d.invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 21 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [21_OutputCGST],
-  SUM(CASE WHEN t.account = 22 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [22_OutputSGST]
-  FROM transferoutdetail d LEFT JOIN taxplan t ON t.taxname = d.taxper AND t.applicablefor = 1
-  GROUP BY d.invno, d.pno1, d.batchno, d.productpos;
-DROP VIEW credit_taxac;
-CREATE VIEW credit_taxac AS SELECT d.creditno AS invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 21 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [21_OutputCGST],
-  SUM(CASE WHEN t.account = 22 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [22_OutputSGST]
-  FROM creditdetail d LEFT JOIN taxplan t ON t.taxname = d.taxtype AND t.applicablefor = 1
-  GROUP BY d.creditno, d.pno1, d.batchno, d.productpos;
-DROP VIEW pur_taxac;
-CREATE VIEW pur_taxac AS SELECT d.sno AS invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 23 THEN (d.total - d.discountamount) * t.[percent] / 100 END) AS [23_InputCGST],
-  SUM(CASE WHEN t.account = 24 THEN (d.total - d.discountamount) * t.[percent] / 100 END) AS [24_InputSGST]
-  FROM purchasedetail d LEFT JOIN taxplan t ON t.taxname = d.taxper AND t.applicablefor = 2
-  GROUP BY d.sno, d.pno1, d.batchno, d.productpos;
-DROP VIEW tin_taxac;
-CREATE VIEW tin_taxac AS SELECT d.sno AS invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 23 THEN (d.total - d.discountamount) * t.[percent] / 100 END) AS [23_InputCGST],
-  SUM(CASE WHEN t.account = 24 THEN (d.total - d.discountamount) * t.[percent] / 100 END) AS [24_InputSGST]
-  FROM transferindetail d LEFT JOIN taxplan t ON t.taxname = d.taxper AND t.applicablefor = 2
-  GROUP BY d.sno, d.pno1, d.batchno, d.productpos;
-DROP VIEW debit_taxac;
-CREATE VIEW debit_taxac AS SELECT d.creditno AS invno, d.pno1, d.batchno, d.productpos AS prodpos,
-  SUM(CASE WHEN t.account = 23 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [23_InputCGST],
-  SUM(CASE WHEN t.account = 24 THEN (d.amount - d.discount) * t.[percent] / 100 END) AS [24_InputSGST]
-  FROM debitdetail d LEFT JOIN taxplan t ON t.taxname = d.taxtype AND t.applicablefor = 2
-  GROUP BY d.creditno, d.pno1, d.batchno, d.productpos;

@@ -1,0 +1,291 @@
+''' <summary>
+''' Trial balance, balance sheet, trading and P&amp;L, group ledger summary and account balances
+''' (issue 8: J04-J06, J08, J63-J67) on the base seed's April and May 2024. Alpha Traders (101):
+''' opening 500 Dr, sale SA1 1360, credit note CN1 67, receipt R1 1000, journal J1 20 (31/05).
+''' Gamma Pharma (201): opening 300 Cr, purchase P1 1792, payment V1 1000, debit note DN1 90.
+''' </summary>
+Public Class AccountsTests
+    Private ReadOnly con As String
+    Private ReadOnly form As Example.ReportForm
+    Private ReadOnly report As PmsRenrevia4
+    Private ReadOnly records(100, 30) As Object
+
+    Public Sub New()
+        con = TestDb.NewDatabase()
+        form = TestDb.NewForm()
+        report = New PmsRenrevia4
+        report.retval11 = New ListDictionary
+        report.crptdic = New ListDictionary
+        DialogAnswers.Reset()
+    End Sub
+
+    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+        Get
+            Return form.MSHFlexGrid1
+        End Get
+    End Property
+
+    Private Function Dump() As String
+        Dim sb As New Text.StringBuilder
+        For r = 0 To Grid.Rows - 1
+            For c = 0 To Grid.Cols - 1
+                sb.Append(Grid.TextMatrix(r, c)).Append("|")
+            Next
+            sb.AppendLine()
+        Next
+        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered)
+    End Function
+
+    ''' <summary>The cells of columns cols in the first row (from start) whose column col starts with text, joined by "|".</summary>
+    Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal cols() As Integer, Optional ByVal start As Integer = 1) As String
+        For r = start To Grid.Rows - 1
+            If Grid.TextMatrix(r, col).StartsWith(text) Then Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
+    End Function
+
+    Private Function Query(ByVal sql As String) As String
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim rs As New ADODB.Recordset
+        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim lines As New List(Of String)
+        Do While Not rs.EOF
+            lines.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(c) CStr(rs.Fields(c).Value & ""))))
+            rs.MoveNext()
+        Loop
+        cn.Close()
+        Return String.Join(vbLf, lines)
+    End Function
+
+    Private Sub Execute(ByVal sql As String)
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        cn.Execute(sql)
+        cn.Close()
+    End Sub
+
+    Private Shared ReadOnly TrialCols() As Integer = {3, 4, 5, 6, 7, 8}
+
+    ' J04: under its group each account shows opening Dr/Cr, the period's debits and credits and
+    ' the closing Dr/Cr; a group total follows. Alpha: 1360 = SA1, 1087 = CN1 67 + R1 1000 + J1 20.
+    ' Gamma: 1090 = DN1 90 + V1 1000, 1792 = P1.
+    <Fact>
+    Public Sub TrialBalanceGroupWise_ShowsEachAccountsOpeningPeriodAndClosing()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"With Stock Value"})
+        report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("500.00|0.00|1360.00|1087.00|773.00|0.00", Cells(1, "Alpha Traders", TrialCols))
+        Assert.Equal("0.00|300.00|1090.00|1792.00|0.00|1002.00", Cells(1, "Gamma Pharma", TrialCols))
+        Dim debtors As Integer = Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 1) = "Sundry Debtors")
+        Assert.Equal("500.00|0.00|3060.00|1587.00|1973.00|0.00", Cells(1, "Group Total:", TrialCols, debtors))
+    End Sub
+
+    ' The fixed accounts take the period's document totals: purchase 2 = P1 1600 + P2 800 - 40 +
+    ' TI1 400, sales 3 = SA1 1200 - 30 + SA2 1200 + TO1 300, returns 6 = DN1 80 and 7 = CN1 60;
+    ' the stock account opens at the saved opening stock value, and only with "With Stock Value".
+    ' The difference row makes the closing columns agree.
+    <Fact>
+    Public Sub TrialBalanceGroupWise_FixedAccountsStockAndDifferenceRow()
+        Execute("update parameter set opstockvalue = 2800")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"With Stock Value"})
+        report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00|0.00|2760.00|0.00|2760.00|0.00", Cells(1, "Purchase A/c", TrialCols))
+        Assert.Equal("0.00|0.00|0.00|2670.00|0.00|2670.00", Cells(1, "Sales A/c", TrialCols))
+        Assert.Equal("0.00|0.00|0.00|80.00|0.00|80.00", Cells(1, "Purchase Return A/c", TrialCols))
+        Assert.Equal("0.00|0.00|60.00|0.00|60.00|0.00", Cells(1, "Sales Return A/c", TrialCols))
+        Assert.Equal("2800.00|0.00|0.00|0.00|2800.00|0.00", Cells(1, "Stock", TrialCols))
+        Dim closingDr, closingCr As Double
+        For r = 1 To Grid.Rows - 1
+            If Grid.TextMatrix(r, 1) = "Group Total:" Then
+                closingDr += Val(Grid.TextMatrix(r, 7))
+                closingCr += Val(Grid.TextMatrix(r, 8))
+            End If
+        Next
+        Assert.Equal(Format(Math.Abs(closingDr - closingCr), "0.00"), Cells(1, "Diff. In Trial", {If(closingDr > closingCr, 8, 7)}))
+        Assert.Equal(Format(Math.Max(closingDr, closingCr), "0.00") & "|" & Format(Math.Max(closingDr, closingCr), "0.00"), Cells(1, "As on", {7, 8}))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.DoesNotContain("4", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Grid.TextMatrix(r, 0)))
+    End Sub
+
+    ' Window mode hands the rows to the print tables: temp3 holds each line under its group
+    ' (opening Dr, opening Cr, debit, credit, closing with debit positive). Its two pickers go on
+    ' only when their box is ticked, as the cancel button does.
+    <Fact>
+    Public Sub TrialBalanceGroupWise_WindowModeFillsThePrintTable()
+        Execute("update parameter set opstockvalue = 2800")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.CancelPick()
+        DialogAnswers.CancelPick()
+        DialogAnswers.CancelPick()
+        report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin", True)
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("101|Sundry Debtors|500|0|1360|1087|773", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Alpha Traders'"))
+        Assert.Equal("0|Sundry Creditors|0|300|1090|3191|-2401", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Group Total:' and string1 = 'Sundry Creditors'"))
+    End Sub
+
+    ' The optimised body's openings come from the tables it loads once for the year start to the
+    ' day before the period (1 to 30 April): Alpha 500 + SA1 1360 - CN1 67 - R1 1000 = 793; Delta
+    ' -(TI1 448 + M1 100); purchase 2 = P1 1600 + TI1 400; sales 3 = SA1 1170 + TO1 300;
+    ' sales return 7 = CN1 60; cash 2000 + R1 1000.
+    <Fact>
+    Public Sub TrialBalanceGroupWiseOrg_OpeningsFromTheYearStartTables()
+        Execute("update parameter set opstockvalue = 2800")
+        DialogAnswers.Dates("01/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"With Stock Value"})
+        report.TrailBalanceAllWithGroup_ORG(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("793.00|0.00|0.00|20.00|773.00|0.00", Cells(1, "Alpha Traders", TrialCols))
+        Assert.Equal("0.00|548.00|0.00|851.00|0.00|1399.00", Cells(1, "Delta Distributors", TrialCols))
+        Assert.Equal("2000.00|0.00|760.00|0.00|2760.00|0.00", Cells(1, "Purchase A/c", TrialCols))
+        Assert.Equal("0.00|1470.00|0.00|1200.00|0.00|2670.00", Cells(1, "Sales A/c", TrialCols))
+        Assert.Equal("60.00|0.00|0.00|0.00|60.00|0.00", Cells(1, "Sales Return A/c", TrialCols))
+        Assert.Equal("3000.00|0.00|0.00|1000.00|2000.00|0.00", Cells(1, "Cash", TrialCols))
+        Assert.Equal("0.00|0.00|20.00|0.00|20.00|0.00", Cells(1, "Discount", TrialCols))
+    End Sub
+
+    <Fact>
+    Public Sub TrialBalanceOptimisedEntry_RunsTheGroupWiseBody()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalanceAllWithGroup_OPtimMizedOriginal_19102020(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00|300.00|1090.00|1792.00|0.00|1002.00", Cells(1, "Gamma Pharma", TrialCols))
+    End Sub
+
+    <Fact>
+    Public Sub TrialBalance_ShowsOpeningPeriodAndClosingWithTheirSide()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalance_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("500.00 Dr.|1360.00|1087.00|773.00 Dr.", Cells(1, "Alpha Traders", {5, 6, 7, 8}))
+    End Sub
+
+    <Fact>
+    Public Sub TrialBalanceOrg_ShowsOpeningPeriodAndClosingWithTheirSide()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalance_Main_Org(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("300.00 Cr.|1090.00|1792.00|1002.00 Cr.", Cells(1, "Gamma Pharma", {5, 6, 7, 8}))
+    End Sub
+
+    ' J05 with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
+    ' debtors 773 + 1200. The loss is the profit and loss groups' result: sales 2610 + incomes 20 +
+    ' closing stock 3000 - (opening 2800 + purchases 2680 + expenses 319.60 (discount 20, freight
+    ' 100 - 50, rent 250, round off -0.40) + the stock account at closing 3000) = -3169.60.
+    <Fact>
+    Public Sub BalanceSheet_SidesGroupsByTypeAndAddsTheProfitOrLoss()
+        Execute("update parameter set opstockvalue = 2800, clstockvalue = 3000")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.BalanceSheet_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("2401.00", Cells(0, "Sundry Creditors", {1}))
+        Assert.Equal("10250.00", Cells(3, "Bank Accounts", {4}))
+        Assert.Equal("2000.00", Cells(3, "Cash-in-hand", {4}))
+        Assert.Equal("1973.00", Cells(3, "Sundry Debtors", {4}))
+        Assert.Equal("3169.60", Cells(3, "Profit & Loss A/c", {4}))
+        Assert.Equal("14991.60", Cells(0, "Diff. In Balance Sheet", {1}))
+        Assert.Equal("17392.60||17392.60", Cells(0, "Total", {1, 2, 4}))
+    End Sub
+
+    ' Picked groups only: the others stay off the sheet.
+    <Fact>
+    Public Sub BalanceSheet_ShowsOnlyThePickedGroups()
+        Execute("update parameter set opstockvalue = 2800, clstockvalue = 3000")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("Sundry Debtors")
+        report.BalanceSheet_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1973.00", Cells(3, "Sundry Debtors", {4}))
+        Assert.DoesNotContain("Bank Accounts", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Grid.TextMatrix(r, 3)))
+    End Sub
+
+    ' J06 with the stock values offered 2800 / 3000. Trading: 2800 + purchases 2680 + direct
+    ' expenses 320 (ledger debits 370 - sale freight 50) against sales 2610 + closing 3000, a gross
+    ' loss of 190; then incomes 20 (packing) and 0.40 (round off) leave a net loss of 169.60.
+    <Fact>
+    Public Sub TradingAndProfitLoss_CarriesTheGrossResultToTheNet()
+        Execute("update parameter set opstockvalue = 2800, clstockvalue = 3000")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        report.ProfitLossAc_MAIN(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("2800.00", Cells(0, "To Opening Stock", {1}))
+        Assert.Equal("2680.00", Cells(0, "To Purchase Accounts", {1}))
+        Assert.Equal("320.00", Cells(0, "To Indirect Expenses", {1}))
+        Assert.Equal("2610.00", Cells(3, "By Sales Accounts", {4}))
+        Assert.Equal("3000.00", Cells(3, "By Closing Stock", {4}))
+        Assert.Equal("190.00", Cells(3, "By Gross Loss c/d", {4}))
+        Assert.Equal("5800.00||5800.00", Cells(0, "Total", {1, 2, 4}))
+        Assert.Equal("190.00", Cells(0, "To Gross Loss b/d", {1}))
+        Assert.Equal("20.00", Cells(3, "By Indirect Incomes", {4}))
+        Assert.Equal("169.60", Cells(3, "By Net Loss", {4}))
+    End Sub
+
+    ' J08: every group's parties with opening, period debit and credit and closing.
+    <Fact>
+    Public Sub AccountLedgerGroupSummary_ListsEveryGroupsParties()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        report.AccountLedgerGroupSumm_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "Alpha Traders", {3, 4, 5, 6}))
+        Assert.Equal("10000.00 DR|500.00|250.00|10250.00 DR", Cells(0, "State Bank", {3, 4, 5, 6}))
+    End Sub
+
+    ' J63: balance at the start of a day, debit positive: a party's bills and ledger postings, the
+    ' fixed accounts' document totals, the bank by cleared cheques only (V2 250 not cleared).
+    <Fact>
+    Public Sub AccountBalances_PartiesFixedAccountsAndBank()
+        Assert.Equal(793.0, CDbl(report.MR_ReturnBalance(con, 101, #5/1/2024#)))
+        Assert.Equal(-1002.0, CDbl(report.MR_ReturnBalance(con, 201, #6/1/2024#)))
+        Assert.Equal(-2670.0, CDbl(report.MR_ReturnBalance(con, 3, #6/1/2024#)))
+        Assert.Equal(-80.0, CDbl(report.MR_ReturnBalance(con, 6, #6/1/2024#)))
+        Assert.Equal(793.0, CDbl(report.ReturnBalance(101, #5/1/2024#, con)))
+        Assert.Equal(10500.0, CDbl(report.ReturnBankBalance(11, #6/1/2024#, con)))
+        Assert.Equal(-2610.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#)))
+        Assert.Equal(2680.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 2, #4/1/2024#, #5/31/2024#)))
+    End Sub
+
+    ' J64: the tax accounts together: debits 331.20 input tax on P1, P2, TI1 + 7.20 output tax
+    ' back on CN1; credits 320.40 output tax on SA1, SA2, TO1 + 9.60 input tax back on DN1.
+    <Fact>
+    Public Sub TaxBalances_DebitAndCreditSidesAndNet()
+        Assert.Equal("338.40", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1))
+        Assert.Equal("-330.00", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 2))
+        Assert.Equal("8.40", Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"))
+    End Sub
+
+    ' J65: freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
+    ' SA1 -0.40 on the debit side, DN1 0.40, P2 -0.20 and CN1 -0.20 on the credit side; discount
+    ' J1 20.
+    <Fact>
+    Public Sub FreightRoundOffAndDiscountBalances_BySide()
+        Assert.Equal("100.00|-50.00|50.00", String.Join("|", report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#)))
+        Assert.Equal("0.40|-0.80|-0.40", String.Join("|", report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#)))
+        Assert.Equal("20.00|0.00|20.00", String.Join("|", report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnDiscountBalance(con, 9, #4/1/2024#, #5/31/2024#)))
+    End Sub
+
+    ' J66: group balances: debtors 500 + 1360 + 1364 + 336 - 67 - 1000 - 500 - 20; creditors
+    ' -300 - 1792 - 851 - 448 - 100 + 1000 + 90; the expense group's sides and its closing.
+    <Fact>
+    Public Sub AccountGroupBalances_GroupsAndExpenseSides()
+        Assert.Equal(1973.0, CDbl(report.MR_ReturnBalanceAccntGrp(con, 1, #6/1/2024#)))
+        Assert.Equal(-2401.0, CDbl(report.MR_ReturnBalanceAccntGrp(con, 2, #6/1/2024#)))
+        Assert.Equal("370.00|-50.00|320.00", String.Join("|", report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 2), report.MR_ExpenseDirectOpng(con, 10, #4/1/2024#, #5/31/2024#)))
+        Assert.Equal("-20.00", report.MR_ExpenseInDirectOpng(con, 11, #4/1/2024#, #5/31/2024#))
+        Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 15, #4/1/2024#, #5/31/2024#))
+    End Sub
+
+    ' J67: stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200
+    ' + TO1 300 + DN1 80, opening (1) = the products' opening stock plus in less out.
+    <Fact>
+    Public Sub StockValue_InOutAndClosing()
+        Dim opening As Double = CDbl(Query("select sum((quantity + quantityfree) * purchaserate) from prodstockopening"))
+        Assert.Equal(2860.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 2)))
+        Assert.Equal(-2780.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 3)))
+        Assert.Equal(opening + 2860 - 2780, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 1)))
+        Assert.Equal(opening + 2860 - 2780, CDbl(report.ReturnOpeningStockValueTotal(#4/1/2024#, #5/31/2024#, 1, con)))
+    End Sub
+End Class

@@ -1,0 +1,319 @@
+''' <summary>
+''' Ledgers, journal register and outstanding reports (issue 9, jobs J07, J09-J13, J17, J22-J25), run from
+''' their entry points on the base seed (April and May 2024: Alpha Traders 101 opens 500 Dr, sale SA1 1360,
+''' credit note CN1 67, receipt R1 1000, journal J1 20; Beta Stores 102: transfer TO1 336, sale SA2 1364,
+''' receipt R2 500; Delta Distributors 202: transfer in TI1 448, mjournal M1 100, purchase P2 851) and on
+''' tests/seed/30_ledgers.sql (August and September 2024: credit sales of Zeta Chemists and Eta Pharmacy,
+''' credit purchases of Theta Labs).
+''' </summary>
+Public Class LedgerTests
+    Private ReadOnly con As String
+    Private ReadOnly form As Example.ReportForm
+    Private ReadOnly report As PmsRenrevia4
+    Private ReadOnly records(100, 30) As Object
+
+    Public Sub New()
+        con = TestDb.NewDatabase()
+        form = TestDb.NewForm()
+        report = New PmsRenrevia4
+        report.retval11 = New ListDictionary
+        report.crptdic = New ListDictionary
+        DialogAnswers.Reset()
+    End Sub
+
+    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
+        Get
+            Return form.MSHFlexGrid1
+        End Get
+    End Property
+
+    ''' <summary>The first row at or below start whose column col starts with text.</summary>
+    Private Function RowOf(ByVal col As Integer, ByVal text As String, Optional ByVal start As Integer = 1) As Integer
+        For r = start To Grid.Rows - 1
+            If Grid.TextMatrix(r, col).StartsWith(text) Then Return r
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
+    End Function
+
+    ''' <summary>The cells of columns cols in the row found by RowOf, joined by "|".</summary>
+    Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal ParamArray cols() As Integer) As String
+        Dim r As Integer = RowOf(col, text)
+        Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
+    End Function
+
+    Private Function Dump() As String
+        Dim sb As New Text.StringBuilder
+        For r = 0 To Math.Min(Grid.Rows, 80) - 1
+            For c = 0 To Grid.Cols - 1
+                sb.Append(Grid.TextMatrix(r, c)).Append("|")
+            Next
+            sb.AppendLine()
+        Next
+        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
+    End Function
+
+    ''' <summary>The rows of a query on the report's database, each row's fields joined by "|".</summary>
+    Private Function Query(ByVal sql As String) As List(Of String)
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim rs As New ADODB.Recordset
+        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim rows As New List(Of String)
+        Do While Not rs.EOF
+            rows.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) CStr(If(IsDBNull(rs.Fields(i).Value), "", rs.Fields(i).Value)))))
+            rs.MoveNext()
+        Loop
+        cn.Close()
+        Return rows
+    End Function
+
+    ' J07: the group ledger of a debtor: opening, one row an entry with the running balance, totals.
+    <Fact>
+    Public Sub GroupLedgerDetail()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sundry Debtors"}, grid2:={"ALL"})
+        DialogAnswers.Pick("Alpha Traders")
+        report.GroupLedger_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("500.00 Dr.", Cells(1, "Op. Bal.", 5))
+        Assert.Equal("10/04/2024|To Sale|1360.00||1860.00 Dr.", Cells(2, "SALE-SA1", 0, 1, 3, 4, 5))
+        Assert.Equal("By Cash||1000.00|793.00 Dr.", Cells(2, "MRT-R1", 1, 3, 4, 5))
+        Assert.Equal("1360.00|1087.00|773.00 Dr.", Cells(1, "Total", 3, 4, 5))
+        Assert.Equal("Group Ledger Detail|PMS|5", records(1, 0))
+    End Sub
+
+    ' J07: Dr Only keeps the debit entries, Cr Only the credit entries.
+    <Fact>
+    Public Sub GroupLedgerDebitOrCreditOnly()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sundry Debtors"}, grid2:={"Dr Only"})
+        DialogAnswers.Pick("Alpha Traders")
+        report.GroupLedger_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1360.00|0.00|1860.00 Dr.", Cells(1, "Total", 3, 4, 5))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(2, "MRT-R1"))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sundry Debtors"}, grid2:={"Cr Only"})
+        DialogAnswers.Pick("Alpha Traders")
+        report.GroupLedger_main(form, con, False, Nothing, Nothing, 1, records, "admin")
+        Assert.Equal("0.00|1087.00|587.00 Cr.", Cells(1, "Total", 3, 4, 5))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(2, "SALE-SA1"))
+    End Sub
+
+    ' J07: a later period opens with the earlier entries; the sales group takes the sales-account ledger.
+    <Fact>
+    Public Sub GroupLedgerOpeningAndLedgerKindByGroup()
+        DialogAnswers.Dates("01/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sundry Debtors", "Sales Accounts"}, grid2:={"ALL"})
+        DialogAnswers.Pick("Alpha Traders", "Sales A/c")
+        report.GroupLedger_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim debtors As Integer = RowOf(1, "Sundry Debtors")
+        Assert.Equal("793.00 Dr.", Grid.TextMatrix(RowOf(1, "Op. Bal.", debtors), 5))
+        Assert.Equal("0.00|20.00|773.00 Dr.", String.Join("|", {3, 4, 5}.Select(Function(c) Grid.TextMatrix(RowOf(1, "Total", debtors), c))))
+        Assert.Equal("1470.00 Cr.", Cells(1, "Op. Bal.", 5))
+        Assert.Equal("To - Beta Stores  (1364.00)|1200.00|2670.00 Cr.", Cells(2, "SALE-SA2", 1, 4, 5))
+    End Sub
+
+    ' J09: the account ledger of a party: opening, period debits and credits, closing.
+    <Fact>
+    Public Sub AccountLedger()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"DAILY"})
+        report.SK_AccountLedger_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "Alpha Traders", 3, 4, 5, 6))
+        Assert.Equal("Party = 'Alpha Traders'", records(1, 8))
+    End Sub
+
+    ' J09: the ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
+    ' freight, stock. The tax ledger recomputes each bill's tax through the program's connection (ADOStrcnn).
+    <Fact>
+    Public Sub LedgerBodiesByAccountKind()
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim parties As New ADODB.Recordset
+        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim company As New ADODB.Recordset
+        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        report.VLedger(form, con, #4/1/2024#, #5/31/2024#, 3, parties, company)
+        Assert.Equal("To - Alpha Traders (1360.00)||1170.00|1170.00 Cr.", Cells(2, "SALE-SA1", 1, 3, 4, 5))
+        Assert.Equal("60.00|2670.00|2610.00 Cr.", Cells(1, "Total", 3, 4, 5))
+        report.VLedger(form, con, #4/1/2024#, #5/31/2024#, 2, parties, company)
+        Assert.Equal("2760.00|80.00|2680.00 Dr.", Cells(1, "Total", 3, 4, 5))
+        report.V2Ledger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
+        Assert.Equal("3.60|160.20|156.60 Cr.", Cells(1, "Total", 3, 4, 5))
+        Module1.ADOStrcnn = con
+        Try
+            report.V2TaxLedger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
+        Finally
+            Module1.ADOStrcnn = ""
+        End Try
+        Assert.Equal("|70.20", Cells(2, "SALE-SA1", 3, 4))
+        Assert.Equal("3.60|", Cells(2, "CDT - CN1", 3, 4))
+        report.V3Ledger(form, con, #4/1/2024#, #5/31/2024#, 8, parties, company)
+        Assert.Equal("0.40|0.80|0.40 Cr.", Cells(1, "Total", 3, 4, 5))
+        report.V4Ledger(form, con, #4/1/2024#, #5/31/2024#, 9, parties, company)
+        Assert.Equal("To Alpha Traders|20.00||20.00 Dr.", Cells(2, "JRL-J1", 1, 3, 4, 5))
+        report.V5Ledger(form, con, #4/1/2024#, #4/29/2024#, 10, parties, company)
+        Assert.Equal("To - Alpha Traders  (1360.00)||50.00|50.00 Cr.", Cells(2, "SALE-SA1", 1, 3, 4, 5))
+        report.V6Ledger(form, con, #4/1/2024#, #5/31/2024#, 4, parties, company)
+        Assert.Equal("1600.00|0.00", Cells(0, "05/04/2024", 3, 4))
+        Assert.Equal("2860.00|2780.00", Cells(1, "Total", 3, 4))
+        cn.Close()
+    End Sub
+
+    ' J10: party ledgers appended one after another; the stock account counts purchases in and sales out.
+    <Fact>
+    Public Sub LedgerWithProductDetailByParty()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders", "Stock"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("1360|1860.00 Dr.|Paracetamol 500 Tab-50,Cough Syrup 100ml-10", Cells(2, "SALE-SA1", 3, 5, 9))
+        Assert.Equal("1360|1087|773.00 Dr.", Cells(1, "TOTAL", 3, 4, 5))
+        Dim stock As Integer = RowOf(1, "Stock")
+        Assert.Equal("05/04/24|1600.00|0.00", String.Join("|", {0, 3, 4}.Select(Function(c) Grid.TextMatrix(stock + 2, c))))
+        Assert.Equal("0.00|80.00", String.Join("|", {3, 4}.Select(Function(c) Grid.TextMatrix(RowOf(0, "20/05/24", stock), c))))
+    End Sub
+
+    ' J10: WITH PRODUCT DETAIL lists each bill's products and quantities in their own columns.
+    <Fact>
+    Public Sub LedgerWithProductDetailColumns()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("Paracetamol 500 Tab,Cough Syrup 100ml|50,10|12,60|1360|1860.00 Dr.", Cells(3, "SALE-SA1", 4, 5, 6, 7, 9))
+        Assert.Equal("1360.00|1087.00|773.00 Dr.", Cells(2, "TOTAL", 7, 8, 9))
+    End Sub
+
+    ' J11: the printed party ledger and the bank pass book, written to temp3.
+    <Fact>
+    Public Sub PartyLedgerAndPassBookForPrinting()
+        Assert.Equal("Ledger - Alpha Traders From : 01/04/2024 To 31/05/2024", report.RG_Ledger(con, #4/1/2024#, #5/31/2024#, "101", "Alpha Traders"))
+        Assert.Empty(DialogAnswers.Messages)
+        Assert.Equal({"SALE-SA1|Cough Syrup 100ml|1360|", "SALE-SA1|Paracetamol 500 Tab|1360|", "CDT-CN1|Paracetamol 500 Tab||67", "MRT-R1|||1000", "JRL-J1|||20"},
+                     Query("select adjbillno, string2, adjbillgross, adjamt from temp3 order by rate"))
+        report.RG_Ledger_G31122024(con, #4/1/2024#, #5/31/2024#, "101", "Alpha Traders")
+        Assert.Equal(5, Query("select adjbillno from temp3").Count)
+        report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 11, "State Bank")
+        Assert.Equal({"MRT-R2|500|", "VHR-V2||250"}, Query("select adjbillno, adjbillgross, adjamt from temp3 order by adjbilldate"))
+    End Sub
+
+    ' J12: the party ledgers of one head quarter, with its total.
+    <Fact>
+    Public Sub DistrictPartyLedger()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("South")
+        report.LedgerDistrict_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("BY State Bank 500.00|0.00|500.00|1200.00 DR", Cells(5, "MRT-R2", 1, 6, 7, 8))
+        Assert.Equal("1700.00|500.00|1200.00 DR", Cells(1, "CL BALANCE", 6, 7, 8))
+        Assert.Equal("1700.00|1899.00|199.00 CR", Cells(1, "D TOTAL", 6, 7, 8))
+    End Sub
+
+    ' J13: the party ledgers of an area, in detail.
+    <Fact>
+    Public Sub AreaPartyLedgerDetail()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"City"}, grid2:={"DETAIL"})
+        report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("500.00 DR", Grid.TextMatrix(RowOf(1, "Alpha Traders") + 1, 7))
+        Assert.Equal("1360.00|1087.00|773.00 DR", Cells(1, "CL BALANCE", 5, 6, 7))
+    End Sub
+
+    ' J13: SUMMARY gives one row a party with the same figures.
+    <Fact>
+    Public Sub AreaPartyLedgerSummary()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"City"}, grid2:={"SUMMARY"})
+        report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("Alpha Traders|500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "101", 1, 6, 7, 8, 9))
+        Assert.Equal("South|0.00 DR|1700.00|500.00|1200.00 DR", Cells(0, "102", 2, 6, 7, 8, 9))
+    End Sub
+
+    ' J17: the journal register of the chosen groups: each voucher with its debit and credit lines.
+    <Fact>
+    Public Sub JournalRegisterOfChosenGroups()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("Sundry Debtors")
+        report.JournalRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Dim j1 As Integer = RowOf(0, "JRL-J1")
+        Assert.Equal("31/05/24|Discount|20.00||Discount allowed", String.Join("|", {1, 2, 3, 4, 5}.Select(Function(c) Grid.TextMatrix(j1, c))))
+        Assert.Equal("|Alpha Traders||20.00", String.Join("|", {0, 2, 3, 4}.Select(Function(c) Grid.TextMatrix(j1 + 1, c))))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(0, "MJRL-M1"))
+        Assert.Equal("31/05/2024|1", records(1, 7) & "|" & records(1, 8))
+    End Sub
+
+    ' J17: without a group choice every voucher is listed, in date order.
+    <Fact>
+    Public Sub JournalRegisterOfAllGroups()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        report.JournalRegister_Main_Original(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Dim m1 As Integer = RowOf(0, "MJRL-M1")
+        Assert.True(m1 < RowOf(0, "JRL-J1"))
+        Assert.Equal("Freight|100.00|", Grid.TextMatrix(m1, 2) & "|" & Grid.TextMatrix(m1, 3) & "|" & Grid.TextMatrix(m1, 4))
+        Assert.Equal("Delta Distributors||100.00", Grid.TextMatrix(m1 + 1, 2) & "|" & Grid.TextMatrix(m1 + 1, 3) & "|" & Grid.TextMatrix(m1 + 1, 4))
+    End Sub
+
+    ' J22: the monthly dues of the chosen parties of the chosen head quarters, written to temp1.
+    <Fact>
+    Public Sub MonthlySaleOutstanding()
+        Dim expected = {"Eta Pharmacy|South|Aug 24|800", "Zeta Chemists|North|Aug 24|600", "Zeta Chemists|North|Sep 24|500"}
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"SALE"}, grid2:={"North", "South"}, grid3:={"SA"})
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        Dim dates = report.MR_SaleOutstandingHqtrParty(con)
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal(#10/1/2024#, dates("1"))
+        Assert.Equal(expected, Query("select dstring, dstring3, dstring2, ddouble from temp1 order by dstring, ddate1"))
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"SALE"}, grid2:={"North", "South"}, grid3:={"SA"})
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        report.MR_SaleOutstandingHqtrParty_G030821(con)
+        Assert.Equal(expected, Query("select dstring, dstring3, dstring2, ddouble from temp1 order by dstring, ddate1"))
+    End Sub
+
+    ' J23: unpaid credit sales under their due dates, party totals and the grand total.
+    <Fact>
+    Public Sub SalesOutstanding()
+        DialogAnswers.Dates("01/08/2024", "31/10/2024")
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        report.MR_Salesoutstanding(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("31 Aug 24|04 Sep 24|20 Oct 24", String.Join("|", {2, 3, 4}.Select(Function(c) Grid.TextMatrix(0, c))))
+        Assert.Equal("01/08/24|800.00", Cells(0, "SALE-L3", 1, 2))
+        Assert.Equal("0.00|1000.00|500.00", Cells(1, "TOTAL : 2", 2, 3, 4))
+        Assert.Equal("800.00|1000.00|500.00", Cells(1, "G TOTAL : 3", 2, 3, 4))
+    End Sub
+
+    ' J24: unpaid credit purchases under their due dates.
+    <Fact>
+    Public Sub PurchaseOutstanding()
+        DialogAnswers.Dates("01/08/2024", "31/10/2024")
+        DialogAnswers.Pick("Theta Labs")
+        report.MR_Purchaseoutstanding(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("09 Sep 24|15 Oct 24", Grid.TextMatrix(0, 2) & "|" & Grid.TextMatrix(0, 3))
+        Assert.Equal("10/08/24|2000.00|", Cells(0, "TL/1", 1, 2, 3))
+        Assert.Equal("2000.00|700.00", Cells(1, "G TOTAL : 2", 2, 3))
+    End Sub
+
+    ' J25: the unpaid part of each bill in the age column it has reached on the closing date; settled bills left out.
+    <Fact>
+    Public Sub AgeWiseOutstanding()
+        DialogAnswers.Dates("01/08/2024", "30/09/2024")
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        report.AgeOutStandingIndividual_MAIN(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("60||800.00|800.00", Cells(0, "SALE-L3", 2, 3, 4, 8))
+        Assert.Equal("56||600.00|600.00", Cells(0, "SALE-L1", 2, 3, 4, 8))
+        Assert.Equal("10|500.00||500.00", Cells(0, "SALE-L2", 2, 3, 4, 8))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(0, "SALE-L4"))
+        Assert.Equal("500.00|600.00|1100.00", Cells(1, "TOTAL : 2", 3, 4, 8))
+        Assert.Equal("500.00|1400.00|0.00|1900.00", Cells(1, "G TOTAL : 3", 3, 4, 5, 8))
+        Assert.Equal("AGEWISE OUTSTANDING|PMS|5", records(1, 0))
+    End Sub
+End Class
