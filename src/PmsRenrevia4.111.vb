@@ -156,8 +156,8 @@ Partial Public Class PmsRenrevia4
             cpos = "3000,1000"
             Dim RptHead As String = "Select Group OR Drilldown Wise Rpt"
             Sk_LoadCusparty(cmd, 0, cdata, cpos, cwidth, 1, cn, 0, "", "Only Transaction", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, RptHead, "", "", False)
-            ' The report goes ahead only when this box is ticked.
-            If SK_FrmCusparty.cbCheckReject.Checked = False Then Exit Function
+            ' A cancelled picker abandons the report.
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 Exit Function
             End If

@@ -37,7 +37,7 @@ Partial Public Class PmsRenrevia4
         cPart = "SELECT '{0}' As Type2,'{1}' As Type1,{2}.sno As Invno,'BLANK' As BSr,Format({2}.{5},'MMM YY') As SMonth,{2}.{5} As Invdate,Party.Pname As Party,{3}.Pno1 As Pno1,{3}.Batchno As Batchno," & _
                 "{3}.{6} As Taxper,Taxplan.Account As Accno,party_1.pname As Accname,Taxplan.orderby As Slno,Taxplan.TaxOnRate As TaxOnRate,Taxplan.TaxOnFree As TaxonFree,{7}," & _
                 "Taxplan.[percent] As [percent],Taxplan.afterbefore As afterbefore,Taxplan.LessPerOnAmt As LessPerOnAmt,Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur," & _
-                "party.bstno As bstno,Party.City As City,{3}.productpos As RecPos,{8},taxplanstructure.GSTTYPE" & _
+                "party.bstno As bstno,Party.City As City,{3}.{9} As RecPos,{8},taxplanstructure.GSTTYPE" & _
                 " FROM ((((({2} INNER JOIN party ON {2}.pcode = party.pcode) INNER JOIN {3} ON {2}.sno = {3}.{4}) INNER JOIN Taxplan ON {3}.{6} = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode)" & _
                 " LEFT JOIN taxplanstructure ON party_1.pcode = taxplanstructure.AccountNo) WHERE {2}.{5} BETWEEN ? AND ?"
         Dim billCols As String = "{0}.qtybilled AS Qty,{0}.qtyfree AS Free,{0}.purchaserate As Rate,iif({0}.orgmrp<>0,{0}.orgmrp,{0}.mrp) As Mrp,{0}.discountamount AS Discount"
@@ -45,14 +45,14 @@ Partial Public Class PmsRenrevia4
         Dim retCols As String = "{0}.quantity AS Qty,{0}.quantityfree AS Free,{0}.rate1 As Rate,{0}.mrp As Mrp,{0}.discount AS Discount"
         Dim retHead As String = "0 As InvTotal,0 As InvDis,0 As InvCDis,0 As Frieght,0 As OtherAdj,0 As Rndoff,0 As Gross,0 As Disper,{0}.amount As NAmt"
         If swtch1 <> 2 Then
-            docs.Add(String.Format(cPart, "A", "1", "purchase", "purchasedetail", "sno", inv1, "taxper", String.Format(billCols, "purchasedetail"), String.Format(billHead, "purchase", "purchasedetail")))
-            If prdc1 = 1 Then docs.Add(String.Format(cPart, "PURCHASE RETURN", "3", "purchase", "purreturndetail", "creditno", inv1, "taxtype", String.Format(retCols, "purreturndetail"), String.Format(retHead, "purreturndetail")))
+            docs.Add(String.Format(cPart, "A", "1", "purchase", "purchasedetail", "sno", inv1, "taxper", String.Format(billCols, "purchasedetail"), String.Format(billHead, "purchase", "purchasedetail"), "productpos"))
+            If prdc1 = 1 Then docs.Add(String.Format(cPart, "PURCHASE RETURN", "3", "purchase", "purreturndetail", "creditno", inv1, "taxtype", String.Format(retCols, "purreturndetail"), String.Format(retHead, "purreturndetail"), "pno1"))
         End If
         If swtch1 <> 1 Then
-            docs.Add(String.Format(cPart, "A", "2", "transferin", "transferindetail", "sno", inv1, "taxper", String.Format(billCols, "transferindetail"), String.Format(billHead, "transferin", "transferindetail")))
-            If prdc1 = 1 Then docs.Add(String.Format(cPart, "PURCHASE RETURN", "4", "transferin", "tinreturndetail", "creditno", inv1, "taxtype", String.Format(retCols, "tinreturndetail"), String.Format(retHead, "tinreturndetail")))
+            docs.Add(String.Format(cPart, "A", "2", "transferin", "transferindetail", "sno", inv1, "taxper", String.Format(billCols, "transferindetail"), String.Format(billHead, "transferin", "transferindetail"), "productpos"))
+            If prdc1 = 1 Then docs.Add(String.Format(cPart, "PURCHASE RETURN", "4", "transferin", "tinreturndetail", "creditno", inv1, "taxtype", String.Format(retCols, "tinreturndetail"), String.Format(retHead, "tinreturndetail"), "pno1"))
         End If
-        If prdc11 = 1 Then docs.Add(Replace(String.Format(cPart, "DEBIT NOTE", "5", "debit", "debitdetail", "creditno", "creditdate", "taxtype", String.Format(retCols, "debitdetail"), "debit.amount As InvTotal,debit.lessdiscount As InvDis,0 As InvCDis,0 As Frieght,debit.otheradj As OtherAdj,debit.roundedoff As Rndoff,debit.gross As Gross,debitdetail.discountper As Disper,debitdetail.amount As NAmt"), "debit.sno", "debit.creditno"))
+        If prdc11 = 1 Then docs.Add(Replace(String.Format(cPart, "DEBIT NOTE", "5", "debit", "debitdetail", "creditno", "creditdate", "taxtype", String.Format(retCols, "debitdetail"), "debit.amount As InvTotal,debit.lessdiscount As InvDis,0 As InvCDis,0 As Frieght,debit.otheradj As OtherAdj,debit.roundedoff As Rndoff,debit.gross As Gross,debitdetail.discountper As Disper,debitdetail.amount As NAmt", "productpos"), "debit.sno", "debit.creditno"))
         cmd.ActiveConnection = cn
         cSql = ""
         For Each cPart In docs

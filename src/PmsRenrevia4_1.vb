@@ -28,7 +28,7 @@ Partial Public Class PmsRenrevia4
 		Dim Str_temp0 As String
 		' Nothing is returned unless the user accepts both lists and ticks a format, and errors
 		' are not raised to the caller because of On Error Resume Next.
-		If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+		If Sk_FrmCusparty.cbCheckReject.Checked = False Then
 			' A grid with one row holds only the header, so there is nothing to choose.
 			If (Sk_FrmCusparty.MSHFlexGrid1.Rows = 1) Then Exit Function
 
@@ -99,7 +99,7 @@ Partial Public Class PmsRenrevia4
 
 			Sk_LoadCusparty(cnparty, 0, "PRINT FORMAT, HEADLINE10", "2500,2000", "1,1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, querypara, "", "", False)
 
-			If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+			If Sk_FrmCusparty.cbCheckReject.Checked = False Then
 				If (Sk_FrmCusparty.MSHFlexGrid1.Rows = 1) Then Exit Function
 
 				Dim RptFormat

@@ -17,7 +17,9 @@ Module Sk_ModCusparty
     ''' or a comma list where "|SL|" marks an item ticked at start), its kind (0 SQL, 1 list), the
     ''' captions, the widths in twips and the alignments (comma lists), the selection mode (1 any
     ''' number of ticks, 2 one tick) and the connection. An empty source leaves the grid unused
-    ''' with Rows = 1. Shows the dialog modally; cbCheckReject is checked when the user cancelled.
+    ''' with Rows = 1. A source ending in " ::a=b" lists only the rows whose field a equals field b
+    ''' of a row ticked in the grid before it. Shows the dialog modally; cbCheckReject is checked
+    ''' when the user cancelled.
     ''' </summary>
     Public Sub Sk_LoadCusparty(ByVal Source1 As Object, ByVal Kind1 As Object, ByVal Captions1 As Object, ByVal Widths1 As Object, ByVal Aligns1 As Object, ByVal Mode1 As Object, ByVal Con1 As Object,
                                ByVal Check1Start As Object, ByVal Text1Caption As Object, ByVal Check1Caption As Object,
@@ -33,6 +35,7 @@ Module Sk_ModCusparty
         LoadGrid(frm.MSHFlexGrid2, Source2, Kind2, Captions2, Widths2, Aligns2, Mode2, Con2)
         LoadGrid(frm.MSHFlexGrid3, Source3, Kind3, Captions3, Widths3, Aligns3, Mode3, Con3)
         LoadGrid(frm.MSHFlexGrid4, Source4, Kind4, Captions4, Widths4, Aligns4, Mode4, Con4)
+        frm.ShowLinkedRows(frm.MSHFlexGrid1)
         frm.Check1.Text = CStr(Check1Caption)
         frm.Check1.Visible = CStr(Check1Caption) <> ""
         frm.Label1.Text = CStr(Text1Caption)
@@ -43,16 +46,17 @@ Module Sk_ModCusparty
     End Sub
 
     Private Sub LoadGrid(ByVal grid As AxMSHFlexGrid, ByVal Source As Object, ByVal Kind As Object, ByVal Captions As Object, ByVal Widths As Object, ByVal Aligns As Object, ByVal Mode As Object, ByVal Con As Object)
+        Dim link() As String = Split(CStr(Source), "::")
         Dim items As New List(Of String())
         If CStr(Source) = "" Then
         ElseIf Val(Kind) = 1 Then
-            For Each item In Split(CStr(Source), ",")
+            For Each item In Split(link(0), ",")
                 item = Trim(Replace(item, "|CURP|", ""))
                 items.Add({If(item.StartsWith("|SL|"), "1", "0"), Trim(Replace(item, "|SL|", ""))})
             Next
         Else
             Dim rs As New ADODB.Recordset
-            rs.Open(CStr(Source), Con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
+            rs.Open(link(0), Con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
             Do While Not rs.EOF
                 Dim fields(rs.Fields.Count) As String
                 fields(0) = "0"
@@ -74,7 +78,6 @@ Module Sk_ModCusparty
         grid.Visible = CStr(Source) <> ""
         grid.FixedCols = 0
         grid.FixedRows = 1
-        grid.Rows = items.Count + 1
         grid.Cols = cols
         grid.ColWidth(0) = 0
         grid.ColWidth(1) = 400
@@ -87,10 +90,6 @@ Module Sk_ModCusparty
             If c - 2 < w.Length AndAlso Val(w(c - 2)) > 0 Then grid.ColWidth(c) = Val(w(c - 2))
             If c - 2 < a.Length AndAlso Val(a(c - 2)) > 0 Then grid.ColAlignment(c) = Val(a(c - 2))
         Next
-        For r = 0 To items.Count - 1
-            For c = 0 To items(r).Length - 1
-                grid.TextMatrix(r + 1, c + 1) = items(r)(c)
-            Next
-        Next
+        SK_FrmCusparty.SetRows(grid, items, If(link.Length > 1, Split(Trim(link(1)), "="), Nothing))
     End Sub
 End Module

@@ -67,7 +67,6 @@ Namespace Global.ADODB
 
         Public Sub Close()
             If Db Is Nothing Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
-            Db.Close()
             Db = Nothing
         End Sub
 

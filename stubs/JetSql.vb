@@ -9,23 +9,33 @@ Imports Mono.Data.Sqlite
 
 Friend NotInheritable Class JetSql
     Private Shared registered As Boolean
+    Private Shared ReadOnly Pool As New Dictionary(Of String, SqliteConnection)
     Private Shared ReadOnly IsoDate As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$")
+    Private Shared ReadOnly SelectNext As New Regex("\G\s*select\b", RegexOptions.IgnoreCase)
     Private Shared ReadOnly DateText As New Regex("^\s*\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(\s+\d{1,2}:\d\d(:\d\d)?(\s*[AP]M)?)?\s*$", RegexOptions.IgnoreCase)
 
     ' Opens the database file named by "Data Source=" (the ACE provider fails when it is missing).
+    ' One SQLite connection serves every open of a file, as OLE DB pools its sessions: the library
+    ' opens thousands of connections and leaves many unclosed, and each SQLite open binds the Jet
+    ' functions anew (under Mono that many bindings crashed the runtime). They close as the
+    ' program ends.
     Friend Shared Function OpenDb(connectionString As String) As SqliteConnection
         If Not registered Then
             For Each t In GetType(JetSql).Assembly.GetTypes()
                 If t.IsSubclassOf(GetType(SqliteFunction)) Then SqliteFunction.RegisterFunction(t)
             Next
             registered = True
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Pool.Values.ToList().ForEach(Sub(c) c.Close())
         End If
         Dim m = Regex.Match(If(connectionString, ""), "Data Source\s*=\s*([^;]*)", RegexOptions.IgnoreCase)
         Dim file = m.Groups(1).Value.Trim()
         If Not m.Success OrElse Not IO.File.Exists(file) Then Throw New InvalidOperationException("Could not find file '" & file & "'.")
-        Dim db As New SqliteConnection("Data Source=" & file & ";Version=3")
-        db.Open()
-        Return db
+        file = IO.Path.GetFullPath(file)
+        If Not Pool.ContainsKey(file) Then
+            Pool(file) = New SqliteConnection("Data Source=" & file & ";Version=3")
+            Pool(file).Open()
+        End If
+        Return Pool(file)
     End Function
 
     ' Makes a command for Jet SQL, binding the values to its '?' placeholders by position.
@@ -76,12 +86,14 @@ Friend NotInheritable Class JetSql
     End Function
 
     ' A value as the database stores it: dates as text (VB's empty date as Access's zero date,
-    ' 30/12/1899), True as -1.
+    ' 30/12/1899), True as -1, a whole Double as a whole number (so a text column gets "5" as in
+    ' Access, not SQLite's "5.0").
     Friend Shared Function ToDb(v As Object) As Object
         If v Is Nothing Then Return DBNull.Value
         If TypeOf v Is Date AndAlso CDate(v).Year = 1 Then v = New Date(1899, 12, 30).Add(CDate(v).TimeOfDay)
         If TypeOf v Is Date Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         If TypeOf v Is Boolean Then Return If(CBool(v), -1, 0)
+        If (TypeOf v Is Double OrElse TypeOf v Is Single) AndAlso CDbl(v) = Math.Round(CDbl(v)) AndAlso Math.Abs(CDbl(v)) < 1.0E+15 Then Return CLng(v)
         Return v
     End Function
 
@@ -128,7 +140,7 @@ Friend NotInheritable Class JetSql
     Friend Shared Function Translate(sql As String) As String
         Dim sb As New StringBuilder(), i = 0, n = sql.Length
         Dim opened As New Stack(Of String)(), prev = "", prev2 = "", word = ""
-        Dim levels As New Stack(Of Integer())({New Integer() {0, -1, -1}}) ' per parenthesis: start, UNION, ORDER BY
+        Dim levels As New Stack(Of Integer())({New Integer() {0, -1, -1, 0}}) ' per parenthesis: start, UNION, ORDER BY, start of the SELECT
         While i < n
             Dim c = sql(i), tok = c.ToString(), outText = tok
             If c = "'"c Then
@@ -154,13 +166,16 @@ Friend NotInheritable Class JetSql
                     j += 1
                 End While
                 word = sql.Substring(i, j - i).ToLowerInvariant()
-                Dim rest = sql.Substring(j).TrimStart()
                 outText = sql.Substring(i, j - i)
                 If word = "true" Then outText = "-1"
                 If word = "false" Then outText = "0"
-                If (word = "isnull" OrElse word = "left") AndAlso rest.StartsWith("(") Then outText = "jet_" & word
-                If word = "delete" AndAlso rest.StartsWith("*") Then j = sql.IndexOf("*"c, j) + 1
-                If word = "union" OrElse word = "order" Then levels.Peek()(If(word = "union", 1, 2)) = sb.Length
+                If (word = "isnull" OrElse word = "left") AndAlso NextChar(sql, j) = "("c Then outText = "jet_" & word
+                If word = "delete" AndAlso NextChar(sql, j) = "*"c Then j = sql.IndexOf("*"c, j) + 1
+                Dim level = levels.Peek()
+                If word = "union" AndAlso level(2) > level(3) Then SortPart(sb, level)
+                If word = "union" AndAlso level(1) < 0 Then level(1) = sb.Length
+                If word = "order" Then level(2) = sb.Length
+                If word = "union" OrElse (word = "all" AndAlso prev = "union") Then level(3) = sb.Length + outText.Length
                 tok = word : i = j
             ElseIf c = "<"c OrElse c = ">"c OrElse c = "="c Then
                 Dim j = i + 1
@@ -169,13 +184,13 @@ Friend NotInheritable Class JetSql
             Else
                 If c = "&"c Then outText = "||"
                 If c = "/"c Then outText = "*1.0/"
-                If c = "+"c AndAlso (prev = "'" OrElse sql.Substring(i + 1).TrimStart().StartsWith("'")) Then outText = "||"
+                If c = "+"c AndAlso (prev = "'" OrElse NextChar(sql, i + 1) = "'"c) Then outText = "||"
                 ' Jet takes a SELECT of a UNION in parentheses; SQLite only takes it bare.
-                Dim bare = c = "("c AndAlso (prev = "" OrElse prev = "union" OrElse prev = "all") AndAlso Regex.IsMatch(sql.Substring(i + 1), "^\s*select\b", RegexOptions.IgnoreCase)
+                Dim bare = c = "("c AndAlso (prev = "" OrElse prev = "union" OrElse prev = "all") AndAlso SelectNext.IsMatch(sql, i + 1)
                 If c = "("c Then opened.Push(If(bare, "(", If(prev = word, word, "")))
                 If c = ")"c Then tok = ")" & If(opened.Count > 0, opened.Pop(), "")
                 If bare OrElse tok = ")(" Then outText = ""
-                If c = "("c Then levels.Push({sb.Length + outText.Length, -1, -1})
+                If c = "("c Then levels.Push({sb.Length + outText.Length, -1, -1, sb.Length + outText.Length})
                 If c = ")"c AndAlso levels.Count > 1 Then SortUnion(sb, levels.Pop())
                 i += 1
             End If
@@ -186,15 +201,74 @@ Friend NotInheritable Class JetSql
         Return sb.ToString()
     End Function
 
+    ' A SELECT sorted before the UNION that follows it becomes a sorted subquery, which SQLite takes.
+    Private Shared Sub SortPart(sb As StringBuilder, level As Integer())
+        Dim part = sb.ToString(level(3), sb.Length - level(3))
+        sb.Length = level(3)
+        sb.Append(" select * from (" & part & ") ")
+        level(2) = -1
+    End Sub
+
+    ' The first character at or after j that is not a space.
+    Private Shared Function NextChar(sql As String, j As Integer) As Char
+        While j < sql.Length AndAlso Char.IsWhiteSpace(sql(j))
+            j += 1
+        End While
+        Return If(j < sql.Length, sql(j), " "c)
+    End Function
+
     ' Jet sorts a UNION by the names of its first SELECT's columns, also where no alias is given
-    ' (money.mdate) or the table is named (order by sale.invno); SQLite only by aliases, so the
-    ' union (from level(0) on) becomes a subquery sorted by the bare column names.
+    ' (money.mdate) or the table is named (order by sale.invno); SQLite matches only aliases and
+    ' the same expression, so such a name becomes the position of its column (with a *, the bare
+    ' name).
     Private Shared Sub SortUnion(sb As StringBuilder, level As Integer())
         If level(1) < 0 OrElse level(2) < level(1) Then Return
-        Dim body = sb.ToString(level(0), level(2) - level(0)), order = sb.ToString(level(2), sb.Length - level(2))
-        sb.Length = level(0)
-        sb.Append("select * from (" & body & ") " & Regex.Replace(order, "\[?\w+\]?\.(?=\[?\w)", ""))
+        Dim body = sb.ToString(level(0), level(1) - level(0)), order = sb.ToString(level(2), sb.Length - level(2)), m = Masked(body)
+        Dim s = Regex.Match(m, "^\s*select\s+(distinct\s+)?", RegexOptions.IgnoreCase), f = Regex.Match(m, "\bfrom\b", RegexOptions.IgnoreCase)
+        Dim o = Regex.Match(order, "^order\s+by\s", RegexOptions.IgnoreCase)
+        If Not (s.Success AndAlso f.Success AndAlso o.Success) Then Return
+        Dim names = Parts(body, m, s.Length, f.Index).Select(Function(c) If(c.Trim().EndsWith("*"), "*", Regex.Match(c, "(?:\bas\s+|^\s*(?:\[?\w+\]?\.)*)\[?(\w+)\]?\s*$", RegexOptions.IgnoreCase).Groups(1).Value.ToLowerInvariant())).ToList()
+        Dim terms = Parts(order, Masked(order), o.Length, order.Length).Select(
+            Function(t)
+                If names.Contains("*") Then Return Regex.Replace(t, "\[?\w+\]?\.(?=\[?\w)", "")
+                Dim a = Regex.Match(t, "^\s*(?:\[?\w+\]?\.)*\[?(\w+)\]?(\s+(asc|desc))?\s*$", RegexOptions.IgnoreCase)
+                Dim k = If(a.Success, names.IndexOf(a.Groups(1).Value.ToLowerInvariant()), -1)
+                Return If(k < 0, t, " " & (k + 1) & a.Groups(2).Value)
+            End Function)
+        sb.Length = level(2)
+        sb.Append(o.Value & String.Join(",", terms))
     End Sub
+
+    ' sql with quoted text, [names] and what stands inside brackets blanked out (the outermost
+    ' brackets stay), so that the keywords and commas left are those of the statement itself.
+    Private Shared Function Masked(sql As String) As String
+        Dim sb As New StringBuilder(sql), depth = 0, quote = False, name = False
+        For i = 0 To sql.Length - 1
+            Dim c = sql(i), was = depth
+            If name Then
+                name = c <> "]"c
+            ElseIf c = "'"c Then
+                quote = Not quote
+            ElseIf c = "["c AndAlso Not quote Then
+                name = True
+            ElseIf Not quote Then
+                If c = "("c Then depth += 1
+                If c = ")"c Then depth -= 1
+                If was = 0 OrElse depth = 0 Then Continue For
+            End If
+            sb(i) = "_"c
+        Next
+        Return sb.ToString()
+    End Function
+
+    ' The parts of sql from start to upto, split at the commas that masked keeps.
+    Private Shared Function Parts(sql As String, masked As String, start As Integer, upto As Integer) As List(Of String)
+        Dim list As New List(Of String)
+        For i = start To upto
+            If i = upto OrElse masked(i) = ","c Then list.Add(sql.Substring(start, i - start)) : start = i + 1
+        Next
+        Return list
+    End Function
 
     ' A function argument as Jet sees it: date text becomes a Date.
     Friend Shared Function Arg(v As Object) As Object

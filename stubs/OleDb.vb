@@ -27,7 +27,6 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Sub Close()
-            If Db IsNot Nothing Then Db.Close()
             Db = Nothing
         End Sub
 

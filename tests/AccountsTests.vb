@@ -12,6 +12,7 @@ Public Class AccountsTests
 
     Public Sub New()
         con = TestDb.NewDatabase()
+        Module1.ADOStrcnn = con
         form = TestDb.NewForm()
         report = New PmsRenrevia4
         report.retval11 = New ListDictionary
@@ -36,10 +37,10 @@ Public Class AccountsTests
         Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered)
     End Function
 
-    ''' <summary>The cells of columns cols in the first row (from start) whose column col starts with text, joined by "|".</summary>
+    ''' <summary>The cells of columns cols in the first row (from start) whose column col reads text, joined by "|".</summary>
     Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal cols() As Integer, Optional ByVal start As Integer = 1) As String
         For r = start To Grid.Rows - 1
-            If Grid.TextMatrix(r, col).StartsWith(text) Then Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
+            If Grid.TextMatrix(r, col) = text Then Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
         Next
         Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
     End Function
@@ -105,28 +106,32 @@ Public Class AccountsTests
             End If
         Next
         Assert.Equal(Format(Math.Abs(closingDr - closingCr), "0.00"), Cells(1, "Diff. In Trial", {If(closingDr > closingCr, 8, 7)}))
-        Assert.Equal(Format(Math.Max(closingDr, closingCr), "0.00") & "|" & Format(Math.Max(closingDr, closingCr), "0.00"), Cells(1, "As on", {7, 8}))
+        Assert.Equal(Format(Math.Max(closingDr, closingCr), "0.00") & "|" & Format(Math.Max(closingDr, closingCr), "0.00"), Cells(1, "As on 31/05/2024", {7, 8}))
 
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Assert.DoesNotContain("4", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Grid.TextMatrix(r, 0)))
+        Assert.DoesNotContain("4", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 0))))
     End Sub
 
-    ' Window mode hands the rows to the print tables: temp3 holds each line under its group
-    ' (opening Dr, opening Cr, debit, credit, closing with debit positive). Its two pickers go on
-    ' only when their box is ticked, as the cancel button does.
+    ' Window mode hands the rows to the print format the user picks (here the drill-down one,
+    ' whose file is there): temp3 holds each line under its group (opening Dr, opening Cr, debit,
+    ' credit, closing with debit positive), temp1 the group totals for the drill-down.
     <Fact>
     Public Sub TrialBalanceGroupWise_WindowModeFillsThePrintTable()
+        Module1.WArea = IO.Path.GetDirectoryName(con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c))
+        IO.Directory.CreateDirectory(IO.Path.Combine(Module1.WArea, "Report_Rpt"))
+        IO.File.WriteAllText(IO.Path.Combine(Module1.WArea, "Report_Rpt", "Trial_DrillDown.rpt"), "rpt")
         Execute("update parameter set opstockvalue = 2800")
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.CancelPick()
-        DialogAnswers.CancelPick()
-        DialogAnswers.CancelPick()
+        DialogAnswers.PickGrids()
+        DialogAnswers.Pick("Trial_DrillDown.rpt")
         report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin", True)
         Assert.Empty(DialogAnswers.Unanswered)
+        Assert.DoesNotContain(DialogAnswers.Messages, Function(m) m.StartsWith("Report File Not Found"))
         Assert.Equal("101|Sundry Debtors|500|0|1360|1087|773", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Alpha Traders'"))
         Assert.Equal("0|Sundry Creditors|0|300|1090|3191|-2401", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Group Total:' and string1 = 'Sundry Creditors'"))
+        Assert.Equal("0|300|1090|3191|-2401", Query("select pdouble1,pdouble2,pdouble3,pdouble4,pdouble5 from temp1 where dstring = 'Sundry Creditors'"))
     End Sub
 
     ' The optimised body's openings come from the tables it loads once for the year start to the
@@ -176,6 +181,9 @@ Public Class AccountsTests
     ' debtors 773 + 1200. The loss is the profit and loss groups' result: sales 2610 + incomes 20 +
     ' closing stock 3000 - (opening 2800 + purchases 2680 + expenses 319.60 (discount 20, freight
     ' 100 - 50, rent 250, round off -0.40) + the stock account at closing 3000) = -3169.60.
+    ' Each GST12 tax account, recomputed through the program's connection, is 6% of the purchase
+    ' side less the sale side: 165.60 - 4.80 - 160.20 + 3.60 = 4.20 Dr, so the credit group shows
+    ' (-)16.80; liabilities 2401 - 16.80 fall short of the assets by 15008.40.
     <Fact>
     Public Sub BalanceSheet_SidesGroupsByTypeAndAddsTheProfitOrLoss()
         Execute("update parameter set opstockvalue = 2800, clstockvalue = 3000")
@@ -188,7 +196,8 @@ Public Class AccountsTests
         Assert.Equal("2000.00", Cells(3, "Cash-in-hand", {4}))
         Assert.Equal("1973.00", Cells(3, "Sundry Debtors", {4}))
         Assert.Equal("3169.60", Cells(3, "Profit & Loss A/c", {4}))
-        Assert.Equal("14991.60", Cells(0, "Diff. In Balance Sheet", {1}))
+        Assert.Equal("(-)16.80", Cells(0, "Duties & Taxes", {1}))
+        Assert.Equal("15008.40", Cells(0, "Diff. In Balance Sheet", {1}))
         Assert.Equal("17392.60||17392.60", Cells(0, "Total", {1, 2, 4}))
     End Sub
 
@@ -200,7 +209,7 @@ Public Class AccountsTests
         DialogAnswers.Pick("Sundry Debtors")
         report.BalanceSheet_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("1973.00", Cells(3, "Sundry Debtors", {4}))
-        Assert.DoesNotContain("Bank Accounts", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Grid.TextMatrix(r, 3)))
+        Assert.DoesNotContain("Bank Accounts", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 3))))
     End Sub
 
     ' J06 with the stock values offered 2800 / 3000. Trading: 2800 + purchases 2680 + direct
@@ -232,6 +241,18 @@ Public Class AccountsTests
         Assert.Empty(DialogAnswers.Unanswered)
         Assert.Equal("500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "Alpha Traders", {3, 4, 5, 6}))
         Assert.Equal("10000.00 DR|500.00|250.00|10250.00 DR", Cells(0, "State Bank", {3, 4, 5, 6}))
+    End Sub
+
+    ' The group account ledger shows only the picked groups; here a debit note counts on the
+    ' party's credit side: Gamma 300 Cr + V1 1000 - (P1 1792 + DN1 90) = 1182 Cr.
+    <Fact>
+    Public Sub GroupAccountLedger_ShowsOnlyThePickedGroups()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sundry Creditors"})
+        report.SK_GroupLedger_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Empty(DialogAnswers.Unanswered)
+        Assert.Equal("300.00 CR|1000.00|1882.00|1182.00 CR", Cells(0, "Gamma Pharma", {3, 4, 5, 6}))
+        Assert.DoesNotContain("Alpha Traders", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 0))))
     End Sub
 
     ' J63: balance at the start of a day, debit positive: a party's bills and ledger postings, the

@@ -4,7 +4,7 @@
 ''' receives R1 1000 from Alpha Traders on 20/04 and pays V1 1000 to Gamma Pharma on 05/05; State Bank
 ''' (11, opening 10000 Dr) receives the cheque R2 500 from Beta Stores on 25/05 (dated 24/05, cleared
 ''' 27/05) and pays the uncleared cheque V2 250 for rent on 28/05; journal J1 20 (discount to Alpha) on
-''' 31/05; mjournal M1 100 (freight from Delta Distributors, type '1') on 30/04.
+''' 31/05; mjournal M1 100 (freight from Delta Distributors, type '1') on 30/04. July 2024: the EMI loan E1.
 ''' </summary>
 Public Class BankCashTests
     Private ReadOnly con As String

@@ -112,9 +112,11 @@ Public Class PurchaseTests
 
     <Fact>
     Public Sub PurchaseRegisterAccount_SplitsEachBillOverPurchaseAndTaxAccounts()
-        Run("PurchaseRegisterAccount_MAIN", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE"}, grid2:={"REC DATE"}))
+        Run("PurchaseRegisterAccount_MAIN", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE", "TRANSFERIN"}, grid2:={"REC DATE"}))
         Dim p1 As Integer = RowOf("PUR-OM/1")
         Assert.Equal({"950.00", "47.50", "1018.00"}, {Grid.TextMatrix(p1, ColOf("Purchase A/c")), Grid.TextMatrix(p1, ColOf("Input CGST")), Grid.TextMatrix(p1, ColOf("GROSS"))})
+        Assert.Equal({"200.00", "10.00"}, {Cell("TIN-BR/9", "Purchase A/c"), Cell("TIN-BR/9", "Input CGST")})
+        Assert.Equal("2350.00", Grid.TextMatrix(RowOf("TOTAL : 4", 1), ColOf("Purchase A/c")))
     End Sub
 
     <Fact>
@@ -132,12 +134,13 @@ Public Class PurchaseTests
 
     <Fact>
     Public Sub PurchaseRegisterSupplierDetail_ListsEachSuppliersBillsWithASupplierTotal()
-        Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase"}, grid2:={"REC DATE"}, grid3:={"Omega Suppliers", "Sigma Agencies"}))
+        Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase", "Transferin"}, grid2:={"REC DATE"}, grid3:={"Omega Suppliers", "Sigma Agencies"}))
         Dim cgst As Integer = ColOf("Input CGST"), sgst As Integer = ColOf("Input SGST")
-        Dim omegaTotal As Integer = RowOf("TOTAL : 2", 1), total As Integer = RowOf("GRAND TOTAL : 3", 1)
+        Dim omegaTotal As Integer = RowOf("TOTAL : 3", 1), total As Integer = RowOf("GRAND TOTAL : 4", 1)
         Assert.Equal({"950.00", "47.50"}, {Grid.TextMatrix(RowOf("PUR-OM/1"), cgst - 1), Grid.TextMatrix(RowOf("PUR-OM/1"), cgst)})
-        Assert.Equal({"1200.00", "1150.00", "47.50"}, {Grid.TextMatrix(omegaTotal, ColOf("PURCHASE")), Grid.TextMatrix(omegaTotal, cgst - 1), Grid.TextMatrix(omegaTotal, cgst)})
-        Assert.Equal({"1400.00", "168.00", "2386.00"}, {Grid.TextMatrix(total, sgst - 1), Grid.TextMatrix(total, sgst), Grid.TextMatrix(total, ColOf("GROSS"))})
+        ' Omega: purchases 1000 + 200 and the transfer-in 200 (STOCK TRS); 5% tax 47.50 + 10.
+        Assert.Equal({"200.00", "1200.00", "1350.00", "57.50"}, {Grid.TextMatrix(omegaTotal, ColOf("STOCK TRS")), Grid.TextMatrix(omegaTotal, ColOf("PURCHASE")), Grid.TextMatrix(omegaTotal, cgst - 1), Grid.TextMatrix(omegaTotal, cgst)})
+        Assert.Equal({"1400.00", "168.00", "2596.00"}, {Grid.TextMatrix(total, sgst - 1), Grid.TextMatrix(total, sgst), Grid.TextMatrix(total, ColOf("GROSS"))})
     End Sub
 
     <Fact>
@@ -158,6 +161,18 @@ Public Class PurchaseTests
         Assert.Equal({"-5.00", "-105.00"}, {Grid.TextMatrix(RowOf("25/06/24"), ColOf("Input CGST")), Grid.TextMatrix(RowOf("25/06/24"), ColOf("GROSS"))})
         Dim total As Integer = RowOf("GRAND TOTAL :")
         Assert.Equal({"2060.00", "52.50", "134.40"}, {Grid.TextMatrix(total, ColOf("NET AMT(T)")), Grid.TextMatrix(total, ColOf("Input CGST")), Grid.TextMatrix(total, ColOf("Input SGST"))})
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterMonthly_PartySummaryKeepsTheChosenSuppliers_AndPurchaseReturnsCountNegative()
+        Run("Sk_PurchaseRegister_NOV2009_Main", Sub()
+                                                    DialogAnswers.PickGrids(grid1:={"PURCHASE", "INCLUDE PURCHASE RETURN"}, grid2:={"PARTY WISE"}, grid3:={"MONTHLY"}, grid4:={"PUR AMT"})
+                                                    DialogAnswers.PickGrids(grid1:={"Registered"}, grid2:={"SUMMARY"})
+                                                    DialogAnswers.PickGrids(grid1:={"Omega Suppliers"})
+                                                End Sub)
+        ' Omega: P1501 10 x 100 and P1503 4 x 50, less the return of 1 x 100 (tax 5) against P1501.
+        Assert.Equal({"Pune", "TIN1501", "1200.00", "1100.00", "42.50"}, {Grid.TextMatrix(RowOf("Omega Suppliers"), 1), Grid.TextMatrix(RowOf("Omega Suppliers"), 2), Cell("Omega Suppliers", "TOTAL"), Cell("Omega Suppliers", "PUR AMT(T)"), Cell("Omega Suppliers", "Input CGST")})
+        Assert.False(HasRow("Sigma Agencies"))
     End Sub
 
     ' ---- J47 Credit note registers ----

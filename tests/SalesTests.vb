@@ -119,7 +119,7 @@ Public Class SalesTests
     End Sub
 
     ' J30: one row per day, sales and transfers out of the series ticked, transacted tax accounts only.
-    <Fact(Skip:="hangs in stubs/JetSql.vb Translate until the stand-in is mended")>
+    <Fact>
     Public Sub SalesRegisterDateWise()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
         DialogAnswers.PickGrids(grid1:={"Sale", "Transferout"}, grid2:={"A", "B", "T"}, grid3:={"On Amt"}, grid4:={"Transacted Tax Only"})
