@@ -5,37 +5,11 @@
 ''' Gamma Pharma (201): opening 300 Cr, purchase P1 1792, payment V1 1000, debit note DN1 90.
 ''' </summary>
 Public Class AccountsTests
-    Private ReadOnly con As String
-    Private ReadOnly form As Example.ReportForm
-    Private ReadOnly report As PmsRenrevia4
-    Private ReadOnly records(100, 30) As Object
+    Inherits ReportTest
 
     Public Sub New()
-        con = TestDb.NewDatabase()
         Module1.ADOStrcnn = con
-        form = TestDb.NewForm()
-        report = New PmsRenrevia4
-        report.retval11 = New ListDictionary
-        report.crptdic = New ListDictionary
-        DialogAnswers.Reset()
     End Sub
-
-    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
-        Get
-            Return form.MSHFlexGrid1
-        End Get
-    End Property
-
-    Private Function Dump() As String
-        Dim sb As New Text.StringBuilder
-        For r = 0 To Grid.Rows - 1
-            For c = 0 To Grid.Cols - 1
-                sb.Append(Grid.TextMatrix(r, c)).Append("|")
-            Next
-            sb.AppendLine()
-        Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered)
-    End Function
 
     ''' <summary>The cells of columns cols in the first row (from start) whose column col reads text, joined by "|".</summary>
     Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal cols() As Integer, Optional ByVal start As Integer = 1) As String
@@ -43,20 +17,6 @@ Public Class AccountsTests
             If Grid.TextMatrix(r, col) = text Then Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
         Next
         Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
-    End Function
-
-    Private Function Query(ByVal sql As String) As String
-        Dim cn As New ADODB.Connection
-        cn.Open(con)
-        Dim rs As New ADODB.Recordset
-        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim lines As New List(Of String)
-        Do While Not rs.EOF
-            lines.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(c) CStr(rs.Fields(c).Value & ""))))
-            rs.MoveNext()
-        Loop
-        cn.Close()
-        Return String.Join(vbLf, lines)
     End Function
 
     Private Sub Execute(ByVal sql As String)
@@ -129,9 +89,9 @@ Public Class AccountsTests
         report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin", True)
         Assert.Empty(DialogAnswers.Unanswered)
         Assert.DoesNotContain(DialogAnswers.Messages, Function(m) m.StartsWith("Report File Not Found"))
-        Assert.Equal("101|Sundry Debtors|500|0|1360|1087|773", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Alpha Traders'"))
-        Assert.Equal("0|Sundry Creditors|0|300|1090|3191|-2401", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Group Total:' and string1 = 'Sundry Creditors'"))
-        Assert.Equal("0|300|1090|3191|-2401", Query("select pdouble1,pdouble2,pdouble3,pdouble4,pdouble5 from temp1 where dstring = 'Sundry Creditors'"))
+        Assert.Equal("101|Sundry Debtors|500|0|1360|1087|773", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Alpha Traders'").Single())
+        Assert.Equal("0|Sundry Creditors|0|300|1090|3191|-2401", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Group Total:' and string1 = 'Sundry Creditors'").Single())
+        Assert.Equal("0|300|1090|3191|-2401", Query("select pdouble1,pdouble2,pdouble3,pdouble4,pdouble5 from temp1 where dstring = 'Sundry Creditors'").Single())
     End Sub
 
     ' The optimised body's openings come from the tables it loads once for the year start to the
@@ -303,7 +263,7 @@ Public Class AccountsTests
     ' + TO1 300 + DN1 80, opening (1) = the products' opening stock plus in less out.
     <Fact>
     Public Sub StockValue_InOutAndClosing()
-        Dim opening As Double = CDbl(Query("select sum((quantity + quantityfree) * purchaserate) from prodstockopening"))
+        Dim opening As Double = CDbl(Query("select sum((quantity + quantityfree) * purchaserate) from prodstockopening").Single())
         Assert.Equal(2860.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 2)))
         Assert.Equal(-2780.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 3)))
         Assert.Equal(opening + 2860 - 2780, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 1)))

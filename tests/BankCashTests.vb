@@ -7,25 +7,8 @@
 ''' 31/05; mjournal M1 100 (freight from Delta Distributors, type '1') on 30/04. July 2024: the EMI loan E1.
 ''' </summary>
 Public Class BankCashTests
-    Private ReadOnly con As String
-    Private ReadOnly form As Example.ReportForm
-    Private ReadOnly report As PmsRenrevia4
-    Private ReadOnly records(100, 30) As Object
+    Inherits ReportTest
 
-    Public Sub New()
-        con = TestDb.NewDatabase()
-        form = TestDb.NewForm()
-        report = New PmsRenrevia4
-        report.retval11 = New ListDictionary
-        report.crptdic = New ListDictionary
-        DialogAnswers.Reset()
-    End Sub
-
-    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
-        Get
-            Return form.MSHFlexGrid1
-        End Get
-    End Property
 
     ''' <summary>The first row showing text in column col.</summary>
     Private Function RowOf(ByVal text As String, Optional ByVal col As Integer = 1, Optional ByVal after As Integer = 0) As Integer
@@ -50,32 +33,6 @@ Public Class BankCashTests
     ''' <summary>The cells of a row under the given headings.</summary>
     Private Function Cells(ByVal row As Integer, ParamArray headings() As String) As String()
         Return headings.Select(Function(h) CStr(Grid.TextMatrix(row, ColOf(h))).Trim()).ToArray()
-    End Function
-
-    Private Function Dump() As String
-        Dim sb As New Text.StringBuilder
-        For r = 0 To Math.Min(Grid.Rows, 60) - 1
-            For c = 0 To Grid.Cols - 1
-                sb.Append(Grid.TextMatrix(r, c)).Append("|")
-            Next
-            sb.AppendLine()
-        Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
-    End Function
-
-    ''' <summary>The rows of a work table, each as its columns joined by "|".</summary>
-    Private Function Rows(ByVal sql As String) As List(Of String)
-        Dim cn As New ADODB.Connection
-        cn.Open(con)
-        Dim rs As New ADODB.Recordset
-        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim list As New List(Of String)
-        Do While Not rs.EOF
-            list.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) CStr(If(IsDBNull(rs.Fields(i).Value), "", rs.Fields(i).Value)))))
-            rs.MoveNext()
-        Loop
-        cn.Close()
-        Return list
     End Function
 
     ' J01: the OK run lists the bank's entries with the book balance carried from its opening and
@@ -205,7 +162,7 @@ Public Class BankCashTests
         DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DrDetail", "CrDetail"})
         report.RG_CashBookPreview(con, #4/1/2024#, #5/31/2024#)
         Assert.Equal({"MRT-R1|Alpha Traders|1000.00| |3000.00 Dr.|2000.00 Dr|1000|1000", "VHR-V1|Gamma Pharma| |1000.00|2000.00 Dr.|2000.00 Dr|1000|1000"},
-                     Rows("select adjbillno, string5, string2, string3, string4, curbal, double1, double2 from temp3 order by rate"))
+                     Query("select adjbillno, string5, string2, string3, string4, curbal, double1, double2 from temp3 order by rate"))
     End Sub
 
     ' J15: the day book: documents with their tax in temp3, cash/bank/journal entries in temp1.
@@ -213,9 +170,9 @@ Public Class BankCashTests
     Public Sub DayBook()
         report.RG_DayBook(con, #4/1/2024#, #5/31/2024#)
         Assert.Equal({"Alpha Traders|SALE|1360|140.40", "Alpha Traders|CDT|67|7.20", "Gamma Pharma|PURCHASE|1792|192.00"},
-                     Rows("select string1, string2, adjbillgross, string5 from temp3 where adjbillno in ('SA1', 'P1', 'CN1') order by rate"))
+                     Query("select string1, string2, adjbillgross, string5 from temp3 where adjbillno in ('SA1', 'P1', 'CN1') order by rate"))
         Assert.Equal({"V2|Rent|State Bank|250|250", "R1|Cash|Alpha Traders|1000|1000", "M1|Freight|Delta Distributors|100|100"},
-                     Rows("select dstring3, dstring1, dstring5, dlong, dlong1 from temp1 where dstring3 in ('R1', 'V2', 'M1') order by dstring3 desc"))
+                     Query("select dstring3, dstring1, dstring5, dlong, dlong1 from temp1 where dstring3 in ('R1', 'V2', 'M1') order by dstring3 desc"))
     End Sub
 
     ' J16: cash flow by month.
@@ -255,10 +212,10 @@ Public Class BankCashTests
     <Fact>
     Public Sub PaymentAndReceiptStatements()
         report.MR_PaymentMjournalStatement(con, "01/04/2024", "31/05/2024")
-        Assert.Equal({"M1|Freight|TRANSPORT|100", "|BBF|TRANSPORT|50"}, Rows("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
-        Assert.Equal({"TRANSPORT|50"}, Rows("select accname, totaltaxamt from temp3"))
+        Assert.Equal({"M1|Freight|TRANSPORT|100", "|BBF|TRANSPORT|50"}, Query("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
+        Assert.Equal({"TRANSPORT|50"}, Query("select accname, totaltaxamt from temp3"))
         report.MR_PaymentMjournalReceiptStatement(con, "01/04/2024", "31/05/2024")
-        Assert.Equal({"M1|Delta Distributors|TRANSPORT|100", "|BBF|TRANSPORT|30"}, Rows("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
+        Assert.Equal({"M1|Delta Distributors|TRANSPORT|100", "|BBF|TRANSPORT|30"}, Query("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
     End Sub
 
     ' J20: the income and expense statement by month: sales of the series, collections not
@@ -270,8 +227,8 @@ Public Class BankCashTests
         Dim ret As ListDictionary = report.MR_IncomeExpense(con)
         Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364", "05Other Collection|Apr 24|1000", "05Other Collection|May 24|500",
                       "07Outstanding Of Sale bills|Apr 24|360", "07Outstanding Of Sale bills|May 24|1364", "10Bills For Expense|Apr 24|100"},
-                     Rows("select dstring, dstring1, ddouble from temp1 where dstring in ('01Sale bills', '05Other Collection', '07Outstanding Of Sale bills', '10Bills For Expense') order by dstring, ddate1"))
-        Assert.Equal({"1000", "250"}, Rows("select ddouble from temp1 where dstring = '13Total Expense' order by ddate1"))
+                     Query("select dstring, dstring1, ddouble from temp1 where dstring in ('01Sale bills', '05Other Collection', '07Outstanding Of Sale bills', '10Bills For Expense') order by dstring, ddate1"))
+        Assert.Equal({"1000", "250"}, Query("select ddouble from temp1 where dstring = '13Total Expense' order by ddate1"))
         Assert.Equal(#5/31/2024#, ret("2"))
     End Sub
 
@@ -281,9 +238,9 @@ Public Class BankCashTests
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         report.MR_IncomeExpenseDetail(con)
-        Assert.Equal({"2000"}, Rows("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND'"))
-        Assert.Equal({"CASH|1000|", "BANK||500"}, Rows("select dstring1, pdouble2, pdouble4 from temp1 where dstring = '06Total Collection' order by dstring1 desc"))
-        Assert.Equal({"1000|0|250"}, Rows("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
+        Assert.Equal({"2000"}, Query("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND'"))
+        Assert.Equal({"CASH|1000|", "BANK||500"}, Query("select dstring1, pdouble2, pdouble4 from temp1 where dstring = '06Total Collection' order by dstring1 desc"))
+        Assert.Equal({"1000|0|250"}, Query("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
     End Sub
 
     ' J20: the statement with the expense bills listed one by one.
@@ -292,8 +249,8 @@ Public Class BankCashTests
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         report.MR_IncomeExpenseDetail_G(con)
-        Assert.Equal({"M1|Apr 24|Freight bill|100"}, Rows("select dstring3, dstring1, dstring4, ddouble from temp1 where dstring = '10Bills For Expense'"))
-        Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Rows("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
+        Assert.Equal({"M1|Apr 24|Freight bill|100"}, Query("select dstring3, dstring1, dstring4, ddouble from temp1 where dstring = '10Bills For Expense'"))
+        Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Query("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
     End Sub
 
     ' J21: the date-wise expense statement: one row per expense bill with what is still to pay.
@@ -302,7 +259,7 @@ Public Class BankCashTests
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         Dim ret As ListDictionary = report.MR_DateWiseExpenseDetail(con)
-        Assert.Equal({"Delta Distributors|M1|Apr 24|Paid4|Freight bill|100|0|100"}, Rows("select dstring, dstring3, dstring1, dstring2, dstring4, ddouble, ddouble1, pdouble1 from temp1"))
+        Assert.Equal({"Delta Distributors|M1|Apr 24|Paid4|Freight bill|100|0|100"}, Query("select dstring, dstring3, dstring1, dstring2, dstring4, ddouble, ddouble1, pdouble1 from temp1"))
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
     ' J21: the monthly expense statement: the expense credited to Delta Distributors in April.
@@ -311,7 +268,7 @@ Public Class BankCashTests
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         Dim ret As ListDictionary = report.MR_MonthlyExpense(con)
-        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Rows("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
 
@@ -321,7 +278,7 @@ Public Class BankCashTests
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         report.MR_MonthlyExpense_g20072019(con)
-        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Rows("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+        Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
     End Sub
 
     ' J26: claims by supplier: a claim's lines, its total row with the settlement, the grand total;

@@ -7,25 +7,8 @@
 ''' credit purchases of Theta Labs).
 ''' </summary>
 Public Class LedgerTests
-    Private ReadOnly con As String
-    Private ReadOnly form As Example.ReportForm
-    Private ReadOnly report As PmsRenrevia4
-    Private ReadOnly records(100, 30) As Object
+    Inherits ReportTest
 
-    Public Sub New()
-        con = TestDb.NewDatabase()
-        form = TestDb.NewForm()
-        report = New PmsRenrevia4
-        report.retval11 = New ListDictionary
-        report.crptdic = New ListDictionary
-        DialogAnswers.Reset()
-    End Sub
-
-    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
-        Get
-            Return form.MSHFlexGrid1
-        End Get
-    End Property
 
     ''' <summary>The first row at or below start whose column col starts with text.</summary>
     Private Function RowOf(ByVal col As Integer, ByVal text As String, Optional ByVal start As Integer = 1) As Integer
@@ -39,32 +22,6 @@ Public Class LedgerTests
     Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal ParamArray cols() As Integer) As String
         Dim r As Integer = RowOf(col, text)
         Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
-    End Function
-
-    Private Function Dump() As String
-        Dim sb As New Text.StringBuilder
-        For r = 0 To Math.Min(Grid.Rows, 80) - 1
-            For c = 0 To Grid.Cols - 1
-                sb.Append(Grid.TextMatrix(r, c)).Append("|")
-            Next
-            sb.AppendLine()
-        Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
-    End Function
-
-    ''' <summary>The rows of a query on the report's database, each row's fields joined by "|".</summary>
-    Private Function Query(ByVal sql As String) As List(Of String)
-        Dim cn As New ADODB.Connection
-        cn.Open(con)
-        Dim rs As New ADODB.Recordset
-        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim rows As New List(Of String)
-        Do While Not rs.EOF
-            rows.Add(String.Join("|", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) CStr(If(IsDBNull(rs.Fields(i).Value), "", rs.Fields(i).Value)))))
-            rs.MoveNext()
-        Loop
-        cn.Close()
-        Return rows
     End Function
 
     ' J07: the group ledger of a debtor: opening, one row an entry with the running balance, totals.

@@ -6,25 +6,8 @@
 ''' A003 (OMEGA, 400, 36 + 36).
 ''' </summary>
 Public Class SalesTests
-    Private ReadOnly con As String
-    Private ReadOnly form As Example.ReportForm
-    Private ReadOnly report As PmsRenrevia4
-    Private ReadOnly records(100, 30) As Object
+    Inherits ReportTest
 
-    Public Sub New()
-        con = TestDb.NewDatabase()
-        form = TestDb.NewForm()
-        report = New PmsRenrevia4
-        report.retval11 = New ListDictionary
-        report.crptdic = New ListDictionary
-        DialogAnswers.Reset()
-    End Sub
-
-    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
-        Get
-            Return form.MSHFlexGrid1
-        End Get
-    End Property
 
     ''' <summary>The first row whose column col starts with caption.</summary>
     Private Function RowOf(ByVal caption As String, Optional ByVal col As Integer = 0) As Integer
@@ -47,17 +30,6 @@ Public Class SalesTests
 
     Private Function Cell(ByVal rowCaption As String, ByVal heading As String, Optional ByVal n As Integer = 1) As String
         Return Grid.TextMatrix(RowOf(rowCaption), ColOf(heading, n))
-    End Function
-
-    Private Function Dump() As String
-        Dim sb As New Text.StringBuilder
-        For r = 0 To Math.Min(Grid.Rows, 60) - 1
-            For c = 0 To Grid.Cols - 1
-                sb.Append(Grid.TextMatrix(r, c)).Append("|")
-            Next
-            sb.AppendLine()
-        Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
     End Function
 
     ' J31: the monthly register, date-wise, on amount: April and May rows per tax account.

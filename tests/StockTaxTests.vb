@@ -8,25 +8,8 @@
 ''' documents, product levels and the tax plan CMP10.
 ''' </summary>
 Public Class StockTaxTests
-    Private ReadOnly con As String
-    Private ReadOnly form As Example.ReportForm
-    Private ReadOnly report As PmsRenrevia4
-    Private ReadOnly records(100, 30) As Object
+    Inherits ReportTest
 
-    Public Sub New()
-        con = TestDb.NewDatabase()
-        form = TestDb.NewForm()
-        report = New PmsRenrevia4
-        report.retval11 = New ListDictionary
-        report.crptdic = New ListDictionary
-        DialogAnswers.Reset()
-    End Sub
-
-    Private ReadOnly Property Grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid
-        Get
-            Return form.MSHFlexGrid1
-        End Get
-    End Property
 
     ''' <summary>The n-th row (from 1) whose column 0 starts with caption.</summary>
     Private Function RowOf(ByVal caption As String, Optional ByVal n As Integer = 1) As Integer
@@ -48,17 +31,6 @@ Public Class StockTaxTests
 
     Private Function Cell(ByVal rowCaption As String, ByVal heading As String, Optional ByVal n As Integer = 1) As String
         Return Grid.TextMatrix(RowOf(rowCaption, n), ColOf(heading))
-    End Function
-
-    Private Function Dump() As String
-        Dim sb As New Text.StringBuilder
-        For r = 0 To Math.Min(Grid.Rows, 60) - 1
-            For c = 0 To Grid.Cols - 1
-                sb.Append(Grid.TextMatrix(r, c)).Append("|")
-            Next
-            sb.AppendLine()
-        Next
-        Return sb.ToString() & String.Join(vbLf, DialogAnswers.Unanswered) & String.Join(vbLf, DialogAnswers.Messages)
     End Function
 
     ' J51: input tax of April (purchase 1600 + transfer in 400 + credit note 60 on each of the four
