@@ -58,7 +58,7 @@ Public Module Program
     Private Function ParameterValue(ByVal p As ParameterInfo, ByVal form As ReportForm, ByVal constring As String, ByVal given As Queue(Of String)) As Object
         Dim name As String = p.Name.ToLowerInvariant()
         Dim type As Type = If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType)
-        If name.Contains("form") OrElse name.Contains("frm") Then Return form
+        If (name.Contains("form") OrElse name.Contains("frm")) AndAlso type.IsAssignableFrom(GetType(ReportForm)) Then Return form
         If name = "constring" OrElse name = "constr" OrElse name = "connstr" Then Return constring
         If name = "dispstack" Then Return 0
         If name = "disprecord" Then Return New Object(100, 30) {}
