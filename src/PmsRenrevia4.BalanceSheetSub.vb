@@ -87,16 +87,7 @@ Partial Public Class PmsRenrevia4
         rsparty.Filter = ADODB.FilterGroupEnum.adFilterNone
         If rsbs.State = 1 Then rsbs.Close()
 
-        grid.Clear()
-        grid.Rows = 3
-        grid.Cols = 5
-        grid.FixedRows = 1
-        Dim heading() As String = {"Liabilities", "Amount", "", "Assets", "Amount"}
-        For col = 0 To 4
-            grid.TextMatrix(0, col) = heading(col)
-            grid.ColWidth(col) = If(col = 2, 300, If(col Mod 3 = 0, 3500, 1500))
-            grid.ColAlignment(col) = If(col Mod 3 = 0, 1, 7)
-        Next
+        AccountSidesGrid(grid, "Liabilities", "Assets")
         Dim lrow As Integer = 1, arow As Integer = 1
         Dim liabilities, assets As Double
         rsbs = New ADODB.Recordset

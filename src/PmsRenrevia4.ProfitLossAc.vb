@@ -26,16 +26,7 @@ Partial Public Class PmsRenrevia4
         myform.Text = "Trading & Profit-Loss A/c"
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString(), CSng(myform.Label3.Font.size), FontStyle.Bold)
         myform.Label3.Text = "Trading & Profit-Loss A/c From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-        grid.Clear()
-        grid.Rows = 3
-        grid.Cols = 5
-        grid.FixedRows = 1
-        Dim heading() As String = {"Particulars", "Amount", "", "Particulars", "Amount"}
-        For col = 0 To 4
-            grid.TextMatrix(0, col) = heading(col)
-            grid.ColWidth(col) = If(col = 2, 300, If(col Mod 3 = 0, 3500, 1500))
-            grid.ColAlignment(col) = If(col Mod 3 = 0, 1, 7)
-        Next
+        AccountSidesGrid(grid, "Particulars", "Particulars")
 
         ' The purchase and sales figures are the group rows of the balancesheet work table, which
         ' MR_ReturnProfitLossAc rebuilds for the profit and loss groups.
@@ -107,6 +98,20 @@ Partial Public Class PmsRenrevia4
         If rscompany.State = 1 Then rscompany.Close()
         If cn.State = 1 Then cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+    End Sub
+
+    ''' <summary>Clears the grid into the two-sided account layout: a name and an amount column on each side.</summary>
+    Private Sub AccountSidesGrid(ByVal grid As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid, ByVal leftHeading As String, ByVal rightHeading As String)
+        grid.Clear()
+        grid.Rows = 3
+        grid.Cols = 5
+        grid.FixedRows = 1
+        Dim heading() As String = {leftHeading, "Amount", "", rightHeading, "Amount"}
+        For col = 0 To 4
+            grid.TextMatrix(0, col) = heading(col)
+            grid.ColWidth(col) = If(col = 2, 300, If(col Mod 3 = 0, 3500, 1500))
+            grid.ColAlignment(col) = If(col Mod 3 = 0, 1, 7)
+        Next
     End Sub
 
     ''' <summary>
