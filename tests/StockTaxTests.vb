@@ -327,6 +327,10 @@ Public Class StockTaxTests
         Assert.Equal("1", report.NK_CHECK_LEVEL_DIALOG(con))
         DialogAnswers.PickGrids(grid1:={"PHARMA"}, grid2:={"MEDICINE"}, grid3:={"ORAL"}, grid4:={"TABLET FORM", "LIQUID FORM"})
         Assert.Equal("", report.NK_CHECK_LEVEL_DIALOG(con))
+        ' Each level lists only the rows under the level ticked before it: with no level 4 ticked, every
+        ' form under ORAL is taken, and not HCL under CHEM's STRONG.
+        DialogAnswers.PickGrids(grid1:={"PHARMA"}, grid2:={"MEDICINE"}, grid3:={"ORAL"}, check1:=True)
+        Assert.Equal("1,2", report.NK_CHECK_LEVEL_DIALOG(con))
         Assert.Empty(DialogAnswers.Unanswered)
     End Sub
 

@@ -27,6 +27,11 @@ INSERT INTO prodlevel4 (sname, sno, level3no) VALUES ('TABLET FORM', '7', 1);
 INSERT INTO prodlevel4 (sname, sno, level3no) VALUES ('LIQUID FORM', '8', 1);
 INSERT INTO levelproducts (pno1, levelno) VALUES (1, 7);
 INSERT INTO levelproducts (pno1, levelno) VALUES (2, 8);
+INSERT INTO prodlevel1 (sname, sno) VALUES ('CHEM', '2');
+INSERT INTO prodlevel2 (sname, sno, level1no) VALUES ('ACIDS', '2', 2);
+INSERT INTO prodlevel3 (sname, sno, level2no) VALUES ('STRONG', '2', 2);
+INSERT INTO prodlevel4 (sname, sno, level3no) VALUES ('HCL', '9', 2);
+INSERT INTO levelproducts (pno1, levelno) VALUES (3, 9);
 -- LC register: order OI8 08/04 for 60 Paracetamol, quotation Q8 09/04 against it, billed by the
 -- base's sale SA1 (lorry receipt Q8).
 INSERT INTO orderin (sno, [date], refno, validdate) VALUES ('8', '2024-04-08 00:00:00', 'OI8', '2024-04-30 00:00:00');
