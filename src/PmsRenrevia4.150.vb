@@ -200,6 +200,7 @@ Partial Public Class PmsRenrevia4
             .MSHFlexGrid1.Row = 1
             .MSHFlexGrid1.Col = 0
 
+            .Show()
 
             pmsCloseProcess(rowp)
             ' The label text is cut to 200 characters for the log.

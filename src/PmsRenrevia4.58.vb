@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim Totalsum, taxableAmt12charge, PrevPercComp, prevLessPerOnAmt, Prevaccno, Crnt_cgst, Crnt_sgst, prevRecPos, prevStpTaxAmt, taxonamt6 As Double
         Dim taxableamt6charge, Prevtaxableamt12, taxamtA, Prv_TotalSaleQty, prv_taxon12, prv_taxon11, taxonamtA, prv_taxable, prv_mrpnew, Prv_taxon13 As Double
         Dim prevTotDiscAmt, taxl, NewTaxOnAMt, PNetValue, prv_taxsur, prv_afterbefore, prv_taxon_rate, prevtaxonfree, prv_calculateon, prv_lessperonamt As Double
-        Dim Prv_pname, Prv_Salequantity, Prv_prate1, PSchDisc, NetPercent, TaxPercent, Prv_Mrp, prv_prdcode, prv_name, prevacct, tmphsn, prevgrossamt As Double
+        Dim Prv_pname As String, Prv_Salequantity, Prv_prate1, PSchDisc, NetPercent, TaxPercent, Prv_Mrp As Double, prv_prdcode, prv_name, prevacct, tmphsn As String, prevgrossamt As Double
         Dim qty5, PrdCount, taxonamt5, InvQty, taxamt5, Prv_GrandTotal_taxonamt, Prev_vatamt5, grand_totalpracno_Qty, Prev_staxamt5, prevvatamt6, TotalSaleAmount As Double
         Dim Type1, RCnt, prv_srno1, Rowcnt As Integer
         Dim opqty As Long

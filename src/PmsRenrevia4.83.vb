@@ -628,7 +628,6 @@ Partial Public Class PmsRenrevia4
 							Loop
 						End If
 					End If
-					rs9.Filter = ADODB.FilterGroupEnum.adFilterNone
 					If RsMoneyfrom.State = 1 Then
 						If RsMoneyfrom.RecordCount > 0 Then
 							Do While Not RsMoneyfrom.EOF
@@ -641,8 +640,9 @@ Partial Public Class PmsRenrevia4
 							Loop
 						End If
 					End If
-					RsMoneyfrom.Filter = ADODB.FilterGroupEnum.adFilterNone
 				End If
+				rs9.Filter = ADODB.FilterGroupEnum.adFilterNone
+				RsMoneyfrom.Filter = ADODB.FilterGroupEnum.adFilterNone
 				If RsVoucherFrom.State = 1 Then
 					If RsVoucherFrom.RecordCount > 0 Then
 						'UPGRADE_WARNING: Couldn't resolve default property of object RsVoucherFrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'

@@ -637,7 +637,7 @@ Partial Public Class PmsRenrevia4
                     Else
                         dramount = 0
                     End If
-                    If Not IsNothing(rs6.Fields("Invdt").Value) = True Then
+                    If rs6.RecordCount > 0 AndAlso Not IsNothing(rs6.Fields("Invdt").Value) = True Then
                         lastrecdt = rs6.Fields("Invdt").Value
                     Else
                         lastrecdt = Nothing
@@ -646,6 +646,9 @@ Partial Public Class PmsRenrevia4
                         If rs6.RecordCount > 0 Then
                             mop = rs6.Fields("mop").Value.ToString
                             mopno = rs6.Fields("mopno").Value.ToString
+                        Else
+                            mop = ""
+                            mopno = ""
                         End If
                     End If
                     ' balance was just reset to 0, so this always runs. The single row's balance

@@ -194,6 +194,12 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
         For k = 0 To mtot - 1
+            ' The day loop leaves cdt1 one day past cdt2, so both are restored from Fdt1 and Fdt2
+            ' here, before this account's queries and balances. Without this, every account after
+            ' the first would be read from the day after the period. cdt1 is ByVal, so the
+            ' caller's date is untouched.
+            cdt1 = Fdt1
+            cdt2 = Fdt2
             If JK_Modprogress.JK_ReSetProgressbar("Bank Reconcilliation...Preparing.... ", "Plz Wait...", 0, 0, "") = True Then
                 Exit Function
             End If
@@ -309,11 +315,6 @@ Partial Public Class PmsRenrevia4
             temp = temp + 1
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             acvradd = 0
-            ' The day loop leaves cdt1 one day past cdt2, so both are restored from Fdt1 and Fdt2
-            ' here. Without this, every account after the first would get no daily rows. cdt1 is
-            ' ByVal, so the caller's date is untouched.
-            cdt1 = Fdt1
-            cdt2 = Fdt2
 
             If JK_Modprogress.JK_ReSetProgressbar("Bank Reconcilliation...Preparing.... ", "Plz Wait...", 0, 0, "") = True Then
                 Exit Function

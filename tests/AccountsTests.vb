@@ -19,13 +19,6 @@ Public Class AccountsTests
         Throw New Xunit.Sdk.XunitException("no row " & text & " in:" & vbLf & Dump())
     End Function
 
-    Private Sub Execute(ByVal sql As String)
-        Dim cn As New ADODB.Connection
-        cn.Open(con)
-        cn.Execute(sql)
-        cn.Close()
-    End Sub
-
     Private Shared ReadOnly TrialCols() As Integer = {3, 4, 5, 6, 7, 8}
 
     ' J04: under its group each account shows opening Dr/Cr, the period's debits and credits and
@@ -135,6 +128,18 @@ Public Class AccountsTests
         DialogAnswers.PickGrids()
         report.TrailBalance_Main_Org(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("300.00 Cr.|1090.00|1792.00|1002.00 Cr.", Cells(1, "Gamma Pharma", {5, 6, 7, 8}))
+    End Sub
+
+    ' J04 (Org): Salaries, listed after Round Off (an account counted apart, with no entries of its
+    ' own), keeps its own entries.
+    <Fact>
+    Public Sub TrialBalanceOrg_AccountAfterOneCountedApartKeepsItsEntries()
+        Execute("insert into party (pcode, pname, accounttype, partydistrict, dropening, cropening, status) values (33, 'Salaries', 10, 1, 0, 0, 'A')")
+        Execute("insert into voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount) values ('V3', '2024-05-15 00:00:00', 'VHR', 33, 'Dr', 340, 0)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalance_Main_Org(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00 Cr.|340.00|0.00|340.00 Dr.", Cells(1, "Salaries", {5, 6, 7, 8}))
     End Sub
 
     ' J05 with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;

@@ -80,6 +80,18 @@ Public Class BankCashTests
         Assert.Equal("10500.00 Dr", Grid.TextMatrix(RowOf("500.00", ColOf("CLEARED(DR)")), ColOf("BAL(BANK)")))
     End Sub
 
+    ' J01 with two banks: the second is read from the period's start too, not from the day after it.
+    <Fact>
+    Public Sub BankReconciliation_EveryBankStartsFromThePeriodStart()
+        Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (12, 'Canara Bank', 17, 0, 0, 'A')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("Canara Bank", "State Bank")
+        report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim state = RowOf("State Bank")
+        Assert.Equal("10000.00 Dr", Grid.TextMatrix(RowOf("OP BALANCE :", after:=state), ColOf("BALANCE")))
+        Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :", after:=state), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+    End Sub
+
     ' J02: one row per bank copy line, entry columns only on the first line of an entry and party,
     ' a total for an entry with several lines, and the grand total.
     <Fact>
@@ -98,7 +110,7 @@ Public Class BankCashTests
     Public Sub PartyWiseReconcile()
         report.SK_Reconcile(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "Party = 'State Bank'", "admin")
         Assert.Equal("10000.00 DR", Grid.TextMatrix(RowOf("OPENING BALANCE"), 5))
-        Assert.Equal({"25/05/24", "Beta Stores", "500.00", "", "10500.00 DR", "123456-DT:24/05/24 -HDFC"}, Cells(RowOf("1-R2", 2), "CLEAR DATE", "PARTY / PARTICULARS", "DEBIT AMT", "CREDIT AMT", "BALANCE", "DD/CH DETAILS"))
+        Assert.Equal({"27/05/24", "Beta Stores", "500.00", "", "10500.00 DR", "123456-DT:24/05/24 -HDFC"}, Cells(RowOf("1-R2", 2), "CLEAR DATE", "PARTY / PARTICULARS", "DEBIT AMT", "CREDIT AMT", "BALANCE", "DD/CH DETAILS"))
         Assert.Equal({"Rent", "250.00", "10250.00 DR"}, Cells(RowOf("1-V2", 2), "PARTY / PARTICULARS", "CREDIT AMT", "BALANCE"))
         Assert.Equal({"500.00", "250.00", "10250.00 DR"}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
     End Sub
@@ -184,6 +196,7 @@ Public Class BankCashTests
         Assert.Equal({"0.00", "1000.00", "-1000.00"}, Cells(RowOf("May 24", 0), "IN FLOW", "OUT FLOW", "NET FLOW"))
         Assert.Equal({"1000.00", "1000.00", "0.00"}, Cells(RowOf("GRAND TOTAL :", 0), "IN FLOW", "OUT FLOW", "NET FLOW"))
         Assert.Equal(" CASH FLOW ACCOUNT SPECIAL|PMS|3", records(1, 0))
+        Assert.True(form.Visible)
     End Sub
 
     ' J18: the mjournal register of voucher type 1, both sides (entype 3), with totals.
@@ -262,6 +275,21 @@ Public Class BankCashTests
         Assert.Equal({"Delta Distributors|M1|Apr 24|Paid4|Freight bill|100|0|100"}, Query("select dstring, dstring3, dstring1, dstring2, dstring4, ddouble, ddouble1, pdouble1 from temp1"))
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
+
+    ' J21: a bill with no payment shows no payment date, mode or number, not those of the paid bill before it.
+    <Fact>
+    Public Sub DateWiseExpense_UnpaidBillAfterAPaidOneShowsNoPayment()
+        Execute("insert into journal (mno, csno, mdate, type, narration) values ('J2', 2, '2024-04-10 00:00:00', 1, 'Repairs')")
+        Execute("insert into journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount) values ('J2', '2024-04-10 00:00:00', 'JRL', 31, 'Dr', 60, 0), ('J2', '2024-04-10 00:00:00', 'JRL', 201, 'Cr', 0, 60)")
+        Execute("insert into voucher (mno, csno, mdate, type, mop, mopno, narration) values ('V3', 3, '2024-04-12 00:00:00', 1, 'Q', '777', 'Repairs paid')")
+        Execute("insert into voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount) values ('V3', '2024-04-12 00:00:00', 'VHR', 201, 'Dr', 60, 0), ('V3', '2024-04-12 00:00:00', 'VHR', 1, 'Cr', 0, 60)")
+        Execute("insert into adjustvalue (amount, tono, fromno, [type], totype) values (60, 'J2', 'V3', 4, 'Journal')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_DateWiseExpenseDetail(con)
+        Assert.Equal({"JRL-J2|12/04/2024|Q|777|0", "M1||||100"}, Query("select dstring3, ddate2, dstring5, dstring6, pdouble1 from temp1 order by ddate1"))
+    End Sub
+
     ' J21: the monthly expense statement: the expense credited to Delta Distributors in April.
     <Fact>
     Public Sub MonthlyExpense()

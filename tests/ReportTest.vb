@@ -49,4 +49,12 @@ Public MustInherit Class ReportTest
         cn.Close()
         Return rows
     End Function
+
+    ''' <summary>Runs a statement on the test's database, as the caller's own rows would be entered.</summary>
+    Protected Sub Execute(ByVal sql As String)
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        cn.Execute(sql)
+        cn.Close()
+    End Sub
 End Class

@@ -207,6 +207,7 @@ Public Class SalesTests
         Assert.Equal("10", Cell("A001", "QTY"))
         Assert.Equal("900.00", Cell("A001", "TAXABLE GOODS"))
         Assert.Equal("1512", Cell("A002", "COMMODITY CODE"))
+        Assert.Equal({"KAPPA TRADERS", "MG ROAD", "GST111"}, {Cell("A001", "NAME"), Cell("A001", "ADDRESS"), Cell("A001", "CUSTOMER TIN VAT")})
         Dim total = RowOf("GRAND TOTAL", 2)
         Assert.Equal("1600.00", Grid.TextMatrix(total, ColOf("TAXABLE GOODS")))
         Assert.Equal("288.00", Grid.TextMatrix(total, ColOf("VAT CHARGE")))
