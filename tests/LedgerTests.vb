@@ -71,15 +71,26 @@ Public Class LedgerTests
         Assert.Equal("To - Beta Stores  (1364.00)|1200.00|2670.00 Cr.", Cells(2, "SALE-SA2", 1, 4, 5))
     End Sub
 
-    ' J09: the account ledger of a party: opening, period debits and credits, closing.
+    ' J09: the account ledger of the picked parties only (not Beta or Delta of their groups): opening,
+    ' one row an entry with the running balance, totals; MONTHLY gives one row a month instead.
     <Fact>
     Public Sub AccountLedger()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"DAILY"})
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders", "Gamma Pharma"}, grid2:={"DAILY"})
         report.SK_AccountLedger_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Empty(DialogAnswers.Unanswered)
-        Assert.Equal("500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "Alpha Traders", 3, 4, 5, 6))
-        Assert.Equal("Party = 'Alpha Traders'", records(1, 8))
+        Assert.Equal("500.00 Dr.", Cells(1, "Op. Bal.", 5))
+        Assert.Equal("10/04/2024|To Sale|1360.00||1860.00 Dr.", Cells(2, "SALE-SA1", 0, 1, 3, 4, 5))
+        Assert.Equal("1360.00|1087.00|773.00 Dr.", Cells(1, "Total", 3, 4, 5))
+        Assert.Equal("1090.00|1792.00|1002.00 Cr.", String.Join("|", {3, 4, 5}.Select(Function(c) Grid.TextMatrix(RowOf(1, "Total", RowOf(1, "Gamma Pharma")), c))))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(1, "Beta Stores"))
+        Assert.Equal("Party = 'Alpha Traders' Or Party = 'Gamma Pharma'", records(1, 8))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"MONTHLY"})
+        report.SK_AccountLedger_Main(form, con, False, Nothing, Nothing, 1, records, "admin")
+        Assert.Equal("1360.00|1067.00|793.00 Dr.", Cells(0, "Apr 2024", 3, 4, 5))
+        Assert.Equal("0.00|20.00|773.00 Dr.|1360.00|1087.00|773.00 Dr.", Cells(0, "May 2024", 3, 4, 5) & "|" & Cells(1, "Total", 3, 4, 5))
     End Sub
 
     ' J09: the ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
