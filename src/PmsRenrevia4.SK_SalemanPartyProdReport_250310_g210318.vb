@@ -61,10 +61,11 @@ Partial Public Class PmsRenrevia4
             If bStop Then Exit Sub
             cMan = rs.Fields("Salesman").Value & ""
             cHq = rs.Fields("HQ").Value & ""
-            If cMan <> cLastMan Or cHq <> cLastHq Then
+            ' VB compares Nothing as equal to "", so the first row is found by cLastHq itself.
+            If cLastHq Is Nothing Or cMan <> cLastMan Or cHq <> cLastHq Then
                 If cLastHq IsNot Nothing And cn3cmbvar = 3 Then I = Sk_CompanyWiseSaleRow(myform, I, "TOTAL : ", vHq, vMan, True)
                 If cLastHq IsNot Nothing And cn3cmbvar <> 3 Then SalesRegisterPartyRow(myform, -1, vHq, vMan, 1, False)
-                If cMan <> cLastMan Then
+                If cLastMan Is Nothing Or cMan <> cLastMan Then
                     If cLastMan IsNot Nothing And ichqoptn = 1 Then I = Sk_CompanyWiseSaleRow(myform, I, "SALESMAN TOTAL : ", vMan, vAll, True)
                     If cLastMan IsNot Nothing And ichqoptn <> 1 Then SalesRegisterPartyRow(myform, -1, vMan, vAll, 1, False)
                     If ichqoptn = 1 Then I = Sk_SalemanReportHead(myform, I, "SALESMAN : " & cMan, True)

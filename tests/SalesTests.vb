@@ -163,6 +163,17 @@ Public Class SalesTests
         Assert.Equal("1400.00", Cell("GRAND TOTAL", "NET AMOUNT"))
     End Sub
 
+    ' J37: party wise without the salesman grouping, the grand total still adds the party rows.
+    <Fact>
+    Public Sub SalesmanPartyGrandTotalWithoutSalesmen()
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "TRANSFEROUT"}, grid4:={"PARTY WISE"})
+        DialogAnswers.PickGrids(grid1:={"KAPPA TRADERS", "OMEGA STORES"})
+        report.SK_SalemanPartyProdReport_250310_Main_g210318(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1100.00", Cell("KAPPA TRADERS", "NET AMOUNT"))
+        Assert.Equal("27|2|2700.00|100.00|2600.00", String.Join("|", {1, 2, 3, 4, 5}.Select(Function(c) Grid.TextMatrix(RowOf("GRAND TOTAL"), c))))
+    End Sub
+
     ' J29: the older entry hands the register the same arguments (the login name no longer lands in the SQL).
     <Fact>
     Public Sub SalesRegisterTaxWiseOriginal()
