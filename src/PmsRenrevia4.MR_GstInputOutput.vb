@@ -54,11 +54,13 @@ Partial Public Class PmsRenrevia4
                         End If
                         amt(ky)(m) = amt(ky)(m) + Val(rs.Fields("double2").Value & "")
                         tax(ky)(m) = tax(ky)(m) + Val(rs.Fields("double3").Value & "")
-                        tamt(m) = tamt(m) + Val(rs.Fields("double2").Value & "")
                         ttax(m) = ttax(m) + Val(rs.Fields("double3").Value & "")
                         ' GSTTYPE 0 SGST, 1 IGST, 2 CGST, 4 CESS; 3 and advances feed no type total.
+                        ' The CGST (2), 3 and CESS (4) rows carry the base of an SGST or IGST row
+                        ' again, so the total taxable value leaves them out.
                         gt = rs.Fields("double4").Value
                         If Not IsDBNull(gt) Then
+                            If gt <> 2 And gt <> 3 And gt <> 4 Then tamt(m) = tamt(m) + Val(rs.Fields("double2").Value & "")
                             If gt = 0 Or gt = 1 Or gt = 2 Or gt = 4 Then typtax(gt) = typtax(gt) + Val(rs.Fields("double3").Value & "")
                         End If
                     End If

@@ -49,7 +49,8 @@ Public Class StockTaxTests
     End Sub
 
     ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
-    ' 10% profit (352.80 * 100 / 110) and the rest to pay.
+    ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
+    ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
     <Fact>
     Public Sub GstSaleBasedSingleYear()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -57,7 +58,7 @@ Public Class StockTaxTests
         report.MR_GstInputOutput_Main_SingleYear(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("88.20", Cell("Output CGST", "TAX-APR 24"))
         Assert.Equal("176.40", Cell("CGST TOTAL : ", "TAX-APR 24"))
-        Assert.Equal("5880.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
+        Assert.Equal("2940.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
         Assert.Equal("307.20", Cell("TOTAL OUTPUT TAX", "TAX-MAY 24"))
         Assert.Equal("320.73", Cell("INPUT TAX (PROFIT ON 10%)", "TAX-APR 24"))
         Assert.Equal("32.07", Cell("TAX PAYABLE", "TAX-APR 24"))
@@ -77,7 +78,7 @@ Public Class StockTaxTests
         DialogAnswers.PickGrids()
         DialogAnswers.PickGrids()
         report.MR_GstInputOutput_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Assert.Equal("11760.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
+        Assert.Equal("5880.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
         Assert.Equal("705.60", Cell("TOTAL OUTPUT TAX", "TAX-APR 24"))
         Assert.Equal("6.99", Cell("TAX PAYABLE", "TAX-APR 24"))
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Output CGST"))
