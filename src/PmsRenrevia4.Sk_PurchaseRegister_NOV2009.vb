@@ -8,7 +8,8 @@ Partial Public Class PmsRenrevia4
     ''' "SDate"); prdc1 adds purchase returns and prdc11 debit notes (both negative); swtch2 1 / 2 / 3
     ''' = date / bill / party wise, swtch3 1 / 3 = daily / monthly, prdc22 1 / 2 = party summary /
     ''' detail; prdc12 1 / 2 / 3 = ON / NET / PUR AMT (caption swtch11); PartyList = quoted party
-    ''' names (party wise only); prdc23 orders the party register by date / month first.
+    ''' names (party wise only); prdc23 groups the party register by party and day (days first) or
+    ''' month.
     ''' </summary>
     Public Sub Sk_PurchaseRegister_NOV2009(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String,
                                            ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal swtch1 As Integer, ByVal prdc1 As Integer, ByVal prdc11 As Integer,
@@ -85,11 +86,11 @@ Partial Public Class PmsRenrevia4
         ElseIf prdc22 = 2 Then
             g.Rows = 2 : g.Cols = 2
             g.TextMatrix(0, 0) = "PARTY NAME / INVNO" : g.TextMatrix(0, 1) = "INV DATE"
-            cSql = cSql & IIf(prdc23 > 0, " Order By Type2,Invdate,Party,Invno,Taxper,Slno", " Order By Type2,Party,Invdate,Invno,Taxper,Slno")
+            cSql = cSql & IIf(prdc23 > 0 And swtch3 <> 3, " Order By Type2,Invdate,Party,Invno,Taxper,Slno", " Order By Type2,Party,Invdate,Invno,Taxper,Slno")
         Else
             g.Rows = 2 : g.Cols = 3
             g.TextMatrix(0, 0) = "PARTY NAME" : g.TextMatrix(0, 1) = "CITY" : g.TextMatrix(0, 2) = "TIN NO"
-            cSql = cSql & IIf(prdc23 > 0, " Order By Invdate,Party,Invno,Taxper,Slno", " Order By Party,Invdate,Invno,Taxper,Slno")
+            cSql = cSql & IIf(prdc23 > 0 And swtch3 <> 3, " Order By Invdate,Party,Invno,Taxper,Slno", " Order By Party,Invdate,Invno,Taxper,Slno")
         End If
         cmd.CommandText = cSql
         cV = New ADODB.Recordset
@@ -114,7 +115,7 @@ Partial Public Class PmsRenrevia4
         If cV.RecordCount > 0 Then cV.MoveFirst()
         cR = pmsSetProcess("Please Wait !!! Preparing Report.....", cT)
         ' The chosen amount is the one amount column before each account's tax column.
-        Sk_RegisterNOV2009Rows(myform, cV, cR, swtch2, swtch3, prdc12, (swtch2 = 2) Or (swtch2 = 3 And prdc22 = 2), 0, 0, False,
+        Sk_RegisterNOV2009Rows(myform, cV, cR, swtch2, swtch3, prdc12, (swtch2 = 2) Or (swtch2 = 3 And prdc22 = 2), IIf(prdc23 > 0, 2, 0), 0, False,
                                IIf(prdc12 = 1, 1, 0), IIf(prdc12 = 2, 1, 0), IIf(prdc12 = 3, 1, 0), taxCol, cTC, cDC, cFC, cLC1, cLC1 + 7)
         If cV.State = 1 Then cV.Close()
         g.FixedRows = 1

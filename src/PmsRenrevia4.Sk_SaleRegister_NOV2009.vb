@@ -59,7 +59,8 @@ Partial Public Class PmsRenrevia4
     ''' cTC (TOTAL, DISC at cDC, FREE at cFC), the account columns, and from cLC1 CASH DISC, FRIEGHT,
     ''' OTHER ADJ, R OFF, GROSS, amount(T), TAX(T), amount + TAX (cLC7), CGST, SGST, IGST, CESS.
     ''' iGroup 1 date, 2 bill, 3 party; iPeriod 1 day, 3 month; iAmtOpt 1 on amount, 2 net, 3 sale
-    ''' value; P_GPBS / P_Rt5 / bSeries group by bill series. Ends with the grand total row.
+    ''' value; P_GPBS / P_Rt5 / bSeries group by bill series, P_GPBS 2 the parties by day or month.
+    ''' Ends with the grand total row.
     ''' </summary>
     Private Sub Sk_RegisterNOV2009Rows(ByVal myform As Object, ByVal cV As ADODB.Recordset, ByVal cR As Integer, ByVal iGroup As Integer, ByVal iPeriod As Integer, ByVal iAmtOpt As Integer,
                                        ByVal bDetail As Boolean, ByVal P_GPBS As Integer, ByVal P_Rt5 As Integer, ByVal bSeries As Boolean, ByVal P_ClRt1 As Integer, ByVal P_ClRt2 As Integer,
@@ -79,6 +80,7 @@ Partial Public Class PmsRenrevia4
             If iGroup = 3 Then
                 cKey = cV.Fields("Party").Value
                 If P_GPBS = 1 Then cKey = cKey & " / " & cV.Fields("BSr").Value
+                If P_GPBS = 2 Then cKey = cKey & " / " & IIf(iPeriod = 3, UCase(cV.Fields("SMonth").Value), Format(cV.Fields("Invdate").Value, "dd/MM/yy"))
             ElseIf iPeriod = 3 Then
                 cKey = UCase(cV.Fields("SMonth").Value)
                 If iGroup = 2 And bSeries Then

@@ -175,6 +175,21 @@ Public Class PurchaseTests
         Assert.False(HasRow("Sigma Agencies"))
     End Sub
 
+    ' GROUP BY DATE/MONTH: one summary row a supplier and day (days first), or a supplier and month.
+    <Fact>
+    Public Sub PurchaseRegisterMonthly_PartySummaryGroupedByDateGivesARowASupplierAndDayOrMonth()
+        For Each period As String In {"DAILY", "MONTHLY"}
+            Run("Sk_PurchaseRegister_NOV2009_Main", Sub()
+                                                        DialogAnswers.PickGrids(grid1:={"PURCHASE"}, grid2:={"PARTY WISE"}, grid3:={period}, grid4:={"PUR AMT"})
+                                                        DialogAnswers.PickGrids(grid1:={"Registered", "UnRegistered"}, grid2:={"SUMMARY"})
+                                                        DialogAnswers.PickGrids(check1:=True)
+                                                    End Sub)
+            Assert.Equal(If(period = "DAILY", "Omega Suppliers / 05/06/24|Sigma Agencies / 05/06/24|Omega Suppliers / 18/06/24", "Omega Suppliers / JUN 24|Sigma Agencies / JUN 24") & "|GRAND TOTAL :",
+                         String.Join("|", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Trim(Grid.TextMatrix(r, 0))).Where(Function(t) t <> "")))
+        Next
+        Assert.Equal("1200.00", Cell("Omega Suppliers / JUN 24", "TOTAL"))
+    End Sub
+
     ' ---- J47 Credit note registers ----
 
     <Fact>
