@@ -131,7 +131,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 11) = CStr(FullFlag)
         DispRecord(DispStack, 12) = CStr(RegFlag)
 
-        TrailBalanceAllWithGroupSub(myform, constring, cdt1c, cdt2c, cdt1, cdt2, user_level, UseReportDate, DispRecord23, DispCounter22, FullFlag, RegFlag, SK_FrmCusparty)
+        TrailBalanceAllWithGroupSub(myform, constring, cdt1c, cdt2c, cdt1, cdt2, user_level, UseReportDate, DispRecord23, DispCounter22, FullFlag, RegFlag, SK_FrmCusparty, WindowRpt)
 
 
         SK_FrmCusparty.Close()

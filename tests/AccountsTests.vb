@@ -121,6 +121,15 @@ Public Class AccountsTests
         Assert.Equal("0.00|300.00|1090.00|1792.00|0.00|1002.00", Cells(1, "Gamma Pharma", TrialCols))
     End Sub
 
+    ' The optimised entry keeps its window mode: the rows shown go to temp3 for the print format.
+    <Fact>
+    Public Sub TrialBalanceOptimisedEntry_WindowModeFillsThePrintTable()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalanceAllWithGroup_OPtimMizedOriginal_19102020(form, con, False, Nothing, Nothing, 0, records, "admin", True)
+        Assert.Equal("201|Sundry Creditors|0|300|1090|1792|-1002", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Gamma Pharma'").Single())
+    End Sub
+
     <Fact>
     Public Sub TrialBalance_ShowsOpeningPeriodAndClosingWithTheirSide()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
