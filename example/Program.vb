@@ -6,7 +6,7 @@ Imports System.Threading
 ''' <summary>
 ''' Does the caller's part: opens the database named on the command line, makes the report form, and calls the
 ''' public function named on the command line, filling each parameter from its name and type as the caller does.
-''' Usage: PmsRenreviaNet.Example.exe database.accdb FunctionName [argument ...]   ("-" leaves an argument unset)
+''' Usage: PmsRenreviaNet.Example.exe folder/pms17.accdb FunctionName [argument ...]   ("-" leaves an argument unset)
 ''' </summary>
 Public Module Program
 
@@ -15,17 +15,24 @@ Public Module Program
         Return "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & database.Replace("/"c, "\"c) & ";Persist Security Info=False;Jet OLEDB:Database Password=test"
     End Function
 
+    ''' <summary>The program's start: Module1.LoadMain with the work area (PMS_WAREA) at the database's folder; it opens pms17.accdb there.</summary>
+    Public Sub LoadMain(ByVal database As String)
+        Environment.SetEnvironmentVariable("PMS_WAREA", IO.Path.GetDirectoryName(IO.Path.GetFullPath(database)).Replace("/"c, "\"c))
+        Module1.LoadMain()
+    End Sub
+
     Public Sub Main(ByVal args() As String)
         Dim culture As New CultureInfo("en-GB")
         CultureInfo.DefaultThreadCurrentCulture = culture
         Thread.CurrentThread.CurrentCulture = culture
         Application.EnableVisualStyles()
         If args.Length < 2 Then
-            Console.WriteLine("Usage: PmsRenreviaNet.Example.exe database.accdb FunctionName [argument ...]")
+            Console.WriteLine("Usage: PmsRenreviaNet.Example.exe folder/pms17.accdb FunctionName [argument ...]")
             Return
         End If
 
         Dim constring As String = ConnectionString(IO.Path.GetFullPath(args(0)))
+        LoadMain(args(0))
         Dim report As New PmsRenrevia4
         report.retval11 = New ListDictionary
         report.crptdic = New ListDictionary
@@ -73,7 +80,9 @@ Public Module Program
             Dim con As New ADODB.Connection
             con.Open(constring)
             Dim rs As New ADODB.Recordset
-            rs.Open(If(name.Contains("c1"), "select * from company", "select * from party"), con, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim sql As String = If(name.Contains("c1"), "select * from company", "select * from party")
+            If given.Count > 0 AndAlso given.Peek().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then sql = given.Dequeue()
+            rs.Open(sql, con, ADODB.CursorTypeEnum.adOpenStatic)
             Return rs
         End If
         If given.Count > 0 Then

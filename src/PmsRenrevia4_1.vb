@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
 		cnparty = "select recordname,headline10 from distributionparameter where remarksstyle=9007"
 		querypara = "Select Group OR Drilldown Wise Rpt"
 
-		Sk_LoadCusparty(cnparty, "Only Transaction", "Show Drill Down", 1, "", "3000", "1", 2, cn, "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, querypara, "", "", False)
+		Sk_LoadCusparty(cnparty, 0, "PRINT FORMAT, HEADLINE10", "2500,2000", "1,1", 1, cn, 0, "", "Only Transaction", "Show Drill Down", 1, "", "3000", "1", 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, querypara, "", "", False)
 
 		Dim i_distributionstyle, Chk_Par_Only, Chk_CurrYr, Chk_DrillDown, K
 		Dim i As Integer

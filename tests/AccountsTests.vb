@@ -7,10 +7,6 @@
 Public Class AccountsTests
     Inherits ReportTest
 
-    Public Sub New()
-        Module1.ADOStrcnn = con
-    End Sub
-
     ''' <summary>The cells of columns cols in the first row (from start) whose column col reads text, joined by "|".</summary>
     Private Function Cells(ByVal col As Integer, ByVal text As String, ByVal cols() As Integer, Optional ByVal start As Integer = 1) As String
         For r = start To Grid.Rows - 1
@@ -75,16 +71,19 @@ Public Class AccountsTests
     End Sub
 
     ' Window mode hands the rows to the print format the user picks (here the drill-down one,
-    ' whose file is there): temp3 holds each line under its group (opening Dr, opening Cr, debit,
-    ' credit, closing with debit positive), temp1 the group totals for the drill-down.
+    ' whose file is in the work area's Report_Rpt): the first picker lists the formats and offers
+    ' "Show Drill Down", which brings the drill-down formats into the second. temp3 holds each line
+    ' under its group (opening Dr, opening Cr, debit, credit, closing with debit positive), temp1
+    ' the group totals for the drill-down.
     <Fact>
     Public Sub TrialBalanceGroupWise_WindowModeFillsThePrintTable()
-        Module1.WArea = IO.Path.GetDirectoryName(con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c))
-        IO.Directory.CreateDirectory(IO.Path.Combine(Module1.WArea, "Report_Rpt"))
-        IO.File.WriteAllText(IO.Path.Combine(Module1.WArea, "Report_Rpt", "Trial_DrillDown.rpt"), "rpt")
+        Dim folder As String = IO.Path.GetDirectoryName(con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c))
+        IO.Directory.CreateDirectory(IO.Path.Combine(folder, "Report_Rpt"))
+        IO.File.WriteAllText(IO.Path.Combine(folder, "Report_Rpt", "Trial_DrillDown.rpt"), "rpt")
         Execute("update parameter set opstockvalue = 2800")
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids(grid1:={"Trial_DrillDown.rpt"}, grid2:={"Show Drill Down"})
         DialogAnswers.Pick("Trial_DrillDown.rpt")
         report.TrailBalanceAllWithGroup(form, con, False, Nothing, Nothing, 0, records, "admin", True)
         Assert.Empty(DialogAnswers.Unanswered)

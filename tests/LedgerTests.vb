@@ -99,12 +99,7 @@ Public Class LedgerTests
         Assert.Equal("2760.00|80.00|2680.00 Dr.", Cells(1, "Total", 3, 4, 5))
         report.V2Ledger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
         Assert.Equal("3.60|160.20|156.60 Cr.", Cells(1, "Total", 3, 4, 5))
-        Module1.ADOStrcnn = con
-        Try
-            report.V2TaxLedger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
-        Finally
-            Module1.ADOStrcnn = ""
-        End Try
+        report.V2TaxLedger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
         Assert.Equal("|70.20", Cells(2, "SALE-SA1", 3, 4))
         Assert.Equal("3.60|", Cells(2, "CDT - CN1", 3, 4))
         report.V3Ledger(form, con, #4/1/2024#, #5/31/2024#, 8, parties, company)

@@ -26,13 +26,22 @@ Public Class SetupTests
         End Try
     End Sub
 
+    ' The example starts the program as its start does (Module1.LoadMain at the given database's folder), so a job
+    ' that passes "" as its connection reads that database: the input tax account's balance recomputes each bill's
+    ' tax through TaxCal(..., ""), the plan's 6% of the purchase side less the sale side.
+    <Fact>
+    Public Sub TheExampleStart_LetsAJobPassingNoConnectionReadTheGivenDatabase()
+        Dim constring As String = TestDb.NewDatabase()
+        Assert.Equal(constring, Module1.ADOStrcnn)
+        Assert.Equal("4.20", New PmsRenrevia4().MR_ReturnTaxBalance(23, constring, #4/1/2024#, #5/31/2024#))
+    End Sub
+
     <Fact>
     Public Sub ReportFileCheck_CopiesFromTheDevFolderWhenMissing_AndThePrintTellsOfAFileFoundNowhere()
         Dim folder As String = WorkArea(TestDb.NewDatabase())
         Directory.CreateDirectory(Path.Combine(folder, "Report_Rpt"))
         Directory.CreateDirectory(Path.Combine(folder, "Report_Rpt_Dev"))
         IO.File.WriteAllText(Path.Combine(folder, "Report_Rpt_Dev", "TrialGroup.rpt"), "rpt")
-        Module1.WArea = folder
         Dim report As New PmsRenrevia4
         Assert.True(report.CheckRPTFile("TrialGroup.rpt"))
         Assert.True(IO.File.Exists(Path.Combine(folder, "Report_Rpt", "TrialGroup.rpt")))

@@ -12,7 +12,7 @@ Imports Mono.Data.Sqlite
 Public Module TestDb
     Private template As String
 
-    ''' <summary>Makes a fresh seeded database file and returns the caller's ACE connection string for it.</summary>
+    ''' <summary>Makes a fresh seeded database file, starts the program on it as the example does, and returns the caller's ACE connection string for it.</summary>
     Public Function NewDatabase() As String
         Dim culture As New CultureInfo("en-GB")
         CultureInfo.DefaultThreadCurrentCulture = culture
@@ -31,6 +31,7 @@ Public Module TestDb
         Directory.CreateDirectory(target)
         IO.File.Copy(template, Path.Combine(target, "pms17.accdb"))
         IO.File.Copy(Path.Combine(Path.GetDirectoryName(template), "pmsur17.accdb"), Path.Combine(target, "pmsur17.accdb"))
+        Example.Program.LoadMain(Path.Combine(target, "pms17.accdb"))
         Return Example.Program.ConnectionString(Path.Combine(target, "pms17.accdb"))
     End Function
 
