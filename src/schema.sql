@@ -1324,11 +1324,13 @@ CREATE TABLE wholesaledetail (
 -- Saved queries of the Access database that the code reads like tables, as views.
 
 -- stock: one row per product batch with its rates. The code joins it on (pno1, batchno) next to
--- the document lines and reads purchaserate, mrp and salerate (last(stock.purchaserate)), so it
+-- the document lines and reads purchaserate, mrp and salerate (last(stock.purchaserate)), and
+-- the rate a report is valued at (RG_GetStockDayWise: traderate, instrate, netrate too), so it
 -- must give one row per batch. Batches come from the opening stock, purchases and incoming
--- transfers.
+-- transfers; no document holds a trade, institution or net rate, so those are NULL.
 CREATE VIEW stock AS
-SELECT pno1, batchno, max(mrp) AS mrp, max(purchaserate) AS purchaserate, max(salerate) AS salerate
+SELECT pno1, batchno, max(mrp) AS mrp, max(purchaserate) AS purchaserate, max(salerate) AS salerate,
+  NULL AS traderate, NULL AS instrate, NULL AS netrate
 FROM (SELECT pno1, batchno, mrp, purchaserate, NULL AS salerate FROM prodstockopening
       UNION ALL SELECT pno1, batchno, mrp, purchaserate, salerate FROM purchasedetail
       UNION ALL SELECT pno1, batchno, mrp, purchaserate, NULL FROM transferindetail)
@@ -1339,11 +1341,18 @@ GROUP BY pno1, batchno;
 -- the detail lines on (invno, pno1, batchno, prodpos = productpos) and sums one column per tax
 -- account (party of accounttype 20) named <pcode>_<pname with "." as "@" and no spaces>, for
 -- example [21_OutputCGST]. In Access these were crosstab queries whose columns follow the tax
--- accounts; SQLite has no crosstab, so the views below hold the line keys only, and a database
--- with tax accounts re-creates them with one column per account (tests/seed/99_taxac.sql shows
--- how): SUM(CASE WHEN taxplan.account = <pcode> THEN <line net amount> * taxplan.percent / 100 END)
--- over the taxplan rows whose taxname is the line's tax plan (applicablefor 1 on the sales side,
--- 2 on the purchase side).
+-- accounts; SQLite has no crosstab, so the views below hold the line keys only, and the
+-- database stand-in (stubs/JetSql.vb) makes them anew from the tax accounts whenever a query
+-- names one: per tax account SUM(CASE WHEN taxplan.account = <pcode> THEN net * taxplan.percent
+-- / 100 END) over the lines of taxac_line joined to the taxplan rows whose taxname is the line's
+-- tax plan and whose applicablefor is its side (1 sales, 2 purchase).
+CREATE VIEW taxac_line AS
+  SELECT 'sale' AS src, invno, pno1, batchno, productpos AS prodpos, taxper AS plan, amount - discount AS net, 1 AS side FROM saledetail
+  UNION ALL SELECT 'tout', invno, pno1, batchno, productpos, taxper, amount - discount, 1 FROM transferoutdetail
+  UNION ALL SELECT 'credit', creditno, pno1, batchno, productpos, taxtype, amount - discount, 1 FROM creditdetail
+  UNION ALL SELECT 'pur', sno, pno1, batchno, productpos, taxper, total - discountamount, 2 FROM purchasedetail
+  UNION ALL SELECT 'tin', sno, pno1, batchno, productpos, taxper, total - discountamount, 2 FROM transferindetail
+  UNION ALL SELECT 'debit', creditno, pno1, batchno, productpos, taxtype, amount - discount, 2 FROM debitdetail;
 CREATE VIEW sale_taxac AS SELECT invno, pno1, batchno, productpos AS prodpos FROM saledetail GROUP BY invno, pno1, batchno, productpos;
 CREATE VIEW tout_taxac AS SELECT invno, pno1, batchno, productpos AS prodpos FROM transferoutdetail GROUP BY invno, pno1, batchno, productpos;
 CREATE VIEW credit_taxac AS SELECT creditno AS invno, pno1, batchno, productpos AS prodpos FROM creditdetail GROUP BY creditno, pno1, batchno, productpos;

@@ -1,6 +1,7 @@
 ' Stand-in for the Jet/ACE SQL engine that the ADODB and System.Data.OleDb stand-ins (stubs/) reach:
 ' it opens the SQLite file that an ACE connection string names, translates the Jet SQL the library
-' writes into SQLite's dialect, and registers with Mono.Data.Sqlite the Jet functions that SQLite lacks.
+' writes into SQLite's dialect, registers with Mono.Data.Sqlite the Jet functions that SQLite lacks, and
+' makes the tax accounts' crosstab views (*_taxac), one column per tax account, as Access's crosstab did.
 ' Dates are stored as text 'yyyy-MM-dd HH:mm:ss' and Yes/No values as -1/0, as the schema expects.
 Imports System.Globalization
 Imports System.Text
@@ -12,6 +13,7 @@ Friend NotInheritable Class JetSql
     Private Shared ReadOnly Pool As New Dictionary(Of String, SqliteConnection)
     Private Shared ReadOnly IsoDate As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$")
     Private Shared ReadOnly SelectNext As New Regex("\G\s*select\b", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly TaxAc As New Regex("\b(sale|tout|credit|pur|tin|debit)_taxac\b", RegexOptions.IgnoreCase)
     Private Shared ReadOnly DateText As New Regex("^\s*\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(\s+\d{1,2}:\d\d(:\d\d)?(\s*[AP]M)?)?\s*$", RegexOptions.IgnoreCase)
 
     ' Opens the database file named by "Data Source=" (the ACE provider fails when it is missing).
@@ -29,8 +31,8 @@ Friend NotInheritable Class JetSql
         End If
         Dim m = Regex.Match(If(connectionString, ""), "Data Source\s*=\s*([^;]*)", RegexOptions.IgnoreCase)
         Dim file = m.Groups(1).Value.Trim()
+        If file <> "" Then file = OnDisk(IO.Path.GetFullPath(file))
         If Not m.Success OrElse Not IO.File.Exists(file) Then Throw New InvalidOperationException("Could not find file '" & file & "'.")
-        file = IO.Path.GetFullPath(file)
         If Not Pool.ContainsKey(file) Then
             Pool(file) = New SqliteConnection("Data Source=" & file & ";Version=3")
             Pool(file).Open()
@@ -38,8 +40,39 @@ Friend NotInheritable Class JetSql
         Return Pool(file)
     End Function
 
+    ' The file's path with each part spelt as on the disk, as Windows finds a file whatever the
+    ' case of its path (SQLite's own open, which MONO_IOMAP does not reach, would miss it).
+    Private Shared Function OnDisk(file As String) As String
+        Dim path = IO.Path.GetPathRoot(file)
+        For Each part In file.Substring(path.Length).Split({"/"c, "\"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim entries = If(IO.Directory.Exists(path), IO.Directory.GetFileSystemEntries(path).Select(Function(e) IO.Path.GetFileName(e)).ToList(), New List(Of String))
+            path = IO.Path.Combine(path, If(If(entries.FirstOrDefault(Function(e) e = part), entries.FirstOrDefault(Function(e) String.Equals(e, part, StringComparison.OrdinalIgnoreCase))), part))
+        Next
+        Return path
+    End Function
+
+    ' Access's crosstab queries sale_taxac ... debit_taxac, made anew as views when the tax
+    ' accounts have changed: the line keys of taxac_line (src/schema.sql) and one column per tax
+    ' account, named as the code reads it, with the line's tax on that account's tax plan rows.
+    Private Shared Sub TaxAcViews(db As SqliteConnection)
+        Dim cols As New StringBuilder()
+        Using r = New SqliteCommand("select pcode, pname from party where accounttype = 20 order by pcode", db).ExecuteReader()
+            While r.Read()
+                Dim pcode = CLng(Val(r.GetValue(0).ToString())), name = pcode & "_" & r.GetValue(1).ToString().Replace(".", "@").Replace(" ", "")
+                cols.Append(", SUM(CASE WHEN t.account = " & pcode & " THEN l.net * t.[percent] / 100 END) AS """ & name.Replace("""", """""") & """")
+            End While
+        End Using
+        For Each src In {"sale", "tout", "credit", "pur", "tin", "debit"}
+            Dim view = "CREATE VIEW " & src & "_taxac AS SELECT l.invno, l.pno1, l.batchno, l.prodpos" & cols.ToString() & " FROM taxac_line l LEFT JOIN taxplan t ON t.taxname = l.plan AND t.applicablefor = l.side WHERE l.src = '" & src & "' GROUP BY l.invno, l.pno1, l.batchno, l.prodpos"
+            Dim have = New SqliteCommand("select sql from sqlite_master where name = ?", db)
+            have.Parameters.Add(New SqliteParameter With {.Value = src & "_taxac"})
+            If CStr(have.ExecuteScalar()) <> view Then Call New SqliteCommand("DROP VIEW IF EXISTS " & src & "_taxac; " & view, db).ExecuteNonQuery()
+        Next
+    End Sub
+
     ' Makes a command for Jet SQL, binding the values to its '?' placeholders by position.
     Friend Shared Function NewCommand(db As SqliteConnection, sql As String, values As IEnumerable) As SqliteCommand
+        If TaxAc.IsMatch(sql) Then TaxAcViews(db)
         Dim cmd = db.CreateCommand()
         cmd.CommandText = DateTexts(db, Translate(sql))
         If values IsNot Nothing Then

@@ -215,6 +215,17 @@ Public Class AccountsTests
         Assert.DoesNotContain("Alpha Traders", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 0))))
     End Sub
 
+    ' With the tax group picked, the ledger reads the tax accounts' columns of the *_taxac views,
+    ' which the database stand-in makes from the tax accounts (no view is written by hand).
+    <Fact>
+    Public Sub GroupAccountLedger_WithTheTaxGroup_ListsItsAccountsBesideTheParties()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Duties & Taxes", "Sundry Creditors"})
+        report.SK_GroupLedger_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("300.00 CR|1000.00|1882.00|1182.00 CR", Cells(0, "Gamma Pharma", {3, 4, 5, 6}))
+        Assert.Equal({"Input CGST", "Input SGST", "Output CGST", "Output SGST"}, Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 0))).Where(Function(t) t.Contains("GST")).ToArray())
+    End Sub
+
     ' J63: balance at the start of a day, debit positive: a party's bills and ledger postings, the
     ' fixed accounts' document totals, the bank by cleared cheques only (V2 250 not cleared).
     <Fact>

@@ -48,7 +48,10 @@ Public Class SetupTests
 
     <Fact>
     Public Sub AReportWritesItsRunIntoTheUserLogDatabase()
-        Dim constring As String = TestDb.NewDatabase()
+        ' In a folder named with capitals, which WriteUserlog lower-cases with the whole string.
+        Dim folder As String = WorkArea(TestDb.NewDatabase())
+        Directory.Move(folder, folder & "-Caps")
+        Dim constring As String = Example.Program.ConnectionString(Path.Combine(folder & "-Caps", "pms17.accdb"))
         Dim form = TestDb.NewForm()
         Dim report As New PmsRenrevia4
         report.bankreport(form, constring, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "0", "admin")

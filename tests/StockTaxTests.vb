@@ -254,6 +254,17 @@ Public Class StockTaxTests
         Assert.Equal("445", Cell("TOTAL : 8", "CL QTY"))
     End Sub
 
+    ' The same at the trade rate, which no document of the seed holds: the stock view gives it as
+    ' NULL, so the opening stock counts at 0.
+    <Fact>
+    Public Sub SalesAndStockStatementDateWise_AtTheTradeRate()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TRADE RATE"}, check1:=True)
+        report.RG_StockSummaryDateWise(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("350.00", Cell("05/04/24", "OP QTY"))
+        Assert.Equal("0.00", Cell("05/04/24", "OP AMT"))
+    End Sub
+
     ' J68: the tax of a line over its plan: one account, all accounts, a line discount, and a plan on
     ' MRP x quantity (PUR12M of tests/seed/15_purchase.sql).
     <Fact>
