@@ -143,6 +143,17 @@ Public Class StockTaxTests
         Assert.Equal("50", Grid.TextMatrix(total, ColOf("Paracetamol 500 Tab")))
     End Sub
 
+    ' J56 with both of SA1's products picked: the order line of Paracetamol meets its own bill line only.
+    <Fact>
+    Public Sub LcRegisterJoinsEachOrderLineToItsOwnProduct()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS", "SYRUPS"}, grid2:={"MAIN"})
+        DialogAnswers.PickGrids(grid1:={"Paracetamol 500 Tab", "Cough Syrup 100ml"}, grid2:={"Alpha Traders"}, grid3:={"Transacted"})
+        report.MR_LCRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("60", Cell("10/04/24", "QTY"))
+        Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
+    End Sub
+
     ' J57: the pack PK9 issued against quotation Q9 of order OI9 (tests/seed/50_stock.sql) takes its
     ' 20 off the balance.
     <Fact>
