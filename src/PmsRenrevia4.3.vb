@@ -170,7 +170,7 @@ Partial Public Class PmsRenrevia4
 
         If acname > 0 Then
             ' Trims the plan name and doubles single quotes so it fits inside the SQL literal.
-            rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') and account = " & acname & "  order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Else
             rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         End If

@@ -282,6 +282,7 @@ Public Class StockTaxTests
     Public Sub TaxPlanRowsInOrderWithFreeUnitsAndTaxOnTax()
         Assert.Equal(66.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 21, 0, 0, 0, 0, 0, con)), 6)
         Assert.Equal(132.6, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 0, 0, 0, 0, 0, 0, con)), 6)
+        Assert.Equal(66.6, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 22, 0, 0, 0, 0, 0, con)), 6)
     End Sub
 
     ' J69: the invoice tax breakdown rebuilt for SA1: one row per tax account on 600 + 570.
