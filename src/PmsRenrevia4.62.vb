@@ -143,7 +143,6 @@ Partial Public Class PmsRenrevia4
                 ' balance. A positive value is a debit balance and a negative value a credit
                 ' balance.
                 amt = ReturnBalance(p2, cdt1, constring)
-                adocon.Close()
                 j = 0
                 ' The header LEFT JOINs its detail lines, so a document without lines still
                 ' appears once, with null product fields. Each detail line repeats the header
@@ -1222,6 +1221,7 @@ Partial Public Class PmsRenrevia4
             ' Reached only when every party finished without an error reaching the outer Catch.
             SK_FrmCusparty.Close()
             Oraconnection.Close()
+            adocon.Close()
             ' Returns the title text "Ledger - name From : start To end" built from the raw pname
             ' and dates.
             RG_Ledger = "Ledger - " & pname & " From : " & cdt1 & " To " & cdt2

@@ -97,6 +97,7 @@ Partial Public Class PmsRenrevia4
             prodcode = Val(nstr1(i))
             tstr = "SELECT party.* FROM party WHERE party.pcode =" & prodcode & "" & ""
             rs6.Clear()
+            rs3.Clear()
             da = New OleDb.OleDbDataAdapter(tstr, cn1)
             da.Fill(rs6)
             da.Dispose()

@@ -156,6 +156,16 @@ Public Class LedgerTests
         Assert.Equal({"MRT-R2|500|", "VHR-V2||250"}, Query("select adjbillno, adjbillgross, adjamt from temp3 order by adjbilldate"))
     End Sub
 
+    ' J11 with a list of parties: every party is written, and each party's rows once, under its own name.
+    <Fact>
+    Public Sub PartyLedgerOfSeveralParties()
+        report.RG_Ledger(con, #4/1/2024#, #5/31/2024#, "101,102", "Alpha Traders,Beta Stores")
+        Assert.Empty(DialogAnswers.Messages)
+        Assert.Contains("MRT-R2", Query("select adjbillno from temp3"))
+        report.RG_Ledger_G31122024(con, #4/1/2024#, #5/31/2024#, "101,102", "Alpha Traders,Beta Stores")
+        Assert.Equal({"Alpha Traders|5", "Beta Stores|3"}, Query("select pname, count(*) from temp3 group by pname order by pname"))
+    End Sub
+
     ' J12: the party ledgers of one head quarter, with its total.
     <Fact>
     Public Sub DistrictPartyLedger()
