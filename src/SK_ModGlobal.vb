@@ -367,7 +367,7 @@ Module SK_ModGlobal
 
             ' OLE DB matches the ? markers by position, not by name, so the parameters below must
             ' be added in column order. Date and time go in as literals, not as parameters.
-            StrSql = "INSERT INTO USERLOG(Username , Udate , Utime , Rtype , Recno, Cname,ValueText)VALUES(?,#" & Format(Date.Now, "dd/MM/yyyy") & "#,#" & Format(Date.Now, "hh:mm:ss tt") & "#,?,?,?,?)"
+            StrSql = "INSERT INTO USERLOG(Username , Udate , Utime , Rtype , Recno, Cname,ValueText)VALUES(?,#" & Format(Date.Now, "MM/dd/yyyy") & "#,#" & Format(Date.Now, "hh:mm:ss tt") & "#,?,?,?,?)"
             Dim i1 As Integer = 0
             cmd = New OleDb.OleDbCommand(StrSql, con)
             cmd.Parameters.AddWithValue("@Username", LoginOperator)

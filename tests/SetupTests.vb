@@ -55,11 +55,12 @@ Public Class SetupTests
         Dim log As New ADODB.Connection
         log.Open(constring.Replace("pms17.accdb", "pmsur17.accdb"))
         Dim rs As New ADODB.Recordset
-        rs.Open("select Username, Rtype, Recno from userlog", log, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open("select Username, Rtype, Recno, Udate from userlog", log, ADODB.CursorTypeEnum.adOpenStatic)
         Assert.Equal(1, rs.RecordCount)
         Assert.Equal("admin", rs.Fields("Username").Value)
         Assert.Equal(form.Text, rs.Fields("Rtype").Value)
         Assert.NotEqual("", form.Text)
+        Assert.Equal(Date.Today, CDate(rs.Fields("Udate").Value))
         log.Close()
     End Sub
 End Class
