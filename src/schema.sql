@@ -226,6 +226,11 @@ CREATE TABLE distributionparameter (
   discount4print TEXT COLLATE NOCASE,
   discount5print TEXT COLLATE NOCASE
 );
+-- The trial balance print formats that TrailBalanceAllRptSelection offers (9006 grouped, 9007
+-- drill-down); its first list shows the 9007 rows, so a new database needs them from the start.
+INSERT INTO distributionparameter (recordname, remarksstyle, headline10) VALUES
+  ('TrialPrint', 9006, 'TrialBalance.rpt'),
+  ('Trial_DrillDown', 9007, 'Trial_DrillDown.rpt');
 CREATE TABLE district (
   districtname TEXT COLLATE NOCASE,
   districtno INTEGER,
