@@ -168,12 +168,10 @@ Partial Public Class PmsRenrevia4
         rs = Nothing
         rs = New Recordset
 
-        If acname > 0 Then
-            ' Trims the plan name and doubles single quotes so it fits inside the SQL literal.
-            rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        Else
-            rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        End If
+        ' Trims the plan name and doubles single quotes so it fits inside the SQL literal. All the
+        ' plan's rows are walked even when an account is given, for the tax on earlier tax; the loop
+        ' keeps only that account's share.
+        rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If rs.RecordCount <= 0 Then
             Exit Function
