@@ -70,10 +70,7 @@ Public Class StockTaxTests
     Public Sub GstSaleBasedAddsTheSubCompanyFile()
         Dim file As String = con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c)
         IO.File.Copy(file, IO.Path.Combine(Application.StartupPath, "stocksub.accdb"), True)
-        Dim cn As New ADODB.Connection
-        cn.Open(con)
-        cn.Execute("insert into companysub (cname, sno, dbname) values ('SUB COMPANY', 1, 'stocksub')")
-        cn.Close()
+        Execute("insert into companysub (cname, sno, dbname) values ('SUB COMPANY', 1, 'stocksub')")
         DialogAnswers.Dates("01/04/2024", "30/04/2024")
         DialogAnswers.PickGrids()
         DialogAnswers.PickGrids()
