@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
     ''' their filters are cleared after each use.
     ''' </summary>
     Public Function MR_ReturnProfitLossAc(ByVal myform As Object, ByVal constring As String, ByVal yearfrom As Date,
-                                          ByRef ccdt As Date, ByRef ccdtt2 As Date,
+                                          ByRef cdt1 As Date, ByRef cdt2 As Date,
                                           ByRef openstock As Object, ByRef closingstock As Object, ByVal mrrec2 As ADODB.Recordset,
                                           ByVal mrrcd3 As ADODB.Recordset, ByVal mrrcd4 As ADODB.Recordset) As Object
 

@@ -174,6 +174,15 @@ Public Class AccountsTests
         Assert.Equal("17392.60||17392.60", Cells(0, "Total", {1, 2, 4}))
     End Sub
 
+    ' The profit or loss called directly with a period and the same stock values, no date dialog
+    ' opened first (Module1's period unset): the loss of the period given, as on the sheet.
+    <Fact>
+    Public Sub ProfitOrLoss_ReadsThePeriodItIsGiven()
+        Module1.cdt1 = Nothing
+        Module1.cdt2 = Nothing
+        Assert.Equal("-3169.60", report.MR_ReturnProfitLossAc(form, con, #4/1/2024#, #4/1/2024#, #5/31/2024#, 2800.0, 3000.0, New ADODB.Recordset, New ADODB.Recordset, New ADODB.Recordset))
+    End Sub
+
     ' Picked groups only: the others stay off the sheet.
     <Fact>
     Public Sub BalanceSheet_ShowsOnlyThePickedGroups()
