@@ -21,8 +21,9 @@ Public Module Module1
 #End Region
 
     Public Sub LoadMain()
-        ' Any failure below moves on to the next statement, so this sub returns normally even when
-        ' neither connection opened.
+        ' Failures while setting up the paths below move on to the next statement; a failure to
+        ' open the database is raised to the caller. The SQL Server connection, whose string only
+        ' the Crystal report details read, may fail to open and is left as it is.
         On Error Resume Next
         ' 1.  DATABASE FILE PATHS AND NAMES and CONNECTION STRING
         WArea = My.Application.Info.DirectoryPath
@@ -35,10 +36,12 @@ Public Module Module1
         "Data Source=" & FILE & ".accdb;" & _
         "Persist Security Info=False;" & _
         "Jet OLEDB:Database Password=" & PWD
+        On Error GoTo 0
         G_con = New ADODB.Connection
         G_con.ConnectionString = ADOStrcnn
         G_con.Open()
         ' sql server
+        On Error Resume Next
 
         Dim strcnn = "provider=sqloledb;Server=server\mssql8; Database=tsstest; User Id=test; password=test"
 
