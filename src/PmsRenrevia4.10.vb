@@ -50,9 +50,10 @@ Partial Public Class PmsRenrevia4
             ' The comparison ignores case; with no match, or on any error, the result stays False.
             If VB.LCase(tbl.Name) = VB.LCase(tblName) Then
                 MR_CheckTable = True
-                Exit Function
+                Exit For
             End If
         Next
+        conn.Close()
         cat = Nothing
         conn = Nothing
         Exit Function
@@ -71,19 +72,25 @@ Partial Public Class PmsRenrevia4
         myCon.Open()
         ' VB treats Nothing as "", so either returns True, but only after the connection opens.
         If tblName = "" Then
+            myCon.Close()
             Return True
         End If
         rtable = myCon.OpenSchema(ADODB.SchemaEnum.adSchemaTables)
         While rtable.EOF = False
             If VB.LCase(rtable.Fields("TABLE_NAME").Value) = VB.LCase(tblName) Then
+                rtable.Close()
                 myCon.Close()
                 Return True
             End If
             rtable.MoveNext()
         End While
+        rtable.Close()
+        myCon.Close()
         Exit Function
 1:
         MR_CheckTableExistance = False
+        If rtable IsNot Nothing AndAlso rtable.State <> ADODB.ObjectStateEnum.adStateClosed Then rtable.Close()
+        If myCon IsNot Nothing AndAlso myCon.State <> ADODB.ObjectStateEnum.adStateClosed Then myCon.Close()
     End Function
 
 End Class
