@@ -116,8 +116,8 @@ Partial Public Class PmsRenrevia4
         Dim rsg As New ADODB.Recordset
         Dim rsobs As New ADODB.Recordset
 
-        cdt1 = orcdt1
-        cdt2 = orcdt2
+        orcdt1 = cdt1
+        orcdt2 = cdt2
 
         Dim pmstype1 As String
         Dim pmscust(,) As String
@@ -143,11 +143,13 @@ Partial Public Class PmsRenrevia4
 
             pmsp_name.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -240,11 +242,15 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(ssql, 0, custhead, custlen, custpos, 1, cnn, 0, "", "", ssql_outst, 1, typehead, typelen, typepos, 1, cnn, ssql_incl, 1, collhead, colllen, collpos, 1, cnn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cnn.Close()
         Else
 
             pmscountno = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then            'if no child then exit
+                SK_FrmCusparty.Close()
+                cnn.Close()
                 Exit Function
             End If
 
@@ -326,7 +332,7 @@ Partial Public Class PmsRenrevia4
                 End If
             End If
 
-            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(Val(SK_FrmCusparty.MSHFlexGrid2.Rows - 1), 1) = 1 Then
+            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(Val(SK_FrmCusparty.MSHFlexGrid2.Rows - 1), 1) = 1 Or pmamt = 0 Then
                 pmsoutst = 1
             End If
 
@@ -413,7 +419,7 @@ Partial Public Class PmsRenrevia4
                             pmspcode = pmspcode & "," & rsobs.Fields.Item("PCODE").Value
                         End If
 
-                        osamt = osamt + ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
+                        osamt = ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
 
                         d_strbalance = srno & "OP CASH IN HAND"
 
@@ -471,7 +477,7 @@ Partial Public Class PmsRenrevia4
                             pmspcode = pmspcode & "," & rsobs.Fields.Item("PCODE").Value
                         End If
 
-                        osamt = osamt + ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
+                        osamt = ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
 
                         d_strbalance = srno & "OP CASH AT BANK"
 
@@ -901,7 +907,7 @@ Partial Public Class PmsRenrevia4
                     lxbankamt = 0
                     lxcrcashamt = 0
                     lxcrbankamt = 0
-                    ssql7 = "insert temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
+                    ssql7 = "insert into temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
                     cnn.Execute(ssql7)
                 End If
                 If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1647,8 +1653,10 @@ Partial Public Class PmsRenrevia4
                 lxbankamt = 0
                 lxcrcashamt = 0
                 lxcrbankamt = 0
+                lxduscramt = 0
+                lxdusdramt = 0
 
-                ssql7 = "insert temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
+                ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
                 cnn.Execute(ssql7)
 
             End If
