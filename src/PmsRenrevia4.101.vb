@@ -66,8 +66,8 @@ Partial Public Class PmsRenrevia4
         '==================
 
 
-        cdt1 = dt1
-        cdt2 = dt2
+        dt1 = cdt1
+        dt2 = cdt2
 
         If db = False Then
             Dim rs1 As ADODB.Recordset = New ADODB.Recordset
@@ -89,10 +89,10 @@ Partial Public Class PmsRenrevia4
             End If
             rs1.Close()
             ' A result of 5 from the date dialog ends the report before anything is written.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then objCon.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then objCon.Close() : Exit Function
             End If
         End If
 
@@ -164,10 +164,16 @@ Partial Public Class PmsRenrevia4
         ' A ticked cbCheckReject skips the whole report. The function then returns Nothing with
         ' temp1 untouched.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            rs2.Close()
+            objCon.Close()
         Else
             selcount = 0
             ' Rows = 1 means the grid holds only its header, so there is nothing to report.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                rs2.Close()
+                objCon.Close()
                 Exit Function
             Else
                 For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -260,8 +266,8 @@ Partial Public Class PmsRenrevia4
             End If
             ' A ticked Journal row sets adjflag, which brings in the journal-side queries
             ' (adjstr1). Ticking only that row leaves adjcnt at 0, so the report uses journal
-            ' bills alone.
-            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(SK_FrmCusparty.MSHFlexGrid2.Rows - 1, 1) = 1 Then
+            ' bills alone. With no type listed, an unticked Journal row counts as all, as above.
+            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(SK_FrmCusparty.MSHFlexGrid2.Rows - 1, 1) = 1 Or adjcnt = 0 Then
                 adjflag = 1
             End If
             singlename = False
@@ -391,9 +397,12 @@ Partial Public Class PmsRenrevia4
                 rs.Open(invstr, objCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 dr1 = rs.RecordCount
 
-                ' A True from pmsProcessStatus ends the function here, with temp1 partly filled
-                ' and the connection still open.
+                ' A True from pmsProcessStatus ends the function here, with temp1 partly filled.
                 If pmsProcessStatus(drs, "") = True Then
+                    rs.Close()
+                    rs2.Close()
+                    Call pmsCloseProcess(drs)
+                    objCon.Close()
                     Exit Function
                 End If
                 If Not (oparr1(rcot, 0) = "") Then
@@ -1035,9 +1044,9 @@ Partial Public Class PmsRenrevia4
             ElseIf adjflag = 1 Then
                 invstr = "" & adjstr1 & " order by voucher.mdate,journaldetail.mno"
             End If
-            ' DISTINCT merges rows that agree in every listed column. Two equal payments of one
-            ' type to one party on one day count once.
-            strSQL = "Select distinct  type1,pcode,pname,invdt,invdate,pamt as dramt,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
+            ' Every bill payment row is kept, so equal payments of one type to one party on one
+            ' day are each counted.
+            strSQL = "Select type1,pcode,pname,invdt,invdate,pamt as dramt,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
 
             rs22 = Nothing
             rs22 = New ADODB.Recordset
@@ -1098,7 +1107,7 @@ Partial Public Class PmsRenrevia4
             invstr = adjstr & " order by voucher.mdate,voucherdetail.mno"
             ' nqry has to be built here, before adjstr is reused for the mjournal payment query on
             ' the next line.
-            nqry = "Select distinct  type1,pcode,pname,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
+            nqry = "Select type1,pcode,pname,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
             adjstr = "Select '1' as type1, party.pcode,party.pname,mjournaldetail.mno,voucher.mdate as invdt,mjournal.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear,iif(Format(voucher.mdate,'MMM')='Jan',1,iif(Format(voucher.mdate,'MMM')='Feb',2,iif(Format(voucher.mdate,'MMM')='Mar',3,iif(Format(voucher.mdate,'MMM')='Apr',4,iif(Format(voucher.mdate,'MMM')='May',5,iif(Format(voucher.mdate,'MMM')='Jun',6,iif(Format(voucher.mdate,'MMM')='Jul',7,iif(Format(voucher.mdate,'MMM')='Aug',8,iif(Format(voucher.mdate,'MMM')='Sep',9,iif(Format(voucher.mdate,'MMM')='Oct',10,iif(Format(voucher.mdate,'MMM')='Nov',11,iif(Format(voucher.mdate,'MMM')='Dec',12)))))))))))) as mmonth,sum(adjustvalue.amount) as pamt from (((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno) left join party on mjournaldetail.pcode=party.pcode)left join adjustvalue on mjournal.mno=adjustvalue.tono)left join voucher on adjustvalue.fromno=voucher.mno where adjustvalue.totype='MJournal' and adjustvalue.type=4 and mjournaldetail.acctype='CR' and party.accounttype in (2,10,11) and mjournal.type in (" & nstr & ") and voucher.mdate between #" & fromcdt1 & "# and #" & tocdt2 & "# group by party.pcode,party.pname,mjournaldetail.mno,mjournal.narration,voucher.mdate"
             adjstr1 = "Select '2' as type1, party.pcode,party.pname,journaldetail.mno,voucher.mdate as invdt,journal.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear,iif(Format(voucher.mdate,'MMM')='Jan',1,iif(Format(voucher.mdate,'MMM')='Feb',2,iif(Format(voucher.mdate,'MMM')='Mar',3,iif(Format(voucher.mdate,'MMM')='Apr',4,iif(Format(voucher.mdate,'MMM')='May',5,iif(Format(voucher.mdate,'MMM')='Jun',6,iif(Format(voucher.mdate,'MMM')='Jul',7,iif(Format(voucher.mdate,'MMM')='Aug',8,iif(Format(voucher.mdate,'MMM')='Sep',9,iif(Format(voucher.mdate,'MMM')='Oct',10,iif(Format(voucher.mdate,'MMM')='Nov',11,iif(Format(voucher.mdate,'MMM')='Dec',12)))))))))))) as mmonth,sum(adjustvalue.amount) as pamt from (((journal left join journaldetail on journal.mno=journaldetail.mno) left join party on journaldetail.pcode=party.pcode)left join adjustvalue on journal.mno=adjustvalue.tono)left join voucher on adjustvalue.fromno=voucher.mno where adjustvalue.totype='Journal' and adjustvalue.type=4 and journaldetail.acctype='CR' and party.accounttype in (2,10,11)  and voucher.mdate between #" & fromcdt1 & "# and #" & tocdt2 & "# group by party.pcode,party.pname,journaldetail.mno,journal.narration,voucher.mdate"
 
@@ -1109,7 +1118,7 @@ Partial Public Class PmsRenrevia4
             ElseIf adjflag = 1 Then
                 invstr = "" & adjstr1 & " order by voucher.mdate,journaldetail.mno"
             End If
-            outstring2 = "Select distinct  type1,pcode,pname,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
+            outstring2 = "Select type1,pcode,pname,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & invstr & ") order by invdt,myear,mmonth"
             ' type1 is left out of the GROUP BY, so voucher totals and bill payments for the same
             ' party and date net into one row. For example, 8000 paid with 5000 against bills
             ' leaves 3000 as Other Expense.
