@@ -124,6 +124,7 @@ Partial Public Class PmsRenrevia4
             xmno = tpartyrs.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            Mycon.Close()
             Exit Sub
         End If
         ' The value returned for cdt1 is shown as the opening balance and then carried as the
@@ -131,6 +132,9 @@ Partial Public Class PmsRenrevia4
         xopbal = MR_ReturnBalance(Constring, PC, cdt1, 1, 1, xMytablep3, xMytable11000)
 
         prss = 0
+        ' sdt1 and sdt2 are cdt1 and cdt2 as dd/MM/yyyy text whatever the system short date.
+        Dim sdt1 As String = cdt1.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        Dim sdt2 As String = cdt2.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         ' Account type 13 takes the sales side (sale, wholesale, transfer-out and credit notes)
         ' and 12 the purchase side (purchase, transfer-in and debit notes). Any other type shows
         ' only money, journal, voucher, footer and mjournal lines.
@@ -138,14 +142,13 @@ Partial Public Class PmsRenrevia4
             If msrs.State = 1 Then msrs.Close()
             msrs = Nothing
             msrs = New ADODB.Recordset
-            ' Jet date literals between # are read month first. So the dd/MM/yyyy text of cdt1 and
-            ' cdt2 is cut by position and rearranged: a date shown as DD/MM/YYYY becomes
-            ' #MM-DD-YYYY#. This needs the current short date format to give a two-digit day and
-            ' month and a four-digit year; any other layout yields a wrong or invalid range.
+            ' Jet date literals between # are read month first. So the dd/MM/yyyy text in sdt1 and
+            ' sdt2 is cut by position and rearranged: a date shown as DD/MM/YYYY becomes
+            ' #MM-DD-YYYY#.
             msrs.Open("select sale.* from  sale " & _
-                    "where invdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-                    Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-                    "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# order by [invdate],autoinc", Mycon _
+                    "where invdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+                    Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+                    "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# order by [invdate],autoinc", Mycon _
                     , ADODB.CursorTypeEnum.adOpenStatic)
             ' RecordCount is known before reading because the cursor is static. The counting loop
             ' leaves the cursor at EOF, so it is moved back to the first row.
@@ -164,9 +167,9 @@ Partial Public Class PmsRenrevia4
             wholesalers = Nothing
             wholesalers = New ADODB.Recordset
             wholesalers.Open("select wholesale.* from  wholesale " & _
-                  "where invdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-                  Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-                  "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# order by [invdate],[invno]", Mycon _
+                  "where invdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+                  Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+                  "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# order by [invdate],[invno]", Mycon _
                   , ADODB.CursorTypeEnum.adOpenStatic)
             If wholesalers.RecordCount > 0 Then
                 wholesalers.MoveFirst()
@@ -187,9 +190,9 @@ Partial Public Class PmsRenrevia4
             ' sale, wholesale and purchase rows have no such test. val(invno) sorts numeric text
             ' by value, so 10 follows 9 rather than 1.
             prs.Open("select transferout.* from  transferout " & _
-           "where invdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-           Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-           "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],val(invno)", Mycon _
+           "where invdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+           Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+           "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],val(invno)", Mycon _
            , ADODB.CursorTypeEnum.adOpenStatic)
             If prs.RecordCount > 0 Then
                 prs.MoveFirst()
@@ -207,9 +210,9 @@ Partial Public Class PmsRenrevia4
             trs = Nothing
             trs = New ADODB.Recordset
             op = "select credit.* from  credit" & _
-                  " where creditdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-                  Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-                  "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & _
+                  " where creditdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+                  Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+                  "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & _
                   "# and postinginaccount = true order by [creditdate],val(creditno)"
             trs.Open(op, Mycon _
                 , ADODB.CursorTypeEnum.adOpenStatic)
@@ -233,9 +236,9 @@ Partial Public Class PmsRenrevia4
             purchasers = Nothing
             purchasers = New ADODB.Recordset
             purchasers.Open("select purchase.* from  purchase " & _
-                      "where sdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-                      Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-                      "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# order by [sdate]", Mycon, ADODB.CursorTypeEnum.adOpenStatic)
+                      "where sdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+                      Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+                      "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# order by [sdate]", Mycon, ADODB.CursorTypeEnum.adOpenStatic)
             If purchasers.RecordCount > 0 Then
                 purchasers.MoveFirst()
                 Do While Not purchasers.EOF
@@ -251,9 +254,9 @@ Partial Public Class PmsRenrevia4
             prs1 = Nothing
             prs1 = New ADODB.Recordset
             prs1.Open("select transferin.* from  transferin " & _
-         "where sdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-         Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-         "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# and postinginaccount = true order by [sdate],val(sno)", Mycon _
+         "where sdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+         Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+         "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# and postinginaccount = true order by [sdate],val(sno)", Mycon _
          , ADODB.CursorTypeEnum.adOpenStatic)
             If prs1.RecordCount > 0 Then
                 prs1.MoveFirst()
@@ -270,9 +273,9 @@ Partial Public Class PmsRenrevia4
             rs507 = Nothing
             rs507 = New ADODB.Recordset
             rs507.Open("select debit.* from  debit " & _
-            "where creditdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-            Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-            "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", Mycon _
+            "where creditdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+            Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+            "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", Mycon _
             , ADODB.CursorTypeEnum.adOpenStatic)
             If rs507.RecordCount > 0 Then
                 rs507.MoveFirst()
@@ -291,9 +294,9 @@ Partial Public Class PmsRenrevia4
         trs19 = Nothing
         trs19 = New ADODB.Recordset
         trs19.Open("select moneydetail.* from  moneydetail " & _
-              "where mdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-              Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-              "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & _
+              "where mdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+              Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+              "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & _
               "# and pcode = " & LTrim$(Str$(PC)) & " order by [mdate],val(mno)", Mycon _
               , ADODB.CursorTypeEnum.adOpenStatic)
         If trs19.RecordCount > 0 Then
@@ -316,9 +319,9 @@ Partial Public Class PmsRenrevia4
         trs18.Open("select voucherdetail.* from  voucherdetail " & _
               "where mno in (select voucher.mno from  voucher " & _
                    "where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & _
-                    LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-              Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-              "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & _
+                    LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+              Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+              "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & _
               "#) order by [mdate],val(mno)", Mycon _
               , ADODB.CursorTypeEnum.adOpenStatic)
         If trs18.RecordCount > 0 Then
@@ -338,8 +341,8 @@ Partial Public Class PmsRenrevia4
         trs111.Open("select journaldetail.* from  journaldetail " & _
               "where mno in (select journal.mno from  journal " & _
                    "where mno in (select journaldetail.mno from  journaldetail where pcode = " & _
-                   LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-              "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & _
+                   LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(sdt1, 4, 2) & "-" & Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+              "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & _
               "#) order by [mdate],val(mno)", Mycon _
               , ADODB.CursorTypeEnum.adOpenStatic)
 
@@ -359,9 +362,9 @@ Partial Public Class PmsRenrevia4
         ' Here the party and date test sits on footerdetail itself, but other parties' lines with
         ' the same mno are still returned and are filtered later by pcode.
         op = "select footerdetail.* from  footerdetail " & _
-              "where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim$(Str$(PC)) & " and  mdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-              Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-              "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & _
+              "where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim$(Str$(PC)) & " and  mdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+              Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+              "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & _
               "#) order by [mdate],val(mno)"
 
         table56.Open(op, Mycon _
@@ -379,9 +382,9 @@ Partial Public Class PmsRenrevia4
         table58.Open("select mjournaldetail.* from  mjournaldetail " & _
                      "where mno in (select mjournal.mno from  mjournal " & _
                            "where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & _
-                  LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(cdt1, 4, 2) & "-" & _
-                  Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & _
-                  "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) order by [mdate],val(mno)", Mycon _
+                  LTrim$(Str$(PC)) & ") and  mdate between #" & Mid$(sdt1, 4, 2) & "-" & _
+                  Mid$(sdt1, 1, 2) & "-" & Mid$(sdt1, 7, 4) & _
+                  "# and #" & Mid$(sdt2, 4, 2) & "-" & Mid$(sdt2, 1, 2) & "-" & Mid$(sdt2, 7, 4) & "#) order by [mdate],val(mno)", Mycon _
                            , ADODB.CursorTypeEnum.adOpenStatic)
         If table58.RecordCount > 0 Then
             table58.MoveFirst()
@@ -953,8 +956,8 @@ Partial Public Class PmsRenrevia4
                                         , ADODB.CursorTypeEnum.adOpenStatic)
                                     If rsparameter1.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(jf, 6, rsparameter1.Fields("narration").Value)
-                                        If vrs2.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(jf, 8, "No. " & LTrim$(RTrim$(rsparameter1.Fields("mopno").Value)) & " Dt." & Format(rsparameter1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim$(RTrim$(rsparameter1.Fields("moppay").Value)) & ", " & LTrim$(RTrim$(rsparameter1.Fields("mopbank").Value)) & " C. Dt." & Format(rsparameter1.Fields("cleardate").Value, "dd/MM/yy"))
+                                        If rsparameter1.Fields("mop").Value <> "C" Then
+                                            myform.MSHFlexGrid1.set_TextMatrix(jf, 6, myform.MSHFlexGrid1.get_TextMatrix(jf, 6) & " No. " & LTrim$(RTrim$(rsparameter1.Fields("mopno").Value)) & " Dt." & Format(rsparameter1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim$(RTrim$(rsparameter1.Fields("moppay").Value)) & ", " & LTrim$(RTrim$(rsparameter1.Fields("mopbank").Value)) & " C. Dt." & Format(rsparameter1.Fields("cleardate").Value, "dd/MM/yy"))
 
                                         End If
                                     End If
@@ -991,6 +994,7 @@ Partial Public Class PmsRenrevia4
 
         ' The log records the window title and at most the first 200 characters of the heading.
         WriteUserlog(myform.Text, Mid$(myform.Label3.Text, 1, 200), Constring, LoginOperator)
+        Mycon.Close()
     End Sub
 
 
