@@ -158,12 +158,14 @@ Partial Public Class PmsRenrevia4
         If iTRDH.State = 1 Then iTRDH.Close()
         iTRDH = Nothing
         iTRDH = New ADODB.Recordset
-        ' The date literals are rebuilt from the text form of cdt1 and cdt2 by position, taking
-        ' characters 4-5, then 1-2, then 7-10. This only works when a Date converts to text as
-        ' dd/MM/yyyy. It turns dd/MM/yyyy into MM-dd-yyyy, the month-first form that # # literals
-        ' are read in. Every range query below repeats this conversion. val(sno) sorts numbers
+        Dim sdt1 As String = cdt1.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        Dim sdt2 As String = cdt2.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        ' The date literals are rebuilt by position from sdt1 and sdt2, the dd/MM/yyyy text of
+        ' cdt1 and cdt2 whatever the system short date, taking characters 4-5, then 1-2, then
+        ' 7-10. It turns dd/MM/yyyy into MM-dd-yyyy, the month-first form that # # literals are
+        ' read in. Every range query below repeats this conversion. val(sno) sorts numbers
         ' stored as text by value, so 9 comes before 10.
-        iTRDH.Open("select purchase.* from  purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [sdate],val(sno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        iTRDH.Open("select purchase.* from  purchase where sdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [sdate],val(sno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If iTRDH.RecordCount > 0 Then
             iTRDH.MoveFirst()
             Do While iTRDH.EOF = False
@@ -180,7 +182,7 @@ Partial Public Class PmsRenrevia4
         ' Transfers in, transfers out, credit notes and debit notes are taken only when
         ' postinginaccount is true, so unposted ones never reach the ledger. Purchases, sales and
         ' wholesale bills have no such filter.
-        iTRD.Open("select transferin.* from  transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true Order by [sdate],val(sno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        iTRD.Open("select transferin.* from  transferin where sdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true Order by [sdate],val(sno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If iTRD.RecordCount > 0 Then
             iTRD.MoveFirst()
             Do While iTRD.EOF = False
@@ -193,7 +195,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettax3s.State = 1 Then MyDataSettax3s.Close()
         MyDataSettax3s = Nothing
         MyDataSettax3s = New ADODB.Recordset
-        MyDataSettax3s.Open("select sale.* from  sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [invdate],autoinc", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax3s.Open("select sale.* from  sale where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [invdate],autoinc", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax3s.RecordCount > 0 Then
             MyDataSettax3s.MoveFirst()
             Do While MyDataSettax3s.EOF = False
@@ -207,7 +209,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettax5.State = 1 Then MyDataSettax5.Close()
         MyDataSettax5 = Nothing
         MyDataSettax5 = New ADODB.Recordset
-        MyDataSettax5.Open("select wholesale.* from  wholesale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [invdate],[invno]", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax5.Open("select wholesale.* from  wholesale where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [invdate],[invno]", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax5.RecordCount > 0 Then
             MyDataSettax5.MoveFirst()
             Do While MyDataSettax5.EOF = False
@@ -220,7 +222,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettax3.State = 1 Then MyDataSettax3.Close()
         MyDataSettax3 = Nothing
         MyDataSettax3 = New ADODB.Recordset
-        MyDataSettax3.Open("select transferout.* from  transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],val(invno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax3.Open("select transferout.* from  transferout where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],val(invno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax3.RecordCount > 0 Then
             MyDataSettax3.MoveFirst()
             Do While MyDataSettax3.EOF = False
@@ -233,7 +235,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettaxbj.State = 1 Then MyDataSettaxbj.Close()
         MyDataSettaxbj = Nothing
         MyDataSettaxbj = New ADODB.Recordset
-        MyDataSettaxbj.Open("select credit.* from  credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettaxbj.Open("select credit.* from  credit where creditdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettaxbj.RecordCount > 0 Then
             MyDataSettaxbj.MoveFirst()
             Do While MyDataSettaxbj.EOF = False
@@ -247,7 +249,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettaxbo.State = 1 Then MyDataSettaxbo.Close()
         MyDataSettaxbo = Nothing
         MyDataSettaxbo = New ADODB.Recordset
-        MyDataSettaxbo.Open("select debit.* from  debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettaxbo.Open("select debit.* from  debit where creditdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettaxbo.RecordCount > 0 Then
             MyDataSettaxbo.MoveFirst()
             Do While MyDataSettaxbo.EOF = False
@@ -264,7 +266,7 @@ Partial Public Class PmsRenrevia4
         ' Money lines are taken only where this account is the party. The journal, voucher and
         ' mjournal queries below fetch every line of any document this account appears in. Rows
         ' for other accounts are dropped later by the pcode test.
-        xprat.Open("select moneydetail.* from  moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(PC)) & " order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        xprat.Open("select moneydetail.* from  moneydetail where mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and pcode = " & LTrim(Str(PC)) & " order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If xprat.RecordCount > 0 Then
             xprat.MoveFirst()
             Do While xprat.EOF = False
@@ -278,7 +280,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettax3m.State = 1 Then MyDataSettax3m.Close()
         MyDataSettax3m = Nothing
         MyDataSettax3m = New ADODB.Recordset
-        MyDataSettax3m.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax3m.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax3m.RecordCount > 0 Then
             MyDataSettax3m.MoveFirst()
             Do While MyDataSettax3m.EOF = False
@@ -292,7 +294,7 @@ Partial Public Class PmsRenrevia4
         If MyDataSettax3j.State = 1 Then MyDataSettax3j.Close()
         MyDataSettax3j = Nothing
         MyDataSettax3j = New ADODB.Recordset
-        MyDataSettax3j.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax3j.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax3j.RecordCount > 0 Then
             MyDataSettax3j.MoveFirst()
             Do While MyDataSettax3j.EOF = False
@@ -306,13 +308,13 @@ Partial Public Class PmsRenrevia4
         MyDataSettax4 = Nothing
         MyDataSettax4 = New ADODB.Recordset
         ' Footer lines are picked by their own pcode and mdate, not through a header table.
-        MyDataSettax4.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Str(PC)) & " and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettax4.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Str(PC)) & " and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettax4.RecordCount > 0 Then MyDataSettax4.MoveFirst()
 
         If MyDataSettaxbs.State = 1 Then MyDataSettaxbs.Close()
         MyDataSettaxbs = Nothing
         MyDataSettaxbs = New ADODB.Recordset
-        MyDataSettaxbs.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        MyDataSettaxbs.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
         If MyDataSettaxbs.RecordCount > 0 Then MyDataSettaxbs.MoveFirst()
 
         ' The grid has seven columns: Date, Particulars, No., Debit, Credit, Balance and
@@ -941,8 +943,8 @@ Partial Public Class PmsRenrevia4
                                     MyDataSettax2.Open("select " & tmps & ".* from  " & tmps & " where mno='" & Replace(LTrim(MyDataSettaxbp.Fields("mno").Value), "'", "''") & "'", MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
                                     If MyDataSettax2.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(cntbs, 6, MyDataSettax2.Fields("narration").Value)
-                                        If MyDataSettax6.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(cntbs, 8, "No. " & LTrim(RTrim(MyDataSettax2.Fields("mopno").Value)) & " Dt." & Format(MyDataSettax2.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(MyDataSettax2.Fields("moppay").Value)) & ", " & LTrim(RTrim(MyDataSettax2.Fields("mopbank").Value)) & " C. Dt." & Format(MyDataSettax2.Fields("cleardate").Value, "dd/MM/yy"))
+                                        If MyDataSettax2.Fields("mop").Value <> "C" Then
+                                            myform.MSHFlexGrid1.set_TextMatrix(cntbs, 6, MyDataSettax2.Fields("narration").Value & " No. " & LTrim(RTrim(MyDataSettax2.Fields("mopno").Value)) & " Dt." & Format(MyDataSettax2.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(MyDataSettax2.Fields("moppay").Value)) & ", " & LTrim(RTrim(MyDataSettax2.Fields("mopbank").Value)) & " C. Dt." & Format(MyDataSettax2.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
 
                                     End If
