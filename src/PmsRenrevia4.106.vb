@@ -54,6 +54,7 @@ Partial Public Class PmsRenrevia4
             ptype = p1c.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            xconn.Close()
             Exit Sub
         End If
         mdt = xMytable11000.Fields("yearfrom").Value
@@ -71,10 +72,12 @@ Partial Public Class PmsRenrevia4
         If xrc.State = 1 Then xrc.Close()
         xrc = Nothing
         xrc = New ADODB.Recordset
-        ' Each date literal is cut from the string form of the date with Mid. This assumes the
-        ' form is dd/MM/yyyy, and the pieces are rearranged to month-day-year. For example,
+        Dim sdt1 As String = cdt1.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        Dim sdt2 As String = cdt2.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        ' Each date literal is cut with Mid from sdt1 or sdt2, the date's dd/MM/yyyy text whatever
+        ' the system short date, and the pieces are rearranged to month-day-year. For example,
         ' 05/03/2024 becomes #03-05-2024#. The same pattern is used in every query below.
-        xrc.Open("select sale.* from  sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [invdate],autoinc", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        xrc.Open("select sale.* from  sale where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [invdate],autoinc", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If xrc.RecordCount > 0 Then
             xrc.MoveFirst()
             Do While xrc.EOF = False
@@ -91,7 +94,7 @@ Partial Public Class PmsRenrevia4
         If x2rc.State = 1 Then x2rc.Close()
         x2rc = Nothing
         x2rc = New ADODB.Recordset
-        x2rc.Open("select purchase.* from  purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [sdate],val(sno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        x2rc.Open("select purchase.* from  purchase where sdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [sdate],val(sno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If x2rc.RecordCount > 0 Then
             x2rc.MoveFirst()
             Do While x2rc.EOF = False
@@ -106,7 +109,7 @@ Partial Public Class PmsRenrevia4
         If x1c.State = 1 Then x1c.Close()
         x1c = Nothing
         x1c = New ADODB.Recordset
-        x1c.Open("select wholesale.* from  wholesale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# order by [invdate],[invno]", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        x1c.Open("select wholesale.* from  wholesale where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# order by [invdate],[invno]", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If x1c.RecordCount > 0 Then
             x1c.MoveFirst()
             Do While x1c.EOF = False
@@ -124,7 +127,7 @@ Partial Public Class PmsRenrevia4
         x1rc = New ADODB.Recordset
         ' Transfers out, transfers in, credit notes and debit notes only count when
         ' postinginaccount is true.
-        x1rc.Open("select transferout.* from  transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],autoinc", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        x1rc.Open("select transferout.* from  transferout where invdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true Order by [invdate],autoinc", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If x1rc.RecordCount > 0 Then
             x1rc.MoveFirst()
             Do While x1rc.EOF = False
@@ -140,7 +143,7 @@ Partial Public Class PmsRenrevia4
         If x5rc.State = 1 Then x5rc.Close()
         x5rc = Nothing
         x5rc = New ADODB.Recordset
-        x5rc.Open("select transferin.* from  transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true Order by [sdate],val(sno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        x5rc.Open("select transferin.* from  transferin where sdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true Order by [sdate],val(sno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If x5rc.RecordCount > 0 Then
             x5rc.MoveFirst()
             Do While x5rc.EOF = False
@@ -158,7 +161,7 @@ Partial Public Class PmsRenrevia4
         If xirc.State = 1 Then xirc.Close()
         xirc = Nothing
         xirc = New ADODB.Recordset
-        xirc.Open("select credit.* from  credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        xirc.Open("select credit.* from  credit where creditdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If xirc.RecordCount > 0 Then
             xirc.MoveFirst()
             Do While xirc.EOF = False
@@ -175,7 +178,7 @@ Partial Public Class PmsRenrevia4
         If ddrc.State = 1 Then ddrc.Close()
         ddrc = Nothing
         ddrc = New ADODB.Recordset
-        ddrc.Open("select debit.* from  debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        ddrc.Open("select debit.* from  debit where creditdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and postinginaccount = true order by [creditdate],val(creditno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If ddrc.RecordCount > 0 Then
             ddrc.MoveFirst()
             Do While ddrc.EOF = False
@@ -194,7 +197,7 @@ Partial Public Class PmsRenrevia4
         ' Money receipt lines are filtered to this party here. The voucher, journal and mjournal
         ' queries below instead return every line of each document that touches the party, so the
         ' other side of the entry can be named.
-        xmrc.Open("select moneydetail.* from  moneydetail where mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and pcode = " & LTrim(Str(PC)) & " order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        xmrc.Open("select moneydetail.* from  moneydetail where mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "# and pcode = " & LTrim(Str(PC)) & " order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If xmrc.RecordCount > 0 Then
             xmrc.MoveFirst()
             Do While xmrc.EOF = False
@@ -208,7 +211,7 @@ Partial Public Class PmsRenrevia4
         If vrc.State = 1 Then vrc.Close()
         vrc = Nothing
         vrc = New ADODB.Recordset
-        vrc.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        vrc.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If vrc.RecordCount > 0 Then
             vrc.MoveFirst()
             Do While vrc.EOF = False
@@ -221,7 +224,7 @@ Partial Public Class PmsRenrevia4
         If vev1rc.State = 1 Then vev1rc.Close()
         vev1rc = Nothing
         vev1rc = New ADODB.Recordset
-        vev1rc.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        vev1rc.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If vev1rc.RecordCount > 0 Then
             vev1rc.MoveFirst()
             Do While vev1rc.EOF = False
@@ -235,7 +238,7 @@ Partial Public Class PmsRenrevia4
         vevtab1 = New ADODB.Recordset
         ' A footerdetail document is selected when any of its lines has this party and falls in
         ' the date range.
-        vevtab1.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Str(PC)) & " and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        vevtab1.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " & LTrim(Str(PC)) & " and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If vevtab1.RecordCount > 0 Then
             vevtab1.MoveFirst()
         End If
@@ -244,7 +247,7 @@ Partial Public Class PmsRenrevia4
         If vev2rc.State = 1 Then vev2rc.Close()
         vev2rc = Nothing
         vev2rc = New ADODB.Recordset
-        vev2rc.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        vev2rc.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
         If vev2rc.RecordCount > 0 Then
             vev2rc.MoveFirst()
         End If
@@ -641,8 +644,8 @@ topu3:
                                         myform.MSHFlexGrid1.set_TextMatrix(j, 6, m4c.Fields("narration").Value)
                                         ' Instrument details are written only when the mop value
                                         ' is not "C".
-                                        If m6.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(j, 8, "No. " & LTrim(RTrim(m4c.Fields("mopno").Value)) & " Dt." & Format(m4c.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(m4c.Fields("moppay").Value)) & ", " & LTrim(RTrim(m4c.Fields("mopbank").Value)) & " C. Dt." & Format(m4c.Fields("cleardate").Value, "dd/MM/yy"))
+                                        If m4c.Fields("mop").Value <> "C" Then
+                                            myform.MSHFlexGrid1.set_TextMatrix(j, 6, m4c.Fields("narration").Value & " No. " & LTrim(RTrim(m4c.Fields("mopno").Value)) & " Dt." & Format(m4c.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(m4c.Fields("moppay").Value)) & ", " & LTrim(RTrim(m4c.Fields("mopbank").Value)) & " C. Dt." & Format(m4c.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
                                     End If
                                 Else
@@ -693,5 +696,6 @@ topu3:
         ' The log entry takes the form title and, at most, the first 200 characters of the heading
         ' label.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), Constring, LoginOperator)
+        xconn.Close()
     End Sub
 End Class
