@@ -139,14 +139,15 @@ Partial Public Class PmsRenrevia4
             acctype = xMytablep1.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            cn.Close()
             Exit Sub
         End If
         mlbalance = xcomp.Fields("yearfrom").Value
         Dim rsdaybook
         Dim d1 As String
         Dim d2 As String
-        d1 = Format(cdt1, "MM/dd/yyyy")
-        d2 = Format(cdt2, "MM/dd/yyyy")
+        d1 = cdt1.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        d2 = cdt2.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         ' The opening balance covers the company's yearfrom up to the day before cdt1. A positive
         ' result is shown as Dr. and a negative one as Cr.
@@ -172,11 +173,10 @@ Partial Public Class PmsRenrevia4
         End If
         xMytableld = Nothing
         xMytableld = New ADODB.Recordset
-        ' Characters 4-5, 1-2 and 7-10 of the date's string form are rearranged into the
-        ' MM-dd-yyyy order that Access # literals read. This relies on the system short date being
-        ' dd/MM/yyyy with two-digit day and month. The same pattern repeats in every range query
+        ' d1 and d2 hold the dates in the MM/dd/yyyy order that Access # literals read,
+        ' independent of the system short date. The same pattern repeats in every range query
         ' below.
-        mStr = "select moneydetail.* from  moneydetail where mdate between #" + Mid(cdt1, 4, 2) + "-" + Mid(cdt1, 1, 2) + "-" + Mid(cdt1, 7, 4) + "# and #" + Mid(cdt2, 4, 2) + "-" + Mid(cdt2, 1, 2) + "-" + Mid(cdt2, 7, 4) + "# and pcode = " + LTrim(Str(PC)) + " order by [mdate],val(mno)"
+        mStr = "select moneydetail.* from  moneydetail where mdate between #" + d1 + "# and #" + d2 + "# and pcode = " + LTrim(Str(PC)) + " order by [mdate],val(mno)"
 
 
         xMytableld.Open(mStr, cn, 3, -1)
@@ -195,7 +195,7 @@ Partial Public Class PmsRenrevia4
         xMytablec = Nothing
         xMytablec = New ADODB.Recordset
 
-        xMytablec.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + Mid(cdt1, 4, 2) + "-" + Mid(cdt1, 1, 2) + "-" + Mid(cdt1, 7, 4) + "# and #" + Mid(cdt2, 4, 2) + "-" + Mid(cdt2, 1, 2) + "-" + Mid(cdt2, 7, 4) + "#) order by [mdate],val(mno)", cn, 3, -1)
+        xMytablec.Open("select voucherdetail.* from  voucherdetail where mno in (select voucher.mno from  voucher where mno in (select voucherdetail.mno from  voucherdetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + d1 + "# and #" + d2 + "#) order by [mdate],val(mno)", cn, 3, -1)
         If xMytablec.RecordCount > 0 Then
             xMytablec.MoveFirst()
             While Not xMytablec.EOF
@@ -211,7 +211,7 @@ Partial Public Class PmsRenrevia4
         End If
         xMytablem = Nothing
         xMytablem = New ADODB.Recordset
-        xMytablem.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + Mid(cdt1, 4, 2) + "-" + Mid(cdt1, 1, 2) + "-" + Mid(cdt1, 7, 4) + "# and #" + Mid(cdt2, 4, 2) + "-" + Mid(cdt2, 1, 2) + "-" + Mid(cdt2, 7, 4) + "#) order by [mdate],val(mno)", cn, 3, -1)
+        xMytablem.Open("select journaldetail.* from  journaldetail where mno in (select journal.mno from  journal where mno in (select journaldetail.mno from  journaldetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + d1 + "# and #" + d2 + "#) order by [mdate],val(mno)", cn, 3, -1)
         If xMytablem.RecordCount > 0 Then
             xMytablem.MoveFirst()
             While Not xMytablem.EOF
@@ -227,7 +227,7 @@ Partial Public Class PmsRenrevia4
         xMytablef = New ADODB.Recordset
         ' Unlike the other detail queries, the footer's pcode and date filter runs on footerdetail
         ' itself, with no header table.
-        xMytablef.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " + LTrim(Str(PC)) + " and  mdate between #" + Mid(cdt1, 4, 2) + "-" + Mid(cdt1, 1, 2) + "-" + Mid(cdt1, 7, 4) + "# and #" + Mid(cdt2, 4, 2) + "-" + Mid(cdt2, 1, 2) + "-" + Mid(cdt2, 7, 4) + "#) order by [mdate],val(mno)", cn, 3, -1)
+        xMytablef.Open("select footerdetail.* from  footerdetail where mno in (select footerdetail.mno from  footerdetail where pcode = " + LTrim(Str(PC)) + " and  mdate between #" + d1 + "# and #" + d2 + "#) order by [mdate],val(mno)", cn, 3, -1)
         If xMytablef.RecordCount > 0 Then
             xMytablef.MoveFirst()
         End If
@@ -237,7 +237,7 @@ Partial Public Class PmsRenrevia4
         End If
         xMytablemj = Nothing
         xMytablemj = New ADODB.Recordset
-        xMytablemj.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + Mid(cdt1, 4, 2) + "-" + Mid(cdt1, 1, 2) + "-" + Mid(cdt1, 7, 4) + "# and #" + Mid(cdt2, 4, 2) + "-" + Mid(cdt2, 1, 2) + "-" + Mid(cdt2, 7, 4) + "#) order by [mdate],val(mno)", cn, 3, -1)
+        xMytablemj.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " + LTrim(Str(PC)) + ") and  mdate between #" + d1 + "# and #" + d2 + "#) order by [mdate],val(mno)", cn, 3, -1)
         If xMytablemj.RecordCount > 0 Then
             xMytablemj.MoveFirst()
         End If
@@ -293,9 +293,8 @@ Partial Public Class PmsRenrevia4
         ' The loop walks cdt1 to cdt2 inclusive, one day at a time. If cdt1 is after cdt2, only
         ' the opening balance and zero totals appear.
         mdate = cdt1
-        ' Only dbd is Integer, so the mode 3 total is rounded to a whole number when assigned. crd
-        ' is untyped and keeps its fraction.
-        Dim crd, dbd As Integer
+        ' crd and dbd are Double, so the mode 2 and mode 3 totals keep their fractions.
+        Dim crd, dbd As Double
         Dim i, cnt As Integer
         Dim tramt
         Dim d11 As String, j, m1 As Integer, m2
@@ -331,7 +330,7 @@ Partial Public Class PmsRenrevia4
                     opd = opd + crd
                     dramt = dramt + crd
                 ElseIf crd < 0 Then
-                    myform.MSHFlexGrid1.set_TextMatrix(i, 4, Format(crd * -1, "########0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(i, 3, Format(crd * -1, "########0.00"))
                     opd = opd + (crd * -1)
                     dramt = dramt + (crd * -1)
                 End If
@@ -486,8 +485,8 @@ Partial Public Class PmsRenrevia4
                                     xMytable1000.Open("select " + ky + ".* from  " + ky + " where mno='" + Replace(LTrim(xMytablee.Fields("mno").Value), "'", "''") + "'", cn, 3, -1)
                                     If xMytable1000.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(i, 6, xMytable1000.Fields("narration").Value)
-                                        If xMytable.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(i, 8, "No. " + LTrim(RTrim(xMytable1000.Fields("mopno").Value)) + " Dt." + Format(xMytable1000.Fields("mopdate").Value, "dd/MM/yy") + ", " + LTrim(RTrim(xMytable1000.Fields("moppay").Value)) + ", " + LTrim(RTrim(xMytable1000.Fields("mopbank").Value)) + " C. Dt." + Format(xMytable1000.Fields("cleardate").Value, "dd/MM/yy"))
+                                        If xMytable1000.Fields("mop").Value <> "C" Then
+                                            myform.MSHFlexGrid1.set_TextMatrix(i, 6, myform.MSHFlexGrid1.get_TextMatrix(i, 6) & " " & "No. " + LTrim(RTrim(xMytable1000.Fields("mopno").Value)) + " Dt." + Format(xMytable1000.Fields("mopdate").Value, "dd/MM/yy") + ", " + LTrim(RTrim(xMytable1000.Fields("moppay").Value)) + ", " + LTrim(RTrim(xMytable1000.Fields("mopbank").Value)) + " C. Dt." + Format(xMytable1000.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
                                     End If
                                 Else
@@ -548,6 +547,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' The log gets the form caption and at most the first 200 characters of the heading.
         WriteUserlog((myform.Text), Mid(myform.Label3.Text, 1, 200), Constring, LoginOperator)
+        cn.Close()
 
     End Sub
 	 
