@@ -22,12 +22,14 @@ Partial Public Class PmsRenrevia4
             ' Table names are matched case-insensitively, so "Product" and "PRODUCT" both match.
             If LCase(tbl.Name) = LCase(tblName) Then
                 MR_PMSCheckTable = True
+                cn.close()
                 Exit Function
             End If
         Next
 
         cat = Nothing
 
+        cn.close()
         cn = Nothing
 
     End Function
@@ -86,6 +88,8 @@ Partial Public Class PmsRenrevia4
                 Rs.MoveNext()
             Loop
         End If
+        Rs.Close()
+        Con.Close()
     End Function
 
         Public Function TrailBalance_Main(myform As Object, constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, DispStack As Object, DispRecord As Object(,), ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional letterformat As Integer = 0)
@@ -106,6 +110,7 @@ Partial Public Class PmsRenrevia4
 
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        If cn.State <> ADODB.ObjectStateEnum.adStateOpen Then Exit Function
 
         myform.MSHFlexGrid1.Rows = 0
         myform.MSHFlexGrid1.set_Cols(0)
@@ -135,10 +140,10 @@ Partial Public Class PmsRenrevia4
                 cdt2 = cddt2
             End If
             cm_dt.Close()
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -160,8 +165,8 @@ Partial Public Class PmsRenrevia4
 
         Call Sk_LoadCusparty("Only Dr, Only Cr, |SL| All", 1, "Select Type", "3000", "1", 2, cn, 0, "", "", strSQL, 0, GrpOrder, strWd, strFormat, 1, cn, strCol, 1, "", "3000", "1", 1, cn, "Avoid Discontinue Party", 1, "", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, val, "", "", False)
 
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim ctag, fcol As Integer
         Dim F3Val As String
         ctag = 0
@@ -184,6 +189,7 @@ Partial Public Class PmsRenrevia4
         Cnt = 0
         ' A grid holding only its header row has no groups, so no report is run.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         ' Column 3 of each checked row is joined with ", ". Checked rows with 10 and 12 give "10,
