@@ -45,11 +45,15 @@ Partial Public Class PmsRenrevia4
             ' In this branch the date dialog is always shown; a return of 5 ends the function with
             ' no report and no return value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                retval7.Close()
+                ConnectionPMS.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    retval7.Close()
+                    ConnectionPMS.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +88,8 @@ Partial Public Class PmsRenrevia4
         ' If the group grid holds only its header row, there are no groups to pick, so the
         ' function ends with no report.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            retval7.Close()
+            ConnectionPMS.Close()
             Exit Function
         End If
         If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1)) = 1 Then
@@ -98,9 +104,12 @@ Partial Public Class PmsRenrevia4
         Dim i1 As Object
 
         ' Groups whose column 1 reads 0 are collected, and their column 2 text is kept.
-        ' DispRecord23 holds indexes 0 to 100 only.
+        ' DispRecord23 starts with indexes 0 to 100 and grows as needed.
         For i1 = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i1, 1)) = 0 Then
+                If CInt(DispCounter22) > UBound(DispRecord23) Then
+                    ReDim Preserve DispRecord23(CInt(DispCounter22))
+                End If
                 DispRecord23(DispCounter22) = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i1, 2)
                 CheckFlag = CheckFlag + 1
                 DispCounter22 = DispCounter22 + 1
