@@ -8,9 +8,9 @@ Partial Public Class PmsRenrevia4
     ''' is omitted, the same data is read through constring.
     ''' </summary>
     Public Function MR_ReturnFreightBalance(ByVal constring As String, ByVal acc As Integer, cdtt As Date, cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Any runtime error moves on to the next statement, so a failed query or field read is
-        ' never raised to the caller.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no partial balance is returned
+        ' in its place.
+        On Error GoTo 0
         Dim SaleTot, otott, mysqlstring, Pfieldname, mysqlstring1, mysqlstring2, mysqlstring3, mysqlstring4, PurTot, mdtot, mctot, mmystring5b, FromTot, Totot As Object
         Dim Mycn As New clsPmsErrorLog
         Dim myconn As New ADODB.Connection
@@ -51,6 +51,16 @@ Partial Public Class PmsRenrevia4
         End If
         ' No party row for this account ends the function here.
         If myrecparty4.RecordCount <= 0 Then
+            If myrecparty4.State = 1 Then
+                myrecparty4.Close()
+            End If
+            If myreccomp.State = 1 Then
+                myreccomp.Close()
+            End If
+            If myconn.State = 1 Then
+                myconn.Close()
+                myconn = Nothing
+            End If
             Exit Function
         End If
         dtt2 = cdtt2
