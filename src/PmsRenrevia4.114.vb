@@ -14,9 +14,9 @@ Partial Public Class PmsRenrevia4
     ''' instead of querying them again.
     ''' </summary>
     Public Function MR_ReturnRoundBalance(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Any failing statement is skipped and the next one runs. A query that fails to open
-        ' therefore does not stop the function, and the later field reads on it are skipped too.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no partial balance is returned
+        ' in its place.
+        On Error GoTo 0
 
         Dim mess, sqlstring, roundedoff, mvar, mfromtot1, m4totot2, mtotot1, mC11000, tcramt2, tdramt2, cramt0, dramt0, mcramt0, mdramt0, tcramt0, tdramt0 As Object
         Dim clsPmsErrorLog1 As New clsPmsErrorLog
@@ -77,6 +77,16 @@ Partial Public Class PmsRenrevia4
         ' With no matching party row, the function exits before assigning a result, so it returns
         ' Nothing.
         If mhd4000.RecordCount <= 0 Then
+            If mhd4000.State = 1 Then
+                mhd4000.Close()
+            End If
+            If mhc11000.State = 1 Then
+                mhc11000.Close()
+            End If
+            If Con.State = 1 Then
+                Con.Close()
+                Con = Nothing
+            End If
             Exit Function
         End If
         m4 = cdtt2
@@ -96,7 +106,7 @@ Partial Public Class PmsRenrevia4
                 Con = Nothing
             End If
 
-            MR_ReturnRoundBalance = netmamount1
+            MR_ReturnRoundBalance = Format(netmamount1, "#########0.00")
             Exit Function
         End If
         ' From here the start of the range is the caller's start date, not the year start.
