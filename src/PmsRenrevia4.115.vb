@@ -12,9 +12,8 @@ Partial Public Class PmsRenrevia4
     ''' assigned and the result is Nothing.
     ''' </summary>
     Public Function MR_ReturnDiscountBalance(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Errors are not raised here; a failing statement is skipped and the steps that follow run
-        ' with whatever values are already set.
-        On Error Resume Next
+        ' A failing statement closes the connection and raises its error to the caller.
+        On Error GoTo ErrHandler
 
         Dim xpname, xquery As String
         Dim errlog As New clsPmsErrorLog
@@ -76,11 +75,8 @@ Partial Public Class PmsRenrevia4
             End If
             ' From here fdt holds the start of the range, not the year start.
             fdt = cdtt
-            ' dtot names the column summed in the three sale-side queries, and it is set only for
-            ' account 9.
-            If acc = 9 Then
-                dtot = "cashdiscount"
-            End If
+            ' dtot names the column summed in the three sale-side queries.
+            dtot = "cashdiscount"
             ' The Mid positions expect the date to convert to text as dd/mm/yyyy. For example,
             ' 25/03/2024 becomes #03-25-2024#, the month-first literal form Access reads.
             xpname = "select sum(sale." & dtot & ") as billtot from  sale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
@@ -183,8 +179,15 @@ Partial Public Class PmsRenrevia4
             ' This path returns two-decimal text. The early return above returns the unformatted
             ' Double.
             MR_ReturnDiscountBalance = Format(xnetbalance, "#########0.00")
+        Else
+            If xMytablep.State = 1 Then xMytablep.Close()
+            If xMytablec.State = 1 Then xMytablec.Close()
+            If cnn.State = 1 Then cnn.Close() : cnn = Nothing
         End If
-
+        Exit Function
+ErrHandler:
+        If cnn IsNot Nothing AndAlso cnn.State = 1 Then cnn.Close()
+        Throw Err.GetException()
 
     End Function
 
