@@ -19,8 +19,8 @@ Partial Public Class PmsRenrevia4
         Dim cnT As New Connection
 
         cnT.Open(constring)
-        Dim xyear1 As Date
-        Dim xyear2 As Date
+        Dim xyear1 As Object
+        Dim xyear2 As Object
 
         Dim Mcrtotal As Double
         Dim Mdrtotal As Double
@@ -98,12 +98,12 @@ Partial Public Class PmsRenrevia4
         ' When the account is not found, no return value is assigned, so the caller receives
         ' Nothing rather than a formatted figure.
         If rsparty.RecordCount <= 0 Then
-
+            cnT.Close()
         Else
             ' xyear1 is the end of the range and xyear2 the start. Both are cut into Access date
             ' literals below.
-            xyear1 = cdtt2
-            xyear2 = rscompany.Fields("yearfrom").Value
+            xyear1 = cdtt2.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+            xyear2 = CDate(rscompany.Fields("yearfrom").Value)
             ' If the range starts before the company's yearfrom (taken from the first company
             ' row), the result is 0. This path returns a Double, while the normal path returns a
             ' string.
@@ -117,7 +117,7 @@ Partial Public Class PmsRenrevia4
                 Exit Function
             End If
 
-            xyear2 = cdtt
+            xyear2 = cdtt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
             Mcreditamount = 0
             Msaleamount = 0
             Mpurchaseamount = 0
@@ -156,7 +156,7 @@ Partial Public Class PmsRenrevia4
 
             If DC = 2 Then
 
-                ' Mid assumes the date converts to text as dd/MM/yyyy. Day (1-2) and month (4-5)
+                ' Mid reads the dates held as dd/MM/yyyy text. Day (1-2) and month (4-5)
                 ' are swapped to build #MM-dd-yyyy#, which is the order Access expects inside #
                 ' literals.
                 MS = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(xyear2, 4, 2) & "-" & Mid(xyear2, 1, 2) & "-" & Mid(xyear2, 7, 4) & "# and #" & Mid(xyear1, 4, 2) & "-" & Mid(xyear1, 1, 2) & "-" & Mid(xyear1, 7, 4) & "# and moneydetail.pcode in (" & pp & ")"
