@@ -88,11 +88,9 @@ Partial Public Class PmsRenrevia4
                 tdate = cdtt
                 'bal calculate
                 Dim itd As Object
-                ' The sale, transfer-out, wholesale and DC 1 transfer-in queries take their column
-                ' name from itd, which is set only here, when acc is 9.
-                If acc = 9 Then
-                    itd = "cashdiscount"
-                End If
+                ' The sale, transfer-out and wholesale queries take their column
+                ' name from itd.
+                itd = "cashdiscount"
                 ' DC 1 collects the debit side: positive sale-type discounts, negative
                 ' purchase-type discounts and debit amounts. DC 2 collects the mirror set. Any
                 ' other DC leaves all four balances empty, so the result is "0.00".
@@ -133,7 +131,7 @@ Partial Public Class PmsRenrevia4
                     End If
                     'add purchase
                     s2 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "# and cashdiscountamount < 0 "
-                    s3 = "select sum(transferin." + itd + ") as billtot from  transferin where sdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and cashdiscountamount < 0 and postinginaccount = true"
+                    s3 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and cashdiscountamount < 0 and postinginaccount = true"
                     s4 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true"
                     s = "select sum(billtot) as temp from (" & s2 & " UNION ALL " & Chr(13) & s3 & " UNION ALL " & Chr(13) & s4 & ") "
                     tempm33 = Nothing
@@ -292,6 +290,13 @@ Partial Public Class PmsRenrevia4
                 MR_ReturnDiscount = Format(xbal, "########0.00")
             End If
 
+        Else
+            If Mytablep33.State = 1 Then Mytablep33.Close()
+            If Mytablec1100.State = 1 Then Mytablec1100.Close()
+            If ccon.State = 1 Then
+                ccon.Close()
+                ccon = Nothing
+            End If
         End If
 
     End Function
