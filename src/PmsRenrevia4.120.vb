@@ -86,6 +86,12 @@ Partial Public Class PmsRenrevia4
         ' With no party row for acc, nothing is assigned, so the function returns Nothing rather
         ' than a formatted zero.
         If RsLedger.RecordCount <= 0 Then
+            If RsLedger.State = 1 Then RsLedger.Close()
+            If Rs12.State = 1 Then Rs12.Close()
+            If pCN1.State = 1 Then
+                pCN1.Close()
+                pCN1 = Nothing
+            End If
 
         Else
 
@@ -94,7 +100,7 @@ Partial Public Class PmsRenrevia4
             ' recordset.
             INDATE = Rs12.Fields("yearfrom").Value
 
-            ' A range that starts before the financial year start returns 0, because dc2 is still
+            ' A range that starts before the financial year start returns 0.00, because dc2 is still
             ' 0 here.
             If INDATE > cdtt Then
                 FIN = dc2
@@ -102,7 +108,7 @@ Partial Public Class PmsRenrevia4
                     pCN1.Close()
                     pCN1 = Nothing
                 End If
-                MR_ReturnRound = FIN
+                MR_ReturnRound = Format(FIN, "##########0.00")
                 Exit Function
             End If
             INDATE = cdtt
