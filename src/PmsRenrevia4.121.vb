@@ -11,9 +11,8 @@ Partial Public Class PmsRenrevia4
     ''' avoid re-querying.
     ''' </summary>
     Public Function MR_ReturnFreight(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Any failed open or field read is skipped silently, so totals that were never set stay at
-        ' their earlier values.
-        On Error Resume Next
+        ' Any failed open or field read closes the connection and is raised to the caller.
+        On Error GoTo ErrHandler
         Dim totfreshmango, totfreshmand, sql, dummy, sqlt11, sqlt20, sqlt3, sqlt4, sqlt6, err_openbalancec11000, totdebit, err_freightp333, totcredit, totcreditb, mygrad As Object
         Dim l_errbug As New clsPmsErrorLog
         Dim mycn As New ADODB.Connection
@@ -83,6 +82,16 @@ Partial Public Class PmsRenrevia4
 
         ' An unknown account returns Nothing, not zero, and nothing else is read.
         If err_creditfreight.RecordCount <= 0 Then
+            If err_creditfreight.State = 1 Then
+                err_creditfreight.Close()
+            End If
+            If tmptable.State = 1 Then
+                tmptable.Close()
+            End If
+            If mycn.State = 1 Then
+                mycn.Close()
+                mycn = Nothing
+            End If
             Exit Function
         End If
 
@@ -292,6 +301,14 @@ Partial Public Class PmsRenrevia4
         ' The result is text, for example 650 becomes "650.00". Callers that add results need Val
         ' or a conversion.
         MR_ReturnFreight = Format(netfreight, "########0.00")
+        Exit Function
+
+ErrHandler:
+        Dim l_ex As Exception = Err.GetException()
+        If mycn IsNot Nothing AndAlso mycn.State = 1 Then
+            mycn.Close()
+        End If
+        Throw l_ex
 
     End Function
 
