@@ -84,10 +84,10 @@ Partial Public Class PmsRenrevia4
         End If
 
 
-        ' With no matching party the function jumps to close1 without assigning a result, so the
-        ' caller gets Nothing rather than 0. The closing block below is not run on this path.
+        ' With no matching party the function jumps to the closing block without summing any
+        ' totals, so the caller gets 0.
         If RsPrimary.RecordCount <= 0 Then
-            GoTo close1
+            GoTo closeall
         End If
         acttype = RsPrimary.Fields!accounttype.Value
         ' Sums run up to the day before cdtt, so the result is the balance at the start of cdtt.
@@ -117,7 +117,7 @@ Partial Public Class PmsRenrevia4
         If dtfrom >= cdtt Then
             openingactotbalance = openingbalance
             MR_ReturnBalance = openingactotbalance
-            GoTo close1
+            GoTo closeall
         End If
 
         'Payable
@@ -353,6 +353,7 @@ Partial Public Class PmsRenrevia4
         openingactotbalance = credit + salectot + bt + openingbalance + purctot + bedisc + puractot + saleactot - (debitret + ptot + stot + toutactot + sked + ret + otheradj + others)
 
 
+closeall:
         ' Each recordset is closed only if it is open (State 1); ones never opened are left as
         ' they are.
         If Not IsNothing(rct2misc) Then
@@ -514,7 +515,7 @@ Partial Public Class PmsRenrevia4
                 Mycn = Nothing
             End If
         End If
-        ' The result is assigned after cleanup; the early exits set their own result or none.
+        ' The result is assigned after cleanup.
         MR_ReturnBalance = openingactotbalance
 close1:
     End Function
