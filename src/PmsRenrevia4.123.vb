@@ -74,6 +74,7 @@ Partial Public Class PmsRenrevia4
         ' With no party row there is no opening balance, so the function stops and its result
         ' stays Nothing.
         If qp2.RecordCount <= 0 Then
+            conn.Close()
             Exit Function
         End If
 
@@ -257,6 +258,7 @@ ptstawak:
                 reportrate = ((totcr) / qs.Fields("quantity").Value)
 
             Else
+                reportrate = 0
                 If qs.Fields("status").Value = "P" Then
                     reportrate = qs.Fields("rate2").Value - qs.Fields("rate1").Value
                 End If
@@ -315,6 +317,7 @@ ptstawak:
                 End If
                 reportrate = ((totcr) / qs.Fields("quantity").Value)
             Else
+                reportrate = 0
                 If qs.Fields("status").Value = "P" Then
                     reportrate = qs.Fields("rate2").Value - qs.Fields("rate1").Value
                 End If
