@@ -52,6 +52,11 @@ Partial Public Class PmsRenrevia4
         Dim RST4 As New Recordset
         Dim RST6 As New Recordset
         Dim TOTSALERCB As Double
+        Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        Dim dmyCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
+        dmyCulture.DateTimeFormat.DateSeparator = "/"
+        dmyCulture.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
+        System.Threading.Thread.CurrentThread.CurrentCulture = dmyCulture
         If RST201.State = 1 Then RST201.Close()
         If rst202.State = 1 Then rst202.Close()
         sqlstr = "select * from parameter"
@@ -68,6 +73,10 @@ Partial Public Class PmsRenrevia4
             VENNAM = rst202.Fields("pname").Value
             VFTYPE = rst202.Fields("accounttype").Value
         Else
+            If rst202.State = 1 Then rst202.Close()
+            If RST201.State = 1 Then RST201.Close()
+            If connectionstring.State = 1 Then connectionstring.Close()
+            System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
             Return Nothing
         End If
         ' These recordsets are only counted. A non-empty result is what lets the matching sum
@@ -399,6 +408,7 @@ Partial Public Class PmsRenrevia4
             connectionstring = Nothing
         End If
         ' TOTSALERCB starts at 0, so a party with no matching rows in any table returns 0.
+        System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
         Return TOTSALERCB
     End Function
 End Class
