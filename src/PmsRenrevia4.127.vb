@@ -124,11 +124,8 @@ Partial Public Class PmsRenrevia4
             End If
 
 
-            ' bytd9 is the column summed from sale, transferout and wholesale, and it is set only
-            ' for account 9.
-            If acc = 9 Then
-                bytd9 = "cashdiscount"
-            End If
+            ' bytd9 is the column summed from sale, transferout and wholesale.
+            bytd9 = "cashdiscount"
 
             If DC = 1 Then
 
@@ -170,7 +167,7 @@ Partial Public Class PmsRenrevia4
                 ' notes are taken. The outgoing documents above take only positive ones.
                 bytd5 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount < 0 "
 
-                bytd7 = "select sum(transferin." & bytd9 & ") as billtot from  transferin where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
+                bytd7 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
 
                 bytd8 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true"
 
@@ -342,6 +339,13 @@ Partial Public Class PmsRenrevia4
             ' Only this path returns text. The early exits return a number or Nothing, so callers
             ' that compare the result should convert it first.
             Return (Format(xreturndays, "########0.00"))
+        End If
+
+        If tbma.State = 1 Then tbma.Close()
+        If tb33.State = 1 Then tb33.Close()
+        If tcn.State = 1 Then
+            tcn.Close()
+            tcn = Nothing
         End If
 
         Exit Function
