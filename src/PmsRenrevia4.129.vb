@@ -63,9 +63,13 @@ Partial Public Class PmsRenrevia4
             WR14.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
         End If
 
-        ' When no party row matches acc, the function returns without setting a value and the
-        ' connection is left open.
+        ' When no party row matches acc, the function closes the connection and returns without
+        ' setting a value.
         If WR18.RecordCount <= 0 Then
+            If mycon.State = 1 Then
+                mycon.Close()
+                mycon = Nothing
+            End If
             Exit Function
         End If
 
