@@ -3,7 +3,7 @@ Option Explicit On
 Partial Public Class PmsRenrevia4
 
     Public Sub RG_GetSaleRTaxValue(ByVal constring As Object, ByVal p_Dt1 As Object, ByVal p_Dt2 As Object, ByVal calon As Object, ByVal Series As Object, ByVal stype As Object, ByVal ttype As Object)
-        On Error Resume Next
+        On Error GoTo ErrHandler
 
         Dim cnconnection As ADODB.Connection
         Dim rssale As ADODB.Recordset
@@ -34,26 +34,29 @@ Partial Public Class PmsRenrevia4
         rssale.Open("select * from temp3", cnconnection, 3, 2)
 
         If Series = "" Then
-            If stype = 1 Then
+            If stype = 1 And ttype <> 1 Then
                 strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  ORDER BY invdate"
-            ElseIf ttype = 1 Then
+            ElseIf ttype = 1 And stype <> 1 Then
                 strsql = "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# ORDER BY invdate"
             ElseIf stype = 1 And ttype = 1 Then
-                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  union " & _
-                          "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
+                strsql = "SELECT 'SALE' as ptype, invno, invdate from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  union " & _
+                          "SELECT 'TOUT' as ptype, invno, invdate from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
             End If
         Else
-            If stype = 1 Then
+            If stype = 1 And ttype <> 1 Then
                 strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and  (" & Series & ") ORDER BY invdate"
-            ElseIf ttype = 1 Then
+            ElseIf ttype = 1 And stype <> 1 Then
                 strsql = "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# ORDER BY invdate"
             ElseIf stype = 1 And ttype = 1 Then
-                strsql = "SELECT 'SALE' as ptype, invno from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (" & Series & ") union " & _
-                         "SELECT 'TOUT' as ptype, invno from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
+                strsql = "SELECT 'SALE' as ptype, invno, invdate from sale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (" & Series & ") union " & _
+                         "SELECT 'TOUT' as ptype, invno, invdate from Transferout where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#  order by ptype,invdate"
             End If
         End If
         rsiref.Open(strsql, cnconnection, 3, ADODB.LockTypeEnum.adLockUnspecified)
 
+        ' In the loop a field that cannot be read or compared (no adjustvalue row, a number tested
+        ' against "") is skipped and the invoice's row is still written.
+        On Error Resume Next
         Do While Not rsiref.EOF
             If rsiref("ptype").Value = "SALE" Then
                 SK_InvTaxDetail(rsiref("invno").Value, constring, 1)
@@ -131,6 +134,15 @@ Partial Public Class PmsRenrevia4
             rsiref.MoveNext()
         Loop
         If cnconnection.State = 1 Then cnconnection.Close()
+        Exit Sub
+ErrHandler:
+        Dim errNum As Integer = Err.Number
+        Dim errSrc As String = Err.Source
+        Dim errDesc As String = Err.Description
+        If Not cnconnection Is Nothing Then
+            If cnconnection.State = 1 Then cnconnection.Close()
+        End If
+        Err.Raise(errNum, errSrc, errDesc)
     End Sub
 
 End Class
