@@ -1,7 +1,7 @@
 Partial Public Class PmsRenrevia4
 
     Function BsheetVal(ByRef GroupAcNo As Object, ByVal constring As String) As Double
-        On Error Resume Next
+        On Error GoTo ErrHandler
         Dim PmsErrorLog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
@@ -27,6 +27,11 @@ Partial Public Class PmsRenrevia4
             cn.Close()
             cn = Nothing
         End If
+        Exit Function
+ErrHandler:
+        Dim ex As Exception = Err.GetException()
+        If cn.State = 1 Then cn.Close()
+        Throw ex
     End Function
 
 
