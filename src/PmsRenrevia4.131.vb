@@ -59,11 +59,13 @@ Partial Public Class PmsRenrevia4
             CNT_.Close()
             ' A dialog result of 5 ends the function before any picker or grid work.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -83,6 +85,7 @@ Partial Public Class PmsRenrevia4
         iBlanck = 0
         ' A grid holding only its header row has nothing to pick, so no report is built.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         For iniindex = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -139,6 +142,7 @@ Partial Public Class PmsRenrevia4
         SK_LoadCusparty(sql, 0, colnames, colwidth, colvis, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         iBlanck = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         For iniindex = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -245,7 +249,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(nxt, 1, rsgrp.Fields("groupname").Value)
             ' A True result stops the report, leaving the rows already filled.
-            If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then Exit Function
+            If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then JK_CloseProgressbar() : cn.Close() : Exit Function
 
             no = rsgrp.Fields("groupaccno").Value
             ' Groups 12 and 13 use GroupVLedger, and group 20 uses GroupV2Ledger. All other groups
@@ -258,7 +262,7 @@ Partial Public Class PmsRenrevia4
             Else
                 nxt = GroupLedger(myform, constring, UseReportDateUniv, cdate1, cdate2, cdt1, cdt2, no, nxt, ledtp, ss2, LoginOperator, RptMenuPath, RptLegend)
             End If
-            If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then Exit Function
+            If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then JK_CloseProgressbar() : cn.Close() : Exit Function
 
             ' An added row plus the step to nxt gives the next group heading its own row.
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
