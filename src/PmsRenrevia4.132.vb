@@ -82,6 +82,7 @@ Partial Public Class PmsRenrevia4
         End If
         Do While Not rspartyinfo_drline.EOF
             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                ConnectionAlias.Close()
                 Exit Function
             End If
             grossbal = 0
@@ -180,6 +181,7 @@ Partial Public Class PmsRenrevia4
             rsfreight2 = New ADODB.Recordset
             rsfreight2.Open(strQuery8, ConnectionAlias, ADODB.CursorTypeEnum.adOpenStatic)
             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                ConnectionAlias.Close()
                 Exit Function
             End If
             If lastkeyvalue = 2 Then
@@ -190,6 +192,7 @@ Partial Public Class PmsRenrevia4
                         trancounter = 0
                         Do While Not rspur.EOF
                             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                                ConnectionAlias.Close()
                                 Exit Function
                             End If
                             ndate = rspur.Fields("billdate").Value
@@ -272,6 +275,7 @@ Partial Public Class PmsRenrevia4
                         trancounter = 0
                         Do While Not rssale.EOF
                             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                                ConnectionAlias.Close()
                                 Exit Function
                             End If
                             ndate = rssale.Fields("billdate").Value
@@ -356,6 +360,7 @@ Partial Public Class PmsRenrevia4
                         trancounter = 0
                         Do While Not rsdebit.EOF
                             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                                ConnectionAlias.Close()
                                 Exit Function
                             End If
                             ndate = rsdebit.Fields("billdate").Value
@@ -426,6 +431,7 @@ Partial Public Class PmsRenrevia4
                             End If
                             myform.MSHFlexGrid1.TextMatrix(I, 6) = rsdebit.Fields("remarks").Value.ToString
                             I = I + 1
+                            intersum = 0
                             rsdebit.MoveNext()
                         Loop
                         limit = rspartyinfo_drline.Fields("interestrate").Value
@@ -452,6 +458,7 @@ Partial Public Class PmsRenrevia4
                         trancounter = 0
                         Do While Not rscredit.EOF
                             If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then
+                                ConnectionAlias.Close()
                                 Exit Function
                             End If
                             ndate = rscredit.Fields("billdate").Value
@@ -534,6 +541,7 @@ Partial Public Class PmsRenrevia4
                         myform.MSHFlexGrid1.TextMatrix(I, 0) = Format(rsbal.Fields("invdate").Value, "dd/MM/yyyy")
                         myform.MSHFlexGrid1.TextMatrix(I, 2) = LTrim(rsbal.Fields("invno").Value)
                         adate = LTrim(rsbal.Fields("invno").Value)
+                        pname = ""
                         If UCase(rsbal.Fields("acctype").Value) = "DR" Then
                             If rsbal.Fields("doctype").Value <> "K" Then
                                 rsfreight2.Filter = "doctype='" & rsbal.Fields("doctype").Value & _
@@ -595,7 +603,7 @@ Partial Public Class PmsRenrevia4
                                     mopno = ""
                                 End If
                                 If Not IsDBNull(rsbal.Fields("mopdate").Value) Then
-                                    mopdate = Format(rsbal.Fields("mopdate").Value, "dd/MM/yy")
+                                    mopdate = rsbal.Fields("mopdate").Value
                                 Else
                                     mopdate = Nothing
                                 End If
@@ -614,7 +622,7 @@ Partial Public Class PmsRenrevia4
                                 Else
                                     cleardate = Nothing
                                 End If
-                                myform.MSHFlexGrid1.TextMatrix(I, 8) = "No. " & LTrim(RTrim(mopno)) & " Dt." & mopdate & ", " & LTrim(RTrim(moppay)) & ", " & LTrim(RTrim(mopbank)) & " C. Dt." & cleardate
+                                myform.MSHFlexGrid1.TextMatrix(I, 8) = "No. " & LTrim(RTrim(mopno)) & " Dt." & IIf(mopdate = Nothing, "", Format(mopdate, "dd/MM/yy")) & ", " & LTrim(RTrim(moppay)) & ", " & LTrim(RTrim(mopbank)) & " C. Dt." & IIf(cleardate = Nothing, "", CStr(cleardate))
                             End If
                         Else
                             myform.MSHFlexGrid1.TextMatrix(I, 6) = rsbal.Fields("remarks").Value
