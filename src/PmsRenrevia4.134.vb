@@ -64,6 +64,7 @@ Partial Public Class PmsRenrevia4
         If rr.RecordCount > 0 Then rr.MoveFirst()
         While Not rr.EOF
             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
             PrintTot = 0.0#
@@ -132,7 +133,7 @@ Partial Public Class PmsRenrevia4
             qrystr16 = "select 'G' as doctype,'MRT-' & [money].mno as invno,[money].mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,[money].narration as remarks,[money].csno,moneydetail.acctype as acctype3,[money].mop,[money].mopno,[money].mopdate,[money].moppay,[money].mopbank,[money].cleardate,0 as mfromtot3,sum(moneydetail.dramount) as mtotot3 from ([money] left join moneydetail on [money].mno=moneydetail.mno)Left join party on moneydetail.pcode=party.pcode where ucase(moneydetail.acctype)='DR' and [money].mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And moneydetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by [money].mno,[money].mdate,party.pcode,party.pname ,[money].narration ,[money].csno,moneydetail.acctype,[money].mop,[money].mopno,[money].mopdate,[money].moppay,[money].mopbank,[money].cleardate "
             qrystr17 = "select 'J' as doctype,'VCH-' & voucher.mno as invno,voucher.mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,voucher.narration as remarks,voucher.csno,voucherdetail.acctype as acctype3,voucher.mop,voucher.mopno,voucher.mopdate,voucher.moppay,voucher.mopbank,voucher.cleardate,0 as mfromtot3,sum(voucherdetail.dramount) as mtotot3 from (voucher left join voucherdetail on voucher.mno=voucherdetail.mno)Left join party on voucherdetail.pcode=party.pcode where ucase(voucherdetail.acctype)='DR' and voucher.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And voucherdetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by voucher.mno ,voucher.mdate,party.pcode,party.pname ,voucher.narration ,voucher.csno,voucherdetail.acctype,voucher.mop,voucher.mopno,voucher.mopdate,voucher.moppay,voucher.mopbank,voucher.cleardate "
             qrystr18 = "select 'H' as doctype,'JRL-' & journal.mno as invno,journal.mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,journal.narration as remarks,journal.csno,journaldetail.acctype as acctype3,journal.mop,journal.mopno,journal.mopdate,journal.moppay,journal.mopbank,journal.cleardate,0 as mfromtot3,sum(journaldetail.dramount) as mtotot3 from (journal left join journaldetail on journal.mno=journaldetail.mno)Left join party on journaldetail.pcode=party.pcode where ucase(journaldetail.acctype)='DR' and journal.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And journaldetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by journal.mno ,journal.mdate,party.pcode,party.pname ,journal.narration ,journal.csno,journaldetail.acctype,journal.mop,journal.mopno,journal.mopdate,journal.moppay,journal.mopbank,journal.cleardate "
-            qrystr19 = "select 'K' as doctype,'FOOTR-' & footerdetail.mno as invno,footerdetail.mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,footerdetail.remarks,footerdetail.AutoInc as csno,footerdetail.acctype as acctype3,'' as mop,'' as mopno,null as mopdate,'' as moppay,'' as mopbank,null as cleardate,sum(footerdetail.dramount) as mfromtot3,0 as mtotot3 from footerdetail Left join party on footerdetail.pcode=party.pcode where ucase(footerdetail.acctype)='DR' and footerdetail.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And footerdetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by footerdetail.mno ,footerdetail.mdate,party.pcode,party.pname ,footerdetail.remarks ,footerdetail.autoinc,footerdetail.acctype "
+            qrystr19 = "select 'K' as doctype,'FOOTR-' & footerdetail.mno as invno,footerdetail.mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,footerdetail.remarks,footerdetail.AutoInc as csno,footerdetail.acctype as acctype3,'' as mop,'' as mopno,null as mopdate,'' as moppay,'' as mopbank,null as cleardate,0 as mfromtot3,sum(footerdetail.dramount) as mtotot3 from footerdetail Left join party on footerdetail.pcode=party.pcode where ucase(footerdetail.acctype)='DR' and footerdetail.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And footerdetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by footerdetail.mno ,footerdetail.mdate,party.pcode,party.pname ,footerdetail.remarks ,footerdetail.autoinc,footerdetail.acctype "
             qrystr20 = "select 'L' as doctype,'MJRL-' & mjournal.mno as invno,mjournal.mdate as invdate,0 as gross,party.pcode as PartyCode,party.pname as PartyName,mjournal.narration as remarks,mjournal.csno,mjournaldetail.acctype as acctype3,mjournal.mop,mjournal.mopno,mjournal.mopdate,mjournal.moppay,mjournal.mopbank,mjournal.cleardate,0 as mfromtot3,sum(mjournaldetail.dramount) as mtotot3 from (mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)Left join party on mjournaldetail.pcode=party.pcode where ucase(mjournaldetail.acctype)='DR' and mjournal.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# And mjournaldetail.pcode = " & VB.LTrim(Str(xyz3)) & " group by mjournal.mno ,mjournal.mdate,party.pcode,party.pname ,mjournal.narration ,mjournal.csno,mjournaldetail.acctype,mjournal.mop,mjournal.mopno,mjournal.mopdate,mjournal.moppay,mjournal.mopbank,mjournal.cleardate "
 
             qrystring = "select doctype,invno,invdate,gross,PartyCode,PartyName,remarks,csno,acctype3,mop,mopno,mopdate,sum(mfromtot3) as mfromtot,sum(mtotot3) as mtotot from (" & qrystr7 & " union all " & qrystr8 & " union all " & qrystr9 & " union all " & qrystr10 & " union all " & qrystr11 & " union all " & qrystr16 & " union all " & qrystr17 & " union all " & qrystr18 & " union all " & qrystr19 & " union all " & qrystr20 & ") group by doctype,invno,invdate,gross,PartyCode,PartyName,remarks,csno,acctype3,mop,mopno,mopdate order by invdate,doctype,csno"
@@ -159,6 +160,7 @@ Partial Public Class PmsRenrevia4
             s24.Open(qrystring, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
 
@@ -171,6 +173,7 @@ Partial Public Class PmsRenrevia4
                         tincr = 0
                         While Not s3.EOF
                             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                                If cn.State = 1 Then cn.Close()
                                 Exit Function
                             End If
 
@@ -258,6 +261,7 @@ Partial Public Class PmsRenrevia4
                         While Not s33.EOF
 
                             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                                If cn.State = 1 Then cn.Close()
                                 Exit Function
                             End If
 
@@ -350,6 +354,7 @@ Partial Public Class PmsRenrevia4
                         tincr = 0
                         While Not s44.EOF
                             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                                If cn.State = 1 Then cn.Close()
                                 Exit Function
                             End If
 
@@ -427,6 +432,7 @@ Partial Public Class PmsRenrevia4
                             End If
                             myform.MSHFlexGrid1.set_TextMatrix(I, 6, s44.Fields("remarks").Value.ToString)
                             I = I + 1
+                            Tint2 = 0
                             s44.MoveNext()
                         End While
                         Tint1 = rr.Fields("interestrate").Value
@@ -453,6 +459,7 @@ Partial Public Class PmsRenrevia4
                         tincr = 0
                         While Not s45.EOF
                             If JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) = True Then
+                                If cn.State = 1 Then cn.Close()
                                 Exit Function
                             End If
 
@@ -547,43 +554,43 @@ Partial Public Class PmsRenrevia4
 
                         vno = LTrim(s21.Fields("invno").Value)
 
-                        If UCase(s21.Fields("acctype").Value) = "DR" Then
+                        If UCase(s21.Fields("acctype3").Value) = "DR" Then
                             If s21.Fields("doctype").Value <> "K" Then
-                                s24.Filter = "doctype='" & s33.Fields("doctype").Value & "' and sno='" & s33.Fields("csno").Value & "' and acctype2='CR'"
+                                s24.Filter = "doctype='" & s21.Fields("doctype").Value & "' and sno='" & s21.Fields("csno").Value & "' and acctype2='CR'"
                                 If s24.RecordCount > 0 Then pname1 = s24.Fields("pname").Value.ToString
                                 s24.Filter = ADODB.FilterGroupEnum.adFilterNone
                             Else
-                                s24.Filter = "doctype='" & s33.Fields("doctype").Value & "' and sno='" & s33.Fields("csno").Value & "' and acctype2='DR'"
+                                s24.Filter = "doctype='" & s21.Fields("doctype").Value & "' and sno='" & s21.Fields("csno").Value & "' and acctype2='DR'"
                                 If s24.RecordCount > 0 Then pname1 = s24.Fields("pname").Value.ToString
                                 s24.Filter = ADODB.FilterGroupEnum.adFilterNone
                             End If
 
                             myform.MSHFlexGrid1.set_TextMatrix(I, 1, "To " & pname1)
                             myform.MSHFlexGrid1.set_TextMatrix(I, 4, "")
-                            Tot2 = Tot2 + s21.Fields("dramount").Value
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 3, Format(s21.Fields("dramount").Value, "########0.00"))
-                            PrintTot = PrintTot + s21.Fields("dramount").Value
+                            Tot2 = Tot2 + s21.Fields("mtotot").Value
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 3, Format(s21.Fields("mtotot").Value, "########0.00"))
+                            PrintTot = PrintTot + s21.Fields("mtotot").Value
 
                         Else
 
-                            If UCase(s21.Fields("acctype").Value) = "CR" Then
+                            If UCase(s21.Fields("acctype3").Value) = "CR" Then
 
                                 If s21.Fields("doctype").Value <> "K" Then
-                                    s24.Filter = "doctype='" & s33.Fields("doctype").Value & "' and sno='" & s33.Fields("csno").Value & "' and acctype2='DR'"
+                                    s24.Filter = "doctype='" & s21.Fields("doctype").Value & "' and sno='" & s21.Fields("csno").Value & "' and acctype2='DR'"
                                     If s24.RecordCount > 0 Then pname1 = s24.Fields("pname").Value.ToString
                                     s24.Filter = ADODB.FilterGroupEnum.adFilterNone
                                 Else
-                                    s24.Filter = "doctype='" & s33.Fields("doctype").Value & "' and sno='" & s33.Fields("csno").Value & "' and acctype2='CR'"
+                                    s24.Filter = "doctype='" & s21.Fields("doctype").Value & "' and sno='" & s21.Fields("csno").Value & "' and acctype2='CR'"
                                     If s24.RecordCount > 0 Then pname1 = s24.Fields("pname").Value.ToString
                                     s24.Filter = ADODB.FilterGroupEnum.adFilterNone
                                 End If
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By " & pname1)
 
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(s21.Fields("cramount").Value, "########0.00"))
-                                Tot1 = Tot1 + s21.Fields("cramount").Value
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(s21.Fields("mfromtot").Value, "########0.00"))
+                                Tot1 = Tot1 + s21.Fields("mfromtot").Value
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 3, "")
-                                PrintTot = PrintTot - s21.Fields("cramount").Value
+                                PrintTot = PrintTot - s21.Fields("mfromtot").Value
                             End If
                         End If
 
@@ -598,12 +605,12 @@ Partial Public Class PmsRenrevia4
                             If s21.Fields("mop").Value <> "C" Then
 
                                 If s21.Fields("mopno").Value IsNot DBNull.Value Then mopno = s21.Fields("mopno").Value Else mopno = ""
-                                If s21.Fields("mopdate").Value IsNot DBNull.Value Then mopdate = Format(s21.Fields("mopdate").Value, "dd/MM/yy") Else mopdate = DateTime.MinValue
+                                If s21.Fields("mopdate").Value IsNot DBNull.Value Then mopdate = s21.Fields("mopdate").Value Else mopdate = DateTime.MinValue
                                 If s21.Fields("moppay").Value IsNot DBNull.Value Then moppay = s21.Fields("moppay").Value Else moppay = ""
                                 If s21.Fields("mopbank").Value IsNot DBNull.Value Then mopbank = s21.Fields("mopbank").Value Else mopbank = ""
                                 If s21.Fields("cleardate").Value IsNot DBNull.Value Then cleardate = s21.Fields("cleardate").Value Else cleardate = DateTime.MinValue
 
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(mopno)) & " Dt." & mopdate & ", " & LTrim(RTrim(moppay)) & ", " & LTrim(RTrim(mopbank)) & " C. Dt." & cleardate)
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(mopno)) & " Dt." & IIf(mopdate = Nothing, "", Format(mopdate, "dd/MM/yy")) & ", " & LTrim(RTrim(moppay)) & ", " & LTrim(RTrim(mopbank)) & " C. Dt." & IIf(cleardate = Nothing, "", CStr(cleardate)))
                             End If
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(I, 6, s21.Fields("remarks").Value)
