@@ -9,6 +9,7 @@ Partial Public Class PmsRenrevia4
         Dim CompanyWisenew As Object
         Dim Con1 As New ADODB.Connection
         Con1.Open(constring)
+        If Err.Number <> 0 Then Exit Function
         cdt1 = cddt1
         cdt2 = cddt2
 
@@ -16,6 +17,7 @@ Partial Public Class PmsRenrevia4
             Dim RsCompyDate As New ADODB.Recordset
             SqlStr = "SELECT yearfrom, yearto,prefix From company"
             RsCompyDate.Open(SqlStr, Con1, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then Con1.Close() : Exit Function
             ' CDate("12:00:00 AM") is the empty Date value, so an unset date falls back to the
             ' company year.
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
@@ -33,16 +35,16 @@ Partial Public Class PmsRenrevia4
             End If
             RsCompyDate.Close()
             ' A dialog result of 5 ends without running the report.
-            If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_CallDateDialog(constring, 0) = 5 Then Con1.Close() : Exit Function
         Else
 
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_CallDateDialog(constring, 0) = 5 Then Con1.Close() : Exit Function
             End If
         End If
 
-        FromDate = Format(cdt1, "MM/dd/yyyy")
-        Todate = Format(cdt2, "MM/dd/yyyy")
+        FromDate = Format(cdt1, "MM\/dd\/yyyy")
+        Todate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         SqlStr = "select groupaccount.groupname,groupaccount.groupaccno from  groupaccount where accountbook = 'B' order by groupname"
@@ -58,15 +60,15 @@ Partial Public Class PmsRenrevia4
         SK_LoadCusparty(SqlStr, 0, ShowColValue, ShowCollen, ShowColWidth, 1, Con1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, reoprt, "", "", False)
         ' A grid holding only its header row has no groups, so the report stops before anything is
         ' pushed on the stack.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Con1.Close() : Exit Function
         Dim SingleRecord() As String
         Dim Flag() As Integer
         Dim Colcount As Integer
         Colcount = Val(SK_FrmCusparty.MSHFlexGrid1.Rows)
         ' Both arrays are indexed by grid row number, so slot 0 stays unused and slots run 0 to
-        ' 100.
-        ReDim SingleRecord(100)
-        ReDim Flag(100)
+        ' at least 100.
+        ReDim SingleRecord(Math.Max(100, Colcount))
+        ReDim Flag(Math.Max(100, Colcount))
         Dim k, kk As Object
         k = 0
         For kk = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
