@@ -9,7 +9,8 @@ Partial Public Class PmsRenrevia4
 	''' counters its caller continues from. Each call opens and closes its own connection.
 	''' </summary>
 	Public Function BsheetRecord(ByVal constring As String, ByRef GroupAcNo As Object, ByRef target As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid, ByRef arow As Object, ByRef lrow As Object) As Object
-		' Errors never stop the walk; a failing statement is skipped and the next one runs.
+		' Apart from a failed group query, errors never stop the walk; a failing statement is
+		' skipped and the next one runs.
 		On Error Resume Next
 
         Dim Cn As New ADODB.Connection 'connection
@@ -26,12 +27,13 @@ Partial Public Class PmsRenrevia4
 		' Str puts a leading space before a positive number, which LTrim strips, e.g. 12 gives
 		' "12". The static cursor makes RecordCount a real count.
 		rsalter1.Open("select balancesheet.* from  balancesheet " & "where gtype = 'G' and groupunder = " & LTrim(Str(GroupAcNo)), Cn, ADODB.CursorTypeEnum.adOpenStatic)
+		If Err.Number <> 0 Then GoTo CloseRecords
 		If rsalter1.RecordCount > 0 Then
 			rsalter1.MoveFirst()
 			Do While Not rsalter1.EOF
                 ' A True return means the user cancelled; only this level exits, and the caller
                 ' resumes after its recursive call.
-                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then Exit Function
+                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then GoTo CloseRecords
 
                 GroupAcNo1 = rsalter1.Fields("groupaccno").Value
                 ' Sub-groups are written before this group's own row, so child rows sit above
@@ -112,7 +114,7 @@ Partial Public Class PmsRenrevia4
                                     arow = arow + 1
                                 End If
 								grow = grow + 1
-                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then Exit Function
+                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then GoTo CloseRecords
 
 								rsalter.MoveNext()
                             Loop
@@ -151,7 +153,7 @@ Partial Public Class PmsRenrevia4
                         If rsalter.RecordCount > 0 Then
                             rsalter.MoveFirst()
                             Do While Not rsalter.EOF
-                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then Exit Function
+                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then GoTo CloseRecords
 
                                 If lrcrow = 0 Then
                                     If arow = target.Rows - 2 Then
@@ -177,7 +179,7 @@ Partial Public Class PmsRenrevia4
                                     lrow = lrow + 1
                                 End If
                                 grow = grow + 1
-                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then Exit Function
+                                If JK_ReSetProgressbar("Balance Sheet ", "Preparing...", 0, 0, "", -1) Then GoTo CloseRecords
 
                                 rsalter.MoveNext()
                             Loop
@@ -187,6 +189,7 @@ Partial Public Class PmsRenrevia4
                 rsalter1.MoveNext()
             Loop
 		End If
+CloseRecords:
 		' State 1 is open; only open recordsets and connections are closed, since a failed open,
 		' or no groups at this level, leaves them closed.
 		If rsalter1.State = 1 Then rsalter1.Close()
