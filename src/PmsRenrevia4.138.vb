@@ -49,11 +49,13 @@ Partial Public Class PmsRenrevia4
             ' A dialog result of 5 ends the function before anything is pushed on the display
             ' stack, returning Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then 'datedialog
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then 'datedialog
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -61,8 +63,8 @@ Partial Public Class PmsRenrevia4
 		Dim sdate1 As String
 		Dim sdate2 As String
 		' Month-first format is fixed here, whatever the machine culture.
-		sdate1 = Format(cdt1, "MM/dd/yyyy")
-        sdate2 = Format(cdt2, "MM/dd/yyyy")
+		sdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        sdate2 = Format(cdt2, "MM\/dd\/yyyy")
 		cddt1 = cdt1
         cddt2 = cdt2
         conn.Close()
