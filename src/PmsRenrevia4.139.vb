@@ -27,7 +27,7 @@ Partial Public Class PmsRenrevia4
         Cn4.Open(constring)
 
         Dim Groupaccno As Integer
-        Dim xmydate1, xmydate2 As DateTime
+        Dim xmydate1, xmydate2 As Object
         Dim str8 As String
         Dim qrycompany As String
         Dim newstr3, newstr4 As String
@@ -126,6 +126,9 @@ Partial Public Class PmsRenrevia4
         End If
 
         If tsrs111.RecordCount <= 0 Then
+            tsrs111.Close()
+            rsc11000.Close()
+            Cn4.Close()
             Exit Function
         End If
 
@@ -145,8 +148,14 @@ Partial Public Class PmsRenrevia4
         Else
             tjrnl = opng
             MR_ReturnBalanceAccntGrp = tjrnl
+            tsrs111.Close()
+            rsc11000.Close()
+            Cn4.Close()
             Exit Function
         End If
+
+        xmydate1 = CDate(xmydate1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        xmydate2 = CDate(xmydate2).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         ' Accounts 1 and 2 use totals for the group's parties only. Sales, posted transfer-outs
         ' and posted debit notes are added; purchases, posted transfer-ins and posted credit notes
