@@ -49,9 +49,9 @@ Partial Public Class PmsRenrevia4
                       " GROUP BY Saledetail.RecPos,Saledetail.Pno1,Saledetail.Batchno,Saledetail.taxper,Taxplan.Account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, Saledetail.rate, Saledetail.mrp, Taxplan.[percent], Taxplan.afterbefore, Taxplan.CalculateOn, Taxplan.LessPerOnAmt,TaxPlan.reimbursable,Taxplan.taxsur, party.bstno,saledetail.orgrate" & _
                       " Order By Saledetail.RecPos,Saledetail.taxper,Taxplan.orderby "
         ElseIf P_Type = 2 Then
-            ' Here RecPos is taken from Pno1. Consecutive rows of the same product therefore count
-            ' as one line for the running totals.
-            strsql = "SELECT Transferoutdetail.Pno1 As RecPos,Transferoutdetail.Pno1 As Pno1,Transferoutdetail.Batchno As Batchno,Transferoutdetail.taxper As Taxper,Taxplan.Account As Accno, party_1.pname As Accname, Taxplan.orderby As Slno, Taxplan.TaxOnRate As TaxOnRate, Taxplan.TaxOnFree As TaxonFree, Sum(Transferoutdetail.Quantity) AS Qty, Sum(Transferoutdetail.freequantity) AS Free, Transferoutdetail.rate As Rate, Transferoutdetail.mrp As Mrp, Sum(Transferoutdetail.discount) AS Discount, Taxplan.[percent] As [percent], Taxplan.afterbefore As afterbefore, Taxplan.LessPerOnAmt As LessPerOnAmt, Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur, party.bstno,Transferoutdetail.orgrate as orgrate " & _
+            ' Here RecPos is taken from the detail row's RecPos, so each detail row counts as its
+            ' own line for the running totals.
+            strsql = "SELECT Transferoutdetail.RecPos As RecPos,Transferoutdetail.Pno1 As Pno1,Transferoutdetail.Batchno As Batchno,Transferoutdetail.taxper As Taxper,Taxplan.Account As Accno, party_1.pname As Accname, Taxplan.orderby As Slno, Taxplan.TaxOnRate As TaxOnRate, Taxplan.TaxOnFree As TaxonFree, Sum(Transferoutdetail.Quantity) AS Qty, Sum(Transferoutdetail.freequantity) AS Free, Transferoutdetail.rate As Rate, Transferoutdetail.mrp As Mrp, Sum(Transferoutdetail.discount) AS Discount, Taxplan.[percent] As [percent], Taxplan.afterbefore As afterbefore, Taxplan.LessPerOnAmt As LessPerOnAmt, Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur, party.bstno,Transferoutdetail.orgrate as orgrate " & _
                    " FROM (((Transferout INNER JOIN party ON Transferout.pcode = party.pcode) INNER JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Taxplan ON Transferoutdetail.taxper = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode" & _
                    " Where Transferout.Invno = '" & LsInvnoSql & "'" & _
                    " GROUP BY Transferoutdetail.RecPos,Transferoutdetail.Pno1,Transferoutdetail.Batchno,Transferoutdetail.taxper,Taxplan.Account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, Transferoutdetail.rate, Transferoutdetail.mrp, Taxplan.[percent], Taxplan.afterbefore, Taxplan.CalculateOn, Taxplan.LessPerOnAmt,TaxPlan.reimbursable,Taxplan.taxsur, party.bstno,Transferoutdetail.orgrate" & _
@@ -73,7 +73,7 @@ Partial Public Class PmsRenrevia4
                       " Order By Transferindetail.AutoInc,Transferindetail.taxper,Taxplan.orderby"
         ElseIf P_Type = 5 Then
             ' The whole temp table is emptied, not just this note's rows, and is then refilled
-            ' with one effective rate per product of this note. Two credit or debit calculations
+            ' with one effective rate per detail line of this note. Two credit or debit calculations
             ' running at once on the same database overwrite each other's temp rows.
             adcn.Execute("delete FROM temp")
             adrstemp = New ADODB.Recordset
@@ -83,7 +83,7 @@ Partial Public Class PmsRenrevia4
             While Not adrsCreditDetail.EOF
                 adrstemp.AddNew()
                 adrstemp.Fields("dstring").Value = P_Invno
-                adrstemp.Fields("dlong").Value = adrsCreditDetail.Fields("pno1").Value
+                adrstemp.Fields("dlong").Value = adrsCreditDetail.Fields("AutoInc").Value
 
                 If adrsCreditDetail.Fields("scheme").Value = "" Or IsDBNull(adrsCreditDetail.Fields("scheme").Value) Then
                     adrstemp.Fields("ddouble").Value = adrsCreditDetail.Fields("rate1").Value
@@ -92,6 +92,7 @@ Partial Public Class PmsRenrevia4
                     ' spread over a+b units. Example: rate1 100 and scheme "10+2" give 100 * 10 /
                     ' 12 = 83.333. Both parts go through an Integer, so they must be whole
                     ' numbers.
+                    LSValue = Val(adrsCreditDetail.Fields("rate1").Value)
                     lL = InStr(adrsCreditDetail.Fields("scheme").Value, "+")
                     If lL > 0 Then
                         LarrAllDis = Split(adrsCreditDetail.Fields("scheme").Value, "+")
@@ -111,7 +112,7 @@ Partial Public Class PmsRenrevia4
             ' The credit note's rate comes from temp.ddouble (the scheme-adjusted rate), not from
             ' the detail row.
             strsql = "SELECT Creditdetail.AutoInc As RecPos,Creditdetail.Pno1 As Pno1,Creditdetail.Batchno As Batchno,Creditdetail.taxtype As Taxper,Taxplan.Account As Accno, party_1.pname As Accname, Taxplan.orderby As Slno, Taxplan.TaxOnRate As TaxOnRate, Taxplan.TaxOnFree As TaxonFree, Sum(Creditdetail.Quantity) AS Qty, Sum(Creditdetail.quantityfree) AS Free, temp.ddouble As Rate, Creditdetail.mrp As Mrp, Sum(Creditdetail.discount) AS Discount, Taxplan.[percent] As [percent], Taxplan.afterbefore As afterbefore, Taxplan.LessPerOnAmt As LessPerOnAmt, Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur, party.bstno " & _
-                      " FROM ((((Credit INNER JOIN party ON Credit.pcode = party.pcode) INNER JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) INNER JOIN Taxplan ON Creditdetail.taxtype = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode) INNER JOIN temp ON creditdetail.creditno = temp.dstring and creditdetail.pno1 = temp.dlong" & _
+                      " FROM ((((Credit INNER JOIN party ON Credit.pcode = party.pcode) INNER JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) INNER JOIN Taxplan ON Creditdetail.taxtype = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode) INNER JOIN temp ON creditdetail.creditno = temp.dstring and creditdetail.AutoInc = temp.dlong" & _
                       " Where Credit.Creditno = '" & LsInvnoSql & "'" & _
                       " GROUP BY Creditdetail.AutoInc,Creditdetail.Pno1,Creditdetail.Batchno,Creditdetail.taxtype,Taxplan.Account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, temp.ddouble, Creditdetail.mrp, Taxplan.[percent], Taxplan.afterbefore, Taxplan.CalculateOn, Taxplan.LessPerOnAmt,TaxPlan.reimbursable,Taxplan.taxsur, party.bstno" & _
                       " Order By Creditdetail.AutoInc,Creditdetail.taxtype,Taxplan.orderby"
@@ -124,11 +125,12 @@ Partial Public Class PmsRenrevia4
             While Not adrsdebitdetail.EOF
                 adrstemp.AddNew()
                 adrstemp.Fields("dstring").Value = P_Invno
-                adrstemp.Fields("dlong").Value = adrsdebitdetail.Fields("pno1").Value
+                adrstemp.Fields("dlong").Value = adrsdebitdetail.Fields("AutoInc").Value
 
                 If adrsdebitdetail.Fields("scheme").Value = "" Or IsDBNull(adrsdebitdetail.Fields("scheme").Value) Then
                     adrstemp.Fields("ddouble").Value = adrsdebitdetail.Fields("rate1").Value
                 Else
+                    LSValue = Val(adrsdebitdetail.Fields("rate1").Value)
                     lL = InStr(adrsdebitdetail.Fields("scheme").Value, "+")
                     If lL > 0 Then
                         LarrAllDis = Split(adrsdebitdetail.Fields("scheme").Value, "+")
@@ -144,7 +146,7 @@ Partial Public Class PmsRenrevia4
                 adrsdebitdetail.MoveNext()
             End While
             strsql = "SELECT Debitdetail.AutoInc As RecPos,Debitdetail.Pno1 As Pno1,Debitdetail.Batchno As Batchno,Debitdetail.taxtype As Taxper,Taxplan.Account As Accno, party_1.pname As Accname, Taxplan.orderby As Slno, Taxplan.TaxOnRate As TaxOnRate, Taxplan.TaxOnFree As TaxonFree, Sum(Debitdetail.Quantity) AS Qty, Sum(Debitdetail.quantityfree) AS Free, temp.ddouble As Rate, Debitdetail.mrp As Mrp, Sum(Debitdetail.discount) AS Discount, Taxplan.[percent] As [percent], Taxplan.afterbefore As afterbefore, Taxplan.LessPerOnAmt As LessPerOnAmt, Taxplan.CalculateOn As CalculateOn,TaxPlan.reimbursable As reimbursable,Taxplan.taxsur As taxsur, party.bstno " & _
-                     " FROM ((((Debit INNER JOIN party ON Debit.pcode = party.pcode) INNER JOIN Debitdetail ON Debit.Creditno = Debitdetail.Creditno) INNER JOIN Taxplan ON Debitdetail.taxtype = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode)INNER JOIN temp ON Debitdetail.creditno = temp.dstring and Debitdetail.pno1 = temp.dlong" & _
+                     " FROM ((((Debit INNER JOIN party ON Debit.pcode = party.pcode) INNER JOIN Debitdetail ON Debit.Creditno = Debitdetail.Creditno) INNER JOIN Taxplan ON Debitdetail.taxtype = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode)INNER JOIN temp ON Debitdetail.creditno = temp.dstring and Debitdetail.AutoInc = temp.dlong" & _
                      " Where Debit.Creditno = '" & LsInvnoSql & "'" & _
                      " GROUP BY Debitdetail.AutoInc,Debitdetail.Pno1,Debitdetail.Batchno,Debitdetail.taxtype,Taxplan.Account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, temp.ddouble, Debitdetail.mrp, Taxplan.[percent], Taxplan.afterbefore, Taxplan.CalculateOn, Taxplan.LessPerOnAmt,TaxPlan.reimbursable,Taxplan.taxsur, party.bstno" & _
                      " Order By Debitdetail.AutoInc,Debitdetail.taxtype,Taxplan.orderby"
