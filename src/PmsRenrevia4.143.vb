@@ -19,7 +19,7 @@ Partial Public Class PmsRenrevia4
         Dim pt As New clsPmsErrorLog
         Dim cn9 As New ADODB.Connection
         cn9.Open(constring)
-        Dim xdate, xtdate As DateTime
+        Dim xdate, xtdate As Object
         Dim xtotp1 As Double = 0
         Dim xtott1 As Double = 0
         Dim xtotd As Double = 0
@@ -92,7 +92,8 @@ Partial Public Class PmsRenrevia4
                 MR_ExpenseInDirect = xampt
                 Exit Function
             Else
-                xdate = cdtt
+                xdate = CDate(cdtt).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+                xtdate = CDate(xtdate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 ' Only group 11 names a discount column for the sale, transferout, transferin and
                 ' wholesale sums.
                 If acc = 11 Then
@@ -104,9 +105,8 @@ Partial Public Class PmsRenrevia4
                 ' every sign filter is reversed and ledger credits are summed.
                 If DC = 1 Then
                     ' The day/month/year text from the date is reordered into #MM-dd-yyyy# for the
-                    ' database date literal. Characters 4-5 must be the month, 1-2 the day and
-                    ' 7-10 the year, so this only holds when the date converts to text as
-                    ' dd/MM/yyyy.
+                    ' database date literal. Characters 4-5 are the month, 1-2 the day and 7-10
+                    ' the year, since both dates were turned into dd/MM/yyyy text above.
                     xxa = "select sum(sale." + xcdisp + ") as billtot from  sale where invdate between " + "#" + Mid(xdate, 4, 2) + "-" + Mid(xdate, 1, 2) + "-" + Mid(xdate, 7, 4) _
           + "#" + " and " + "#" + Mid(xtdate, 4, 2) + "-" + Mid(xtdate, 1, 2) + "-" + Mid(xtdate, 7, 4) + "# and " + xcdisp + " > 0 "
                     xxb = "select sum(transferout." + xcdisp + ") as billtot from  transferout where invdate between " + "#" + Mid(xdate, 4, 2) + "-" + Mid(xdate, 1, 2) + "-" + Mid(xdate, 7, 4) _
@@ -139,7 +139,7 @@ Partial Public Class PmsRenrevia4
                     'purchase
                     xxd = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) _
           & "#" & " and " & "#" & Mid(xtdate, 4, 2) & "-" & Mid(xtdate, 1, 2) & "-" & Mid(xtdate, 7, 4) & "# and cashdiscountamount < 0 "
-                    xxe = "select sum(transferin." + xcdisp + ") as billtot from  transferin where sdate between " + "#" + Mid(xdate, 4, 2) + "-" + Mid(xdate, 1, 2) + "-" + Mid(xdate, 7, 4) _
+                    xxe = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " + "#" + Mid(xdate, 4, 2) + "-" + Mid(xdate, 1, 2) + "-" + Mid(xdate, 7, 4) _
          + "#" + " and " + "#" + Mid(xtdate, 4, 2) + "-" + Mid(xtdate, 1, 2) + "-" + Mid(xtdate, 7, 4) + "# and cashdiscountamount < 0 and postinginaccount = true"
                     xxf = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "#" _
          & " and " & "#" & Mid(xtdate, 4, 2) & "-" & Mid(xtdate, 1, 2) & "-" & Mid(xtdate, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true"
@@ -296,6 +296,17 @@ Partial Public Class PmsRenrevia4
                 End If
                 ' The return value is text with two decimals, not a number.
                 MR_ExpenseInDirect = Format(xampt, "########0.00")
+            End If
+        Else
+            If rstb1.State = 1 Then
+                rstb1.Close()
+            End If
+            If rsta1.State = 1 Then
+                rsta1.Close()
+            End If
+            If cn9.State = 1 Then
+                cn9.Close()
+                cn9 = Nothing
             End If
         End If
     End Function
