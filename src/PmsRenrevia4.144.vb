@@ -130,12 +130,17 @@ Partial Public Class PmsRenrevia4
 
         ' With no party in this group, the function exits with its default return value of
         ' Nothing.
-        If rysett26.RecordCount <= 0 Then : Exit Function : End If
+        If rysett26.RecordCount <= 0 Then
+            If rysett26.State = 1 Then : rysett26.Close() : End If
+            If rscmpny.State = 1 Then : rscmpny.Close() : End If
+            If newACNT.State = 1 Then : newACNT.Close() : newACNT = Nothing : End If
+            Exit Function
+        End If
 
 
 
-        Dim ttm As Date
-        Dim tdt As Date
+        Dim ttm As Object
+        Dim tdt As Object
         ttm = cdtt2
         ' Only the first company row is read for yearfrom.
         tdt = rscmpny.Fields("yearfrom").Value
@@ -161,13 +166,17 @@ Partial Public Class PmsRenrevia4
 
         ' From here the range starts at cdtt, not at yearfrom. BETWEEN includes both end
         ' dates.
-        tdt = cdtt
-        ' When acc is 15, the bill tables are summed on roundedoff.
+        tdt = CDate(cdtt).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        ttm = CDate(ttm).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        ' When acc is 15 or 8, the bill tables are summed on roundedoff.
         If (acc = 15) Then
             opncol = "roundedoff"
         End If
-        ' Mid reads the Date as text in the current culture, so positions 1-2, 4-5 and 7-10
-        ' must hold day, month and year (dd/mm/yyyy). They are rearranged into an Access
+        If (acc = 8) Then
+            opncol = "roundedoff"
+        End If
+        ' tdt and ttm are dd/MM/yyyy text whatever the culture, so positions 1-2, 4-5 and 7-10
+        ' hold day, month and year. They are rearranged into an Access
         ' literal #mm-dd-yyyy#, which Access reads month first. Every date literal in this
         ' function relies on the same layout.
         opntkn1 = "select sum(purchase." + opncol + ") as billtot from  purchase where sdate between " + "#" + Mid(tdt, 4, 2) + "-" + Mid(tdt, 1, 2) + "-" + Mid(tdt, 7, 4) + "#" + " and " + "#" + Mid(ttm, 4, 2) + "-" + Mid(ttm, 1, 2) + "-" + Mid(ttm, 7, 4) + "# "
@@ -197,10 +206,6 @@ Partial Public Class PmsRenrevia4
         rysett23 = Nothing
         rysett23 = New Recordset
         rysett23.Open(sql, newACNT, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-
-        If (acc = 8) Then
-            opncol = "roundedoff"
-        End If
 
 
         ' With no bills in range, SUM returns null, which is taken as 0.
