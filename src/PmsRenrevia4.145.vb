@@ -63,8 +63,8 @@ Partial Public Class PmsRenrevia4
         Dim Iroundedoff As Object
         Dim Droundedoff As Object
         Dim PURTOT As Object
-        Dim [cdate] As Date
-        Dim cdate2 As Date
+        Dim [cdate] As Object
+        Dim cdate2 As Object
         Dim salreturn As Double
         Dim wholesalereturn As Double
         Dim debitb As Double
@@ -113,7 +113,13 @@ Partial Public Class PmsRenrevia4
 
         ' With no party in this account group the function leaves without a value, so the caller
         ' receives Nothing rather than 0.
-        If Not Rs9.RecordCount > 0 Then Exit Function
+        If Not Rs9.RecordCount > 0 Then
+            If Rs9.State = ADODB.ObjectStateEnum.adStateOpen Then Rs9.Close()
+            If Rs8.State = ADODB.ObjectStateEnum.adStateOpen Then Rs8.Close()
+            If Cn.State = ADODB.ObjectStateEnum.adStateOpen Then Cn.Close()
+            Cn = Nothing
+            Exit Function
+        End If
 
         cdate2 = cdtt2
         ' Only the first company row's yearfrom is used.
@@ -130,7 +136,8 @@ Partial Public Class PmsRenrevia4
         End If
         ' The range start is the requested cdtt, not yearfrom. yearfrom only serves as the lower
         ' bound check above.
-        [cdate] = cdtt
+        [cdate] = CDate(cdtt).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        cdate2 = CDate(cdate2).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         ' OS holds the round-off column name spliced into the queries below, and it is set only
         ' for acc 15.
@@ -140,7 +147,8 @@ Partial Public Class PmsRenrevia4
 
         ' Each date literal is cut out of the Date's string form by position: characters 4-5, then
         ' 1-2, then 7-10. A dd/mm/yyyy string therefore becomes #mm-dd-yyyy#, the order Access
-        ' date literals read. This holds only when the short date format is dd/mm/yyyy.
+        ' date literals read. Both dates were turned into dd/MM/yyyy text above, whatever the
+        ' culture.
         If DC = 2 Then
             'credit
             Ossale = "select sum(moneydetail.cramount) as mfromtot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between #" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "# and #" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
