@@ -51,17 +51,19 @@ Partial Public Class PmsRenrevia4
             End If
             RSx.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnx.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnx.Close()
                     Exit Function
                 End If
             End If
         End If
-        fc1 = Format(cdt1, "MM/dd/yyyy")
-        fc2 = Format(cdt2, "MM/dd/yyyy")
+        fc1 = Format(cdt1, "MM\/dd\/yyyy")
+        fc2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         PartySql = "Select Party.Pname,Party.Pcode,Party.accounttype From Party Order By Party.Pname"
@@ -75,6 +77,8 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(PartySql, 0, PartyHeads, PartyWidths, PartyFlags, 1, cnx, 1, "", "", PartyOptions, 1, PartyButton, PartyFilter, PartyMode, 2, cnx, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A single row is only the header, so there is nothing to choose and no ledger opens.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            cnx.Close()
             Exit Function
         End If
         ' If any row is ticked in column 1, only ticked rows are used; if none is ticked, every
