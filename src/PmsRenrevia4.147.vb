@@ -30,17 +30,17 @@ Partial Public Class PmsRenrevia4
             rs.Close()
             Dim y1 = SK_ModGlobal.Sk_CallDateDialog(constring, 0)
             ' A dialog result of 5 ends without producing a report.
-            If y1 = 5 Then Exit Function
+            If y1 = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 Dim y1 = SK_ModGlobal.Sk_CallDateDialog(constring, 0)
-                If y1 = 5 Then Exit Function
+                If y1 = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' Month-first format, e.g. 31 Mar 2010 gives "03/31/2010". todate carries cdt1 and
         ' fromdate carries cdt2, and both are passed in that order.
-        todate = Format(cdt1, "MM/dd/yyyy")
-        fromdate = Format(cdt2, "MM/dd/yyyy")
+        todate = Format(cdt1, "MM\/dd\/yyyy")
+        fromdate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Dim selstring, selstringtitle, selstringdetwid
@@ -55,7 +55,7 @@ Partial Public Class PmsRenrevia4
         selstringall = "1"
         SK_LoadCusparty(selstring, 0, selstringtitle, selstringdetwid, selstringdetfmat, 1, cn, 1, "", "", selstyle, 1, arysplit, selstring3, selstringall, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' Only the header row means there are no groups to choose from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim cword$, cword1$, cword2, cword4, cword5
         Dim frm1, cnt
         Dim msg As String, ky As Long, i As Long
