@@ -53,19 +53,21 @@ Partial Public Class PmsRenrevia4
 
 			' A result of 5 from the dialog returns Nothing before the stack is changed.
 			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+				MAC_Conn.Close()
 				Exit Function
 			End If
 		Else    ' nuova gestione
 			' Aggiornamento 18/03/2007
 			If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
 				If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+					MAC_Conn.Close()
 					Exit Function
 				End If
 			End If
 		End If
 		' For example, 1 March 2024 gives "03/01/2024".
-		s = CStr(VB.Format(cdt1, "MM/dd/yyyy"))
-		f = CStr(VB.Format(cdt2, "MM/dd/yyyy"))
+		s = CStr(VB.Format(cdt1, "MM\/dd\/yyyy"))
+		f = CStr(VB.Format(cdt2, "MM\/dd\/yyyy"))
 		cddt1 = cdt1
 		cddt2 = cdt2
 
