@@ -119,7 +119,13 @@ Partial Public Class PmsRenrevia4
                     If Val(SlColumn) = 1 Then
                         rowp = pmsSetProcess("Please Wait !!! Preparing Report.....", StrProcess)
                     Else
-                        If pmsProcessStatus(rowp, "") Then Exit Sub
+                        If pmsProcessStatus(rowp, "") Then
+                            If rsr2.State = 1 Then rsr2.Close()
+                            rsr2 = Nothing
+                            pmsCloseProcess(rowp)
+                            ClDbR2.Close()
+                            Exit Sub
+                        End If
                     End If
                     par_nar = "Gathering Information....."
 
