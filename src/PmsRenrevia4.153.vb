@@ -7,13 +7,15 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Sub bankreport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As Object, ByVal p_Dt2 As Object, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         ' Any failing statement is skipped and the next one runs, so the report always goes on to
-        ' the grand total instead of stopping on a bad row.
+        ' the grand total instead of stopping on a bad row. A failed connection or query stops
+        ' the report, closes the connection and passes the error to the caller.
         On Error Resume Next
         Dim i
         Dim pErr As New clsPmsErrorLog
         Dim cn As ADODB.Connection
         cn = New ADODB.Connection
         cn.Open(constring)
+        If cn.State <> 1 Then GoTo BankReportErr
         Dim openpbal As Double
         Dim CTot As Double
         Dim rst9 As ADODB.Recordset
@@ -158,6 +160,7 @@ Partial Public Class PmsRenrevia4
                     ' A static cursor is needed for RecordCount to give the real count. A
                     ' forward-only cursor reports -1, which would skip every party.
                     rstoddinv.Open(gstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                    If rstoddinv.State <> 1 Then GoTo BankReportErr
                     If rstoddinv.RecordCount > 0 Then
 
                         While Not rstoddinv.EOF
@@ -174,7 +177,7 @@ Partial Public Class PmsRenrevia4
                                 & " LEFT JOIN party ON bankcopy.bankcode = party.pcode) LEFT JOIN party AS " _
                                 & " onlyparty ON bankcopydetail.pcode = onlyparty.pcode" _
                                 & " WHERE (((bankcopy.sno)=" & rstoddinv.Fields("sno").Value & ") AND " _
-                                & " ((bankcopy.sdate) Between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "#))" _
+                                & " ((bankcopy.sdate) Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "#))" _
                                 & " and bankcopydetail.pcode=" & Val(parg(i)) & " ORDER BY bankcopy.sno"
 
                             ' A new recordset is created for each entry so that the previous
@@ -182,6 +185,7 @@ Partial Public Class PmsRenrevia4
                             rst9 = Nothing
                             rst9 = New ADODB.Recordset
                             rst9.Open(gstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                            If rst9.State <> 1 Then GoTo BankReportErr
 
                             gro = 0
                             cas = 0
@@ -204,6 +208,10 @@ Partial Public Class PmsRenrevia4
                                         dpage = pmsSetProcess("Please Wait !!! Preparing Report.....", cpmsg)
                                     Else
                                         If pmsProcessStatus(dpage, "") Then
+                                            rst9.Close()
+                                            rstoddinv.Close()
+                                            cn.Close()
+                                            pmsCloseProcess(dpage)
                                             Exit Sub
                                         End If
                                     End If
@@ -379,5 +387,11 @@ Partial Public Class PmsRenrevia4
         cn.Close()
         rst9 = Nothing
         GC.Collect()
+        Exit Sub
+BankReportErr:
+        Dim ex As Exception = Err.GetException()
+        On Error GoTo 0
+        If cn.State = 1 Then cn.Close()
+        Throw ex
     End Sub
 End Class
