@@ -11,8 +11,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Sub bankreport_g190318(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As Object, ByVal p_Dt2 As Object, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         Dim i As Object
-        ' Any failing statement is skipped and execution carries on, so a bad query or field read
-        ' leaves gaps in the grid rather than stopping the report.
+        ' Any failing statement is skipped and execution carries on, so a bad field read leaves
+        ' gaps in the grid rather than stopping the report. A failed connection or query stops
+        ' the report, closes the connection and passes the error to the caller.
         On Error Resume Next
         Dim cnt As New ADODB.Connection()
         Dim mysql As String
@@ -36,6 +37,7 @@ Partial Public Class PmsRenrevia4
         Dim TotalSumFld As String
         ADOStrcnn = constring
         cnt.Open(constring)
+        If cnt.State <> 1 Then GoTo BankReportErr
         Dim t As Integer
         cln = ""
         ' Clearing rows and columns first drops whatever an earlier run left on the same form.
@@ -127,6 +129,7 @@ Partial Public Class PmsRenrevia4
                     ' and add nothing.
                     mysql = "Select distinct sno from bankcopydetail where pcode=" & Val(TC(i)) & " order by sno"
                     rs02.Open(mysql, cnt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                    If rs02.State <> 1 Then GoTo BankReportErr
                     If rs02.RecordCount > 0 Then
                         Do While Not rs02.EOF
                             mysql = "SELECT bankcopy.sno, bankcopy.sdate," &
@@ -137,8 +140,9 @@ Partial Public Class PmsRenrevia4
                             " FROM ((bankcopy LEFT JOIN bankcopydetail ON bankcopy.sno = bankcopydetail.sno) " &
                             " LEFT JOIN party ON bankcopy.bankcode = party.pcode) LEFT JOIN party AS " &
                             " onlyparty ON bankcopydetail.pcode = onlyparty.pcode WHERE (((bankcopy.sno)=" & rs02.Fields("sno").Value & ") AND " &
-                            " ((bankcopy.sdate) Between #" & Format(cdt1, "MM/dd/yyyy") & "# And #" & Format(cdt2, "MM/dd/yyyy") & "#))" & " and bankcopydetail.pcode=" & Val(TC(i)) & " ORDER BY bankcopy.sno"
+                            " ((bankcopy.sdate) Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "#))" & " and bankcopydetail.pcode=" & Val(TC(i)) & " ORDER BY bankcopy.sno"
                             rs.Open(mysql, cnt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                            If rs.State <> 1 Then GoTo BankReportErr
 
                             ' Subtotals restart for each copy. The grand total counters keep
                             ' running across all parties.
@@ -261,6 +265,12 @@ Partial Public Class PmsRenrevia4
         ' State 1 is the open state. The connection is closed only when the earlier open
         ' succeeded.
         If cnt.State = 1 Then cnt.Close()
+        Exit Sub
+BankReportErr:
+        Dim ex As Exception = Err.GetException()
+        On Error GoTo 0
+        If cnt.State = 1 Then cnt.Close()
+        Throw ex
     End Sub
 
 End Class
