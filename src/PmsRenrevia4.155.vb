@@ -102,9 +102,9 @@ Partial Public Class PmsRenrevia4
                     For dcc = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 1) = 1 Then
                             If gr = "" Then
-                                gr = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2) & "'"
+                                gr = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2), "'", "''") & "'"
                             Else
-                                gr = gr + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2) & "'"
+                                gr = gr + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2), "'", "''") & "'"
                             End If
                             inc = inc + 1
                             i = i + 1
@@ -114,9 +114,9 @@ Partial Public Class PmsRenrevia4
                     If i = 0 Then
                         For dcc = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                             If gr = "" Then
-                                gr = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2) & "'"
+                                gr = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2), "'", "''") & "'"
                             Else
-                                gr = gr + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2) & "'"
+                                gr = gr + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(dcc, 2), "'", "''") & "'"
                             End If
                             inc = inc + 1
                         Next dcc
@@ -185,5 +185,6 @@ Partial Public Class PmsRenrevia4
 ExitPath:
 
             End If
+            adocon.Close()
         End Function
 End Class
