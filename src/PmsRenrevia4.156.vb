@@ -93,7 +93,12 @@ Partial Public Class PmsRenrevia4
                 If Val(rno) = 1 Then
                     MyProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", headf)
                 Else
-                    If pmsProcessStatus(MyProcessId, "") Then Exit Sub
+                    If pmsProcessStatus(MyProcessId, "") Then
+                        GridFillRecordset1.Close()
+                        objConnection.Close()
+                        Call pmsCloseProcess(MyProcessId)
+                        Exit Sub
+                    End If
                 End If
 
                 footf = "Gathering Information....."
@@ -106,6 +111,7 @@ Partial Public Class PmsRenrevia4
                 Else
                     VchType = ""
                 End If
+                Entype = 0
                 If Not IsDBNull(GridFillRecordset.Fields("entype").value) Then
                     Entype = GridFillRecordset.Fields("Entype").Value
                 End If
@@ -125,6 +131,9 @@ Partial Public Class PmsRenrevia4
                     query1 = "Select Mjournal.Mno As mno , Mjournal.Mdate As mdate ,Party.Pname As Party, Mjournaldetail.Cramount As CrAmount ,Mjournaldetail.Dramount As DrAmount , mjournal.narration as remarks From Mjournal,Mjournaldetail,Party Where Mjournal.Mno = Mjournaldetail.Mno And Mjournaldetail.Pcode = Party.Pcode And Val(Mjournaldetail.Dramount) = '0' And  Mjournaldetail.Type = '" & Replace(GridFillRecordset1.Fields("vchtype").Value & "", "'", "''") & "' and party.accounttype in (" & acnt & ") And Mjournal.Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                     query2 = "Select Mjournal.Mno As mno , Mjournal.Mdate As mdate , Party.Pname As Party,Mjournaldetail.Cramount As CrAmount,Mjournaldetail.dramount As DrAmount, mjournal.narration as remarks From Mjournal,Mjournaldetail,Party Where Mjournal.Mno = Mjournaldetail.Mno And Mjournaldetail.Pcode = Party.Pcode And Val(Mjournaldetail.cramount) = '0' And  Mjournaldetail.Type = '" & Replace(GridFillRecordset1.Fields("vchtype").Value & "", "'", "''") & "' and party.accounttype in (" & acnt & ") And Mjournal.Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
                     query5 = query1 & " Union " & query2 & " Order By mdate,Mno"
+                Else
+                    query5 = ""
+                    Rcount = 0
                 End If
 
                 GridFillRecordset = Nothing
@@ -219,7 +228,7 @@ Partial Public Class PmsRenrevia4
                 GridFillRecordset1.MoveNext()
             End While
 
-            If Angrid > 1 Then
+            If VchCount > 1 Or Angrid > 1 Then
 
                 expl = .MSHFlexGrid1.Rows
                 .MSHFlexGrid1.Rows = expl + 1
