@@ -53,10 +53,10 @@ Partial Public Class PmsRenrevia4
             End If
             rscfg.Close()
             ' A dialog result of 5 ends the report before anything is listed or pushed.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If (Not IsDate(cdt1)) Or (cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2)) Or (cdt2 = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -68,8 +68,8 @@ Partial Public Class PmsRenrevia4
         stdt2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then cn.Close() : Exit Function
+        If Not IsDate(cdt2) Then cn.Close() : Exit Function
 
         Dim strvch As String
         Dim sk111 As String
@@ -85,9 +85,11 @@ Partial Public Class PmsRenrevia4
         Sk_ModCusparty.Sk_LoadCusparty(strvch, 0, sk333, sk222, sk111, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ctitle, "", "", False)
         ' A ticked reject box means the picker was dismissed, so nothing is opened.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -97,6 +99,7 @@ Partial Public Class PmsRenrevia4
         cntas = 0
         ' One row is the header only: no voucher types exist in the period.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         Else
             For k = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -105,9 +108,9 @@ Partial Public Class PmsRenrevia4
                     If CStr(wSource) = "" Then
                         ' Builds a quoted, comma-separated list, e.g. types JV and PV give
                         ' 'JV','PV'.
-                        wSource = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        wSource = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     Else
-                        wSource = wSource & "," & "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        wSource = wSource & "," & "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     End If
                     idx = idx + 1
                     cntas = cntas + 1
@@ -117,9 +120,9 @@ Partial Public Class PmsRenrevia4
             If cntas = 0 Then
                 For k = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     If CStr(wSource) = "" Then
-                        wSource = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        wSource = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     Else
-                        wSource = wSource & "," & "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        wSource = wSource & "," & "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     End If
                     idx = idx + 1
                 Next k
