@@ -85,6 +85,7 @@ Partial Public Class PmsRenrevia4
                     TypeName = ""
                 End If
 
+                Ent_Type = 0
                 If Not IsDBNull(rs.Fields("entype").Value) Then
                     Ent_Type = rs.Fields("Entype").Value
                 End If
@@ -94,6 +95,7 @@ Partial Public Class PmsRenrevia4
                     rs = Nothing
                 End If
 
+                [cstr] = ""
                 If Ent_Type = 1 Then
 
                     [cstr] = "Select Mjournal.Mno As mno , Mjournal.Mdate As mdate ,Party.Pname As Party, Mjournaldetail.Dramount As DrAmount , Mjournaldetail.Cramount As CrAmount, mjournal.narration as remarks" &
@@ -126,9 +128,11 @@ Partial Public Class PmsRenrevia4
 
                 rs = Nothing
                 rs = New ADODB.Recordset
-                rs.Open([cstr], pmsCon, CursorTypeEnum.adOpenStatic)
-
-                J = rs.RecordCount
+                J = 0
+                If [cstr] <> "" Then
+                    rs.Open([cstr], pmsCon, CursorTypeEnum.adOpenStatic)
+                    J = rs.RecordCount
+                End If
                 If J > 0 Then
 
                     CTR = .MSHFlexGrid1.Rows
@@ -159,7 +163,13 @@ Partial Public Class PmsRenrevia4
                         If Val(ctrno) = 1 Then
                             Fno = pmsSetProcess("Please Wait !!! Preparing Report.....", strProcess)
                         Else
-                            If pmsProcessStatus(Fno, "") = True Then Exit Sub
+                            If pmsProcessStatus(Fno, "") = True Then
+                                rs.Close()
+                                rs1.Close()
+                                pmsCon.Close()
+                                pmsCloseProcess(Fno)
+                                Exit Sub
+                            End If
                         End If
 
                         strProcess1 = "Gathering Information....."
@@ -221,7 +231,7 @@ Partial Public Class PmsRenrevia4
                 rs1.MoveNext()
             Loop
 
-            If i > 1 Then
+            If TypeCtr > 1 Or i > 1 Then
 
                 CTR = .MSHFlexGrid1.Rows
                 .MSHFlexGrid1.Rows = CTR + 1
