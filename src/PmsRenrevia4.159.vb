@@ -47,12 +47,14 @@ Partial Public Class PmsRenrevia4
 
             ' A dialog result of 5 ends the run without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' With the shared report dates, the dialog opens only when a date is unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -64,8 +66,8 @@ Partial Public Class PmsRenrevia4
         todt = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
 
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then cn.Close() : Exit Function
+        If Not IsDate(cdt2) Then cn.Close() : Exit Function
 
         Dim pwhere As String
         Dim piTypeSQL As String
@@ -96,11 +98,12 @@ Partial Public Class PmsRenrevia4
 
         ' When cbCheckReject is ticked, no report is built and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then cn.Close() : Exit Function
             fbc = 0
             ' A grid with only its header row has no parties, so nothing is run.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
             For tfbc = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' A 1 in column 1 marks a ticked party, and column 2 holds its name. Single quotes
                 ' are doubled so a name stays inside its SQL literal. For example, A'B becomes
