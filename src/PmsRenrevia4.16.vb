@@ -10,7 +10,7 @@ Partial Public Class PmsRenrevia4
 	''' row names that account.
 	''' </summary>
 	Function TaxCalFree(ByVal constring As String, ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Integer, ByVal acname As Integer, ByVal ddd As Integer) As Object
-		On Error Resume Next
+		On Error GoTo ErrHandler
 		Dim alpha1, Cth, chk As Object
 		Dim beta1, omega, xohm, RateOn, mfreeon As Object
 		Dim tot, DisTot, itotal, cth1, DisTot1 As Object
@@ -31,7 +31,6 @@ Partial Public Class PmsRenrevia4
 		
 		If acname > 0 Then
 			chk = 0
-			MsgBox(rd2.RecordCount)
 			If rd2.RecordCount > 0 Then
 				rd2.MoveFirst()
 				Do While Not rd2.EOF
@@ -42,7 +41,10 @@ Partial Public Class PmsRenrevia4
 				Loop 
 			End If
 			' A plan that never posts to the requested account gives no result.
-			If chk = 0 Then Exit Function
+			If chk = 0 Then
+				cn2.Close()
+				Exit Function
+			End If
 		End If
 		
 		If rd2.RecordCount > 0 Then rd2.MoveFirst()
@@ -167,6 +169,13 @@ Partial Public Class PmsRenrevia4
 		Else
 			TaxCalFree = Val(delta)
 		End If
+		Exit Function
+ErrHandler:
+		Dim errNum As Integer = Err.Number
+		Dim errSrc As String = Err.Source
+		Dim errDesc As String = Err.Description
+		If Not cn2 Is Nothing AndAlso cn2.State = 1 Then cn2.Close()
+		Err.Raise(errNum, errSrc, errDesc)
 	End Function
 	
 	''' <summary>
@@ -174,7 +183,7 @@ Partial Public Class PmsRenrevia4
 	''' alone.
 	''' </summary>
 	Function TaxCalFreeOnAmount(ByVal constring As String, ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Double, ByVal acname As Integer, ByVal ddd As Double) As Object
-		On Error Resume Next
+		On Error GoTo ErrHandler
 		Dim alpha1, Cth, chk As Object
 		Dim beta1, omega, xohm, RateOn As Object
 		Dim DisTot, itotal, cth1 As Object
@@ -204,7 +213,10 @@ Partial Public Class PmsRenrevia4
 					rd2.MoveNext()
 				Loop 
 			End If
-			If chk = 0 Then Exit Function
+			If chk = 0 Then
+				cn2.Close()
+				Exit Function
+			End If
 		End If
 		
 		If rd2.RecordCount > 0 Then rd2.MoveFirst()
@@ -313,5 +325,12 @@ Partial Public Class PmsRenrevia4
 		Loop 
 		If cn2.State = 1 Then cn2.Close()
 		TaxCalFreeOnAmount = tot01
+		Exit Function
+ErrHandler:
+		Dim errNum As Integer = Err.Number
+		Dim errSrc As String = Err.Source
+		Dim errDesc As String = Err.Description
+		If Not cn2 Is Nothing AndAlso cn2.State = 1 Then cn2.Close()
+		Err.Raise(errNum, errSrc, errDesc)
 	End Function
 End Class
