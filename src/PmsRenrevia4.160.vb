@@ -179,11 +179,17 @@ Partial Public Class PmsRenrevia4
                     sProcessName = "Claim Register Other Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' AbsolutePosition is 1 on the first record, which opens the progress
                     ' window. On later records pmsProcessStatus is polled, and a True result
-                    ' leaves the method at once, before the log entry and pmsCloseProcess.
+                    ' closes the recordset and connection, writes the log entry, closes the
+                    ' progress window and leaves the method.
                     If Val(lCtr) = 1 Then
                         iTemp = pmsSetProcess("Please Wait !!! Preparing Report.....", sProcessName)
                     Else
                         If pmsProcessStatus(iTemp, "") Then
+                            clsRsw.Close()
+                            clsRsw = Nothing
+                            clsConw.Close()
+                            Call WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
+                            Call pmsCloseProcess(iTemp)
                             Exit Sub
                         End If
                     End If
