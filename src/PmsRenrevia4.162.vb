@@ -118,8 +118,8 @@ Partial Public Class PmsRenrevia4
 							' instead of a new one.
 							If compare2 > 1 Then
 								compare1 = .MSHFlexGrid1.Rows
+								.MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
 							End If
-							.MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
 							.MSHFlexGrid1.set_TextMatrix(compare1, 0, "TOTAL")
 							.MSHFlexGrid1.set_TextMatrix(compare1, 8, Format$(Val(invtotal), "########0.00"))
 							If Not IsDBNull(LTrim(RTrim(Remarks))) Then
