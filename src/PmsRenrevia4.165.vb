@@ -246,6 +246,8 @@ Partial Public Class PmsRenrevia4
 			FilterArr2 = Split(P_TPROD3, ",")
 			y = 2
 			If pmsProcessStatus(proc, "") = True Then
+				pmsCloseProcess(proc)
+				cn.Close()
 				Exit Sub
 			End If
 
@@ -339,9 +341,9 @@ Partial Public Class PmsRenrevia4
 
 			'SALE AND PACK OUTWARD STOCK
 			strfinal = ""
-			strfinal = " Select saledetail.pno1,Product.saleableno,product.pname,sum(Saledetail.quantity) as outqty,sale.invdate   from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1 where saledetail.pno1 in(" & P_TPROD1 & ") " & stropb7 & " group by saledetail.pno1,Product.saleableno,product.pname ,sale.invdate "
+			strfinal = " Select saledetail.pno1,Product.saleableno,product.pname,sum(Saledetail.quantity+freequantity+repqty) as outqty,sale.invdate   from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1 where saledetail.pno1 in(" & P_TPROD1 & ") " & stropb7 & " group by saledetail.pno1,Product.saleableno,product.pname ,sale.invdate "
 
-			tmpsql = " Select packdetail.pno1,Product.saleableno,product.pname,sum(packdetail.quantity) as outqty,pack.invdate   from ( pack left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1 where packdetail.pno1 in(" & P_TPROD1 & ") " & stropb18 & " group by packdetail.pno1,Product.saleableno,product.pname ,pack.invdate "
+			tmpsql = " Select packdetail.pno1,Product.saleableno,product.pname,sum(packdetail.quantity+freequantity+repqty-convqty) as outqty,pack.invdate   from ( pack left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1 where packdetail.pno1 in(" & P_TPROD1 & ") " & stropb18 & " group by packdetail.pno1,Product.saleableno,product.pname ,pack.invdate "
 
 			strfinal = strfinal & " union all " & tmpsql & " order by invdate"
 
@@ -379,16 +381,19 @@ Partial Public Class PmsRenrevia4
 					qty12 = 0 : qty14 = 0 : qty15 = 0 : qty13 = 0
 					If rsstktrans.State = 1 Then
 						If rsstktrans.RecordCount > 0 Then
+							Do While Not rsstktrans.EOF
 							If Val(rsstktrans.Fields("INQTY").Value) > 0 Then
 								If Not IsDBNull(rsstktrans.Fields("INQTY").Value) Then
-									qty12 = rsstktrans.Fields("INQTY").Value
+									qty12 = qty12 + rsstktrans.Fields("INQTY").Value
 								End If
 							End If
 							If Val(rsstktrans.Fields("OUTQTY").Value) > 0 Then
 								If Not IsDBNull(rsstktrans.Fields("OUTQTY").Value) Then
-									qty14 = rsstktrans.Fields("OUTQTY").Value
+									qty14 = qty14 + rsstktrans.Fields("OUTQTY").Value
 								End If
 							End If
+								rsstktrans.MoveNext()
+							Loop
 						Else
 							rsstktrans.Filter = ADODB.FilterGroupEnum.adFilterNone
 						End If
@@ -409,9 +414,12 @@ Partial Public Class PmsRenrevia4
 
 					If rsallin.State = 1 Then
 						If rsallin.RecordCount > 0 Then
+							Do While Not rsallin.EOF
 							If Not IsDBNull(rsallin.Fields("INQTY").Value) Then
-								qty13 = rsallin.Fields("INQTY").Value
+								qty13 = qty13 + rsallin.Fields("INQTY").Value
 							End If
+								rsallin.MoveNext()
+							Loop
 						Else
 							rsallin.Filter = ADODB.FilterGroupEnum.adFilterNone
 						End If
@@ -425,9 +433,12 @@ Partial Public Class PmsRenrevia4
 
 					If rsallout.State = 1 Then
 						If rsallout.RecordCount > 0 Then
+							Do While Not rsallout.EOF
 							If Not IsDBNull(rsallout.Fields("outqty").Value) Then
-								qty15 = rsallout.Fields("outqty").Value
+								qty15 = qty15 + rsallout.Fields("outqty").Value
 							End If
+								rsallout.MoveNext()
+							Loop
 						Else
 							rsallout.Filter = ADODB.FilterGroupEnum.adFilterNone
 						End If
