@@ -2,10 +2,10 @@ Partial Public Class PmsRenrevia4
 
     Public Function MR_STOCKRegister_Main_g20062019(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' Errors do not stop the function: each later statement still runs after a failure, so the
-        ' checks below on dates, grid rows and empty lists are what keep a bad state from reaching
-        ' the report.
-        On Error Resume Next
+        ' An error stops the function: the handler at the end reports it, closes the connection and
+        ' returns Nothing. The checks below on dates, grid rows and empty lists keep a bad state
+        ' from reaching the report.
+        On Error GoTo ErrHandler
         MR_STOCKRegister_Main_g20062019 = Nothing
 
         Dim cn As New ADODB.Connection
@@ -55,12 +55,14 @@ Partial Public Class PmsRenrevia4
             ' In this branch the date dialog is always shown. A result of 5 ends the function
             ' without a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' When report dates are shared, the dialog opens only if either date is missing.
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -105,11 +107,13 @@ Partial Public Class PmsRenrevia4
                                 "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' A row count of 1 means the grid holds only its header row, so there is nothing to
             ' choose from.
             If Not (Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows <> 1) Then
+                cn.Close()
                 Exit Function
             End If
             'fetch the selected ranges and build the where clause...
@@ -174,6 +178,7 @@ Partial Public Class PmsRenrevia4
 
             If cgroups = "" Then
                 MsgBox("No Group Found!!, Exiting")
+                cn.Close()
                 Exit Function
             End If
 
@@ -198,11 +203,13 @@ Partial Public Class PmsRenrevia4
                                 "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             Else
                 'fetch the selected ranges and build the where clause...
 
                 If Not (Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows <> 1) Then
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -228,9 +235,9 @@ Partial Public Class PmsRenrevia4
                             cselected3 = cselected3 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 5)
                         End If
                         If cno1 = "" Then
-                            cno1 = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2) & "'"
+                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
                         Else
-                            cno1 = cno1 & ",'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2) & "'"
+                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
                         End If
 
                         crow = crow + 1
@@ -255,9 +262,9 @@ Partial Public Class PmsRenrevia4
                         End If
 
                         If cno1 = "" Then
-                            cno1 = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2) & "'"
+                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
                         Else
-                            cno1 = cno1 & ",'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2) & "'"
+                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
                         End If
 
                         crow = crow + 1
@@ -266,6 +273,7 @@ Partial Public Class PmsRenrevia4
 
                 If cselected1 = "" Then
                     MsgBox("No Transaction Found!!, Exiting")
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -332,6 +340,13 @@ Partial Public Class PmsRenrevia4
             'end of products...
 
         End If
+
+        Exit Function
+
+ErrHandler:
+        MsgBox(Err.Description)
+        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
+        MR_STOCKRegister_Main_g20062019 = Nothing
 
     End Function
 
