@@ -198,7 +198,7 @@ Partial Public Class PmsRenrevia4
             Arr_PNO2 = Split(P_TPROD2, ",")
             Arr_PNO3 = Split(P_TPROD3, ",")
             row1 = 2
-            If pmsProcessStatus(strpid, "") Then Exit Sub
+            If pmsProcessStatus(strpid, "") Then Cn.Close() : Exit Sub
             p_Dt1 = Format(cdt1, "MM/dd/yy")
 
             '******************************************************************************************************'
@@ -303,12 +303,15 @@ Partial Public Class PmsRenrevia4
                     Bsin_qty = 0
                     If Rs16.State = 1 Then
                         If Rs16.RecordCount > 0 Then
-                            If Val(Rs16.Fields("INQTY").Value) > 0 Then
-                                If Not IsDBNull(Rs16.Fields("INQTY").Value) Then In_qty = Rs16.Fields("INQTY").Value
-                            End If
-                            If Val(Rs16.Fields("OUTQTY").Value) > 0 Then
-                                If Not IsDBNull(Rs16.Fields("OUTQTY").Value) Then Out_qty = Rs16.Fields("OUTQTY").Value
-                            End If
+                            Do While Not Rs16.EOF
+                                If Val(Rs16.Fields("INQTY").Value) > 0 Then
+                                    If Not IsDBNull(Rs16.Fields("INQTY").Value) Then In_qty += Rs16.Fields("INQTY").Value
+                                End If
+                                If Val(Rs16.Fields("OUTQTY").Value) > 0 Then
+                                    If Not IsDBNull(Rs16.Fields("OUTQTY").Value) Then Out_qty += Rs16.Fields("OUTQTY").Value
+                                End If
+                                Rs16.MoveNext()
+                            Loop
                         End If
                     End If
 
@@ -328,7 +331,10 @@ Partial Public Class PmsRenrevia4
                     Rs1.Open(x1, Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     If Rs1.State = 1 Then
                         If Rs1.RecordCount > 0 Then
-                            If Not IsDBNull(Rs1.Fields("INQTY").Value) Then Bsin_qty = Rs1.Fields("INQTY").Value
+                            Do While Not Rs1.EOF
+                                If Not IsDBNull(Rs1.Fields("INQTY").Value) Then Bsin_qty += Rs1.Fields("INQTY").Value
+                                Rs1.MoveNext()
+                            Loop
                         Else
                             Rs1.Close()
                         End If
@@ -336,12 +342,12 @@ Partial Public Class PmsRenrevia4
                     If Rs1.State = 1 Then Rs1.Close()
 
                     x1 = ""
-                    x1 = " Select saledetail.pno1,Product.saleableno,product.pname,sum(Saledetail.quantity) as outqty,sale.invdate  " &
+                    x1 = " Select saledetail.pno1,Product.saleableno,product.pname,sum(Saledetail.quantity+freequantity+repqty) as outqty,sale.invdate  " &
                           " from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1" &
                           " where saledetail.pno1 in(" & P_TPROD1 & ") and sale.invdate between # " & l_date1 & "# and # " & p_Dt2 & "#  " &
                           "  group by saledetail.pno1,Product.saleableno,product.pname ,sale.invdate "
 
-                    strpur = " Select packdetail.pno1,Product.saleableno,product.pname,sum(packdetail.quantity) as outqty,pack.invdate  " &
+                    strpur = " Select packdetail.pno1,Product.saleableno,product.pname,sum(packdetail.quantity+freequantity+repqty-convqty) as outqty,pack.invdate  " &
                             " from ( pack left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1" &
                             " where packdetail.pno1 in(" & P_TPROD1 & ") and pack.invdate between # " & l_date1 & "# and # " & p_Dt2 & "#  " &
                             "  group by packdetail.pno1,Product.saleableno,product.pname ,pack.invdate order by invdate"
@@ -353,7 +359,10 @@ Partial Public Class PmsRenrevia4
                     Rs2.Open(x1, Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     If Rs2.State = 1 Then
                         If Rs2.RecordCount > 0 Then
-                            If Not IsDBNull(Rs2.Fields("outqty").Value) Then p_sale = Rs2.Fields("outqty").Value
+                            Do While Not Rs2.EOF
+                                If Not IsDBNull(Rs2.Fields("outqty").Value) Then p_sale += Rs2.Fields("outqty").Value
+                                Rs2.MoveNext()
+                            Loop
                         Else
                             Rs2.Close()
                         End If
