@@ -52,6 +52,7 @@ Partial Public Class PmsRenrevia4
             ' A result of 5 from the date dialog ends the function before any selection, stack
             ' push or report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                snap1.Close()
                 Exit Function
 
             End If
@@ -60,6 +61,7 @@ Partial Public Class PmsRenrevia4
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    snap1.Close()
                     Exit Function
 
                 End If
@@ -105,21 +107,24 @@ Partial Public Class PmsRenrevia4
         ' When the reject box is ticked, nothing is pushed or run and the function returns
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            snap1.Close()
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                snap1.Close()
                 Exit Function
             End If
 
 
             notranssur = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                snap1.Close()
                 Exit Function
             End If
 
             ' Column 1 equal to 1 marks a ticked row. Column 3 goes into a plain comma list.
             ' Column 2 goes into a quoted list, so codes A1 and B2 give 'A1','B2'.
             For I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-                If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(I, 1)) = 1 Then
+                If Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(I, 1)) = 1 Then
                     If string1 = "" Then
                         string1 = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(I, 3)
                     Else
