@@ -74,6 +74,7 @@ Partial Public Class PmsRenrevia4
             ' In this mode the date dialog is always shown, and a return of 5 ends the
             ' function before any lookup.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Conn.Close()
                 Exit Function
             End If
         Else
@@ -81,6 +82,7 @@ Partial Public Class PmsRenrevia4
             ' unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Conn.Close()
                     Exit Function
                 End If
             End If
@@ -133,8 +135,12 @@ Partial Public Class PmsRenrevia4
         ' A checked cbCheckReject here skips every remaining step, so the function returns
         ' Nothing and no report runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Conn.Close()
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Conn.Close()
+                Exit Function
+            End If
             TempGrpStr100 = ""
             cnt = 0
             ' Column 1 holds the tick flag (1 when ticked), column 3 the group number and
@@ -222,6 +228,7 @@ Partial Public Class PmsRenrevia4
             ' product's group is missing from the group table.
             If TempGrpStr100 = "" Then
                 MsgBox("No Group Found!!, Exiting")
+                Conn.Close()
                 Exit Function
             End If
             NewStr45 = ""
@@ -264,7 +271,8 @@ Partial Public Class PmsRenrevia4
                 ' Adding the chosen groups' products that are absent from the transacted list
                 ' makes the picker show every product of those groups, each once after
                 ' DISTINCT.
-                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & TempStr131 & ") and pno1 not in (" & NewStr45 & ")"
+                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & TempStr131 & ")"
+                If NewStr45 <> "" Then newstr13 = newstr13 & " and pno1 not in (" & NewStr45 & ")"
                 PRODQRY3g = "Select distinct pname,groupname,pno1,noofcase from (" & PRODQRY3p & " union all " & newstr13 & ") order by pname"
             Else
                 ' With no godowns there is nothing to filter by, so the picker lists all
@@ -291,10 +299,14 @@ Partial Public Class PmsRenrevia4
             ' Unlike the group stage, a checked cbCheckReject at the product stage leaves at
             ' once.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Conn.Close()
                 Exit Function
             End If
 
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Conn.Close()
+                Exit Function
+            End If
             newstr50 = ""
             TempStr121 = ""
 
@@ -352,6 +364,7 @@ Partial Public Class PmsRenrevia4
 
             If TempStr121 = "" Then
                 MsgBox("No Transaction Found!!, Exiting")
+                Conn.Close()
                 Exit Function
             End If
 
