@@ -161,12 +161,14 @@ Partial Public Class PmsRenrevia4
             mrs.Close()
             ' A dialog return of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mConn.Close()
                 Exit Function
             End If
         Else
 
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mConn.Close()
                     Exit Function
                 End If
             End If
@@ -206,6 +208,7 @@ Partial Public Class PmsRenrevia4
             Call Sk_LoadCusparty(ColWidth, 1, SKFormcaption, prefquery, colAlignment, 1, mConn, 0, "", "Including Free Quantity", ssq, 0, BYcap, varn, BYcol, 1, mConn, "|SL|Sale Amt, Net Sale, On Amt", 1, SKFormcaption, prefquery, colAlignment, 2, mConn, "|SL|Transacted Tax Only", 1, "Select", "2800", "1", 1, mConn, "", 0, 0, 0, 0, 0, 0, 0, 0, True, SkQuery, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mConn.Close()
                 Exit Function
             End If
 
@@ -215,6 +218,7 @@ Partial Public Class PmsRenrevia4
             SkQuery = "Select Invoice Type"
             Call Sk_LoadCusparty(ColWidth, 1, SKFormcaption, prefquery, colAlignment, 1, mConn, 1, "", "Including Free Quantity", "|SL|Sale Amt, Net Sale, On Amt", 1, SKFormcaption, prefquery, colAlignment, 2, mConn, "|SL|Transacted Tax Only", 1, "Select", "2800", "1", 1, mConn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, True, SkQuery, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mConn.Close()
                 Exit Function
             End If
             lns = 1
@@ -306,6 +310,7 @@ Partial Public Class PmsRenrevia4
 
             Call Sk_LoadCusparty("|SL|ALL,Register,UnRegister", 1, "RegisterType", "3000", "1", 2, mConn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mConn.Close()
                 Exit Function
             End If
 
