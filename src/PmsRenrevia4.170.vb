@@ -153,8 +153,8 @@ Partial Public Class PmsRenrevia4
             CostQuery29 = "select  outPNO1 as pno1,sum(processingoutdetail.outpno1qty) AS temp from (processingoutdetail LEFT join PROCESSING on processingoutdetail.processingname = PROCESSING.processingname)inner join product on processingoutdetail.OUTPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingoutdetail.OUTPNO1 IN(" & P_TPROD1 & ") " & CostQuery31 & " AND PROCESSING.dateofprocessing between # " & p_Dt1 & "# and # " & p_Dt2 & "#  GROUP BY outPNO1"
             CostQuery30 = "select  inPNO1 as pno1,sum(processingINdetail.INpno1qty)*(-1) AS temp from (processingINdetail LEFT join PROCESSING on processingINdetail.processingname = PROCESSING.processingname)inner join product on processingINdetail.INPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingINdetail.INPNO1 IN(" & P_TPROD1 & ") " & CostQuery32 & " AND PROCESSING.dateofprocessing between # " & p_Dt1 & "# and # " & p_Dt2 & "#  GROUP BY inPNO1"
 
-            CostQuery42Inq = " SELECT StockTransfer.pno1, Sum(StockTransfer.quantity) AS temp2" & " FROM StockTransfer " & " LEFT JOIN stock ON (StockTransfer.pno1 = stock.pno1) AND (StockTransfer.batchno = stock.batchno) " & " where StockTransfer.pno1 IN(" & P_TPROD1 & ") " & CostQuery42In & " and StockTransfer.sdate < # " & p_Dt1 & "# group by StockTransfer.pno1 "
-            CostQuery42Outq = " SELECT StockTransfer.pno1,Sum(StockTransfer.quantity)*(-1) AS temp2" & " FROM StockTransfer" & " LEFT JOIN stock ON (StockTransfer.pno1 = stock.pno1) AND (StockTransfer.batchno = stock.batchno) " & " where StockTransfer.pno1 IN(" & P_TPROD1 & ") " & CostQuery42Out & " and StockTransfer.sdate < # " & p_Dt1 & "# group by StockTransfer.pno1 "
+            CostQuery42Inq = " SELECT StockTransfer.pno1, Sum(StockTransfer.quantity) AS temp2" & " FROM StockTransfer " & " LEFT JOIN stock ON (StockTransfer.pno1 = stock.pno1) AND (StockTransfer.batchno = stock.batchno) " & " where StockTransfer.pno1 IN(" & P_TPROD1 & ") " & CostQuery42In & " and StockTransfer.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by StockTransfer.pno1 "
+            CostQuery42Outq = " SELECT StockTransfer.pno1,Sum(StockTransfer.quantity)*(-1) AS temp2" & " FROM StockTransfer" & " LEFT JOIN stock ON (StockTransfer.pno1 = stock.pno1) AND (StockTransfer.batchno = stock.batchno) " & " where StockTransfer.pno1 IN(" & P_TPROD1 & ") " & CostQuery42Out & " and StockTransfer.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by StockTransfer.pno1 "
             CostQuery42 = "SELECT pno1,sum(temp2) AS temp from(" & CostQuery42Inq & " union all " & CostQuery42Outq & ") group by pno1"
 
             query = CostQuery2 & " Union all " & CostQuery3 & " Union all " & CostQuery4 & " Union all " & CostQuery5 & " Union all " & CostQuery6 & " Union all " & CostQuery7 & " Union all " & CostQuery8 & " Union all " & CostQuery9 & " Union all " & CostQuery10 & " Union all " & CostQuery11 & " Union all " & CostQuery12 & " Union all " & CostQuery13 & " Union all " & CostQuery14 & " Union all " & CostQuery15 & " Union all " & CostQuery16 & " Union all " & CostQuery17 & " Union all " & CostQuery18 & " Union all " & CostQuery19 & " Union all " & CostQuery20 & " Union all " & CostQuery21 & " Union all " & CostQuery22 & " Union all " & CostQuery29 & " Union all " & CostQuery30 & " Union all " & CostQuery42
@@ -192,11 +192,13 @@ Partial Public Class PmsRenrevia4
             Else
 
                 MsgBox("No Transaction Found!, Exiting")
+                condb.Close()
                 Exit Sub
             End If
         Else
 
             MsgBox("No Transaction Found!, Exiting")
+            condb.Close()
             Exit Sub
 
         End If
@@ -370,6 +372,7 @@ Partial Public Class PmsRenrevia4
                     number = pmsSetProcess("Please Wait !!! Preparing Report.....", PrnText)
                 Else
                     If pmsProcessStatus(number, "") Then
+                        condb.Close()
                         Exit Sub
                     End If
                 End If
@@ -410,8 +413,8 @@ Partial Public Class PmsRenrevia4
 
                                 If Val(NoOfCase) > 0 Then
                                     .MSHFlexGrid1.set_TextMatrix(Val1, ColNo, Format((Val(Total4) + rsCurrent.Fields("temp2").Value) / Val(NoOfCase), "########0.000"))
-                                    Total4 = Val(.MSHFlexGrid1.get_TextMatrix(Val1, ColNo))
-                                    COLAMT(ColNo) = COLAMT(ColNo) + Val(Total4)
+                                    Total4 = Val(Total4) + rsCurrent.Fields("temp2").Value
+                                    COLAMT(ColNo) = COLAMT(ColNo) + Val(Total4) / Val(NoOfCase)
                                 Else
                                     .MSHFlexGrid1.set_TextMatrix(Val1, ColNo, "0.000")
                                 End If
