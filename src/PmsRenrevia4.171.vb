@@ -161,6 +161,8 @@ Partial Public Class PmsRenrevia4
 
         Else
             MsgBox("No Transaction Found!, Exiting")
+            rs_product.Close()
+            cn.Close()
             Exit Sub
         End If
 
@@ -455,6 +457,10 @@ Partial Public Class PmsRenrevia4
                 Else
 
                     If pmsProcessStatus(gtotal, "") Then
+                        rs_amtval.Close()
+                        rs_rateval.Close()
+                        rs_product.Close()
+                        cn.Close()
                         Exit Sub
                     End If
 
