@@ -37,11 +37,13 @@ Partial Public Class PmsRenrevia4
 
             ' A dialog result of 5 ends the function before any report or return value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
@@ -71,8 +73,9 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(Sql, 0, caption, Width, ColAlign, 1, cn1, 0, "", "", Sql2, 0, caption2, Width2, ColAlign2, 1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' A single row is only the header, so there is nothing to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn1.Close() : Exit Function
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
         Else
             Dim i
             Dim HasCheckedFld
