@@ -47,7 +47,7 @@ Partial Public Class PmsRenrevia4
         myform.Label3.text = "EMI PROFIT REPORT From :" & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         myform.Show()
 
-        If JK_ReSetProgressbar("EMI PROFIT REPORT ", "Preparing...", 0, 0, "", -1L) = True Then Exit Sub
+        If JK_ReSetProgressbar("EMI PROFIT REPORT ", "Preparing...", 0, 0, "", -1L) = True Then cn.Close() : Exit Sub
 
         SubSql = "select EMI.EMINO,EMI.PARTYNAME,PARTY.ADDRESS1,PARTY.CITY,EMI.MOBILENO,STATEMASTER.STATENAME,EMI.PCODE,EMI.LOANAMOUNT,SUM(EMIDETAIL.PRINCIPALEMIAMOUNT) AS PAMT,SUM(EMIDETAIL.INTERESTAMOUNT) AS IAMT,SUM(ADJUSTVALUE.AMOUNT) AS PDAMT,((SUM(EMIDETAIL.INTERESTAMOUNT)*((SUM(ADJUSTVALUE.AMOUNT)*100)/(SUM(EMIDETAIL.PRINCIPALEMIAMOUNT)+SUM(EMIDETAIL.INTERESTAMOUNT))))/100) as PAIDAMT" & _
            " from ((((((EMI left join EMIDETAIL ON EMI.EMINO=EMIDETAIL.EMINO)left join journal on emidetail.jrlno=journal.mno)left join adjustvalue on journal.mno=adjustvalue.tono)left join [money] on adjustvalue.fromno=[money].mno)left join moneydetail on [money].mno=moneydetail.mno)left join party on emi.pcode=party.pcode)LEFT JOIN STATEMASTER ON PARTY.STATECODE=STATEMASTER.STATECODE " & _
@@ -60,8 +60,8 @@ Partial Public Class PmsRenrevia4
         PartyName = ""
         EmiNo = ""
         sno = 1
-        While rs.EOF = False
-            If JK_ReSetProgressbar("EMI PROFIT REPORT ", "Preparing...", 0, 0, "", -1L) = True Then Exit Sub
+        While rs.State = 1 AndAlso rs.EOF = False
+            If JK_ReSetProgressbar("EMI PROFIT REPORT ", "Preparing...", 0, 0, "", -1L) = True Then rs.Close() : cn.Close() : Exit Sub
             c = 0
             myform.MSHFlexGrid1.Set_TextMatrix(sno, c, rs.Fields("emino").Value) : c += 1
             myform.MSHFlexGrid1.Set_TextMatrix(sno, c, rs.Fields("PARTYNAME").Value) : c += 1
