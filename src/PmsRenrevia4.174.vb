@@ -43,10 +43,10 @@ Partial Public Class PmsRenrevia4
 			crsclntcscn.Close()
 			' In this branch the date dialog always opens, even when both dates were given. A
 			' return of 5 ends the routine before any selection dialog.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+			If Sk_CallDateDialog(constring, 0) = 5 Then ccn250310.Close() : Exit Sub
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+				If Sk_CallDateDialog(constring, 0) = 5 Then ccn250310.Close() : Exit Sub
 			End If
 		End If
 		' Formatting comes after the dialog, so it uses whatever cdt1 and cdt2 hold at that point.
@@ -117,8 +117,8 @@ Partial Public Class PmsRenrevia4
 
         ' A ticked reject box, or a grid holding only its header row, ends the routine without
         ' running the report.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
         'Check Option
         If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
@@ -183,8 +183,8 @@ Partial Public Class PmsRenrevia4
             ciregionselect = "1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1"
             Sk_ModCusparty.Sk_LoadCusparty(cSqlStr, 0, cprodselect, ciproduct, ciregionselect, 1, ccn250310, 1, "", "PRODUCT SELECTION", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
-            If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
             ' LastI becomes 5 once any row is ticked. If it stays 0, every listed row is taken, so
             ' ticking nothing means all of them.
             LastI = 0
@@ -216,8 +216,8 @@ Partial Public Class PmsRenrevia4
             ciregionselect = "1,1,1,7,1,1,1"
             cSqlStr = "SELECT Product.Pno1 As Pno1,Product.Pname As Product,Product.Pno As Pno,Str(Product.Pack1) + ' X ' + Str(Product.Pack2) As Packing,Product.Groupname As Groupname,Party.Pname As Company From Product LEFT JOIN Party On Product.Company = Party.Pcode Order By Product.Pname"
             Sk_ModCusparty.Sk_LoadCusparty(cSqlStr, 0, cprodselect, ciproduct, ciregionselect, 1, ccn250310, 1, "", "PARTY SELECTION", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
             LastI = 0
             For C_I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(C_I, 1) = 1 Then
@@ -249,8 +249,8 @@ Partial Public Class PmsRenrevia4
             ciproduct = "1000,3500,2500,3000,3000,2000,2000,2000,2000,1500,1500,1500,2000,2000,2000,2000,2000,2000,3000"
             ciregionselect = "1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1"
             Sk_ModCusparty.Sk_LoadCusparty(cSqlStr, 0, cprodselect, ciproduct, ciregionselect, 1, ccn250310, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
             LastI = 0
             For C_I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(C_I, 1) = 1 Then
@@ -280,8 +280,8 @@ Partial Public Class PmsRenrevia4
             ciregionselect = "1,1,1,7,1,1,1"
             cSqlStr = "SELECT Product.Pno1 As Pno1,Product.Pname As Product,Product.Pno As Pno,Str(Product.Pack1) + ' X ' + Str(Product.Pack2) As Packing,Product.Groupname As Groupname,Party.Pname As Company From Product LEFT JOIN Party On Product.Company = Party.Pcode Order By Product.Pname"
             Sk_ModCusparty.Sk_LoadCusparty(cSqlStr, 0, cprodselect, ciproduct, ciregionselect, 1, ccn250310, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.cbCheckReject.Checked Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : ccn250310.Close() : Exit Sub
             LastI = 0
             For C_I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(C_I, 1) = 1 Then
