@@ -148,6 +148,7 @@ Partial Public Class PmsRenrevia4
 			' When UseReportDateUniv is False the date dialog always opens. A result of 5 ends the
 			' run before any grid is loaded.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				db.Close()
 				Exit Function
 			End If
 		Else
@@ -155,6 +156,7 @@ Partial Public Class PmsRenrevia4
 			' unset.
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					db.Close()
 					Exit Function
 				End If
 			End If
@@ -203,12 +205,14 @@ Partial Public Class PmsRenrevia4
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
 			' A checked cbCheckReject ends the run without pushing a record or building the
 			' report.
+			db.Close()
 			Exit Function
 		End If
 		
 		'********Main Group Selected
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 			' One row means only the header is present, so no group is listed.
+			db.Close()
 			Exit Function
 		End If
 		
@@ -299,6 +303,7 @@ Partial Public Class PmsRenrevia4
 		'########################
         If groupsname = "" Then
             MsgBox("No Group Found!!, Exiting")
+            db.Close()
             Exit Function
         End If
 
@@ -334,7 +339,7 @@ Partial Public Class PmsRenrevia4
             ct3 = "Select distinct pname,groupname,pno1,noofcase from (" & ct1 & " union all " & ct2 & ") "
             ' ct4 adds the remaining products of the chosen groups, so ct3 and ct4 together list
             ' every product in those groups, each once because of distinct.
-            ct4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & ginogod & ") and pno1 not in (" & Selectedpno1 & ")"
+            ct4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & ginogod & ")" & If(Selectedpno1 = "", "", " and pno1 not in (" & Selectedpno1 & ")")
             ct1 = "Select distinct pname,groupname,pno1,noofcase from (" & ct3 & " union all " & ct4 & ") order by pname"
         Else
             ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & ginogod & ")  order by product.pname "
@@ -355,9 +360,11 @@ Partial Public Class PmsRenrevia4
         '#### Ending the loading of the Grids "PORG" and "Beneficiary"
         '#######Selecting the Porg
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            db.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            db.Close()
             Exit Function
         End If
 
@@ -412,6 +419,7 @@ Partial Public Class PmsRenrevia4
         End If
         If Selectedproducts = "" Then
             MsgBox("No Transaction Found!!, Exiting")
+            db.Close()
             Exit Function
         End If
         '***************Beneficiary selection
@@ -419,6 +427,7 @@ Partial Public Class PmsRenrevia4
         j = 0
         ' A header-only party grid ends the run before any record is pushed.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            db.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -446,6 +455,7 @@ Partial Public Class PmsRenrevia4
         End If
         If crpno1 = "" Then
             MsgBox("No Party Found!!, Exiting")
+            db.Close()
             Exit Function
         End If
         '********************End Selection
@@ -496,7 +506,7 @@ Partial Public Class PmsRenrevia4
         ' retval11 is cleared first so it holds only this run's depth and record array.
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
-        ' The connection is closed only on this full path.
+        ' The connection is closed here and before each early exit.
         db.Close()
         MR_LCRegister_Main = retval11
         Exit Function
