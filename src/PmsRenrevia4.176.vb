@@ -91,7 +91,7 @@ Partial Public Class PmsRenrevia4
                         "packdetail.pno1=product.pno1)left join party on pack.pcode=party.pcode)left join district on " & _
                         "party.partydistrict=district.districtno where packdetail.PNO1 IN(" & P_TPROD7 & ") and " & _
                         "PARTY.PCODE in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-            sSQL = sSQL & " union all " & y & " order by product.pname "
+            sSQL = sSQL & " union " & y & " order by product.pname "
         End If
 
         PROD3 = Nothing
@@ -103,6 +103,8 @@ Partial Public Class PmsRenrevia4
             ReDim Preserve Cols1(count + 1 + L)
         Else
             MsgBox("No Transaction Found!, Exiting")
+            PROD3.Close()
+            cn1.Close()
             Exit Sub
         End If
 
@@ -251,7 +253,12 @@ Partial Public Class PmsRenrevia4
                     If Val(GR1) = 1 Then
                         mstatus = pmsSetProcess("Please Wait !!! Preparing Report.....", Q1)
                     Else
-                        If pmsProcessStatus(mstatus, "") = True Then Exit Sub
+                        If pmsProcessStatus(mstatus, "") = True Then
+                            PROD2.Close()
+                            pmsCloseProcess(mstatus)
+                            cn1.Close()
+                            Exit Sub
+                        End If
                     End If
                     mMsg = "Gathering Information....."
 
