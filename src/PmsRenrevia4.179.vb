@@ -64,6 +64,7 @@ Partial Public Class PmsRenrevia4
 
             ' A result of 5 from the date dialog ends the report here without output.
             If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                cn1.Close()
                 Exit Function
 
             End If
@@ -72,6 +73,7 @@ Partial Public Class PmsRenrevia4
             ' is missing.
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
@@ -127,6 +129,7 @@ Partial Public Class PmsRenrevia4
         '*************************************************************************************************************************************
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn1.Close()
             Exit Function
         End If
         pProductnames = ""
@@ -134,7 +137,7 @@ Partial Public Class PmsRenrevia4
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag. Column 2 goes into SQL IN lists, quoted, with single
             ' quotes doubled, e.g. O'Neil becomes 'O''Neil'.
-            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
+            If Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                 If pProductnames = "" Then
                     pProductnames = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 3)
                 Else
@@ -178,7 +181,7 @@ Partial Public Class PmsRenrevia4
             ' Same tick-or-all rule for the warehouse grid, giving cpc as the quoted warehouse
             ' list.
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
-                If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
+                If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1)) = 1 Then
                     If CgProdCode = "" Then
                         CgProdCode = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                     Else
@@ -221,6 +224,7 @@ Partial Public Class PmsRenrevia4
         ' This stays empty only if every chosen row had an empty column 3.
         If pProductnames = "" Then
             MsgBox("No Group Found!!, Exiting")
+            cn1.Close()
             Exit Function
         End If
 
@@ -289,7 +293,7 @@ Partial Public Class PmsRenrevia4
             ' Adds the remaining products of the chosen groups that have no lines in those
             ' warehouses, so the grid lists every product of the groups.
             cqury4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in" & _
-            "(" & pNumbers & ") and pno1 not in (" & cReclprod & ")"
+            "(" & pNumbers & ")" & If(cReclprod = "", "", " and pno1 not in (" & cReclprod & ")")
 
             cstring2 = "Select distinct pname,groupname,pno1,noofcase from (" & cqury3 & " union all " & cqury4 & ") order by pname"
 
@@ -330,7 +334,7 @@ Partial Public Class PmsRenrevia4
         ' In the product grid, column 4 goes to Cproduct1, column 5 to cgname and column 2,
         ' quoted, to cpcProd.
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
+            If Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                 If Cproduct1 = "" Then
                     Cproduct1 = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 4)
                 Else
@@ -384,7 +388,7 @@ Partial Public Class PmsRenrevia4
         WithTransction = False
         ' A tick in row 2 of the second grid, the Transacted entry, marks the request as
         ' transaction-only.
-        If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(2, 1) = 1 Then
+        If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(2, 1)) = 1 Then
             WithTransction = True
         End If
 
@@ -432,6 +436,7 @@ Partial Public Class PmsRenrevia4
         cn1.Close()
         Return retval11
 last1:
+        cn1.Close()
 
     End Function
 
