@@ -197,6 +197,8 @@ Partial Public Class PmsRenrevia4
         Loop
         If taxaccounts = "" Then
             MsgBox("No Transaction Exist")
+            JK_Modprogress.JK_CloseProgressbar()
+            PmsCon.Close()
             Exit Sub
         End If
 
@@ -350,9 +352,9 @@ Partial Public Class PmsRenrevia4
             x.MSHFlexGrid1.set_TextMatrix(0, hcol, Column(hcol + 1))
         Next
 
-        x.MSHFlexGrid1.set_ColWidth(avgcol - 4, 1800)
-        x.MSHFlexGrid1.set_ColAlignment(avgcol - 4, 1)
-        x.MSHFlexGrid1.set_ColAlignmentFixed(avgcol - 4, 1)
+        x.MSHFlexGrid1.set_ColWidth(avgcol - 5, 1800)
+        x.MSHFlexGrid1.set_ColAlignment(avgcol - 5, 1)
+        x.MSHFlexGrid1.set_ColAlignmentFixed(avgcol - 5, 1)
 
         x.MSHFlexGrid1.set_ColAlignment(avgcol - 3, 7)
         x.MSHFlexGrid1.set_ColAlignmentFixed(avgcol - 3, 7)
@@ -397,7 +399,7 @@ Partial Public Class PmsRenrevia4
             x.MSHFlexGrid1.Rows = x.MSHFlexGrid1.Rows + 1
             irow = irow + 1
         End If
-        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
         If ti <> 1 Then
             plancon = "select billseries.SeriesName,billseries.SerialNo,billseries.billtype from billseries where " & _
@@ -574,7 +576,7 @@ Partial Public Class PmsRenrevia4
         rsPAR = New Recordset
         rsPAR.Open(strsql, PmsCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
         pcnt = 1
 
@@ -599,7 +601,7 @@ Partial Public Class PmsRenrevia4
             rsPAR.MoveFirst()
             Do While rsPAR.EOF = False
 
-                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                 pcnt = 1
                 If deadprod.RecordCount > 0 Then
@@ -666,7 +668,7 @@ Partial Public Class PmsRenrevia4
                 '----------------- Tax Applying
                 If rsps.RecordCount > 0 Then rsps.MoveFirst()
 
-                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                 taxableamt = 0
                 bamt = 0
@@ -679,7 +681,7 @@ Partial Public Class PmsRenrevia4
                 ptax = 0
 
                 Do While rsps.EOF = False
-                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                     ppval = ppval + othamt
                     stax = rsps.Fields("taxsur").Value
@@ -790,7 +792,7 @@ Partial Public Class PmsRenrevia4
                         pcnt = 1
                         If deadprod.RecordCount > 0 Then deadprod.MoveFirst()
                         Do While deadprod.EOF = False
-                            If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                            If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
                             If rsps.Fields("pname").Value = deadprod.Fields("pname").Value Then
                                 If rspt.Fields("mr").Value > 0 Then
 
@@ -816,12 +818,12 @@ Partial Public Class PmsRenrevia4
                                 arraysaleamt(pcnt) = arraysaleamt(pcnt) + Format(rsPAR.Fields("amt").Value, "########0.00")
                                 arraysalead(pcnt) = arraysalead(pcnt) + Format(taxableamt, "########0.00")
                             End If
-                            If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                            If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
                             pcnt = pcnt + 1
                             deadprod.MoveNext()
                         Loop
                     End If
-                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                     rsps.MoveNext()
                 Loop
@@ -837,7 +839,7 @@ Partial Public Class PmsRenrevia4
                 colofs = 1
                 partyidx = colofs
                 Do Until partyidx > pcnt
-                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                    If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                     If arraysale(partyidx) > 0 Or arraysalead(partyidx) > 0 Then
                         rcold(partyidx) = rcold(partyidx) + Format(arraysale(partyidx), "########0.00")
@@ -928,7 +930,7 @@ Partial Public Class PmsRenrevia4
                     colofs = 1
                     partyidx = colofs
                     Do While partyidx <= pcnt
-                        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                         x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs, VB.Format(daysaleamt(partyidx), "########0.00"))
                         x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs + 1, VB.Format(daynetamt(partyidx), "########0.00"))
@@ -948,7 +950,7 @@ Partial Public Class PmsRenrevia4
 
                     pcnt = 1
                     Do While deadprod.EOF = False
-                        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                        If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                         strc(pcnt) = deadprod.Fields("pname").Value
                         arraysale(pcnt) = 0
@@ -1008,7 +1010,7 @@ Partial Public Class PmsRenrevia4
                     End If
                 End If
 
-                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
             Loop
         End If
 
@@ -1152,7 +1154,7 @@ Partial Public Class PmsRenrevia4
             colofs = 1
             partyidx = 1
             Do While deadprod.EOF = False
-                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                 x.MSHFlexGrid1.Row = irow
                 x.MSHFlexGrid1.Col = ccol + colofs
@@ -1188,7 +1190,7 @@ Partial Public Class PmsRenrevia4
                 colofs = colofs + 5
                 partyidx = partyidx + 1
 
-                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
             Loop
 
