@@ -207,9 +207,9 @@ Partial Public Class PmsRenrevia4
                     If rs.RecordCount = 0 Then
                         opdt = cdt1
                         If Val(tmpgrpcnt) > 0 Then
-                            tmpsql1 = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & opdt & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            tmpsql1 = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & Format(opdt, "MM/dd/yy") & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
                         Else
-                            tmpsql1 = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & opdt & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            tmpsql1 = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & Format(opdt, "MM/dd/yy") & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
                         End If
                         rs = Nothing
                         rs = New Recordset
@@ -250,6 +250,7 @@ Partial Public Class PmsRenrevia4
                             tmpsql23 = "select  inPNO1 as pno1,sum(processingINdetail.INpno1qty)*(-1) AS temp from (processingINdetail LEFT join PROCESSING on processingINdetail.processingname = PROCESSING.processingname)inner join product on processingINdetail.INPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingINdetail.INPNO1 IN(" & P_TPROD1 & ") AND PROCESSING.dateofprocessing < # " & cdtbal & "#  GROUP BY inPNO1"
                             tmpsql1h = tmpsql1s & " union all " & tmpsql1c & " Union all " & tmpsql2 & " Union all " & tmpsql3 & " Union all " & tmpsql4 & " Union all " & tmpsql5 & " Union all " & tmpsql6 & " Union all " & tmpsql7 & " Union all " & tmpsql8 & " Union all " & tmpsql9 & " Union all " & tmpsql10 & " Union all " & tmpsql11 & " Union all " & tmpsql12 & " Union all " & tmpsql13 & " Union all " & tmpsql14 & " Union all " & tmpsql15 & " Union all " & tmpsql16 & " Union all " & tmpsql17 & " Union all " & tmpsql18 & " Union all " & tmpsql19 & " Union all " & tmpsql20 & " Union all " & tmpsql21 & " Union all " & tmpsql22 & " Union all " & tmpsql23
                             tmpsqlop = "select PNO1,sum(temp) as op_qty from (" & tmpsql1h & ") GROUP BY PNO1 "
+                            If rstmpbal.State = 1 Then rstmpbal.Close()
                             rstmpbal = Nothing
                             rstmpbal = New Recordset
                             rstmpbal.Open(tmpsqlop, frptcon, CursorTypeEnum.adOpenStatic)
@@ -257,13 +258,14 @@ Partial Public Class PmsRenrevia4
                             If Not IsDBNull(rstmpbal.Fields("op_qty").Value) Then
                                 qtyopbal = Val(rstmpbal.Fields("op_qty").Value)
                             End If
+                            fromdt = cdtbal
                         End If
                         csno = cdtbal
                         todt = Format(CDate(rs.Fields("invdate").Value), "MM/dd/yy")
                         If rsop.State = 1 Then rsop.Close()
                         tmpsql1c = "select  purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1 WHERE purchasedetail.PNO1 IN(" & P_TPROD1 & ") AND  purchase.sdate between # " & fromdt & "# and # " & todt & "#  GROUP BY purchasedetail.PNO1"
                         tmpsql18 = "select PNO1,sum((qtybilled+qtyfree)-convqty) as temp from challandetail inner join challan on challandetail.sno = challan.sno WHERE challandetail.PNO1 IN(" & P_TPROD1 & ") AND sdate between # " & fromdt & "# and # " & todt & "#   GROUP BY PNO1"
-                        tmpsql18 = tmpsql1c & " union all " & tmpsql18
+                        tmpsql18 = "select PNO1,sum(temp) as temp from (" & tmpsql1c & " union all " & tmpsql18 & ") GROUP BY PNO1"
                         rsminv = Nothing
                         rsminv = New Recordset
                         rsminv.Open(tmpsql18, frptcon, CursorTypeEnum.adOpenStatic)
@@ -283,7 +285,7 @@ Partial Public Class PmsRenrevia4
                                     .MSHFlexGrid1.set_TextMatrix(intnoofrows, 2, Val(tinqty))
                                 End If
                                 .MSHFlexGrid1.row = intnoofrows
-                                .MSHFlexGrid1.col = 6
+                                .MSHFlexGrid1.col = 8
                                 .MSHFlexGrid1.cellFontBold = True
                                 If chkval Then
                                     .MSHFlexGrid1.set_TextMatrix(intnoofrows, 8, Format(Val(toutqty), "########0.000"))
@@ -306,7 +308,7 @@ Partial Public Class PmsRenrevia4
                         End If
                         btm = mpno2(i)
                         intcnt = 0
-                        If intnoofrows = Val(mnopno) And cdt1 <> CDate(Format(rs.Fields("invdate").Value, "dd/MM/yy")) Then
+                        If intnoofrows = Val(mnopno) And cdt1 <> CDate(rs.Fields("invdate").Value).Date Then
                             ' opening row of the product
                             If chkval Then
                                 If Val(mpno3(i)) > 0 Then
@@ -475,7 +477,7 @@ NextRecord:
                         rs.MoveNext()
                         If rs.EOF Then
                             ' closing row of the product
-                            If cdt2 <> CDate(Format(lastdt, "dd/MM/yy")) Then
+                            If cdt2 <> lastdt.Date Then
                                 If chkval Then
                                     If Val(unitval) > 0 Then
                                         .MSHFlexGrid1.set_TextMatrix(intnoofrows, 0, Format(cdt2, "dd/MM/yy"))
@@ -526,7 +528,7 @@ NextRecord:
                     .MSHFlexGrid1.set_TextMatrix(intnoofrows, 2, Val(tinqty))
                 End If
                 .MSHFlexGrid1.row = intnoofrows
-                .MSHFlexGrid1.col = 6
+                .MSHFlexGrid1.col = 8
                 .MSHFlexGrid1.cellFontBold = True
                 If chkval Then
                     .MSHFlexGrid1.set_TextMatrix(intnoofrows, 8, Format(Val(toutqty), "########0.000"))
