@@ -139,6 +139,12 @@ Partial Public Class PmsRenrevia4
             RowCnt1 = 2
             For idx = 0 To UBound(stritems)
                 If SK_ModGlobal.pmsProcessStatus(response, "") Then
+                    If rs15.State = 1 Then rs15.Close()
+                    If rs16.State = 1 Then rs16.Close()
+                    If rs9.State = 1 Then rs9.Close()
+                    If rs76.State = 1 Then rs76.Close()
+                    Call SK_ModGlobal.pmsCloseProcess(response)
+                    MyCn.Close()
                     Exit Sub
                 End If
                 P_TPROD1 = stritems(idx)
@@ -203,9 +209,9 @@ Partial Public Class PmsRenrevia4
                         irec = cdt1
 
                         If Val(cnt1) > 0 Then
-                            gc = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & irec & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            gc = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & irec.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
                         Else
-                            gc = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & irec & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            gc = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & irec.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
                         End If
 
                         rs15 = Nothing
@@ -223,6 +229,7 @@ Partial Public Class PmsRenrevia4
                         pno1 = Format(CDate(rs15.Fields("invdate").Value), "MM/dd/yy")
                         Stocki = pno1
                         If Stocki <> Srgi Then
+                            ActPrdt = pno1
 
                             SDate1 = "select prodstockopening.PNO1,sum(quantity+quantityfree) as temp from prodstockopening inner join product on prodstockopening.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and prodstockopening.PNO1 IN(" & P_TPROD1 & ") " & _
                                                                     " GROUP BY prodstockopening.PNO1"
@@ -298,6 +305,7 @@ Partial Public Class PmsRenrevia4
 
                             msg = "select PNO1,sum(temp) as op_qty from (" & strsale & ") GROUP BY PNO1 "
 
+                            If rs9.State = 1 Then rs9.Close()
                             rs9 = Nothing
                             rs9 = New ADODB.Recordset
                             rs9.Open(msg, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -320,7 +328,7 @@ Partial Public Class PmsRenrevia4
                                             " and # " & todate & "#" & _
                                             "   GROUP BY PNO1"
 
-                        challanpno1 = BDate1 & " union all " & challanpno1
+                        challanpno1 = "select PNO1,sum(temp) as temp from (" & BDate1 & " union all " & challanpno1 & ") GROUP BY PNO1"
 
                         rs16 = Nothing
                         rs16 = New ADODB.Recordset
@@ -343,7 +351,7 @@ Partial Public Class PmsRenrevia4
                                 End If
 
                                 .MSHFlexGrid1.row = RowCnt1
-                                .MSHFlexGrid1.col = 6
+                                .MSHFlexGrid1.col = 8
                                 .MSHFlexGrid1.cellFontBold = True
                                 If chkval = True Then
                                     .MSHFlexGrid1.set_TextMatrix(RowCnt1, 8, Format(Val(outQty), "########0.000"))
@@ -375,7 +383,7 @@ Partial Public Class PmsRenrevia4
 
                         gtochk = stritem(idx)
                         c = 0
-                        If RowCnt1 = Val(mrqty) And cdt1 <> Format(rs15.Fields("invdate").Value, "dd/MM/yy") Then
+                        If RowCnt1 = Val(mrqty) And Format(cdt1, "dd/MM/yy") <> Format(rs15.Fields("invdate").Value, "dd/MM/yy") Then
                             If chkval = True Then
                                 If Val(stritem5(idx)) > 0 Then
                                     .MSHFlexGrid1.set_TextMatrix(RowCnt1, 0, Format(cdt1, "dd/MM/yy"))
@@ -568,7 +576,7 @@ Partial Public Class PmsRenrevia4
 loopcntr4:
                         rs15.MoveNext()
                         If rs15.EOF = True Then
-                            If cdt2 <> Format(frstindate, "dd/MM/yy") Then
+                            If Format(cdt2, "dd/MM/yy") <> Format(frstindate, "dd/MM/yy") Then
                                 If chkval = True Then
                                     If Val(uom) > 0 Then
                                         .MSHFlexGrid1.set_TextMatrix(RowCnt1, 0, Format(cdt2, "dd/MM/yy"))
@@ -632,7 +640,7 @@ loopcntr4:
                 End If
 
                 .MSHFlexGrid1.row = RowCnt1
-                .MSHFlexGrid1.col = 6
+                .MSHFlexGrid1.col = 8
                 .MSHFlexGrid1.cellFontBold = True
                 If chkval = True Then
                     .MSHFlexGrid1.set_TextMatrix(RowCnt1, 8, Format(Val(outQty), "########0.000"))
