@@ -43,11 +43,11 @@ Partial Public Class PmsRenrevia4
             End If
             Rs.Close()
             ' A dialog result of 5 ends here without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con9.Close() : Exit Function
 
         Else
             If Not IsDate(cdt1) Or (cdt1 = "12:00:00 AM") Or Not IsDate(cdt2) Or (cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con9.Close() : Exit Function
             End If
         End If
         ' Dates are passed on as MM/dd/yyyy text, for example 04/01/2023.
@@ -56,8 +56,8 @@ Partial Public Class PmsRenrevia4
         cddt1 = cdt1
         cddt2 = cdt2
 
-        If IsDate(cdt1) = False Then Exit Function
-        If IsDate(cdt2) = False Then Exit Function
+        If IsDate(cdt1) = False Then con9.Close() : Exit Function
+        If IsDate(cdt2) = False Then con9.Close() : Exit Function
 
         Dim cccall As String
         cccall = ""
@@ -69,27 +69,28 @@ Partial Public Class PmsRenrevia4
         If Not SK_FrmCusparty.cbCheckReject.Checked Then
             ' One row is only the header, so there is no type to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con9.Close()
                 Exit Function
             End If
             ' Ticking both rows or neither gives ttype 3. Only the first row gives 1, and only the
             ' second gives 2.
-            If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
+            If (Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1)) = 1 And Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1)) = 1) Or (Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1)) = 0 And Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1)) = 0) Then
                 ttype = 3
             Else
-                If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
+                If Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1)) = 1 Then
                     ttype = 1
                 Else
-                    If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1 Then
+                    If Val(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1)) = 1 Then
                         ttype = 2
                     End If
                 End If
             End If
 
             ' The first row wins if both are ticked. If neither is ticked, newby1 stays unset.
-            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then
+            If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1)) = 1 Then
                 newby1 = "invdate"
             Else
-                If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(2, 1) = 1 Then
+                If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(2, 1)) = 1 Then
                     newby1 = "sdate"
                 End If
             End If
@@ -119,6 +120,8 @@ Partial Public Class PmsRenrevia4
 
             con9.Close()
             Return retval11
+        Else
+            con9.Close()
         End If
     End Function
 
