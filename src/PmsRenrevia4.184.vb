@@ -22,6 +22,9 @@ Partial Public Class PmsRenrevia4
         Dim s, frmdate, todate As String
 
         conn.Open(constring)
+        If Err.Number <> 0 Then
+            Exit Function
+        End If
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         myform.label3.text = ""
@@ -39,6 +42,10 @@ Partial Public Class PmsRenrevia4
             Dim FrmDt As Date
             s = "SELECT yearfrom, yearto,prefix From company"
             rs.Open(s, conn, CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                conn.Close()
+                Exit Function
+            End If
             ' A date equal to bare midnight, the default Date value, counts as unset.
             If IsDate(cdt1) = False Or cdt1 = Format("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = Format("12:00:00 AM") Then
                 cdt1 = rs.Fields("yearfrom").Value
@@ -56,11 +63,13 @@ Partial Public Class PmsRenrevia4
 
             ' A dialog result of 5 ends the run before any report or stack entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = Format("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = Format("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -72,9 +81,11 @@ Partial Public Class PmsRenrevia4
         cddt1 = cdt1
         cddt2 = cdt2
         If IsDate(cdt1) = False Then
+            conn.Close()
             Exit Function
         End If
         If IsDate(cdt2) = False Then
+            conn.Close()
             Exit Function
         End If
 
@@ -95,19 +106,20 @@ Partial Public Class PmsRenrevia4
             ' Nothing without adding a stack entry.
             If .MSHFlexGrid1.Rows = 1 Then
                 .Close()
+                conn.Close()
                 Exit Function
             Else
                 ' Column 1 of rows 1 and 2 holds the tick for the two listed types. reg is 1 when
                 ' only row 1 is ticked, 2 when only row 2 is ticked, and 3 when both or neither
                 ' are ticked.
-                If .MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
-                    If .MSHFlexGrid1.TextMatrix(2, 1) = 1 Then
+                If Val(.MSHFlexGrid1.TextMatrix(1, 1)) = 1 Then
+                    If Val(.MSHFlexGrid1.TextMatrix(2, 1)) = 1 Then
                         reg = 3
                     Else
                         reg = 1
                     End If
                 Else
-                    If .MSHFlexGrid1.TextMatrix(2, 1) = 1 Then
+                    If Val(.MSHFlexGrid1.TextMatrix(2, 1)) = 1 Then
                         reg = 2
 
                     Else
