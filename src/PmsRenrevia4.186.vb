@@ -70,11 +70,15 @@ Partial Public Class PmsRenrevia4
             rs_date.Close()
             ' A return of 5 from the date dialog ends the function before any party is asked for.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                rscomp.Close()
+                mcn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    rscomp.Close()
+                    mcn.Close()
                     Exit Function
                 End If
             End If
@@ -114,6 +118,8 @@ Partial Public Class PmsRenrevia4
         Dim partycode1, entrycodecash, entrycodebank As Double
         ' If the picker was rejected, the function stops with no result.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            rscomp.Close()
+            mcn.Close()
             Exit Function
         End If
         ' The "WITH PRODUCT DETAIL" tick selects the 13-column layout and the _withp ledger
@@ -128,9 +134,9 @@ Partial Public Class PmsRenrevia4
         rj = 1
         ' Picker option row 1 takes priority over row 2. If neither shows 1, rj keeps its default
         ' of 1.
-        If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1) = 1 Then
+        If Val(SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1)) = 1 Then
             rj = 1
-        ElseIf SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(2, 1) = 1 Then
+        ElseIf Val(SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(2, 1)) = 1 Then
             rj = 2
         End If
         If ctypecontr = 1 Then
@@ -254,7 +260,11 @@ Partial Public Class PmsRenrevia4
         End If
         ' A picker grid with only its header row has no parties. The function stops after the
         ' empty report headers are already shown.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            rscomp.Close()
+            mcn.Close()
+            Exit Function
+        End If
         Dim cntr1 As Integer
         Dim creccno As Integer
         Dim citemcode As String
@@ -264,7 +274,7 @@ Partial Public Class PmsRenrevia4
             cntr1 = retval_deptcode
 
             ' Only picker rows whose column 1 reads 1 (ticked) are listed here.
-            If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(retval_deptcode, 1) = 1 Then
+            If Val(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(retval_deptcode, 1)) = 1 Then
 
                 ' Picker column 6 is converted to the code handed to every ledger routine for this
                 ' party.
