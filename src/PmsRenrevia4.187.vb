@@ -82,9 +82,8 @@ Partial Public Class PmsRenrevia4
             Ors = Nothing
         End If
 
-        ' When Con was passed in, Ocn is that same object, so the caller's connection is closed
-        ' here too.
-        If Ocn.State = 1 Then
+        ' When Con was passed in, Ocn is that same object, so only a connection opened here is closed.
+        If constring <> "" AndAlso Ocn.State = 1 Then
             Ocn.Close()
             Ocn = Nothing
         End If
