@@ -902,7 +902,7 @@ Partial Public Class PmsRenrevia4
 
                 ' The last journal pass matches this journal as tono, among type 4 adjustments
                 ' with totype 'Journal'.
-                adjsql = "select tono,amount,type,totype from  adjustvalue where (type = 4)  and totype = 'Journal' and tono in('" & _
+                adjsql = "select tono,fromno,amount,type,totype from  adjustvalue where (type = 4)  and totype = 'Journal' and tono in('" & _
                 Replace(Microsoft.VisualBasic.LTrim(rs.Fields("sno").Value), "'", "''") & "')"
 
                 rs11 = Nothing
@@ -915,7 +915,7 @@ Partial Public Class PmsRenrevia4
                         If rs11.Fields("type").Value = 4 Then
                             addstr = addstr + "VHR" & "/"
                         End If
-                        addstr = addstr + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(rs11.Fields("tono").Value)) + ", Amt." + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(Microsoft.VisualBasic.Val(rs11.Fields("amount").Value))) + ","
+                        addstr = addstr + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(rs11.Fields("fromno").Value)) + ", Amt." + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(Microsoft.VisualBasic.Val(rs11.Fields("amount").Value))) + ","
                         rs11.MoveNext()
                     Loop
                 End If
@@ -962,7 +962,7 @@ Partial Public Class PmsRenrevia4
                 rs11.Open(adjsql, tmpconn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                 If rs11.RecordCount > 0 Then
                     rs11.MoveFirst()
-                    addstr = "JRL" & "/"
+                    addstr = addstr + "JRL" & "/"
                     srno = srno + 1
                     Do While Not rs11.EOF
                         addstr = addstr + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(rs11.Fields("fromno").Value)) + ", Amt." + Microsoft.VisualBasic.LTrim(Microsoft.VisualBasic.RTrim(Microsoft.VisualBasic.Val(rs11.Fields("amount").Value))) + ","
