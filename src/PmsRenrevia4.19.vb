@@ -32,7 +32,7 @@ Partial Public Class PmsRenrevia4
             ' Scans from the recordset's current position, not its first row, and leaves the
             ' cursor on the first matching row or at EOF.
             While rs.EOF = False
-                If rs.Fields("schemewisetaxplan").Value > 0 Then
+                If Not IsDBNull(rs.Fields("schemewisetaxplan").Value) AndAlso rs.Fields("schemewisetaxplan").Value > 0 Then
                     bFlag = True
                     Exit While
                 End If
