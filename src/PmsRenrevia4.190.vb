@@ -106,8 +106,8 @@ Partial Public Class PmsRenrevia4
                 Loop
             End If
         End If
-        ' When Rc is the caller's Con, this also closes the caller's connection.
-        If Rc.State = 1 Then
+        ' Only a connection opened here is closed; the caller's Con is left open.
+        If constring <> "" AndAlso Rc.State = 1 Then
             Rc.Close()
             Rc = Nothing
         End If
