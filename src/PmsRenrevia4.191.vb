@@ -607,6 +607,7 @@ Partial Public Class PmsRenrevia4
 
                             tmprset.MoveNext()
                         Loop
+                        tmprset.Close()
                     End If
 
                     ' A note is listed only when c is positive and the summed amt1 is non-zero.
@@ -693,6 +694,7 @@ Partial Public Class PmsRenrevia4
 
                             tmprset.MoveNext()
                         Loop
+                        tmprset.Close()
                     End If
 
                     If (c > 0 And amt1 <> 0) Then
@@ -804,6 +806,7 @@ Partial Public Class PmsRenrevia4
                                 rset1 = New ADODB.Recordset
                                 rset1.Open(cmd, conn, CursorTypeEnum.adOpenStatic)
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 1, "To " & rset1.Fields("p2str").Value)
+                                rset1.Close()
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 4, "")
                                 totaldp = totaldp + rset_temp1.Fields("dramount").Value
@@ -832,6 +835,7 @@ Partial Public Class PmsRenrevia4
                                     rset1.Open(cmd, conn, CursorTypeEnum.adOpenStatic)
 
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By " & rset1.Fields("p2str").Value)
+                                    rset1.Close()
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 4, rset_temp1.Fields("cramount").Value)
                                     totalcr = totalcr + rset_temp1.Fields("cramount").Value
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 3, "")
@@ -857,14 +861,15 @@ Partial Public Class PmsRenrevia4
                                 If rset4.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, rset4.Fields("narration").Value)
 
-                                    ' mop is read from rset_head's current row. When it is
+                                    ' mop is read from rset4, the head row of this mno. When it is
                                     ' anything but C, column 8 gets mopno, mopdate, moppay,
                                     ' mopbank and cleardate from rset4.
-                                    If Not rset_head.Fields("mop").Value.ToString = "C" Then
+                                    If Not rset4.Fields("mop").Value.ToString = "C" Then
 
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(rset4.Fields("mopno").Value)) & " " & "Dt." & VB.Format(rset4.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rset4.Fields("moppay").Value)) & ", " & LTrim(RTrim(rset4.Fields("mopbank").Value)) & " C. Dt." & VB.Format(rset4.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
+                                rset4.Close()
 
                             Else
                                 ' footerdetail has no head table, so its own remarks fill column
