@@ -45,6 +45,7 @@ Partial Public Class PmsRenrevia4
 
         Else
             MsgBox("party Not Found")
+            cnt.Close()
             Exit Function
         End If
         RS = "SELECT * FROM Party"
@@ -188,9 +189,9 @@ Partial Public Class PmsRenrevia4
                     closestock = closestock + opdebit
 
                 ElseIf opdebit < 0 Then
-                    myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(opdebit * -1, "########0.00"))
-                    openingstock = openingstock + (opdebit * -1)
-                    closestock = closestock + (opdebit * -1)
+                    myform.MSHFlexGrid1.set_TextMatrix(I, 3, Format(opdebit, "########0.00"))
+                    openingstock = openingstock + opdebit
+                    closestock = closestock + opdebit
                 End If
                 If opcredit >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(opcredit, "########0.00"))
@@ -344,7 +345,7 @@ Partial Public Class PmsRenrevia4
                                 If rsh.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, rsh.Fields("narration").Value)
 
-                                    If RsAll.Fields("mop").Value <> "C" Then
+                                    If rsh.Fields("mop").Value <> "C" Then
 
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(rsh.Fields("mopno").Value)) & " Dt." & Format(rsh.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rsh.Fields("moppay").Value)) & ", " & LTrim(RTrim(rsh.Fields("mopbank").Value)) & " C. Dt." & Format(rsh.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
