@@ -70,6 +70,12 @@ Partial Public Class PmsRenrevia4
             ptype3 = rstmp2("accounttype").Value
         Else
             MsgBox("party Not Found")
+            If rstmp2.State = 1 Then rstmp2.Close()
+            If rs2.State = 1 Then rs2.Close()
+            If rs3.State = 1 Then rs3.Close()
+            If RS4.State = 1 Then RS4.Close()
+            If RS5.State = 1 Then RS5.Close()
+            If conn.State = 1 Then conn.Close()
             Exit Function
         End If
 
@@ -210,9 +216,9 @@ Partial Public Class PmsRenrevia4
                     op_bsub = op_bsub + dOpendb
                     dr2 = dr2 + dOpendb
                 ElseIf dOpendb < 0 Then
-                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 7, Format(dOpendb * -1, "########0.00"))
-                    op_bsub = op_bsub + dOpendb * -1
-                    dr2 = dr2 + dOpendb * -1
+                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 6, Format(dOpendb, "########0.00"))
+                    op_bsub = op_bsub + dOpendb
+                    dr2 = dr2 + dOpendb
                 End If
                 If dOpencr >= 0 Then
                     MyForm.MSHFlexGrid1.set_TextMatrix(I, 7, Format(dOpencr, "########0.00"))
