@@ -71,6 +71,7 @@ Partial Public Class PmsRenrevia4
             pAccounttype = pp.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            cn.Close()
             Exit Function
         End If
         pd = Nothing
@@ -672,7 +673,7 @@ Partial Public Class PmsRenrevia4
                                     ' Cheque or instrument details go to column 8 unless mop
                                     ' is "C". They hold the number, date, payee, bank and
                                     ' clearing date.
-                                    If dr.Fields("mop").Value <> "C" Then
+                                    If drqrydr.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(drqrydr.Fields("mopno").Value)) & " Dt." & Format(drqrydr.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(drqrydr.Fields("moppay").Value)) & ", " & LTrim(RTrim(drqrydr.Fields("mopbank").Value)) & " C. Dt." & Format(drqrydr.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
