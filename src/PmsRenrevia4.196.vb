@@ -65,6 +65,7 @@ Partial Public Class PmsRenrevia4
             PartyGroup = rsset.Fields("accounttype").Value
         Else
             Call MsgBox("Party Not Found...!!!")
+            Cn.Close()
             Exit Function
         End If
 
@@ -571,7 +572,7 @@ Partial Public Class PmsRenrevia4
                                 rs2.Open(sqlstr, Cn, CursorTypeEnum.adOpenStatic)
                                 If rs2.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, (rs2.Fields("narration").Value))
-                                    If rs5.Fields("mop").Value.ToString <> "C" Then
+                                    If rs2.Fields("mop").Value.ToString <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rs2.Fields("mopno").Value)) & " Dt." & Format(rs2.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs2.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs2.Fields("mopbank").Value)) & " C. Dt." & Format(rs2.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
@@ -606,12 +607,12 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_TextMatrix(I, 1, "TOTAL : ")
 
         myform.MSHFlexGrid1.Row = I
-        myform.MSHFlexGrid1.Col = 4
+        myform.MSHFlexGrid1.Col = 7
         myform.MSHFlexGrid1.CellFontBold = True
         myform.MSHFlexGrid1.set_TextMatrix(I, 7, TotalCr)
 
         myform.MSHFlexGrid1.Row = I
-        myform.MSHFlexGrid1.Col = 3
+        myform.MSHFlexGrid1.Col = 6
         myform.MSHFlexGrid1.CellFontBold = True
         myform.MSHFlexGrid1.set_TextMatrix(I, 6, TotalDr)
 
