@@ -70,6 +70,7 @@ Partial Public Class PmsRenrevia4
             acctype = partyfillRS1.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            CNt.Close()
             Exit Function
         End If
 
@@ -591,7 +592,7 @@ Partial Public Class PmsRenrevia4
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, r1.Fields("narration").Value)
                                     ' Instrument details are written to column 8 only when the
                                     ' header recordset's mop is not "C".
-                                    If DrRs1.Fields("mop").Value <> "C" Then
+                                    If r1.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(r1.Fields("mopno").Value)) & " Dt." & Format(r1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim((r1.Fields("moppay").Value))) & ", " & LTrim(RTrim((r1.Fields("mopbank").Value))) & " C. Dt." & Format(r1.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
