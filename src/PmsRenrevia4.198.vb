@@ -105,6 +105,7 @@ Partial Public Class PmsRenrevia4
             ptype = rspc.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            sCon.Close()
             Exit Function
         End If
         rscom = Nothing
@@ -623,7 +624,7 @@ Partial Public Class PmsRenrevia4
                                 rsoppmno.Open("select " & Tranname & ".* from  " & Tranname & " where mno='" & Replace(VB.LTrim(rssetp.Fields("mno").Value), "'", "''") & "'", sCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                                 If rsoppmno.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rsoppmno.Fields("narration").Value)
-                                    If rspname5.Fields("mop").Value <> "C" Then
+                                    If rsoppmno.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(VB.RTrim(rsoppmno.Fields("mopno").Value)) & " Dt." & Format((rsoppmno.Fields("mopdate").Value), "dd/MM/yy") & ", " & LTrim(VB.RTrim(rsoppmno.Fields("moppay").Value)) & ", " & LTrim(VB.RTrim(rsoppmno.Fields("mopbank").Value)) & " C. Dt." & Format((rsoppmno.Fields("cleardate").Value), "dd/MM/yy"))
                                     End If
                                 End If
