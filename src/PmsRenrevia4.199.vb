@@ -61,6 +61,7 @@ Partial Public Class PmsRenrevia4
             AccountTypeH = RSLocH.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            cnH.Close()
             Exit Function
         End If
         'End of party Routine
@@ -293,6 +294,7 @@ Partial Public Class PmsRenrevia4
                         ' Format returns text rounded to two decimals, which is then stored
                         ' back in a Double. For example, 120.456 becomes 120.46, and both the
                         ' posting and the balance use the rounded value.
+                        TempRateH = 0
                         TempRateH = Format(TempPartyH.Fields(Column).Value, "########0.00")
                         ' Documents with zero freight add no row to the ledger.
                         If TempRateH <> 0 Then
@@ -518,8 +520,8 @@ Partial Public Class PmsRenrevia4
                             If X <> 4 Then
                                 myform.MSHFlexGrid1.TextMatrix(I, 2) = SChq & LTrim(TempPartyH.Fields("mno").Value)
                             Else
+                                myform.MSHFlexGrid1.TextMatrix(I, 2) = TempPartyH.Fields("type").Value & "-" & LTrim(TempPartyH.Fields("mno").Value)
                             End If
-                            myform.MSHFlexGrid1.TextMatrix(I, 2) = TempPartyH.Fields("type").Value & "-" & LTrim(TempPartyH.Fields("mno").Value)
                             'made to accomadate string mno for sno from code 
                             FMNO = LTrim(TempPartyH.Fields("mno").Value)
                             ' acctype is compared in upper case. "DR" posts dramount to the
