@@ -56,11 +56,12 @@ Partial Public Class PmsRenrevia4
             Call Sk_LoadCusparty(slctqry, 0, fld1, "3000", "1", 1, CN, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             ' Leaving through reject or an empty picker returns before temp3 is cleared, so the
             ' previous contents stay.
-            If SK_FrmCusparty.cbCheckReject.CheckState Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.CheckState Then CN.Close() : Exit Function
             ' Rows = 1 means the grid holds only its header row, so there is nothing to choose
             ' from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 Call SK_FrmCusparty.Close()
+                CN.Close()
                 Exit Function
             End If
             j = 0
@@ -253,7 +254,7 @@ Partial Public Class PmsRenrevia4
             ' value, amount=opening qty, caseqty=opening amount, double1=in qty, double2=in
             ' amount, double3=out qty, double4=out amount. Anything that prints temp3 relies on
             ' this layout.
-            exstr = "insert into temp3(pcode,rate,qty,amount,caseqty,double1,double2,double3,double4) values (" & trno & "," & irate & "," & mrpval & "," & icaseqtyopen & "," & iamountopen & "," & inrate & "," & inamount & "," & minqty & "," & minamount & ")"
+            exstr = "insert into temp3(pcode,rate,qty,amount,caseqty,double1,double2,double3,double4) values (" & trno & "," & irate.ToString(CultureInfo.InvariantCulture) & "," & mrpval.ToString(CultureInfo.InvariantCulture) & "," & icaseqtyopen.ToString(CultureInfo.InvariantCulture) & "," & iamountopen.ToString(CultureInfo.InvariantCulture) & "," & inrate.ToString(CultureInfo.InvariantCulture) & "," & inamount.ToString(CultureInfo.InvariantCulture) & "," & minqty.ToString(CultureInfo.InvariantCulture) & "," & minamount.ToString(CultureInfo.InvariantCulture) & ")"
 
             CN.Execute(exstr)
 
@@ -276,12 +277,12 @@ Partial Public Class PmsRenrevia4
     End Function
 
     ''' <summary>
-    ''' Tries the invariant culture first, then the user's culture, and writes MM/dd/yyyy HH:mm:ss.
+    ''' Tries the user's culture first, then the invariant culture, and writes MM/dd/yyyy HH:mm:ss.
     ''' </summary>
     Private Shared Function ToJetDateText(ByVal value As String) As String
         Dim d As DateTime
-        If DateTime.TryParse(value, CultureInfo.InvariantCulture, DateTimeStyles.None, d) _
-            OrElse DateTime.TryParse(value, CultureInfo.CurrentCulture, DateTimeStyles.None, d) Then
+        If DateTime.TryParse(value, CultureInfo.CurrentCulture, DateTimeStyles.None, d) _
+            OrElse DateTime.TryParse(value, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
             ' Quoting the separators makes them '/' and ':' whatever the culture's own separators
             ' are. An input with no time becomes midnight, so on the end day only rows stamped at
             ' midnight fall inside BETWEEN.
