@@ -175,6 +175,7 @@ Partial Public Class PmsRenrevia4
         Loop
         If vv1 = "" Then
             MsgBox("No Transaction Exist")
+            Mycon.Close()
             Exit Sub
         End If
         If trtax = True Then
@@ -404,6 +405,7 @@ Partial Public Class PmsRenrevia4
                                "where (transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # and transferout.postinginaccount=true )order by transferout.invdate, transferout.invno"
                 Else
                     MsgBox("No Selection... !!!")
+                    Mycon.Close()
                     Exit Sub
                 End If
             Else
@@ -437,6 +439,7 @@ Partial Public Class PmsRenrevia4
                     End If
                 Else
                     MsgBox("No Selection !!!!")
+                    Mycon.Close()
                     Exit Sub
                 End If
             End If
@@ -468,7 +471,7 @@ Partial Public Class PmsRenrevia4
                         If Val(itemamt) = 1 Then
                             gr_ck = pmsSetProcess("Please Wait !!! Preparing Report.....", p_tstr)
                         Else
-                            If pmsProcessStatus(gr_ck, "") = True Then Exit Sub
+                            If pmsProcessStatus(gr_ck, "") = True Then Mycon.Close() : Exit Sub
                         End If
                         twork = "Gathering Information....."
                     End If
@@ -697,8 +700,8 @@ Partial Public Class PmsRenrevia4
                             p_nstk2(i) = p_nstk2(i) + Val(Format(p_ttax(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
                             p_ssale2(i) = p_ssale2(i) + Val(Format(p_ttax(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
                         Else
-                            p_nstk2(i) = p_nstk2(lineno) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
-                            p_ssale2(i) = p_ssale2(lineno) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
+                            p_nstk2(i) = p_nstk2(i) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
+                            p_ssale2(i) = p_ssale2(i) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
                         End If
                         jj = jj + 5
                     Next
@@ -743,7 +746,7 @@ Partial Public Class PmsRenrevia4
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 1, Format(p_on(i), "########0.00"))
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 2, Format(p_sstk(i), "########0.00"))
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 3, Format(p_sale(i), "########0.00"))
-                            .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(Val(p_sstk(i)) + Val(p_sale(i)), "########0.00"))
+                            .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(Val(p_ssale2(i)), "########0.00"))
                             p_nstk1(i) = p_nstk1(i) + Val(Format(p_nstk(i), "########0.00"))
                             p_ssale1(i) = p_ssale1(i) + Val(Format(p_on(i), "########0.00"))
                             p_ttax1(i) = p_ttax1(i) + Val(Format(p_sstk(i), "########0.00"))
@@ -822,7 +825,7 @@ Partial Public Class PmsRenrevia4
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 1, Format(p_on(i), "########0.00"))
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 2, Format(p_sstk(i), "########0.00"))
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 3, Format(p_sale(i), "########0.00"))
-                .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(p_sstk(i) + p_sale(i), "########0.00"))
+                .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(p_ssale2(i), "########0.00"))
                 p_nstk1(i) = p_nstk1(i) + Val(Format(p_nstk(i), "########0.00"))
                 p_ssale1(i) = p_ssale1(i) + Val(Format(p_on(i), "########0.00"))
                 p_ttax1(i) = p_ttax1(i) + Val(Format(p_sstk(i), "########0.00"))
@@ -922,7 +925,7 @@ Partial Public Class PmsRenrevia4
                 .MSHFlexGrid1.Row = ii
                 .MSHFlexGrid1.Col = c + jj + 3
                 .MSHFlexGrid1.CellBackColor = Color.Yellow
-                .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(p_ttax1(i) + p_sstk1(i), "########0.00"))
+                .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(p_ttax2(i), "########0.00"))
                 .MSHFlexGrid1.Row = ii
                 .MSHFlexGrid1.Col = c + jj + 4
                 .MSHFlexGrid1.CellBackColor = Color.Yellow
