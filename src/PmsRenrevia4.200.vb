@@ -93,6 +93,7 @@ Partial Public Class PmsRenrevia4
             accname = PP.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            CN.Close()
             ' Leaving here returns Nothing instead of a row index.
             Exit Function
         End If
@@ -666,12 +667,8 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, Type1 & LTrim(rs7.Fields("mno").Value))
 
                             Else
-
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs7.Fields("type").Value & "-" & LTrim(rs7.Fields("mno").Value))
                             End If
-
-                            ' This runs for all five sources after the branch above, so column 2
-                            ' always ends as the row's type field, a hyphen and mno.
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs7.Fields("type").Value & "-" & LTrim(rs7.Fields("mno").Value))
 
                             mno = LTrim(rs7.Fields("mno").Value)
 
@@ -735,7 +732,7 @@ Partial Public Class PmsRenrevia4
                                 prs2.Open("select " & baad & ".* from  " & baad & " where mno='" & Replace(LTrim(rs7.Fields("mno").Value), "'", "''") & "'", CN, 3)
                                 If prs2.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, prs2.Fields("narration").Value)
-                                    If rs8.Fields("mop").Value <> "C" Then
+                                    If prs2.Fields("mop").Value <> "C" Then
                                         ' Column 11 reads "No. <mopno> Dt.<dd/MM/yy>, <moppay>,
                                         ' <mopbank> C. Dt.<dd/MM/yy>", using the header row's
                                         ' instrument and clearing dates.
