@@ -60,8 +60,15 @@ Partial Public Class PmsRenrevia4
             PartyType = PartyR.Fields.Item("accounttype").Value
         Else
             MsgBox("party Not Found")
+            PartyR.Close()
+            rs2.Close()
+            p_CntPmS2.Close()
             Return Nothing
         End If
+        Query = "Select * from Party"
+        PartyR = Nothing
+        PartyR = New ADODB.Recordset
+        PartyR.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
 
         ' The balance up to p_dt11 is the starting value of VTotal. Every posted row then adds
         ' debits to it and subtracts credits from it.
@@ -237,6 +244,7 @@ Partial Public Class PmsRenrevia4
             FCR.MoveFirst()
         End If
 
+        Query = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Val(PC)) & ") and " & " mdate between #" & p_Dt1 & "# and " & "#" & p_Dt2 & "#)" & " order by [mdate],val(mno)"
         MJCR = Nothing
         MJCR = New ADODB.Recordset
         MJCR.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
@@ -328,7 +336,6 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 myform.MSHFlexGrid1.TextMatrix(I, 6) = PrintRecordSet.Fields.Item("remarks").Value.ToString
                                 I = I + 1
-                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             End If
                             If Not IsNothing(suscr) Then
                                 ' Each per-document total is closed and released before the next
@@ -547,8 +554,8 @@ Partial Public Class PmsRenrevia4
                             If p <> 4 Then
                                 myform.MSHFlexGrid1.TextMatrix(I, 2) = Part & LTrim(PrintRecordSet.Fields.Item("mno").Value)
                             Else
+                                myform.MSHFlexGrid1.TextMatrix(I, 2) = PrintRecordSet.Fields.Item("type").Value & "-" & LTrim(PrintRecordSet.Fields.Item("mno").Value)
                             End If
-                            myform.MSHFlexGrid1.TextMatrix(I, 2) = PrintRecordSet.Fields.Item("type").Value & "-" & LTrim(PrintRecordSet.Fields.Item("mno").Value)
                             PrintRefNo = LTrim(PrintRecordSet.Fields.Item("mno").Value)
                             ' A DR line adds dramount to the debit column and the balance, and a
                             ' CR line subtracts cramount. Any other acctype posts no amount, but
@@ -619,7 +626,7 @@ Partial Public Class PmsRenrevia4
                                     myform.MSHFlexGrid1.TextMatrix(I, 6) = PrintMonRs.Fields.Item("narration").Value
                                     ' Any mode of payment other than C adds the instrument number,
                                     ' date, payee, bank and clearing date to column 8.
-                                    If PrintRecordSet.Fields.Item("mop").Value.ToString <> "C" Then
+                                    If PrintMonRs.Fields.Item("mop").Value.ToString <> "C" Then
                                         myform.MSHFlexGrid1.TextMatrix(I, 8) = "No. " & LTrim(RTrim(PrintMonRs.Fields.Item("mopno").Value)) & " Dt." & Format(PrintMonRs.Fields.Item("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(PrintMonRs.Fields.Item("moppay").Value)) & ", " & LTrim(RTrim(PrintMonRs.Fields.Item("mopbank").Value)) & " C. Dt." & Format(PrintMonRs.Fields.Item("cleardate").Value, "dd/MM/yy")
                                     End If
                                 End If
