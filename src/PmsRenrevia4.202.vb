@@ -61,6 +61,9 @@ Partial Public Class PmsRenrevia4
             mAcc = rs14.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            If rs14.State = 1 Then rs14.Close()
+            If rs15.State = 1 Then rs15.Close()
+            If cnn.State = 1 Then cnn.Close()
             Exit Function
         End If
 
@@ -229,6 +232,7 @@ Partial Public Class PmsRenrevia4
         If rs12.RecordCount > 0 Then
             rs12.MoveFirst()
         End If
+        MQRY = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Val(PC)) & ") and  mdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#) order by [mdate],val(mno)"  ''towards credit universal
         rs11.Open(MQRY, cnn, ADODB.CursorTypeEnum.adOpenStatic)
         If rs11.RecordCount > 0 Then
             rs11.MoveFirst()
@@ -291,9 +295,8 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(MDT, "dd/MM/yy"))
 
-                                rs14.Filter = "pcode=" & rs.Fields("pcode").Value
-                                If rs14.RecordCount > 0 Then
-                                    myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim(RTrim(rs14.Fields("pname").Value)) & " (" & Val(rs.Fields("gross").Value) & " )")
+                                If Not IsDBNull(rs.Fields("pname").Value) Then
+                                    myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim(RTrim(rs.Fields("pname").Value)) & " (" & Val(rs.Fields("gross").Value) & " )")
                                 End If
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, mQry3 & LTrim$(RTrim$(rs.Fields("sno").Value)))
@@ -309,7 +312,6 @@ Partial Public Class PmsRenrevia4
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs.Fields("remarks").Value.ToString)
                                 I = I + 1
-                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             End If
                             If Not IsNothing(rs8) Then
                                 If rs8.State = 1 Then rs8.Close()
@@ -454,7 +456,7 @@ Partial Public Class PmsRenrevia4
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(Bal * (-1)), "########0.00") & " Cr.")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 6, rs5.Fields("remarks").Value.ToString)
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs5.Fields("remarks").Value.ToString)
                             I = I + 1
                         End If
 
@@ -515,8 +517,9 @@ Partial Public Class PmsRenrevia4
 
                             If Not mQry4 = "footerdetail" Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, mQry3 & LTrim(rs.Fields("mno").Value))
+                            Else
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs.Fields("type").Value & "-" & LTrim(rs.Fields("mno").Value))
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs.Fields("type").Value & "-" & LTrim(rs.Fields("mno").Value))
                             cs = LTrim(rs.Fields("mno").Value)
                             If UCase(rs.Fields("acctype").Value) = "DR" Then
                                 If Not mQry4 = "footerdetail" Then
@@ -576,8 +579,8 @@ Partial Public Class PmsRenrevia4
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs10.Fields("narration").Value)      ''towards credit
 
 
-                                    If rs.Fields("mop").Value <> "C" Then ''Check The CheqNo
-                                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(rs10.Fields("mopno").Value)) & " Dt." & Format(rs10.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs10.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs10.Fields("mopbank").Value)) & " C. Dt." & Format(rs10.Fields("cleardate").Value, "dd/MM/yy"))
+                                    If rs10.Fields("mop").Value <> "C" Then ''Check The CheqNo
+                                        myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rs10.Fields("mopno").Value)) & " Dt." & Format(rs10.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs10.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs10.Fields("mopbank").Value)) & " C. Dt." & Format(rs10.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
 
                                 End If
