@@ -13,7 +13,7 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Function taxcal_p(ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String,
                    ByVal Addl As Double, ByVal acname As Integer, ByVal ddd As Double, ByVal RsDis As Double, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "") As Object
-        On Error Resume Next
+        On Error GoTo 0
         Dim ErrObj As New clsPmsErrorLog
         Dim con1 As New ADODB.Connection
         ' With a connection string, a new connection is opened. Otherwise the caller's connection
