@@ -38,7 +38,10 @@ Partial Public Class PmsRenrevia4
         ' result.
         xparameter.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", xtaxcon, 3)
 
-        If xparameter.RecordCount <= 0 Then Exit Function
+        If xparameter.RecordCount <= 0 Then
+            If xtaxcon.State = 1 Then xtaxcon.Close()
+            Exit Function
+        End If
         ' When no plan row posts to acname, this returns 0 without computing anything.
         If acname > 0 Then
             Dim janaidone As Double = 0
@@ -53,6 +56,7 @@ Partial Public Class PmsRenrevia4
             End If
             If janaidone <= 0 Then
                 PmsTaxCal = 0
+                If xtaxcon.State = 1 Then xtaxcon.Close()
                 Exit Function
             End If
         End If
