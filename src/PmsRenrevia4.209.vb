@@ -63,12 +63,12 @@ Partial Public Class PmsRenrevia4
             rs2.Close()
             ' When UseReportDateUniv is False, the date dialog always opens. A result of 5 ends
             ' the function with no report and nothing returned.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
         Else
             ' When UseReportDateUniv is True, the dialog opens only if a date is missing.
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = "12:00:00 AM" Or (Not IsDate(Module1.cdt2) Or Module1.cdt2 = "12:00:00 AM") Then
 
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
             End If
 
         End If
@@ -104,8 +104,8 @@ Partial Public Class PmsRenrevia4
                          codesel, Lstwidth3, LstDefault3, 2, cn2, "", 0, 0, 0, 0, 0, 0, 0, False, LstItemhead)
 
         ' A grid holding only its header row means the dialog returned no choices.
-        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn2.Close() : Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then cn2.Close() : Exit Function
         If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1) Then
             If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 1) Then
                 PartyType = 3
@@ -227,8 +227,8 @@ Partial Public Class PmsRenrevia4
 
                 End If
 
-                If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+                If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then cn2.Close() : Exit Function
+                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn2.Close() : Exit Function
                 RepCheck = 0
                 ' The first pass only checks whether any row is ticked. If none is, the second
                 ' pass takes every row, so ticking nothing means all series.
@@ -295,8 +295,8 @@ Partial Public Class PmsRenrevia4
             Part, 1, cn2, 0, "", "", Lstquery, 1, strReportCondhead, Lstwidth, Lstquery2, 2, cn2, Lstquery3, 0,
                                                LstDefault, Lstwidth2, LstDefault2, 1, cn2, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LstItemhead)
 
-            If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then cn2.Close() : Exit Function
+            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn2.Close() : Exit Function
             If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1) Then
                 If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 1) Then
                     Party = 3
@@ -385,8 +385,8 @@ Partial Public Class PmsRenrevia4
                                           RepFlag, 1, cn2, 1, "", "GROUP BY BILL-SERIES", "", 0, "", "",
                                            "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LstItemhead)
 
-            If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then cn2.Close() : Exit Function
+            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn2.Close() : Exit Function
             RepCheck = 0
             For CmpNo = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(CmpNo, 1)) = 1) Then
