@@ -4,9 +4,9 @@ Imports MSHierarchicalFlexGridLib
 Partial Public Class PmsRenrevia4
 
     Function DebitNoteRegister_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any statement that raises an error is skipped and execution goes on, so a failed step
-        ' does not stop the function.
-        On Error Resume Next
+        ' Any statement that raises an error stops the function: the error is shown, the
+        ' connection is closed and Nothing is returned.
+        On Error GoTo DebitNoteRegisterErr
         Dim SSQL0 As String
         Dim cserrmsg As String
         Dim vdefltrgt As String
@@ -76,13 +76,13 @@ Partial Public Class PmsRenrevia4
 
             ' This dialog opens on this path even after the company-year fallback. A return of 5
             ' means the user cancelled, and the function then returns Nothing.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cMndb.Close() : Exit Function
 
         Else
 
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function 'CAME THROUGH THE CANCEL OPTION
+                If Sk_CallDateDialog(constring, 0) = 5 Then cMndb.Close() : Exit Function 'CAME THROUGH THE CANCEL OPTION
 
             End If
 
@@ -128,6 +128,7 @@ Partial Public Class PmsRenrevia4
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            cMndb.Close()
             Exit Function
         End If
 
@@ -135,10 +136,12 @@ Partial Public Class PmsRenrevia4
         ' stops.
         If SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then
             SK_FrmCusparty.Close()
+            cMndb.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
                 SK_FrmCusparty.Close()
+                cMndb.Close()
                 Exit Function
             End If
 
@@ -247,5 +250,9 @@ Partial Public Class PmsRenrevia4
         retval11.Add("2", DispRecord)
         cMndb.Close()
         Return retval11
+DebitNoteRegisterErr:
+        MsgBox(Err.Description, MsgBoxStyle.Critical, "Debit Note Register")
+        If cMndb.State <> ADODB.ObjectStateEnum.adStateClosed Then cMndb.Close()
+        Return Nothing
     End Function
 End Class
