@@ -42,12 +42,12 @@ Partial Public Class PmsRenrevia4
 			yrs.Close()
 			' A return of 5 ends the function before any report or redisplay record is made.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
-				Exit Function
+				connw.Close() : Exit Function
 			End If
 		Else
 			If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
-					Exit Function
+					connw.Close() : Exit Function
 				End If
 			End If
 		End If
@@ -71,10 +71,10 @@ Partial Public Class PmsRenrevia4
 		descrwidth, condn1, 2, connw, report_name, 1, MFrom, Mto, condn2, 2, connw, amt_list, 1, amtcaption, amtwidth, amtallow, _
 		2, connw, "", 0, 0, 0, 0, 0, 0, 0, False, Form_text, "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
-			Exit Function
+			connw.Close() : Exit Function
 		End If
 		' A grid with one row holds only its header, so there is no choice to read.
-		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : Exit Function
+		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : connw.Close() : Exit Function
 		' Two tick rows give swtch1: both ticked gives 3, only the first gives 1, only the second
 		' gives 2, and neither also gives 3.
 		If CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1 Then
@@ -112,9 +112,9 @@ Partial Public Class PmsRenrevia4
 			Sk_LoadCusparty(titl, 1, ColCaption, ColWidth, ColAllow, 1, connw, 0, "", "", header1, 1, descr, descrwidth, _
 			condn1, 2, connw, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Form_text, "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
-				Exit Function
+				connw.Close() : Exit Function
 			End If
-			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then connw.Close() : Exit Function
 			' Same mapping as swtch1. prdc21 = 1 keeps parties with a bstno, 2 keeps those
 			' without, and 3 keeps all account type 2 parties.
 			If CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1 Then
@@ -139,9 +139,9 @@ Partial Public Class PmsRenrevia4
 			Sk_LoadCusparty(qrystring, 0, PColCaption, PColWidth, PColAllow, 1, connw, 1, "", "GROUP BY DATE/MONTH", "", 0, "", _
 			"", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Form_text, "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
-				Exit Function
+				connw.Close() : Exit Function
 			End If
-			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then connw.Close() : Exit Function
 			' If no party is ticked, every listed party goes into PartyList. Otherwise only the
 			' ticked ones do.
 			prompt1 = 0
