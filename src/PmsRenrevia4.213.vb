@@ -47,10 +47,10 @@ Partial Public Class PmsRenrevia4
             coPMS.Close()
             ' If the date dialog returns 5, the function exits without building the report or
             ' adding a stack entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then CO.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CO.Close() : Exit Function
             End If
         End If
         Dim cd1 As String
@@ -112,11 +112,12 @@ Partial Public Class PmsRenrevia4
         rptforamt2 = "2000"
         Rule7 = "Select Invoice Type Daily / Monthly AMT"
         Call Sk_LoadCusparty(SRTY, 1, rptfor, rptfor2, rptfor1, 1, CO, 0, "CREDIT VALUE EXCEED FROM", "", Rule5, 1, rptforparty, rptforpcode1, rptforpcode, 1, CO, rule1, 1, rptfordaily, rptfordaily2, rptfordaily1, 2, CO, Rule6, 1, rptforamt, rptforamt2, rptforamtcode, 2, CO, "", 0, 0, 0, 0, 0, 0, 0, False, Rule7, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CO.Close() : Exit Function
         ' A grid with only its header row offers nothing to choose, so the dialog is closed and
         ' the report is not run.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            CO.Close()
             Exit Function
         End If
         ' Ticking both rows or neither gives 3; ticking a single row gives 1 or 2.
@@ -182,9 +183,10 @@ Partial Public Class PmsRenrevia4
         rptforpcode1 = "2000"
         Rule7 = "Select Party Wise Detail/Summary"
         Call Sk_LoadCusparty(SRTY, 0, ColSpec, ColFormat, SQlCaption, 1, CO, 0, "", "", Rule5, 1, Criteria1, rptforpcode1, rptforpcode, 2, CO, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Rule7, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CO.Close() : Exit Function
         cntrl = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            CO.Close()
             Exit Function
         Else
             ' The column 3 values of ticked rows are joined with commas, for example "A01,B07".
