@@ -248,6 +248,16 @@ Public Class AccountsTests
         Assert.Equal({"Input CGST", "Input SGST", "Output CGST", "Output SGST"}, Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 0))).Where(Function(t) t.Contains("GST")).ToArray())
     End Sub
 
+    ' A run from the year's first day (here SA1's 10/04) counts that day's tax in the period only.
+    <Fact>
+    Public Sub GroupAccountLedger_FromTheYearStart_CountsTheFirstDaysTaxOnce()
+        Execute("update company set yearfrom = '2024-04-10 00:00:00'")
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Duties & Taxes"})
+        report.SK_GroupLedger_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00 CR", Cells(0, "Output CGST", {3}))
+    End Sub
+
     ' J63: balance at the start of a day, debit positive: a party's bills and ledger postings, the
     ' fixed accounts' document totals, the bank by cleared cheques only (V2 250 not cleared).
     <Fact>
@@ -279,6 +289,9 @@ Public Class AccountsTests
         Assert.Equal("100.00|-50.00|50.00", String.Join("|", report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#)))
         Assert.Equal("0.40|-0.80|-0.40", String.Join("|", report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#)))
         Assert.Equal("20.00|0.00|20.00", String.Join("|", report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 2), report.MR_ReturnDiscountBalance(con, 9, #4/1/2024#, #5/31/2024#)))
+        ' A transfer in with a 5% cash discount of -15.00 counts its amount, not its rate.
+        Execute("insert into transferin (sno, sdate, pcode, cashdiscount, cashdiscountamount, postinginaccount) values ('TI9', '2024-05-20 00:00:00', 102, 5, -15, -1)")
+        Assert.Equal("35.00", report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 1))
     End Sub
 
     ' J66: group balances: debtors 500 + 1360 + 1364 + 336 - 67 - 1000 - 500 - 20; creditors
@@ -290,6 +303,9 @@ Public Class AccountsTests
         Assert.Equal("370.00|-50.00|320.00", String.Join("|", report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 2), report.MR_ExpenseDirectOpng(con, 10, #4/1/2024#, #5/31/2024#)))
         Assert.Equal("-20.00", report.MR_ExpenseInDirectOpng(con, 11, #4/1/2024#, #5/31/2024#))
         Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 15, #4/1/2024#, #5/31/2024#))
+        ' Group 8 sums the bills' round off too, as 15 does.
+        Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (41, 'Other Income', 8, 0, 0, 'A')")
+        Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 8, #4/1/2024#, #5/31/2024#))
     End Sub
 
     ' J67: stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200

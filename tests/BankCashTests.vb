@@ -220,6 +220,29 @@ Public Class BankCashTests
         Assert.Equal({"100.00", "100.00"}, Cells(RowOf("GRAND TOTAL :", 0), "CR AMT", "DR AMT"))
     End Sub
 
+    ' J18, both registers: type '2' (entype 0) lists nothing, not type 1's lines again; the last
+    ' type '3' (entype 1: Cr lines) has a single line, and the grand total still comes.
+    <Fact>
+    Public Sub MultiTypeVoucherRegister_TypeWithoutEntryTypeAndSingleLineLastType()
+        Execute("insert into vchtype (vchname, [type], entype) values ('2', 1, '0'), ('3', 1, '1')")
+        Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-05-10 00:00:00', '2', 'MJ', 'Loading'), ('M3', 3, '2024-05-12 00:00:00', '3', 'MJ', 'Unloading')")
+        Execute("insert into mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) values " &
+                "('M2', '2024-05-10 00:00:00', '2', 10, 'Dr', 40, 0, 0, 0, -1, 3), ('M2', '2024-05-10 00:00:00', '2', 202, 'Cr', 0, 40, 0, 0, -1, 4), " &
+                "('M3', '2024-05-12 00:00:00', '3', 10, 'Dr', 30, 0, 0, 0, -1, 5), ('M3', '2024-05-12 00:00:00', '3', 202, 'Cr', 0, 30, 0, 0, -1, 6)")
+        For Each dated In {False, True}
+            DialogAnswers.Dates("01/04/2024", "31/05/2024")
+            DialogAnswers.PickGrids()
+            If dated Then
+                report.SK_VoucherTypeMnodetail_Main_g31072019(form, con, False, Nothing, Nothing, 0, records, "admin")
+            Else
+                report.SK_VoucherTypeMnodetail_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+            End If
+            Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("M1", 0, RowOf("2", 0)))
+            Assert.Equal({"M3", "30.00"}, Cells(RowOf("M3", 0), "VOUCHER TYPE / NO", "CR AMT"))
+            Assert.Equal({"130.00", "100.00"}, Cells(RowOf(If(dated, "GRAND TOTAL :", "G TOTAL :"), 0), "CR AMT", "DR AMT"))
+        Next
+    End Sub
+
     ' J19: the payment (Dr lines) and receipt (Cr lines) statements by account group head, each with
     ' the head's brought-forward opening (Cr 50 / Dr 30).
     <Fact>
@@ -331,6 +354,15 @@ Public Class BankCashTests
         report.SK_ClaimRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("80.00", Grid.TextMatrix(RowOf("Short", 7), ColOf("CLAIM AMT")))
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Damaged", 7))
+    End Sub
+
+    ' J26, the dated copy (no push): the SETTLED choice lists the settled claim.
+    <Fact>
+    Public Sub ClaimRegister_DatedCopySettled()
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Gamma Pharma", "Delta Distributors"}, grid2:={"SETTLED"})
+        report.SK_ClaimRegister_Main_g170318(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"40.00", "Leaking strips", "40.00"}, Cells(RowOf("Leaking strips", 9), "CLAIM AMT", "CLAIM REMARKS", "SETTLED AMT"))
     End Sub
 
     ' J27: EMI profit: principal and interest of the instalments, interest earned in proportion to

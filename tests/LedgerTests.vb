@@ -149,6 +149,24 @@ Public Class LedgerTests
         Assert.Equal("1360.00|1087.00|773.00 Dr.", Cells(2, "TOTAL", 7, 8, 9))
     End Sub
 
+    ' J10 for accounts of the SALE and PURCHASE groups: a credit note keeps its amount, a manual journal is
+    ' listed once under its own number, and a purchase names its supplier.
+    <Fact>
+    Public Sub LedgerWithProductDetailOfSaleAndPurchaseAccounts()
+        Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' else 'PURCHASE' end where groupaccno in (12, 13)")
+        Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-04-30 00:00:00', '1', 'MJ', 'Adjustment')")
+        Execute("insert into mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) values ('M2', '2024-04-30 00:00:00', '1', 3, 'Dr', 40, 0, 0, 0, -1, 3), ('M2', '2024-04-30 00:00:00', '1', 101, 'Cr', 0, 40, 0, 0, -1, 4)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("60", Cells(2, "CDT - CN1", 6))
+        Assert.Equal("To Alpha Traders|40", Cells(2, "M2", 1, 6))
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Purchase A/c"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("By - Gamma Pharma (1792 )|1600", Cells(2, "PUR-P1", 1, 3))
+    End Sub
+
     ' J11: the printed party ledger and the bank pass book, written to temp3.
     <Fact>
     Public Sub PartyLedgerAndPassBookForPrinting()

@@ -363,6 +363,16 @@ Public Class SalesTests
         Assert.Equal(1800.0, CDbl(rs.Fields("totalontaxamt").Value))
         Assert.Equal(162.0, CDbl(rs.Fields("totaltaxamt").Value))
         cn.Close()
+        ' Sale and Transferout picked together list the transfers beside the sales.
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Sale", "Transferout"}, grid3:={"ON AMT"})
+        DialogAnswers.PickGrids(check1:=True)
+        report.SalesRegisterR_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        cn.Open(con)
+        rs = New ADODB.Recordset
+        rs.Open("select invno from temp3 where string1 = 'TOUT' order by invno", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Assert.Equal("T001", rs.Fields("invno").Value)
+        cn.Close()
     End Sub
 
     ' J29 document types through the entry that offers them all: a debit note counts like a sale, the reverse

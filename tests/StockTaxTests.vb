@@ -97,7 +97,7 @@ Public Class StockTaxTests
     End Sub
 
     ' J54: the stock register of a product, day by day: purchases in, credit note and transfer in
-    ' as other in, sales out and the debit note as other out.
+    ' as other in, sales out (the 5 free of SA1 too) and the debit note as other out.
     <Fact>
     Public Sub StockRegister()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -108,7 +108,26 @@ Public Class StockTaxTests
         Assert.Equal("200.00", Cell("05/04/24", "IN QTY"))
         Assert.Equal("50.00", Cell("20/04/24", "OTHER IN "))
         Assert.Equal("10.00", Cell("20/05/24", "OTHER OUT"))
-        Assert.Equal("195.00", Cell("31/05/24", "CLOSING STOCK"))
+        Assert.Equal("190.00", Cell("31/05/24", "CLOSING STOCK"))
+    End Sub
+
+    ' J54 with a challan beside the purchase P1, a pack beside the sale SA2 and a transfer out beside
+    ' the debit note DN1: each day's rows are all summed.
+    <Fact>
+    Public Sub StockRegisterSumsAllOfADaysRows()
+        Execute("insert into challan (sno, sdate, pcode, invdate) values ('CH8', '2024-04-05 00:00:00', 201, '2024-04-05 00:00:00')")
+        Execute("insert into challandetail (sno, pno1, batchno, qtybilled, qtyfree, convqty) values ('CH8', 1, 'B2', 7, 0, 0)")
+        Execute("insert into pack (invno, invdate, pcode, [convert]) values ('PK8', '2024-05-15 00:00:00', 101, 0)")
+        Execute("insert into packdetail (invno, pno1, batchno, quantity, freequantity, repqty, convqty) values ('PK8', 1, 'B2', 20, 0, 0, 0)")
+        Execute("insert into transferout (invno, invdate, pcode) values ('TO8', '2024-05-20 00:00:00', 102)")
+        Execute("insert into transferoutdetail (invno, pno1, batchno, quantity, freequantity, repqty) values ('TO8', 1, 'B2', 3, 0, 0)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"})
+        DialogAnswers.PickGrids(grid2:={"Transacted"})
+        report.MR_STOCKRegister_Main_g20062019(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("207.00", Cell("05/04/24", "IN QTY"))
+        Assert.Equal("120.00", Cell("15/05/24", "OUT QTY"))
+        Assert.Equal("13.00", Cell("20/05/24", "OTHER OUT"))
     End Sub
 
     ' J54, the register of the PHYSICAL products: GLOVES came in by the transfer TI9 of
@@ -121,6 +140,18 @@ Public Class StockTaxTests
         Assert.Equal("0.00", Cell("05/08/24", "OP STOCK"))
         Assert.Equal("40.00", Cell("05/08/24", "OTHER IN "))
         Assert.Equal("40.00", Cell("31/08/24", "CLOSING STOCK"))
+    End Sub
+
+    ' J54, the register body MR_STOCKRegister: on 20/08 Paracetamol goes out by a sale (5 and 1 free)
+    ' and a pack (7); both count, the free quantity too.
+    <Fact>
+    Public Sub StockRegister_SaleAndPackOnOneDay()
+        Execute("insert into sale (invno, invdate, pcode, type) values ('SA8', '2024-08-20 00:00:00', 101, 'SALE')")
+        Execute("insert into saledetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, godownname) values ('SA8', 1, 'B1', 5, 1, 0, 12, 'MAIN')")
+        Execute("insert into pack (invno, invdate, pcode, [convert]) values ('PK8', '2024-08-20 00:00:00', 101, 0)")
+        Execute("insert into packdetail (invno, pno1, batchno, quantity, freequantity, repqty, convqty, rate, godownname) values ('PK8', 1, 'B1', 7, 0, 0, 0, 12, 'MAIN')")
+        report.MR_STOCKRegister(form, con, "08/01/2024", "08/31/2024", #8/1/2024#, #8/31/2024#, "1", "'Paracetamol 500 Tab'", 1, False, "1", "", "'MAIN'", "admin")
+        Assert.Equal("13.00", Cell("20/08/24", "OUT QTY"))
     End Sub
 
     ' J56: the sale SA1 billed against quotation Q8 of order OI8 (tests/seed/50_stock.sql): 60
@@ -152,6 +183,18 @@ Public Class StockTaxTests
         Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
     End Sub
 
+    ' J56 from April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
+    <Fact>
+    Public Sub LcRegisterGivesABilledAndPackedProductOneColumn()
+        DialogAnswers.Dates("01/04/2024", "31/08/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"}, grid2:={"MAIN"})
+        DialogAnswers.PickGrids(grid1:={"Paracetamol 500 Tab"}, grid2:={"Alpha Traders"}, grid3:={"Transacted"})
+        report.MR_LCRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal(1, Enumerable.Range(0, Grid.Cols).Count(Function(c) Grid.TextMatrix(0, c) = "Paracetamol 500 Tab"))
+        Dim total As Integer = Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 2) = "TOTAL")
+        Assert.Equal("70", Grid.TextMatrix(total, ColOf("Paracetamol 500 Tab")))
+    End Sub
+
     ' J57: the pack PK9 issued against quotation Q9 of order OI9 (tests/seed/50_stock.sql) takes its
     ' 20 off the balance.
     <Fact>
@@ -166,6 +209,17 @@ Public Class StockTaxTests
         Assert.Equal("20", Cell("12/08/24", "QTY"))
         Assert.Equal(Val(Cell("12/08/24", "OP BAL")) - 20, Val(Cell("12/08/24", "CLOSING QTY")))
         Assert.Equal("MAIN", Cell("12/08/24", "GODOWN"))
+    End Sub
+
+    ' J57 from April: PK9's row counts no receipt twice; the purchases of June are in its opening balance.
+    <Fact>
+    Public Sub ExtractOfWarehouseStockRegisterOverSeveralDates()
+        DialogAnswers.Dates("01/04/2024", "31/08/2024")
+        DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids()
+        report.MR_ExtractRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0", Cell("12/08/24", "IN QTY"))
+        Assert.Equal(Val(Cell("12/08/24", "OP BAL")) - 20, Val(Cell("12/08/24", "CLOSING QTY")))
     End Sub
 
     ' J58: the breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
@@ -191,6 +245,18 @@ Public Class StockTaxTests
         Assert.Equal("245", Cell("Paracetamol", "10 Apr 24"))
         Assert.Equal("300", Cell("Paracetamol", "20 Apr 24"))
         Assert.Equal("190", Cell("TOTAL:1", "31 May 24"))
+    End Sub
+
+    ' J55 in cases of 10: each day's running stock is divided by the case size once.
+    <Fact>
+    Public Sub ProductWiseDayWiseStockInCases()
+        Execute("update product set noofcase = 10 where pno1 = 1")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"})
+        DialogAnswers.PickGrids(grid2:={"Transacted"}, check1:=True)
+        report.MR_ProductWiseStock_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("24.500", Cell("Paracetamol", "10 Apr 24"))
+        Assert.Equal("30.000", Cell("Paracetamol", "20 Apr 24"))
     End Sub
 
     ' J59: the chosen kinds only (transfer out, credit note), free units counted; each row opens with
