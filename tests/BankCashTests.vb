@@ -279,6 +279,16 @@ Public Class BankCashTests
         Assert.Equal({"1000|0|250"}, Query("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
     End Sub
 
+    ' J20, two cash accounts: each opening row holds its own balance, not the ones before it added.
+    <Fact>
+    Public Sub IncomeAndExpenseDetail_TwoCashAccounts()
+        Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (5, 'Petty Cash', 16, 300, 0, 'A')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_IncomeExpenseDetail(con)
+        Assert.Equal({"2000", "300"}, Query("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND' order by pdouble2 desc"))
+    End Sub
+
     ' J20: the statement with the expense bills listed one by one.
     <Fact>
     Public Sub IncomeAndExpenseDetailByBill()
