@@ -299,6 +299,20 @@ Public Class BankCashTests
         Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Query("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
     End Sub
 
+    ' J20, by bill: two bills of one party paid with equal amounts on one day are both counted.
+    <Fact>
+    Public Sub IncomeAndExpenseDetailByBill_EqualPaymentsOnOneDay()
+        Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-04-30 00:00:00', '1', 'MJ', 'Loading bill')")
+        Execute("insert into mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) values " &
+                "('M2', '2024-04-30 00:00:00', '1', 10, 'Dr', 100, 0, 0, 0, -1, 3), ('M2', '2024-04-30 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 4)")
+        Execute("insert into voucher (mno, csno, mdate, type, mop, narration) values ('V3', 3, '2024-05-10 00:00:00', 1, 'C', 'Bills paid')")
+        Execute("insert into adjustvalue (amount, tono, fromno, [type], totype) values (100, 'M1', 'V3', 4, 'MJournal'), (100, 'M2', 'V3', 4, 'MJournal')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_IncomeExpenseDetail_G(con)
+        Assert.Equal({"100", "100"}, Query("select ddouble from temp1 where dstring like '%Expense Paid Against Bill'"))
+    End Sub
+
     ' J21: the date-wise expense statement: one row per expense bill with what is still to pay.
     <Fact>
     Public Sub DateWiseExpense()
