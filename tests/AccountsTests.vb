@@ -294,6 +294,12 @@ Public Class AccountsTests
         Assert.Equal("35.00", report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 1))
     End Sub
 
+    ' Asked for a day before the books start, the round off balance is its opening alone, as text.
+    <Fact>
+    Public Sub RoundOffBalance_BeforeTheYearStart_IsTheOpeningAsText()
+        Assert.Equal("0.00", report.MR_ReturnRoundBalance(con, 8, #3/1/2024#, #3/31/2024#))
+    End Sub
+
     ' J66: group balances: debtors 500 + 1360 + 1364 + 336 - 67 - 1000 - 500 - 20; creditors
     ' -300 - 1792 - 851 - 448 - 100 + 1000 + 90; the expense group's sides and its closing.
     <Fact>
