@@ -125,6 +125,25 @@ Public Class LedgerTests
         cn.Close()
     End Sub
 
+    ' J09: a cheque entry's narration carries the cheque of its own header row (the first voucher, V1, is cash);
+    ' the stock ledger keeps the paise of a day's sales value.
+    <Fact>
+    Public Sub LedgerBodiesChequeDetailsAndPaise()
+        Execute("update voucher set cleardate = '2024-05-30 00:00:00' where mno = 'V2'")
+        Execute("update saledetail set rate = 12.25 where invno = 'SA1' and pno1 = 1")
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim parties As New ADODB.Recordset
+        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim company As New ADODB.Recordset
+        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        report.V4Ledger(form, con, #4/1/2024#, #5/31/2024#, 31, parties, company)
+        Assert.Equal("Rent for May No. 654321 Dt.28/05/24, Landlord, SBI C. Dt.30/05/24", Cells(2, "VHR-V2", 6))
+        report.V6Ledger(form, con, #4/1/2024#, #5/31/2024#, 4, parties, company)
+        Assert.Equal("0.00|1212.50", Cells(0, "10/04/2024", 3, 4))
+        cn.Close()
+    End Sub
+
     ' J10: party ledgers appended one after another; the stock account counts purchases in and sales out.
     <Fact>
     Public Sub LedgerWithProductDetailByParty()
