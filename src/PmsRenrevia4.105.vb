@@ -806,8 +806,8 @@ Partial Public Class PmsRenrevia4
                                     myrs.Open("select " & mflag & ".* from  " & mflag & " where mno='" & Replace(LTrim(mvhrs.Fields("mno").Value), "'", "''") & "'", mcn, CursorTypeEnum.adOpenStatic)
                                     If myrs.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(mstartrow, 6, myrs.Fields("narration").Value)
-                                        If myrecdetail.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(mstartrow, 8, "No. " & LTrim(RTrim(myrs.Fields("mopno").Value)) & " Dt." & Format(myrs.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(myrs.Fields("moppay").Value)) & ", " & LTrim(RTrim(myrs.Fields("mopbank").Value)) & " C. Dt." & Format(myrs.Fields("cleardate").Value, "dd/MM/yy"))
+                                        If myrs.Fields("mop").Value <> "C" Then
+                                            myform.MSHFlexGrid1.set_TextMatrix(mstartrow, 6, myrs.Fields("narration").Value & " No. " & LTrim(RTrim(myrs.Fields("mopno").Value)) & " Dt." & Format(myrs.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(myrs.Fields("moppay").Value)) & ", " & LTrim(RTrim(myrs.Fields("mopbank").Value)) & " C. Dt." & Format(myrs.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
                                     End If
                                 Else

@@ -777,7 +777,7 @@ Partial Public Class PmsRenrevia4
                                     If rs1.RecordCount > 0 Then
                                         myform.MSHFlexGrid1.set_TextMatrix(X, 6, rs1.Fields("narration").Value)
                                         If rs1.Fields("mop").Value <> "C" Then
-                                            myform.MSHFlexGrid1.set_TextMatrix(X, 8, "No. " & LTrim(RTrim(rs1.Fields("mopno").Value)) & " Dt." & Format(rs1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs1.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs1.Fields("mopbank").Value)) & " C. Dt." & Format(rs1.Fields("cleardate").Value, "dd/MM/yy"))
+                                            myform.MSHFlexGrid1.set_TextMatrix(X, 6, rs1.Fields("narration").Value & " No. " & LTrim(RTrim(rs1.Fields("mopno").Value)) & " Dt." & Format(rs1.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs1.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs1.Fields("mopbank").Value)) & " C. Dt." & Format(rs1.Fields("cleardate").Value, "dd/MM/yy"))
                                         End If
                                     End If
 
