@@ -79,20 +79,22 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
         rsCompany.Close()
         ' A return of 5 from the date dialog ends the function before any options are asked.
         If Sk_CallDateDialog(constring, 0) = 5 Then
+            cn1.Close()
             Exit Function
         End If
     Else
         ' When the report date is shared, the dialog appears only if either date is unset.
         If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         End If
     End If
     ' Dates are formatted after the dialog, so the text matches whatever cdt1 and cdt2 hold at
     ' this point.
-    ccdt1 = Format(cdt1, "MM/dd/yyyy")
-    ccdt2 = Format(cdt2, "MM/dd/yyyy")
+    ccdt1 = Format(cdt1, "MM\/dd\/yyyy")
+    ccdt2 = Format(cdt2, "MM\/dd\/yyyy")
     cddt1 = cdt1
     cddt2 = cdt2
     finallvl = 1
@@ -119,9 +121,11 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
     ' A ticked Reject ends the function without running the report. So does a grid holding only
     ' its header row.
     If SK_FrmCusparty.cbCheckReject.Checked Then
+        cn1.Close()
 
     ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
         SK_FrmCusparty.Close()
+        cn1.Close()
 
     Else
         ' Later rows override earlier ones, so a ticked row 3 wins over row 1. With nothing
@@ -193,9 +197,11 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
             Sk_LoadCusparty(str, 1, Mainstring, arpsetting, Ret, 1, cn1, 0, "", "", str1, 1, Mainstring1, arpsetting1, Ret1, 2, cn1, str2, 1, Mainstring2, arpsetting2, Ret2, 1, cn1, str3, 1, Mainstring3, arpsetting3, Ret3, 1, cn1, "", 0, 0, 0, 0, 0, 0, 0, False, LblCaption, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
 
@@ -280,9 +286,11 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
             Sk_LoadCusparty(strsql, 0, RatHead, RatWidth, RatFidden, 1, cn1, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LblCaption, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
 
@@ -319,9 +327,11 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
             Sk_LoadCusparty(str, 1, Mainstring, arpsetting, Ret, 1, cn1, 0, "", "", str1, 1, Mainstring1, arpsetting1, Ret1, 1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LblCaption, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
 
