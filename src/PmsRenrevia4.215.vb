@@ -87,7 +87,7 @@ Partial Public Class PmsRenrevia4
 			CompanyRecordset1.Close()
 			
 			' A dialog result of 5 ends the function before any options are asked or recorded.
-			If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+			If (Sk_CallDateDialog(constring, 0) = 5) Then SqlConnectionobj.Close() : Exit Function
 			
 		Else
 			
@@ -96,15 +96,15 @@ Partial Public Class PmsRenrevia4
 			If Not IsDate(Cdt1) Or Cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
 				
 				
-				If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+				If (Sk_CallDateDialog(constring, 0) = 5) Then SqlConnectionobj.Close() : Exit Function
 				
 			End If
 			
 		End If
 		
 		' Month comes first, so 1 April 2009 becomes "04/01/2009".
-		fromdate = Format(Cdt1, "MM/dd/yyyy")
-		Todate = Format(cdt2, "MM/dd/yyyy")
+		fromdate = Format(Cdt1, "MM\/dd\/yyyy")
+		Todate = Format(cdt2, "MM\/dd\/yyyy")
 		
 		cddt1 = Cdt1
 		cddt2 = cdt2
@@ -136,11 +136,12 @@ Partial Public Class PmsRenrevia4
 		Sk_LoadCusparty(Party_Wise, 1, SP_sale_net_type, ColWidth, SaleNet, 2, SqlConnectionobj, 0, "", "", BillType, 1, SP_Invoice_Type, ColWidth1, TypeFlag, 2, SqlConnectionobj, Sale_MRP, 1, SP_Sale_Mrp_Type, ColWidth2, RetainFlag, 2, SqlConnectionobj, RetCNTin, 1, SP_Retcntin_type, ColWidth3, RetCnTinFlag, 1, SqlConnectionobj, "", 0, 0, 0, 0, 0, 0, 0, False, ccfiltername, "", "", False)
 		
 		' A ticked reject box means the dialog was cancelled, so nothing is recorded or printed.
-		If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+		If SK_FrmCusparty.cbCheckReject.Checked Then SqlConnectionobj.Close() : Exit Function
 		
 		' A grid holding only its header row has no options to read.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 			SK_FrmCusparty.Close()
+			SqlConnectionobj.Close()
 			Exit Function
 			
 		Else
@@ -202,10 +203,11 @@ Partial Public Class PmsRenrevia4
 			
 			Sk_LoadCusparty(Party_Wise, 1, SP_sale_net_type, ColWidth, SaleNet, 1, SqlConnectionobj, 0, "", "", BillType, 1, SP_Invoice_Type, ColWidth1, TypeFlag, 2, SqlConnectionobj, Sale_MRP, 1, SP_Sale_Mrp_Type, ColWidth2, RetainFlag, 1, SqlConnectionobj, RetCNTin, 1, SP_Retcntin_type, ColWidth3, RetCnTinFlag, 1, SqlConnectionobj, "", 0, 0, 0, 0, 0, 0, 0, False, ccfiltername, "", "", False)
 			
-			If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+			If SK_FrmCusparty.cbCheckReject.Checked Then SqlConnectionobj.Close() : Exit Function
 			
 			
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				SqlConnectionobj.Close()
 				Exit Function
 			Else
 				
@@ -278,10 +280,11 @@ Partial Public Class PmsRenrevia4
 				Sk_LoadCusparty(strsql, 0, frmHeading1, caption, ColFormat, 1, SqlConnectionobj, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ccfiltername, "", "", False)
 				
 				
-				If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+				If SK_FrmCusparty.cbCheckReject.Checked Then SqlConnectionobj.Close() : Exit Function
 				
 				
 				If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+					SqlConnectionobj.Close()
 					Exit Function
 				End If
 				
@@ -331,10 +334,11 @@ Partial Public Class PmsRenrevia4
 			Sk_LoadCusparty(Party_Wise, 1, SP_sale_net_type, ColWidth, SaleNet, 1, SqlConnectionobj, 0, "", "", BillType, 1, SP_Invoice_Type, ColWidth1, TypeFlag, 1, SqlConnectionobj, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ccfiltername, "", "", False)
 			
 			
-			If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+			If SK_FrmCusparty.cbCheckReject.Checked Then SqlConnectionobj.Close() : Exit Function
 			
 			
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				SqlConnectionobj.Close()
 				Exit Function
 			Else
 				If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
