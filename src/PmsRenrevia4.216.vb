@@ -11,12 +11,14 @@ Partial Public Class PmsRenrevia4
     ''' under "2". On cancel or reject it returns nothing.
     ''' </summary>
     Function Sk_MoneyReceiptRegister_NOV2009_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing statement is skipped silently, so later steps run with whatever values are
-        ' left.
-        On Error Resume Next
+        ' A connection that cannot open ends the function without a report and it returns
+        ' nothing. Later failing statements are skipped, so a missing company row leaves the
+        ' dates to the date dialog.
+        On Error GoTo jmp
         Dim MyErrors As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
 
 
 
@@ -62,15 +64,15 @@ Partial Public Class PmsRenrevia4
 
             ' The date dialog still opens when dates were given. A result of 5 ends without a
             ' report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then GoTo jmp
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo jmp
             End If
         End If
         ' Both bounds become month-first strings, e.g. 31 March 2010 gives "03/31/2010".
-        cb = Format(cdt1, "MM/dd/yyyy")
-        cc = Format(cdt2, "MM/dd/yyyy")
+        cb = Format(cdt1, "MM\/dd\/yyyy")
+        cc = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         rptOpt = 1
@@ -112,6 +114,7 @@ Partial Public Class PmsRenrevia4
         cn.Close()
         Return retval11
 jmp:
+        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 
     End Function
 #End Region
