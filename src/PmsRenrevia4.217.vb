@@ -217,25 +217,25 @@ Partial Public Class PmsRenrevia4
                             ' parts stay empty, for example "NO-123,DT-05/11/09,,".
                             If rs1.Fields("Mop").Value <> "C" Then
 
-                                If rs1.Fields("Mopno").Value <> "" Then
+                                If Not IsDBNull(rs1.Fields("Mopno").Value) AndAlso rs1.Fields("Mopno").Value <> "" Then
                                     temp_partybank = rs1.Fields("Mopno").Value
                                 Else
                                     temp_partybank = ""
                                 End If
 
-                                If rs1.Fields("Mopdate").Value <> "" Then
+                                If Not IsDBNull(rs1.Fields("Mopdate").Value) AndAlso rs1.Fields("Mopdate").Value <> "" Then
                                     bank_date = Format(rs1.Fields("Mopdate").Value, "dd/MM/yy")
                                 Else
                                     bank_date = ""
                                 End If
 
-                                If rs1.Fields("Mopbank").Value <> "" Then
+                                If Not IsDBNull(rs1.Fields("Mopbank").Value) AndAlso rs1.Fields("Mopbank").Value <> "" Then
                                     temp_bankname = rs1.Fields("Mopbank").Value
                                 Else
                                     temp_bankname = ""
                                 End If
 
-                                If rs1.Fields("Moppay").Value <> "" Then
+                                If Not IsDBNull(rs1.Fields("Moppay").Value) AndAlso rs1.Fields("Moppay").Value <> "" Then
                                     c_param = rs1.Fields("Moppay").Value
                                 Else
                                     c_param = ""
@@ -257,12 +257,12 @@ Partial Public Class PmsRenrevia4
                     End If
 
                     ' Empty amounts count as zero.
-                    If rs1.Fields("Cramount").Value <> "" Then
+                    If Not IsDBNull(rs1.Fields("Cramount").Value) AndAlso rs1.Fields("Cramount").Value <> "" Then
                         cramount = rs1.Fields("Cramount").Value
                     Else
                         cramount = 0
                     End If
-                    If rs1.Fields("dramount").Value <> "" Then
+                    If Not IsDBNull(rs1.Fields("dramount").Value) AndAlso rs1.Fields("dramount").Value <> "" Then
                         dramount = rs1.Fields("Dramount").Value
                     Else
                         dramount = 0
