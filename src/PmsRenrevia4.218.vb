@@ -11,6 +11,7 @@ Partial Public Class PmsRenrevia4
         Dim cls As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        If cn.State <> ADODB.ObjectStateEnum.adStateOpen Then MsgBox(Err.Description, MsgBoxStyle.Critical) : Exit Sub
 
         Dim cSql, ckd As String
         Dim cA As String
@@ -141,7 +142,7 @@ Partial Public Class PmsRenrevia4
                     ' totals, the user log and pmsCloseProcess.
                     If Val(cP) = 1 Then   'SETING FORM CONTROL POSITION
                         cR = pmsSetProcess("Please Wait !!! Preparing Report.....", cT)
-                    Else : If pmsProcessStatus(cR, "") Then Exit Sub
+                    Else : If pmsProcessStatus(cR, "") Then cV.Close() : cn.Close() : pmsCloseProcess(cR) : Exit Sub
                     End If
 
                     ckd = "Gathering Information....."
@@ -234,10 +235,10 @@ Partial Public Class PmsRenrevia4
                             ' "NO-4521,DT-03/11/09,bank,payee". Empty parts stay as blanks between
                             ' the commas.
                             If cV.Fields("Mop").Value <> "C" Then
-                                If cV.Fields("Mopno").Value <> "" Then cK = cV.Fields("Mopno").Value Else cK = ""
-                                If cV.Fields("Mopdate").Value <> "" Then cI = Format(cV.Fields("Mopdate").Value, "dd/MM/yy") Else cI = ""
-                                If cV.Fields("Mopbank").Value <> "" Then cL = cV.Fields("Mopbank").Value Else cL = ""
-                                If cV.Fields("Moppay").Value <> "" Then cJ = cV.Fields("Moppay").Value Else cJ = ""
+                                If Not IsDBNull(cV.Fields("Mopno").Value) AndAlso cV.Fields("Mopno").Value.ToString() <> "" Then cK = cV.Fields("Mopno").Value Else cK = ""
+                                If Not IsDBNull(cV.Fields("Mopdate").Value) AndAlso cV.Fields("Mopdate").Value.ToString() <> "" Then cI = Format(cV.Fields("Mopdate").Value, "dd/MM/yy") Else cI = ""
+                                If Not IsDBNull(cV.Fields("Mopbank").Value) AndAlso cV.Fields("Mopbank").Value.ToString() <> "" Then cL = cV.Fields("Mopbank").Value Else cL = ""
+                                If Not IsDBNull(cV.Fields("Moppay").Value) AndAlso cV.Fields("Moppay").Value.ToString() <> "" Then cJ = cV.Fields("Moppay").Value Else cJ = ""
                                 .MSHFlexGrid1.TextMatrix(cB, 6) = "NO-" & cK & ",DT-" & cI & "," & cL & "," & cJ
                             End If
 
@@ -251,14 +252,14 @@ Partial Public Class PmsRenrevia4
                     End If
 
                     ' An empty amount counts as zero.
-                    If cV.Fields("Cramount").Value <> "" Then
+                    If Not IsDBNull(cV.Fields("Cramount").Value) AndAlso cV.Fields("Cramount").Value.ToString() <> "" Then
                         cO = cV.Fields("Cramount").Value
                     Else
                         cO = 0.0
                     End If
 
 
-                    If cV.Fields("dramount").Value <> "" Then
+                    If Not IsDBNull(cV.Fields("dramount").Value) AndAlso cV.Fields("dramount").Value.ToString() <> "" Then
                         cOabdays = cV.Fields("Dramount").Value
                     Else
                         cOabdays = 0.0
