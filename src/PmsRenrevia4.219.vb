@@ -41,18 +41,20 @@ Partial Public Class PmsRenrevia4
             ' A dialog result of 5 ends here, before any stack entry is pushed or the report runs,
             ' and the function returns Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                conn3.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM")) = True Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) = True Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn3.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Fixed MM/dd/yyyy text, whatever the locale.
-        startdate = Format(cdt1, "MM/dd/yyyy")
-        enddate = Format(cdt2, "MM/dd/yyyy")
+        startdate = Format(cdt1, "MM\/dd\/yyyy")
+        enddate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         y1 = 1
