@@ -66,16 +66,16 @@ Partial Public Class PmsRenrevia4
             End If
             rsCredit.Close()
             ' A return of 5 from the date dialog ends the run with no report and no history entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' These strings go into the # # date literals of the party query, so they are always month
         ' first, whatever the locale.
-        cDate1 = Format(cdt1, "MM/dd/yyyy")
-        cDate2 = Format(cdt2, "MM/dd/yyyy")
+        cDate1 = Format(cdt1, "MM\/dd\/yyyy")
+        cDate2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Dim ff_AdjustedSales As Integer
@@ -94,6 +94,8 @@ Partial Public Class PmsRenrevia4
         ' A checked reject box ends the run, so nothing is pushed to the history and the function
         ' returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
 
@@ -101,6 +103,7 @@ Partial Public Class PmsRenrevia4
         ' returned.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
         Else
             ff_AdjustCreditNote_Netsalebyamt = 0
             ' The first ticked row wins. With none ticked the value stays 0.
@@ -114,6 +117,8 @@ Partial Public Class PmsRenrevia4
 
             pp = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             Else
                 ' Column 1 holds the tick flag and column 3 the value collected. For example, two
@@ -184,10 +189,14 @@ Partial Public Class PmsRenrevia4
             If rsCredit.EOF = False Then
                 Call sk_loadCusparty(sql, 0, "Select type", "4000,2000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type", "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    SK_FrmCusparty.Close()
+                    cn.Close()
                     Exit Function
                 End If
                 pp = 0
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    SK_FrmCusparty.Close()
+                    cn.Close()
                     Exit Function
                 Else
                     For kk = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
