@@ -32,18 +32,20 @@ Partial Public Class PmsRenrevia4
             rsc.Close()
             ' A dialog result of 5 abandons the report before any options are shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
         End If
         ' This gives month-first text, e.g. 1 April 2009 becomes "04/01/2009".
-        byes2yyyy = Format(cdt1, "MM/dd/yyyy")
-        vbyes2yyyy = Format(cdt2, "MM/dd/yyyy")
+        byes2yyyy = Format(cdt1, "MM\/dd\/yyyy")
+        vbyes2yyyy = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         i1 = 1
@@ -72,12 +74,15 @@ Partial Public Class PmsRenrevia4
         csq = "Select Invoice Type Company Series AMT"
         Sk_LoadCusparty(CusOptions, 1, CSQLSpc, ctexttopa, ctexttopra, 1, cn, 0, "", "INCLUDE DAY TOTAL (IF BILL WISE/DAILY)", custextra1, 0, ctext1caption, ctext1topa, ctext1topra, 1, cn, custextra4, 0, CSQLPartied, ctext4topa, ctext4topra, 1, cn, ctext3caption, 1, ctext4caption, ctext3topa, ctext3topra, 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, csq, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         ' A grid holding only its header row leaves nothing to choose, so the form is closed and
         ' no report runs.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         Dim vChk3 As Integer, vChk4 As Integer, i As Object
@@ -105,7 +110,7 @@ Partial Public Class PmsRenrevia4
         For i = 0 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1)) = 1 Then vCheckBS = 5 : Exit For
         Next i
-        For i = 0 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+        For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If vCheckBS = 0 Or Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1)) Then
                 ' Names containing a single quote are left out of the quoted list, e.g.
                 ' 'ABC','XYZ'.
