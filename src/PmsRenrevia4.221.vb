@@ -45,15 +45,21 @@ Partial Public Class PmsRenrevia4
             rsCompany.Close()
             ' The date dialog is shown even when the period came from the company record; a result
             ' of 5 ends without building the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                pubcnERR.Close()
+                Exit Function
+            End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    pubcnERR.Close()
+                    Exit Function
+                End If
             End If
         End If
         ' US order is used, e.g. 5 Jan 2024 becomes "01/05/2024".
-        vNewStartDate = Format(cdt1, "MM/dd/yyyy")
-        vNewEndDate = Format(cdt2, "MM/dd/yyyy")
+        vNewStartDate = Format(cdt1, "MM\/dd\/yyyy")
+        vNewEndDate = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
