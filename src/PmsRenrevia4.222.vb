@@ -136,7 +136,12 @@ Partial Public Class PmsRenrevia4
             If Val(loopcounter) = 1 Then
                 proccessflag = pmsSetProcess("Please Wait !!! Preparing Report.....", temp)
             Else
-                If pmsProcessStatus(proccessflag, "") = True Then Exit Sub
+                If pmsProcessStatus(proccessflag, "") = True Then
+                    rs8.Close()
+                    con2.Close()
+                    pmsCloseProcess(proccessflag)
+                    Exit Sub
+                End If
             End If
             cmpstr = "Gathering Information....."
 
