@@ -58,6 +58,7 @@ Partial Public Class PmsRenrevia4
             ' A result of 5 ends the report before anything is pushed on the stack or run.
             If Sk_CallDateDialog(constring, _
                               0) = 5 Then
+                tmpcnn.Close()
                 Exit Function
             End If
         Else
@@ -66,14 +67,15 @@ Partial Public Class PmsRenrevia4
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, _
                                   0) = 5 Then
+                    tmpcnn.Close()
                     Exit Function
                 End If
             End If
         End If
 
         'Conver Date 
-        D1 = Format(cdt1, "MM/dd/yyyy")
-        D2 = Format(cdt2, "MM/dd/yyyy")
+        D1 = Format(cdt1, "MM\/dd\/yyyy")
+        D2 = Format(cdt2, "MM\/dd\/yyyy")
 
         'Multi File
         cddt1 = cdt1
