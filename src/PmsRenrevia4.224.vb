@@ -58,6 +58,11 @@ Partial Public Class PmsRenrevia4
         ' A static cursor keeps RecordCount and AbsolutePosition valid; the loop depends on
         ' AbsolutePosition to detect the first record.
         rssum.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If Dbcon.State = 1 Then Dbcon.Close()
+            Exit Sub
+        End If
         ' Each record adds a row, so 2 records fill rows 1-2, leave row 3 blank and put the total
         ' in row 4.
         myform.MSHFlexGrid1.Rows = 3
@@ -149,7 +154,9 @@ Partial Public Class PmsRenrevia4
                 pbarvalue = pmsSetProcess("Please Wait !!! Preparing Report.....", pdate1)
             Else
                 If pmsProcessStatus(pbarvalue, "") = True Then
-                    ' Leaving here skips the total row, the log entry and closing the connection.
+                    ' Leaving here skips the total row and the log entry.
+                    If rssum.State = 1 Then rssum.Close()
+                    Dbcon.Close()
                     Exit Sub
                 End If
             End If
