@@ -122,7 +122,13 @@ Partial Public Class PmsRenrevia4
                     If Val(rsRow) = 1 Then
                         ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", Label1)
                     Else
-                        If pmsProcessStatus(ProcessId, "") = True Then Exit Function
+                        If pmsProcessStatus(ProcessId, "") = True Then
+                            rs.Close()
+                            conn.Close()
+                            rs = Nothing
+                            Call pmsCloseProcess(ProcessId)
+                            Exit Function
+                        End If
                     End If
                     Label2 = "Gathering Information....."
                     s = CType(rs.Fields("Party").Value, String)
