@@ -140,7 +140,12 @@ Partial Public Class PmsRenrevia4
                 If Val(currec) = 1 Then
                     RecNo = pmsSetProcess("Please Wait !!! Preparing Report.....", prnt_msg)
                 Else
-                    If pmsProcessStatus(RecNo, "") Then Exit Function
+                    If pmsProcessStatus(RecNo, "") Then
+                        pmsCloseProcess(RecNo)
+                        If myrs.State = 1 Then myrs.Close()
+                        myact.Close()
+                        Exit Function
+                    End If
                 End If
 
                 [OPERATOR] = "Gathering Information....."
@@ -205,7 +210,7 @@ Partial Public Class PmsRenrevia4
                         myform.MSHFlexGrid1.set_TextMatrix(rr2, 0, "BILL TOTAL")
 
                         myform.MSHFlexGrid1.Row = rr2
-                        myform.MSHFlexGrid1.Col = 0
+                        myform.MSHFlexGrid1.Col = 8
                         myform.MSHFlexGrid1.Cellfontbold = True
                         myform.MSHFlexGrid1.set_TextMatrix(rr2, 8, Format(Val(Amount_Nov2009), "########0.00"))
 
