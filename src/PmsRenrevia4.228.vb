@@ -3,9 +3,10 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 
     Public Function Sk_PartyProdDebitRegister_NOV2009_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object(,), ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing statement is skipped and the next one runs, so a failed open or read leaves
-        ' values unset instead of stopping the report.
-        On Error Resume Next
+        ' A connection that cannot open stops the routine and is passed on to the caller. Later
+        ' failing statements are skipped, so a missing company row leaves the dates to the date
+        ' dialog.
+        On Error GoTo 0
         Dim strsql As String
         Dim myseltext As String
         Dim mydispstack As Integer
@@ -29,6 +30,7 @@ Partial Public Class PmsRenrevia4
         Dim MyConn As ADODB.Connection
         MyConn = New ADODB.Connection
         MyConn.Open(constring)
+        On Error Resume Next
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
 
@@ -60,18 +62,20 @@ Partial Public Class PmsRenrevia4
             Recds7.Close()
             ' A dialog result of 5 ends the routine with no report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                MyConn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    MyConn.Close()
                     Exit Function
                 End If
 
             End If
         End If
-        FromDtValue = Format(cdt1, "MM/dd/yyyy")
-        ToDtValue = Format(cdt2, "MM/dd/yyyy")
+        FromDtValue = Format(cdt1, "MM\/dd\/yyyy")
+        ToDtValue = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -199,6 +203,7 @@ Partial Public Class PmsRenrevia4
             End If
         End If
 
+        MyConn.Close()
         Exit Function
     End Function
 
