@@ -187,6 +187,9 @@ Partial Public Class PmsRenrevia4
                             PrtCurrent = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessTitle)
                         Else
                             If pmsProcessStatus(PrtCurrent, "") = True Then
+                                If RsTmp.State = 1 Then RsTmp.Close()
+                                cn.Close()
+                                Call pmsCloseProcess(PrtCurrent)
                                 Exit Sub
                             End If
                         End If
