@@ -4,9 +4,10 @@ Partial Public Class PmsRenrevia4
 
     'after 01-06-2019
     Public Function RG_ReturnTaxValue_OriginalAfter01062019(constring As String, Rate1 As Double, Mrp1 As Double, Qty1 As Double, Free1 As Double, Dis1 As Double, acc_name As String)
-        ' Any runtime error moves on to the next statement, so an account with no plan rows
-        ' (MoveFirst fails, EOF is true) returns 0.
-        On Error Resume Next
+        ' A connection or plan query that cannot open closes the connection and is raised to the
+        ' caller. After that any runtime error moves on to the next statement, so an account with
+        ' no plan rows (MoveFirst fails, EOF is true) returns 0.
+        On Error GoTo TaxPlanErr
 
         Dim Ptr, taxamt, taxamt_on_dis, tax_amoun_on_sur, sbtot, Val_Base_Tax, Val_Taxat, sur_tax_on_sur_txt, dis_amt_afterbefore As Object
         Dim Val_Taxat_Notonbaseamt, Percent_one_Ok As Object
@@ -38,6 +39,7 @@ Partial Public Class PmsRenrevia4
         ' Keeps the declared parameter size at least 1 when acc_name is empty.
         cmd_access.Parameters.Append(cmd_access.CreateParameter("account", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(acc_name)), acc_name))
         rs_access.Open(cmd_access, , ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         Dim adjustment As Object
         adjustment = 0
@@ -189,6 +191,10 @@ Partial Public Class PmsRenrevia4
         If CN.State = 1 Then CN.Close() : CN = Nothing
         ' Returns the amount of the last non-deduction step, not the sum of all steps.
         RG_ReturnTaxValue_OriginalAfter01062019 = sbtot
+        Exit Function
+TaxPlanErr:
+        If CN.State = 1 Then CN.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 
 End Class
