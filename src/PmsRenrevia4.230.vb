@@ -47,16 +47,16 @@ Partial Public Class PmsRenrevia4
             End If
             xrs1.Close()
             ' A dialog result of 5 ends the function with no report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then xcnwbl.Close() : Exit Function
         Else
             ' Only missing dates open the dialog here; given dates go straight through.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then xcnwbl.Close() : Exit Function
             End If
         End If
         ' Dates are kept as MM/dd/yyyy text for the view and the stored record.
-        xyear1 = Format(cdt1, "MM/dd/yyyy")
-        xyear2 = Format(cdt2, "MM/dd/yyyy")
+        xyear1 = Format(cdt1, "MM\/dd\/yyyy")
+        xyear2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -69,11 +69,13 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(sqlyear, 0, xcolumnname, xcolumnwidth, xcolnumeric, 1, xcnwbl, 1, "", "Show Free QTY", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, xcp, "", "", False)
         ' A checked reject box means the picker was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            xcnwbl.Close()
             Exit Function
         End If
         ' One row is only the header row, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            xcnwbl.Close()
             Exit Function
         End If
         Dim xkk As Integer, f1 As Long
