@@ -110,7 +110,13 @@ Partial Public Class PmsRenrevia4
             If Val(S1111) = 1 Then
                 setproccessID = pmsSetProcess("Please Wait !!! Preparing Report.....", S3)
             Else
-                If pmsProcessStatus(setproccessID, "") Then Exit Sub
+                If pmsProcessStatus(setproccessID, "") Then
+                    pmsCloseProcess(setproccessID)
+                    RSS1.Close()
+                    If RSS2.State = ADODB.ObjectStateEnum.adStateOpen Then RSS2.Close()
+                    CN11.Close()
+                    Exit Sub
+                End If
             End If
             S2 = "Gathering Information....."
 
