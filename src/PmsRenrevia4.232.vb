@@ -9,9 +9,9 @@ Partial Public Class PmsRenrevia4
     ''' row per product sold in the range plus a totals row.
     ''' </summary>
     Sub RG_DailySalesummary_g030119(ByVal Form11 As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any runtime error below is skipped and the next statement runs, so a failing step leaves
-        ' its cell or running total unchanged instead of stopping the report.
-        On Error Resume Next
+        ' A failing open, picker or main query stops the report with a message and closes the
+        ' connection.
+        On Error GoTo RptError
         Dim ss, i, k As Object
         Dim cn1 As New ADODB.Connection
         Dim rsnew1 As ADODB.Recordset
@@ -62,11 +62,13 @@ Partial Public Class PmsRenrevia4
             rsreportdate.Close()
             ' A dialog result of 5 ends the report before any grid output.
             If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Sub
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = #12:00:00 AM#) Or (IsDate(cdt2) = False Or cdt2 = #12:00:00 AM#) Then
                 If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Sub
                 End If
             End If
@@ -74,8 +76,8 @@ Partial Public Class PmsRenrevia4
 
         ' Month-first because the #...# date literals in the queries below are read month-first; 5
         ' March 2019 becomes #03/05/2019#.
-        stdt = Format(cdt1, "MM/dd/yyyy")
-        eddt = Format(cdt2, "MM/dd/yyyy")
+        stdt = Format(cdt1, "MM\/dd\/yyyy")
+        eddt = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -91,6 +93,7 @@ Partial Public Class PmsRenrevia4
 
         ' A checked reject box means the picker was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
             Exit Sub
         End If
         Dim pname As String = ""
@@ -202,6 +205,9 @@ Partial Public Class PmsRenrevia4
         ' several rates shows only one of them.
         Dim querystr As String = "SELECT product.pno1, product.pname, SUM(saledetail.quantity) AS Qty,SUM(saledetail.freequantity) AS Free, last(stock.purchaserate) as purrate, last(saledetail.rate) as rate1 FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN stock ON (saledetail.batchno = stock.batchno) AND (saledetail.pno1 = stock.pno1)) LEFT JOIN product ON saledetail.pno1 = product.pno1 WHERE sale.invdate BETWEEN #" & stdt & "# AND #" & eddt & "# and product.pno1 in (" & pname & ") group by product.pno1, product.pname ORDER BY  product.pname"
         rsnew1.Open(querystr, cn1, ADODB.CursorTypeEnum.adOpenStatic)
+        ' Within the rows a failing read is skipped and the next statement runs, so a product
+        ' with no purchase rate or free quantity keeps its other cells.
+        On Error Resume Next
         Dim s As Double
         s = 1
         cnt = 1
@@ -275,6 +281,13 @@ Partial Public Class PmsRenrevia4
         Form11.MSHFlexGrid1.set_TextMatrix(cnt, 9, Format(gtot5, "########0.00"))
         Form11.MSHFlexGrid1.set_TextMatrix(cnt, 10, Format(gtot6, "########0.00"))
 
+        If cn1.State = 1 Then
+            cn1.Close()
+        End If
+        Exit Sub
+
+RptError:
+        MsgBox(Err.Description)
         If cn1.State = 1 Then
             cn1.Close()
         End If
