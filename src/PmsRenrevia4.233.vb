@@ -41,19 +41,21 @@ Partial Public Class PmsRenrevia4
             ' A dialog result of 5 ends the report before anything is pushed on the display
             ' stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Month-first text keeps the period independent of the machine's date settings when
         ' handed to the view.
-        sdt1 = Format(cdt1, "MM/dd/yyyy")
-        sdt2 = Format(cdt2, "MM/dd/yyyy")
+        sdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        sdt2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -70,6 +72,8 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(cmm, 0, labelname, labelsize, labeltype, 1, cn1, 1, "", "Show All Product", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, chlab, "", "", False)
         ' A ticked reject box ends the report with no stack entry or view.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn1.Close()
             Exit Function
         End If
 
@@ -118,7 +122,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = wc1
-        DispRecord(DispStack, 7) = CStr(cf)
+        DispRecord(DispStack, 8) = CStr(cf)
         RG_MonthlySaleview(Form11, constring, sdt1, sdt2, cdt1, cdt2, wc1, cf, LoginOperator)
 
         ' DispStack and DispRecord are passed ByVal, so the new position and table go back
