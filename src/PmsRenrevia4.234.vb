@@ -132,7 +132,13 @@ Partial Public Class PmsRenrevia4
 
         rsSale = Nothing
         rsSale = New ADODB.Recordset
+        Err.Clear()
         rsSale.Open(StrSql, mcn, CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            mcn.Close()
+            Exit Sub
+        End If
 
         jj = 1
         i = 1
@@ -149,6 +155,10 @@ Partial Public Class PmsRenrevia4
 
                 If pmsProcessStatus(Ret, "") Then
 
+                    rsSale.Close()
+                    If rsSchaleBatch.State = ObjectStateEnum.adStateOpen Then rsSchaleBatch.Close()
+                    mcn.Close()
+                    pmsCloseProcess(Ret)
                     Exit Sub
 
                 End If
@@ -179,6 +189,7 @@ Partial Public Class PmsRenrevia4
             If shwall = 1 Then
                 StrSql = "SELECT sum(saledetail.quantity) as qtysale FROM sale LEFT JOIN saledetail ON sale.invno = saledetail.invno where pno1=" & rsSale.Fields("pno1").Value & " and invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#"
 
+                If rsSchaleBatch.State = ObjectStateEnum.adStateOpen Then rsSchaleBatch.Close()
                 rsSchaleBatch = Nothing
                 rsSchaleBatch = New ADODB.Recordset
                 rsSchaleBatch.Open(StrSql, mcn, CursorTypeEnum.adOpenStatic)
@@ -193,6 +204,7 @@ Partial Public Class PmsRenrevia4
 
             StrSql = "SELECT sum(saledetail.quantity) as qtysale FROM sale LEFT JOIN saledetail ON sale.invno = saledetail.invno where pno1=" & rsSale.Fields("pno1").Value & " and invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#"
 
+            If rsSchaleBatch.State = ObjectStateEnum.adStateOpen Then rsSchaleBatch.Close()
             rsSchaleBatch = Nothing
             rsSchaleBatch = New ADODB.Recordset
             rsSchaleBatch.Open(StrSql, mcn, CursorTypeEnum.adOpenStatic)
