@@ -53,11 +53,13 @@ Partial Public Class PmsRenrevia4
 
             ' A result of 5 ends the report and returns Nothing, before any stack entry is pushed.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Return dummy
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Return dummy
                 End If
             End If
@@ -67,8 +69,8 @@ Partial Public Class PmsRenrevia4
         Dim ReportFDate As String
         Dim ReportTDate As String
 
-        ReportFDate = Format(cdt1, "MM/dd/yyyy")
-        ReportTDate = Format(cdt2, "MM/dd/yyyy")
+        ReportFDate = Format(cdt1, "MM\/dd\/yyyy")
+        ReportTDate = Format(cdt2, "MM\/dd\/yyyy")
 
 
         cddt1 = cdt1 : cddt2 = cdt2
@@ -90,11 +92,13 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(GroupWise1, vcalltype, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "", IncludeFree, 1, "SELECT TYPE", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
         ' A reject ends the method and returns Nothing, with no stack entry.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         ' Row 0 is the header, so one row means nothing was listed to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         chktransferout = 0
@@ -200,11 +204,13 @@ Partial Public Class PmsRenrevia4
             End If
             rs11.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Return dummy
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Return dummy
                 End If
             End If
@@ -214,8 +220,8 @@ Partial Public Class PmsRenrevia4
         Dim ReportTDate As String
 
 
-        ReportFDate = Format(cdt1, "MM/dd/yyyy")
-        ReportTDate = Format(cdt2, "MM/dd/yyyy")
+        ReportFDate = Format(cdt1, "MM\/dd\/yyyy")
+        ReportTDate = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1 : cddt2 = cdt2
 
@@ -234,10 +240,12 @@ Partial Public Class PmsRenrevia4
         cutdownmsg = "Select Group  Or Company Wise Report"
         Sk_LoadCusparty(GroupWise1, vcalltype, "", "3000", "1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             Else
                 calctype = 0
@@ -258,15 +266,22 @@ Partial Public Class PmsRenrevia4
                 End If
 
                 SK_FrmCusparty.Close()
+                If calctype = 0 Then
+                    cn.Close()
+                    Exit Function
+                End If
                 cutdownmsg = "Select Group / Company Wise Report"
                 ' The second picker lists the chosen table. Column 2 holds the name and column 3
                 ' holds the code.
                 Sk_LoadCusparty(GroupWise1, 0, PnameQuery, "3000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    cn.Close()
                     Exit Function
                 Else
                     ' With one row, only the header is present, so there is nothing to pick.
                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        SK_FrmCusparty.Close()
+                        cn.Close()
                         Exit Function
                     End If
                 End If
@@ -282,9 +297,9 @@ Partial Public Class PmsRenrevia4
                     If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                         If calctype = 1 Then
                             If lstr = "" Then
-                                lstr = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                                lstr = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                             Else
-                                lstr = lstr + "," + "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                                lstr = lstr + "," + "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
 
                             End If
 
@@ -309,9 +324,9 @@ Partial Public Class PmsRenrevia4
                     For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If calctype = 1 Then
                             If lstr = "" Then
-                                lstr = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                                lstr = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                             Else
-                                lstr = lstr + "," + "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                                lstr = lstr + "," + "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
 
                             End If
 
