@@ -417,7 +417,7 @@ Partial Public Class PmsRenrevia4
             If Val(CNT1) = 1 Then
                 id = pmsSetProcess("Please Wait !!! Preparing Report.....", REC)
             Else
-                If pmsProcessStatus(id, "") = True Then Exit Sub
+                If pmsProcessStatus(id, "") = True Then rec3.Close() : cn.Close() : Call pmsCloseProcess(id) : Exit Sub
             End If
             msg = "Gathering Information....."
             If QTP = 1 Then
