@@ -51,18 +51,20 @@ Partial Public Class PmsRenrevia4
             ' The dialog is shown here even when both dates are already set; a result of 5
             ' abandons the report before anything is recorded.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
         End If
 
-        pp = Format(cdt1, "MM/dd/yyyy")
-        qq = Format(cdt2, "MM/dd/yyyy")
+        pp = Format(cdt1, "MM\/dd\/yyyy")
+        qq = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -74,11 +76,13 @@ Partial Public Class PmsRenrevia4
         SK_LoadCusparty(pname1, False, "SELECT PARTY,CODE", "3500,1000", "1,1", 1, cn, False, "", "SHOW PARTY WISE POINT SUMMARY", pname2, False, "SELECT COMPANY,CODE", "4000,1000", "1,1", 1, cn, "ROUND FIGURE ONLY", 1, "", "3000", "1", _
             1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rptcap, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' One row means only the header, so there is nothing to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                cn.Close()
                 Exit Function
             End If
         End If
