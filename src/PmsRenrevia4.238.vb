@@ -72,7 +72,7 @@ Partial Public Class PmsRenrevia4
         Dim bg As Integer
 
 
-        Do While rsShow.EOF = False
+        Do While rsShow.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rsShow.EOF = False
 
             d_11 = rsShow.AbsolutePosition
             cb = d_11
@@ -81,6 +81,9 @@ Partial Public Class PmsRenrevia4
                 bg = pmsSetProcess("Please Wait !!! Preparing Report.....", s)
             Else
                 If pmsProcessStatus(bg, "") = True Then
+                    rsShow.Close()
+                    cn.Close()
+                    Call pmsCloseProcess(bg)
                     Exit Sub
                 End If
             End If
@@ -125,9 +128,9 @@ Partial Public Class PmsRenrevia4
             End If
 
 
-            If ce <> cf Then
-                ct2 = 0
+            If ce <> cf Or cd <> cg Then
                 If partyPnt = 0 Then
+                    ct2 = 0
                     Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
                     cr = cr + 1
                     pName = rsShow.Fields("product").Value
@@ -168,8 +171,10 @@ Partial Public Class PmsRenrevia4
         Loop
 
         If partyPnt = 0 Then
-            Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
-            cr = cr + 1
+            If x > 1 Then
+                Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
+                cr = cr + 1
+            End If
             Form11.MSHFlexGrid1.TextMatrix(cr, 0) = pName
             If rndVal = 1 Then
                 Form11.MSHFlexGrid1.TextMatrix(cr, 1) = ct2
