@@ -26,7 +26,7 @@ Partial Public Class PmsRenrevia4
         rs1 = Nothing
         rs1 = New ADODB.Recordset
         rs1.Open(sql, localconnection, CursorTypeEnum.adOpenStatic)
-        cb = Format(CDate(rs1.Fields("yearfrom").Value), "MM/dd/yyyy")
+        cb = Format(CDate(rs1.Fields("yearfrom").Value), "MM\/dd\/yyyy")
 
 
         Dim lhdate As String 'Left Hand Date For the Report
@@ -50,16 +50,17 @@ Partial Public Class PmsRenrevia4
             rs1.Close()
             ' A dialog result of 5 ends the report before anything is recorded on the display
             ' stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then localconnection.Close() : Exit Function
         Else
+            rs1.Close()
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then localconnection.Close() : Exit Function
             End If
         End If
 
         ' Dates go to the report as MM/dd/yyyy strings whatever the machine's locale.
-        lhdate = Format(cdt1, "MM/dd/yyyy")
-        rhdate = Format(cdt2, "MM/dd/yyyy")
+        lhdate = Format(cdt1, "MM\/dd\/yyyy")
+        rhdate = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
