@@ -44,6 +44,8 @@ Partial Public Class PmsRenrevia4
 
         ' No product moved in the range, so the grid is left untouched.
         If cnt7 = 0 Then
+            rsTmp.Close()
+            lconn.Close()
             Exit Sub
         End If
         '-----------------
@@ -167,6 +169,10 @@ Partial Public Class PmsRenrevia4
                 n = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", saveMsg)
             Else
                 If SK_ModGlobal.pmsProcessStatus(n, "") Then
+                    SK_ModGlobal.pmsCloseProcess(n)
+                    If Not IsNothing(rs2) AndAlso rs2.State = 1 Then rs2.Close()
+                    rsTmp.Close()
+                    lconn.Close()
                     Exit Sub
                 End If
             End If
@@ -183,7 +189,7 @@ Partial Public Class PmsRenrevia4
                 SavePnoBal = 0
                 ' The opening balance is the balance through the day before. For 1 March it is
                 ' taken through the last day of February.
-                SavePnoBal = RG_ReturnPnoBal(constring, Mypno(i), frDt, Format(CDate(rsTmp.Fields("invdate").Value).AddDays(-1), "MM/dd/yy"))
+                SavePnoBal = RG_ReturnPnoBal(constring, Mypno(i), frDt, Format(CDate(rsTmp.Fields("invdate").Value).AddDays(-1), "MM\/dd\/yy"))
                 Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, SavePnoBal)
                 ' The closing balance is built from the values as written to the grid, so it
                 ' matches what is shown. Opening 10 + purchase 5 - sale 3 - transfer 1 + credit 2
@@ -193,11 +199,12 @@ Partial Public Class PmsRenrevia4
             Next i
             '------------------------
             For i = 0 To UBound(Mypno) - 1
+                If Not IsNothing(rs2) AndAlso rs2.State = 1 Then rs2.Close()
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
                 ' The # date literal is read month first, hence MM/dd/yy. The iif turns the empty
                 ' sum for a day without purchases into 0.
-                rs2.Open("select iif(isnull(sum(qtybilled)),0,sum(qtybilled)) as qty from purchase left join purchasedetail on purchase.sno=purchasedetail.sno " & "where sdate=#" & Format(rsTmp.Fields("invdate").Value, "MM/dd/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
+                rs2.Open("select iif(isnull(sum(qtybilled)),0,sum(qtybilled)) as qty from purchase left join purchasedetail on purchase.sno=purchasedetail.sno " & "where sdate=#" & Format(rsTmp.Fields("invdate").Value, "MM\/dd\/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
                 If rs2.RecordCount > 0 Then
                     Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, rs2.Fields("qty").Value)
                 Else
@@ -208,9 +215,10 @@ Partial Public Class PmsRenrevia4
             Next i
             '-----------------------
             For i = 0 To UBound(Mypno) - 1
+                If Not IsNothing(rs2) AndAlso rs2.State = 1 Then rs2.Close()
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
-                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from sale left join saledetail on sale.invno=saledetail.invno " & "where invdate=#" & Format(rsTmp.Fields("invdate").Value, "MM/dd/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
+                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from sale left join saledetail on sale.invno=saledetail.invno " & "where invdate=#" & Format(rsTmp.Fields("invdate").Value, "MM\/dd\/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
                 If rs2.RecordCount > 0 Then
                     Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, rs2.Fields("qty").Value)
                 Else
@@ -222,9 +230,10 @@ Partial Public Class PmsRenrevia4
             Next i
             '------------------------------
             For i = 0 To UBound(Mypno) - 1
+                If Not IsNothing(rs2) AndAlso rs2.State = 1 Then rs2.Close()
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
-                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno " & "where postinginreport=true and invdate=#" & Format(rsTmp.Fields("invdate").Value, "MM/dd/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
+                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno " & "where postinginreport=true and invdate=#" & Format(rsTmp.Fields("invdate").Value, "MM\/dd\/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
                 If rs2.RecordCount > 0 Then
                     Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, rs2.Fields("qty").Value)
                 Else
@@ -237,11 +246,12 @@ Partial Public Class PmsRenrevia4
             Next i
             '---------------------------------
             For i = 0 To UBound(Mypno) - 1
+                If Not IsNothing(rs2) AndAlso rs2.State = 1 Then rs2.Close()
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
                 ' Only credit notes that are posted and have status 'F' are counted. They add back
                 ' to the balance.
-                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from credit left join creditdetail on credit.creditno=creditdetail.creditno " & "where postinginaccount=true AND status='F' and creditdate=#" & Format(rsTmp.Fields("invdate").Value, "MM/dd/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
+                rs2.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from credit left join creditdetail on credit.creditno=creditdetail.creditno " & "where postinginaccount=true AND status='F' and creditdate=#" & Format(rsTmp.Fields("invdate").Value, "MM\/dd\/yy") & "# and pno1=" & Mypno(i), lconn, ADODB.CursorTypeEnum.adOpenStatic)
                 If rs2.RecordCount > 0 Then
                     Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, rs2.Fields("qty").Value)
                 Else
