@@ -123,12 +123,14 @@ Partial Public Class PmsRenrevia4
 
             ' A return of 5 from the date dialog ends without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
             '=================================================================================================================
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -137,8 +139,8 @@ Partial Public Class PmsRenrevia4
         Dim sql As String
         Dim Caption As String
         Dim optt, bottom As String
-        d1 = Format(cdt1, "MM/dd/yyyy")
-        d2 = Format(cdt2, "MM/dd/yyyy")
+        d1 = Format(cdt1, "MM\/dd\/yyyy")
+        d2 = Format(cdt2, "MM\/dd\/yyyy")
         ' These parameters are ByVal, so this assignment changes only the local copies.
         cddt1 = cdt1
         cddt2 = cdt2
@@ -151,11 +153,13 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(sql, 0, optt, culcolw, culcoln, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Caption, "", "", False)
         ' A checked reject box means the user cancelled the supplier list.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
             Exit Function
         Else
             ' Only the header row means no supplier has sales due in the range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                conn.Close()
                 Exit Function
             Else
                 Dim dem As Integer
@@ -189,6 +193,7 @@ Partial Public Class PmsRenrevia4
                 End If
                 If bottom = "" Then
                     MsgBox("Supplier Not Found... Exiting....!!!")
+                    conn.Close()
                     Exit Function
                 End If
             End If
