@@ -105,7 +105,13 @@ Partial Public Class PmsRenrevia4
             If Val(billrec) = 1 Then
                 ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", [Cstr])
             Else
-                If pmsProcessStatus(ProcessNo, "") Then Exit Sub
+                If pmsProcessStatus(ProcessNo, "") Then
+                    rs.Close()
+                    rs = Nothing
+                    pmsCloseProcess(ProcessNo)
+                    cnn.Close()
+                    Exit Sub
+                End If
             End If
             tmploc = "Gathering Information....." 'variable display information
             c = 0
@@ -231,7 +237,7 @@ SkipBill:
         End If
 
         If myform.MSHFlexGrid1.get_Cols() > 8 Then
-            myform.MSHFlexGrid1.Cols = 2
+            myform.MSHFlexGrid1.FixedCols = 2
         End If
 
         t_gtot = t_gtot + gtot
