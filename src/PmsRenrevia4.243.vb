@@ -35,18 +35,18 @@ Partial Public Class PmsRenrevia4
             End If
             rs.Close()
             ' A dialog result of 5 abandons the report.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
             End If
         End If
         Dim cdate1 As String
         Dim cdate2 As String
         ' The MM/dd/yyyy text goes inside # delimiters in the SQL, so day 5 of month 4 becomes
         ' "04/05/yyyy".
-        cdate1 = Format(cdt1, "MM/dd/yyyy")
-        cdate2 = Format(cdt2, "MM/dd/yyyy")
+        cdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        cdate2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Dim ssql As String
@@ -70,11 +70,12 @@ Partial Public Class PmsRenrevia4
         header = "Select Supplier Wise Report"
         Call Sk_LoadCusparty(ssql, 0, parameter, colwidth, coltype, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, header, "", "", False)
 
-        If Sk_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If Sk_FrmCusparty.cbCheckReject.Checked = True Then conn.Close() : Exit Function
 
         ' One row is only the header, meaning no supplier has dues in the range.
         If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             Sk_FrmCusparty.Close()
+            conn.Close()
             Exit Function
         End If
         Dim cntr As Integer
