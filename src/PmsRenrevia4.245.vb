@@ -63,11 +63,13 @@ Partial Public Class PmsRenrevia4
             rs.Close()
             ' A dialog result of 5 ends the function before any temp table is touched.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -75,9 +77,9 @@ Partial Public Class PmsRenrevia4
 
         ' Access date literals between # marks read month first, so 5 April 2024 must become
         ' #04/05/2024#. Any other format swaps day and month for days up to 12.
-        sDate = Format$(cdt1, "MM/dd/yyyy")
+        sDate = Format$(cdt1, "MM\/dd\/yyyy")
 
-        EDatechangeto = Format$(cdt2, "MM/dd/yyyy")
+        EDatechangeto = Format$(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -196,6 +198,9 @@ Partial Public Class PmsRenrevia4
             Loop
         End If
         rs1file1.Close()
+        If cn1.State = 1 Then
+            cn1.Close()
+        End If
 
         SK_FrmCusparty.Close()
 
@@ -215,16 +220,17 @@ Partial Public Class PmsRenrevia4
             Call Sk_LoadCusparty(inputcreditString, 0, strdffield, strwidth, strcolumnwidthflag, 2, cn, 1, "", "", "", 0, "", "", "", 0, Nothing, SqlStr, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, valueselected, "", "", False)
             ' A checked reject box means the user cancelled. DispStack and DispRecord are left
             ' unchanged.
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         Else
             valueselected = "Tax Wise Selection"
             Call Sk_LoadCusparty(SqlStr, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, valueselected, "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         End If
 
         ' One row is just the header, so there is nothing to read.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         Dim selectedcompanyinfo As String
@@ -288,6 +294,7 @@ Partial Public Class PmsRenrevia4
             ' This stops the report when no row in the first grid was selected.
             If selectedtax = "" Then
                 MsgBox("Please Select Company Info")
+                cn.Close()
                 Exit Function
             End If
         End If
@@ -315,6 +322,7 @@ Partial Public Class PmsRenrevia4
         retval11.Add("2", DispRecord)
 
         RG_VatWise_ProductInputCredit_Main = retval11
+        cn.Close()
         Exit Function
 
     End Function
