@@ -169,6 +169,7 @@ Partial Public Class PmsRenrevia4
 
             ' Rows with a negative percent add nothing.
             If Val(rsTax("percent").Value) >= 0 Then
+                value2 = 0
 
                 ' taxsur 2 is a tax on earlier tax, so the base becomes an earlier accumulated
                 ' amount instead of the line value.
@@ -227,7 +228,7 @@ Partial Public Class PmsRenrevia4
                 End If
 
                 ' Only the party row for this tax's account stays visible.
-                rsP_tax1.Filter = "pcode=" & rsTax("account").Value
+                rsP_tax1.Filter = "pcode=" & RG_BuildAccountList(rsTax("account").Value & "")
                 checkflag = 0
                 value1 = 1
                 If rsP_tax.RecordCount > 0 Then rsP_tax.MoveFirst()
