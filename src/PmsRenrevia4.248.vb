@@ -50,12 +50,14 @@ Partial Public Class PmsRenrevia4
             adt.Close()
             ' A return of 5 ends the method without building the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                acon.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    acon.Close()
                     Exit Function
                 End If
             End If
@@ -65,8 +67,8 @@ Partial Public Class PmsRenrevia4
         Dim sdt1, sdt2 As String
         ' Month comes first for the # date literals in the SQL, so day 5 of month 3 becomes
         ' "03/05/" followed by the year.
-        sdt1 = Format(cdt1, "MM/dd/yyyy")
-        sdt2 = Format(cdt2, "MM/dd/yyyy")
+        sdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        sdt2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -129,12 +131,14 @@ Partial Public Class PmsRenrevia4
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            acon.Close()
             Exit Function
         End If
 
         ' A grid with only its header row skips every step below, so the method returns Nothing.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            acon.Close()
         Else
             ' And binds tighter than Or, so both invoice types checked or both unchecked give 1,
             ' only the first row gives 2 and only the second gives 3.
@@ -159,6 +163,7 @@ Partial Public Class PmsRenrevia4
 
 
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                acon.Close()
                 Exit Function
             End If
 
@@ -195,6 +200,7 @@ Partial Public Class PmsRenrevia4
             myloop = 0
             chkn1 = ""
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                acon.Close()
                 Exit Function
             End If
             For j = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
@@ -224,6 +230,7 @@ Partial Public Class PmsRenrevia4
                 Next
             End If
             If chkn2 = "" Then
+                acon.Close()
                 Exit Function
             End If
             ' The tax plan picker below reloads SK_FrmCusparty, so every read of the first
@@ -241,12 +248,14 @@ Partial Public Class PmsRenrevia4
             RetrieveCurrencyValueFrom = Nothing
             Sk_LoadCusparty(CurrencyQstr, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, acon, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CurrencySelect, "", "", False)
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                acon.Close()
                 Exit Function
             End If
 
             '------------------ EXTRA Checking--------------------------
             myloop = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                acon.Close()
                 Exit Function
             End If
 
