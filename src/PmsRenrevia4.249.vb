@@ -47,6 +47,7 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(cRsTe1("godown").Value) = False Then
             ngodown = 1
         End If
+        cRsTe1.Close()
 
         cdt1 = cddt1
         cdt2 = cddt2
@@ -75,20 +76,22 @@ Partial Public Class PmsRenrevia4
             ' The dialog runs even when both dates were given; a return of 5 ends the function
             ' with no report and no return value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnTe0.Close()
                 Exit Function
             End If
         Else
             ' With UseReportDateUniv set, the dialog is shown only when a date is missing.
             If (IsDate(cdt1) = False Or cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnTe0.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Dates go into Jet-style # # literals below, so they are written month first whatever the
         ' locale, e.g. 5 March 2024 becomes 03/05/2024.
-        cFrom = Format(cdt1, "MM/dd/yyyy")
-        cTo = Format(cdt2, "MM/dd/yyyy")
+        cFrom = Format(cdt1, "MM\/dd\/yyyy")
+        cTo = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -112,11 +115,13 @@ Partial Public Class PmsRenrevia4
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' user has aborted party selection so we should not show report of all parties
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            cnTe0.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             ' above handles condition when invoice and received date both not marked - user is forced to choose at least one (invoice or received)
             SK_FrmCusparty.Close()
+            cnTe0.Close()
         Else
 
             ' set the date mode from the invoice and received date choice
@@ -140,6 +145,7 @@ Partial Public Class PmsRenrevia4
                 cCap5 = "sdate"
             End If
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cnTe0.Close()
                 Exit Function
             End If
             ' A party counts as ticked when column 1 holds 1; codes come from column 3 and names
@@ -178,6 +184,7 @@ Partial Public Class PmsRenrevia4
             End If
             ' An empty grid yields no names, and the function then returns without a report.
             If cPnames = "" Then
+                cnTe0.Close()
                 Exit Function
             End If
 
@@ -193,7 +200,7 @@ Partial Public Class PmsRenrevia4
             DispRecord(DispStack, 3) = cFrom
             DispRecord(DispStack, 4) = cTo
             DispRecord(DispStack, 5) = CStr(cdt1)
-            DispRecord(DispStack, 6) = CStr(cdt1)
+            DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = cPcodes
             DispRecord(DispStack, 8) = cPnames
             DispRecord(DispStack, 9) = cCap5
