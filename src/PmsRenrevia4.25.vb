@@ -37,7 +37,7 @@ Partial Public Class PmsRenrevia4
         rs.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic)
         counter = 0
         rs.MoveFirst()
-        Do While Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             taxSur = rs.Fields("taxsur").Value
             afterBefore = rs.Fields("afterbefore").Value
             taxOnRate = rs.Fields("taxonrate").Value
@@ -172,6 +172,8 @@ Partial Public Class PmsRenrevia4
             ' plan rows the loop never runs and 0 is returned.
             prevTax = lastTax
         Loop
+        rs.Close()
+        con.Close()
         Return lastTax
     End Function
 
@@ -226,6 +228,7 @@ Partial Public Class PmsRenrevia4
             ' Without the universal report date, the date dialog is always shown. A result of 5
             ' ends the report here.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
 
@@ -233,13 +236,14 @@ Partial Public Class PmsRenrevia4
             ' With the universal report date, the dialog is shown only when a date is missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
         End If
 
-        dtm1 = Format(cdt1, "MM/dd/yyyy")
-        dtm2 = Format(cdt2, "MM/dd/yyyy")
+        dtm1 = Format(cdt1, "MM\/dd\/yyyy")
+        dtm2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -255,13 +259,16 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(detailFilter, 1, selType, typeCode, typeFlag, 1, con, 1, "", "CASH GROUP", drCrFilter, 1, selType, typeCode, typeFlag, 1, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, True, dialogTitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         End If
         ' With only a header row in MSHFlexGrid1, the form is closed and nothing is run or
         ' returned.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            con.Close()
         ElseIf SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            con.Close()
             Exit Function
         Else
             ' Row 1 of MSHFlexGrid2 is the selected-cash option and row 2 is the grouping option.
