@@ -219,6 +219,10 @@ Partial Public Class PmsRenrevia4
                     nextstr = pmsSetProcess("Please Wait !!! Preparing Report.....", prgtxt1)
                 Else
                     If pmsProcessStatus(nextstr, "") = True Then
+                        rs1.Close()
+                        rs4.Close()
+                        pmsCloseProcess(nextstr)
+                        cn.Close()
                         Exit Function
                     End If
                 End If
@@ -439,6 +443,8 @@ Partial Public Class PmsRenrevia4
                 While rs2.EOF = False
                     itemtotal = rs2.Fields("total").Value + rs2.Fields("excisecstamt").Value
                     purdisamt = rs2.Fields("discountamount").Value
+                    discountamount = 0
+                    If Not IsDBNull(rs2.Fields("discountamount").Value) Then discountamount = rs2.Fields("discountamount").Value
                     dntotal = 0
                     taxtype = rs2.Fields("taxper").Value
                     qty = rs2.Fields("qtybilled").Value
@@ -473,6 +479,7 @@ Partial Public Class PmsRenrevia4
                     vtotal = 0
                     dntotal = 0
                     tax_acc = 0
+                    stotal = 0
                     While rs3.EOF = False
                         tax_acc = tax_acc + dtotal
                         taxsur = rs3.Fields("taxsur").Value
