@@ -73,7 +73,7 @@ Partial Public Class PmsRenrevia4
 
             Dim cdtt1 As Date = cdtt.AddDays(-1)
 
-            Dim dts As String = "#" & Mid(ccdt1, 4, 2) & "-" & Mid(ccdt1, 1, 2) & "-" & Mid(ccdt1, 7, 4) & "# And #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#"
+            Dim dts As String = "#" & ccdt1.ToString("MM-dd-yyyy", Globalization.CultureInfo.InvariantCulture) & "# And #" & cdtt1.ToString("MM-dd-yyyy", Globalization.CultureInfo.InvariantCulture) & "#"
             Dim t As String = " # " & P_Dt1 & "# and # " & P_Dt2 & " # "
 
             dtmjournaldetail_mjournal = New DataTable
