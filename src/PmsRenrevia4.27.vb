@@ -278,10 +278,18 @@ Partial Public Class PmsRenrevia4
                 Else
                     ' A true result from pmsProcessStatus ends the report early.
                     If pmsProcessStatus(rsprint, prnstring) Then
+                        pmsCloseProcess(rcr)
+                        If cnCon.State = 1 Then
+                            cnCon.Close()
+                        End If
                         Exit Sub
                     End If
                 End If
                 If pmsProcessStatus(rcr, "") Then
+                    pmsCloseProcess(rcr)
+                    If cnCon.State = 1 Then
+                        cnCon.Close()
+                    End If
                     Exit Sub
                 End If
             End If
