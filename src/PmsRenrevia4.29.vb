@@ -34,6 +34,7 @@ Partial Public Class PmsRenrevia4
         rsEmp.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         ' If no Party row has this pcode, the function exits without setting ReturnBalance.
         If rsEmp.RecordCount < 1 Then
+            cn1.Close()
             Exit Function
         End If
         accmode = rsEmp.Fields("accounttype").Value
@@ -64,6 +65,7 @@ Partial Public Class PmsRenrevia4
         If fromdate >= cdtt Then
             closebalance = ob
             ReturnBalance = closebalance
+            cn1.Close()
             Exit Function
         End If
         ' For account types 1 and 2, only this party's documents count. Sales, transfers out and
@@ -149,10 +151,11 @@ Partial Public Class PmsRenrevia4
             rsMpuract = New ADODB.Recordset
             db1 = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# "
             rsMpuract.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
-            If IsDBNull(rsMpuract.Fields("puractot").Value) Then
+            ' The otheradj sum counts only when the period has no debit note, as in
+            ' MR_ReturnBalance. It is used as a positive amount whatever its sign. For example,
+            ' -50.00 and 50.00 both give 50.00.
+            If IsDBNull(rsMpuract.Fields("puractot").Value) Or drptot <> 0 Then
             Else
-                ' The otheradj sum is used as a positive amount whatever its sign. For example,
-                ' -50.00 and 50.00 both give 50.00.
                 If rsMpuract.Fields("puractot").Value > 0 Then
                     drptot = Format(rsMpuract.Fields("puractot").Value, "#########0.00")
                 Else
@@ -272,8 +275,8 @@ Partial Public Class PmsRenrevia4
         ' balance. Totals never set on the current path, such as drptot outside account 6, are 0.
         closebalance = Val(mpaytot) + Val(bpaytot) + Val(otherpaytot) + Val(reAmt) + Val(gpreceipttot) + Val(ctrtot) + Val(transoutb2btot) + Val(ob) + Val(cshpurtot) + Val(purextot) + Val(transindbtot) + Val(cshsaletot) - (Val(mreceipttot) + Val(breceipttot) + Val(otherreceipttot) + Val(retAmt) + Val(gppaytot) + Val(purtot) + Val(cshpur) + Val(transoutcrtot) + Val(difftot) + Val(saleretot) + Val(drptot))
         ReturnBalance = closebalance
-        ' A state of 1 means the connection is open. It is closed only on this path; the earlier
-        ' Exit Function paths return before this point.
+        ' A state of 1 means the connection is open. The earlier Exit Function paths close it
+        ' before returning.
         If cn1.State = 1 Then
             cn1.Close()
         End If
