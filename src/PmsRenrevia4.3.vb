@@ -55,12 +55,16 @@ Partial Public Class PmsRenrevia4
             Sk_LoadCusparty(l2q, 0, myname1, mycap, mysize, 1, NewSqlConn2, 0, "", "USE LEVEL", myname2, 0, LNO1, mycap, mysize, 1, NewSqlConn2, myname4, 0, LNO2, mycap, mysize, 1, NewSqlConn2, myname3, 0, LNO3, mycap, mysize, 1, NewSqlConn2, "", 0, 0, 0, 0, 0, 0, 0, False, MTitle, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                If MyRecordset1.State = 1 Then MyRecordset1.Close()
+                NewSqlConn2.Close()
                 Exit Function
             End If
             Dim cnt7 As Integer
             Dim rejbillno As String
             cnt7 = 0
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                If MyRecordset1.State = 1 Then MyRecordset1.Close()
+                NewSqlConn2.Close()
                 Exit Function
             End If
             ' Row 0 is the header. A 1 in column 1 marks a ticked row, and column 3 holds its
@@ -174,6 +178,9 @@ Partial Public Class PmsRenrevia4
         rs.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", NewSqlConn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If rs.RecordCount <= 0 Then
+            If rs.State = 1 Then rs.Close()
+            If parmrs.State = 1 Then parmrs.Close()
+            If NewSqlConn2.State = 1 Then NewSqlConn2.Close()
             Exit Function
         End If
 
@@ -191,6 +198,9 @@ Partial Public Class PmsRenrevia4
             ' A plan with no row for this account gives 0.
             If acno = 0 Then
                 TaxCal = 0
+                If rs.State = 1 Then rs.Close()
+                If parmrs.State = 1 Then parmrs.Close()
+                If NewSqlConn2.State = 1 Then NewSqlConn2.Close()
                 Exit Function
             End If
         End If
@@ -441,19 +451,25 @@ Partial Public Class PmsRenrevia4
                 cdt2 = cddt2
             End If
             rs.Close()
-            If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                NewSqlConn2.Close()
+                Exit Function
+            End If
         Else
 
             ' With universal report dates, the dialog appears only when a date is missing.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    NewSqlConn2.Close()
+                    Exit Function
+                End If
             End If
 
         End If
         Dim mname1, mname2, mname3 As String
         Dim myfrom, myto As String
-        myfrom = Format(cdt1, "MM/dd/yyyy")
-        myto = Format(cdt2, "MM/dd/yyyy")
+        myfrom = Format(cdt1, "MM\/dd\/yyyy")
+        myto = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -470,6 +486,7 @@ Partial Public Class PmsRenrevia4
 
         Dim cnt6
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            NewSqlConn2.Close()
             Exit Function
         End If
         If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
@@ -481,6 +498,7 @@ Partial Public Class PmsRenrevia4
         ' runs.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            NewSqlConn2.Close()
         Else
             ' Row 1, column 1 equal to 1 means Batchwise was ticked.
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
@@ -506,7 +524,6 @@ Partial Public Class PmsRenrevia4
                 StockReconciliationAllBreakage_batch(myform, constring, myfrom, myto, cdt1, cdt2, use_batch, LoginOperator, RptMenuPath, RptLegend, letterformat)
             Else
 
-                DispStack = DispStack + 1
                 DispRecord(DispStack, 0) = "Sales Return & Stock Statement Report|PMS|" & 5
                 DispRecord(DispStack, 1) = myform
                 DispRecord(DispStack, 2) = constring
