@@ -13,9 +13,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Function ReturnBankBalance(ByVal acc As Integer, ByVal cdtt As Date, ByVal constring As String)
 
-        ' A failing statement does not stop the function; it is skipped and the next one runs.
-        On Error Resume Next
-        Dim idate, idate1 As Date
+        ' A failing statement stops the function and its error reaches the caller.
+        On Error GoTo 0
+        Dim idate, idate1 As String
         Dim ctot, ctot1, ctot2 As Double
         Dim coarr, coacc, craccc, coaccc, craccC1, coaccC2, craccC3, coaccC4, craccC4, coaccC5, craccC5 As Object
         Dim juncF, juncT, openingD As Object
@@ -59,24 +59,28 @@ Partial Public Class PmsRenrevia4
         juncF = 0
         openingD = 0
         ' No matching party: nothing is computed, and the function's value stays Nothing.
-        If ctrrs1.RecordCount < 1 Then Exit Function
+        If ctrrs1.RecordCount < 1 Then cnpcnoclass.Close() : Exit Function
         coacc = ctrrs1.Fields("accounttype").Value
         ' The period ends the day before cdtt, so entries dated cdtt itself are left out.
-        idate = cdtt.AddDays(-1)
-        idate1 = cdt1
+        idate = cdtt.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        idate1 = CDate(cdt1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         ' Debit is positive. For example, dropening 5000 and cropening 1200 give an opening of
         ' 3800.
+        ' A NULL opening on either side leaves the opening at 0 and the balance is still worked out.
+        On Error Resume Next
         openingD = ctrrs1.Fields("dropening").Value - ctrrs1.Fields("cropening").Value
+        On Error GoTo 0
         ' The period is empty, so no entries are queried and only the opening balance is returned.
-        If idate1 >= cdtt Then
+        If CDate(cdt1) >= cdtt Then
             ctot = openingD
             ' For example, 3800 becomes "3800.00".
             ReturnBankBalance = Format(ctot, "##########0.00")
+            cnpcnoclass.Close()
             Exit Function
         End If
 
         ' Mid(4,2), Mid(1,2) and Mid(7,4) read the date's text in dd/mm/yyyy form and rebuild it
-        ' as mm-dd-yyyy between # signs. This only works when the system short date is dd/mm/yyyy.
+        ' as mm-dd-yyyy between # signs. The text is always built as dd/mm/yyyy, whatever the system short date.
         ' A money entry counts if its cleardate is in the period, or if mop is 'C' and its mdate
         ' is in the period.
         sqlstr = "select sum(moneydetail.cramount) as mfromtot from moneydetail where mno in (select money.mno from [money] where money.cleardate between #" & _
@@ -295,7 +299,7 @@ Partial Public Class PmsRenrevia4
 
         ' Debits (dramount sums) plus opening, minus credits (cramount sums). For example, opening
         ' 3800, debits 700 and credits 1500 give 3000.
-        ctot = Val(coaccc) + Val(craccC1) + Val(craccC3) + Val(craccC4) + Val(craccC5) + Val(openingD) - (Val(coarr) + Val(craccc) + Val(coaccC2) + Val(coaccC4) + Val(coaccC5))
+        ctot = CDbl(coaccc) + CDbl(craccC1) + CDbl(craccC3) + CDbl(craccC4) + CDbl(craccC5) + Val(openingD) - (CDbl(coarr) + CDbl(craccc) + CDbl(coaccC2) + CDbl(coaccC4) + CDbl(coaccC5))
         If cnpcnoclass.State = 1 Then cnpcnoclass.Close()
         ReturnBankBalance = ctot
     End Function
