@@ -66,16 +66,16 @@ Partial Public Class PmsRenrevia4
 
             TmpCn5.Close()
             ' A dialog result of 5 ends the function before any report settings are stored.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         '----------------------------------According to dat setting custom dat function---------------  
 
-        CdateFirst = Format(cdt1, "MM/dd/yyyy")
-        CdateLast = Format(cdt2, "MM/dd/yyyy")
+        CdateFirst = Format(cdt1, "MM\/dd\/yyyy")
+        CdateLast = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -99,10 +99,10 @@ Partial Public Class PmsRenrevia4
         ' PurchaseType has rows.
         If rs.RecordCount > 0 Then
             Call Sk_LoadCusparty(str0, 1, str5, "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", Str4, 1, str1, str2, Str3, 2, cn, str6, 1, str1, str2, Str3, 2, cn, Str11, 0, str7, str8, Str9, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         Else
             Call Sk_LoadCusparty(str0, 1, str5, "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", Str4, 1, str1, str2, Str3, 2, cn, str6, 1, str1, str2, Str3, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         End If
 
         ' A grid holding only its header row leaves nothing to choose. The function returns
@@ -267,6 +267,7 @@ Partial Public Class PmsRenrevia4
             ' An empty list would produce "IN ()", so the function stops here.
             If Zz2 = "" Then
                 MsgBox("No Transaction Exist")
+                cn.Close()
                 Exit Function
             End If
 
@@ -280,7 +281,7 @@ Partial Public Class PmsRenrevia4
             ' offered.
             Call Sk_LoadCusparty(str0, 0, "TAX, Code", "3000,800", "1,1", 1, cn, 0, "", "Show Tax Wise Qty", "|SL|TRANSACTED TAX ONLY,WITHOUT ZERO RATED TAX", 1, "Select", "3000", "1", 1, cn, "Document Info", 1, "Select", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 Exit Function
