@@ -54,19 +54,21 @@ Partial Public Class PmsRenrevia4
             rs.Close()
             ' A result of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then 'For Dynamic Date Selection Dialog Menu
+                conn.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM")) Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then 'For Dynamic Date Selection Dialog Menu
+                    conn.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Month-first text is needed because these values sit inside # # date literals in the
         ' series query.
-        from_date = Format(cdt1, "MM/dd/yyyy")
-        to_date = Format(cdt2, "MM/dd/yyyy")
+        from_date = Format(cdt1, "MM\/dd\/yyyy")
+        to_date = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
         InvSelStr = "|SL|SALE, TRANSEROUT"
         OpSelStr = "SELECT TYPE"
@@ -153,6 +155,7 @@ Partial Public Class PmsRenrevia4
             End If
 
         End If
+        conn.Close()
 
     End Function
 
