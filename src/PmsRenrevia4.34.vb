@@ -53,16 +53,16 @@ Partial Public Class PmsRenrevia4
                 cdt2 = cddt2
             End If
             rsTemp9.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
             End If
         End If
         ' Jet reads # date literals month first, so the SQL strings need MM/dd/yyyy whatever the
         ' regional settings are.
-        rptdate1 = Format(cdt1, "MM/dd/yyyy")
-        rptdate2 = Format(cdt2, "MM/dd/yyyy")
+        rptdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        rptdate2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -95,9 +95,10 @@ Partial Public Class PmsRenrevia4
 
         Call Sk_LoadCusparty(strsql, 1, gdesc, discc, classs, 1, cn1, False, "Sales Value Exceeds From :", "SHOW TAX VALUE ON MRP", reason1inlist, 1, reason5edit, reason5, rptcode1, 2, cn1, pcode1, False, pname, it, checkstatus, 1, cn1, password1, False, discedit, disc, monthlyorcumulative, 1, cn1, "", False, 0, 0, 0, 0, 0, 0, False, reportnameDispStack, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then cn1.Close() : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn1.Close()
             Exit Function
         End If
 
@@ -125,6 +126,7 @@ Partial Public Class PmsRenrevia4
         counter = 0
         ' Row 0 is the header, so a single row means there are no customers to pick.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            cn1.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -176,7 +178,7 @@ Partial Public Class PmsRenrevia4
 
         SK_FrmCusparty.Close()
 
-        If pcode = "" Then Exit Function
+        If pcode = "" Then cn1.Close() : Exit Function
         DispStack = DispStack + 1
         ' Columns 1 to 15 hold the arguments of the SalesRegisterParty call below, in the same
         ' order.
