@@ -95,20 +95,22 @@ Partial Public Class PmsRenrevia4
             rs_company.Close()
             ' A return of 5 from the date dialog ends the report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                rk_cn3.Close()
                 Exit Function
             End If
 
         Else
             If (IsDate(cdt1)) = False Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2)) = False Or (cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    rk_cn3.Close()
                     Exit Function
                 End If
             End If
         End If
 
         Dim rpdt1, rpdt2 As String
-        rpdt1 = Format(cdt1, "MM/dd/yyyy")
-        rpdt2 = Format(cdt2, "MM/dd/yyyy")
+        rpdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        rpdt2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -129,6 +131,7 @@ Partial Public Class PmsRenrevia4
             ' A single row means only the header, so there is nothing to choose.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                rk_cn3.Close()
                 Exit Function
             End If
 
@@ -136,6 +139,7 @@ Partial Public Class PmsRenrevia4
 
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
                 MsgBox("No Selection")
+                rk_cn3.Close()
                 Exit Function
             End If
 
@@ -180,6 +184,7 @@ Partial Public Class PmsRenrevia4
 
             SK_FrmCusparty.Close()
         Else
+            rk_cn3.Close()
             Exit Function
         End If
 
