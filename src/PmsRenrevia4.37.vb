@@ -373,7 +373,13 @@ Partial Public Class PmsRenrevia4
             If Val(PP) = 1 Then
                 PDF = pmsSetProcess("Please Wait !!! Preparing Report.....", PDF1)
             Else
-                If pmsProcessStatus(PDF, "") Then Exit Sub
+                If pmsProcessStatus(PDF, "") Then
+                    pmsCloseProcess(PDF)
+                    If mCon.State = 1 Then
+                        mCon.Close()
+                    End If
+                    Exit Sub
+                End If
             End If
 
             dates = "Gathering Information....."
@@ -521,6 +527,7 @@ Partial Public Class PmsRenrevia4
                         lcTaxTotal = 0
                         lctaxableamt6 = 0
                         lcNone = 0
+                        Sur = 0
 
                         Do While Not rstaxplan.EOF
                             lcNone = lcNone + lcAddTotAmt6
