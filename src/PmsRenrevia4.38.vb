@@ -46,17 +46,17 @@ Partial Public Class PmsRenrevia4
 			R1.Close()
 
 			' A dialog result of 5 ends without a report and returns Nothing.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 		Else
 			If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 			End If
 		End If
 		Dim cdt3 As Object
 		Dim cdt4 As Object
 
-		cdt3 = Format(cdt1, "MM/dd/yyyy")
-		cdt4 = Format(cdt2, "MM/dd/yyyy")
+		cdt3 = Format(cdt1, "MM\/dd\/yyyy")
+		cdt4 = Format(cdt2, "MM\/dd\/yyyy")
 		cddt1 = cdt1
 		cddt2 = cdt2
 		cn.Close()
