@@ -24,8 +24,8 @@ Partial Public Class PmsRenrevia4
 		arr(e) = "TAX%"
 		e = e + 1
 		' This is the first day of the month after cdt1's day. Example: cdt1 31/03/2024 gives
-		' 01/4/2024. The year is still taken from cdt1.
-		Dim cdt1New As Date = "01/" & Month(cdt1.AddDays(1)) & "/" & Year(cdt1)
+		' 01/4/2024. The year is taken from that same next day.
+		Dim cdt1New As Date = "01/" & Month(cdt1.AddDays(1)) & "/" & Year(cdt1.AddDays(1))
 		Dim cdt2New As Date = "01/" & Month(cdt2) & "/" & Year(cdt2)
 		g = 0
 		' This sizes the header array at two columns per month plus spare slots. Example: April to
@@ -106,7 +106,7 @@ Partial Public Class PmsRenrevia4
 		
 		' A True return ends the report at once. Rows already written stay in the grid, and no
 		' user log is written.
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 		
 		Dim array12() As String
 		Dim tyear, tmonth As Object
@@ -126,15 +126,14 @@ Partial Public Class PmsRenrevia4
 		
 		Do While Not rs1.EOF
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			alf = rs1.Fields("StructureName").Value
 			If alf <> alf1 Then
 				' ifx holds 0 before the first account and g after any account row, because the
-				' month loop leaves it there. So a subtotal is written only when a previous group
-				' exists and the range spans more than one month; a one-month range never gets
-				' group subtotals.
-				If ifx > 1 Then
+				' month loop leaves it there. So a subtotal is written whenever a previous group
+				' exists.
+				If ifx > 0 Then
 					myform.MSHFlexGrid1.Col = 0
 					myform.MSHFlexGrid1.Row = e
 					myform.MSHFlexGrid1.CellFontBold = True
@@ -177,7 +176,7 @@ Partial Public Class PmsRenrevia4
 			mval = 2
 			For ifx = 0 To g - 1
 				
-				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 				
 				array12 = Split(arr1(ifx), "/")
 				tmonth = CInt(array12(0))
@@ -227,7 +226,7 @@ Partial Public Class PmsRenrevia4
 			rs1.MoveNext()
 		Loop 
 		' Writes the subtotal for the last group, under the same rule as inside the loop.
-		If ifx > 1 Then
+		If ifx > 0 Then
 			myform.MSHFlexGrid1.Col = 0
 			myform.MSHFlexGrid1.Row = e
 			myform.MSHFlexGrid1.CellFontBold = True
@@ -235,7 +234,7 @@ Partial Public Class PmsRenrevia4
 			mval = 2
 			For ifx = 0 To g - 1
 				
-				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 				
 				myform.MSHFlexGrid1.Col = mval
 				myform.MSHFlexGrid1.Row = e
@@ -262,7 +261,7 @@ Partial Public Class PmsRenrevia4
 		mval = 2
 		For ifx = 0 To g - 1
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			array12 = Split(arr1(ifx), "/")
 			tmonth = CInt(array12(0))
@@ -298,7 +297,7 @@ Partial Public Class PmsRenrevia4
 			mval = mval + 2
 		Next ifx
 		
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 		
 		e = e + 1
 		myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -340,7 +339,7 @@ Partial Public Class PmsRenrevia4
 		Dim totalocgst As Object = 0
 		Dim totaloigst As Object = 0
 		Dim totalocessgst As Object = 0
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 		
 		txt = "SELECT DISTINCT taxplan.account, party.pname,taxplan.percent, taxplanstructure.StructureName  ,GSTTYPE,iif(GSTTYPE=0,1,iif(GSTTYPE=2,2,iif(GSTTYPE=1,3 , iif(GSTTYPE=3,4, iif(GSTTYPE=4,5))))) as tt FROM (((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN taxplan ON saledetail.taxper = taxplan.taxname) INNER JOIN party ON taxplan.account = party.pcode) INNER JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo " & " WHERE invdate between #" & ival & "# and #" & p_Dt2 & "# order by iif(GSTTYPE=0,1,iif(GSTTYPE=2,2,iif(GSTTYPE=1,3 , iif(GSTTYPE=3,4, iif(GSTTYPE=4,5))))),percent, pname"
 		' Same rule for the sales rows (string2='S') read after this call.
@@ -362,7 +361,7 @@ Partial Public Class PmsRenrevia4
 		' exceeds output tax.
 		For ifx = 0 To g - 1
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			array12 = Split(arr1(ifx), "/")
 			tmonth = CInt(array12(0))
@@ -417,10 +416,10 @@ Partial Public Class PmsRenrevia4
 		' txt now holds the sales account query built above.
 		rs1.Open(txt, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		While Not rs1.EOF
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			alf = rs1.Fields("StructureName").Value
 			If alf <> alf1 Then
-				If ifx > 1 Then
+				If ifx > 0 Then
 					myform.MSHFlexGrid1.Col = 0
 					myform.MSHFlexGrid1.Row = e
 					myform.MSHFlexGrid1.CellFontBold = True
@@ -461,7 +460,7 @@ Partial Public Class PmsRenrevia4
 			mval = 2
 			For ifx = 0 To g - 1
 				
-				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+				If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 				
 				array12 = Split(arr1(ifx), "/")
 				tmonth = CInt(array12(0))
@@ -500,8 +499,8 @@ Partial Public Class PmsRenrevia4
 			myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 			rs1.MoveNext()
 		End While
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
-		If ifx > 1 Then
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
+		If ifx > 0 Then
 			myform.MSHFlexGrid1.Col = 0
 			myform.MSHFlexGrid1.Row = e
 			myform.MSHFlexGrid1.CellFontBold = True
@@ -532,7 +531,7 @@ Partial Public Class PmsRenrevia4
 		mval = 2
 		For ifx = 0 To g - 1
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			array12 = Split(arr1(ifx), "/")
 			tmonth = CInt(array12(0))
@@ -563,7 +562,7 @@ Partial Public Class PmsRenrevia4
 			mval = mval + 2
 		Next ifx
 		
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 		
 		e = e + 1
 		myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -596,7 +595,7 @@ Partial Public Class PmsRenrevia4
 		myform.MSHFlexGrid1.set_TextMatrix(e, 0, "OPENING INPUT TAX")
 		myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
 		mval = 2
-		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+		If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 		For ifx = 0 To g - 1
 			myform.MSHFlexGrid1.Col = mval + 1
 			myform.MSHFlexGrid1.Row = e
@@ -618,7 +617,7 @@ Partial Public Class PmsRenrevia4
 		ReDim totalopen(g)
 		For ifx = 0 To g - 1
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			array12 = Split(arr1(ifx), "/")
 			tmonth = CInt(array12(0))
@@ -658,7 +657,7 @@ Partial Public Class PmsRenrevia4
 		mval = 2
 		For ifx = 0 To g - 1
 			
-			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
 			myform.MSHFlexGrid1.Col = mval + 1
 			myform.MSHFlexGrid1.Row = e
@@ -682,5 +681,12 @@ Partial Public Class PmsRenrevia4
 		
 		' Reached only when no progress check asks to stop.
 		Call JK_CloseProgressbar()
+ReportCleanup:
+		If rs1.State = 1 Then rs1.Close()
+		If rs2.State = 1 Then rs2.Close()
+		If rs3.State = 1 Then rs3.Close()
+		If rs11.State = 1 Then rs11.Close()
+		If cn.State = 1 Then cn.Close()
+		If cn1.State = 1 Then cn1.Close()
 	End Sub
 End Class
