@@ -259,61 +259,61 @@ Partial Public Class PmsRenrevia4
         ' pattern.
         sqlCreditB = "select product.pname as Pname,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 " & _
         " where creditno in (select credit.creditno from credit where creditdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname  order by pname "
+        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname  order by pname,creditdetail.pno1 "
 
         rs1.Open(sqlCreditB, cn, 3, -1)
         sqlCreditE = "select product.pname as Pname,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 where creditno in (select credit.creditno from credit where creditdate between #" & _
-            Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname order by pname"
+            Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname order by pname,creditdetail.pno1"
         rs4.Open(sqlCreditE, cn, 3, -1)
         sqlReplaceB = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-          Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (replaceindetail.status = 'B') group by replaceindetail.pno1,pname order by pname"
+          Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (replaceindetail.status = 'B') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
         rs5.Open(sqlReplaceB, cn, 3, -1)
 
         sqlReplaceE = "select product.pname as Pname,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-          Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname order by pname"
+          Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname order by pname,replaceindetail.pno1"
         rs6.Open(sqlReplaceE, cn, 3, -1)
 
         ' Sales, pack and transfer returns are chosen by the date of the linked invoice (creditno
         ' matched against invno), not by a date of their own.
         sqlSalesReturnB = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & _
-        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname order by pname"
+        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
         rs7.Open(sqlSalesReturnB, cn, 3, -1)
 
         sqlReturns = "select product.pname as Pname,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & _
-       Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname order by pname"
+       Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname order by pname,salesreturndetail.pno1"
         rs8.Open(sqlReturns, cn, 3, -1)
 
         ' Pack returns only count invoices with convert = false, both here and in the
         ' opening-stock query.
         sqlReturns = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1 = product.pno1 " & _
-        "where creditno in (select pack.invno from pack where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname order by pname"
+        "where creditno in (select pack.invno from pack where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
         rs9.Open(sqlReturns, cn, 3, -1)
 
         sqlPackReturnE = "select product.pname as Pname,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1= product.pno1 " & _
-        "where creditno in (select pack.invno from pack where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname order by pname"
+        "where creditno in (select pack.invno from pack where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname order by pname,packreturndetail.pno1"
         rs10.Open(sqlPackReturnE, cn, 3, -1)
 
         sqlTransferB = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & _
-        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname order by pname"
+        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
         rs11.Open(sqlTransferB, cn, 3, -1)
 
         sqlTransferE = "select product.pname as Pname,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1= product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & _
-        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname order by pname"
+        Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname order by pname,toutreturndetail.pno1"
         rs12.Open(sqlTransferE, cn, 3, -1)
 
         sqlDebitB = "select product.pname as Pname,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & _
         Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname order by pname"
+        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
         rs2.Open(sqlDebitB, cn, 3, -1)
         sqlDebitE = "select product.pname as Pname,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & _
         Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname order by pname"
+        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname order by pname,debitdetail.pno1"
         rs13.Open(sqlDebitE, cn, 3, -1)
         ' Breakage quantity includes free quantity, but the amount is quantity * rate, so free
         ' units carry no value.
         sqlBreakage = "select product.pname as Pname, breakagedetail.pno1, sum(quantity+freequantity) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & _
         Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & _
-        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) group by breakagedetail.pno1,pname order by pname"
+        Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) group by breakagedetail.pno1,pname order by pname,breakagedetail.pno1"
 
         rs3.Open(sqlBreakage, cn, 3, -1)
 
@@ -426,7 +426,7 @@ Partial Public Class PmsRenrevia4
             query = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(returnvalue))
             If rs19.State = 1 Then rs19.Close()
             rs19.Open(query, cn, 3, -1)
-            query = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "#) and pno1 = " & LTrim(Str(returnvalue))
+            query = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "#) and pno1 = " & LTrim(Str(returnvalue))
             If rs20.State = 1 Then rs20.Close()
             rs20.Open(query, cn, 3, -1)
 
