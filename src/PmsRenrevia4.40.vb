@@ -67,7 +67,7 @@ Partial Public Class PmsRenrevia4
 		Dim testqry As New ADODB.Recordset
 
 		' A True return stops the build, and rows already inserted into temp4 stay there.
-		If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then Exit Sub
+		If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 		' Gathers the tax-plan accounts used on sales in the period. They are joined unquoted into
 		' the IN lists below.
 		QryStr = "SELECT  distinct taxplan.account FROM (sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN taxplan ON saledetail.taxper = taxplan.taxname Where isnull( taxplan.account )=false and invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
@@ -81,9 +81,9 @@ Partial Public Class PmsRenrevia4
 			testqry.MoveNext()
 		End While
 		' Only taxed sales decide whether anything is built. With none in the period, the other
-		' sources and the advances are not read.
+		' sources are not read.
 		If AccStr = "" Then
-			Exit Sub
+			GoTo AdvanceRows
 		End If
 		QryStr = "select count(*) as qq from party where accounttype=20 AND PARTY.PCODE IN(" & AccStr & ")"
 		party1.Open(QryStr, PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -104,13 +104,13 @@ Partial Public Class PmsRenrevia4
 		' with 0, and debit notes rename creditdate and taxtype.
 		QryStr7 = QryStr1 & " union all " & QryStr2 & " union all " & QryStr3 & " union all " & QryStr4 & " union all " & QryStr5 & " union all " & QryStr6
 		M_Tablebill.Open(QryStr7, PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		' The static cursor gives an exact count. With no detail lines, advance receipts are not
-		' written either.
+		' The static cursor gives an exact count. With no detail lines, only advance receipts are
+		' written.
 		If M_Tablebill.RecordCount = 0 Then
-			Exit Sub
+			GoTo AdvanceRows
 		End If
 		While Not M_Tablebill.EOF
-			If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then Exit Sub
+			If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 			amount = M_Tablebill.Fields("amount").Value
 			discount = M_Tablebill.Fields("discount").Value
 			etax = 0
@@ -146,9 +146,10 @@ Partial Public Class PmsRenrevia4
 			etaxo = 0
 			etax = 0
 			xtax = 0
+			surtax = 0
 			
 			While Not Tax1.EOF
-				If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then Exit Sub
+				If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 				xtax = xtax + taxp
 				taxsur = Tax1.Fields("taxsur").Value
 				afterbefore = Tax1.Fields("afterbefore").Value
@@ -287,7 +288,8 @@ Partial Public Class PmsRenrevia4
 			M_Tablebill.MoveNext()
 		End While
 		
-		If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then Exit Sub
+AdvanceRows:
+		If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 		' For GST type other than 1 the advance tax is worked out as amount × percent / 100, for
 		' example 10000 at 9 gives 900. For type 1 the stored AdvanceTaxAmount is used. These rows
 		' leave double4 unset.
@@ -303,8 +305,14 @@ Partial Public Class PmsRenrevia4
 			taxr = M_Tablebill.Fields("AdvanceTaxOnAmount").Value
 			taxo = M_Tablebill.Fields("taxamt").Value
 			PConnection.Execute("INSERT INTO temp4(string2,string3,string1,double1,double2,double3)values('S','" & M_Tablebill.Fields("mdate").Value & "','" & Replace(M_Tablebill.Fields("pname").Value.ToString, "'", "''") & "'," & M_Tablebill.Fields("pcode").Value & "," & Format(Val(taxr), "########0.00") & "," & Format(Val(taxo), "########0.00") & ")")
-			If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then Exit Sub
+			If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 			M_Tablebill.MoveNext()
 		End While
+CloseAll:
+		If testqry.State = 1 Then testqry.Close()
+		If party1.State = 1 Then party1.Close()
+		If Tax1.State = 1 Then Tax1.Close()
+		If M_Tablebill.State = 1 Then M_Tablebill.Close()
+		If PConnection.State = 1 Then PConnection.Close()
 	End Sub
 End Class
