@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim rstsegmentyw As New ADODB.Recordset()
 
 
-        If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
 
         Dim SQLSTRING = "select count(structurename) as mr from taxplanstructure"
         If rstsegmentyw.State = 1 Then rstsegmentyw.Close()
@@ -36,9 +36,9 @@ Partial Public Class PmsRenrevia4
             rsTXP.MoveNext()
         End While
 
-        If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
         If WAccno = "" Then
-            Exit Sub
+            GoTo CloseAll
         End If
         SQLSTRING = "select count(*) as qq from party where accounttype=20 AND PARTY.PCODE IN(" & WAccno & ")"
         rstqty.Open(SQLSTRING, db, ADODB.CursorTypeEnum.adOpenStatic)
@@ -65,9 +65,9 @@ Partial Public Class PmsRenrevia4
 
         rst2.Open(stqry, db, ADODB.CursorTypeEnum.adOpenStatic)
 
-        If rst2.RecordCount = 0 Then Exit Sub
+        If rst2.RecordCount = 0 Then GoTo CloseAll
         While Not rst2.EOF
-            If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+            If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
             Dim taxp = rst2.Fields("taxper").Value
             Dim qty = rst2.Fields("qtybilled").Value
             Dim qtfree = rst2.Fields("qtyfree").Value
@@ -114,7 +114,7 @@ Partial Public Class PmsRenrevia4
             Dim irate2 = 0
             Dim xAmt1 = 0
             While Not rseg1.EOF
-                If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
 
 
                 xAmt1 = xAmt1 + xEduAmt
@@ -255,11 +255,17 @@ Partial Public Class PmsRenrevia4
             End While
 
             g1 = 0
-            If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+            If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
             rst2.MoveNext()
         End While
 
+CloseAll:
         If rstsegmentyw.State = 1 Then rstsegmentyw.Close()
+        If rst2.State = 1 Then rst2.Close()
+        If rstqty.State = 1 Then rstqty.Close()
+        If rseg1.State = 1 Then rseg1.Close()
+        If rsTXP.State = 1 Then rsTXP.Close()
+        If db.State = 1 Then db.Close()
 
 
     End Sub
