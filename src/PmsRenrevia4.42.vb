@@ -42,6 +42,7 @@ Partial Public Class PmsRenrevia4
             ' A return of 5 ends the report before the form is shown. On this branch the dialog is
             ' always called, even when both dates were given.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cconn1.Close()
                 Exit Sub
             End If
         Else
@@ -50,6 +51,7 @@ Partial Public Class PmsRenrevia4
             Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" _
             Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cconn1.Close()
                     Exit Sub
                 End If
             End If
@@ -59,8 +61,8 @@ Partial Public Class PmsRenrevia4
 
         ' Jet reads #...# date literals month-first whatever the locale, so every date placed in
         ' SQL here is built as month/day/year.
-        qdt1 = Format(cdt1, "MM/dd/yyyy")
-        qdt2 = Format(cdt2, "MM/dd/yyyy")
+        qdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        qdt2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -78,7 +80,7 @@ Partial Public Class PmsRenrevia4
 
         ' The "01/month/year" string is converted by the current culture, so this month start is
         ' only right where dates parse day-first.
-        tq = "01" & "/" & Month(cdt1.AddDays(1)) & "/" & Year(cdt1)
+        tq = "01" & "/" & Month(cdt1.AddDays(1)) & "/" & Year(cdt1.AddDays(1))
 
 
         Dim eq As Date
@@ -484,6 +486,10 @@ Partial Public Class PmsRenrevia4
             cmonth = CInt(strns2(0))
             cmonth = cmonth - 1
             cyear = CInt(strns2(1))
+            If cmonth = 0 Then
+                cmonth = 12
+                cyear = cyear - 1
+            End If
 
             If rs00.State = 1 Then rs00.Close()
 
@@ -850,6 +856,8 @@ Partial Public Class PmsRenrevia4
             End If
             k = k + 2
         Next xpc
+        cconn9.Close()
+        cconn1.Close()
     End Sub
 
 
