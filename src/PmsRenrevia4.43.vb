@@ -23,7 +23,7 @@ Partial Public Class PmsRenrevia4
             End If
             rscnt.MoveNext()
         Loop
-        If accno = "" Then Exit Sub
+        If accno = "" Then GoTo AdvanceTax
         Dim Recordcount As Object
         query = "select count(*) as qq from party where accounttype=20 AND PARTY.PCODE IN(" & accno & ")"
 
@@ -86,7 +86,7 @@ Partial Public Class PmsRenrevia4
             & " union all " & query3a & " union all " & query3
         rsTemp.Open(query4, Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        If rsTemp.RecordCount = 0 Then Exit Sub
+        If rsTemp.RecordCount = 0 Then GoTo AdvanceTax
 
         Dim pid As Object
         Do While Not rsTemp.EOF
@@ -95,7 +95,7 @@ Partial Public Class PmsRenrevia4
             If Val(pid) = 1 Then
                 ppp = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", "Output Tax Preparation.....")
             Else
-                If SK_ModGlobal.pmsProcessStatus(ppp, "") Then Exit Sub
+                If SK_ModGlobal.pmsProcessStatus(ppp, "") Then GoTo CloseConn
             End If
             statusstr = "Gathering Information....."
             lamount = rsTemp!amount.Value
@@ -125,6 +125,7 @@ Partial Public Class PmsRenrevia4
             subsur = 0
             taxtosum = 0
             sur = 0
+            nsurcharge = 0
             Dim cummper As Object
             cummper = 0
             Do While Not rsTemp23.EOF
@@ -254,6 +255,7 @@ Partial Public Class PmsRenrevia4
             Loop
             rsTemp.MoveNext()
         Loop
+AdvanceTax:
 
         query = "SELECT money.mdate,party.pname,party.pcode, money.AdvanceTaxOnAmount, (money.AdvanceTaxOnAmount)*percent/100 as taxamt FROM (([money] INNER JOIN taxplan ON money.TaxPlanAdvance = taxplan.taxname) INNER JOIN party ON taxplan.account = party.pcode) INNER JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where GSTTYPE<>1 and isAdvancePayment=1 and mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
@@ -273,6 +275,8 @@ Partial Public Class PmsRenrevia4
             rsTemp.MoveNext()
         Loop
         SK_ModGlobal.pmsCloseProcess(ppp)
+CloseConn:
+        Conn.Close()
 
 
     End Sub
