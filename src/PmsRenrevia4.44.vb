@@ -13,7 +13,7 @@ Partial Public Class PmsRenrevia4
 		Dim pcon As New ADODB.Connection
 		pcon.Open(constring)
 		pcon.Execute("delete from temp4")
-		If Not RG_IsDateLiteralText(P_Dt1) OrElse Not RG_IsDateLiteralText(P_Dt2) Then Exit Sub
+		If Not RG_IsDateLiteralText(P_Dt1) OrElse Not RG_IsDateLiteralText(P_Dt2) Then pcon.Close() : Exit Sub
 		Dim P_Rs As ADODB.Recordset, pRsPartyMain As ADODB.Recordset, pRsTaxPlan As ADODB.Recordset
 		Dim p_Sql, P_Str As Object, P_Sql1, P_Sql2, P_Sql3, P_Sql4 As Object
 		Dim P_Record, P_QtyBilled, P_PurRate, P_Amt, P_TotTax, P_Disc As Object
@@ -39,7 +39,7 @@ Partial Public Class PmsRenrevia4
 			If pAccounts = "" Then pAccounts = prs.Fields("account").Value Else pAccounts = pAccounts & "," & prs.Fields("account").Value
 			prs.MoveNext()
 		End While
-		If pAccounts = "" Then Exit Sub
+		If pAccounts = "" Then pcon.Close() : Exit Sub
 		P_Sql = "select count(*) as qq from party where accounttype=20 AND PARTY.PCODE IN(" & pAccounts & ")"
 		pRsPartyMain.Open(P_Sql, pcon, ADODB.CursorTypeEnum.adOpenStatic)
 		pCount = pRsPartyMain.Fields("qq").Value()
@@ -63,13 +63,13 @@ Partial Public Class PmsRenrevia4
 
 		P_Str = P_Sql1 & " union all " & P_Sql2 & " union all " & P_Sql3 & " union all " & P_Sql4
 		P_Rs.Open(P_Str, pcon, ADODB.CursorTypeEnum.adOpenStatic)
-		If P_Rs.RecordCount = 0 Then Exit Sub
+		If P_Rs.RecordCount = 0 Then pcon.Close() : Exit Sub
 		Do While P_Rs.EOF = False
 			P_Record = P_Rs.AbsolutePosition
 			If Val(P_Record) = 1 Then
 				pProcess = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", "Input Tax Preparation.....")
 			Else
-				If SK_ModGlobal.pmsProcessStatus(pProcess, "") Then Exit Sub
+				If SK_ModGlobal.pmsProcessStatus(pProcess, "") Then pcon.Close() : Exit Sub
 			End If
 			P_Str = "Gathering Information....."
 			P_TotTax = P_Rs.Fields("taxper").Value
@@ -103,6 +103,7 @@ Partial Public Class PmsRenrevia4
 			pActualTotTax = 0
 			PTaxRs = 0
 			pTaxForSur = 0
+			pSurTax1 = 0
 			pImpforNet = 0
 
 			While pRsTaxPlan.EOF = False
@@ -235,6 +236,7 @@ Partial Public Class PmsRenrevia4
 			P_Rs.MoveNext()
 		Loop
 		SK_ModGlobal.pmsCloseProcess(pProcess)
+		pcon.Close()
 	End Sub
 
 	
