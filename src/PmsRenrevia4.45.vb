@@ -45,18 +45,20 @@ Partial Public Class PmsRenrevia4
 			rscompany.close()
 			' A return of 5 ends the routine before the report is recorded or run.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				jornalcus.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					jornalcus.Close()
 					Exit Function
 				End If
 			End If
 		End If
 		' Month comes first whatever the machine's culture is.
-		tdt1 = Format(cdt1, "MM/dd/yyyy")
-		tdt2 = Format(cdt2, "MM/dd/yyyy")
+		tdt1 = Format(cdt1, "MM\/dd\/yyyy")
+		tdt2 = Format(cdt2, "MM\/dd\/yyyy")
 		cddt1 = cdt1
 		cddt2 = cdt2
 		sql = "Select groupname, groupaccno from groupaccount order by groupname"
@@ -67,10 +69,14 @@ Partial Public Class PmsRenrevia4
 
 		' A ticked reject box stops the routine without recording or running the report.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			jornalcus.Close()
 			Exit Function
 		End If
 		' One row means only the heading row, so there are no groups to choose from.
-		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			jornalcus.Close()
+			Exit Function
+		End If
 		Dim lgacct As Object = Nothing
 		Dim lgacctnoc As Object = Nothing
 		Dim lgchkbox As Object = Nothing
@@ -170,18 +176,20 @@ Partial Public Class PmsRenrevia4
             End If
             rscompany.close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                jornalcus.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    jornalcus.Close()
                     Exit Function
                 End If
             End If
         End If
 
-        tdt1 = Format(cdt1, "MM/dd/yyyy")
-        tdt2 = Format(cdt2, "MM/dd/yyyy")
+        tdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        tdt2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
