@@ -45,6 +45,8 @@ Partial Public Class PmsRenrevia4
 
         ' Returning here leaves temp3 as it was, because it is emptied only after this check.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
+            cn1.Close()
             Exit Sub
         End If
 
@@ -56,6 +58,8 @@ Partial Public Class PmsRenrevia4
         ' By this point temp3 has already been emptied, so leaving here gives an empty print
         ' table.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
+            cn1.Close()
             Exit Sub
         End If
         '----------------------------------------------------
@@ -102,8 +106,8 @@ Partial Public Class PmsRenrevia4
         Dim x2 As Object
         ' Access date literals between # signs are read month first, so the range bounds are built
         ' as MM/dd/yyyy whatever the machine's date format.
-        x1 = Format(cdt1, "MM/dd/yyyy")
-        x2 = Format(cdt2, "MM/dd/yyyy")
+        x1 = Format(cdt1, "MM\/dd\/yyyy")
+        x2 = Format(cdt2, "MM\/dd\/yyyy")
 
         selqrystring1 = "select '1' as Type1, " & _
                         "moneydetail.mno," & _
@@ -183,9 +187,9 @@ Partial Public Class PmsRenrevia4
             ' With k = 1, money detail lines are left out here. They are added later as per-date
             ' sums. Ordering by MDATE then type1 keeps one day's entries together, which the
             ' day-total checks rely on because they compare each row's date with the next row's.
-            selqrystring = selqrystring2 & " Union " & selqrystring3 & " Union " & selqrystring4 & " Union " & selqrystring5 & " Order by MDATE,type1"
+            selqrystring = selqrystring2 & " Union All " & selqrystring3 & " Union All " & selqrystring4 & " Union All " & selqrystring5 & " Order by MDATE,type1"
         Else
-            selqrystring = selqrystring1 & " Union " & selqrystring2 & " Union " & selqrystring3 & " Union " & selqrystring4 & " Union " & selqrystring5 & " Order by MDATE,type1"
+            selqrystring = selqrystring1 & " Union All " & selqrystring2 & " Union All " & selqrystring3 & " Union All " & selqrystring4 & " Union All " & selqrystring5 & " Order by MDATE,type1"
         End If
 
         '--------------------------------------------------------------
@@ -344,10 +348,9 @@ Partial Public Class PmsRenrevia4
             Else
                 acty = lng
             End If
-            ' And binds tighter than Or, so this reads j = 0 And ((tcrt > 0 And date changes) Or
-            ' last row). On the last row a credit day total is written even when tcrt is 0. The
-            ' debit check below always requires tdrt > 0.
-            If j = 0 And (tcrt > 0 And dt.Rows(lng)("MDATE") <> dt.Rows(acty)("MDATE") Or lng = dt.Rows.Count - 1) Then
+            ' Like the debit check below, a credit day total is written only when tcrt > 0 and
+            ' the date changes or this is the last row.
+            If j = 0 And tcrt > 0 And (dt.Rows(lng)("MDATE") <> dt.Rows(acty)("MDATE") Or lng = dt.Rows.Count - 1) Then
                 dr2 = dt2.NewRow()
                 dr2(0) = Format(dt.Rows(lng)("MDATE"), "dd/MM/yy")
                 dr2(1) = "Day Total "
@@ -407,10 +410,11 @@ Partial Public Class PmsRenrevia4
                 dr2(0) = Format(dt3.Rows(lng1)("mdate"), "dd/MM/yy")
                 dr2(1) = dt3.Rows(lng1)("pname")
                 dr2(7) = dt3.Rows(lng1)("pcode")
-                dr2(5) = " "
+                dr2(5) = Format(Val(dt3.Rows(lng1)("cramt")), "########0.00")
                 dr2(4) = Format(Val(dt3.Rows(lng1)("dramt")), "########0.00")
-                pdrt = pdrt + dt3.Rows(lng1)("dramt")
+                pdrt = pdrt + dt3.Rows(lng1)("dramt") - dt3.Rows(lng1)("cramt")
                 pdrtt = pdrtt + dt3.Rows(lng1)("dramt")
+                pcrtt = pcrtt + dt3.Rows(lng1)("cramt")
 
                 If pdrt >= 0 Then
                     dr2(6) = Format(Val(pdrt), "########0.00") & " Dr."
@@ -468,7 +472,7 @@ Partial Public Class PmsRenrevia4
         da.Update(dt3)
         '------------------------------------------------------------------
         Call SK_FrmCusparty.Close()
-        ' Both connections are opened at the start and closed here.
+        ' Both connections are opened at the start and closed here, or before an early return.
         If cn.State = ConnectionState.Open Then
             cn.Close()
         End If
