@@ -36,6 +36,10 @@ Partial Public Class PmsRenrevia4
         Dim FlagBankRecon As Integer
         Dim Officer As String
 
+        Dim rsyf As New ADODB.Recordset
+        rsyf.Open("SELECT yearfrom From company", conn, CursorTypeEnum.adOpenStatic)
+        yearfrom = rsyf.Fields("yearfrom").Value
+        rsyf.Close()
         If Not UseReportDateUniv Then
             Dim rsac1 As New ADODB.Recordset
             Dim chk As String
@@ -58,18 +62,20 @@ Partial Public Class PmsRenrevia4
             ' The date dialog opens on this path even when dates were passed in. A result of 5
             ' ends without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
         End If
         ' A fixed month-first text keeps the dates the same whatever the machine's locale.
-        Fromdate = Format(cdt1, "MM/dd/yyyy")
-        Todate = Format(cdt2, "MM/dd/yyyy")
+        Fromdate = Format(cdt1, "MM\/dd\/yyyy")
+        Todate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Dim cars, cms, shi, chi As String
@@ -85,11 +91,12 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(cars, 0, cms, shi, chi, 1, conn, 1, "", "Only Transaction", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, True, ReportName, "", "", False)
         ' When the reject box is ticked, no report runs and nothing is returned.
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
-
+            conn.Close()
         Else
             ' A single row is only the header, so there are no accounts to pick from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                conn.Close()
                 Exit Function
             End If
 
