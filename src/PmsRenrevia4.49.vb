@@ -50,6 +50,7 @@ Partial Public Class PmsRenrevia4
 
             ' A dialog result of 5 ends the report before any output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -57,6 +58,7 @@ Partial Public Class PmsRenrevia4
 
             If Not IsDate(cdt1) = True Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) = True Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -64,8 +66,8 @@ Partial Public Class PmsRenrevia4
         End If
 
         ' Month-first text is what LedgerDistrict and the display record receive.
-        stdate1 = Format(cdt1, "MM/dd/yyyy")
-        stdate2 = Format(cdt2, "MM/dd/yyyy")
+        stdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        stdate2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -91,6 +93,7 @@ Partial Public Class PmsRenrevia4
         Call Sk_LoadCusparty(sqlselect, 0, firstfield, gridsize, gridalign, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, reportcaption, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         Dim flagblank As Integer
@@ -98,6 +101,7 @@ Partial Public Class PmsRenrevia4
         ' One row means the grid holds only its header, so there is no district to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         Else
             Dim cq As Object
@@ -132,6 +136,7 @@ Partial Public Class PmsRenrevia4
             End If
             SK_FrmCusparty.Close()
             If cp = "" Then
+                cn.Close()
                 Exit Function
             End If
 
