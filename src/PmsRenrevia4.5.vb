@@ -61,10 +61,8 @@ Partial Public Class PmsRenrevia4
         D_FLD(zcnt) = "NO."
         zcnt = zcnt + 1
         D_FLD(zcnt) = "NAME"
-        If btch = True Then
-            zcnt = zcnt + 1
-            D_FLD(zcnt) = "BATCH"
-        End If
+        zcnt = zcnt + 1
+        D_FLD(zcnt) = "BATCH"
         zcnt = zcnt + 1
         D_FLD(zcnt) = "PACKING"
         zcnt = zcnt + 1
@@ -103,7 +101,7 @@ Partial Public Class PmsRenrevia4
         '==================================================
         myform.MSHFlexGrid1.Rows = 4
 
-        ' zcnt ends at 20 when btch is True. That matches the fixed column numbers 0-19 that every
+        ' zcnt ends at 20 either way. That matches the fixed column numbers 0-19 that every
         ' data row writes, with batch always in column 2.
         myform.MSHFlexGrid1.set_Cols(zcnt)
         ' Two fixed columns keep NO. and NAME in view while the amount columns scroll.
@@ -241,8 +239,8 @@ Partial Public Class PmsRenrevia4
 
         ' The left join keeps a product that has no stock row, so every product yields at least
         ' one grid row, and each stock batch yields one more. The order pname, pno1, batchno is
-        ' what the merge below depends on. The period queries sort by pname then batchno, so the
-        ' two orders have to agree.
+        ' what the merge below depends on. The period queries sort by pname, pno1 then batchno, so
+        ' the two orders have to agree.
         cn = "select product.*,batchno from product left join stock on product.pno1=stock.pno1 order by product.pname,product.pno1,batchno"
         Rs1.Open(cn, pConn, 3, -1)
         If Rs1.RecordCount > 0 Then Rs1.MoveFirst()
@@ -256,52 +254,51 @@ Partial Public Class PmsRenrevia4
         'BatchWise movements in the period
 
         RecCnt2 = 1
-        ' Each date bound is rebuilt from the text form of cdt1 and cdt2 with Mid. This assumes
-        ' that text reads dd/MM/yyyy: characters 1-2 are the day, 4-5 the month and 7-10 the year.
-        ' They are put back month first inside # delimiters, the Jet/Access date literal form.
+        ' Each date bound is written from cdt1 and cdt2 with Format, month first inside #
+        ' delimiters, the Jet/Access date literal form.
         ' "between" includes both end dates, so movements dated cdt2 are counted.
-        pQuery = "select product.pname as Pname,batchno,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1  where creditno in (select credit.creditno from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname,batchno  order by pname,batchno "
+        pQuery = "select product.pname as Pname,batchno,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1  where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (creditdetail.status = 'B') group by creditdetail.pno1,pname,batchno  order by pname,creditdetail.pno1,batchno "
         Rs.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 where creditno in (select credit.creditno from credit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,creditdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from creditdetail inner join product on creditdetail.pno1= product.pno1 where creditno in (select credit.creditno from credit where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (creditdetail.status = 'E') group by creditdetail.pno1,pname,batchno order by pname,creditdetail.pno1,batchno"
         Rs4.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (replaceindetail.status ='B') group by replaceindetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (replaceindetail.status ='B') group by replaceindetail.pno1,pname,batchno order by pname,replaceindetail.pno1,batchno"
         Rs5.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,replaceindetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from replaceindetail inner join product on replaceindetail.pno1=product.pno1 where creditno in (select replacein.creditno from replacein where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (replaceindetail.status = 'E') group by replaceindetail.pno1,pname,batchno order by pname,replaceindetail.pno1,batchno"
         Rs6.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salesreturndetail.status = 'B') group by salesreturndetail.pno1,pname,batchno order by pname,salesreturndetail.pno1,batchno"
         Rs7.Open(pQuery, pConn, 3, -1)
 
 
-        pQuery = "select product.pname as Pname,batchno,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,salesreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from salesreturndetail inner join product on salesreturndetail.pno1 = product.pno1 where creditno in (select sale.invno from sale where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salesreturndetail.status = 'E') group by salesreturndetail.pno1,pname,batchno order by pname,salesreturndetail.pno1,batchno"
         Rs8.Open(pQuery, pConn, 3, -1)
 
         ' Only packs with convert=false count, so converted packs add no pack-return movement here
         ' or in the opening balance.
-        pQuery = "select product.pname as Pname,batchno,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1 = product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1 = product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and convert=false) and (packreturndetail.status = 'B') group by packreturndetail.pno1,pname,batchno order by pname,packreturndetail.pno1,batchno"
         Rs9.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1= product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,packreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from packreturndetail inner join product on packreturndetail.pno1= product.pno1 where creditno in (select pack.invno from pack where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and convert=false) and (packreturndetail.status = 'E') group by packreturndetail.pno1,pname,batchno order by pname,packreturndetail.pno1,batchno"
         Rs10.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (toutreturndetail.status = 'B') group by toutreturndetail.pno1,pname,batchno order by pname,toutreturndetail.pno1,batchno"
         Rs11.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1= product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,toutreturndetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from toutreturndetail inner join product on toutreturndetail.pno1= product.pno1 where creditno in (select transferout.invno from transferout where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (toutreturndetail.status = 'E') group by toutreturndetail.pno1,pname,batchno order by pname,toutreturndetail.pno1,batchno"
         Rs12.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (debitdetail.status='B') group by debitdetail.pno1,pname,batchno order by pname,debitdetail.pno1,batchno"
         Rs2.Open(pQuery, pConn, 3, -1)
 
-        pQuery = "select product.pname as Pname,batchno,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno,debitdetail.pno1,sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2 from debitdetail inner join product on debitdetail.pno1 = product.pno1 where creditno in (select debit.creditno from debit where creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (debitdetail.status='E') group by debitdetail.pno1,pname,batchno order by pname,debitdetail.pno1,batchno"
         Rs3.Open(pQuery, pConn, 3, -1)
 
         ' Breakage rows carry no status, so one query feeds both breakage columns. The amount is
         ' quantity*rate, so free units add to the quantity but not to the value.
-        pQuery = "select product.pname as Pname,batchno, breakagedetail.pno1, sum(quantity+freequantity) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) group by breakagedetail.pno1,pname,batchno order by pname,batchno"
+        pQuery = "select product.pname as Pname,batchno, breakagedetail.pno1, sum(quantity+freequantity) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) group by breakagedetail.pno1,pname,batchno order by pname,breakagedetail.pno1,batchno"
         Rs13.Open(pQuery, pConn, 3, -1)
 
         ' The cursor type 3 (static) used on every Open gives a true RecordCount, which
@@ -354,7 +351,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.set_TextMatrix(RecCnt2, 3, LTrim(RTrim(Str(Rs1.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(Rs1.Fields("pack2").Value))))
 
             'OPEN
-            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             ' An ADO Recordset cannot be opened while it is already open. State 1 is adStateOpen,
             ' so each per-row recordset is closed before it is reused for the next batch.
             If Rs14.State = 1 Then Rs14.Close()
@@ -362,31 +359,31 @@ Partial Public Class PmsRenrevia4
 
             ' Replace doubles any single quote in the batch number so it stays inside the SQL
             ' string literal.
-            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from replaceindetail where creditno in (select replacein.creditno from replacein where creditdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs15.State = 1 Then Rs15.Close()
             Rs15.Open(pQuery, pConn, 3, -1)
 
-            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from salesreturndetail where creditno in (select sale.invno from sale where invdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs16.State = 1 Then Rs16.Close()
             Rs16.Open(pQuery, pConn, 3, -1)
 
-            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from packreturndetail where creditno in (select pack.invno from pack where (invdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and convert=false) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs17.State = 1 Then Rs17.Close()
             Rs17.Open(pQuery, pConn, 3, -1)
 
-            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from toutreturndetail where creditno in (select transferout.invno from transferout where invdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs18.State = 1 Then Rs18.Close()
             Rs18.Open(pQuery, pConn, 3, -1)
 
             ' This debit query aliases its sums m13ss1/m13ss2, and breakage uses m15ss1/m15ss3.
             ' The reads below must use those names, not m4ss1.
-            pQuery = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            pQuery = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2,batchno from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs19.State = 1 Then Rs19.Close()
             Rs19.Open(pQuery, pConn, 3, -1)
 
-            ' Opening breakage sums quantity alone, without freequantity, and values it at
-            ' quantity*rate.
-            pQuery = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
+            ' Opening breakage sums quantity and freequantity, as the period column does, and
+            ' values it at quantity*rate.
+            pQuery = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs20.State = 1 Then Rs20.Close()
             Rs20.Open(pQuery, pConn, 3, -1)
 
