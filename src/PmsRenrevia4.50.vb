@@ -61,7 +61,7 @@ Partial Public Class PmsRenrevia4
         Dim GrandTotal2 As Double
         Dim DISTRICTNO As String
 
-        colCount = 9
+        colCount = 10
         myform.MSHFlexGrid1.Rows = 3
         myform.MSHFlexGrid1.set_Cols(colCount)
         myform.MSHFlexGrid1.Fixedrows = 1
@@ -213,7 +213,7 @@ Partial Public Class PmsRenrevia4
         qstrq = "select footerdetail.MDATE AS SDATE,6 AS TYPE,'footerdetail' AS PNAME ,DRAMOUNT AS DAMT,0 AS CMAT,(''& footerdetail.MNO) AS SNO1,footerdetail.REMARKS AS REMARKS1,FOOTERDETAIL.MNO AS SN_NO,PCODE from footerdetail  where footerdetail.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and UCASE(acctype)='DR' "
 
 
-        SQL = qstrc + " UNION " + qstrd + " UNION " + qstre + " UNION " + qstrf + " UNION " + qstrg + " UNION " + qstrg1 + " UNION " + qstrh + " UNION " + qsti + " UNION " + qstrj + " UNION " + qstrk + " UNION " + qstrl + " UNION " + qstrm + " UNION " + qstrn + " UNION " + qstro + " UNION " + qstrp + " UNION " + qstrq + " ORDER BY SDATE,TYPE,SNO1"
+        SQL = qstrc + " UNION ALL " + qstrd + " UNION ALL " + qstre + " UNION ALL " + qstrf + " UNION ALL " + qstrg + " UNION ALL " + qstrg1 + " UNION ALL " + qstrh + " UNION ALL " + qsti + " UNION ALL " + qstrj + " UNION ALL " + qstrk + " UNION ALL " + qstrl + " UNION ALL " + qstrm + " UNION ALL " + qstrn + " UNION ALL " + qstro + " UNION ALL " + qstrp + " UNION ALL " + qstrq + " ORDER BY SDATE,TYPE,SNO1"
 
         RCDT1 = Nothing
         RCDT1 = New ADODB.Recordset
@@ -233,7 +233,13 @@ Partial Public Class PmsRenrevia4
 
         Do While Rs_DistCode.EOF = False
 
-            If pmsProcessStatus(procCount, "") = True Then Exit Sub
+            If pmsProcessStatus(procCount, "") = True Then
+                SK_ModGlobal.pmsCloseProcess(procCount)
+                If RCDT1.State = 1 Then RCDT1.Close()
+                If Rs_DistCode.State = 1 Then Rs_DistCode.Close()
+                Cn_LedgerDistrict.Close()
+                Exit Sub
+            End If
 
             DISTRICTNO = Rs_DistCode.Fields("DISTRICTNO").Value
 
