@@ -4,10 +4,10 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 	
 	Function RG_SupplierWiseCommodityRegister_Main(ByVal Form11 As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
-		On Error Resume Next
 		Dim errLog As New clsPmsErrorLog
 		Dim cn As New Connection
 		cn.Open(constring)
+		On Error Resume Next
 		Dim rs1 As Recordset
 		Dim strsql, gc1 As String
 		Dim from_date, to_date As String
@@ -42,15 +42,15 @@ Partial Public Class PmsRenrevia4
 				cdt2 = cddt2
 			End If
 			rs1.Close()
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 			End If
 		End If
 		' Month comes first, so the 5th of March gives "03/05/" and then the four-digit year.
-		from_date = Format(cdt1, "MM/dd/yyyy")
-		to_date = Format(cdt2, "MM/dd/yyyy")
+		from_date = Format(cdt1, "MM\/dd\/yyyy")
+		to_date = Format(cdt2, "MM\/dd\/yyyy")
 		cddt1 = cdt1
 		cddt2 = cdt2
 		strsql = "select pname,pcode from party where accounttype=2 order by pname"
@@ -61,6 +61,8 @@ Partial Public Class PmsRenrevia4
 		Sk_LoadCusparty(strsql, 0, C_Supplier, C_Code, alignstr, 1, cn, 0, "", "", "|SL|PURCHASE,TRANSFERIN", 1, "", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, gc1, "", "", False)
 		' Rejecting the picker exits before the history stack is touched.
 		If Sk_FrmCusparty.cbCheckReject.Checked Then
+			Sk_FrmCusparty.Close()
+			cn.Close()
 			Exit Function
 		End If
 		Dim iii As Integer
