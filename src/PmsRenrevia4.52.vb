@@ -295,6 +295,10 @@ Partial Public Class PmsRenrevia4
                 step1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Desc)
             Else
                 If SK_ModGlobal.pmsProcessStatus(step1, "") = True Then
+                    Call pmsCloseProcess(step1)
+                    If Mycn.State = 1 Then
+                        Mycn.Close()
+                    End If
                     Exit Sub
                 End If
             End If
@@ -532,7 +536,7 @@ Partial Public Class PmsRenrevia4
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         ' Supplier subtotals and per-account supplier arrays are cleared only
                         ' here, at a change of supplier.
-                        i1 = 0
+                        i1 = 1
                         destin = 0
                         tt1 = 0
                         tt2 = 0
@@ -695,6 +699,7 @@ Partial Public Class PmsRenrevia4
                         fincgst = 0
                         fincgstsurr = 0
                         sur1 = 0
+                        lessamt = 0
                         dis = 0
                         finbasicamt = 0
                         sum = 0
