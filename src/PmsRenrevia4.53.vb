@@ -56,14 +56,14 @@ Partial Public Class PmsRenrevia4
             End If
             rstemp.Close()
             ' A dialog result of 5 ends the launch without running a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Function
         Else
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Function
             End If
         End If
-        ndate1 = Format(cdt1, "MM/dd/yyyy")
-        ndate2 = Format(cdt2, "MM/dd/yyyy")
+        ndate1 = Format(cdt1, "MM\/dd\/yyyy")
+        ndate2 = Format(cdt2, "MM\/dd\/yyyy")
 
 
         cddt1 = cdt1
@@ -82,13 +82,15 @@ Partial Public Class PmsRenrevia4
 
         ' When the reject box is checked, nothing runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            SK_FrmCusparty.Close()
+            db.Close()
         Else
             Dim sk As Integer = 0
             Dim sk1 As Integer = 0
             ' A grid holding only its header row has no areas to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                db.Close()
                 Exit Function
             End If
             ' Column 1 holds 1 for a checked row and column 3 holds the area number, so checking
@@ -117,7 +119,7 @@ Partial Public Class PmsRenrevia4
                 Next
 
             End If
-            If areain = "" Then Exit Function
+            If areain = "" Then db.Close() : Exit Function
 
             ' A 1 in the first option cell picks the detail layout; anything else runs the
             ' summary.
