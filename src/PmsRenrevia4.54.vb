@@ -82,7 +82,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_ColWidth(3, 3000)
         myform.MSHFlexGrid1.set_ColWidth(4, 1500)
         myform.MSHFlexGrid1.set_ColWidth(5, 2000)
-        myform.MSHFlexGrid1.set_ColWidth(5, 1500)
+        myform.MSHFlexGrid1.set_ColWidth(6, 1500)
         myform.MSHFlexGrid1.set_ColWidth(7, 1500)
         myform.MSHFlexGrid1.set_ColWidth(8, 1500)
         myform.MSHFlexGrid1.set_ColWidth(9, 2000)
@@ -221,6 +221,9 @@ Partial Public Class PmsRenrevia4
 
                 myform.MSHFlexGrid1.set_TextMatrix(Sr, 7, Format(I_OP_DAMT, "########0.00"))
                 myform.MSHFlexGrid1.set_TextMatrix(Sr, 8, Format(I_OP_CAMT, "########0.00"))
+
+                Sr = Sr + 1
+                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
                 I_OP_DAMT = 0
                 I_OP_CAMT = 0
