@@ -157,7 +157,7 @@ Partial Public Class PmsRenrevia4
         p_nm20 = "select footerdetail.MDATE AS SDATE,5 AS TYPE,'footerdetail' AS PNAME ,0 AS DAMT,footerdetail.CRAMOUNT AS CMAT,(''& footerdetail.MNO) AS SNO1,footerdetail.REMARKS AS REMARKS1,FOOTERDETAIL.MNO AS SN_NO,PCODE from footerdetail   where footerdetail.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and UCASE(acctype)='CR' "
         p_nm21 = "select footerdetail.MDATE AS SDATE,6 AS TYPE,'footerdetail' AS PNAME ,DRAMOUNT AS DAMT,0 AS CMAT,(''& footerdetail.MNO) AS SNO1,footerdetail.REMARKS AS REMARKS1,FOOTERDETAIL.MNO AS SN_NO,PCODE from footerdetail  where footerdetail.mdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and UCASE(acctype)='DR' "
 
-        p_nm1 = p_nm6 & " UNION " & p_nm7 & " UNION " & p_nm8 & " UNION " & p_nm9 & " UNION " & p_nm10 & " UNION " & p_nm11 & " UNION " & p_nm12 & " UNION " & p_nm13 & " UNION " & p_nm14 & " UNION " & p_nm15 & " UNION " & p_nm16 & " UNION " & p_nm17 & " UNION " & p_nm18 & " UNION " & p_nm19 & " UNION " & p_nm20 & " UNION " & p_nm21 & " ORDER BY SDATE,TYPE,SNO1"
+        p_nm1 = p_nm6 & " UNION ALL " & p_nm7 & " UNION ALL " & p_nm8 & " UNION ALL " & p_nm9 & " UNION ALL " & p_nm10 & " UNION ALL " & p_nm11 & " UNION ALL " & p_nm12 & " UNION ALL " & p_nm13 & " UNION ALL " & p_nm14 & " UNION ALL " & p_nm15 & " UNION ALL " & p_nm16 & " UNION ALL " & p_nm17 & " UNION ALL " & p_nm18 & " UNION ALL " & p_nm19 & " UNION ALL " & p_nm20 & " UNION ALL " & p_nm21 & " ORDER BY SDATE,TYPE,SNO1"
 
         NewRS = Nothing
         NewRS = New Recordset
@@ -175,6 +175,11 @@ Partial Public Class PmsRenrevia4
         End If
         Do While newrs2.EOF = False
             If pmsProcessStatus(num, "") = True Then
+                If newrs2.State = 1 Then newrs2.Close()
+                If NewRS.State = 1 Then NewRS.Close()
+                pmsCloseProcess(num)
+                Call cn.Close()
+                NewRS = Nothing : NewRS1 = Nothing : rs1 = Nothing : newrs2 = Nothing
                 Exit Sub
             End If
             ob = newrs2.Fields("areano").Value
@@ -267,7 +272,7 @@ Partial Public Class PmsRenrevia4
                             NewRS1 = New Recordset
                             NewRS1.Open(p_nm1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                             If NewRS1.RecordCount > 0 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(Cols, 1, "TO " & NewRS1.Fields("pname").Value & " (" & Format(NewRS.Fields("CAMT").Value, "#########0.00") & ")")
+                                myform.MSHFlexGrid1.set_TextMatrix(Cols, 1, "TO " & NewRS1.Fields("pname").Value & " (" & Format(NewRS.Fields("DAMT").Value, "#########0.00") & ")")
                             End If
                             If IsNothing(NewRS1) = False Then
                                 If NewRS1.State = 1 Then NewRS1.Close()
