@@ -52,16 +52,16 @@ Partial Public Class PmsRenrevia4
 			
 			' A return of 5 from the date dialog ends the function before any party is chosen or
 			' any stack entry is written.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
 			
 		Else
 			If (Not IsDate(Module1.cdt1)) Or (Module1.cdt1 = "12:00:00 AM") Or (Not IsDate(Module1.cdt2)) Or (Module1.cdt2 = "12:00:00 AM") Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
 			End If
 		End If
 		'****************
-		fromDateText = Format(Module1.cdt1, "MM/dd/yyyy")
-		toDateText = Format(Module1.cdt2, "MM/dd/yyyy")
+		fromDateText = Format(Module1.cdt1, "MM\/dd\/yyyy")
+		toDateText = Format(Module1.cdt2, "MM\/dd\/yyyy")
 		cddt1 = Module1.cdt1
 		cddt2 = Module1.cdt2
 		
@@ -73,10 +73,11 @@ Partial Public Class PmsRenrevia4
 		
 		Sk_LoadCusparty(sqlText, 0, dialogTitle, columnWidths, columnFlags, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, reportCaption, "", "", False)
 		
-		If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+		If SK_FrmCusparty.cbCheckReject.Checked = True Then conn.Close() : Exit Function
 		' One row means only the header is present and no party was listed.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 			SK_FrmCusparty.Close()
+			conn.Close()
 			Exit Function
 		Else
 			partyCodes = ""
