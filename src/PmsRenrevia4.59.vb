@@ -72,17 +72,17 @@ Partial Public Class PmsRenrevia4
             End If
             prset.Close()
             ' A return of 5 from the date dialog ends the function with no result.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then GoTo CloseConn
         Else
             If (Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo CloseConn
             End If
         End If
 
         ' Month-first text is needed inside the #...# date literals built below. For example, 5
         ' March 2024 becomes #03/05/2024#.
-        [cstr] = Format(cdt1, "MM/dd/yyyy")
-        cString1 = Format(cdt2, "MM/dd/yyyy")
+        [cstr] = Format(cdt1, "MM\/dd\/yyyy")
+        cString1 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
 
         cExc = "Select Party.Pname,Party.pcode From Party Where Party.accounttype = (30) Order By Party.Pname"
@@ -95,7 +95,7 @@ Partial Public Class PmsRenrevia4
 
         Sk_LoadCusparty(cExc, 0, cGrid1, ctotal, cFlag, 1, cn, 0, "", "", cExc1, 0, cGrid2, ctotal1, cFlag1, 1, cn, ccon, 0, ccaption, ctotal2, cflg2, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, csrectitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            Exit Function
+            GoTo CloseConn
         End If
 
         Dim nFlgHQ As Integer = 0
@@ -129,7 +129,7 @@ Partial Public Class PmsRenrevia4
 
         If cPcode1 = "" Then
             MsgBox("No Salesman Selection", MsgBoxStyle.Information)
-            SK_FrmCusparty.Close() : Exit Function
+            SK_FrmCusparty.Close() : GoTo CloseConn
         End If
 
         nFlgHQ = 0
@@ -192,7 +192,7 @@ Partial Public Class PmsRenrevia4
         End If
 
         If cSeriesName = "" Then
-            MsgBox("BillSeries Not Found...!!!", MsgBoxStyle.OkOnly) : Exit Function
+            MsgBox("BillSeries Not Found...!!!", MsgBoxStyle.OkOnly) : GoTo CloseConn
         End If
 
         ' Sorting by Len(Invno) before Invno keeps numeric invoice numbers in natural order within
@@ -205,7 +205,7 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty([cstr], 0, cGrid2, ctotal1, cFlag1, 1, cn, 1, "", "SHOW REPORT FOR WINDOW PRINT", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, csrectitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            Exit Function
+            GoTo CloseConn
         End If
 
         Dim nFlgcompname As Integer = 0
@@ -242,7 +242,7 @@ Partial Public Class PmsRenrevia4
         ' ctmpsal holds the last invoice number read, so empty here means no usable row was found.
         If ctmpsal = "" Then
             MsgBox("No Invoice Selected !!!", MsgBoxStyle.Information)
-            SK_FrmCusparty.Close() : Exit Function
+            SK_FrmCusparty.Close() : GoTo CloseConn
         End If
 
         If SK_FrmCusparty.Check1.Checked = True Then
@@ -260,7 +260,7 @@ Partial Public Class PmsRenrevia4
             ' Van printing returns the report name and the quoted invoice list after "@", and no
             ' stack entry is made.
             RG_QuotationVanLoading = "van.rpt@" & csunm
-            Exit Function
+            GoTo CloseConn
         End If
 
 
@@ -283,6 +283,8 @@ Partial Public Class PmsRenrevia4
         retval11.Add("2", DispRecord)
 
         RG_QuotationVanLoading = retval11
+CloseConn:
+        cn.Close()
     End Function
 
 
