@@ -85,20 +85,22 @@ Partial Public Class PmsRenrevia4
             ' A return of 5 from the date dialog ends the function with no report and no return
             ' value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
         Else
             ' With the universal report date, the dialog only opens when a date is missing.
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dcn延_ConnectDb.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Month-first text is needed because the queries below embed these values inside #...#
         ' date literals, which are read as month/day/year. Day 5 of month 3 becomes 03/05/yyyy.
-        fdat = Format(cdt1, "MM/dd/yyyy")
-        tdat = Format(cdt2, "MM/dd/yyyy")
+        fdat = Format(cdt1, "MM\/dd\/yyyy")
+        tdat = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -131,6 +133,7 @@ Partial Public Class PmsRenrevia4
         Sk_LoadCusparty(sql, 1, "Select Type", "3000", "1", 1, dcn延_ConnectDb, 0, "", "SHOW DAY TOTAL", uquery, 0, getgroup, getcolumn, getitem, 1, dcn延_ConnectDb, getyear, 1, getsale, gettout, getcdt, 2, dcn延_ConnectDb, "With Multi Discount,Hide SALE/TOUT/CDT Word", 1, "SELECT MULTI DISCOUNT", "5000", "1", 1, dcn延_ConnectDb)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dcn延_ConnectDb.Close()
         Else
             If (SK_FrmCusparty.cbCheckReject.Checked) = True Then
                 Exit Function
@@ -138,6 +141,7 @@ Partial Public Class PmsRenrevia4
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
 
@@ -324,6 +328,7 @@ Partial Public Class PmsRenrevia4
             ' ()" out of the next query.
             If Accname = "" Then
                 MsgBox("No Transaction Exist")
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
 
@@ -337,10 +342,12 @@ Partial Public Class PmsRenrevia4
             Sk_LoadCusparty(sql, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, dcn延_ConnectDb, 1, "", "Window Preview", uquery, 1, "", "4000", "1", 1, dcn延_ConnectDb)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
 
@@ -379,6 +386,7 @@ Partial Public Class PmsRenrevia4
             ' i_serrpt now counts the selected tax rows, and that count is the value passed on.
             i_serrpt = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dcn延_ConnectDb.Close()
                 Exit Function
             End If
             ' sge is a comma list of column 3 of the ticked tax rows. When no row is ticked, every
@@ -468,6 +476,7 @@ Partial Public Class PmsRenrevia4
 
                 rgquery = RG_SaleRQuery(constring, fdat, tdat, r, acc_cd)
                 SalesRegisterR_Main = rgquery
+                Exit Function
 
             End If
 
