@@ -143,7 +143,7 @@ Partial Public Class PmsRenrevia4
         Ea = rs.RecordCount
 
         If Ea > 0 Then
-            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
             Tu = rs.Fields("Salesman").Value
 
             I = myform.MSHFlexGrid1.Rows
@@ -181,7 +181,7 @@ Partial Public Class PmsRenrevia4
             I = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             Do While Not rs.EOF
-                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
                 Dj = rs.Fields("Invno").Value
                 If Tg = "" Then
                     Tg = rs.Fields("Invno1").Value
@@ -322,7 +322,7 @@ Partial Public Class PmsRenrevia4
                     Dp = Te1
                 End If
 
-                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
                 Dcv = rs.Fields("Invno").Value.ToString
                 If rs.Fields("Product").Value.ToString <> "" Then
 
@@ -414,7 +414,7 @@ Partial Public Class PmsRenrevia4
                 rs = Nothing
             End If
 
-            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
 
             If Dk = "" Then
                 Dk = Dw
@@ -504,7 +504,7 @@ Partial Public Class PmsRenrevia4
             I = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
-            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
 
             rs = Nothing
             rs = New ADODB.Recordset
@@ -513,7 +513,7 @@ Partial Public Class PmsRenrevia4
             Ea = 0
             Ea = rs.RecordCount
             If Ea > 0 Then
-                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
 
                 Eb = 5
                 Dcx = 0
@@ -597,7 +597,7 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.CellFontunderline = True
 
                 Do While Not rs.EOF
-                    If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                    If JK_ReSetProgressbar("Quotation Van Loading Report ", "Preparing...", 0, 0, "", -1) = True Then GoTo CloseCon
                     I = myform.MSHFlexGrid1.Rows
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
@@ -713,5 +713,12 @@ Partial Public Class PmsRenrevia4
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
         myform = Nothing
+CloseCon:
+        If IsNothing(rs) = False Then
+            If rs.State = 1 Then rs.Close()
+            rs = Nothing
+        End If
+        If con.State = 1 Then con.Close()
+        con = Nothing
     End Sub
 End Class
