@@ -45,8 +45,8 @@ Partial Public Class PmsRenrevia4
 
         ' Jet date literals between # signs are read month first, so dates are formatted
         ' MM/dd/yyyy whatever the machine's regional setting is.
-        Dim st1 As Object = Format(cdt1, "MM/dd/yyyy")
-        Dim st2 As Object = Format(cdt2, "MM/dd/yyyy")
+        Dim st1 As Object = Format(cdt1, "MM\/dd\/yyyy")
+        Dim st2 As Object = Format(cdt2, "MM\/dd\/yyyy")
         ' temp3 is emptied first so the printed report holds only this run's rows.
         cnac.Execute("delete * from temp3")
         ' Column order matters: the party name is written by index 1, which must be Particulars.
@@ -110,9 +110,9 @@ Partial Public Class PmsRenrevia4
         Dim stro1 As Object = "select '11' as type1, 'foot-' as type, footerdetail.mno,footerdetail.dramount,footerdetail.cramount,footerdetail.acctype,footerdetail.mdate,'' as mop,'' as narration, '' as mopdate,'' as mopno,'' as mopbank,'' as moppay, '' as cleardate,party.pname,party.pcode from footerdetail inner join party  on footerdetail.pcode =party.pcode where footerdetail.mdate between #" & st1 & "# and #" & st2 & "# and footerdetail.pcode = " & LTrim(Str(PC)) & ""
 
 
-        ' UNION drops rows that are identical across every column. Rows are sorted by date, then
+        ' UNION ALL keeps rows that are identical across every column. Rows are sorted by date, then
         ' type1. Type1 is text, so on the same date '10' and '11' sort between '1' and '2'.
-        stra = "" & stra & " Union " & stry & " Union " & stry2 & " Union " & strt2 & "Union " & str2 & " union " & str4 & " Union " & strj1 & " Union " & strj11 & " Union " & strp & " Union " & stri & " union " & stro1 & " order by mdate, type1,type "
+        stra = "" & stra & " Union All " & stry & " Union All " & stry2 & " Union All " & strt2 & "Union All " & str2 & " union all " & str4 & " Union All " & strj1 & " Union All " & strj11 & " Union All " & strp & " Union All " & stri & " union all " & stro1 & " order by mdate, type1,type "
         mview.Clear()
         da = New OleDb.OleDbDataAdapter(stra, cnpb)
         da.Fill(mview)
@@ -122,12 +122,14 @@ Partial Public Class PmsRenrevia4
         Dim m As Object = 10
         Dim t1 As String
         Dim t2 As String
+        Dim hdr As Integer = 0
 
 
         ' For account types 12, 13 and 20 and party codes 4, 8, 9 and 10, no name row or
         ' opening-balance row is added.
         If (tblG.Rows(0).Item("ACCOUNTTYPE") = 12 Or tblG.Rows(0).Item("ACCOUNTTYPE") = 13 Or tblG.Rows(0).Item("ACCOUNTTYPE") = 20 Or PC = 8 Or PC = 9 Or PC = 10 Or PC = 4) Then
         Else
+            hdr = 2
             newtblr = newtbl.NewRow
             newtblr(1) = pname
             newtbl.Rows.Add(newtblr)
@@ -184,7 +186,7 @@ Partial Public Class PmsRenrevia4
                 t3 = "Voucher"
                 t2 = "VHR-"
                 q = dtbl1.Rows(i).Item("type1")
-            ElseIf dtbl1.Rows(i).Item("type") = " -" Then
+            ElseIf dtbl1.Rows(i).Item("type") = "foot-" Then
                 tblff = Nothing
                 t1 = "footerdetail"
                 t3 = ""
@@ -242,7 +244,7 @@ Partial Public Class PmsRenrevia4
                 If q <> 11 Then
                     newtblr("no") = t2 + LTrim(dtbl1.Rows(i).Item("mno"))
                 Else
-                    newtblr("no") = dtbl1.Rows(k).Item("type") & "" & LTrim(dtbl1.Rows(i).Item("mno"))
+                    newtblr("no") = dtbl1.Rows(i).Item("type") & "" & LTrim(dtbl1.Rows(i).Item("mno"))
                 End If
 
                 strmno = LTrim(dtbl1.Rows(i).Item("mno"))
@@ -416,12 +418,12 @@ Partial Public Class PmsRenrevia4
         Dim cb As New OleDb.OleDbCommandBuilder(da)
         da.Fill(tbl5)
         Dim r As DataRow
-        ' Rows 0 and 1 hold the party name and opening balance, so entries start at row 2, and
+        ' When rows 0 and 1 hold the party name and opening balance, entries start at row 2, and
         ' every temp3 row repeats that name and balance.
-        For k = 2 To newtbl.Rows.Count - 1
+        For k = hdr To newtbl.Rows.Count - 1
             r = tbl5.NewRow
-            r.Item("pname") = newtbl.Rows(0).Item("Particulars")
-            r.Item("curbal") = newtbl.Rows(1).Item("Balance")
+            r.Item("pname") = pname
+            If hdr = 2 Then r.Item("curbal") = newtbl.Rows(1).Item("Balance")
             r.Item("AdjBillno") = newtbl.Rows(k).Item("no").ToString()
             r.Item("AdjBillDate") = newtbl.Rows(k).Item("date")
             r.Item("string1") = newtbl.Rows(k).Item("Particulars").ToString()
