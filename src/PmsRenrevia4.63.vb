@@ -43,6 +43,7 @@ Partial Public Class PmsRenrevia4
         Dim tamt As Double = 0
         Dim prodcode As Long
         Dim j As Integer
+        Dim hdr As Integer
         Dim Param As New DataTable
         ' Row 0 of PARAMETER supplies the toutreportword and tinreportword labels used in
         ' adjustment text.
@@ -55,8 +56,8 @@ Partial Public Class PmsRenrevia4
         con.Open(constr)
         ' Access date literals between # signs are read month first. For example, 5 March becomes
         ' #03/05/yyyy#, and a day-first string would swap day and month for days up to 12.
-        bdat = Format(cdt1, "MM/dd/yyyy")
-        edat = Format(cdt2, "MM/dd/yyyy")
+        bdat = Format(cdt1, "MM\/dd\/yyyy")
+        edat = Format(cdt2, "MM\/dd\/yyyy")
 
         ' temp3 is cleared once, before any account, through the ADO connection. All later reads
         ' and writes use cn1.
@@ -98,6 +99,8 @@ Partial Public Class PmsRenrevia4
             tstr = "SELECT party.* FROM party WHERE party.pcode =" & prodcode & "" & ""
             rs6.Clear()
             rs3.Clear()
+            tqty = 0
+            tamt = 0
             da = New OleDb.OleDbDataAdapter(tstr, cn1)
             da.Fill(rs6)
             da.Dispose()
@@ -241,6 +244,7 @@ Partial Public Class PmsRenrevia4
             da.Dispose()
 
             rst = 10
+            hdr = 0
             ' Accounts of type 12, 13 or 20, and codes 4, 8, 9 and 10, get no name row and no
             ' opening-balance row.
             If (rs6.Rows(0)("ACCOUNTTYPE") = 12) Or (rs6.Rows(0)("ACCOUNTTYPE") = 13) Or (rs6.Rows(0)("ACCOUNTTYPE") = 20) Or (prodcode = 8) Or (prodcode = 9) Or (prodcode = 10) Or (prodcode = 4) Then
@@ -260,6 +264,7 @@ Partial Public Class PmsRenrevia4
                 rrows("Balance") = Format(Val(openbal * -1), "########0.00") & " Cr."
             End If
             rs3.Rows.Add(rrows)
+            hdr = 2
 65:
             nstr = cdt1
             nstr3 = 0
@@ -295,7 +300,7 @@ Partial Public Class PmsRenrevia4
                     jstr = "Voucher"
                     p2str = "VHR-"
                     trcase = rdisp.Rows(j).Item("type1")
-                ElseIf rdisp.Rows(j).Item("type") = " -" Then
+                ElseIf rdisp.Rows(j).Item("type") = "foot-" Then
                     rs4 = Nothing
                     fstr = "footerdetail"
                     jstr = ""
@@ -379,7 +384,7 @@ Partial Public Class PmsRenrevia4
                         ' "SALE-105".
                         rrows("no") = p2str & LTrim(rdisp.Rows(j).Item("mno"))
                     Else
-                        rrows("no") = rdisp.Rows(rst).Item("type") & "" & LTrim(rdisp.Rows(j).Item("mno"))
+                        rrows("no") = rdisp.Rows(j).Item("type") & "" & LTrim(rdisp.Rows(j).Item("mno"))
                     End If
                     nstr = LTrim(rdisp.Rows(j).Item("mno"))
 
@@ -1141,7 +1146,8 @@ Partial Public Class PmsRenrevia4
                         End If
 
                         rs1.Clear()
-                    ElseIf rdisp.Rows(j).Item("type") = "DBT-" Then
+                    End If
+                    If rdisp.Rows(j).Item("type") = "DBT-" Then
                         tstr = "select adjustvalue.* from  adjustvalue where (type = 3) " _
                         & "and totype = 'TransferOut' and fromno in(?)"
                         rs1.Clear()
@@ -1161,7 +1167,8 @@ Partial Public Class PmsRenrevia4
                             End While
                         End If
 
-                    ElseIf rdisp.Rows(j).Item("type") = " CDT-" Then
+                    End If
+                    If rdisp.Rows(j).Item("type") = "DBT-" Then
                         rs1.Clear()
                         tstr = "select adjustvalue.* from  adjustvalue where (type = 3) " _
                         & "and totype = 'Opening' and fromno in(?)"
@@ -1212,9 +1219,9 @@ Partial Public Class PmsRenrevia4
             Dim cb As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(da11)
             da11.Fill(rs159)
             Dim newrrows As DataRow
-            ' Starting at 2 skips the name and opening-balance rows. Those values are instead
-            ' copied onto every row through pname and curbal.
-            For rst = 2 To rs3.Rows.Count - 1
+            ' Starting at hdr skips the name and opening-balance rows when they were added. Those
+            ' values are instead copied onto every row through pname and curbal.
+            For rst = hdr To rs3.Rows.Count - 1
                 newrrows = rs159.NewRow
                 newrrows("AdjBillno") = rs3.Rows(rst)("no").ToString
                 newrrows("string1") = rs3.Rows(rst)("Particulars").ToString
@@ -1231,13 +1238,14 @@ Partial Public Class PmsRenrevia4
                 newrrows("double3") = rs3.Rows(rst)("mrp")
                 newrrows("double4") = rs3.Rows(rst)("amount")
                 newrrows("double5") = rs3.Rows(rst)("netamount")
-                ' Every row repeats the account name and opening balance from rs3 rows 0 and 1.
-                newrrows("pname") = rs3.Rows(0)("Particulars")
-                newrrows("curbal") = rs3.Rows(1)("Balance")
+                ' Every row repeats the account name and, when added, the opening balance from rs3
+                ' row 1.
+                newrrows("pname") = Moname(i)
+                If hdr = 2 Then newrrows("curbal") = rs3.Rows(1)("Balance")
                 ' The rate column holds the row's position in rs3, not a price.
                 newrrows("rate") = rst
-                ' tqty and tamt are never reset between accounts. Each account's rows therefore
-                ' carry totals for all accounts processed so far in this call.
+                ' tqty and tamt are reset for each account, so each account's rows carry that
+                ' account's totals.
                 newrrows("qty") = tqty
                 newrrows("amount") = tamt
                 newrrows("pcode") = prodcode
