@@ -63,19 +63,21 @@ Partial Public Class PmsRenrevia4
             ' A dialog result of 5 ends the call, returning nothing and leaving the stack
             ' unchanged.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = ("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = ("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
 
         End If
-        csdate1 = Format(cdt1, "MM/dd/yyyy")
-        csdate2 = Format(cdt2, "MM/dd/yyyy")
+        csdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        csdate2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
