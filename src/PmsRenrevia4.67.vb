@@ -56,6 +56,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' No party row for acc means ReturnTax is never assigned, so the caller receives Nothing.
         If rs21.RecordCount <= 0 Then
+            If connInner.State = 1 Then connInner.Close() : connInner = Nothing
         Else
             sacc2 = cdtt2 : sacc = rs20!yearfrom
             ' If the company's year start from the first company row falls after the range start,
