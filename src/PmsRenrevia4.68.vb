@@ -73,11 +73,13 @@ Partial Public Class PmsRenrevia4
             rsdateFill.Close()
             ' A return of 5 from the date dialog ends the function with no report and no result.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                ScndAdoCon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    ScndAdoCon.Close()
                     Exit Function
                 End If
             End If
@@ -85,8 +87,8 @@ Partial Public Class PmsRenrevia4
 
 
         ' Dates are passed on as MM/dd/yyyy text, e.g. 31 March 2024 becomes "03/31/2024".
-        stdt = Format(cdt1, "MM/dd/yyyy")
-        endate = Format(cdt2, "MM/dd/yyyy")
+        stdt = Format(cdt1, "MM\/dd\/yyyy")
+        endate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -106,6 +108,8 @@ Partial Public Class PmsRenrevia4
         ' Only the header row in the group grid means there are no groups to choose, so no report
         ' is run.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            ScndAdoCon.Close()
+            Sk_ModCusparty.SK_FrmCusparty.Close()
             Exit Function
         End If
 
@@ -123,10 +127,11 @@ Partial Public Class PmsRenrevia4
 
         Dim kk As Object, KKarr(100) As String
 
-        ' Rows marked 0 in column 1 have their column 2 value gathered into KKarr, which has slots
-        ' 0 to 100; stkk counts them.
+        ' Rows marked 0 in column 1 have their column 2 value gathered into KKarr, which has at
+        ' least slots 0 to 100 and grows as needed; stkk counts them.
         For kk = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(kk, 1) = 0 Then
+                If stkr > UBound(KKarr) Then ReDim Preserve KKarr(stkr)
                 KKarr(stkr) = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(kk, 2)
                 stkk = stkk + 1
                 stkr = stkr + 1
