@@ -226,7 +226,7 @@ Partial Public Class PmsRenrevia4
         strSql = "select * from parameter"
         rsParameter = Nothing
         rsParameter = New ADODB.Recordset
-        rsParameter.Open(strSql, conn, ADODB.CursorTypeEnum.adOpenStatic)
+        rsParameter.Open(strSql, conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
 
         strSql = "select party.* from  party order by pname"
         rsParty = Nothing
@@ -247,14 +247,15 @@ Partial Public Class PmsRenrevia4
         groupCount = 0
         l = 0
 
-        ' With no account groups the sub returns here, leaving the shown grid with only its
-        ' header.
-        If rsGroup.RecordCount > 0 Then
+        ' With no account groups, or when they cannot be read, the sub returns here, leaving the
+        ' shown grid with only its header.
+        If rsGroup.State = 1 AndAlso rsGroup.RecordCount > 0 Then
             While Not rsGroup.EOF
                 groupCount = groupCount + 1
                 rsGroup.MoveNext()
             End While
         Else
+            If conn.State = 1 Then conn.Close()
             Exit Sub
         End If
 
@@ -278,6 +279,7 @@ Partial Public Class PmsRenrevia4
                 If Val(positionValue) = 1 Then
                     processId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", processTitle)
                 ElseIf SK_ModGlobal.pmsProcessStatus(processId, "") Then
+                    If conn.State = 1 Then conn.Close()
                     Exit Sub
                 End If
                 statusText = "Gathering Information....."
@@ -321,6 +323,10 @@ Partial Public Class PmsRenrevia4
             ' A flagged tax group adds its tax summary to the group and report totals before its
             ' parties are processed, without a grid row of its own.
             If taxGroupFlag = 1 Then
+                openDr = 0
+                openCr = 0
+                debitAmt = 0
+                creditAmt = 0
                 balance = MR_ReturnBalanceTaxSumm_ORG(constring, partyCode, cdt1, rsPartyOpen, rsCompany)
                 openBal = balance
                 If balance >= 0 Then
@@ -402,6 +408,7 @@ Partial Public Class PmsRenrevia4
                         balance = InputBox("Enter Opening Stock Value", "", VB.Format(balance, "#########0.00"))
                         If rsParameter.Fields("opstockvalue").Value = 0 Then
                             rsParameter.Fields("opstockvalue").Value = balance
+                            rsParameter.Update()
                         End If
                     Else
                         balance = 0
@@ -907,7 +914,7 @@ Partial Public Class PmsRenrevia4
             ' With gtype 0, even a group with no parties is listed.
             If groupOpDr <> 0 Or groupOpCr <> 0 Or groupDebit <> 0 Or groupCredit <> 0 Or groupClDr <> 0 Or groupClCr <> 0 Or gtype = 0 Then
                 ' Groups without party rows get their header here, directly above the total.
-                If subGroupFlag = 0 Then
+                If subGroupFlag = 0 And headerFlag = 1 Then
                     Form11.MSHFlexGrid1.row = rowNo
                     Form11.MSHFlexGrid1.col = 1
                     Form11.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
