@@ -8,12 +8,12 @@ Partial Public Class PmsRenrevia4
     ''' Builds the sales register in two dialog steps. The first picks transaction types, invoice
     ''' series and the amount basis. The second lists the tax accounts used in the period with the
     ''' report options. The result either goes to RG_GetSaleRTaxValue or is pushed onto DispRecord
-    ''' and shown through SalesRegisterR_Org. It returns retval11 holding DispStack under "1" and
-    ''' DispRecord under "2".
+    ''' and shown through SalesRegisterR_Org. After RG_GetSaleRTaxValue it returns the print query
+    ''' of RG_SaleRQuery, else retval11 holding DispStack under "1" and DispRecord under "2".
     ''' </summary>
     Public Function SalesRegisterR_Main_Org(ByVal myform As Object, ByVal constring As Object, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal LetterFormat As Integer = 0) As Object
-        ' Every runtime error is skipped and execution goes on at the next statement, so a failed
-        ' open or query leaves values empty rather than stopping the routine.
+        ' Runtime errors are skipped and execution goes on at the next statement. A failed query
+        ' of the tax accounts is checked where it runs and ends the routine.
         On Error Resume Next
         Dim cncus As ADODB.Connection
         Dim RecsetCompany As ADODB.Recordset
@@ -98,19 +98,21 @@ Partial Public Class PmsRenrevia4
             End If
             RecsetCompany.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cncus.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cncus.Close()
                     Exit Function
                 End If
             End If
         End If
         ' The dates are embedded in Jet/Access #...# literals, which read month first. For
         ' example, 5 March 2024 becomes #03/05/2024#.
-        fromdt = Format(cdt1, "MM/dd/yyyy")
-        todt = Format(cdt2, "MM/dd/yyyy")
+        fromdt = Format(cdt1, "MM\/dd\/yyyy")
+        todt = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Sale1 = 0
@@ -354,7 +356,13 @@ Partial Public Class PmsRenrevia4
                 End If
                 ' The outer distinct removes account codes that repeat across the unioned queries.
                 Sqlc = "select distinct acc_cd from (" & RecCodeDetail & ")"
+                Err.Clear()
                 rssale.Open(Sqlc, cncus, ADODB.CursorTypeEnum.adOpenStatic)
+                If Err.Number <> 0 Then
+                    MsgBox(Err.Description)
+                    cncus.Close()
+                    Exit Function
+                End If
 
                 PartyList = ""
                 ' PartyList is a comma-separated list of unquoted account codes for the IN clause
@@ -368,6 +376,7 @@ Partial Public Class PmsRenrevia4
 
                     rssale.MoveNext()
                 End While
+                rssale.Close()
                 ' When no tax account was used in the period, only a message is shown and nothing
                 ' is returned.
                 If PartyList = "" Then
@@ -380,10 +389,12 @@ Partial Public Class PmsRenrevia4
 
                     Call Sk_LoadCusparty(Sqlstr, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cncus, 1, "", "Window Preview", Ck, 1, "", "4000", "1", 1, cncus, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
                     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                        cncus.Close()
                         Exit Function
                     End If
 
                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        cncus.Close()
                         Exit Function
                     End If
 
@@ -424,6 +435,7 @@ Partial Public Class PmsRenrevia4
 
                     rowpp = 0
                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        cncus.Close()
                         Exit Function
                     End If
                     ' bpp collects the column 3 codes of ticked rows, and with none ticked it
@@ -499,15 +511,16 @@ Partial Public Class PmsRenrevia4
 
                     If SK_FrmCusparty.Check1.Checked = True Then
                         temp = 0
-                        If Sale1 = 1 Then
+                        If Sale1 = 1 And Tout1 = 1 Then
+                            temp = 3
+                        ElseIf Sale1 = 1 Then
                             temp = 1
                         ElseIf Tout1 = 1 Then
                             temp = 2
-                        ElseIf Sale1 = 1 And Tout1 = 1 Then
-                            temp = 3
                         End If
 
                         SalesRegisterR_Main_Org = RG_SaleRQuery(constring, fromdt, todt, temp, Sqlstr2)
+                        Exit Function
                     End If
                     retval11.Add("1", DispStack)
                     retval11.Add("2", DispRecord)
@@ -515,6 +528,9 @@ Partial Public Class PmsRenrevia4
 
                 End If
             End If
+        End If
+        If cncus.State = ADODB.ObjectStateEnum.adStateOpen Then
+            cncus.Close()
         End If
         Exit Function
 
