@@ -96,6 +96,10 @@ Partial Public Class PmsRenrevia4
 		' With no party row the function exits before assigning a result, so the caller gets
 		' Nothing rather than a number.
 		If rs16.RecordCount <= 0 Then
+			If db.State = 1 Then
+				db.Close()
+				db = Nothing
+			End If
 			Exit Function
 		End If
 
