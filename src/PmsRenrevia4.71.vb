@@ -82,7 +82,10 @@ Partial Public Class PmsRenrevia4
 
         ' When no party row matches acc, the function leaves before setting its result, so the
         ' caller receives Nothing.
-        If rsacc.RecordCount <= 0 Then Exit Function
+        If rsacc.RecordCount <= 0 Then
+            If cn.State = 1 Then cn.Close() : cn = Nothing
+            Exit Function
+        End If
 
         mdate = cdtt2
         ' yearfrom is read from whichever company row the recordset is on.
