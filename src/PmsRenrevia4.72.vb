@@ -84,7 +84,13 @@ Partial Public Class PmsRenrevia4
             mtot22.Open(strsql, scnn, adOpenStatic)
         End If
         ' No party row: returns the function's own unassigned value, i.e. Nothing.
-        If mtot23.RecordCount <= 0 Then Return MR_ReturnRoundBalance_ORG
+        If mtot23.RecordCount <= 0 Then
+            If scnn.State = 1 Then
+                scnn.Close()
+                scnn = Nothing
+            End If
+            Return MR_ReturnRoundBalance_ORG
+        End If
         dt2 = cdtt2
         dt1 = mtot22.Fields("yearfrom").Value
         ' Opening balance is debit minus credit, e.g. dropening 500, cropening 200 gives 300.
