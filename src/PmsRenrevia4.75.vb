@@ -87,6 +87,10 @@ Partial Public Class PmsRenrevia4
         End If
         ' When acc matches no party row the function returns Nothing rather than a number.
         If mytablexxx.RecordCount <= 0 Then
+            If Mycnn1.State = ADODB.ObjectStateEnum.adStateOpen Then
+                Mycnn1.Close()
+                Mycnn1 = Nothing
+            End If
             Exit Function
         End If
 
