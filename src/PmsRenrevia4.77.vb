@@ -81,7 +81,10 @@ Partial Public Class PmsRenrevia4
 
         With lrstmysqlmys
             ' With no party row for acc, the function returns Nothing rather than a number.
-            If .RecordCount <= 0 Then Exit Function
+            If .RecordCount <= 0 Then
+                If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
+                Exit Function
+            End If
             xcdtt2 = cdtt2
             xcdtt = lrstmysqlct.Fields("yearfrom").Value
             ' A period that starts before the financial year returns the opening amount. That
@@ -325,7 +328,7 @@ Partial Public Class PmsRenrevia4
             ltobeadded = Val(lcap) + Val(ltransferout) + Val(ltransferin) + Val(lp354_2) + Val(lp703_2) _
             + Val(tobptransferin) + Val(lw400001) + Val(lopening) + Val(lcap_2) _
       + Val(totalbill65) + Val(tobptransfer) - (Val(MR_addas) + Val(MR_addby) + Val(lp354) + Val(lp703) + Val(lp702) + Val(totalbill62) + Val(tobpsale) + Val(ls101) + Val(ls350001) + Val(lgrandtransferout_2))
-            ' State 1 is an open connection. Only this line and the early return close it.
+            ' State 1 is an open connection. Only this line and the early returns close it.
             If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
             ' The result is text such as "-150.70", not a Double.
             MR_ReturnRound_ORG = Format(CDbl(ltobeadded), "##########0.00")
