@@ -4,7 +4,7 @@ Partial Public Class PmsRenrevia4
     ''' <summary>
     ''' Returns the net tax-account balance between cdtt and cdtt2 for party acc. DC picks the side:
     ''' 1 for debit, 2 for credit. Any other DC value leaves every total at zero and returns "0.00".
-    ''' The return type varies by path: Nothing when the party is not found, a numeric 0 when the
+    ''' The return type varies by path: Nothing when the party is not found or a statement failed, a numeric 0 when the
     ''' year starts after cdtt, otherwise a string with two decimals.
     ''' </summary>
     Function MR_ReturnTax_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, ByVal xMypara328 As ADODB.Recordset, ByVal mytxpln2 As Recordset, Optional ByVal xMytablep333 As Recordset = Nothing, Optional ByVal xMytablec11000 As Recordset = Nothing) As Object
@@ -72,6 +72,10 @@ Partial Public Class PmsRenrevia4
 
         ' An account with no party row exits here, and the function returns Nothing.
         If myTmptxrp.RecordCount <= 0 Then
+            If MyCon.State = 1 Then
+                MyCon.Close()
+                MyCon = Nothing
+            End If
             Exit Function
         End If
         dbt_r = cdtt2
@@ -487,6 +491,9 @@ Partial Public Class PmsRenrevia4
         If MyCon.State = 1 Then
             MyCon.Close()
             MyCon = Nothing
+        End If
+        If Err.Number <> 0 Then
+            Exit Function
         End If
         ' The result is a string with two decimals and no thousands separator.
         MR_ReturnTax_ORG = Format(finalTaxval, "##########0.00")
