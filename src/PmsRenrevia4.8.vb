@@ -43,12 +43,14 @@ Partial Public Class PmsRenrevia4
             ' The date dialog always opens on this path. A return of 5 ends the method without a
             ' report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' With the shared report dates, the dialog opens only when a bound is missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -56,9 +58,9 @@ Partial Public Class PmsRenrevia4
         Dim hcdt1 As Object
         ' Dates go into the SQL as #...# literals, which Jet/Access reads month first. Example: 5
         ' April 2019 becomes #04/05/2019#.
-        hcdt1 = Format(cdt1, "MM/dd/yyyy")
+        hcdt1 = Format(cdt1, "MM\/dd\/yyyy")
         Dim hcdt2 As Object
-        hcdt2 = Format(cdt2, "MM/dd/yyyy")
+        hcdt2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         Dim ck_sale As Object = 0
@@ -81,6 +83,7 @@ Partial Public Class PmsRenrevia4
         ash_type_qjoin = "1"
         Sk_LoadCusparty(taxsql, 1, "Select Type", "3000", "1", 1, cn, 0, "", "SHOW DAY TOTAL", "SELECT BILLSERIES.SERIESNAME, BILLSERIES.SERIALNO FROM BILLSERIES where BillType='SALE' OR BillType='TOUT' ", 0, "SERIES NAME, SERIES NO", "3000,2000", "1,1", 1, cn, "|SL|SALE AMT, NET AMT, ON AMT", 1, ash_type_query, ash_type_qfield, ash_type_qjoin, 2, cn, "With Multi Discount", 1, "SELECT MULTI DISCOUNT", "3000", "1", 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
         Else
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
                 Exit Function
@@ -88,6 +91,7 @@ Partial Public Class PmsRenrevia4
             ' A grid with only its header row has no choices, so nothing is reported.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                cn.Close()
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
                     ck_sale = 1
@@ -295,6 +299,7 @@ Partial Public Class PmsRenrevia4
                 ' runs.
                 If db_sdgf = "" Then
                     MsgBox("No Transaction Exist")
+                    cn.Close()
                     Exit Function
                 End If
 
@@ -304,13 +309,14 @@ Partial Public Class PmsRenrevia4
                 Sk_LoadCusparty(taxsql, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, 1, "", "Window Preview", "SHOW NO OF CASE,SHOW PRODUCT DETAIL,SHOW VAT WISE FREE PRODUCTS,|SL|TRANSACTED TAX ONLY,REGISTER PARTY,UNREGISTER PARTY,WITHOUT ZERO RATED TAX", 1, "", "4000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+                    cn.Close()
                     Exit Function
                 End If
 
                 ' The same form is reused for the second dialog, so these checks read the tax and
                 ' option selections, not the type selections.
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
                 Dim ck_noofcase As Boolean
@@ -364,6 +370,7 @@ Partial Public Class PmsRenrevia4
                 ck_prty = 0
 
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
                 Dim t_prty As Object
@@ -451,22 +458,23 @@ Partial Public Class PmsRenrevia4
                 SK_FrmCusparty.Close()
 
 
-                ' The legend is reset from the type choice: 1 when Sale is selected, otherwise 2
-                ' when Transferout is.
+                ' The legend is reset from the type choice: 3 when both Sale and Transferout are
+                ' selected, otherwise 1 when Sale is, otherwise 2 when Transferout is.
                 If SK_FrmCusparty.Check1.Checked = True Then
                     ck_legend = 0
-                    If ck_sale = 1 Then
+                    If ck_sale = 1 And ck_tout = 1 Then
+                        ck_legend = 3
+                    ElseIf ck_sale = 1 Then
                         ck_legend = 1
                     ElseIf ck_tout = 1 Then
                         ck_legend = 2
-                    ElseIf ck_sale = 1 And ck_tout = 1 Then
-                        ck_legend = 3
                     End If
 
                     Dim sq_y As String
 
                     sq_y = RG_SaleRQuery(constring, hcdt1, hcdt2, ck_legend, n_par)
                     SalesRegisterR_Main_OriginalRunning28082019 = sq_y
+                    Exit Function
                 End If
 
                 ' Key "1" holds the stack depth and key "2" holds the record array.
