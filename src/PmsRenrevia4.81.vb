@@ -121,6 +121,10 @@ Partial Public Class PmsRenrevia4
 
                 clstocktot = openbal
                 MR_ReturnBalance_ORG_g011221 = clstocktot
+                If rs5.State = 1 Then rs5.Close()
+                If rsc.State = 1 Then rsc.Close()
+                If rs.State = 1 Then rs.Close()
+                If cnmst.State = 1 Then cnmst.Close()
             Else
 
                 ' Account types 1 and 2 are party ledgers. Sales, posted transfers out and debit
@@ -249,13 +253,13 @@ Partial Public Class PmsRenrevia4
                         End If
 
 
-                        ' The purchase otheradj total below assigns totprodwisedisc again whenever
-                        ' that sum is not Null.
+                        ' The purchase otheradj total below counts only when the period has no
+                        ' debit note, as in MR_ReturnBalance.
                         rp2 = Nothing
                         rp2 = New ADODB.Recordset
 
                         rp2.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# ", cnmst, 3, -1, -1)
-                        If IsDBNull(rp2.Fields("puractot").Value) Then
+                        If IsDBNull(rp2.Fields("puractot").Value) Or totprodwisedisc <> 0 Then
                         Else
                             ' The sign is dropped, so -40 and 40 both give 40. The value is then
                             ' subtracted as a credit.
@@ -599,6 +603,10 @@ Partial Public Class PmsRenrevia4
                 End If
                 MR_ReturnBalance_ORG_g011221 = clstocktot
             End If
+        Else
+            If rsc.State = 1 Then rsc.Close()
+            If rs.State = 1 Then rs.Close()
+            If cnmst.State = 1 Then cnmst.Close()
         End If
 
 
