@@ -30,6 +30,7 @@ Partial Public Class PmsRenrevia4
 		mytemp.Filter = "taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "'"
 		' When the plan has no rows, the function returns Nothing, not 0.
 		If mytemp.RecordCount <= 0 Then
+			cn.Close()
 			Exit Function
 		End If
         ' With an account given, the result is that account's share of the plan's tax. A plan with
@@ -45,6 +46,7 @@ Partial Public Class PmsRenrevia4
 			End If
 			If crc = 0 Then
 				MR_TaxCal_ORG = 0
+				cn.Close()
 				Exit Function
 			End If
         End If
@@ -280,17 +282,17 @@ Partial Public Class PmsRenrevia4
             End If
             rs.Close()
             ' A dialog result of 5 ends the function without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If (IsDate(cdt1) = False) Or cdt1 = CDate("12:00:00 AM") Or ((IsDate(cdt2) = False) Or cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         Dim sts, ens As String
         Dim CON1 As String
         ' The report gets the dates as MM/dd/yyyy text, whatever the system's date format.
-        sts = Format(cdt1, "MM/dd/yyyy")
-        ens = Format(cdt2, "MM/dd/yyyy")
+        sts = Format(cdt1, "MM\/dd\/yyyy")
+        ens = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         CON1 = "Select groupaccount.groupname, groupaccount.groupaccno from groupaccount order by groupaccount.groupname"
@@ -306,8 +308,8 @@ Partial Public Class PmsRenrevia4
         ' The same form is read after this call, so it must still be open until the grids below
         ' are read.
         Sk_LoadCusparty("Only Dr, Only Cr, |SL| All", 1, "Select Type", "3000", "1", 2, cn, 0, "", "", CON1, 0, DTYPE1, DHead, DTYPE2, 1, cn, SL1, 1, "", "3000", "1", 1, cn, "Avoid Discontinue Party", 1, "", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, atipre, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim bal As Integer
         bal = 0
 
@@ -327,7 +329,7 @@ Partial Public Class PmsRenrevia4
         End If
 
         charge = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For cd = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 1) = 1 Then
                 If equip1 = "" Then
