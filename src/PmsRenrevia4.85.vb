@@ -78,7 +78,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' With no party row the function returns Nothing rather than a formatted amount. Callers
         ' must allow for a non-string result.
-        If rs1.RecordCount <= 0 Then Exit Function
+        If rs1.RecordCount <= 0 Then cm3.Close() : Exit Function
         ddd = cdtt2
         ' Only the first company row's yearfrom is read.
         s = rs11000.Fields("yearfrom").Value
