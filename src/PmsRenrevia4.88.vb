@@ -79,6 +79,12 @@ Partial Public Class PmsRenrevia4
         ' The account must exist in party. Otherwise the function ends here with no value
         ' assigned, so callers get Nothing rather than "0.00".
         If rsqry.RecordCount <= 0 Then
+            If rsqry.State = 1 Then rsqry.Close()
+            If rscom.State = 1 Then rscom.Close()
+            If csm1.State = 1 Then
+                csm1.Close()
+                csm1 = Nothing
+            End If
             Exit Function
         End If
 
