@@ -147,6 +147,7 @@ Partial Public Class PmsRenrevia4
 
         ' With no matching party row nothing is assigned, so the function returns Nothing.
         If g34.RecordCount <= 0 Then
+            If cl333.State = 1 Then cl333.Close() : cl333 = Nothing
         Else
 
             tt2 = cdtt2
