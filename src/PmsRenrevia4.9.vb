@@ -17,9 +17,10 @@ Partial Public Class PmsRenrevia4
 	''' equal to the column count.
 	''' </summary>
 	Sub NK_SALE_R_HEADING(ByVal constring As String, ByVal myform As Object, ByRef Head As Object, ByVal multidis As Object, ByVal W_MULTID As Object, ByVal mytemp2 As ADODB.Recordset, ByVal calon As Object, ByVal mrec As Object, ByVal P_AcName As Object, ByVal sw_nocase As Boolean, ByVal sw_product As Boolean, ByVal sw_FreeGoods As Boolean, ByVal gstcol As Boolean)
-        ' Any failure, such as a missing parameter field or a Head write past its bounds, is
-        ' skipped and the next line runs.
-        On Error Resume Next
+        ' A connection or parameter table that cannot open closes the connection and is raised
+        ' to the caller. After that, any failure, such as a missing parameter field or a Head
+        ' write past its bounds, is skipped and the next line runs.
+        On Error GoTo HeadingErr
 		Dim I As Object
 		Dim J As Object
 		Dim K As Object
@@ -30,6 +31,7 @@ Partial Public Class PmsRenrevia4
 		Dim rsParameter As New ADODB.Recordset
 		If rsParameter.State = 1 Then rsParameter.Close()
 		rsParameter.Open("select * from parameter", cnErr, ADODB.CursorTypeEnum.adOpenStatic)
+		On Error Resume Next
         Dim cc As Integer = 1
 
         Head(cc) = "Inv. No."
@@ -337,5 +339,9 @@ Partial Public Class PmsRenrevia4
         ' Must follow the loop, which would otherwise leave the last column at 1500.
         myform.MSHFlexGrid1.set_ColWidth(myform.MSHFlexGrid1.Cols - 1, 2000)
         If cnErr.State = 1 Then cnErr.Close()
+        Exit Sub
+HeadingErr:
+        If cnErr.State = 1 Then cnErr.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 End Class
