@@ -96,6 +96,7 @@ Partial Public Class PmsRenrevia4
 
         ' An unknown account returns without a value, so the caller gets Nothing.
         If myRecppo.RecordCount <= 0 Then
+            If clcon.State = 1 Then clcon.Close() : clcon = Nothing
             Exit Function
         End If
 
@@ -152,7 +153,7 @@ Partial Public Class PmsRenrevia4
 
                 ' Only transfer-ins posted in the account and with a negative
                 ' cashdiscountamount are summed.
-                cdtt22 = "select sum(transferin." & zz2 & ") as billtot from  transferin where sdate between #" & Mid(prdate, 4, 2) & "-" & Mid(prdate, 1, 2) & "-" & Mid(prdate, 7, 4) & "# and #" & Mid(prdtto, 4, 2) & "-" & Mid(prdtto, 1, 2) & "-" & Mid(prdtto, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
+                cdtt22 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between #" & Mid(prdate, 4, 2) & "-" & Mid(prdate, 1, 2) & "-" & Mid(prdate, 7, 4) & "# and #" & Mid(prdtto, 4, 2) & "-" & Mid(prdtto, 1, 2) & "-" & Mid(prdtto, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
                 If myReccco4.State = 1 Then myReccco4.Close()
                 myReccco4 = Nothing
                 myReccco4 = New ADODB.Recordset
