@@ -24,9 +24,9 @@ Partial Public Class PmsRenrevia4
     End Function
     'Reports Code Start From 27-12-2021
     Public Function MR_PaymentMjournalStatement(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-        ' Any failing statement is skipped and the next one runs, so a failed open or insert still
-        ' lets the function return normally.
-        On Error Resume Next
+        ' Error trapping is turned off, so a failed open, query or insert is raised to the
+        ' caller.
+        On Error GoTo 0
         Dim cnJV As ADODB.Connection
         Dim rsMjournal As ADODB.Recordset
         Dim rsOpeningData As ADODB.Recordset
@@ -123,9 +123,9 @@ Partial Public Class PmsRenrevia4
         ' BBF rows are dated with the first transaction date in the period, or with the period
         ' start when there is none.
         If Trdate = Date.MinValue Then
-            cldate = Format(CDate(P_Dt1), "dd/MM/yy")
+            cldate = CDate(P_Dt1).Date
         Else
-            cldate = Format(Trdate, "dd/MM/yy")
+            cldate = Trdate.Date
         End If
         accnameha = "" : pnameha = ""
         narration = ""
@@ -188,7 +188,7 @@ Partial Public Class PmsRenrevia4
     ''' output replaces temp1 and temp3 in the same way.
     ''' </summary>
     Public Function MR_PaymentMjournalReceiptStatement(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-        On Error Resume Next
+        On Error GoTo 0
         Dim cnJV As ADODB.Connection
         Dim rsMjournal As ADODB.Recordset
         Dim rsOpeningData As ADODB.Recordset
@@ -272,9 +272,9 @@ Partial Public Class PmsRenrevia4
         accsno = 0
         jvnoo = "" : jvno = 0 : cldate = #12:00:00 AM#
         If Trdate = Date.MinValue Then
-            cldate = Format(CDate(P_Dt1), "dd/MM/yy")
+            cldate = CDate(P_Dt1).Date
         Else
-            cldate = Format(Trdate, "dd/MM/yy")
+            cldate = Trdate.Date
         End If
         accnameha = "" : pnameha = ""
         narration = ""
