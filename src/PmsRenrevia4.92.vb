@@ -122,10 +122,10 @@ Partial Public Class PmsRenrevia4
         ' P_date stays at its default only when the range has no credits; the BBF date then falls
         ' back to the start date.
         If P_date = Nothing Then
-            ' The round trip through dd/MM/yy keeps only the day part of the date.
-            RbDate = CDate(Format(CDate(P_Dt1), "dd/MM/yy"))
+            ' Only the day part of the date is kept.
+            RbDate = CDate(P_Dt1).Date
         Else
-            RbDate = CDate(Format(CDate(P_date), "dd/MM/yy"))
+            RbDate = CDate(P_date).Date
         End If
         Asname = ""
         Assamn = ""
