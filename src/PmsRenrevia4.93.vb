@@ -74,8 +74,8 @@ Partial Public Class PmsRenrevia4
         Dim pmsRs As New ADODB.Recordset
         Dim hqrs As New ADODB.Recordset
 
-        cdt1 = lcDt1
-        cdt2 = lcDt2
+        lcDt1 = cdt1
+        lcDt2 = cdt2
         Dim Option2 As Integer
         Dim i1 As Integer
         Dim hqtrlist As String
@@ -106,17 +106,19 @@ Partial Public Class PmsRenrevia4
             End If
             pcRs.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If pmsDB.State = 1 Then pmsDB.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or ((Not IsDate(cdt2)) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If pmsDB.State = 1 Then pmsDB.Close()
                     Exit Function
                 End If
             End If
         End If
-        SDate = Format(cdt1, "MM/dd/yyyy")
-        EDate = Format(cdt2, "MM/dd/yyyy")
+        SDate = Format(cdt1, "MM\/dd\/yyyy")
+        EDate = Format(cdt2, "MM\/dd\/yyyy")
         lcDt1 = cdt1
         lcDt2 = cdt2
 
@@ -145,15 +147,19 @@ Partial Public Class PmsRenrevia4
 
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                If pmsDB.State = 1 Then pmsDB.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                If pmsDB.State = 1 Then pmsDB.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                If pmsDB.State = 1 Then pmsDB.Close()
                 Exit Function
             End If
         End If
@@ -249,6 +255,7 @@ Partial Public Class PmsRenrevia4
 
         If hqtrlist = "" Then
             MsgBox("NO HQTR FOUND.!! PLEASE DEFINE THE HQTR AND AGAIN TRY THE REPORT.")
+            If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function
         End If
         SK_FrmCusparty.Close()
@@ -267,9 +274,11 @@ Partial Public Class PmsRenrevia4
         GetHqtr = "Select Invoice Type And HQtr "
         Sk_LoadCusparty(ReportType, 0, TableName, mTitle, Counter, 1, pmsDB, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                If pmsDB.State = 1 Then pmsDB.Close()
                 Exit Function
             End If
         End If
@@ -310,6 +319,7 @@ Partial Public Class PmsRenrevia4
         End If
         If partystr = "" Then
             MsgBox("SORRY, NO PARTY FOUND.!!, EXITING")
+            If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function
         End If
         SK_FrmCusparty.Close()
@@ -361,10 +371,12 @@ Partial Public Class PmsRenrevia4
         pmsRs2.Open(RptQry, pmsDB, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If pmsProcessStatus(RC, "") Then
+            Call pmsCloseProcess(RC)
+            If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function
         End If
 
-        While Not pmsRs2.EOF
+        While pmsRs2.State = 1 AndAlso Not pmsRs2.EOF
             If PartyLst = "" Then
                 PartyLst = CStr(pmsRs2.Fields("pcode").Value)
             Else
@@ -500,7 +512,7 @@ Partial Public Class PmsRenrevia4
 
         pmsRs2.Open(chkqry, pmsDB, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         mRcd = pmsRs2.RecordCount
-        While Not pmsRs2.EOF
+        While pmsRs2.State = 1 AndAlso Not pmsRs2.EOF
             HQR = pmsRs2.Fields("Invdt").Value
             PmsDNo = "insert into temp333(dstring) values ('" & HQR & "')"
 
