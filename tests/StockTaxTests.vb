@@ -234,6 +234,23 @@ Public Class StockTaxTests
         Assert.Equal("0", Cell(" 2", "CLOSING QTY"))
     End Sub
 
+    ' J58 rules: a breakage's free units (BK9 given 2) count in a later run's opening as they do in
+    ' the period column, plain and batch-wise; the plain run pushes one stack entry.
+    <Fact>
+    Public Sub SalesReturnAndStockStatement_FreeBreakageInOpening_OneStackEntry()
+        Execute("update breakagedetail set freequantity = 2 where invno = 'BK9'")
+        DialogAnswers.Dates("01/09/2024", "30/09/2024")
+        DialogAnswers.PickGrids()
+        Dim ret As ListDictionary = report.StockReconciliationAllBreakage_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("5", Cell(" 1", "OP. QTY"))
+        Assert.Equal(1, ret("1"))
+        DialogAnswers.Dates("01/09/2024", "30/09/2024")
+        DialogAnswers.PickGrids(grid1:={"Batchwise"})
+        report.retval11 = New ListDictionary
+        report.StockReconciliationAllBreakage_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("5", Grid.TextMatrix(Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 2) = "B1"), ColOf("OP. QTY")))
+    End Sub
+
     ' J55: each product's closing stock on every day of the range (free units included).
     <Fact>
     Public Sub ProductWiseDayWiseStock()
