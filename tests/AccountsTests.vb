@@ -272,6 +272,13 @@ Public Class AccountsTests
         Assert.Equal(2680.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 2, #4/1/2024#, #5/31/2024#)))
     End Sub
 
+    ' J63 rule: the debit note account's balance counts DN1 (80), though the period's purchases carry
+    ' an other-adjustment total (0).
+    <Fact>
+    Public Sub ReturnBalance_DebitNoteAccountCountsItsDebitNotes()
+        Assert.Equal(-80.0, CDbl(report.ReturnBalance(6, #6/1/2024#, con)))
+    End Sub
+
     ' J64: the tax accounts together: debits 331.20 input tax on P1, P2, TI1 + 7.20 output tax
     ' back on CN1; credits 320.40 output tax on SA1, SA2, TO1 + 9.60 input tax back on DN1.
     <Fact>
