@@ -48,6 +48,16 @@ Public Class StockTaxTests
         Assert.Equal("0.00", Cell("MONTHLY TAX PAYABLE (NET)", "TAX-APR 24"))
     End Sub
 
+    ' J51 over one month: each tax structure's accounts close with its TOTAL row, as over several
+    ' months; April's input tax 496.00 falls half on the SGST and half on the CGST accounts.
+    <Fact>
+    Public Sub MonthlyGstInputOutput_OneMonthHasGroupTotals()
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("248.00", Cell("SGST TOTAL : ", "TAX-APR 24"))
+        Assert.Equal("248.00", Cell("CGST TOTAL : ", "TAX-APR 24"))
+    End Sub
+
     ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
