@@ -58,6 +58,15 @@ Public Class StockTaxTests
         Assert.Equal("248.00", Cell("CGST TOTAL : ", "TAX-APR 24"))
     End Sub
 
+    ' J51 from the last day of December: the month columns start at January of the next year.
+    <Fact>
+    Public Sub MonthlyGstInputOutput_StartOn31December()
+        DialogAnswers.Dates("31/12/2023", "30/04/2024")
+        report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("ON AMT-JAN 24", Grid.TextMatrix(0, 2))
+        Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
+    End Sub
+
     ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
