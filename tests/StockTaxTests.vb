@@ -67,6 +67,17 @@ Public Class StockTaxTests
         Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
     End Sub
 
+    ' J51 in a month with an advance receipt (1000 on plan GST12, 6% on each of its four accounts) and
+    ' no sale: the output tax still holds the advance's tax.
+    <Fact>
+    Public Sub MonthlyGstInputOutput_AdvanceWithoutSales()
+        Execute("insert into [money] (mno, csno, mdate, type, mop, isadvancepayment, taxplanadvance, advancetaxonamount) " &
+                "values ('AD1', 21, '2024-06-10 00:00:00', 1, 'C', 1, 'GST12', 1000)")
+        DialogAnswers.Dates("01/06/2024", "30/06/2024")
+        report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("240.00", Cell("GRAND TOTAL", "TAX-JUN 24", 2))
+    End Sub
+
     ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
