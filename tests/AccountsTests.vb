@@ -279,6 +279,13 @@ Public Class AccountsTests
         Assert.Equal(-80.0, CDbl(report.ReturnBalance(6, #6/1/2024#, con)))
     End Sub
 
+    ' J63: a bank account entered without opening balances (NULL) still gets its cleared entries.
+    <Fact>
+    Public Sub BankBalance_WithoutOpeningBalances()
+        Execute("update party set dropening = NULL, cropening = NULL where pcode = 11")
+        Assert.Equal(500.0, CDbl(report.ReturnBankBalance(11, #6/1/2024#, con)))
+    End Sub
+
     ' J64: the tax accounts together: debits 331.20 input tax on P1, P2, TI1 + 7.20 output tax
     ' back on CN1; credits 320.40 output tax on SA1, SA2, TO1 + 9.60 input tax back on DN1.
     <Fact>
