@@ -132,6 +132,23 @@ Public Class PurchaseTests
         Assert.False(HasRow("Sigma Agencies, Satara"))
     End Sub
 
+    ' Plan SURX: 10% to Input CGST, a 5% deduction (taxsur 3) to Input SGST, then 10% of the tax so far
+    ' (taxsur 2) to Purchase Cess: 1.00 on each of Zeta's two lines of 10 x 10, the second as the first.
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_EachLineStartsItsPlanAfresh()
+        Dim cn As New ADODB.Connection
+        cn.Open(Constring)
+        cn.Execute("insert into party (pcode, pname, accounttype, city, dropening, cropening, status) values (1521, 'Purchase Cess', 20, 'Pune', 0, 0, 'A'), (1531, 'Zeta Traders', 2, 'Pune', 0, 0, 'A')")
+        cn.Execute("insert into taxplan (taxname, account, [percent], orderby, afterbefore, calculateon, taxonrate, taxonfree, lessperonamt, reimbursable, taxsur) values " &
+                   "('SURX', 23, 10, '1', 1, 2, 1, 0, 0, 0, 1), ('SURX', 24, 5, '2', 1, 2, 1, 0, 0, 0, 3), ('SURX', 1521, 10, '3', 1, 1, 1, 0, 0, 0, 2)")
+        cn.Execute("insert into purchase (sno, sdate, pcode, invno, invdate, total, cashdiscountamount, frieght, otheradj, roundedoff, exciseamt, gross, type) values ('Z1', '2024-06-20 00:00:00', 1531, 'ZT/1', '2024-06-20 00:00:00', 200, 0, 0, 0, 0, 0, 202, 'PUR')")
+        cn.Execute("insert into purchasedetail (sno, productpos, pno1, qtybilled, qtyfree, purchaserate, mrp, orgmrp, actualrate, total, discountper, discountamount, taxper, excise, excisecstamt, cstsuffered) values " &
+                   "('Z1', 1, 1, 10, 0, 10, 15, 0, 0, 100, 0, 0, 'SURX', 0, 0, 0), ('Z1', 2, 2, 10, 0, 10, 15, 0, 0, 100, 0, 0, 'SURX', 0, 0, 0)")
+        cn.Close()
+        Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Purchase Cess"}, text1:="0"))
+        Assert.Equal("2.00", Cell("Zeta Traders, Pune", "Purchase Cess"))
+    End Sub
+
     <Fact>
     Public Sub PurchaseRegisterSupplierDetail_ListsEachSuppliersBillsWithASupplierTotal()
         Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase", "Transferin"}, grid2:={"REC DATE"}, grid3:={"Omega Suppliers", "Sigma Agencies"}))
