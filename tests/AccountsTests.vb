@@ -105,6 +105,18 @@ Public Class AccountsTests
         Assert.Equal("0.00|0.00|20.00|0.00|20.00|0.00", Cells(1, "Discount", TrialCols))
     End Sub
 
+    ' With the stock value and Stock-in-hand ticked (a group not shown party by party), the stock
+    ' account's row carries the group's only header, and the opening stock value offered and
+    ' accepted is saved for the next run.
+    <Fact>
+    Public Sub TrialBalanceGroupWiseOrg_StockHeaderOnceAndOpeningValueSaved()
+        DialogAnswers.Dates("01/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"With Stock Value"}, grid2:={"Stock-in-hand"})
+        report.TrailBalanceAllWithGroup_ORG(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal(1, Enumerable.Range(1, Grid.Rows - 1).Count(Function(r) Grid.TextMatrix(r, 1) = "Stock-in-hand"))
+        Assert.Equal(Cells(1, "Stock", {3}), Format(Val(Query("select opstockvalue from parameter").Single()), "0.00"))
+    End Sub
+
     <Fact>
     Public Sub TrialBalanceOptimisedEntry_RunsTheGroupWiseBody()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
