@@ -162,6 +162,17 @@ Public Class AccountsTests
         Assert.Equal("0.00 Cr.|340.00|0.00|340.00 Dr.", Cells(1, "Salaries", {5, 6, 7, 8}))
     End Sub
 
+    ' J04 (Org): a posted transfer in with a 5% cash discount of -15.00 adds its amount, not its
+    ' rate, to the discount account's debits: J1 20 + 15.
+    <Fact>
+    Public Sub TrialBalanceOrg_TransferInCashDiscountCountsItsAmount()
+        Execute("insert into transferin (sno, sdate, pcode, cashdiscount, cashdiscountamount, postinginaccount) values ('TI9', '2024-05-20 00:00:00', 102, 5, -15, -1)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalance_Main_Org(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("35.00|0.00|35.00 Dr.", Cells(1, "Discount", {6, 7, 8}))
+    End Sub
+
     ' J05 with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
     ' debtors 773 + 1200. The loss is the profit and loss groups' result: sales 2610 + incomes 20 +
     ' closing stock 3000 - (opening 2800 + purchases 2680 + expenses 319.60 (discount 20, freight
