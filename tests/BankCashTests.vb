@@ -424,4 +424,20 @@ Public Class BankCashTests
         Assert.Equal({"Beta Stores", "0.00", "500.00"}, Cells(r2 + 1, "PARTY / DESCRIPTION", "DR AMT", "CR AMT"))
         Assert.Equal({"1500.00", "1500.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
     End Sub
+
+    ' J50 rule: a cheque receipt saved without its cheque details, whose lines leave the other side's
+    ' amount empty, shows blank details and each line's own amount, not the previous receipt's.
+    <Fact>
+    Public Sub MoneyReceiptRegister_EmptyChequeFieldsAndAmountsStayEmpty()
+        Execute("insert into [money] (mno, csno, mdate, type, mop, narration) values ('R3', 3, '2024-05-28 00:00:00', 1, 'Q', 'Cheque received')")
+        Execute("insert into moneydetail (mno, mdate, type, pcode, acctype, dramount, autoinc) values ('R3', '2024-05-28 00:00:00', 'MRT', 11, 'Dr', 300, 5)")
+        Execute("insert into moneydetail (mno, mdate, type, pcode, acctype, cramount, autoinc) values ('R3', '2024-05-28 00:00:00', 'MRT', 102, 'Cr', 300, 6)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"BILL WISE"}, grid2:={"DAILY"})
+        report.Sk_MoneyReceiptRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim r3 = RowOf("MRT-R3", 0)
+        Assert.Equal({"300.00", "0.00", "NO-,DT-,,"}, Cells(r3, "DR AMT", "CR AMT", "CH/DD DETAIL"))
+        Assert.Equal({"0.00", "300.00"}, Cells(r3 + 1, "DR AMT", "CR AMT"))
+        Assert.Equal({"1800.00", "1800.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
+    End Sub
 End Class
