@@ -234,6 +234,32 @@ Public Class SalesTests
         Assert.Equal("6.00", Cell("OIL", "POINTS"))
     End Sub
 
+    ' J38, product rows: a party whose first product is the previous party's last still gets its
+    ' product row, and a last party with one product gets no second copy of it.
+    <Fact>
+    Public Sub PartyWiseProductPoints_SameProductForTheNextParty()
+        Execute("insert into sale (invno, invdate, pcode, seriesname, [type], invoicetype, total, gross, amount) values ('A004', '2024-10-20 00:00:00', 1012, 'A', 'SALE', 2, 800, 944, 800)")
+        Execute("insert into saledetail (invno, pno1, batchno, recpos, productpos, quantity, freequantity, rate, amount, taxper, godownname) values ('A004', 2001, 'B1', 15, 1, 8, 0, 100, 800, 'GST 18%', 'MAIN')")
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"KAPPA TRADERS", "OMEGA STORES"}, grid2:={"HINDCO"})
+        report.RG_PartyWiseProductPointReport(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Dim shown = Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) Grid.TextMatrix(r, 0) & "|" & Grid.TextMatrix(r, 1)).Where(Function(t) t <> "|")
+        Assert.Equal({"KAPPA TRADERS|", "SOAP|10.00", "OMEGA STORES|", "SOAP|10.00", "GRAND TOTAL : 2|20.00"}, shown)
+    End Sub
+
+    ' J38, party summary: each party's row holds the points of all its products.
+    <Fact>
+    Public Sub PartyWiseProductPoints_PartySummary()
+        Execute("insert into sale (invno, invdate, pcode, seriesname, [type], invoicetype, total, gross, amount) values ('A004', '2024-10-20 00:00:00', 1011, 'A', 'SALE', 2, 400, 472, 400)")
+        Execute("insert into saledetail (invno, pno1, batchno, recpos, productpos, quantity, freequantity, rate, amount, taxper, godownname) values ('A004', 2002, 'B2', 15, 1, 4, 0, 100, 400, 'GST 18%', 'MAIN')")
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"KAPPA TRADERS", "OMEGA STORES"}, grid2:={"HINDCO", "TATCO"}, check1:=True)
+        report.RG_PartyWiseProductPointReport(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("16.00", Cell("KAPPA TRADERS", "POINTS"))
+        Assert.Equal("6.00", Cell("OMEGA STORES", "POINTS"))
+        Assert.Equal("22.00", Cell("GRAND TOTAL : 2", "POINTS"))
+    End Sub
+
     ' J39: the van loading sheet of the quotations picked.
     <Fact>
     Public Sub QuotationVanLoading()
