@@ -299,6 +299,18 @@ Public Class LedgerTests
         Assert.Equal("800.00|1000.00|500.00", Cells(1, "G TOTAL : 3", 2, 3, 4))
     End Sub
 
+    ' J23 over more than six due dates: every due-date column keeps its amounts and totals.
+    <Fact>
+    Public Sub SalesOutstanding_SevenDueDates()
+        For Each d In {"05", "10", "15", "20"}
+            Execute("insert into sale (invno, seriesname, invdate, duedate, pcode, type, invoicetype, total, amount, gross, paid, cancel) values ('L" & d & "', 'SA', '2024-08-01 00:00:00', '2024-08-" & d & " 00:00:00', 3001, 'SALE', 2, 100, 100, 100, 0, 'N')")
+        Next
+        DialogAnswers.Dates("01/08/2024", "31/10/2024")
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        report.MR_Salesoutstanding(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("100.00|100.00|100.00|100.00|800.00|1000.00|500.00", Cells(1, "G TOTAL : 7", 2, 3, 4, 5, 6, 7, 8))
+    End Sub
+
     ' J24: unpaid credit purchases under their due dates.
     <Fact>
     Public Sub PurchaseOutstanding()
