@@ -160,6 +160,18 @@ Public Class PurchaseTests
         Assert.Equal({"1400.00", "168.00", "2596.00"}, {Grid.TextMatrix(total, sgst - 1), Grid.TextMatrix(total, sgst), Grid.TextMatrix(total, ColOf("GROSS"))})
     End Sub
 
+    ' A bill line whose discount is keyed as an amount only (no percent) is taxed after that amount.
+    <Fact>
+    Public Sub PurchaseRegisterSupplierDetail_FixedLineDiscount()
+        Dim cn As New ADODB.Connection
+        cn.Open(Constring)
+        cn.Execute("update purchasedetail set discountper = 0 where sno = 'P1501'")
+        cn.Close()
+        Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase"}, grid2:={"REC DATE"}, grid3:={"Omega Suppliers"}))
+        Dim cgst As Integer = ColOf("Input CGST")
+        Assert.Equal({"950.00", "47.50"}, {Grid.TextMatrix(RowOf("PUR-OM/1"), cgst - 1), Grid.TextMatrix(RowOf("PUR-OM/1"), cgst)})
+    End Sub
+
     <Fact>
     Public Sub SupplierWiseCommodityRegister_TotalsEachSuppliersCommodityAndItsTax()
         Run("RG_SupplierWiseCommodityRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"Omega Suppliers", "Sigma Agencies"}, grid2:={"PURCHASE", "TRANSFERIN"}))
