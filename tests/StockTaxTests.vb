@@ -126,6 +126,13 @@ Public Class StockTaxTests
         Assert.Equal("441.60", Grid.TextMatrix(total, ColOf("TAX AMT")))
     End Sub
 
+    ' J68: the tax of a line for the chosen accounts; a deduction row (taxsur 3) adds no tax of its own.
+    <Fact>
+    Public Sub ReturnTaxValue_DeductionRowAddsNothing()
+        Execute("insert into taxplan (taxname, account, [percent], orderby, afterbefore, calculateon, taxonrate, taxonfree, lessperonamt, taxsur, applicablefor) values ('DED', 23, 5, '1', 1, 2, 1, 0, 0, 1, 2), ('DED', 24, 2, '2', 1, 2, 1, 0, 0, 3, 2)")
+        Assert.Equal(50.0, CDbl(report.RG_ReturnTaxValue(con, 100, 0, 10, 0, 0, "DED", "23,24")))
+    End Sub
+
     ' J54: the stock register of a product, day by day: purchases in, credit note and transfer in
     ' as other in, sales out (the 5 free of SA1 too) and the debit note as other out.
     <Fact>
