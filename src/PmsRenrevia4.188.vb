@@ -233,9 +233,10 @@ Partial Public Class PmsRenrevia4
             rst2 = New ADODB.Recordset
             q = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# "
             rst2.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            ' Only the magnitude of the otheradj total is kept, so subtracting ss always
+            ' The otheradj total counts only when the period has no debit note, as in
+            ' MR_ReturnBalance. Only its magnitude is kept, so subtracting ss always
             ' lowers the balance.
-            If IsDBNull(rst2.Fields("puractot").Value) = False Then
+            If IsDBNull(rst2.Fields("puractot").Value) = False And ss = 0 Then
                 If rst2.Fields("puractot").Value > 0 Then
                     ss = rst2.Fields("puractot").Value
                 Else
