@@ -311,7 +311,7 @@ Partial Public Class PmsRenrevia4
                     End If
                     ' This builds a comma list of the codes found above. It stays empty when no
                     ' party qualifies.
-                    While Not MRecord.EOF
+                    While MRecord.State = 1 AndAlso Not MRecord.EOF
                         If partypcode = "" Then
                             partypcode = CStr(MRecord.Fields("pcode").Value)
                         Else
@@ -428,7 +428,7 @@ Partial Public Class PmsRenrevia4
                     str = "Select distinct invdt,myear,mmonth from(SELECT Area ,districtno  ,HQR ,pcode , Party,City ,Ph1 ,Ph2 ,Ph3,invdt ,Invdate , myear,mmonth,Remarks ,sum(gross) as gross2,sum(Paid) as paid2,sum(Dueamt) as Dueamt2 from (" & unionsql & ") group by Area,districtno ,HQR,pcode, Party,City,Ph1,Ph2,Ph3,invdt,Invdate,myear,mmonth,Remarks order by Area,HQR,Party,myear,mmonth) order by myear,mmonth"
                     MRecord.Open(str, db1, CursorTypeEnum.adOpenStatic)
                     reccount = MRecord.RecordCount
-                    While Not MRecord.EOF
+                    While MRecord.State = 1 AndAlso Not MRecord.EOF
                         ' The date is stored in temp333 as text.
                         hqrname = MRecord.Fields("Invdt").Value
                         Recsql = "insert into temp333(dstring) values ('" & hqrname & "')"
