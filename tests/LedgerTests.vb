@@ -209,6 +209,20 @@ Public Class LedgerTests
         Assert.Equal({"Alpha Traders|5", "Beta Stores|3"}, Query("select pname, count(*) from temp3 group by pname order by pname"))
     End Sub
 
+    ' J11: an account that gets no name and opening rows (code 10) keeps its entries under its own
+    ' name in the pass book and in a ledger of several accounts, where the next account's totals are
+    ' its own; a footer entry names its party (fails without the 4.61 and 4.63 mends: Freight's entry
+    ' dropped, Alpha's amount 1460, the footer line without its party).
+    <Fact>
+    Public Sub LedgersOfAnAccountWithoutHeaderRows_AndAFooterEntry()
+        report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 10, "Freight")
+        Assert.Equal({"Freight|M1|100|100.00 Dr."}, Query("select pname, adjbillno, adjbillgross, adjbalance from temp3"))
+        report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 32, "Packing Charges")
+        Assert.Equal({"foot-SA2|By- Beta Stores|20"}, Query("select adjbillno, string1, adjamt from temp3"))
+        report.RG_Ledger_G31122024(con, #4/1/2024#, #5/31/2024#, "10,101", "Freight,Alpha Traders")
+        Assert.Equal({"Freight|100|0", "Alpha Traders|1360|1087"}, Query("select distinct pname, amount, qty from temp3 order by amount"))
+    End Sub
+
     ' J12: the party ledgers of one head quarter, with its total.
     <Fact>
     Public Sub DistrictPartyLedger()
@@ -240,6 +254,20 @@ Public Class LedgerTests
         report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("Alpha Traders|500.00 DR|1360.00|1087.00|773.00 DR", Cells(0, "101", 1, 6, 7, 8, 9))
         Assert.Equal("South|0.00 DR|1700.00|500.00|1200.00 DR", Cells(0, "102", 2, 6, 7, 8, 9))
+    End Sub
+
+    ' J13: SUMMARY over two areas writes the second area's heading on its own row after the first
+    ' area's total (fails without the 4.54 mend: "Hills" on City's "TOTAL : 9" row).
+    <Fact>
+    Public Sub AreaPartyLedgerSummaryOfTwoAreas()
+        Execute("insert into area (areano, areaname) values (2, 'Hills')")
+        Execute("insert into district (districtno, districtname, areano) values (3, 'East', 2)")
+        Execute("update party set partydistrict = 3 where pcode = 102")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"City", "Hills"}, grid2:={"SUMMARY"})
+        report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("|4320.00", Cells(6, "TOTAL : 9", 1, 7))
+        Assert.Equal("|", Cells(1, "Hills", 6, 7))
     End Sub
 
     ' J17: the journal register of the chosen groups: each voucher with its debit and credit lines.
