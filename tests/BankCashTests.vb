@@ -177,6 +177,15 @@ Public Class BankCashTests
                      Query("select adjbillno, string5, string2, string3, string4, curbal, double1, double2 from temp3 order by rate"))
     End Sub
 
+    ' J14: with debit detail only, a day without credits gets no credit day total (fails without the
+    ' 4.46 mend: a "Day Total" row with no credit after R1).
+    <Fact>
+    Public Sub CashBookPreview_DebitDetailOnly()
+        DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DrDetail"})
+        report.RG_CashBookPreview(con, #4/1/2024#, #4/30/2024#)
+        Assert.Equal({"MRT-R1|1000.00| |3000.00 Dr."}, Query("select adjbillno, string2, string3, string4 from temp3 order by rate"))
+    End Sub
+
     ' J15: the day book: documents with their tax in temp3, cash/bank/journal entries in temp1.
     <Fact>
     Public Sub DayBook()
