@@ -679,6 +679,7 @@ Partial Public Class PmsRenrevia4
                 lamount = 0
                 ppval = 0
                 ptax = 0
+                surtaxbase = 0
 
                 Do While rsps.EOF = False
                     If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
