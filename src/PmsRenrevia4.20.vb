@@ -541,6 +541,7 @@ Partial Public Class PmsRenrevia4
                     vatamt2 = 0
                     aa = 0
                     vatamt0 = 0
+                    rsamt = 0
                     Do While rec8.EOF <> True
                         aa = aa + aa11
                         vatsur2 = rec8.Fields("taxsur").Value
