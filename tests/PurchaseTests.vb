@@ -134,8 +134,7 @@ Public Class PurchaseTests
 
     ' Plan SURX: 10% to Input CGST, a 5% deduction (taxsur 3) to Input SGST, then 10% of the tax so far
     ' (taxsur 2) to Purchase Cess: 1.00 on each of Zeta's two lines of 10 x 10, the second as the first.
-    <Fact>
-    Public Sub PurchaseRegisterSupplierWise_EachLineStartsItsPlanAfresh()
+    Private Sub AddZetaBillOnPlanSurx()
         Dim cn As New ADODB.Connection
         cn.Open(Constring)
         cn.Execute("insert into party (pcode, pname, accounttype, city, dropening, cropening, status) values (1521, 'Purchase Cess', 20, 'Pune', 0, 0, 'A'), (1531, 'Zeta Traders', 2, 'Pune', 0, 0, 'A')")
@@ -145,8 +144,20 @@ Public Class PurchaseTests
         cn.Execute("insert into purchasedetail (sno, productpos, pno1, qtybilled, qtyfree, purchaserate, mrp, orgmrp, actualrate, total, discountper, discountamount, taxper, excise, excisecstamt, cstsuffered) values " &
                    "('Z1', 1, 1, 10, 0, 10, 15, 0, 0, 100, 0, 0, 'SURX', 0, 0, 0), ('Z1', 2, 2, 10, 0, 10, 15, 0, 0, 100, 0, 0, 'SURX', 0, 0, 0)")
         cn.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_EachLineStartsItsPlanAfresh()
+        AddZetaBillOnPlanSurx()
         Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Purchase Cess"}, text1:="0"))
         Assert.Equal("2.00", Cell("Zeta Traders, Pune", "Purchase Cess"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRegisterSupplierDetail_EachLineStartsItsPlanAfresh()
+        AddZetaBillOnPlanSurx()
+        Run("PurchaseRegisterSingleCompany_Main", Sub() DialogAnswers.PickGrids(grid1:={"Purchase"}, grid2:={"REC DATE"}, grid3:={"Zeta Traders"}))
+        Assert.Equal("2.00", Cell("PUR-ZT/1", "Purchase Cess"))
     End Sub
 
     <Fact>
