@@ -297,7 +297,7 @@ Partial Public Class PmsRenrevia4
                         strdnames = "Voucher"
                         da = "VHR-"
                         ptype = ds10.Rows(j).Item("type1")
-                    ElseIf ds10.Rows(j).Item("type") = " -" Then
+                    ElseIf ds10.Rows(j).Item("type") = "foot-" Then
                         dsdis = Nothing
                         strdtd = "footerdetail"
                         strdnames = ""
