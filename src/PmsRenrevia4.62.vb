@@ -379,7 +379,7 @@ Partial Public Class PmsRenrevia4
                             ' "VHR-45". da is empty for ADL rows, so they show the bare number.
                             dtr1.Item("no") = da & LTrim(ds10.Rows(j).Item("mno"))
                         Else
-                            dtr1.Item("no") = ds10.Rows(index).Item("type") & "" & LTrim(ds10.Rows(j).Item("mno"))
+                            dtr1.Item("no") = ds10.Rows(j).Item("type") & "" & LTrim(ds10.Rows(j).Item("mno"))
                         End If
                         type1 = LTrim(ds10.Rows(j).Item("mno"))
 
