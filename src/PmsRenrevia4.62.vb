@@ -1088,7 +1088,8 @@ Partial Public Class PmsRenrevia4
                                 End While
                             End If
                             ds12.Clear()
-                        ElseIf ds10.Rows(j).Item("type") = "DBT-" Then
+                        End If
+                        If ds10.Rows(j).Item("type") = "DBT-" Then
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'TransferOut' and fromno in(?)"
                             ds12.Clear()
                             adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
@@ -1106,7 +1107,8 @@ Partial Public Class PmsRenrevia4
                                     m = m + 1
                                 End While
                             End If
-                        ElseIf ds10.Rows(j).Item("type") = " CDT-" Then
+                        End If
+                        If ds10.Rows(j).Item("type") = "DBT-" Then
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'Opening' and fromno in(?)"
                             ds12.Clear()
