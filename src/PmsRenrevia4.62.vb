@@ -120,6 +120,7 @@ Partial Public Class PmsRenrevia4
             ss = Split(pcode, ",")
             ss1 = Split(pname, ",")
             Dim index As Integer
+            Dim hdr As Integer
 
             Dim ltype, UltType As String
             Dim ptype, type1, da, strdnames As String
@@ -136,6 +137,9 @@ Partial Public Class PmsRenrevia4
                 ' raises an error that the outer Catch shows, and the run ends there.
                 sql2 = "SELECT party.* FROM party WHERE party.pcode =" & p2 & ""
                 ds01.Clear()
+                ds.Clear()
+                DiffAmt = 0
+                DiffAmt1 = 0
                 adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
                 adb.Fill(ds01)
                 adb.Dispose()
@@ -246,6 +250,7 @@ Partial Public Class PmsRenrevia4
                 adb.Dispose()
 
                 lstk = 10
+                hdr = 0
                 ' Account types 12, 13 and 20, and party codes 4, 8, 9 and 10, get no heading or
                 ' Op. Bal. row. Their running balance still starts from the ReturnBalance figure.
                 If ds01.Rows(0).Item("ACCOUNTTYPE") = 12 Or ds01.Rows(0).Item("ACCOUNTTYPE") = 13 _
@@ -264,6 +269,7 @@ Partial Public Class PmsRenrevia4
                         dtr1.Item("Balance") = Format(Val(amt * -1), "########0.00") & " Cr."
                     End If
                     ds.Rows.Add(dtr1)
+                    hdr = 2
                 End If
                 ltype = cdt1
                 UltType = 0
@@ -1156,12 +1162,11 @@ Partial Public Class PmsRenrevia4
                 If Oraconnection.State <> ConnectionState.Open Then
                     Oraconnection.Open()
                 End If
-                ' temp3 is emptied on every pass of the party loop, while ds is never cleared
-                ' between parties. Each pass therefore rewrites temp3 with every row gathered so
-                ' far. When the loop ends, temp3 holds the rows of all selected parties, and pcode
-                ' on every row is the last party's code.
+                ' temp3 is emptied on the first pass only, and ds is cleared for each party, so
+                ' each pass adds that party's rows. When the loop ends, temp3 holds the rows of
+                ' all selected parties, each row with its own party's code.
                 cmd1 = New OleDb.OleDbCommand("DELETE FROM temp3", Oraconnection)
-                cmd1.ExecuteNonQuery()
+                If p = 0 Then cmd1.ExecuteNonQuery()
 
                 Dim dr1 As DataRow
                 Dim c1 As System.Data.OleDb.OleDbCommandBuilder
@@ -1177,10 +1182,10 @@ Partial Public Class PmsRenrevia4
                     adm = New OleDbDataAdapter("select * from temp3", Oraconnection)
                     c1 = New OleDb.OleDbCommandBuilder(adm)
                     adm.Fill(ds100)
-                    ' Copying starts at row 2 so the party heading (row 0) and the Op. Bal. row
-                    ' (row 1) stay out of the detail. Their values go instead into pname and
-                    ' curbal on every row.
-                    For ram = 2 To ds.Rows.Count - 1
+                    ' Copying starts at hdr so the party heading (row 0) and the Op. Bal. row
+                    ' (row 1), when added, stay out of the detail. Their values go instead into
+                    ' pname and curbal on every row.
+                    For ram = hdr To ds.Rows.Count - 1
                         dr1 = ds100.NewRow
                         dr1.Item("AdjBillno") = ds.Rows(ram).Item("no").ToString
                         dr1.Item("string1") = ds.Rows(ram).Item("Particulars").ToString
@@ -1197,17 +1202,16 @@ Partial Public Class PmsRenrevia4
                         dr1.Item("double3") = ds.Rows(ram).Item("mrp")
                         dr1.Item("double4") = ds.Rows(ram).Item("amount")
                         dr1.Item("double5") = ds.Rows(ram).Item("netamount")
-                        ' Both values come from the first two rows of ds, so every row written
-                        ' carries the first party's heading and opening balance.
-                        dr1.Item("pname") = ds.Rows(0).Item("Particulars")
-                        dr1.Item("curbal") = ds.Rows(1).Item("Balance")
+                        ' Every row carries its party's name and, when added, the opening balance
+                        ' from ds row 1.
+                        dr1.Item("pname") = ss1(p)
+                        If hdr = 2 Then dr1.Item("curbal") = ds.Rows(1).Item("Balance")
                         ' Stores the row's position in ds, for example 2 for the first detail row
                         ' after the heading rows.
                         dr1.Item("rate") = ram
                         ' DiffAmt1 is the sum of credits and DiffAmt the sum of debits. The same
-                        ' totals are repeated on every row, in the qty and amount columns. Neither
-                        ' is reset per party, so with several parties they add up across all of
-                        ' them.
+                        ' totals are repeated on every row, in the qty and amount columns. Both are
+                        ' reset for each party, so each party's rows carry that party's totals.
                         dr1.Item("qty") = DiffAmt1
                         dr1.Item("amount") = DiffAmt
                         dr1.Item("pcode") = p2
