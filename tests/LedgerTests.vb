@@ -210,9 +210,9 @@ Public Class LedgerTests
     End Sub
 
     ' J11: an account that gets no name and opening rows (code 10) keeps its entries under its own
-    ' name in the pass book and in a ledger of several accounts, where the next account's totals are
-    ' its own; a footer entry names its party (fails without the 4.61 and 4.63 mends: Freight's entry
-    ' dropped, Alpha's amount 1460, the footer line without its party).
+    ' name in the pass book and in both ledgers of several accounts, where the next account's totals
+    ' are its own; a footer entry names its party (fails without the 4.61, 4.63 and 4.62 mends:
+    ' Freight's entry dropped, Alpha's amount 1460, the footer line without its party).
     <Fact>
     Public Sub LedgersOfAnAccountWithoutHeaderRows_AndAFooterEntry()
         report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 10, "Freight")
@@ -220,6 +220,9 @@ Public Class LedgerTests
         report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 32, "Packing Charges")
         Assert.Equal({"foot-SA2|By- Beta Stores|20"}, Query("select adjbillno, string1, adjamt from temp3"))
         report.RG_Ledger_G31122024(con, #4/1/2024#, #5/31/2024#, "10,101", "Freight,Alpha Traders")
+        Assert.Equal({"Freight|100|0", "Alpha Traders|1360|1087"}, Query("select distinct pname, amount, qty from temp3 order by amount"))
+        report.RG_Ledger(con, #4/1/2024#, #5/31/2024#, "10,101", "Freight,Alpha Traders")
+        Assert.Empty(DialogAnswers.Messages)
         Assert.Equal({"Freight|100|0", "Alpha Traders|1360|1087"}, Query("select distinct pname, amount, qty from temp3 order by amount"))
     End Sub
 
