@@ -4,8 +4,9 @@ Imports MSHierarchicalFlexGridLib
 Partial Public Class PmsRenrevia4
 
     Function DebitNoteRegister_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any statement that raises an error stops the function: the error is shown, the
-        ' connection is closed and Nothing is returned.
+        ' A connection that cannot open stops the function: the error is shown and Nothing is
+        ' returned. Later failing statements are skipped, so a missing company row leaves the
+        ' dates to the date dialog.
         On Error GoTo DebitNoteRegisterErr
         Dim SSQL0 As String
         Dim cserrmsg As String
@@ -34,6 +35,7 @@ Partial Public Class PmsRenrevia4
         Dim cMndb As New ADODB.Connection
 
         cMndb.Open(constring)
+        On Error Resume Next
 
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
