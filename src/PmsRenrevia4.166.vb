@@ -2,15 +2,17 @@ Partial Public Class PmsRenrevia4
 
     Public Function MR_STOCKRegister_Main_g20062019(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' An error stops the function: the handler at the end reports it, closes the connection and
-        ' returns Nothing. The checks below on dates, grid rows and empty lists keep a bad state
-        ' from reaching the report.
+        ' A connection that cannot open stops the function: the handler at the end reports it and
+        ' returns Nothing. Later failing statements are skipped, so a missing company row leaves
+        ' the dates to the date dialog; the checks below on dates, grid rows and empty lists keep a
+        ' bad state from reaching the report.
         On Error GoTo ErrHandler
         MR_STOCKRegister_Main_g20062019 = Nothing
 
         Dim cn As New ADODB.Connection
 
         cn.Open(constring)
+        On Error Resume Next
 
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.cols = 0
