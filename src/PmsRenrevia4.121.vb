@@ -11,7 +11,8 @@ Partial Public Class PmsRenrevia4
     ''' avoid re-querying.
     ''' </summary>
     Public Function MR_ReturnFreight(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Any failed open or field read closes the connection and is raised to the caller.
+        ' Any failed open or field read closes the connection and is raised to the caller, but a
+        ' missing company row is skipped.
         On Error GoTo ErrHandler
         Dim totfreshmango, totfreshmand, sql, dummy, sqlt11, sqlt20, sqlt3, sqlt4, sqlt6, err_openbalancec11000, totdebit, err_freightp333, totcredit, totcreditb, mygrad As Object
         Dim l_errbug As New clsPmsErrorLog
@@ -98,7 +99,9 @@ Partial Public Class PmsRenrevia4
         '----------period to, include this day
         todate = cdtt2
         '------------period from
+        On Error Resume Next
         fromdate = tmptable.Fields("yearfrom").Value
+        On Error GoTo ErrHandler
 
         ' A range starting before the company's year start returns the number 0, not the formatted
         ' text the normal path returns.
