@@ -12,7 +12,8 @@ Partial Public Class PmsRenrevia4
     ''' assigned and the result is Nothing.
     ''' </summary>
     Public Function MR_ReturnDiscountBalance(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' A failing statement closes the connection and raises its error to the caller.
+        ' A failing statement closes the connection and raises its error to the caller. A missing
+        ' company row or a NULL opening is skipped.
         On Error GoTo ErrHandler
 
         Dim xpname, xquery As String
@@ -59,10 +60,12 @@ Partial Public Class PmsRenrevia4
         End If
         If xMytablep.RecordCount > 0 Then
             tdt = cdtt2
+            On Error Resume Next
             fdt = xMytablec.Fields("yearfrom").Value
             ' The opening balance is taken as net debit. With dropening 500 and cropening 200, it
             ' is 300.
             omitct = xMytablep.Fields("dropening").Value - xMytablep.Fields("cropening").Value
+            On Error GoTo ErrHandler
             ' When the financial year starts after the end date, no posting can fall in range, so
             ' only the opening balance is returned.
             If fdt > cdtt2 Then
