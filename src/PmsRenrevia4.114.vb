@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Function MR_ReturnRoundBalance(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
         ' A failing statement raises its error to the caller, so no partial balance is returned
-        ' in its place.
+        ' in its place. A missing company row or a NULL opening is skipped.
         On Error GoTo 0
 
         Dim mess, sqlstring, roundedoff, mvar, mfromtot1, m4totot2, mtotot1, mC11000, tcramt2, tdramt2, cramt0, dramt0, mcramt0, mdramt0, tcramt0, tdramt0 As Object
@@ -91,10 +91,12 @@ Partial Public Class PmsRenrevia4
         End If
         m4 = cdtt2
         ' The year start is taken from the current company row, normally the first one.
+        On Error Resume Next
         m3 = mhc11000.Fields("yearfrom").Value
         ' Opening balance as debit minus credit. For example, a debit opening of 500 and a credit
         ' opening of 200 give 300.
         mess = mhd4000.Fields("dropening").Value - mhd4000.Fields("cropening").Value
+        On Error GoTo 0
 
         ' If the books start after the end date, no transaction can fall in the range, so only the
         ' opening balance is returned and no sums are run.
