@@ -9,7 +9,7 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Function MR_ReturnFreightBalance(ByVal constring As String, ByVal acc As Integer, cdtt As Date, cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
         ' A failing statement raises its error to the caller, so no partial balance is returned
-        ' in its place.
+        ' in its place. A missing company row or a NULL opening is skipped.
         On Error GoTo 0
         Dim SaleTot, otott, mysqlstring, Pfieldname, mysqlstring1, mysqlstring2, mysqlstring3, mysqlstring4, PurTot, mdtot, mctot, mmystring5b, FromTot, Totot As Object
         Dim Mycn As New clsPmsErrorLog
@@ -64,9 +64,11 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
         dtt2 = cdtt2
+        On Error Resume Next
         dtt = myreccomp.Fields("yearfrom").Value
         ' The opening balance is debit opening minus credit opening, for example 500 - 200 = 300.
         otott = myrecparty4.Fields("dropening").Value - myrecparty4.Fields("cropening").Value
+        On Error GoTo 0
         ' When the year starts after the end date, no entries can fall in range, so only the
         ' opening balance is returned.
         If dtt > cdtt2 Then
