@@ -46,6 +46,9 @@ Partial Public Class PmsRenrevia4
         ADORs1 = New ADODB.Recordset
         ' A static cursor gives a real RecordCount and lets MoveFirst rewind for the second pass.
         ADORs1.Open(Sql1, con1, CursorTypeEnum.adOpenStatic)
+        ' A connection or plan query that cannot open is raised; a NULL in an optional plan column
+        ' is skipped.
+        On Error Resume Next
         If ADORs1.RecordCount > 0 Then
             If ADORs1.State = ObjectStateEnum.adStateClosed Then
                 If con1.State = ConnectionState.Open Then
