@@ -28,6 +28,9 @@ Partial Public Class PmsRenrevia4
 		' Quotes are doubled so a plan name may hold an apostrophe. Rows run in orderby order
 		' because tax from earlier rows feeds the base of later rows.
 		rd2.Open("select * from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", cn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+		' A connection or plan query that cannot open is raised; a NULL in an optional plan column
+		' is skipped.
+		On Error Resume Next
 		
 		If acname > 0 Then
 			chk = 0
@@ -201,6 +204,9 @@ ErrHandler:
 		
 		If rd2.State = 1 Then rd2.Close()
 		rd2.Open("select * from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", cn2, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+		' A connection or plan query that cannot open is raised; a NULL in an optional plan column
+		' is skipped.
+		On Error Resume Next
 		
 		If acname > 0 Then
 			chk = 0
