@@ -449,4 +449,14 @@ Public Class BankCashTests
         Assert.Equal({"0.00", "300.00"}, Cells(r3 + 1, "DR AMT", "CR AMT"))
         Assert.Equal({"1800.00", "1800.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
     End Sub
+
+    ' J50 rule: on a database without a company row the register still asks for the dates and runs.
+    <Fact>
+    Public Sub MoneyReceiptRegister_WithoutACompanyRow()
+        Execute("delete from company")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"DATE WISE"}, grid2:={"MONTHLY"})
+        report.Sk_MoneyReceiptRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"1500.00", "1500.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
+    End Sub
 End Class
