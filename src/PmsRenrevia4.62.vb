@@ -119,7 +119,6 @@ Partial Public Class PmsRenrevia4
             ' heading.
             ss = Split(pcode, ",")
             ss1 = Split(pname, ",")
-            Dim index As Integer
             Dim hdr As Integer
 
             Dim ltype, UltType As String
@@ -274,7 +273,6 @@ Partial Public Class PmsRenrevia4
                 ltype = cdt1
                 UltType = 0
                 j = 0
-                index = 2
                 Dim dr As DataTable = Nothing
                 strdtd = " "
                 da = " "
@@ -1150,7 +1148,6 @@ Partial Public Class PmsRenrevia4
                     sman = ds10.Rows(j).Item("type") & LTrim(RTrim(ds10.Rows(j).Item("mno")))
                     ds.Rows.Add(dtr1)
                     ds11.Dispose()
-                    index = index + 1
                     j = j + 1
 
                 End While
