@@ -107,19 +107,21 @@ Partial Public Class PmsRenrevia4
             ryscompany.Close()
             ' A dialog result of 5 ends the report before anything is written.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                db1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    db1.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Jet reads #...# date literals month first whatever the locale. For example, 5 March 2021
         ' must be written #03/05/2021#.
-        sdate1 = Format(cdt1, "MM/dd/yyyy")
-        Sdate = Format(cdt2, "MM/dd/yyyy")
+        sdate1 = Format(cdt1, "MM\/dd\/yyyy")
+        Sdate = Format(cdt2, "MM\/dd\/yyyy")
         dtfrom = cdt1
         dtto = cdt2
 
@@ -141,9 +143,11 @@ Partial Public Class PmsRenrevia4
         Else
             ' A grid whose only row is the header has nothing to choose, so the report stops.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                db1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                db1.Close()
                 Exit Function
             End If
             ' Grid 1 holds the invoice type rows, and a cell text of 1 in column 1 means the row
@@ -219,9 +223,11 @@ Partial Public Class PmsRenrevia4
                 ' pcode in column 3.
                 Sk_LoadCusparty(record, 0, colname, colwidth, colflag, 1, db1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked Then
+                    db1.Close()
                     Exit Function
                 End If
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    db1.Close()
                     Exit Function
                 End If
                 varhoparty1 = ""
@@ -307,6 +313,7 @@ Partial Public Class PmsRenrevia4
                     ' If pmsProcessStatus returns true, the report stops here and neither temp
                     ' table is touched.
                     If pmsProcessStatus(processno, "") Then
+                        db1.Close()
                         Exit Function
                     End If
                     ' This builds a comma list of the codes found above. It stays empty when no
@@ -400,11 +407,11 @@ Partial Public Class PmsRenrevia4
                             invdt = CDate(MRecord.Fields("Invdt").Value)
                             invmonth = MRecord.Fields("Invdate").Value.ToString()
                             hqrname = MRecord.Fields("HQR").Value.ToString()
-                            dueamt = Val(MRecord.Fields("Dueamt2").Value.ToString())
+                            dueamt = Val(Convert.ToString(MRecord.Fields("Dueamt2").Value, System.Globalization.CultureInfo.InvariantCulture))
                             ' Text values have their quotes doubled before insertion. Val reads
                             ' only a leading number with a dot decimal, so the due amount text
                             ' must already be in that form.
-                            Recsql = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble) values ('" & Replace(partyname, "'", "''") & "','" & Replace(ptyphone, "'", "''") & "'," & distno & ",'" & invdt & "','" & Replace(invmonth, "'", "''") & "','" & Replace(hqrname, "'", "''") & "'," & dueamt & ")"
+                            Recsql = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble) values ('" & Replace(partyname, "'", "''") & "','" & Replace(ptyphone, "'", "''") & "'," & distno & ",'" & invdt & "','" & Replace(invmonth, "'", "''") & "','" & Replace(hqrname, "'", "''") & "'," & VB.Str(dueamt) & ")"
                             db1.Execute(Recsql)
                             lastparty = MRecord.Fields("Party").Value.ToString()
                             MRecord.MoveNext()
@@ -450,5 +457,6 @@ Partial Public Class PmsRenrevia4
                 End If
             End If
         End If
+        If db1.State = 1 Then db1.Close()
     End Function
 End Class
