@@ -46,16 +46,16 @@ Partial Public Class PmsRenrevia4
             rsdlc.Close()
             ' A dialog result of 5 ends the function with no result, before any table is
             ' touched.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         ElseIf IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         End If
 
         Dim cfdate, ctdate
         ' Dates go into Jet #...# literals, which read month first, so they are formatted as
         ' MM/dd/yyyy whatever the system locale.
-        cfdate = Format(cdt1, "MM/dd/yyyy")
-        ctdate = Format(cdt2, "MM/dd/yyyy")
+        cfdate = Format(cdt1, "MM\/dd\/yyyy")
+        ctdate = Format(cdt2, "MM\/dd\/yyyy")
         fdt = cdt1
         tdt = cdt2
 
@@ -96,6 +96,7 @@ Partial Public Class PmsRenrevia4
         ' When the reject box is checked nothing is queried or written, and the function
         ' returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If con.State = 1 Then con.Close()
         Else
 
             Dim cal As Object
@@ -213,7 +214,12 @@ Partial Public Class PmsRenrevia4
             cmnt = rs2.RecordCount
             ' When this returns True the function stops before temp1 is cleared, so the table
             ' keeps its earlier rows.
-            If pmsProcessStatus(intcno, "") = True Then Exit Function
+            If pmsProcessStatus(intcno, "") = True Then
+                If rs4.State = 1 Then rs4.Close()
+                If rs2.State = 1 Then rs2.Close()
+                If con.State = 1 Then con.Close()
+                Exit Function
+            End If
             Dim smth As Integer
             Dim seldrcr As Object
             smth = 0
@@ -257,7 +263,7 @@ Partial Public Class PmsRenrevia4
                         smth = 12
                     End If
                     Lastdte = rs2.Fields("Party").Value.ToString
-                    Lastdteamt = rs2.Fields("cramt").Value.ToString
+                    Lastdteamt = Convert.ToString(rs2.Fields("cramt").Value, System.Globalization.CultureInfo.InvariantCulture)
                     entrydt = rs2.Fields("Invdt").Value.ToString
                     lastdtedr = rs2.Fields("Invdate").Value.ToString
                     ' Builds the key for the paid column from the year digits and month
@@ -268,7 +274,7 @@ Partial Public Class PmsRenrevia4
                     ' open; its paid amount is then 0.
                     If rs3.State = 1 Then
                         If rs3.RecordCount > 0 Then
-                            seldrcr = Val(rs3.Fields("dramt").Value.ToString)
+                            seldrcr = Val(Convert.ToString(rs3.Fields("dramt").Value, System.Globalization.CultureInfo.InvariantCulture))
                         Else
                             seldrcr = 0
                         End If
@@ -279,7 +285,7 @@ Partial Public Class PmsRenrevia4
                     ' dstring1 the "MMM yy" label, dstring2 the paid key, ddouble the credited
                     ' total and ddouble1 the paid total. Only the party name has its quotes
                     ' doubled.
-                    selstr3 = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(Lastdte, "'", "''") & "','" & entrydt & "','" & lastdtedr & "','" & invst & "'," & Lastdteamt & "," & seldrcr & ")"
+                    selstr3 = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(Lastdte, "'", "''") & "','" & entrydt & "','" & lastdtedr & "','" & invst & "'," & Lastdteamt & "," & Str(seldrcr) & ")"
                     con.Execute(selstr3)
                     rs2.MoveNext()
                     ' rs3 is closed after every row and a new one is opened on the next pass.
