@@ -43,11 +43,13 @@ Partial Public Class PmsRenrevia4
             lrs.Close()
             ' A result of 5 ends the function before temp1 is touched.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cnn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -64,6 +66,7 @@ Partial Public Class PmsRenrevia4
         Sk_ModCusparty.Sk_LoadCusparty(sSql, 0, CStr("Multi Voucher Type:"), CStr("3000"), CStr("1"), 1, cnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' When cbCheckReject is ticked, the function ends before temp1 is cleared.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnn.Close()
             Exit Function
         End If
         Dim mno As String = ""
@@ -134,6 +137,8 @@ Partial Public Class PmsRenrevia4
         mrs.Open(sSql, cnn, 3)
         ctotrec = mrs.RecordCount
         If pmsProcessStatus(pbar, "") Then
+            If mrs.State = 1 Then mrs.Close()
+            cnn.Close()
             Exit Function
         End If
         Dim t_month As Integer
@@ -198,7 +203,7 @@ Partial Public Class PmsRenrevia4
                 End If
                 ' Columns: dstring party, ddate1 journal date, dstring1 month label, dstring2 paid
                 ' key, ddouble credited total, ddouble1 paid total.
-                sSql = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(inv_party, "'", "''") & "','" & newd & "','" & fdt & "','" & Ptype & "'," & pur_cashamt & "," & bal_amt & ")"
+                sSql = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(inv_party, "'", "''") & "','" & newd & "','" & fdt & "','" & Ptype & "'," & Replace(CStr(pur_cashamt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & Replace(CStr(bal_amt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & ")"
                 cnn.Execute(sSql)
 
                 ' The journal cursor advances before mrs1 is closed, and mrs1 is reopened for each
