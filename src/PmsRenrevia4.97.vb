@@ -41,10 +41,10 @@ Partial Public Class PmsRenrevia4
             End If
             rsendday.Close()
             ' A result of 5 from the date dialog ends the function before temp1 is touched.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
         Else
             If ((Not IsDate(cdt1)) Or cdt1 = CDate("12:00:00 AM")) Or ((Not IsDate(cdt2)) Or cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
             End If
         End If
         ' Jet date literals between # signs are read month first, so 5 March 2019 must be written
@@ -70,6 +70,7 @@ Partial Public Class PmsRenrevia4
         Dim rsCount As Object
         ' If the selection is rejected, nothing is built and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            conn.Close()
         Else
             Vchtype = ""
             TypeSvChk = ""
@@ -145,7 +146,7 @@ Partial Public Class PmsRenrevia4
             rs.Open(strsql, conn, ADODB.CursorTypeEnum.adOpenStatic)
             rsCount = rs.RecordCount
             ' Cancelling here leaves the previous contents of temp1 in place.
-            If pmsProcessStatus(preptitle, "") = True Then Exit Function
+            If pmsProcessStatus(preptitle, "") = True Then rs.Close() : conn.Close() : Exit Function
             Dim mcnt As Integer
             mcnt = 0
 
@@ -245,7 +246,7 @@ Partial Public Class PmsRenrevia4
 
                     ' Only the party name has its quotes doubled. The credit and paid amounts go
                     ' in as numeric literals.
-                    dg = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(tstr1, "'", "''") & "','" & t2date & "','" & tstr10 & "','" & tstr12 & "'," & t2cramt & "," & tstr11 & ")"
+                    dg = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(tstr1, "'", "''") & "','" & t2date & "','" & tstr10 & "','" & tstr12 & "'," & Replace(CStr(t2cramt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & tstr11 & ")"
                     conn.Execute(dg)
                     rs.MoveNext()
                     If rs1.State = 1 Then
