@@ -270,11 +270,13 @@ Partial Public Class PmsRenrevia4
 			rs1.Close()
 			' A dialog result of 5 ends the routine before anything is read or written.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				dbName.Close()
 				Exit Function
 			End If
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					dbName.Close()
 					Exit Function
 				End If
 			End If
@@ -337,6 +339,8 @@ Partial Public Class PmsRenrevia4
         ' When the user rejects the pick, the routine exits before temp1 is cleared, so its
         ' earlier contents remain.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rs5.Close()
+            dbName.Close()
             Exit Function
         End If
         
@@ -452,6 +456,9 @@ Partial Public Class PmsRenrevia4
 
         ' Stopping from the progress form also exits before temp1 is cleared.
         If pmsProcessStatus(ctlProgFrm, "") = True Then
+            rs5.Close()
+            rs7.Close()
+            dbName.Close()
             Exit Function
         End If
 
@@ -494,6 +501,7 @@ Partial Public Class PmsRenrevia4
                 ' the bill, with its one payment or none.
                 If rs6.RecordCount > 1 Then
                     balance = 0
+                    prevparty = ""
                     While Not rs6.EOF
                         If UCase(LTrim(RTrim(Mid(rs5.Fields("Invdate").Value.ToString, 1, 3)))) = "JAN" Then
                             newmon = 1
@@ -521,7 +529,7 @@ Partial Public Class PmsRenrevia4
                             newmon = 12
                         End If
                         newparty = rs5.Fields("Party").Value.ToString
-                        ' Within one party, only the first row shows the party name, credit amount
+                        ' Within one bill, only the first row shows the party name, credit amount
                         ' and bill number. Repeat rows carry blanks and a zero credit, so the
                         ' report counts the bill's credit once. prevparty is updated only in this
                         ' many-payments branch.
@@ -583,7 +591,7 @@ Partial Public Class PmsRenrevia4
                         ' dstring4 is the narration (at most 255 characters), dstring5 and
                         ' dstring6 the mode and its number, and pdouble1 the balance. Numbers are
                         ' inserted unquoted, and strings have their quotes doubled.
-                        newstr = "insert into temp1(dstring,ddate1,ddate2,dstring1,dstring2,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6,pdouble1) values ('" & Replace(partyname, "'", "''") & "'," & IIf(partydate Is Nothing, "NULL", "'" & partydate & "'") & "," & IIf(lastrecdt Is Nothing, "NULL", "'" & lastrecdt & "'") & ",'" & Replace(recdate, "'", "''") & "','" & type1 & "'," & cramount1 & "," & dramount & ",'" & Replace(partycode, "'", "''") & "','" & Replace(particularsname, "'", "''") & "','" & Replace(mop, "'", "''") & "','" & Replace(mopno, "'", "''") & "'," & balance & ")"
+                        newstr = "insert into temp1(dstring,ddate1,ddate2,dstring1,dstring2,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6,pdouble1) values ('" & Replace(partyname, "'", "''") & "'," & IIf(partydate Is Nothing, "NULL", "'" & partydate & "'") & "," & IIf(lastrecdt Is Nothing, "NULL", "'" & lastrecdt & "'") & ",'" & Replace(recdate, "'", "''") & "','" & type1 & "'," & Replace(CStr(cramount1), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & dramount & ",'" & Replace(partycode, "'", "''") & "','" & Replace(particularsname, "'", "''") & "','" & Replace(mop, "'", "''") & "','" & Replace(mopno, "'", "''") & "'," & Replace(CStr(balance), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & ")"
                         dbName.Execute(newstr)
 
                         rs6.MoveNext()
@@ -657,7 +665,7 @@ Partial Public Class PmsRenrevia4
                     If balance = 0 Then
                         balance = cramount1 - dramount
                     End If
-                    newstr = "insert into temp1(dstring,ddate1,ddate2,dstring1,dstring2,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6,pdouble1) values ('" & Replace(partyname, "'", "''") & "'," & IIf(partydate Is Nothing, "NULL", "'" & partydate & "'") & "," & IIf(lastrecdt Is Nothing, "NULL", "'" & lastrecdt & "'") & ",'" & Replace(recdate, "'", "''") & "','" & type1 & "'," & cramount1 & "," & dramount & ",'" & Replace(partycode, "'", "''") & "','" & Replace(particularsname, "'", "''") & "','" & Replace(mop, "'", "''") & "','" & Replace(mopno, "'", "''") & "'," & balance & ")"
+                    newstr = "insert into temp1(dstring,ddate1,ddate2,dstring1,dstring2,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6,pdouble1) values ('" & Replace(partyname, "'", "''") & "'," & IIf(partydate Is Nothing, "NULL", "'" & partydate & "'") & "," & IIf(lastrecdt Is Nothing, "NULL", "'" & lastrecdt & "'") & ",'" & Replace(recdate, "'", "''") & "','" & type1 & "'," & Replace(CStr(cramount1), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & dramount & ",'" & Replace(partycode, "'", "''") & "','" & Replace(particularsname, "'", "''") & "','" & Replace(mop, "'", "''") & "','" & Replace(mopno, "'", "''") & "'," & Replace(CStr(balance), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & ")"
                     dbName.Execute(newstr)
                 End If
 
