@@ -69,11 +69,13 @@ Partial Public Class PmsRenrevia4
             Rspmrecord.Close()
 
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                pmycon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    pmycon.Close()
                     Exit Function
                 End If
             End If
@@ -146,6 +148,7 @@ Partial Public Class PmsRenrevia4
                                    "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            pmycon.Close()
             Exit Function
         End If
 
@@ -313,6 +316,7 @@ Partial Public Class PmsRenrevia4
         pmcronacc = ""
 
         While cntr <= pmofsercnt And Not pmseries.EOF
+            linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
 
             If Val(linv) > 0 Then
 
@@ -424,6 +428,7 @@ Partial Public Class PmsRenrevia4
 
 
             If pmsProcessStatus(pmseri, "") Then
+                pmycon.Close()
                 Exit Function
             End If
 
@@ -544,6 +549,7 @@ Partial Public Class PmsRenrevia4
         pmdb = pmdb + 1
         cntr = 0
         Do While cntr <= pmofsercnt And Not pmseries.EOF
+            linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
             pmgrprnt = ""
             prnt333 = ""
             If Val(pmdb) <= 9 Then
@@ -715,6 +721,7 @@ Partial Public Class PmsRenrevia4
         cntr = 0
 
         Do While cntr <= pmofsercnt
+            linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
             pmgrprnt = ""
             prnt333 = ""
             If Val(pmdb) <= 9 Then
@@ -1096,7 +1103,7 @@ Partial Public Class PmsRenrevia4
             SaleTapeReport = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
         End If
 
-        PSql = "Select distinct  type1,pcode,pname,invdt,invdate,pamt as dramt,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        PSql = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
         pmofvouchercursor = Nothing
         pmofvouchercursor = New ADODB.Recordset
         pmofvouchercursor.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -1153,7 +1160,7 @@ Partial Public Class PmsRenrevia4
             & "group by party.pcode,party.pname,voucherdetail.mno,voucher.narration,voucher.mdate"
 
         SaleTapeReport = mjournal_joins & " order by voucher.mdate,voucherdetail.mno"
-        SSQLs = "Select distinct  type1,pcode,pname,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        SSQLs = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
 
         mjournal_joins = "Select '1' as type1, party.pcode,party.pname,mjournaldetail.mno,voucher.mdate as invdt,mjournal.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear," _
             & "iif(Format(voucher.mdate,'MMM')='Jan',1,iif(Format(voucher.mdate,'MMM')='Feb',2,iif(Format(voucher.mdate,'MMM')='Mar',3,iif(Format(voucher.mdate,'MMM')='Apr',4," _
@@ -1179,7 +1186,7 @@ Partial Public Class PmsRenrevia4
             SaleTapeReport = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
         End If
 
-        Ssqlext = "Select distinct  type1,pcode,pname,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        Ssqlext = "Select distinct  type1,pcode,pname,mno,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
         PSql = "Select pcode,pname,invdt,invdate,sum(dramt1) as dramt3,sum(dramt2) as dramt4,sum(dramt1-dramt2) as dramt,mmonth,myear from (" & SSQLs & " union all " & Ssqlext & ") group by pcode,pname,invdt,invdate,mmonth,myear order by invdt,myear,mmonth"
 
         pmofvouchercursor = Nothing
