@@ -239,11 +239,14 @@ Partial Public Class PmsRenrevia4
 
             ' The progress window is opened on the first record only. On every later record,
             ' pmsProcessStatus returning True makes the function return at once. The grid then
-            ' keeps the rows written so far, with no total row, and the connection stays open.
+            ' keeps the rows written so far, with no total row. The main recordset and the
+            ' connection are closed before returning.
             If Val(rpos) = 1 Then
                 ret = pmsSetProcess("Please Wait !!! Preparing Report.....", p_str)
             Else
                 If pmsProcessStatus(ret, "") Then
+                    If r8.State = 1 Then r8.Close()
+                    If cny.State = 1 Then cny.Close()
                     Exit Function
                 End If
             End If
@@ -263,7 +266,6 @@ Partial Public Class PmsRenrevia4
                 p_var = 3
                 p_desc = Sk_InvSummaryAsString_p(r8.Fields("sno").Value, "sale", Nothing, Constring)
             ElseIf r8.Fields("type").Value = "2" Then
-                r8 = tmp_rsun
                 r11 = tmp_rsund
                 p_dta = "party"
                 p_dts = "Journal"
@@ -292,6 +294,7 @@ Partial Public Class PmsRenrevia4
             ElseIf r8.Fields("type").Value = "7" Then
                 p_dta = "voucherdetail"
                 brnm = "VHR-"
+                p_var = r8.Fields("sno").Value
             ElseIf r8.Fields("type").Value = "8" Then
                 p_dta = "journaldetail"
                 brnm = "JRL-"
@@ -797,7 +800,7 @@ Partial Public Class PmsRenrevia4
                 r9.Open(Sql, cny, adOpenStatic, adLockUnspecified)
                 If r9.RecordCount > 0 Then
                     r9.MoveFirst()
-                    p_buil = "JRL/"
+                    p_buil = p_buil & "JRL/"
                     rstcount = rstcount + 1
                     Do While r9.EOF = False
                         p_buil = p_buil & LTrim(RTrim(r9.Fields("fromno").Value)) & ", Amt." & LTrim(RTrim(Val(r9.Fields("amount").Value))) & ","
@@ -940,7 +943,8 @@ Partial Public Class PmsRenrevia4
                     r9 = Nothing
                 End If
 
-            ElseIf r8.Fields("type").Value = "4" Then
+            End If
+            If r8.Fields("type").Value = "4" Then
                 Sql = "select adjustvalue.* from  adjustvalue where " _
               & "(type = 3) and " _
                    & "totype = 'TransferOut' and fromno in('" & LTrim(r8.Fields("sno").Value) & "')"
@@ -962,7 +966,7 @@ Partial Public Class PmsRenrevia4
                     r9 = Nothing
                 End If
 
-            ElseIf r8.Fields("type").Value = " 3" Then
+            ElseIf r8.Fields("type").Value = "3" Then
                 Sql = "select adjustvalue.* from  adjustvalue where " _
                    & "(type = 3) and " _
                    & "totype = 'Opening' and fromno in('" & LTrim(r8.Fields("sno").Value) & "')"
@@ -1053,7 +1057,7 @@ Partial Public Class PmsRenrevia4
         mc = myform.MSHFlexGrid1.Rows
 
         ' The connection is closed only if it is still open. An early return from the progress
-        ' check skips this step.
+        ' check closes it there instead.
         If cny.State = 1 Then
             cny.Close()
             cny = Nothing
