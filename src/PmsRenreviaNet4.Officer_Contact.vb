@@ -223,6 +223,10 @@ Partial Public Class PmsRenrevia4
 
         For D = 0 To w - 1
             ScrProgress = D
+            ' The day loop below moves cdt1 forward, so it is reset to the saved start date for
+            ' every account, before its entries and balances are read. Without this reset, each
+            ' account after the first would be read from the day after cdt2 and show no entries.
+            cdt1 = mcdate1
 
             ' Each element must convert to Integer because pmscode is an Integer.
             pmscode = p_tprodarray(D)
@@ -327,9 +331,9 @@ Partial Public Class PmsRenrevia4
             End If
 
             If bankopdr >= 0 Then
-                myform.MSHFlexGrid1.set_TextMatrix(endy, 10, Format(bankopdr, "########0.00") & " Dr")
+                myform.MSHFlexGrid1.set_TextMatrix(endy, 11, Format(bankopdr, "########0.00") & " Dr")
             ElseIf bankopdr < 0 Then
-                myform.MSHFlexGrid1.set_TextMatrix(endy, 10, Format(bankopdr * -1, "########0.00") & " Cr")
+                myform.MSHFlexGrid1.set_TextMatrix(endy, 11, Format(bankopdr * -1, "########0.00") & " Cr")
 
             End If
 
@@ -338,10 +342,6 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
             nettotdubs = 0
-            ' The day loop below moves cdt1 forward, so it is reset to the saved start date for
-            ' every account. Without this reset, each account after the first would start past
-            ' cdt2 and show no days.
-            cdt1 = mcdate1
             ' Both ends of the range are included, one day per pass.
             Do While cdt1 <= cdt2
                 ' reconcheck becomes 1 when the day has any cleared amount or, with check = 1, any
@@ -499,21 +499,24 @@ Partial Public Class PmsRenrevia4
                     'available closing balance start----------
 
                     'cheque issued added
+                    If nrstdr.State = ADODB.ObjectStateEnum.adStateOpen Then nrstdr.Close()
                     nrstdr = Nothing
                     nrstdr = New ADODB.Recordset
                     ' PA1 sums debit lines whose mopdate is on or before the day, whose cleardate
                     ' is after the day, and whose mop is not 'C'. These are book debits that have
                     ' not yet reached the bank by that day.
-                    qry = "select sum(moneydetail.dramount)as mdrtot from moneydetail" & " where pcode=" & LTrim(Str(pmscode)) & " and mno in (select money.mno from [money] where money.mopdate <=#" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (money.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or money.cleardate = null) and mop <>'C')"
+                    qry = "select sum(moneydetail.dramount)as mdrtot from moneydetail" & " where pcode=" & LTrim(Str(pmscode)) & " and mno in (select money.mno from [money] where money.mopdate <=#" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (money.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or money.cleardate is null) and mop <>'C')"
                     nrstdr.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
+                    If vrstamt.State = ADODB.ObjectStateEnum.adStateOpen Then vrstamt.Close()
                     vrstamt = Nothing
                     vrstamt = New ADODB.Recordset
-                    qry = "select sum(dramount)as vdrtot from voucherdetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select voucher.mno from voucher where voucher.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (voucher.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or voucher.cleardate = null) and mop <> 'C')"
+                    qry = "select sum(dramount)as vdrtot from voucherdetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select voucher.mno from voucher where voucher.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (voucher.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or voucher.cleardate is null) and mop <> 'C')"
                     vrstamt.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
 
+                    If jrstamt.State = ADODB.ObjectStateEnum.adStateOpen Then jrstamt.Close()
                     jrstamt = Nothing
                     jrstamt = New ADODB.Recordset
-                    qry = "select sum(journaldetail.dramount)as jdrtot from journaldetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select journal.mno from journal where journal.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (journal.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or journal.cleardate = null) and journal.mop <> 'C')"
+                    qry = "select sum(journaldetail.dramount)as jdrtot from journaldetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select journal.mno from journal where journal.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (journal.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or journal.cleardate is null) and journal.mop <> 'C')"
                     jrstamt.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
                     'cheque deposited added
                     PA1 = 0
@@ -533,6 +536,7 @@ Partial Public Class PmsRenrevia4
                     End If
                     'cheque deposited only (less)
                     PB1 = 0
+                    If nrstcr.State = ADODB.ObjectStateEnum.adStateOpen Then nrstcr.Close()
                     nrstcr = Nothing
                     nrstcr = New ADODB.Recordset
                     ' PB1 sums credit lines dated between ch and the day whose cleardate is after
@@ -540,11 +544,13 @@ Partial Public Class PmsRenrevia4
                     qry = "select sum(moneydetail.cramount)as mdrtot from moneydetail" & " where pcode=" & LTrim(Str(pmscode)) & " and mno in (select money.mno from [money] where money.mdate between  #" & Mid(ch, 4, 2) & "-" & Mid(ch, 1, 2) & "-" & Mid(ch, 7, 4) & "# and #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (money.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#))"
                     nrstcr.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
 
+                    If rstvoucher1.State = ADODB.ObjectStateEnum.adStateOpen Then rstvoucher1.Close()
                     rstvoucher1 = Nothing
                     rstvoucher1 = New ADODB.Recordset
                     qry = "select sum(voucherdetail.cramount)as vdrtot from voucherdetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select voucher.mno from voucher where voucher.mdate between  #" & Mid(ch, 4, 2) & "-" & Mid(ch, 1, 2) & "-" & Mid(ch, 7, 4) & "# and #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (voucher.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#))"
                     rstvoucher1.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
 
+                    If rstjournal1.State = ADODB.ObjectStateEnum.adStateOpen Then rstjournal1.Close()
                     rstjournal1 = Nothing
                     rstjournal1 = New ADODB.Recordset
                     qry = "select sum(journaldetail.cramount)as jdrtot from journaldetail where pcode=" & LTrim(Str(pmscode)) & " and mno in (select journal.mno from journal where journal.mdate between  #" & Mid(ch, 4, 2) & "-" & Mid(ch, 1, 2) & "-" & Mid(ch, 7, 4) & "# and #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (journal.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#))"
@@ -615,6 +621,10 @@ Partial Public Class PmsRenrevia4
                         ' Only entries dated on the current day are printed in this pass. Rows
                         ' from other days are skipped.
                         If rstcheck.Fields("mdate").Value = cdt1 Then
+                            If myform.MSHFlexGrid1.get_TextMatrix(endy, 9) <> "" Then
+                                endy = endy + 1
+                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                            End If
                             fld2 = rstcheck.Fields("MDATE").Value
                             ' fld keeps the last date written. The date is then shown on an entry
                             ' row even when reconcheck did not add a date row for that day.
@@ -634,6 +644,7 @@ Partial Public Class PmsRenrevia4
 
                             If rstcheck.Fields("acctype").Value = "Cr" Then
 
+                                If rstpartyname.State = ADODB.ObjectStateEnum.adStateOpen Then rstpartyname.Close()
                                 rstpartyname = Nothing
                                 rstpartyname = New ADODB.Recordset
                                 ' mno is compared as a quoted text value. Doubling single quotes
@@ -666,6 +677,7 @@ Partial Public Class PmsRenrevia4
                             ElseIf rstcheck.Fields("acctype").Value = "Dr" Then
                                 qry = "select " & Field & ".pcode,party.pname" & " from " & Field & " left join party on party.pcode=" & Field & ".pcode" & " where mno ='" & Replace(Trim(rstcheck.Fields("mno").Value), "'", "''") & "' and acctype = 'Cr' order by autoinc"
 
+                                If rstpartyname.State = ADODB.ObjectStateEnum.adStateOpen Then rstpartyname.Close()
                                 rstpartyname = Nothing
                                 rstpartyname = New ADODB.Recordset
                                 rstpartyname.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -717,6 +729,7 @@ Partial Public Class PmsRenrevia4
 
                     mdr1 = 0
                     qry = "select interestrate.rate" & " from interestrate" & " where #" & Mid(ch, 4, 2) & "-" & Mid(ch, 1, 2) & "-" & Mid(ch, 7, 4) & "# and #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# between fdate and tdate "
+                    If rsttrn.State = ADODB.ObjectStateEnum.adStateOpen Then rsttrn.Close()
                     rsttrn = Nothing
                     rsttrn = New ADODB.Recordset
                     rsttrn.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
