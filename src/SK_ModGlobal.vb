@@ -451,9 +451,9 @@ Module SK_ModGlobal
     ''' </summary>
     Public Function Sk_CallDateDialog(ByVal constr As String, Optional ByVal CheckFinYear As Integer = 0)
 
-        G_con = New ADODB.Connection
+        If G_con IsNot Nothing AndAlso G_con.State = 1 Then G_con.Close()
 
-        If G_con.State = 1 Then G_con.Close()
+        G_con = New ADODB.Connection
 
         G_con.ConnectionString = constr
 
@@ -493,6 +493,7 @@ Module SK_ModGlobal
         ' the result is Nothing.
         If Not SK_FrmDateDialog.AccessibleDescription Is Nothing Then
             If SK_FrmDateDialog.AccessibleDescription = "1" Then
+                SK_FrmDateDialog.Dispose()
                 Return 5
             End If
         End If
@@ -511,9 +512,14 @@ Module SK_ModGlobal
     End Function
     Public Sub pmsCloseProcess(ByVal procId As Integer)
         Dim myprocess As Process = New Process()
-        myprocess = Process.GetProcessById(procId)
         If procId > 0 Then
-            myprocess.Kill()
+            Try
+                myprocess = Process.GetProcessById(procId)
+                If Not myprocess.HasExited Then
+                    myprocess.Kill()
+                End If
+            Catch ex As ArgumentException
+            End Try
         End If
     End Sub
     Public Function pmsProcessStatus(ByVal procId As Integer, Optional ByVal Details As String = "") As Boolean
@@ -591,6 +597,9 @@ Module SK_ModGlobal
         End If
 
         Try
+            ' Call ClearLogFile before appending the exception message, while the file's times still tell its age
+            If System.IO.File.Exists(logFilePath) Then ClearLogFile(logFilePath)
+
             ' Write the error message to the log file
             Using fs As New IO.FileStream(logFilePath, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.None)
                 Using writer As New IO.StreamWriter(fs)
@@ -598,9 +607,6 @@ Module SK_ModGlobal
                     writer.WriteLine(logEntry)
                 End Using
             End Using
-
-            ' Call ClearLogFile after appending the exception message
-            ClearLogFile(logFilePath)
         Catch ex As Exception
             ' If writing fails, append the error together with the original message
             Using writer As New System.IO.StreamWriter(logFilePath, True)
@@ -689,13 +695,14 @@ Module SK_ModGlobal
             Dim logFileInfo As New System.IO.FileInfo(logFilePath)
 
             ' Check file size
-            If logFileInfo.Length > fileSizeLimit OrElse (DateTime.Now - logFileInfo.LastWriteTime).Days > timeLimit Then
+            If logFileInfo.Length > fileSizeLimit OrElse (DateTime.Now - logFileInfo.CreationTime).Days > timeLimit Then
                 ' Log file exceeds 30 MB or is older than 30 days
                 ' Clear the file by overwriting it with an empty string
                 System.IO.File.WriteAllText(logFilePath, String.Empty)
+                System.IO.File.SetCreationTime(logFilePath, DateTime.Now)
                 ' This call re-enters LogMessage, which calls ClearLogFile again. That second pass
-                ' finds the file just emptied and freshly written, so the recursion stops after
-                ' one round.
+                ' finds the file just emptied and its creation time reset, so the recursion stops
+                ' after one round.
                 LogMessage($"Logfile cleared: {logFilePath}", "RunSql", "SK_ModGlobal", "PmsRenrevia")
             End If
         Else
