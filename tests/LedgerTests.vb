@@ -317,6 +317,19 @@ Public Class LedgerTests
         Assert.Equal(expected, Query("select dstring, dstring3, dstring2, ddouble from temp1 order by dstring, ddate1"))
     End Sub
 
+    ' J22 under a culture that writes decimals with a comma: a due amount keeps its fraction.
+    <Fact>
+    Public Sub MonthlySaleOutstanding_DecimalCommaCulture()
+        Execute("update sale set paid = 399.5 where invno = 'L1'")
+        DialogAnswers.Dates("01.10.2024", "31.10.2024")
+        DialogAnswers.PickGrids(grid1:={"SALE"}, grid2:={"North", "South"}, grid3:={"SA"})
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        report.MR_SaleOutstandingHqtrParty_G030821(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"Eta Pharmacy|800", "Zeta Chemists|600.5", "Zeta Chemists|500"}, Query("select dstring, ddouble from temp1 order by dstring, ddate1"))
+    End Sub
+
     ' J23: unpaid credit sales under their due dates, party totals and the grand total.
     <Fact>
     Public Sub SalesOutstanding()
