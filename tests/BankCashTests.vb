@@ -356,6 +356,21 @@ Public Class BankCashTests
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
 
+    ' J21 under a culture that writes decimals with a comma: the fractional expense and its payment are kept.
+    <Fact>
+    Public Sub MonthlyExpense_DecimalCommaCulture()
+        Execute("update mjournaldetail set cramount = 100.5 where mno = 'M1'")
+        Execute("insert into voucher (mno, csno, mdate, type, mop, mopno, narration) values ('V3', 3, '2024-05-12 00:00:00', 1, 'Q', '777', 'Freight paid')")
+        Execute("insert into voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount) values ('V3', '2024-05-12 00:00:00', 'VHR', 202, 'Dr', 60.25, 0)")
+        Execute("insert into adjustvalue (amount, tono, fromno, [type], totype) values (60.25, 'M1', 'V3', 4, 'MJournal')")
+        DialogAnswers.Dates("01.04.2024", "31.05.2024")
+        DialogAnswers.PickGrids()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        report.MR_MonthlyExpense(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"Delta Distributors|100.5|60.25"}, Query("select dstring, ddouble, ddouble1 from temp1"))
+    End Sub
+
     ' J21, the dated copy of the monthly statement.
     <Fact>
     Public Sub MonthlyExpense_DatedCopy()
