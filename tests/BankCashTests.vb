@@ -346,6 +346,23 @@ Public Class BankCashTests
         Assert.Equal({"JRL-J2|12/04/2024|Q|777|0", "M1||||100"}, Query("select dstring3, ddate2, dstring5, dstring6, pdouble1 from temp1 order by ddate1"))
     End Sub
 
+    ' J21: two bills of one party, each paid in two parts: each bill's first row shows its bill number and credit.
+    <Fact>
+    Public Sub DateWiseExpense_TwoPaidInPartsBillsOfOneParty()
+        Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-05-01 00:00:00', '1', 'MJ', 'Loading'), ('M3', 3, '2024-05-02 00:00:00', '1', 'MJ', 'Unloading')")
+        Execute("insert into mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) values " &
+                "('M2', '2024-05-01 00:00:00', '1', 10, 'Dr', 100, 0, 0, 0, -1, 3), ('M2', '2024-05-01 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 4), " &
+                "('M3', '2024-05-02 00:00:00', '1', 10, 'Dr', 100, 0, 0, 0, -1, 5), ('M3', '2024-05-02 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 6)")
+        Execute("insert into voucher (mno, csno, mdate, type, mop, mopno, narration) values ('V3', 3, '2024-05-10 00:00:00', 1, 'C', '', 'Part 1'), ('V4', 4, '2024-05-12 00:00:00', 1, 'Q', '55', 'Part 2')")
+        Execute("insert into voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount) values ('V3', '2024-05-10 00:00:00', 'VHR', 202, 'Dr', 90, 0), ('V3', '2024-05-10 00:00:00', 'VHR', 1, 'Cr', 0, 90), " &
+                "('V4', '2024-05-12 00:00:00', 'VHR', 202, 'Dr', 110, 0), ('V4', '2024-05-12 00:00:00', 'VHR', 1, 'Cr', 0, 110)")
+        Execute("insert into adjustvalue (amount, tono, fromno, [type], totype) values (50, 'M2', 'V3', 4, 'MJournal'), (40, 'M3', 'V3', 4, 'MJournal'), (50, 'M2', 'V4', 4, 'MJournal'), (60, 'M3', 'V4', 4, 'MJournal')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_DateWiseExpenseDetail(con)
+        Assert.Equal({"M1|100|0|100", "M2|100|50|50", "|0|50|0", "M3|100|40|60", "|0|60|0"}, Query("select dstring3, ddouble, ddouble1, pdouble1 from temp1 order by ddate1, ddate2"))
+    End Sub
+
     ' J21: the monthly expense statement: the expense credited to Delta Distributors in April.
     <Fact>
     Public Sub MonthlyExpense()
@@ -378,6 +395,34 @@ Public Class BankCashTests
         DialogAnswers.PickGrids()
         report.MR_MonthlyExpense_g20072019(con)
         Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+    End Sub
+
+    ' J21 on a machine whose numbers use a decimal comma: both dated monthly copies and the date-wise
+    ' statement still list an amount with paise.
+    <Fact>
+    Public Sub ExpenseStatements_DecimalComma()
+        Execute("update mjournaldetail set cramount = 100.5 where mno = 'M1' and acctype = 'Cr'")
+        Execute("update party set accounttype = 10 where pcode = 202")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim listed As New List(Of String)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            DialogAnswers.Dates("01/04/2024", "31/05/2024")
+            DialogAnswers.PickGrids()
+            report.MR_MonthlyExpense_g20072019(con)
+            listed.AddRange(Query("select ddouble from temp1"))
+            DialogAnswers.Dates("01/04/2024", "31/05/2024")
+            DialogAnswers.PickGrids()
+            report.MR_MonthlyExpense_G19072019(con)
+            listed.AddRange(Query("select ddouble from temp1"))
+            DialogAnswers.Dates("01/04/2024", "31/05/2024")
+            DialogAnswers.PickGrids()
+            report.MR_DateWiseExpenseDetail(con)
+            listed.AddRange(Query("select ddouble from temp1"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal({"100,5", "100,5", "100,5"}, listed)
     End Sub
 
     ' J26: claims by supplier: a claim's lines, its total row with the settlement, the grand total;
