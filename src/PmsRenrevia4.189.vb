@@ -1164,7 +1164,8 @@ Partial Public Class PmsRenrevia4
                     End If
                     rs11 = Nothing
                 End If
-            ElseIf rs.Fields("type").Value = " 3" Then
+            End If
+            If rs.Fields("type").Value = "3" Then
                 adjsql = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'Opening' and fromno in('" & _
                 Replace(Microsoft.VisualBasic.LTrim(rs.Fields("sno").Value), "'", "''") & "')"
 
