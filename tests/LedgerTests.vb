@@ -186,6 +186,26 @@ Public Class LedgerTests
         Assert.Equal("By - Gamma Pharma (1792 )|1600", Cells(2, "PUR-P1", 1, 3))
     End Sub
 
+    ' J10: a wholesale bill and a payment name their counter accounts, and a transfer in, a debit note and a
+    ' credit note list all their adjustments, with and without product detail.
+    <Fact>
+    Public Sub LedgerWithProductDetailCounterAccountsAndAdjustments()
+        Execute("insert into wholesale (invno, invdate, pcode, gross, remarks) values ('W1', '2024-04-12 00:00:00', 101, 200, 'Bulk')")
+        Execute("insert into adjustvalue (amount, tono, fromno, type, totype) values (10, 'TI1', 'V5', 4, 'Purchase'), (5, 'TI1', 'J5', 21, 'Purchase'), (4, 'TO1', 'DN1', 3, 'TransferOut'), (7, 'OP1', 'CN1', 3, 'Opening')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders", "Gamma Pharma", "Delta Distributors"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("To Sales A/c(200)|2060.00 Dr.", Cells(2, "SALE-W1", 1, 5))
+        Assert.Equal("O-Dist/OP1, Amt.7,)", Cells(2, "CDT-CN1", 7))
+        Assert.Equal("To Cash(1000)", Cells(2, "VHR-V1", 1))
+        Assert.Equal("VHR/V5, Amt.10,JRL/J5, Amt.5,)", Cells(2, "TRANSFER IN-TI1", 7))
+        Assert.Equal("TRANSFER OUT/TO1, Amt.4,)", Cells(2, "DBT-DN1", 7))
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("O-Dist/OP1, Amt.7,)", Cells(3, "CDT-CN1", 11))
+    End Sub
+
     ' J11: the printed party ledger and the bank pass book, written to temp3.
     <Fact>
     Public Sub PartyLedgerAndPassBookForPrinting()
