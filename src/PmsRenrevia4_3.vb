@@ -308,9 +308,9 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.set_TextMatrix(temp, 6, Format(PrvBal * (-1), "########0.00") & " Cr")
             End If
             If BkBalance >= 0 Then
-                myform.MSHFlexGrid1.set_TextMatrix(temp, 10, Format(BkBalance, "########0.00") & " Dr")
+                myform.MSHFlexGrid1.set_TextMatrix(temp, 11, Format(BkBalance, "########0.00") & " Dr")
             ElseIf BkBalance < 0 Then
-                myform.MSHFlexGrid1.set_TextMatrix(temp, 10, Format(BkBalance * (-1), "########0.00") & " Cr")
+                myform.MSHFlexGrid1.set_TextMatrix(temp, 11, Format(BkBalance * (-1), "########0.00") & " Cr")
             End If
             temp = temp + 1
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
