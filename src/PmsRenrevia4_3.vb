@@ -444,15 +444,15 @@ Partial Public Class PmsRenrevia4
                     ' Uncleared debits are entries whose header mopdate is on or before this day,
                     ' whose cleardate is later than this day and whose mop is not 'C'. The money,
                     ' voucher and journal sums are added into sumdrmr.
-                    sqlstring = "select sum(moneydetail.dramount)as mdrtot from moneydetail" & " where pcode=" & LTrim(Str(pp)) & " and mno in (select money.mno from [money] where money.mopdate <=#" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (money.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or money.cleardate = null) and mop <>'C')"
+                    sqlstring = "select sum(moneydetail.dramount)as mdrtot from moneydetail" & " where pcode=" & LTrim(Str(pp)) & " and mno in (select money.mno from [money] where money.mopdate <=#" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (money.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or money.cleardate is null) and mop <>'C')"
                     bankr22.Open(sqlstring, cConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     bankr23 = Nothing
                     bankr23 = New ADODB.Recordset
-                    sqlstring = "select sum(dramount)as vdrtot from voucherdetail where pcode=" & LTrim(Str(pp)) & " and mno in (select voucher.mno from voucher where voucher.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (voucher.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or voucher.cleardate = null) and mop <> 'C')"
+                    sqlstring = "select sum(dramount)as vdrtot from voucherdetail where pcode=" & LTrim(Str(pp)) & " and mno in (select voucher.mno from voucher where voucher.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (voucher.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or voucher.cleardate is null) and mop <> 'C')"
                     bankr23.Open(sqlstring, cConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     bankr6 = Nothing
                     bankr6 = New ADODB.Recordset
-                    sqlstring = "select sum(journaldetail.dramount)as jdrtot from journaldetail where pcode=" & LTrim(Str(pp)) & " and mno in (select journal.mno from journal where journal.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (journal.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or journal.cleardate = null) and journal.mop <> 'C')"
+                    sqlstring = "select sum(journaldetail.dramount)as jdrtot from journaldetail where pcode=" & LTrim(Str(pp)) & " and mno in (select journal.mno from journal where journal.mopdate <= #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and (journal.cleardate > #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# or journal.cleardate is null) and journal.mop <> 'C')"
                     bankr6.Open(sqlstring, cConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     sumdrmr = 0
                     If Not IsDBNull(bankr22.Fields("mdrtot").Value) Then
