@@ -537,6 +537,10 @@ Partial Public Class PmsRenrevia4
                     End If
                     Do While Not rs.EOF
                         If rs.Fields("mdate").value = cdt1 Then
+                            If myform.MSHFlexGrid1.get_TextMatrix(temp, 9) <> "" Then
+                                temp = temp + 1
+                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                            End If
                             lst = rs.Fields("MDATE").Value
                             ' b keeps the last date written across days, sets and accounts, so
                             ' column 0 shows a date only on the first row of each new date.
