@@ -92,6 +92,25 @@ Public Class BankCashTests
         Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :", after:=state), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
     End Sub
 
+    ' J01 rules: the bank's opening stands under BAL(BANK); a cheque not cleared yet (no clear date)
+    ' counts as uncleared; a day with entries but no clearing takes rows of its own, below the
+    ' figures of the last cleared day, which keep their date.
+    <Fact>
+    Public Sub BankReconciliation_BankOpeningUnderBankBalance_ChequeWithoutClearDateIsUncleared_DaysKeepTheirRows()
+        Execute("insert into [money] (mno, csno, mdate, type, mop, mopno, mopdate, cleardate, narration) values ('R3', 3, '2024-05-30 00:00:00', 1, 'Q', '777', '2024-05-30 00:00:00', NULL, 'Cheque in hand')")
+        Execute("insert into moneydetail (mno, mdate, type, pcode, acctype, dramount, cramount, autoinc) values ('R3', '2024-05-30 00:00:00', 'MRT', 11, 'Dr', 300, 0, 5), ('R3', '2024-05-30 00:00:00', 'MRT', 102, 'Cr', 0, 300, 6)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("State Bank")
+        report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal({"", "10000.00 Dr"}, Cells(RowOf("OP BALANCE :"), "CLEARED(CR)", "BAL(BANK)"))
+        Assert.Equal("300.00", Grid.TextMatrix(RowOf("31/05/24", ColOf("DATE")), ColOf("UNCL(DR)")))
+
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"State Bank"}, check1:=True)
+        report.BankRecon_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("27/05/24", Grid.TextMatrix(RowOf("500.00", ColOf("CLEARED(DR)")), ColOf("DATE")))
+    End Sub
+
     ' J02: one row per bank copy line, entry columns only on the first line of an entry and party,
     ' a total for an entry with several lines, and the grand total.
     <Fact>
