@@ -92,6 +92,17 @@ Public Class BankCashTests
         Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :", after:=state), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
     End Sub
 
+    ' The bank reconciliation body with the party's city column, which nothing calls yet, reads a
+    ' second bank from the period's start too: its opening and its entries.
+    <Fact>
+    Public Sub BankReconciliationWithCity_EveryBankStartsFromThePeriodStart()
+        Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (12, 'Canara Bank', 17, 0, 0, 'A')")
+        report.BankRecon_GCityColumnAddedForParty04022021(form, con, "01/04/2024", "31/05/2024", #4/1/2024#, #5/31/2024#, "12,11", 1, #4/1/2024#, "admin")
+        Dim state = RowOf("State Bank")
+        Assert.Equal({"10000.00 Dr", "10000.00 Dr"}, Cells(RowOf("OP BALANCE :", after:=state), "BALANCE", "BAL(BANK)"))
+        Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :", after:=state), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
+    End Sub
+
     ' J01 rules: the bank's opening stands under BAL(BANK); a cheque not cleared yet (no clear date)
     ' counts as uncleared; a day with entries but no clearing takes rows of its own, below the
     ' figures of the last cleared day, which keep their date.
