@@ -75,4 +75,19 @@ Public Class SetupTests
         Assert.Equal(Date.Today, CDate(rs.Fields("Udate").Value))
         log.Close()
     End Sub
+
+    ' The error log is cleared once it is more than 30 days old, and the error being written stays in it.
+    <Fact>
+    Public Sub TheErrorLog_IsClearedWhenOlderThan30Days()
+        Dim log As String = Path.Combine(Application.StartupPath, "OPERATION", "ErrorLog", "PMSWNET_LOG.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(log))
+        IO.File.WriteAllText(log, "old entry" & vbCrLf)
+        IO.File.SetCreationTime(log, Now.AddDays(-40))
+        IO.File.SetLastWriteTime(log, Now.AddDays(-40))
+        Err.Number = 5 : Err.Description = "new entry"
+        Call New clsPmsErrorLog().CheckError("", "Report")
+        Dim text As String = IO.File.ReadAllText(log)
+        Assert.DoesNotContain("old entry", text)
+        Assert.Contains("5 new entry", text)
+    End Sub
 End Class
