@@ -307,6 +307,35 @@ Public Class BankCashTests
         Assert.Equal(#5/31/2024#, ret("2"))
     End Sub
 
+    ' J20, two series of different prefix lengths: each series finds its own bills and dues.
+    <Fact>
+    Public Sub IncomeAndExpense_SeriesOfDifferentPrefixLengths()
+        Execute("insert into billseries (seriesname, serialno, billtype, seriesdese) values ('EXP/', 5, 'SALE', 'Export bills')")
+        Execute("insert into sale (invno, seriesname, invdate, pcode, gross, paid) values ('EXP/1', 'EXP/', '2024-05-20 00:00:00', 101, 500, 0)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sale bills", "Export bills"})
+        report.MR_IncomeExpense(con)
+        Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364", "02Export bills|May 24|500", "09Outstanding Of Sale bills|Apr 24|360",
+                      "09Outstanding Of Sale bills|May 24|1364", "10Outstanding Of Export bills|May 24|500"},
+                     Query("select dstring, dstring1, ddouble from temp1 where dstring like '%bills' and ddouble > 0 order by dstring, ddate1"))
+    End Sub
+
+    ' J20: payments of equal amount on one day, against two bills or by two vouchers, are each counted.
+    <Fact>
+    Public Sub IncomeAndExpense_EqualPaymentsOnOneDay()
+        Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-04-30 00:00:00', '1', 'MJ', 'Loading bill')")
+        Execute("insert into mjournaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, postinginaccount, autoinc) values ('M2', '2024-04-30 00:00:00', '1', 202, 'Cr', 0, 100, 0, 0, -1, 4)")
+        Execute("insert into voucher (mno, csno, mdate, type, mop, narration) values ('V3', 3, '2024-05-10 00:00:00', 1, 'C', 'Bills paid'), ('V4', 4, '2024-05-12 00:00:00', 1, 'C', 'Rent'), ('V5', 5, '2024-05-12 00:00:00', 1, 'C', 'Rent')")
+        Execute("insert into voucherdetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) values ('V3', '2024-05-10 00:00:00', 'VHR', 202, 'Dr', 200, 0, 200, 0, 5), " &
+                "('V4', '2024-05-12 00:00:00', 'VHR', 31, 'Dr', 70, 0, 0, 0, 7), ('V5', '2024-05-12 00:00:00', 'VHR', 31, 'Dr', 70, 0, 0, 0, 9)")
+        Execute("insert into adjustvalue (amount, tono, fromno, [type], totype) values (100, 'M1', 'V3', 4, 'MJournal'), (100, 'M2', 'V3', 4, 'MJournal')")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.MR_IncomeExpense(con)
+        Assert.Equal({"100", "100"}, Query("select ddouble from temp1 where dstring = '11Expense Paid Against Bill'"))
+        Assert.Equal({"05/05/2024|1000", "10/05/2024|0", "12/05/2024|140", "28/05/2024|250"}, Query("select ddate1, ddouble from temp1 where dstring = '12Other Expense' order by ddate1"))
+    End Sub
+
     ' J20: the detail statement: opening cash, collections and expenses split into cash and bank.
     <Fact>
     Public Sub IncomeAndExpenseDetail()
