@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Trial balance, balance sheet, trading and P&amp;L, group ledger summary and account balances
-''' (issue 8: J04-J06, J08, J63-J67) on the base seed's April and May 2024. Alpha Traders (101):
+''' on the base seed's April and May 2024. Alpha Traders (101):
 ''' opening 500 Dr, sale SA1 1360, credit note CN1 67, receipt R1 1000, journal J1 20 (31/05).
 ''' Gamma Pharma (201): opening 300 Cr, purchase P1 1792, payment V1 1000, debit note DN1 90.
 ''' </summary>
@@ -17,7 +17,7 @@ Public Class AccountsTests
 
     Private Shared ReadOnly TrialCols() As Integer = {3, 4, 5, 6, 7, 8}
 
-    ' J04: under its group each account shows opening Dr/Cr, the period's debits and credits and
+    ' Under its group each account shows opening Dr/Cr, the period's debits and credits and
     ' the closing Dr/Cr; a group total follows. Alpha: 1360 = SA1, 1087 = CN1 67 + R1 1000 + J1 20.
     ' Gamma: 1090 = DN1 90 + V1 1000, 1792 = P1.
     <Fact>
@@ -150,7 +150,7 @@ Public Class AccountsTests
         Assert.Equal("300.00 Cr.|1090.00|1792.00|1002.00 Cr.", Cells(1, "Gamma Pharma", {5, 6, 7, 8}))
     End Sub
 
-    ' J04 (Org): Salaries, listed after Round Off (an account counted apart, with no entries of its
+    ' Salaries, listed after Round Off (an account counted apart, with no entries of its
     ' own), keeps its own entries.
     <Fact>
     Public Sub TrialBalanceOrg_AccountAfterOneCountedApartKeepsItsEntries()
@@ -162,7 +162,7 @@ Public Class AccountsTests
         Assert.Equal("0.00 Cr.|340.00|0.00|340.00 Dr.", Cells(1, "Salaries", {5, 6, 7, 8}))
     End Sub
 
-    ' J04 (Org): a posted transfer in with a 5% cash discount of -15.00 adds its amount, not its
+    ' A posted transfer in with a 5% cash discount of -15.00 adds its amount, not its
     ' rate, to the discount account's debits: J1 20 + 15.
     <Fact>
     Public Sub TrialBalanceOrg_TransferInCashDiscountCountsItsAmount()
@@ -173,7 +173,7 @@ Public Class AccountsTests
         Assert.Equal("35.00|0.00|35.00 Dr.", Cells(1, "Discount", {6, 7, 8}))
     End Sub
 
-    ' J05 with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
+    ' The balance sheet with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
     ' debtors 773 + 1200. The loss is the profit and loss groups' result: sales 2610 + incomes 20 +
     ' closing stock 3000 - (opening 2800 + purchases 2680 + expenses 319.60 (discount 20, freight
     ' 100 - 50, rent 250, round off -0.40) + the stock account at closing 3000) = -3169.60.
@@ -217,7 +217,7 @@ Public Class AccountsTests
         Assert.DoesNotContain("Bank Accounts", Enumerable.Range(1, Grid.Rows - 1).Select(Function(r) CStr(Grid.TextMatrix(r, 3))))
     End Sub
 
-    ' J06 with the stock values offered 2800 / 3000. Trading: 2800 + purchases 2680 + direct
+    ' Trading and P&L with the stock values offered 2800 / 3000. Trading: 2800 + purchases 2680 + direct
     ' expenses 320 (ledger debits 370 - sale freight 50) against sales 2610 + closing 3000, a gross
     ' loss of 190; then incomes 20 (packing) and 0.40 (round off) leave a net loss of 169.60.
     <Fact>
@@ -238,7 +238,7 @@ Public Class AccountsTests
         Assert.Equal("169.60", Cells(3, "By Net Loss", {4}))
     End Sub
 
-    ' J08: every group's parties with opening, period debit and credit and closing.
+    ' Every group's parties with opening, period debit and credit and closing.
     <Fact>
     Public Sub AccountLedgerGroupSummary_ListsEveryGroupsParties()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -281,7 +281,7 @@ Public Class AccountsTests
         Assert.Equal("0.00 CR", Cells(0, "Output CGST", {3}))
     End Sub
 
-    ' J63: balance at the start of a day, debit positive: a party's bills and ledger postings, the
+    ' Balance at the start of a day, debit positive: a party's bills and ledger postings, the
     ' fixed accounts' document totals, the bank by cleared cheques only (V2 250 not cleared).
     <Fact>
     Public Sub AccountBalances_PartiesFixedAccountsAndBank()
@@ -295,21 +295,21 @@ Public Class AccountsTests
         Assert.Equal(2680.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 2, #4/1/2024#, #5/31/2024#)))
     End Sub
 
-    ' J63 rule: the debit note account's balance counts DN1 (80), though the period's purchases carry
+    ' The debit note account's balance counts DN1 (80), though the period's purchases carry
     ' an other-adjustment total (0).
     <Fact>
     Public Sub ReturnBalance_DebitNoteAccountCountsItsDebitNotes()
         Assert.Equal(-80.0, CDbl(report.ReturnBalance(6, #6/1/2024#, con)))
     End Sub
 
-    ' J63: a bank account entered without opening balances (NULL) still gets its cleared entries.
+    ' A bank account entered without opening balances (NULL) still gets its cleared entries.
     <Fact>
     Public Sub BankBalance_WithoutOpeningBalances()
         Execute("update party set dropening = NULL, cropening = NULL where pcode = 11")
         Assert.Equal(500.0, CDbl(report.ReturnBankBalance(11, #6/1/2024#, con)))
     End Sub
 
-    ' J64: the tax accounts together: debits 331.20 input tax on P1, P2, TI1 + 7.20 output tax
+    ' The tax accounts together: debits 331.20 input tax on P1, P2, TI1 + 7.20 output tax
     ' back on CN1; credits 320.40 output tax on SA1, SA2, TO1 + 9.60 input tax back on DN1.
     <Fact>
     Public Sub TaxBalances_DebitAndCreditSidesAndNet()
@@ -318,7 +318,7 @@ Public Class AccountsTests
         Assert.Equal("8.40", Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"))
     End Sub
 
-    ' J65: freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
+    ' Freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
     ' SA1 -0.40 on the debit side, DN1 0.40, P2 -0.20 and CN1 -0.20 on the credit side; discount
     ' J1 20.
     <Fact>
@@ -337,7 +337,7 @@ Public Class AccountsTests
         Assert.Equal("0.00", report.MR_ReturnRoundBalance(con, 8, #3/1/2024#, #3/31/2024#))
     End Sub
 
-    ' J66: group balances: debtors 500 + 1360 + 1364 + 336 - 67 - 1000 - 500 - 20; creditors
+    ' Group balances: debtors 500 + 1360 + 1364 + 336 - 67 - 1000 - 500 - 20; creditors
     ' -300 - 1792 - 851 - 448 - 100 + 1000 + 90; the expense group's sides and its closing.
     <Fact>
     Public Sub AccountGroupBalances_GroupsAndExpenseSides()
@@ -351,7 +351,7 @@ Public Class AccountsTests
         Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 8, #4/1/2024#, #5/31/2024#))
     End Sub
 
-    ' J67: stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200
+    ' Stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200
     ' + TO1 300 + DN1 80, opening (1) = the products' opening stock plus in less out.
     <Fact>
     Public Sub StockValue_InOutAndClosing()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Bank, cash and voucher books (issue 7, jobs J01-J03, J14-J16, J18-J21, J26, J27, J50), run from their
+''' Bank, cash and voucher books, run from their
 ''' entry points on tests/seed/00_base.sql and 40_bank.sql. April and May 2024: cash (1, opening 2000 Dr)
 ''' receives R1 1000 from Alpha Traders on 20/04 and pays V1 1000 to Gamma Pharma on 05/05; State Bank
 ''' (11, opening 10000 Dr) receives the cheque R2 500 from Beta Stores on 25/05 (dated 24/05, cleared
@@ -35,7 +35,7 @@ Public Class BankCashTests
         Return headings.Select(Function(h) CStr(Grid.TextMatrix(row, ColOf(h))).Trim()).ToArray()
     End Function
 
-    ' J01: the OK run lists the bank's entries with the book balance carried from its opening and
+    ' The OK run lists the bank's entries with the book balance carried from its opening and
     ' pushes the run; a cancelled date or account dialog runs nothing.
     <Fact>
     Public Sub BankReconciliation_OkRunsTheReport_CancelRunsNothing()
@@ -61,7 +61,7 @@ Public Class BankCashTests
         Assert.Null(records(2, 0))
     End Sub
 
-    ' J01 rules: a cheque counts as uncleared from its cheque date until its clear date, when the
+    ' A cheque counts as uncleared from its cheque date until its clear date, when the
     ' bank balance takes it; the up-country flag (Check1) leaves the uncleared totals out.
     <Fact>
     Public Sub BankReconciliation_ChequeIsUnclearedUntilItsClearDate_UpcountryFlagSkipsUnclearedTotals()
@@ -80,7 +80,7 @@ Public Class BankCashTests
         Assert.Equal("10500.00 Dr", Grid.TextMatrix(RowOf("500.00", ColOf("CLEARED(DR)")), ColOf("BAL(BANK)")))
     End Sub
 
-    ' J01 with two banks: the second is read from the period's start too, not from the day after it.
+    ' With two banks: the second is read from the period's start too, not from the day after it.
     <Fact>
     Public Sub BankReconciliation_EveryBankStartsFromThePeriodStart()
         Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (12, 'Canara Bank', 17, 0, 0, 'A')")
@@ -103,7 +103,7 @@ Public Class BankCashTests
         Assert.Equal({"500.00", "250.00", "10250.00 Dr"}, Cells(RowOf("TOTAL :", after:=state), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
     End Sub
 
-    ' J01 rules: the bank's opening stands under BAL(BANK); a cheque not cleared yet (no clear date)
+    ' The bank's opening stands under BAL(BANK); a cheque not cleared yet (no clear date)
     ' counts as uncleared; a day with entries but no clearing takes rows of its own, below the
     ' figures of the last cleared day, which keep their date.
     <Fact>
@@ -122,7 +122,7 @@ Public Class BankCashTests
         Assert.Equal("27/05/24", Grid.TextMatrix(RowOf("500.00", ColOf("CLEARED(DR)")), ColOf("DATE")))
     End Sub
 
-    ' J02: one row per bank copy line, entry columns only on the first line of an entry and party,
+    ' One row per bank copy line, entry columns only on the first line of an entry and party,
     ' a total for an entry with several lines, and the grand total.
     <Fact>
     Public Sub BankCopyReport()
@@ -134,7 +134,7 @@ Public Class BankCashTests
         Assert.Equal({"2336.50", "4", "6"}, Cells(RowOf("G Total :", 2), "GROSS", "CASES", "ITEMS"))
     End Sub
 
-    ' J03: the bank's entries by clear date, the balance carried from the party's opening through
+    ' The bank's entries by clear date, the balance carried from the party's opening through
     ' both sides, and the party total.
     <Fact>
     Public Sub PartyWiseReconcile()
@@ -145,7 +145,7 @@ Public Class BankCashTests
         Assert.Equal({"500.00", "250.00", "10250.00 DR"}, Cells(RowOf("TOTAL :"), "DEBIT AMT", "CREDIT AMT", "BALANCE"))
     End Sub
 
-    ' J03 rules: a debit entry followed by a credit one keeps the running balance (cash 2000 Dr,
+    ' A debit entry followed by a credit one keeps the running balance (cash 2000 Dr,
     ' +1000, -1000), and a credit opening (Gamma 300 Cr) is carried into the first entry.
     <Fact>
     Public Sub PartyWiseReconcile_RunningBalanceKeepsOpeningAndBothSides()
@@ -160,7 +160,7 @@ Public Class BankCashTests
         Assert.Equal({"1000.00", "700.00 DR"}, Cells(RowOf("1-V1", 2, gamma), "DEBIT AMT", "BALANCE"))
     End Sub
 
-    ' J14: the cash book from its entry point, per-entry receipts and payments.
+    ' The cash book from its entry point, per-entry receipts and payments.
     <Fact>
     Public Sub CashBook()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -175,7 +175,7 @@ Public Class BankCashTests
         Assert.Equal(1, ret("1"))
     End Sub
 
-    ' J14 rule: with the details unticked each day's receipts and payments become one day total.
+    ' With the details unticked each day's receipts and payments become one day total.
     <Fact>
     Public Sub CashBook_WithoutDetailShowsDayTotals()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -187,7 +187,7 @@ Public Class BankCashTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("MRT-R1", 2))
     End Sub
 
-    ' J14: the cash book register runs through the same cash book with per-entry rows.
+    ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -198,7 +198,7 @@ Public Class BankCashTests
         Assert.Equal(1, ret("1"))
     End Sub
 
-    ' J14: the printed cash book: one temp3 row per entry, with the opening and the totals.
+    ' The printed cash book: one temp3 row per entry, with the opening and the totals.
     <Fact>
     Public Sub CashBookPreview()
         DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DrDetail", "CrDetail"})
@@ -207,8 +207,8 @@ Public Class BankCashTests
                      Query("select adjbillno, string5, string2, string3, string4, curbal, double1, double2 from temp3 order by rate"))
     End Sub
 
-    ' J14: with debit detail only, a day without credits gets no credit day total (fails without the
-    ' 4.46 mend: a "Day Total" row with no credit after R1).
+    ' With debit detail only, a day without credits gets no credit day total (no "Day Total"
+    ' row with no credit after R1).
     <Fact>
     Public Sub CashBookPreview_DebitDetailOnly()
         DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DrDetail"})
@@ -216,7 +216,7 @@ Public Class BankCashTests
         Assert.Equal({"MRT-R1|1000.00| |3000.00 Dr."}, Query("select adjbillno, string2, string3, string4 from temp3 order by rate"))
     End Sub
 
-    ' J15: the day book: documents with their tax in temp3, cash/bank/journal entries in temp1.
+    ' The day book: documents with their tax in temp3, cash/bank/journal entries in temp1.
     <Fact>
     Public Sub DayBook()
         report.RG_DayBook(con, #4/1/2024#, #5/31/2024#)
@@ -226,7 +226,7 @@ Public Class BankCashTests
                      Query("select dstring3, dstring1, dstring5, dlong, dlong1 from temp1 where dstring3 in ('R1', 'V2', 'M1') order by dstring3 desc"))
     End Sub
 
-    ' J16: cash flow by month.
+    ' Cash flow by month.
     <Fact>
     Public Sub CashFlow()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -238,7 +238,7 @@ Public Class BankCashTests
         Assert.True(form.Visible)
     End Sub
 
-    ' J18: the mjournal register of voucher type 1, both sides (entype 3), with totals.
+    ' The mjournal register of voucher type 1, both sides (entype 3), with totals.
     <Fact>
     Public Sub MultiTypeVoucherRegister()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -249,7 +249,7 @@ Public Class BankCashTests
         Assert.Equal({"100.00", "100.00"}, Cells(RowOf("G TOTAL :", 0), "CR AMT", "DR AMT"))
     End Sub
 
-    ' J18, the dated copy of the register: the same lines and totals from its own body.
+    ' The dated copy of the register: the same lines and totals from its own body.
     <Fact>
     Public Sub MultiTypeVoucherRegister_DatedCopy()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -259,7 +259,7 @@ Public Class BankCashTests
         Assert.Equal({"100.00", "100.00"}, Cells(RowOf("GRAND TOTAL :", 0), "CR AMT", "DR AMT"))
     End Sub
 
-    ' J18, both registers: type '2' (entype 0) lists nothing, not type 1's lines again; the last
+    ' Both registers: type '2' (entype 0) lists nothing, not type 1's lines again; the last
     ' type '3' (entype 1: Cr lines) has a single line, and the grand total still comes.
     <Fact>
     Public Sub MultiTypeVoucherRegister_TypeWithoutEntryTypeAndSingleLineLastType()
@@ -282,7 +282,7 @@ Public Class BankCashTests
         Next
     End Sub
 
-    ' J19: the payment (Dr lines) and receipt (Cr lines) statements by account group head, each with
+    ' The payment (Dr lines) and receipt (Cr lines) statements by account group head, each with
     ' the head's brought-forward opening (Cr 50 / Dr 30).
     <Fact>
     Public Sub PaymentAndReceiptStatements()
@@ -293,7 +293,7 @@ Public Class BankCashTests
         Assert.Equal({"M1|Delta Distributors|TRANSPORT|100", "|BBF|TRANSPORT|30"}, Query("select dstring, dstring2, dstring3, ddouble from temp1 order by dstring desc"))
     End Sub
 
-    ' J20: the income and expense statement by month: sales of the series, collections not
+    ' The income and expense statement by month: sales of the series, collections not
     ' adjusted against bills, what is still due, expense bills and payments.
     <Fact>
     Public Sub IncomeAndExpense()
@@ -307,7 +307,7 @@ Public Class BankCashTests
         Assert.Equal(#5/31/2024#, ret("2"))
     End Sub
 
-    ' J20, two series of different prefix lengths: each series finds its own bills and dues.
+    ' Two series of different prefix lengths: each series finds its own bills and dues.
     <Fact>
     Public Sub IncomeAndExpense_SeriesOfDifferentPrefixLengths()
         Execute("insert into billseries (seriesname, serialno, billtype, seriesdese) values ('EXP/', 5, 'SALE', 'Export bills')")
@@ -320,7 +320,7 @@ Public Class BankCashTests
                      Query("select dstring, dstring1, ddouble from temp1 where dstring like '%bills' and ddouble > 0 order by dstring, ddate1"))
     End Sub
 
-    ' J20: payments of equal amount on one day, against two bills or by two vouchers, are each counted.
+    ' Payments of equal amount on one day, against two bills or by two vouchers, are each counted.
     <Fact>
     Public Sub IncomeAndExpense_EqualPaymentsOnOneDay()
         Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-04-30 00:00:00', '1', 'MJ', 'Loading bill')")
@@ -336,7 +336,7 @@ Public Class BankCashTests
         Assert.Equal({"05/05/2024|1000", "10/05/2024|0", "12/05/2024|140", "28/05/2024|250"}, Query("select ddate1, ddouble from temp1 where dstring = '12Other Expense' order by ddate1"))
     End Sub
 
-    ' J20: the detail statement: opening cash, collections and expenses split into cash and bank.
+    ' The detail statement: opening cash, collections and expenses split into cash and bank.
     <Fact>
     Public Sub IncomeAndExpenseDetail()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -347,7 +347,7 @@ Public Class BankCashTests
         Assert.Equal({"1000|0|250"}, Query("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
     End Sub
 
-    ' J20, two cash accounts: each opening row holds its own balance, not the ones before it added.
+    ' Two cash accounts: each opening row holds its own balance, not the ones before it added.
     <Fact>
     Public Sub IncomeAndExpenseDetail_TwoCashAccounts()
         Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (5, 'Petty Cash', 16, 300, 0, 'A')")
@@ -357,7 +357,7 @@ Public Class BankCashTests
         Assert.Equal({"2000", "300"}, Query("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND' order by pdouble2 desc"))
     End Sub
 
-    ' J20: the statement with the expense bills listed one by one.
+    ' The statement with the expense bills listed one by one.
     <Fact>
     Public Sub IncomeAndExpenseDetailByBill()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -367,7 +367,7 @@ Public Class BankCashTests
         Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Query("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
     End Sub
 
-    ' J20, by bill: two bills of one party paid with equal amounts on one day are both counted.
+    ' By bill: two bills of one party paid with equal amounts on one day are both counted.
     <Fact>
     Public Sub IncomeAndExpenseDetailByBill_EqualPaymentsOnOneDay()
         Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-04-30 00:00:00', '1', 'MJ', 'Loading bill')")
@@ -381,7 +381,7 @@ Public Class BankCashTests
         Assert.Equal({"100", "100"}, Query("select ddouble from temp1 where dstring like '%Expense Paid Against Bill'"))
     End Sub
 
-    ' J21: the date-wise expense statement: one row per expense bill with what is still to pay.
+    ' The date-wise expense statement: one row per expense bill with what is still to pay.
     <Fact>
     Public Sub DateWiseExpense()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -391,7 +391,7 @@ Public Class BankCashTests
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
 
-    ' J21: a bill with no payment shows no payment date, mode or number, not those of the paid bill before it.
+    ' A bill with no payment shows no payment date, mode or number, not those of the paid bill before it.
     <Fact>
     Public Sub DateWiseExpense_UnpaidBillAfterAPaidOneShowsNoPayment()
         Execute("insert into journal (mno, csno, mdate, type, narration) values ('J2', 2, '2024-04-10 00:00:00', 1, 'Repairs')")
@@ -405,7 +405,7 @@ Public Class BankCashTests
         Assert.Equal({"JRL-J2|12/04/2024|Q|777|0", "M1||||100"}, Query("select dstring3, ddate2, dstring5, dstring6, pdouble1 from temp1 order by ddate1"))
     End Sub
 
-    ' J21: two bills of one party, each paid in two parts: each bill's first row shows its bill number and credit.
+    ' Two bills of one party, each paid in two parts: each bill's first row shows its bill number and credit.
     <Fact>
     Public Sub DateWiseExpense_TwoPaidInPartsBillsOfOneParty()
         Execute("insert into mjournal (mno, csno, mdate, type, vouchertype, narration) values ('M2', 2, '2024-05-01 00:00:00', '1', 'MJ', 'Loading'), ('M3', 3, '2024-05-02 00:00:00', '1', 'MJ', 'Unloading')")
@@ -422,7 +422,7 @@ Public Class BankCashTests
         Assert.Equal({"M1|100|0|100", "M2|100|50|50", "|0|50|0", "M3|100|40|60", "|0|60|0"}, Query("select dstring3, ddouble, ddouble1, pdouble1 from temp1 order by ddate1, ddate2"))
     End Sub
 
-    ' J21: the monthly expense statement: the expense credited to Delta Distributors in April.
+    ' The monthly expense statement: the expense credited to Delta Distributors in April.
     <Fact>
     Public Sub MonthlyExpense()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -432,7 +432,7 @@ Public Class BankCashTests
         Assert.Equal(#4/1/2024#, ret("1"))
     End Sub
 
-    ' J21 under a culture that writes decimals with a comma: the fractional expense and its payment are kept.
+    ' Under a culture that writes decimals with a comma: the fractional expense and its payment are kept.
     <Fact>
     Public Sub MonthlyExpense_DecimalCommaCulture()
         Execute("update mjournaldetail set cramount = 100.5 where mno = 'M1'")
@@ -447,7 +447,7 @@ Public Class BankCashTests
         Assert.Equal({"Delta Distributors|100.5|60.25"}, Query("select dstring, ddouble, ddouble1 from temp1"))
     End Sub
 
-    ' J21, the dated copy of the monthly statement.
+    ' The dated copy of the monthly statement.
     <Fact>
     Public Sub MonthlyExpense_DatedCopy()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -456,7 +456,7 @@ Public Class BankCashTests
         Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
     End Sub
 
-    ' J21 on a machine whose numbers use a decimal comma: both dated monthly copies and the date-wise
+    ' On a machine whose numbers use a decimal comma: both dated monthly copies and the date-wise
     ' statement still list an amount with paise.
     <Fact>
     Public Sub ExpenseStatements_DecimalComma()
@@ -484,7 +484,7 @@ Public Class BankCashTests
         Assert.Equal({"100,5", "100,5", "100,5"}, listed)
     End Sub
 
-    ' J26: claims by supplier: a claim's lines, its total row with the settlement, the grand total;
+    ' Claims by supplier: a claim's lines, its total row with the settlement, the grand total;
     ' the settled / unsettled choices keep only those claims.
     <Fact>
     Public Sub ClaimRegister()
@@ -508,7 +508,7 @@ Public Class BankCashTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Damaged", 7))
     End Sub
 
-    ' J26, the dated copy (no push): the SETTLED choice lists the settled claim.
+    ' The dated copy (no push): the SETTLED choice lists the settled claim.
     <Fact>
     Public Sub ClaimRegister_DatedCopySettled()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -517,7 +517,7 @@ Public Class BankCashTests
         Assert.Equal({"40.00", "Leaking strips", "40.00"}, Cells(RowOf("Leaking strips", 9), "CLAIM AMT", "CLAIM REMARKS", "SETTLED AMT"))
     End Sub
 
-    ' J27: EMI profit: principal and interest of the instalments, interest earned in proportion to
+    ' EMI profit: principal and interest of the instalments, interest earned in proportion to
     ' the amount received.
     <Fact>
     Public Sub EmiProfit()
@@ -528,7 +528,7 @@ Public Class BankCashTests
         Assert.Equal("EMI PROFIT REPORT|PMS|5", records(1, 0))
     End Sub
 
-    ' J50: money receipts by month, Dr and Cr sides, and the grand total.
+    ' Money receipts by month, Dr and Cr sides, and the grand total.
     <Fact>
     Public Sub MoneyReceiptRegister()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -540,7 +540,7 @@ Public Class BankCashTests
         Assert.Equal("MONEY RECEIPT REGISTER|PMS|5", records(1, 0))
     End Sub
 
-    ' J50 rule: bill-wise, each receipt shows its Dr and Cr lines under its day, with the cheque.
+    ' Bill-wise, each receipt shows its Dr and Cr lines under its day, with the cheque.
     <Fact>
     Public Sub MoneyReceiptRegister_BillWiseShowsBothSides()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -553,7 +553,7 @@ Public Class BankCashTests
         Assert.Equal({"1500.00", "1500.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
     End Sub
 
-    ' J50 rule: a cheque receipt saved without its cheque details, whose lines leave the other side's
+    ' A cheque receipt saved without its cheque details, whose lines leave the other side's
     ' amount empty, shows blank details and each line's own amount, not the previous receipt's.
     <Fact>
     Public Sub MoneyReceiptRegister_EmptyChequeFieldsAndAmountsStayEmpty()
@@ -569,7 +569,7 @@ Public Class BankCashTests
         Assert.Equal({"1800.00", "1800.00"}, Cells(RowOf("GRAND TOTAL :", 0), "DR AMT", "CR AMT"))
     End Sub
 
-    ' J50 rule: on a database without a company row the register still asks for the dates and runs.
+    ' On a database without a company row the register still asks for the dates and runs.
     <Fact>
     Public Sub MoneyReceiptRegister_WithoutACompanyRow()
         Execute("delete from company")

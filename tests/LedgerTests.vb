@@ -1,5 +1,5 @@
 ''' <summary>
-''' Ledgers, journal register and outstanding reports (issue 9, jobs J07, J09-J13, J17, J22-J25), run from
+''' Ledgers, journal register and outstanding reports, run from
 ''' their entry points on the base seed (April and May 2024: Alpha Traders 101 opens 500 Dr, sale SA1 1360,
 ''' credit note CN1 67, receipt R1 1000, journal J1 20; Beta Stores 102: transfer TO1 336, sale SA2 1364,
 ''' receipt R2 500; Delta Distributors 202: transfer in TI1 448, mjournal M1 100, purchase P2 851) and on
@@ -24,7 +24,7 @@ Public Class LedgerTests
         Return String.Join("|", cols.Select(Function(c) Grid.TextMatrix(r, c)))
     End Function
 
-    ' J07: the group ledger of a debtor: opening, one row an entry with the running balance, totals.
+    ' The group ledger of a debtor: opening, one row an entry with the running balance, totals.
     <Fact>
     Public Sub GroupLedgerDetail()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -39,7 +39,7 @@ Public Class LedgerTests
         Assert.Equal("Group Ledger Detail|PMS|5", records(1, 0))
     End Sub
 
-    ' J07: Dr Only keeps the debit entries, Cr Only the credit entries.
+    ' Dr Only keeps the debit entries, Cr Only the credit entries.
     <Fact>
     Public Sub GroupLedgerDebitOrCreditOnly()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -57,7 +57,7 @@ Public Class LedgerTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf(2, "SALE-SA1"))
     End Sub
 
-    ' J07: a later period opens with the earlier entries; the sales group takes the sales-account ledger.
+    ' A later period opens with the earlier entries; the sales group takes the sales-account ledger.
     <Fact>
     Public Sub GroupLedgerOpeningAndLedgerKindByGroup()
         DialogAnswers.Dates("01/05/2024", "31/05/2024")
@@ -71,7 +71,7 @@ Public Class LedgerTests
         Assert.Equal("To - Beta Stores  (1364.00)|1200.00|2670.00 Cr.", Cells(2, "SALE-SA2", 1, 4, 5))
     End Sub
 
-    ' J09: the account ledger of the picked parties only (not Beta or Delta of their groups): opening,
+    ' The account ledger of the picked parties only (not Beta or Delta of their groups): opening,
     ' one row an entry with the running balance, totals; MONTHLY gives one row a month instead.
     <Fact>
     Public Sub AccountLedger()
@@ -93,7 +93,7 @@ Public Class LedgerTests
         Assert.Equal("0.00|20.00|773.00 Dr.|1360.00|1087.00|773.00 Dr.", Cells(0, "May 2024", 3, 4, 5) & "|" & Cells(1, "Total", 3, 4, 5))
     End Sub
 
-    ' J09: the ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
+    ' The ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
     ' freight, stock. The tax ledger recomputes each bill's tax through the program's connection (ADOStrcnn).
     <Fact>
     Public Sub LedgerBodiesByAccountKind()
@@ -125,7 +125,7 @@ Public Class LedgerTests
         cn.Close()
     End Sub
 
-    ' J09: a cheque entry's narration carries the cheque of its own header row (the first voucher, V1, is cash);
+    ' A cheque entry's narration carries the cheque of its own header row (the first voucher, V1, is cash);
     ' the stock ledger keeps the paise of a day's sales value.
     <Fact>
     Public Sub LedgerBodiesChequeDetailsAndPaise()
@@ -144,7 +144,7 @@ Public Class LedgerTests
         cn.Close()
     End Sub
 
-    ' J10: party ledgers appended one after another; the stock account counts purchases in and sales out.
+    ' Party ledgers appended one after another; the stock account counts purchases in and sales out.
     <Fact>
     Public Sub LedgerWithProductDetailByParty()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -158,7 +158,7 @@ Public Class LedgerTests
         Assert.Equal("0.00|80.00", String.Join("|", {3, 4}.Select(Function(c) Grid.TextMatrix(RowOf(0, "20/05/24", stock), c))))
     End Sub
 
-    ' J10: WITH PRODUCT DETAIL lists each bill's products and quantities in their own columns.
+    ' WITH PRODUCT DETAIL lists each bill's products and quantities in their own columns.
     <Fact>
     Public Sub LedgerWithProductDetailColumns()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -168,7 +168,7 @@ Public Class LedgerTests
         Assert.Equal("1360.00|1087.00|773.00 Dr.", Cells(2, "TOTAL", 7, 8, 9))
     End Sub
 
-    ' J10 for accounts of the SALE and PURCHASE groups: a credit note keeps its amount, a manual journal is
+    ' For accounts of the SALE and PURCHASE groups: a credit note keeps its amount, a manual journal is
     ' listed once under its own number, and a purchase names its supplier.
     <Fact>
     Public Sub LedgerWithProductDetailOfSaleAndPurchaseAccounts()
@@ -186,7 +186,7 @@ Public Class LedgerTests
         Assert.Equal("By - Gamma Pharma (1792 )|1600", Cells(2, "PUR-P1", 1, 3))
     End Sub
 
-    ' J10: a wholesale bill and a payment name their counter accounts, and a transfer in, a debit note and a
+    ' A wholesale bill and a payment name their counter accounts, and a transfer in, a debit note and a
     ' credit note list all their adjustments, with and without product detail.
     <Fact>
     Public Sub LedgerWithProductDetailCounterAccountsAndAdjustments()
@@ -206,7 +206,7 @@ Public Class LedgerTests
         Assert.Equal("O-Dist/OP1, Amt.7,)", Cells(3, "CDT-CN1", 11))
     End Sub
 
-    ' J11: the printed party ledger and the bank pass book, written to temp3.
+    ' The printed party ledger and the bank pass book, written to temp3.
     <Fact>
     Public Sub PartyLedgerAndPassBookForPrinting()
         Assert.Equal("Ledger - Alpha Traders From : 01/04/2024 To 31/05/2024", report.RG_Ledger(con, #4/1/2024#, #5/31/2024#, "101", "Alpha Traders"))
@@ -219,7 +219,7 @@ Public Class LedgerTests
         Assert.Equal({"MRT-R2|500|", "VHR-V2||250"}, Query("select adjbillno, adjbillgross, adjamt from temp3 order by adjbilldate"))
     End Sub
 
-    ' J11 with a list of parties: every party is written, and each party's rows once, under its own name.
+    ' With a list of parties: every party is written, and each party's rows once, under its own name.
     <Fact>
     Public Sub PartyLedgerOfSeveralParties()
         report.RG_Ledger(con, #4/1/2024#, #5/31/2024#, "101,102", "Alpha Traders,Beta Stores")
@@ -229,10 +229,10 @@ Public Class LedgerTests
         Assert.Equal({"Alpha Traders|5", "Beta Stores|3"}, Query("select pname, count(*) from temp3 group by pname order by pname"))
     End Sub
 
-    ' J11: an account that gets no name and opening rows (code 10) keeps its entries under its own
+    ' An account that gets no name and opening rows (code 10) keeps its entries under its own
     ' name in the pass book and in both ledgers of several accounts, where the next account's totals
-    ' are its own; a footer entry names its party (fails without the 4.61, 4.63 and 4.62 mends:
-    ' Freight's entry dropped, Alpha's amount 1460, the footer line without its party).
+    ' are its own; a footer entry names its party (not: Freight's entry dropped, Alpha's amount
+    ' 1460, the footer line without its party).
     <Fact>
     Public Sub LedgersOfAnAccountWithoutHeaderRows_AndAFooterEntry()
         report.RG_PassBookLedger(con, #4/1/2024#, #5/31/2024#, 10, "Freight")
@@ -246,7 +246,7 @@ Public Class LedgerTests
         Assert.Equal({"Freight|100|0", "Alpha Traders|1360|1087"}, Query("select distinct pname, amount, qty from temp3 order by amount"))
     End Sub
 
-    ' J12: the party ledgers of one head quarter, with its total.
+    ' The party ledgers of one head quarter, with its total.
     <Fact>
     Public Sub DistrictPartyLedger()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -258,7 +258,7 @@ Public Class LedgerTests
         Assert.Equal("1700.00|1899.00|199.00 CR", Cells(1, "D TOTAL", 6, 7, 8))
     End Sub
 
-    ' J13: the party ledgers of an area, in detail.
+    ' The party ledgers of an area, in detail.
     <Fact>
     Public Sub AreaPartyLedgerDetail()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -269,7 +269,7 @@ Public Class LedgerTests
         Assert.Equal("1360.00|1087.00|773.00 DR", Cells(1, "CL BALANCE", 5, 6, 7))
     End Sub
 
-    ' J13: SUMMARY gives one row a party with the same figures.
+    ' SUMMARY gives one row a party with the same figures.
     <Fact>
     Public Sub AreaPartyLedgerSummary()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -279,8 +279,8 @@ Public Class LedgerTests
         Assert.Equal("South|0.00 DR|1700.00|500.00|1200.00 DR", Cells(0, "102", 2, 6, 7, 8, 9))
     End Sub
 
-    ' J13: SUMMARY over two areas writes the second area's heading on its own row after the first
-    ' area's total (fails without the 4.54 mend: "Hills" on City's "TOTAL : 9" row).
+    ' SUMMARY over two areas writes the second area's heading on its own row after the first
+    ' area's total (not "Hills" on City's "TOTAL : 9" row).
     <Fact>
     Public Sub AreaPartyLedgerSummaryOfTwoAreas()
         Execute("insert into area (areano, areaname) values (2, 'Hills')")
@@ -293,7 +293,7 @@ Public Class LedgerTests
         Assert.Equal("|", Cells(1, "Hills", 6, 7))
     End Sub
 
-    ' J17: the journal register of the chosen groups: each voucher with its debit and credit lines.
+    ' The journal register of the chosen groups: each voucher with its debit and credit lines.
     <Fact>
     Public Sub JournalRegisterOfChosenGroups()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -307,7 +307,7 @@ Public Class LedgerTests
         Assert.Equal("31/05/2024|1", records(1, 7) & "|" & records(1, 8))
     End Sub
 
-    ' J17: without a group choice every voucher is listed, in date order.
+    ' Without a group choice every voucher is listed, in date order.
     <Fact>
     Public Sub JournalRegisterOfAllGroups()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -319,7 +319,7 @@ Public Class LedgerTests
         Assert.Equal("Delta Distributors||100.00", Grid.TextMatrix(m1 + 1, 2) & "|" & Grid.TextMatrix(m1 + 1, 3) & "|" & Grid.TextMatrix(m1 + 1, 4))
     End Sub
 
-    ' J22: the monthly dues of the chosen parties of the chosen head quarters, written to temp1.
+    ' The monthly dues of the chosen parties of the chosen head quarters, written to temp1.
     <Fact>
     Public Sub MonthlySaleOutstanding()
         Dim expected = {"Eta Pharmacy|South|Aug 24|800", "Zeta Chemists|North|Aug 24|600", "Zeta Chemists|North|Sep 24|500"}
@@ -337,7 +337,7 @@ Public Class LedgerTests
         Assert.Equal(expected, Query("select dstring, dstring3, dstring2, ddouble from temp1 order by dstring, ddate1"))
     End Sub
 
-    ' J22 under a culture that writes decimals with a comma: a due amount keeps its fraction.
+    ' Under a culture that writes decimals with a comma: a due amount keeps its fraction.
     <Fact>
     Public Sub MonthlySaleOutstanding_DecimalCommaCulture()
         Execute("update sale set paid = 399.5 where invno = 'L1'")
@@ -350,7 +350,7 @@ Public Class LedgerTests
         Assert.Equal({"Eta Pharmacy|800", "Zeta Chemists|600.5", "Zeta Chemists|500"}, Query("select dstring, ddouble from temp1 order by dstring, ddate1"))
     End Sub
 
-    ' J23: unpaid credit sales under their due dates, party totals and the grand total.
+    ' Unpaid credit sales under their due dates, party totals and the grand total.
     <Fact>
     Public Sub SalesOutstanding()
         DialogAnswers.Dates("01/08/2024", "31/10/2024")
@@ -363,7 +363,7 @@ Public Class LedgerTests
         Assert.Equal("800.00|1000.00|500.00", Cells(1, "G TOTAL : 3", 2, 3, 4))
     End Sub
 
-    ' J23 over more than six due dates: every due-date column keeps its amounts and totals.
+    ' Over more than six due dates: every due-date column keeps its amounts and totals.
     <Fact>
     Public Sub SalesOutstanding_SevenDueDates()
         For Each d In {"05", "10", "15", "20"}
@@ -375,7 +375,7 @@ Public Class LedgerTests
         Assert.Equal("100.00|100.00|100.00|100.00|800.00|1000.00|500.00", Cells(1, "G TOTAL : 7", 2, 3, 4, 5, 6, 7, 8))
     End Sub
 
-    ' J24: unpaid credit purchases under their due dates.
+    ' Unpaid credit purchases under their due dates.
     <Fact>
     Public Sub PurchaseOutstanding()
         DialogAnswers.Dates("01/08/2024", "31/10/2024")
@@ -387,7 +387,7 @@ Public Class LedgerTests
         Assert.Equal("2000.00|700.00", Cells(1, "G TOTAL : 2", 2, 3))
     End Sub
 
-    ' J25: the unpaid part of each bill in the age column it has reached on the closing date; settled bills left out.
+    ' The unpaid part of each bill in the age column it has reached on the closing date; settled bills left out.
     <Fact>
     Public Sub AgeWiseOutstanding()
         DialogAnswers.Dates("01/08/2024", "30/09/2024")

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Purchase registers, credit and debit note registers (J41-J49), on the June 2024 rows of
+''' Purchase registers, credit and debit note registers, on the June 2024 rows of
 ''' tests/seed/15_purchase.sql (the figures are worked out in its header).
 ''' </summary>
 Public Class PurchaseTests
@@ -54,7 +54,7 @@ Public Class PurchaseTests
         Return Grid.TextMatrix(RowOf(row, col), ColOf(heading))
     End Function
 
-    ' ---- J41 Purchase register A/C ----
+    ' ---- Purchase register A/C ----
 
     Private Sub AnswerPurchaseRegisterR(ByVal groups As String(), ByVal value As String, ByVal types As String(), Optional ByVal dayWise As Boolean = False,
                                         Optional ByVal options As String() = Nothing, Optional ByVal taxQty As Boolean = False, Optional ByVal docInfo As Boolean = False)
@@ -108,7 +108,7 @@ Public Class PurchaseTests
         Assert.Equal({"52.50", "134.40", "2267.40"}, {Grid.TextMatrix(total, ColOf("Input CGST")), Grid.TextMatrix(total, ColOf("Input SGST")), Grid.TextMatrix(total, ColOf("GROSS"))})
     End Sub
 
-    ' ---- J42 - J46 ----
+    ' ---- Other purchase registers ----
 
     <Fact>
     Public Sub PurchaseRegisterAccount_SplitsEachBillOverPurchaseAndTaxAccounts()
@@ -230,7 +230,7 @@ Public Class PurchaseTests
         Assert.Equal("1200.00", Cell("Omega Suppliers / JUN 24", "TOTAL"))
     End Sub
 
-    ' ---- J47 Credit note registers ----
+    ' ---- Credit note registers ----
 
     <Fact>
     Public Sub CreditNoteRegister_ListsEachCustomersNotesWithAPartyTotal()
@@ -300,7 +300,7 @@ Public Class PurchaseTests
         Assert.False(HasRow("Lambda Chemists"))
     End Sub
 
-    ' ---- J48 Debit note registers ----
+    ' ---- Debit note registers ----
 
     <Fact>
     Public Sub DebitNoteRegister_ListsEachSuppliersNotes()
@@ -330,7 +330,7 @@ Public Class PurchaseTests
         Assert.False(HasRow("DBT-DN/1502"))
     End Sub
 
-    ' ---- J49 Price-difference notes ----
+    ' ---- Price-difference notes ----
 
     <Fact>
     Public Sub PriceDifferenceCreditNotes_ListEachCustomersProductsWithPartyTotals()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Sales registers and sales reports (issue 10, jobs J28-J40), run from their entry points on the seed of
+''' Sales registers and sales reports, run from their entry points on the seed of
 ''' tests/seed/10_sales.sql: October 2024 holds the sales A001 (KAPPA, 1000 less 100 discount, CGST 81 + SGST 81,
 ''' 2 free at 100), A002 (OMEGA, 500, 45 + 45), B001 (KAPPA, series B, 200, 18 + 18), the posted transfer out T001
 ''' (OMEGA, 300, IGST 54), the unposted T002 (700, IGST 126) and the credit note C001 (KAPPA, 100, 9 + 9); November holds
@@ -32,7 +32,7 @@ Public Class SalesTests
         Return Grid.TextMatrix(RowOf(rowCaption), ColOf(heading, n))
     End Function
 
-    ' J31: the monthly register, date-wise, on amount: April and May rows per tax account.
+    ' The monthly register, date-wise, on amount: April and May rows per tax account.
     <Fact>
     Public Sub SaleRegisterMonthly()
         DialogAnswers.Dates("01/10/2024", "30/11/2024")
@@ -47,7 +47,7 @@ Public Class SalesTests
         Assert.Equal("540.00", Cell("GRAND TOTAL", "TAX(T)"))
     End Sub
 
-    ' J29: the tax-wise register: one row per document, type totals, credit notes negative.
+    ' The tax-wise register: one row per document, type totals, credit notes negative.
     <Fact>
     Public Sub SalesRegisterTaxWise()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -63,7 +63,7 @@ Public Class SalesTests
         Assert.Equal("135.00", Cell("GRAND TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
-    ' J28: the multi-discount register: sales and transfers out, tax per tax account; the second tax row of a
+    ' The multi-discount register: sales and transfers out, tax per tax account; the second tax row of a
     ' plan is worked on the amount plus the first row's tax (SGST 9% of 1000 + 81 - 100 = 88.29).
     <Fact>
     Public Sub SalesRegisterMultiDiscount()
@@ -79,7 +79,7 @@ Public Class SalesTests
         Assert.Equal("144.00", Grid.TextMatrix(total, ColOf("OUTPUT CGST 9%")))
     End Sub
 
-    ' J34: the sale credit register keeps the bills of the series ticked.
+    ' The sale credit register keeps the bills of the series ticked.
     <Fact>
     Public Sub SaleCreditRegister()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -90,7 +90,7 @@ Public Class SalesTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("SALE-TPA001"))
     End Sub
 
-    ' J30: one row per day, sales and transfers out of the series ticked, transacted tax accounts only.
+    ' One row per day, sales and transfers out of the series ticked, transacted tax accounts only.
     <Fact>
     Public Sub SalesRegisterDateWise()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -107,7 +107,7 @@ Public Class SalesTests
         Assert.Equal(Grid.Cols, 6 + 3 * 5 + 10)
     End Sub
 
-    ' J32: one row per party with its sales, transfers out (posted only) and tax per tax account.
+    ' One row per party with its sales, transfers out (posted only) and tax per tax account.
     <Fact>
     Public Sub SalesRegisterPartyWise()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -121,7 +121,7 @@ Public Class SalesTests
         Assert.Equal("342.00", Cell("GRAND TOTAL", "Tax(T)"))
     End Sub
 
-    ' J32: the bills of each party under its name, with a party total.
+    ' The bills of each party under its name, with a party total.
     <Fact>
     Public Sub SalesRegisterPartyDetail()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -135,7 +135,7 @@ Public Class SalesTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("OMEGA STORES"))
     End Sub
 
-    ' J33: products under their company; the credit note counts off, the unposted transfer is left out.
+    ' Products under their company; the credit note counts off, the unposted transfer is left out.
     <Fact>
     Public Sub CompanyWiseSaleRegister()
         DialogAnswers.Dates("01/10/2024", "30/11/2024")
@@ -149,7 +149,7 @@ Public Class SalesTests
         Assert.Equal("396.00", Cell("GRAND TOTAL", "TAX"))
     End Sub
 
-    ' J37: party-wise sales of one salesman, grouped under him.
+    ' Party-wise sales of one salesman, grouped under him.
     <Fact>
     Public Sub SalesmanPartyProduct()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -163,7 +163,7 @@ Public Class SalesTests
         Assert.Equal("1400.00", Cell("GRAND TOTAL", "NET AMOUNT"))
     End Sub
 
-    ' J37: party wise without the salesman grouping, the grand total still adds the party rows.
+    ' Party wise without the salesman grouping, the grand total still adds the party rows.
     <Fact>
     Public Sub SalesmanPartyGrandTotalWithoutSalesmen()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -174,7 +174,7 @@ Public Class SalesTests
         Assert.Equal("27|2|2700.00|100.00|2600.00", String.Join("|", {1, 2, 3, 4, 5}.Select(Function(c) Grid.TextMatrix(RowOf("GRAND TOTAL"), c))))
     End Sub
 
-    ' J29: the older entry hands the register the same arguments (the login name no longer lands in the SQL).
+    ' The older entry hands the register the same arguments (the login name no longer lands in the SQL).
     <Fact>
     Public Sub SalesRegisterTaxWiseOriginal()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -185,7 +185,7 @@ Public Class SalesTests
         Assert.Equal("144.00", Cell("SALE TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
-    ' J35: products sold in the period with purchase and sale value, margin and the month's sale so far.
+    ' Products sold in the period with purchase and sale value, margin and the month's sale so far.
     <Fact>
     Public Sub DailySaleSummary()
         DialogAnswers.Dates("05/10/2024", "31/10/2024")
@@ -198,7 +198,7 @@ Public Class SalesTests
         Assert.Equal("630.00", Grid.TextMatrix(RowOf("TOTAL", 2), ColOf("MARGIN")))
     End Sub
 
-    ' J35: the monthly summary: purchase and sale rate and the quantity sold per product.
+    ' The monthly summary: purchase and sale rate and the quantity sold per product.
     <Fact>
     Public Sub MonthlySaleSummary()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -210,7 +210,7 @@ Public Class SalesTests
         Assert.Equal("17.00", Grid.TextMatrix(RowOf("TOTAL", 2), ColOf("DL SALE")))
     End Sub
 
-    ' J36: commodity-wise sales: per bill its commodity codes with quantity, taxable value and tax.
+    ' Commodity-wise sales: per bill its commodity codes with quantity, taxable value and tax.
     <Fact>
     Public Sub CommodityWiseSales()
         report.RG_CommodityWiseSaler(form, con, "10/01/2024", "10/31/2024", #10/1/2024#, #10/31/2024#, "admin")
@@ -224,7 +224,7 @@ Public Class SalesTests
         Assert.Equal("288.00", Grid.TextMatrix(total, ColOf("VAT CHARGE")))
     End Sub
 
-    ' J38: points per party and product: points a case times the whole cases of each bill line.
+    ' Points per party and product: points a case times the whole cases of each bill line.
     <Fact>
     Public Sub PartyWiseProductPoints()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -234,7 +234,7 @@ Public Class SalesTests
         Assert.Equal("6.00", Cell("OIL", "POINTS"))
     End Sub
 
-    ' J38, product rows: a party whose first product is the previous party's last still gets its
+    ' Product rows: a party whose first product is the previous party's last still gets its
     ' product row, and a last party with one product gets no second copy of it.
     <Fact>
     Public Sub PartyWiseProductPoints_SameProductForTheNextParty()
@@ -247,7 +247,7 @@ Public Class SalesTests
         Assert.Equal({"KAPPA TRADERS|", "SOAP|10.00", "OMEGA STORES|", "SOAP|10.00", "GRAND TOTAL : 2|20.00"}, shown)
     End Sub
 
-    ' J38, party summary: each party's row holds the points of all its products.
+    ' Party summary: each party's row holds the points of all its products.
     <Fact>
     Public Sub PartyWiseProductPoints_PartySummary()
         Execute("insert into sale (invno, invdate, pcode, seriesname, [type], invoicetype, total, gross, amount) values ('A004', '2024-10-20 00:00:00', 1011, 'A', 'SALE', 2, 400, 472, 400)")
@@ -260,7 +260,7 @@ Public Class SalesTests
         Assert.Equal("22.00", Cell("GRAND TOTAL : 2", "POINTS"))
     End Sub
 
-    ' J39: the van loading sheet of the quotations picked.
+    ' The van loading sheet of the quotations picked.
     <Fact>
     Public Sub QuotationVanLoading()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -274,7 +274,7 @@ Public Class SalesTests
         Assert.Equal("590.00", Grid.TextMatrix(RowOf("SOAP"), 11))
     End Sub
 
-    ' J40: bills with a road permit, sale side and purchase side.
+    ' Bills with a road permit, sale side and purchase side.
     <Fact>
     Public Sub RoadPermitReports()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -288,7 +288,7 @@ Public Class SalesTests
         Assert.Equal("590.00", Grid.TextMatrix(RowOf("TOTAL", 4), ColOf("GROSS")))
     End Sub
 
-    ' J29 rules: registered parties only (KAPPA has a TIN, OMEGA none), a day total after each day, cases
+    ' Registered parties only (KAPPA has a TIN, OMEGA none), a day total after each day, cases
     ' (10 SOAP at 4 a case: 2 cases 2 loose) and product names.
     <Fact>
     Public Sub TaxWiseRegisteredPartiesAndDayTotals()
@@ -305,7 +305,7 @@ Public Class SalesTests
         Assert.Equal("1100.00", Cell("GRAND TOTAL", "Sales"))
     End Sub
 
-    ' J29 rules: the sale amount basis, one bill series, and one tax account (its lines only).
+    ' The sale amount basis, one bill series, and one tax account (its lines only).
     <Fact>
     Public Sub TaxWiseBasisSeriesAndTaxAccount()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -322,7 +322,7 @@ Public Class SalesTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("SALE-A001"))
     End Sub
 
-    ' J31 rules: bill-wise, credit notes count off under their own heading; party-wise summary of
+    ' Bill-wise, credit notes count off under their own heading; party-wise summary of
     ' registered parties only.
     <Fact>
     Public Sub SaleRegisterBillWiseAndPartyWise()
@@ -344,7 +344,7 @@ Public Class SalesTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("OMEGA STORES"))
     End Sub
 
-    ' J32 rules: registered parties only, and the sales value a party must exceed.
+    ' Registered parties only, and the sales value a party must exceed.
     <Fact>
     Public Sub PartyWiseRegisteredAndThreshold()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -360,7 +360,7 @@ Public Class SalesTests
         Assert.Equal("1200.00", Cell("GRAND TOTAL", "Sales"))
     End Sub
 
-    ' J37 rules: head quarter and product wise, without the salesman grouping, all salesmen.
+    ' Head quarter and product wise, without the salesman grouping, all salesmen.
     <Fact>
     Public Sub SalesmanHeadQuarterProduct()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -373,7 +373,7 @@ Public Class SalesTests
         Assert.Equal("1600.00", Cell("TOTAL", "NET AMOUNT"))
     End Sub
 
-    ' J29 print path: with Window Preview ticked the tax of each bill goes to temp3 (for the printed register).
+    ' The print path: with Window Preview ticked the tax of each bill goes to temp3 (for the printed register).
     <Fact>
     Public Sub TaxWisePrintPath()
         DialogAnswers.Dates("01/10/2024", "31/10/2024")
@@ -401,7 +401,7 @@ Public Class SalesTests
         cn.Close()
     End Sub
 
-    ' J29 document types through the entry that offers them all: a debit note counts like a sale, the reverse
+    ' Document types through the entry that offers them all: a debit note counts like a sale, the reverse
     ' charge on a purchase adds its tax.
     <Fact>
     Public Sub TaxWiseDebitNotesAndReverseCharge()

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Connection setup (J83), report file check (J84) and the user log (J79).</summary>
+''' <summary>Connection setup, report file check and the user log.</summary>
 Public Class SetupTests
 
     Private Shared Function WorkArea(ByVal constring As String) As String

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Stock, GST and tax jobs (issue 12: J51-J62, J68-J73) on the base seed's April and May 2024: opening
+''' Stock, GST and tax jobs on the base seed's April and May 2024: opening
 ''' stock Paracetamol (1) 100 and Cough Syrup (2) 50; purchase P1 05/04 200 x 1 at 8; sale SA1 10/04
 ''' 50 (+5 free) x 1 at 12 and 10 x 2 at 60 less 30; credit CN1 18/04 5 x 1; transfer in TI1 20/04 50 x 1;
 ''' transfer out TO1 25/04 5 x 2 at 60; purchase P2 10/05 20 x 2 at 40; sale SA2 15/05 100 x 1 at 12;
@@ -33,7 +33,7 @@ Public Class StockTaxTests
         Return Grid.TextMatrix(RowOf(rowCaption, n), ColOf(heading))
     End Function
 
-    ' J51: input tax of April (purchase 1600 + transfer in 400 + credit note 60 on each of the four
+    ' Input tax of April (purchase 1600 + transfer in 400 + credit note 60 on each of the four
     ' GST12 accounts), output tax (sale 600 + 570, transfer out 300), and the month's payable.
     <Fact>
     Public Sub MonthlyGstInputOutput()
@@ -48,7 +48,7 @@ Public Class StockTaxTests
         Assert.Equal("0.00", Cell("MONTHLY TAX PAYABLE (NET)", "TAX-APR 24"))
     End Sub
 
-    ' J51 over one month: each tax structure's accounts close with its TOTAL row, as over several
+    ' Over one month: each tax structure's accounts close with its TOTAL row, as over several
     ' months; April's input tax 496.00 falls half on the SGST and half on the CGST accounts.
     <Fact>
     Public Sub MonthlyGstInputOutput_OneMonthHasGroupTotals()
@@ -58,7 +58,7 @@ Public Class StockTaxTests
         Assert.Equal("248.00", Cell("CGST TOTAL : ", "TAX-APR 24"))
     End Sub
 
-    ' J51 from the last day of December: the month columns start at January of the next year.
+    ' From the last day of December: the month columns start at January of the next year.
     <Fact>
     Public Sub MonthlyGstInputOutput_StartOn31December()
         DialogAnswers.Dates("31/12/2023", "30/04/2024")
@@ -67,7 +67,7 @@ Public Class StockTaxTests
         Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
     End Sub
 
-    ' J51 in a month with an advance receipt (1000 on plan GST12, 6% on each of its four accounts) and
+    ' In a month with an advance receipt (1000 on plan GST12, 6% on each of its four accounts) and
     ' no sale: the output tax still holds the advance's tax.
     <Fact>
     Public Sub MonthlyGstInputOutput_AdvanceWithoutSales()
@@ -78,7 +78,7 @@ Public Class StockTaxTests
         Assert.Equal("240.00", Cell("GRAND TOTAL", "TAX-JUN 24", 2))
     End Sub
 
-    ' J52: the sale based report of one file, with detail: per month the output tax, the input tax at
+    ' The sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
     <Fact>
@@ -94,7 +94,7 @@ Public Class StockTaxTests
         Assert.Equal("32.07", Cell("TAX PAYABLE", "TAX-APR 24"))
     End Sub
 
-    ' J52: with a sub-company file chosen, its sales count too (here a copy of the same data), and
+    ' With a sub-company file chosen, its sales count too (here a copy of the same data), and
     ' without detail only the totals rows are shown; no profit percent given counts as 1%.
     <Fact>
     Public Sub GstSaleBasedAddsTheSubCompanyFile()
@@ -111,8 +111,8 @@ Public Class StockTaxTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Output CGST"))
     End Sub
 
-    ' J53 (and BatchName for the batch heading): the purchase lots of GST12 with their closing
-    ' quantities and input tax.
+    ' The purchase lots of GST12 with their closing quantities and input tax (and BatchName for
+    ' the batch heading).
     <Fact>
     Public Sub VatWiseProductInputCredit()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -126,14 +126,14 @@ Public Class StockTaxTests
         Assert.Equal("441.60", Grid.TextMatrix(total, ColOf("TAX AMT")))
     End Sub
 
-    ' J68: the tax of a line for the chosen accounts; a deduction row (taxsur 3) adds no tax of its own.
+    ' The tax of a line for the chosen accounts; a deduction row (taxsur 3) adds no tax of its own.
     <Fact>
     Public Sub ReturnTaxValue_DeductionRowAddsNothing()
         Execute("insert into taxplan (taxname, account, [percent], orderby, afterbefore, calculateon, taxonrate, taxonfree, lessperonamt, taxsur, applicablefor) values ('DED', 23, 5, '1', 1, 2, 1, 0, 0, 1, 2), ('DED', 24, 2, '2', 1, 2, 1, 0, 0, 3, 2)")
         Assert.Equal(50.0, CDbl(report.RG_ReturnTaxValue(con, 100, 0, 10, 0, 0, "DED", "23,24")))
     End Sub
 
-    ' J54: the stock register of a product, day by day: purchases in, credit note and transfer in
+    ' The stock register of a product, day by day: purchases in, credit note and transfer in
     ' as other in, sales out (the 5 free of SA1 too) and the debit note as other out.
     <Fact>
     Public Sub StockRegister()
@@ -148,7 +148,7 @@ Public Class StockTaxTests
         Assert.Equal("190.00", Cell("31/05/24", "CLOSING STOCK"))
     End Sub
 
-    ' J54 with a challan beside the purchase P1, a pack beside the sale SA2 and a transfer out beside
+    ' With a challan beside the purchase P1, a pack beside the sale SA2 and a transfer out beside
     ' the debit note DN1: each day's rows are all summed.
     <Fact>
     Public Sub StockRegisterSumsAllOfADaysRows()
@@ -167,7 +167,7 @@ Public Class StockTaxTests
         Assert.Equal("13.00", Cell("20/05/24", "OTHER OUT"))
     End Sub
 
-    ' J54, the register of the PHYSICAL products: GLOVES came in by the transfer TI9 of
+    ' The register of the PHYSICAL products: GLOVES came in by the transfer TI9 of
     ' tests/seed/50_stock.sql.
     <Fact>
     Public Sub StockRegisterOfPhysicalProducts()
@@ -179,7 +179,7 @@ Public Class StockTaxTests
         Assert.Equal("40.00", Cell("31/08/24", "CLOSING STOCK"))
     End Sub
 
-    ' J54, the register body MR_STOCKRegister: on 20/08 Paracetamol goes out by a sale (5 and 1 free)
+    ' The register body MR_STOCKRegister: on 20/08 Paracetamol goes out by a sale (5 and 1 free)
     ' and a pack (7); both count, the free quantity too.
     <Fact>
     Public Sub StockRegister_SaleAndPackOnOneDay()
@@ -191,7 +191,7 @@ Public Class StockTaxTests
         Assert.Equal("13.00", Cell("20/08/24", "OUT QTY"))
     End Sub
 
-    ' J56: the sale SA1 billed against quotation Q8 of order OI8 (tests/seed/50_stock.sql): 60
+    ' The sale SA1 billed against quotation Q8 of order OI8 (tests/seed/50_stock.sql): 60
     ' ordered, 50 of Paracetamol billed from MAIN.
     <Fact>
     Public Sub LcRegister()
@@ -209,7 +209,7 @@ Public Class StockTaxTests
         Assert.Equal("50", Grid.TextMatrix(total, ColOf("Paracetamol 500 Tab")))
     End Sub
 
-    ' J56 with both of SA1's products picked: the order line of Paracetamol meets its own bill line only.
+    ' With both of SA1's products picked: the order line of Paracetamol meets its own bill line only.
     <Fact>
     Public Sub LcRegisterJoinsEachOrderLineToItsOwnProduct()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -220,7 +220,7 @@ Public Class StockTaxTests
         Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
     End Sub
 
-    ' J56 from April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
+    ' From April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
     <Fact>
     Public Sub LcRegisterGivesABilledAndPackedProductOneColumn()
         DialogAnswers.Dates("01/04/2024", "31/08/2024")
@@ -232,7 +232,7 @@ Public Class StockTaxTests
         Assert.Equal("70", Grid.TextMatrix(total, ColOf("Paracetamol 500 Tab")))
     End Sub
 
-    ' J57: the pack PK9 issued against quotation Q9 of order OI9 (tests/seed/50_stock.sql) takes its
+    ' The pack PK9 issued against quotation Q9 of order OI9 (tests/seed/50_stock.sql) takes its
     ' 20 off the balance.
     <Fact>
     Public Sub ExtractOfWarehouseStockRegister()
@@ -248,7 +248,7 @@ Public Class StockTaxTests
         Assert.Equal("MAIN", Cell("12/08/24", "GODOWN"))
     End Sub
 
-    ' J57 from April: PK9's row counts no receipt twice; the purchases of June are in its opening balance.
+    ' From April: PK9's row counts no receipt twice; the purchases of June are in its opening balance.
     <Fact>
     Public Sub ExtractOfWarehouseStockRegisterOverSeveralDates()
         DialogAnswers.Dates("01/04/2024", "31/08/2024")
@@ -259,7 +259,7 @@ Public Class StockTaxTests
         Assert.Equal(Val(Cell("12/08/24", "OP BAL")) - 20, Val(Cell("12/08/24", "CLOSING QTY")))
     End Sub
 
-    ' J58: the breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
+    ' The breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
     <Fact>
     Public Sub SalesReturnAndStockStatement()
         DialogAnswers.Dates("01/08/2024", "31/08/2024")
@@ -271,7 +271,7 @@ Public Class StockTaxTests
         Assert.Equal("0", Cell(" 2", "CLOSING QTY"))
     End Sub
 
-    ' J58 rules: a breakage's free units (BK9 given 2) count in a later run's opening as they do in
+    ' A breakage's free units (BK9 given 2) count in a later run's opening as they do in
     ' the period column, plain and batch-wise; the plain run pushes one stack entry.
     <Fact>
     Public Sub SalesReturnAndStockStatement_FreeBreakageInOpening_OneStackEntry()
@@ -288,7 +288,7 @@ Public Class StockTaxTests
         Assert.Equal("5", Grid.TextMatrix(Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 2) = "B1"), ColOf("OP. QTY")))
     End Sub
 
-    ' J55: each product's closing stock on every day of the range (free units included).
+    ' Each product's closing stock on every day of the range (free units included).
     <Fact>
     Public Sub ProductWiseDayWiseStock()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -301,7 +301,7 @@ Public Class StockTaxTests
         Assert.Equal("190", Cell("TOTAL:1", "31 May 24"))
     End Sub
 
-    ' J55 in cases of 10: each day's running stock is divided by the case size once.
+    ' In cases of 10: each day's running stock is divided by the case size once.
     <Fact>
     Public Sub ProductWiseDayWiseStockInCases()
         Execute("update product set noofcase = 10 where pno1 = 1")
@@ -313,7 +313,7 @@ Public Class StockTaxTests
         Assert.Equal("30.000", Cell("Paracetamol", "20 Apr 24"))
     End Sub
 
-    ' J59: the chosen kinds only (transfer out, credit note), free units counted; each row opens with
+    ' The chosen kinds only (transfer out, credit note), free units counted; each row opens with
     ' the closing of the row above.
     <Fact>
     Public Sub StockProductWiseDateWise()
@@ -328,7 +328,7 @@ Public Class StockTaxTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() ColOf("Paracetamol 500 Tab TRANSFERIN"))
     End Sub
 
-    ' J59: without free units, with transfer in and debit note: the other kinds leave the balance.
+    ' Without free units, with transfer in and debit note: the other kinds leave the balance.
     <Fact>
     Public Sub StockProductWiseDateWiseLeavesFreeAndUnchosenKindsOut()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -340,7 +340,7 @@ Public Class StockTaxTests
         Assert.Equal("190", Cell("20/05/24", "Paracetamol 500 Tab CL BALANCE"))
     End Sub
 
-    ' J60: opening, in and out per product at the transacted rates.
+    ' Opening, in and out per product at the transacted rates.
     <Fact>
     Public Sub StockSummaryOnTransactedRate()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -354,7 +354,7 @@ Public Class StockTaxTests
         Assert.Equal("190.00", Cell("Paracetamol", "CL QTY"))
     End Sub
 
-    ' J61: a row per date with a movement; each product's opening balance is counted afresh
+    ' A row per date with a movement; each product's opening balance is counted afresh
     ' (RG_ReturnPnoBal: billed units of purchases, sales, transfers out and credit notes).
     <Fact>
     Public Sub DateWiseProductStock()
@@ -367,7 +367,7 @@ Public Class StockTaxTests
         Assert.Equal("155", Cell("15/05/24", "Paracetamol 500 Tab CL BALANCE"))
     End Sub
 
-    ' J62: the day's opening stock of all products (RG_GetStockDayWise), valued at the purchase rate
+    ' The day's opening stock of all products (RG_GetStockDayWise), valued at the purchase rate
     ' of each product's last stock batch: 100 x 100 (B7) + 50 x 200 (C5) + the opening SOAP 100 x 60
     ' and OIL 100 x 70 of tests/seed/10_sales.sql; then the day's in and out.
     <Fact>
@@ -394,7 +394,7 @@ Public Class StockTaxTests
         Assert.Equal("0.00", Cell("05/04/24", "OP AMT"))
     End Sub
 
-    ' J68: the tax of a line over its plan: one account, all accounts, a line discount, and a plan on
+    ' The tax of a line over its plan: one account, all accounts, a line discount, and a plan on
     ' MRP x quantity (PUR12M of tests/seed/15_purchase.sql).
     <Fact>
     Public Sub TaxOfALine()
@@ -405,7 +405,7 @@ Public Class StockTaxTests
         Assert.Equal(0.0, CDbl(report.TaxCal(12, 15, 50, 5, 0, "GST12", 0, 31, 0, 0, 0, 0, 0, con)))
     End Sub
 
-    ' J68, the plan's rows in order: CMP10 of tests/seed/50_stock.sql taxes the free units on its first
+    ' The plan's rows in order: CMP10 of tests/seed/50_stock.sql taxes the free units on its first
     ' row (660 x 10%) and the tax of that row on its second ((600 + 66) x 10%).
     <Fact>
     Public Sub TaxPlanRowsInOrderWithFreeUnitsAndTaxOnTax()
@@ -414,7 +414,7 @@ Public Class StockTaxTests
         Assert.Equal(66.6, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 22, 0, 0, 0, 0, 0, con)), 6)
     End Sub
 
-    ' J69: the invoice tax breakdown rebuilt for SA1: one row per tax account on 600 + 570.
+    ' The invoice tax breakdown rebuilt for SA1: one row per tax account on 600 + 570.
     <Fact>
     Public Sub InvoiceTaxBreakdown()
         report.SK_InvTaxDetail("SA1", con, 1)
@@ -429,7 +429,7 @@ Public Class StockTaxTests
         cn.Close()
     End Sub
 
-    ' J70: the item summary strings of a sale.
+    ' The item summary strings of a sale.
     <Fact>
     Public Sub InvoiceItemSummary()
         Assert.Equal("Paracetamol 500 Tab-50,Cough Syrup 100ml-10", report.Sk_InvSummaryAsString_p("SA1", "sale", Nothing, con))
@@ -438,7 +438,7 @@ Public Class StockTaxTests
         Assert.Equal("12,60", report.Nk_InvSummaryAsString("SA1", 3, "sale", Nothing, con))
     End Sub
 
-    ' J71: the original rate counts only under a scheme-wise tax plan.
+    ' The original rate counts only under a scheme-wise tax plan.
     <Fact>
     Public Sub EffectiveSaleRate()
         Dim cn As New ADODB.Connection
@@ -452,7 +452,7 @@ Public Class StockTaxTests
         cn.Close()
     End Sub
 
-    ' J72: a table check through the schema and through the catalog.
+    ' A table check through the schema and through the catalog.
     <Fact>
     Public Sub TableCheck()
         Assert.True(report.MR_CheckTableExistance("sale", con))
@@ -461,7 +461,7 @@ Public Class StockTaxTests
         Assert.False(report.MR_PMSCheckTable("nosuchtable", con))
     End Sub
 
-    ' J73: the products of the ticked level-4 rows, when USE LEVEL is ticked.
+    ' The products of the ticked level-4 rows, when USE LEVEL is ticked.
     <Fact>
     Public Sub ProductsByLevel()
         DialogAnswers.PickGrids(grid1:={"PHARMA"}, grid2:={"MEDICINE"}, grid3:={"ORAL"}, grid4:={"TABLET FORM"}, check1:=True)

@@ -1,4 +1,4 @@
--- Sales registers and sales reports (issue 10): October and November 2024.
+-- Sales registers and sales reports: October and November 2024.
 -- Tax: GST 18% = CGST 9% (account 1001) + SGST 9% (1002); IGST 18% (1003); all on rate x quantity less the line discount.
 INSERT INTO party (pname, pcode, accounttype, city, bstno) VALUES ('OUTPUT CGST 9%', 1001, 20, '', NULL);
 INSERT INTO party (pname, pcode, accounttype, city, bstno) VALUES ('OUTPUT SGST 9%', 1002, 20, '', NULL);

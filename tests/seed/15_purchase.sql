@@ -1,4 +1,4 @@
--- Purchase registers, credit and debit note registers (issue 11). Every document here is dated
+-- Purchase registers, credit and debit note registers. Every document here is dated
 -- June 2024, so a June report sees only these rows. Own tax plans on the base's tax accounts
 -- (taxonrate 1 = on rate, 2 = on MRP; calculateon 2 / taxsur 1 = on the base alone): PUR5 5% to
 -- 23 Input CGST, PUR12M 12% of MRP x qty to 24 Input SGST, PUR0 0% to 23, SAL5 5% and SAL0 0% to

@@ -1,1 +1,1 @@
--- Trial balance, balance sheet and P&L (issue 8), on top of 00_base.sql.
+-- Trial balance, balance sheet and P&L, on top of 00_base.sql.

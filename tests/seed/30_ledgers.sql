@@ -1,4 +1,4 @@
--- Ledgers and outstanding reports (issue 9): August and September 2024, own parties only.
+-- Ledgers and outstanding reports: August and September 2024, own parties only.
 -- Credit sales (invoicetype 2) of Zeta Chemists (3001, North) and Eta Pharmacy (3002, South):
 --   L1 05/08 Zeta gross 1000 paid 400 due 04/09; L2 20/09 Zeta gross 500 paid 0 due 20/10;
 --   L3 01/08 Eta gross 800 paid 0 due 31/08; L4 01/09 Eta gross 300 paid 300 (settled) due 01/10.

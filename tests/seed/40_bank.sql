@@ -1,4 +1,4 @@
--- Bank, cash and voucher books (issue 7), on top of 00_base.sql: the cash and bank entries of the
+-- Bank, cash and voucher books, on top of 00_base.sql: the cash and bank entries of the
 -- base (R1, R2, V1, V2, J1, M1 in April and May 2024), plus tables only these reports read; the
 -- EMI loan is in July 2024 with its own parties (4001 customer, 4002 interest account).
 

@@ -1,4 +1,4 @@
--- Stock, GST and tax jobs (issue 12). Product groups for the group pickers; the documents below are
+-- Stock, GST and tax jobs. Product groups for the group pickers; the documents below are
 -- dated August 2024 and move stock only (nothing posted to accounts):
 -- GLOVES (5001, group PHYSICAL): transfer in TI9 05/08 40 in batch G1 at 5, not posted to accounts.
 -- Order OI9 01/08 for 25 Paracetamol, quotation Q9 05/08 against it, pack PK9 12/08 (lorry receipt Q9,
