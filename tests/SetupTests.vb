@@ -14,7 +14,7 @@ Public Class SetupTests
         Environment.SetEnvironmentVariable("PMS_WAREA", folder)
         Try
             Module1.LoadMain()
-            Assert.Equal(1, Module1.G_con.State)
+            Assert.Equal(ADODB.ObjectStateEnum.adStateOpen, Module1.G_con.State)
             Assert.NotEqual(ConnectionState.Open, Module1.G_con1.State)
             Dim rs As New ADODB.Recordset
             rs.Open("select yearfrom from company", Module1.G_con, ADODB.CursorTypeEnum.adOpenStatic)
