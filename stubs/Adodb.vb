@@ -55,7 +55,7 @@ Namespace Global.ADODB
 
         Public ReadOnly Property State As Integer
             Get
-                Return If(Db Is Nothing, 0, 1)
+                Return If(Db Is Nothing, ObjectStateEnum.adStateClosed, ObjectStateEnum.adStateOpen)
             End Get
         End Property
 
@@ -97,7 +97,7 @@ Namespace Global.ADODB
         Public ActiveConnection As Connection, CommandText As String, CommandType As Integer
         Public ReadOnly Parameters As New Parameters
 
-        Public Function CreateParameter(Optional Name As String = "", Optional Type As Integer = 0, Optional Direction As Integer = 1, Optional Size As Integer = 0, Optional Value As Object = Nothing) As Parameter
+        Public Function CreateParameter(Optional Name As String = "", Optional Type As Integer = 0, Optional Direction As Integer = ParameterDirectionEnum.adParamInput, Optional Size As Integer = 0, Optional Value As Object = Nothing) As Parameter
             Return New Parameter With {.Name = Name, .Type = Type, .Value = Value}
         End Function
     End Class
@@ -182,7 +182,7 @@ Namespace Global.ADODB
 
         Public ReadOnly Property State As Integer
             Get
-                Return If(Rows Is Nothing, 0, 1)
+                Return If(Rows Is Nothing, ObjectStateEnum.adStateClosed, ObjectStateEnum.adStateOpen)
             End Get
         End Property
 
@@ -207,7 +207,7 @@ Namespace Global.ADODB
         ' Source is Jet SQL or a Command whose '?' take its Parameters by position. A statement
         ' that returns no rows (DELETE) runs and leaves the recordset closed. With a lock type that
         ' allows edits, the rowid of the one table read is kept for Update.
-        Public Sub Open(Source As Object, Optional ActiveConnection As Object = Nothing, Optional CursorType As Integer = -1, Optional LockType As Integer = -1, Optional Options As Integer = -1)
+        Public Sub Open(Source As Object, Optional ActiveConnection As Object = Nothing, Optional CursorType As Integer = -1, Optional LockType As Integer = LockTypeEnum.adLockUnspecified, Optional Options As Integer = -1)
             If Rows IsNot Nothing Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
             Dim sql As String = If(TypeOf Source Is Command, Source.CommandText, CStr(Source)), values As IEnumerable = Nothing
             If TypeOf Source Is Command Then
@@ -221,7 +221,7 @@ Namespace Global.ADODB
             End If
             Dim m = Regex.Match(sql, "^\s*select\s(.*?)\bfrom\s+\[?(\w+)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Table = Nothing
-            If LockType >= 2 AndAlso m.Success AndAlso Not Regex.IsMatch(sql, "\bunion\b|^\s*select\s+distinct\b", RegexOptions.IgnoreCase) AndAlso
+            If LockType >= LockTypeEnum.adLockPessimistic AndAlso m.Success AndAlso Not Regex.IsMatch(sql, "\bunion\b|^\s*select\s+distinct\b", RegexOptions.IgnoreCase) AndAlso
                     CInt(JetSql.NewCommand(Conn.Db, "select count(*) from sqlite_master where type='table' and name=? collate nocase", {m.Groups(2).Value}).ExecuteScalar()) > 0 Then
                 Table = m.Groups(2).Value
                 sql = "select " & Table & ".rowid, " & sql.Substring(m.Groups(1).Index)
@@ -251,7 +251,7 @@ Namespace Global.ADODB
             edited = Nothing
         End Sub
 
-        Public Function Clone(Optional LockType As Integer = -1) As Recordset
+        Public Function Clone(Optional LockType As Integer = LockTypeEnum.adLockUnspecified) As Recordset
             Return New Recordset With {.Names = Names, .DateColumn = DateColumn, .Rows = Rows, .Table = Table, .Conn = Conn, .view = New List(Of Object())(Rows)}
         End Function
 
