@@ -295,7 +295,7 @@ Namespace Global.AxMSHierarchicalFlexGridLib
             g.DrawRectangle(Pens.DarkGray, rect.X, rect.Y, rect.Width - 1, rect.Height - 1)
             If cell Is Nothing OrElse cell.Text = "" Then Return
             Dim a = If(r < FixedRows, alignsFixed(c), aligns(c))
-            If a = General Then a = If(IsNumeric(cell.Text), 7, 1)
+            If a = General Then a = If(IsNumeric(cell.Text), MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
             Dim style = If(cell.Bold, FontStyle.Bold, FontStyle.Regular) Or If(cell.Underline, FontStyle.Underline, FontStyle.Regular)
             Using f As New Font(Font, style), sf As New StringFormat
                 sf.Alignment = CType(a \ 3, StringAlignment)
