@@ -336,7 +336,7 @@ Module SK_ModGlobal
             ' lowercased first, so these matches ignore case.
             Dim parts = Split(constrworking, ".accdb")
             Dim dbname = parts(0).Substring(parts(0).LastIndexOf("\") + 1)
-            Dim newpart = "pmsur" + dbname.Replace("pms", "").ToString + ".accdb"
+            Dim newpart = "pmsur" + dbname.Replace("pms", "") + ".accdb"
             constrworking = constrworking.Replace("\" + dbname + ".accdb", "\" + newpart)
 
             ' Removes the password key together with its value and trailing semicolon, or up to
