@@ -63,8 +63,7 @@ Public Module Module1
         lstDetail.Add("")
 
         ' G_con1 is set only in LoadMain, so that must run first.
-        Dim ss = G_con1.ConnectionString
-        Dim strings As String() = Split(ss, ";", , CompareMethod.Binary)
+        Dim strings As String() = Split(G_con1.ConnectionString, ";", , CompareMethod.Binary)
         For z = 0 To strings.Length - 1
             ' A part matches if its text contains the key anywhere, and the first match wins. The
             ' value is the text after the first "=". A key that is not found keeps its "" entry.

@@ -266,7 +266,6 @@ Module SK_ModGlobal
 
         'On Error Resume Next
 
-        Dim rg_2 As Object
         Sk_MskDateValidate = True
         ' An empty box counts as valid.
         If Sk_IsNullMskDate(P_Msk) = True Then
@@ -285,9 +284,7 @@ Module SK_ModGlobal
             Dim rs1 As New ADODB.Recordset
             rs1.Open("Select * From Company", G_con, adOpenStatic, adLockUnspecified)
 
-            rg_2 = rs1.RecordCount
-
-            If rg_2 > 0 Then
+            If rs1.RecordCount > 0 Then
 
                 cdt1 = Format(rs1.Fields("YearFrom").Value, "dd/MM/yyyy")
                 cdt2 = Format(rs1.Fields("Yearto").Value, "dd/MM/yyyy")
@@ -503,12 +500,10 @@ Module SK_ModGlobal
 
     End Function
     Public Function pmsSetProcess(ByVal Title As String, ByVal Details As String) As Integer
-        Dim strmsg As String = ""
         ' Title and Details reach the helper as one argument string joined by "|PMS|". Shell
         ' returns the started process id, which pmsCloseProcess and pmsProcessStatus expect; the
         ' helper's window is hidden.
-        strmsg = Application.StartupPath & "\pmsProgressBar.exe >>" & Title & "|PMS|" & Details
-        pmsSetProcess = Shell(strmsg, AppWinStyle.Hide)
+        pmsSetProcess = Shell(Application.StartupPath & "\pmsProgressBar.exe >>" & Title & "|PMS|" & Details, AppWinStyle.Hide)
     End Function
     Public Sub pmsCloseProcess(ByVal procId As Integer)
         Dim myprocess As Process = New Process()
@@ -538,8 +533,7 @@ Module SK_ModGlobal
         Dim cnbmodule As New ADODB.Connection
         cnbmodule.Open(constring)
         Dim sqlr As New ADODB.Recordset
-        Dim st = "select * from parameter"
-        sqlr.Open(st, cnbmodule, adOpenStatic, adLockUnspecified)
+        sqlr.Open("select * from parameter", cnbmodule, adOpenStatic, adLockUnspecified)
         ' Reads only the first parameter row. A null batchprintname yields "BATCH".
         If IsDBNull(sqlr.Fields("batchprintname").Value) Then
             BatchName = "BATCH"
