@@ -80,8 +80,8 @@ Public Module Module1
 
         For z = 0 To strings.Length - 1
             If strings(z).Trim.ToUpper.Contains("SERVER") Then
-                Dim s_user() As String = Split(strings(z).Trim, "=", , CompareMethod.Binary)
-                lstDetail(2) = s_user(1)
+                Dim s_server() As String = Split(strings(z).Trim, "=", , CompareMethod.Binary)
+                lstDetail(2) = s_server(1)
                 Exit For
             End If
         Next
@@ -89,8 +89,8 @@ Public Module Module1
         For z = 0 To strings.Length - 1
             ' Trim removes the space after ";", so " Database=tsstest" yields "tsstest".
             If strings(z).Trim.ToUpper.Contains("DATABASE") Then
-                Dim s_user() As String = Split(strings(z).Trim, "=", , CompareMethod.Binary)
-                lstDetail(3) = s_user(1)
+                Dim s_database() As String = Split(strings(z).Trim, "=", , CompareMethod.Binary)
+                lstDetail(3) = s_database(1)
                 Exit For
             End If
         Next

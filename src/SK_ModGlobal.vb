@@ -58,13 +58,13 @@ Module SK_ModGlobal
     Public Function KeyValidateSpecialChar(ByVal Intkeyvalue As KeyPressEventArgs) As Integer
 
         'On Error Resume Next
-        Dim G_ValidKeys As String
-        G_ValidKeys = "'"
+        Dim G_InvalidKeys As String
+        G_InvalidKeys = "'"
 
 
         ' This is the inverse of the other filters: only the single quote is blocked and every
         ' other key passes.
-        If InStr(G_ValidKeys, Intkeyvalue.KeyChar) > 0 Then
+        If InStr(G_InvalidKeys, Intkeyvalue.KeyChar) > 0 Then
             Intkeyvalue.KeyChar = Chr(0)
         End If
 
