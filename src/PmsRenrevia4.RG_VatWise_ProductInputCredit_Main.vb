@@ -191,7 +191,7 @@ Partial Public Class PmsRenrevia4
                     ' company info, year from (dd/MM/yyyy), year to, year from (MM/dd/yy), the
                     ' connection string and the data file name.
                     Sqlcompany = "insert into temp333 (dstring,pno,barcodepno,mfg,packing,dstring1) values('" & Replace(rs2file1.Fields("companyinfo").Value & "", "'", "''") & "','" & Format(rs2file1.Fields("yearfrom").Value, "dd/MM/yyyy") & "','" & Format(rs2file1.Fields("yearto").Value, "dd/MM/yyyy") & "','" & Format(rs2file1.Fields("yearfrom").Value, "MM/dd/yy") & "','" & Replace(dcon, "'", "''") & "','" & Replace(rs1file1.Fields("Datafile").Value & "", "'", "''") & "')"
-                    cn.Execute(CStr(Sqlcompany))
+                    cn.Execute(Sqlcompany)
                 End If
                 rs2file1.Close()
                 rs1file1.MoveNext()

@@ -155,7 +155,7 @@ Partial Public Class PmsRenrevia4
 
             ' A start date before the financial year start is not calculated. rd1 is never
             ' assigned, so this path returns 0 unformatted.
-            If CDate(yearfd) > CDate(cdtt) Then
+            If yearfd > cdtt Then
                 'not calc
                 rd2 = rd1
                 If cl333.State = 1 Then cl333.Close() : cl333 = Nothing

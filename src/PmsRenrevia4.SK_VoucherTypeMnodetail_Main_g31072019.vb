@@ -105,7 +105,7 @@ Partial Public Class PmsRenrevia4
             For k = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' Column 1 is 1 for a ticked row, and column 2 holds the type.
                 If CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 1)) = 1 Then
-                    If CStr(wSource) = "" Then
+                    If wSource = "" Then
                         ' Builds a quoted, comma-separated list, e.g. types JV and PV give
                         ' 'JV','PV'.
                         wSource = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
@@ -119,7 +119,7 @@ Partial Public Class PmsRenrevia4
             ' With nothing ticked, every listed type is used.
             If cntas = 0 Then
                 For k = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-                    If CStr(wSource) = "" Then
+                    If wSource = "" Then
                         wSource = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     Else
                         wSource = wSource & "," & "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"

@@ -338,7 +338,7 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.set_TextMatrix(pa, 7, "0.00")
                 s4 = s4 + ReP.Fields("total").Value
             Else
-                If CObj(ReP).Item("type").Value = "TOUT" Then
+                If ReP.Fields("type").Value = "TOUT" Then
                     myform.MSHFlexGrid1.set_TextMatrix(pa, 7, VB.Format((ReP.Fields("total").Value), "########0.00"))
                     t4 = t4 + ReP.Fields("total").Value
                     myform.MSHFlexGrid1.set_TextMatrix(pa, 8, "0.00")

@@ -66,8 +66,8 @@ Partial Public Class PmsRenrevia4
 			End If
 		End If
 		' For example, 1 March 2024 gives "03/01/2024".
-		s = CStr(VB.Format(cdt1, "MM\/dd\/yyyy"))
-		f = CStr(VB.Format(cdt2, "MM\/dd\/yyyy"))
+		s = VB.Format(cdt1, "MM\/dd\/yyyy")
+		f = VB.Format(cdt2, "MM\/dd\/yyyy")
 		cddt1 = cdt1
 		cddt2 = cdt2
 

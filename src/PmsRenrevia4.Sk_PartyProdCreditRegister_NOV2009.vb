@@ -110,7 +110,7 @@ Partial Public Class PmsRenrevia4
             rs = Nothing
             rs = New ADODB.Recordset
             rs.Open(Sql & Sql1, conn, ADODB.CursorTypeEnum.adOpenStatic)
-            rsTotRecord = CType(rs.RecordCount, Integer)
+            rsTotRecord = rs.RecordCount
             mrow = rsTotRecord + 5
             rsRow = 1
             mHead = "Party Product Wise Credit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")

@@ -52,8 +52,8 @@ Partial Public Class PmsRenrevia4
 			End If
 		End If
 		' Dates are formatted month-first, e.g. 03/15/2024, for use inside query text.
-		Dim sdt1 As String = CStr(Format(cdt1, "MM/dd/yyyy"))
-		Dim sdt2 As String = CStr(Format(cdt2, "MM/dd/yyyy"))
+		Dim sdt1 As String = Format(cdt1, "MM/dd/yyyy")
+		Dim sdt2 As String = Format(cdt2, "MM/dd/yyyy")
 		cddt1 = cdt1 : cddt2 = cdt2
 		Dim titl, Form_text, header1, report_name As String
 		Dim prdc1, prdc11, prdc12, prdc21, prdc22, prdc23, swtch1, swtch2, swtch3 As Integer

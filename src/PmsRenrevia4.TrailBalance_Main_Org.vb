@@ -385,8 +385,8 @@ Partial Public Class PmsRenrevia4
 
         ' ListDictionary.Add raises an error on a key already present. On Error Resume Next passes
         ' over it, and the earlier entries stay.
-        retval11.Add(CStr("1"), DispStack)
-        retval11.Add(CStr("2"), DispRecord)
+        retval11.Add("1", DispStack)
+        retval11.Add("2", DispRecord)
         Return retval11
     End Function
 

@@ -929,7 +929,7 @@ Partial Public Class PmsRenrevia4
         End If
         V2Ledger_p = I
         ' The activity log gets the form's title and at most the first 200 characters of Label3.
-        WriteUserlog(myform.Text, CStr(Mid(myform.Label3.Text, 1, 200)), "", "")
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
     End Function
 
 End Class

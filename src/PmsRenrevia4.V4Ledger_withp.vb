@@ -288,9 +288,9 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_TextMatrix(I, 1, "Op. Bal. :")
         ' A zero opening balance leaves column 8 empty.
         If tamt > 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
         ElseIf tamt < 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
         End If
         I = I + 1
         ' Rows appear only for days from Module1.cdt1 to Module1.cdt2 whose records also fall
@@ -366,9 +366,9 @@ Partial Public Class PmsRenrevia4
                             ' A zero balance shows as 0.00 Cr. here, while the opening row shows
                             ' nothing at zero.
                             If tamt > 0 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
                             Else
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
                             End If
                             myform.MSHFlexGrid1.set_TextMatrix(I, 9, rssetp.Fields("remarks").Value.ToString)
                             I = I + 1
@@ -438,9 +438,9 @@ Partial Public Class PmsRenrevia4
 
                             End If
                             If tamt > 0 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
                             Else
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
                             End If
                             myform.MSHFlexGrid1.set_TextMatrix(I, 9, rssetp.Fields("remarks").Value.ToString)
                             I = I + 1
@@ -488,9 +488,9 @@ Partial Public Class PmsRenrevia4
                             End If
                         End If
                         If tamt > 0 Then
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
                         Else
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
                         End If
 
                         myform.MSHFlexGrid1.set_TextMatrix(I, 9, rstinwa.Fields("remarks").Value.ToString)
@@ -611,9 +611,9 @@ Partial Public Class PmsRenrevia4
                             End If
 
                             If tamt > 0 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
                             Else
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
                             End If
 
                             If K <> 4 Then
@@ -678,9 +678,9 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Col = 5
         myform.MSHFlexGrid1.CellFontBold = True
         If tamt > 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt), "########0.00")) & " Dr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt), "########0.00") & " Dr.")
         Else
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(tamt * -1), "########0.00")) & " Cr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(tamt * -1), "########0.00") & " Cr.")
         End If
         ' State 1 means the connection is open.
         If sCon.State = 1 Then

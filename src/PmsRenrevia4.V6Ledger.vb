@@ -151,7 +151,7 @@ Partial Public Class PmsRenrevia4
 
         ' The opening balance covers the company's yearfrom up to the day before cdt1. A positive
         ' result is shown as Dr. and a negative one as Cr.
-        opd = MR_ReturnOpeningStockValueTotal(Constring, CDate(xcomp.Fields("yearfrom").Value), CDate(cdt1).AddDays(-1), 1)
+        opd = MR_ReturnOpeningStockValueTotal(Constring, CDate(xcomp.Fields("yearfrom").Value), cdt1.AddDays(-1), 1)
 
 
         myform.Show()
@@ -253,7 +253,7 @@ Partial Public Class PmsRenrevia4
         myform.Text = "LEDGER -  " + LTrim(RTrim(CStr(pnamep1)))
         myform.Label1.Text = "LEDGER"
         myform.Label2.Text = LTrim(RTrim(CStr(pnamep1)))
-        myform.Label3.Text = "LEDGER -  " + LTrim(RTrim(CStr(pnamep1))) + " From: " + Format(CDate(cdt1), "long date") + Space(5) + " To: " + Format(CDate(cdt2), "long date")
+        myform.Label3.Text = "LEDGER -  " + LTrim(RTrim(CStr(pnamep1))) + " From: " + Format(cdt1, "long date") + Space(5) + " To: " + Format(cdt2, "long date")
 
         mstr1(1) = "Date"
         mstr1(2) = "Particulars"

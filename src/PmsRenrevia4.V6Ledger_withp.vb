@@ -190,10 +190,10 @@ Partial Public Class PmsRenrevia4
         MyForm.MSHFlexGrid1.set_TextMatrix(I, 1, "OP BALANCE : ")
         ' A zero opening balance leaves column 8 blank on this row.
         If op_bsub > 0 Then
-            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub), "########0.00")) & " Dr.")
+            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub), "########0.00") & " Dr.")
         ElseIf op_bsub < 0 Then
 
-            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub * -1), "########0.00")) & " Cr.")
+            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub * -1), "########0.00") & " Cr.")
         End If
         I = I + 1
 
@@ -230,9 +230,9 @@ Partial Public Class PmsRenrevia4
                     cr2 = cr2 + dOpencr * -1
                 End If
                 If op_bsub >= 0 Then
-                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub), "########0.00")) & " Dr.")
+                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub), "########0.00") & " Dr.")
                 ElseIf op_bsub < 0 Then
-                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub * -1), "########0.00")) & " Cr.")
+                    MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub * -1), "########0.00") & " Cr.")
                 End If
                 I = I + 1
             End If
@@ -345,9 +345,9 @@ Partial Public Class PmsRenrevia4
                             ' A zero balance is shown here as "0.00 Cr.", while the opening-entry
                             ' rows above show zero as Dr.
                             If op_bsub > 0 Then
-                                MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub), "########0.00")) & " Dr.")
+                                MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub), "########0.00") & " Dr.")
                             Else
-                                MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub * -1), "########0.00")) & " Cr.")
+                                MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub * -1), "########0.00") & " Cr.")
                             End If
                             If j2 <> 4 Then
                                 ' The header row is found by entry number alone, compared as
@@ -413,9 +413,9 @@ Partial Public Class PmsRenrevia4
         ' The closing balance equals the opening balance plus all debits minus all credits.
         ' Example: 1000 Dr opening, 500 debits and 200 credits give 1300 Dr.
         If op_bsub > 0 Then
-            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub), "########0.00")) & " Dr.")
+            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub), "########0.00") & " Dr.")
         Else
-            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, CStr(Format(Val(op_bsub * -1), "########0.00")) & " Cr.")
+            MyForm.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bsub * -1), "########0.00") & " Cr.")
         End If
 
         If conn.State = 1 Then

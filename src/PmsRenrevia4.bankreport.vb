@@ -199,7 +199,7 @@ Partial Public Class PmsRenrevia4
                                     ' each entry opens a new progress handle. If pmsProcessStatus
                                     ' returns true on a later line, the sub returns at once, with
                                     ' no grand total and no user log entry.
-                                    cnt = CInt(rst9.AbsolutePosition)
+                                    cnt = rst9.AbsolutePosition
                                     l = cnt
                                     ' The range in the progress text uses dd/MM/yy, while the
                                     ' query uses MM/dd/yyyy.
