@@ -9,7 +9,6 @@ Partial Public Class PmsRenrevia4
         cn.Open(constring)
 
         Dim rsShow As New ADODB.Recordset
-        Dim d_11 As Integer
         Dim cb As Long
         Dim s, ss As String
         Dim cc As String
@@ -74,8 +73,7 @@ Partial Public Class PmsRenrevia4
 
         Do While rsShow.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rsShow.EOF = False
 
-            d_11 = rsShow.AbsolutePosition
-            cb = d_11
+            cb = rsShow.AbsolutePosition
             s = "Party Wise CS Point Account Register From : " & Format(dy1, "dd/MM/yy") & " To " & Format(dy2, "dd/MM/yy")
             If Val(cb) = 1 Then
                 bg = pmsSetProcess("Please Wait !!! Preparing Report.....", s)

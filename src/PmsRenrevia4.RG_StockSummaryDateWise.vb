@@ -39,7 +39,6 @@ Partial Public Class PmsRenrevia4
         Dim SaleRateToUse As Integer
         Dim Row As Integer
         Dim Noq As Integer
-        Dim cnt As Integer
         Dim pbar As Long
         Dim tdate As Date
 
@@ -359,8 +358,7 @@ Partial Public Class PmsRenrevia4
             Do While rs24.EOF = False
                 ' AbsolutePosition is 1 on the first record, so the progress window opens once. On
                 ' later records, a True from pmsProcessStatus ends the function at once.
-                cnt = rs24.AbsolutePosition
-                pbar = cnt
+                pbar = rs24.AbsolutePosition
                 picname = "Sales and Stock Statement Datewise : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
                 If Val(pbar) = 1 Then

@@ -393,7 +393,7 @@ Partial Public Class PmsRenrevia4
         End If
         Da = ""
         Db = ""
-        Dim OIQTY, OIAMT, IQTY, IAMT, OQTY, OAMT As Double, OPQTY, OPAMT As Double, INQTY, OUTQTY As Double, INAMT, OUTAMT As Double, CNT As Integer, CNT1 As Long
+        Dim OIQTY, OIAMT, IQTY, IAMT, OQTY, OAMT As Double, OPQTY, OPAMT As Double, INQTY, OUTQTY As Double, INAMT, OUTAMT As Double, CNT1 As Long
         TOTAL = 0
         OPQTY = 0 : OPAMT = 0 : INQTY = 0 : INAMT = 0 : OUTQTY = 0 : OUTAMT = 0
         strsql = "SELECT pname,pack,product,groupname, FORMAT(SUM(OQTY),'#########0.0') AS[OPQTY]," _
@@ -411,8 +411,7 @@ Partial Public Class PmsRenrevia4
         rec3.Open(strsql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While Not rec3.EOF
 
-            CNT = rec3.AbsolutePosition
-            CNT1 = CNT
+            CNT1 = rec3.AbsolutePosition
             REC = "Stock Summary On Transacted Rate From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(CNT1) = 1 Then
                 id = pmsSetProcess("Please Wait !!! Preparing Report.....", REC)

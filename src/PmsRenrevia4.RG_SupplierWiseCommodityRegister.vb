@@ -91,7 +91,6 @@ Partial Public Class PmsRenrevia4
         Dim j As Integer
         Dim destin As Integer
         Dim i1 As Integer
-        Dim countrow As Integer
         Dim col As Integer
         Dim i, tc As Integer
         Dim maxhead As Integer
@@ -288,8 +287,7 @@ Partial Public Class PmsRenrevia4
         Do While party.EOF = False
             ' The progress window opens on the first supplier. On later suppliers a True status
             ' ends the report at once, before the grand total row is written.
-            countrow = party.AbsolutePosition
-            pcp = countrow
+            pcp = party.AbsolutePosition
             Desc = "Supplier wise Commodity Register From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(pcp) = 1 Then
                 step1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Desc)

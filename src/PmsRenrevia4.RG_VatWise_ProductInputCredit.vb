@@ -6,7 +6,7 @@ Partial Public Class PmsRenrevia4
         On Error Resume Next
         Dim sql, sql1, strsql, mTaxSql, taxstring, mHeader, mCol, mColNo, sqlOpening As Object
         Dim sql2, sql3, sql4, sql5, sql6, sql7, sql8, sql9, sql10, sql11, sql12, sql13, sql14, sql15, sql16, sql17, sql18, sql19, sql20, sql21, sql22 As Object
-        Dim sqls, mRow, MDSno, mTotal, mMessage, mpname, mTaxname, mSnoSql, msp1, mTakeQty, mTakeAmt, mTakeDis As Object
+        Dim sqls, mRow, MDSno, mMessage, mpname, mTaxname, mSnoSql, msp1, mTakeQty, mTakeAmt, mTakeDis As Object
         Dim mQty, mPvno, mSMrp As Double
         Dim mCount As Integer
         Dim mPbatchno As String
@@ -290,9 +290,8 @@ Partial Public Class PmsRenrevia4
 
         While Not rsProductpurchase.EOF
             MDSno = rsProductpurchase.AbsolutePosition
-            mTotal = MDSno
             mMessage = "TAX WISE PRODUCT INPUT CREDIT " & cdt1 & " To " & cdt2
-            If Val(mTotal) = 1 Then
+            If Val(MDSno) = 1 Then
                 myProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", mMessage)
             Else
                 If pmsProcessStatus(myProcess, "") Then

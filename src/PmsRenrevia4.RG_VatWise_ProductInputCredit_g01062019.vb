@@ -27,7 +27,6 @@ Partial Public Class PmsRenrevia4
         Dim sSql As Object
         Dim sQryret As Object
         Dim ws1 As Object
-        Dim butval As Object
         Dim s As Object
         Dim sQryShortage As Object
         Dim sQryBreakage As Object
@@ -361,10 +360,9 @@ Partial Public Class PmsRenrevia4
         Do While rsp.EOF = False
 
             ws1 = rsp.AbsolutePosition
-            butval = ws1
             s = "VAT WISE PRODUCT INPUT CREDIT " & cdt1 & " To " & cdt2 & ""
 
-            If Val(butval) = 1 Then
+            If Val(ws1) = 1 Then
                 pl = pmsSetProcess("Please Wait !!! Preparing Report.....", s)
             Else
                 If pmsProcessStatus(pl, "") Then

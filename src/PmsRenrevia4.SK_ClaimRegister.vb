@@ -31,7 +31,6 @@ Partial Public Class PmsRenrevia4
         Dim dTotalQtyGT As Double
         Dim dTotalCTns As Double
 
-        Dim ProcessID As Integer
         Dim TotalRowCtr As Integer, iHead As Integer, lCtr As Long
 
         Dim sRate As String, sCases As String, sQty As String
@@ -174,8 +173,7 @@ Partial Public Class PmsRenrevia4
             If CrTotalInvCount > 0 Then
                 Do While Not clsRsw.EOF
 
-                    ProcessID = clsRsw.AbsolutePosition
-                    lCtr = ProcessID
+                    lCtr = clsRsw.AbsolutePosition
                     sProcessName = "Claim Register Other Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' AbsolutePosition is 1 on the first record, which opens the progress
                     ' window. On later records pmsProcessStatus is polled, and a True result

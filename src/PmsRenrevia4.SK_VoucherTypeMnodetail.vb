@@ -16,7 +16,6 @@ Partial Public Class PmsRenrevia4
         Dim expl As Integer
         Dim ShowMode As Object
 
-        Dim rcc As Integer
         Dim MyProcessId As Integer
         Dim Entype As Integer
 
@@ -87,8 +86,7 @@ Partial Public Class PmsRenrevia4
 
             While GridFillRecordset1.EOF = False
 
-                rcc = GridFillRecordset1.AbsolutePosition
-                rno = rcc
+                rno = GridFillRecordset1.AbsolutePosition
                 headf = "Multi Type Voucher Report From : " & Format$(cdt1, "dd/MM/yy") & " To " & Format$(cdt2, "dd/MM/yy")
                 If Val(rno) = 1 Then
                     MyProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", headf)

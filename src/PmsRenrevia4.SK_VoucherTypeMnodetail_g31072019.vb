@@ -24,7 +24,7 @@ Partial Public Class PmsRenrevia4
         Dim Ent_Type As Integer
 
         Dim CTR As Integer, [cstr] As String, Fno As Integer
-        Dim RecPos As Integer, TypeCtr As Integer
+        Dim TypeCtr As Integer
         Dim msg1 As String, msg2 As String, msg3 As String, msg4 As String
         Dim Party_Name As String, Pname As String, vchtype As String, IsChecked As Integer
         Dim DrAmount As Double, CrAmount As Double, ctrno As Long
@@ -153,8 +153,7 @@ Partial Public Class PmsRenrevia4
 
                     While rs.EOF = False
 
-                        RecPos = rs.AbsolutePosition
-                        ctrno = RecPos
+                        ctrno = rs.AbsolutePosition
                         Dim strProcess As String
                         Dim strProcess1 As String
 

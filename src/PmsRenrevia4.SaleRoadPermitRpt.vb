@@ -21,7 +21,6 @@ Partial Public Class PmsRenrevia4
         Dim titl1, titl2, titl3 As String
         Dim cmput As Long
         Dim r, Total, ns, ns1, ns2 As Double
-        Dim r1 As Integer
         Dim prevname As String
         Dim prevseries As Integer
 
@@ -127,8 +126,7 @@ Partial Public Class PmsRenrevia4
         j = 0
         Dim loopcounter As Long
         While rs8.EOF = False
-            r1 = rs8.AbsolutePosition
-            loopcounter = r1
+            loopcounter = rs8.AbsolutePosition
 
             temp = "Sale Road Permit Accounts Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             ' The first record opens the progress window. Later records poll it, and a true status

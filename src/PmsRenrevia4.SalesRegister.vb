@@ -25,7 +25,7 @@ Partial Public Class PmsRenrevia4
         Dim NR, NR2, mplann, NT2, NT As String
         Dim ltaxp, utaxp As Integer
         Dim loadst, loc As String
-        Dim stload, pa, Xx As Integer
+        Dim stload, pa As Integer
         Dim SXx As Long
         Dim s4, s2, sp2, t2, gt1, VPRODISCOUNT As Double
         Dim VGT1234 As Integer
@@ -283,8 +283,7 @@ Partial Public Class PmsRenrevia4
         While ReP.EOF = False
             ' The first record opens the progress display. For each later record, the report stops
             ' as soon as pmsProcessStatus returns True.
-            Xx = ReP.AbsolutePosition
-            SXx = Xx
+            SXx = ReP.AbsolutePosition
             loadst = "Sale Register (Multi Disc) From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
             If VB.Val(SXx) = 1 Then
                 stload = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", loadst)

@@ -23,7 +23,6 @@ Partial Public Class PmsRenrevia4
         Dim lesspercalon As Integer
         Dim lcnt As Integer
         Dim p_cnt As Long
-        Dim itemamt As Long
         Dim p_stkdt1 As String
         Dim p_stkdt2 As String
         Dim ttstr As String
@@ -466,9 +465,8 @@ Partial Public Class PmsRenrevia4
                 Do While rec7.EOF <> True
                     If letterformat = 0 Then
                         xi = rec7.AbsolutePosition
-                        itemamt = xi
                         p_tstr = "Date Wise Sales Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-                        If Val(itemamt) = 1 Then
+                        If Val(xi) = 1 Then
                             gr_ck = pmsSetProcess("Please Wait !!! Preparing Report.....", p_tstr)
                         Else
                             If pmsProcessStatus(gr_ck, "") = True Then Mycon.Close() : Exit Sub

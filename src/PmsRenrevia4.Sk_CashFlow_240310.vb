@@ -19,7 +19,6 @@ Partial Public Class PmsRenrevia4
         Dim sqlact4 As String
         Dim cf1 As Double, cf2 As Double
         Dim cf00 As Double, cf11 As Double, cf22 As Double, cf33 As Double
-        Dim cbr As Integer
         Dim oldcode As String
         Dim lastcode As String
         Dim StrProcess As String
@@ -111,8 +110,7 @@ Partial Public Class PmsRenrevia4
 
             If Pv1 > 0 Then
                 Do While Not rsr2.EOF = True
-                    cbr = rsr2.AbsolutePosition
-                    SlColumn = cbr
+                    SlColumn = rsr2.AbsolutePosition
                     StrProcess = "Monthly Cash Flow Summary From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' The first record opens the progress window. Later records poll it, and a
                     ' True result stops the report part way.

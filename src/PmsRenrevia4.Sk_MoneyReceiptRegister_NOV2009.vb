@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim cAdate As String
         Dim cA1, cA2 As Double, cB As Integer, cC As Integer, cD As Integer, cE As Integer, cF As String, cG As String, cH As String, cI As String, cJ As String, cK As String, cL As String
         Dim cM As Double, bear As Double
-        Dim cN1 As Integer, cO, cOabdays As Double, cP As Long, cQ As Long, cR As Integer, cS As Long, cT As String, cU As String
+        Dim cO, cOabdays As Double, cP As Long, cQ As Long, cR As Integer, cS As Long, cT As String, cU As String
         Dim iCols, iCrCol, iGroups As Integer, cLastMno As String
         Dim cV As New ADODB.Recordset
         If letterformat = 0 Then myform.Show() Else myform.Hide()
@@ -134,8 +134,7 @@ Partial Public Class PmsRenrevia4
             cQ = 1
             If cC > 0 Then
                 Do While Not cV.EOF
-                    cN1 = cV.AbsolutePosition
-                    cP = cN1
+                    cP = cV.AbsolutePosition
                     cT = "Money Receipt Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' AbsolutePosition is 1-based, so the progress window opens on the first
                     ' record. When pmsProcessStatus returns True, the sub returns before the

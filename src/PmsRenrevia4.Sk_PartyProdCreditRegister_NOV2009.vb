@@ -17,7 +17,6 @@ Partial Public Class PmsRenrevia4
         Dim rsTotRecord As Integer
         Dim mrow As Long
         Dim rsRow As Long
-        Dim PrgBarAuto As Integer
         Dim Label1, Label2 As String
         Dim PName As String
         Dim PName1 As String
@@ -116,8 +115,7 @@ Partial Public Class PmsRenrevia4
             mHead = "Party Product Wise Credit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If rsTotRecord > 0 Then
                 Do While rs.EOF = False
-                    PrgBarAuto = rs.AbsolutePosition
-                    rsRow = PrgBarAuto
+                    rsRow = rs.AbsolutePosition
                     Label1 = "Party Product Credit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     If Val(rsRow) = 1 Then
                         ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", Label1)

@@ -134,8 +134,7 @@ Partial Public Class PmsRenrevia4
 
         If Rsno > 0 Then
             Do While Not myrs.EOF
-                Dim varcurrec As Integer = myrs.AbsolutePosition
-                Dim currec As Long = varcurrec
+                Dim currec As Long = myrs.AbsolutePosition
                 prnt_msg = "Party Product Credit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                 If Val(currec) = 1 Then
                     RecNo = pmsSetProcess("Please Wait !!! Preparing Report.....", prnt_msg)

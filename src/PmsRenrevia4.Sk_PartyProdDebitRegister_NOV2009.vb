@@ -177,11 +177,9 @@ Partial Public Class PmsRenrevia4
             ROWPOS = 1
             If TotNoOfRecs > 0 Then
                 Dim ProcessTitle As String
-                Dim p_counter As Integer
                 While Not RsTmp.EOF
                     If letterformat = 0 Then
-                        p_counter = RsTmp.AbsolutePosition
-                        ROWPOS = p_counter
+                        ROWPOS = RsTmp.AbsolutePosition
                         ProcessTitle = "Company/Product Wise Debit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                         If Val(ROWPOS) = 1 Then
                             PrtCurrent = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessTitle)

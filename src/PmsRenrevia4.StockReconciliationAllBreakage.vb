@@ -236,7 +236,6 @@ Partial Public Class PmsRenrevia4
 
         Dim total As Long
         Dim Progval As String
-        Dim gh As Object
         Dim progpos As Long
         Dim progdesc As Object
         Dim sqlCreditB As Object
@@ -371,8 +370,7 @@ Partial Public Class PmsRenrevia4
         Do While rs.EOF = False
 
             If letterformat = 0 Then
-                gh = rs.AbsolutePosition
-                progpos = CLng(gh)
+                progpos = rs.AbsolutePosition
                 progdesc = "Sales Return & Stock Statement Report" & cdt1 & " To " & cdt2
 
                 If Val(progpos) = 1 Then

@@ -28,7 +28,6 @@ Partial Public Class PmsRenrevia4
         Dim totalOpDr As Object
         Dim totalOpCr As Object
         Dim progressStep As Object
-        Dim position As Object
         Dim positionValue As Object
         Dim processTitle As Object
         Dim processId As Object
@@ -273,8 +272,7 @@ Partial Public Class PmsRenrevia4
             ' group opens the progress window, and each later one returns early when
             ' pmsProcessStatus is True.
             If progressStep = 0 Then
-                position = rsGroup.AbsolutePosition
-                positionValue = position
+                positionValue = rsGroup.AbsolutePosition
                 processTitle = "Trial Balance Group Wise From " & cdt1 & " To " & cdt2
                 If Val(positionValue) = 1 Then
                     processId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", processTitle)

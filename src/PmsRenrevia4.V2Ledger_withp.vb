@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
         conn.Open(Constring)
         Dim Rs As New ADODB.Recordset
         Dim rs0 As New ADODB.Recordset
-        Dim q, q8, q2, q3, q10, q4, q5, q6, ss2, q7, ss5 As Double
+        Dim q, q8, q2, q3, q10, q5, q6, ss2, q7, ss5 As Double
         Dim t1, mName As String
         Dim int5, int3, int1, i4, int2, ctr1, int4, int6, int7, ctr3 As Integer
         Dim D1 As Date
@@ -364,8 +364,7 @@ Partial Public Class PmsRenrevia4
                                 q8 = rs0.Fields("discountamount").Value
                                 q3 = 0
                                 ss2 = 0
-                                q4 = q7
-                                q3 = q4
+                                q3 = q7
                                 q = 0
                                 q6 = 0
                                 q5 = 0

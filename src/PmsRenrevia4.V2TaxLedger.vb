@@ -21,7 +21,6 @@ Partial Public Class PmsRenrevia4
         Dim cntr As Integer
         Dim cname As String
         Dim SQLS As String
-        Dim Idx As Integer
         Dim totalrd As Integer
         Dim totalcd1 As Integer
         Dim partyno As String
@@ -321,9 +320,8 @@ Partial Public Class PmsRenrevia4
         ' Narration. Row 0 is the header, row 1 the opening balance, and entries start at row 2.
         ' Rows starts at 3, and every entry adds a row before writing at cntbs, so Rows always
         ' stays one ahead of cntbs.
-        Idx = 7
         myform.MSHFlexGrid1.Rows = 3
-        myform.MSHFlexGrid1.set_Cols(Idx)
+        myform.MSHFlexGrid1.set_Cols(7)
         myform.MSHFlexGrid1.FixedCols = 0
         myform.MSHFlexGrid1.FixedRows = 1
 

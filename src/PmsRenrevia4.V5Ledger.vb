@@ -16,7 +16,7 @@ Partial Public Class PmsRenrevia4
         Dim amt As Double
         Dim Fieldname As String
         Dim STR As String
-        Dim ctr, X, Y, I, J As Integer
+        Dim ctr, X, Y, I As Integer
 
         Dim t1 As New ADODB.Recordset
         Dim t2 As New ADODB.Recordset
@@ -323,9 +323,8 @@ Partial Public Class PmsRenrevia4
 
         ' The grid has seven columns. Row 0 holds the headings, row 1 the opening balance, and
         ' entries start at row 2.
-        J = 7
         myform.MSHFlexGrid1.Rows = 3
-        myform.MSHFlexGrid1.set_Cols(J)
+        myform.MSHFlexGrid1.set_Cols(7)
         myform.MSHFlexGrid1.FixedCols = 0
         myform.MSHFlexGrid1.FixedRows = 1
         myform.Text = "LEDGER -  " & LTrim(RTrim(pname))

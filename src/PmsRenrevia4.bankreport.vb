@@ -28,7 +28,6 @@ Partial Public Class PmsRenrevia4
         Dim rstoddinv As ADODB.Recordset
         rstoddinv = New ADODB.Recordset
 
-        Dim cnt As Integer
         Dim l As Long
         Dim cpmsg As String
 
@@ -199,8 +198,7 @@ Partial Public Class PmsRenrevia4
                                     ' each entry opens a new progress handle. If pmsProcessStatus
                                     ' returns true on a later line, the sub returns at once, with
                                     ' no grand total and no user log entry.
-                                    cnt = rst9.AbsolutePosition
-                                    l = cnt
+                                    l = rst9.AbsolutePosition
                                     ' The range in the progress text uses dd/MM/yy, while the
                                     ' query uses MM/dd/yyyy.
                                     cpmsg = "Party Wise Report Form : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")

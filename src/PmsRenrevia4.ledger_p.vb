@@ -28,7 +28,6 @@ Partial Public Class PmsRenrevia4
         Dim tmp_rsun, tmp_rsund As New ADODB.Recordset
         Dim dat1, dat2 As Date
         Dim Akountc, Akoutc As Double
-        Dim ri As Integer
         Dim rpos As Long
         Dim ret As Integer
         Dim brnm As String, p_var As Object
@@ -233,8 +232,7 @@ Partial Public Class PmsRenrevia4
         End If
         Do While r8.EOF = False
 
-            ri = r8.AbsolutePosition
-            rpos = ri
+            rpos = r8.AbsolutePosition
             p_str = " Ledger With Product Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
             ' The progress window is opened on the first record only. On every later record,
