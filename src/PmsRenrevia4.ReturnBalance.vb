@@ -78,12 +78,12 @@ Partial Public Class PmsRenrevia4
             rsMsale.Open("select sum(sale.gross) as billtot from sale where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rstrans1out As New ADODB.Recordset
             rstrans1out.Open("select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
-            Dim rsMgflsale As New ADODB.Recordset
-            rsMgflsale.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim rsMpurchase As New ADODB.Recordset
+            rsMpurchase.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMtransin As New ADODB.Recordset
             rsMtransin.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
-            Dim rsMcshpur As New ADODB.Recordset
-            rsMcshpur.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim rsMcredit As New ADODB.Recordset
+            rsMcredit.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMcshdr As New ADODB.Recordset
             rsMcshdr.Open("select sum(debit.gross) as purtot from debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             ' SUM over no matching rows gives NULL, which is taken as 0.
@@ -92,10 +92,10 @@ Partial Public Class PmsRenrevia4
             Else
                 ctrtot = Format(rsMsale.Fields("billtot").Value, "#########0.00")
             End If
-            If IsDBNull(rsMcshpur.Fields("purtot").Value) Then
+            If IsDBNull(rsMcredit.Fields("purtot").Value) Then
                 saleretot = 0
             Else
-                saleretot = Format(rsMcshpur.Fields("purtot").Value, "#########0.00")
+                saleretot = Format(rsMcredit.Fields("purtot").Value, "#########0.00")
             End If
             If IsDBNull(rsMcshdr.Fields("purtot").Value) Then
                 cshpurtot = 0
@@ -107,10 +107,10 @@ Partial Public Class PmsRenrevia4
             Else
                 transoutb2btot = Format(rstrans1out.Fields("billtot").Value, "#########0.00")
             End If
-            If IsDBNull(rsMgflsale.Fields("purtot").Value) Then
+            If IsDBNull(rsMpurchase.Fields("purtot").Value) Then
                 purtot = 0
             Else
-                purtot = Format(rsMgflsale.Fields("purtot").Value, "#########0.00")
+                purtot = Format(rsMpurchase.Fields("purtot").Value, "#########0.00")
             End If
             If IsDBNull(rsMtransin.Fields("purtot").Value) Then
                 cshpur = 0
