@@ -88,11 +88,11 @@ Partial Public Class PmsRenrevia4
 
         If rsTemp.RecordCount = 0 Then GoTo AdvanceTax
 
-        Dim pid As Object
+        Dim RecPos As Object
         Do While Not rsTemp.EOF
             Const DividebyHundred As Integer = 100
-            pid = rsTemp.AbsolutePosition
-            If Val(pid) = 1 Then
+            RecPos = rsTemp.AbsolutePosition
+            If Val(RecPos) = 1 Then
                 ppp = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", "Output Tax Preparation.....")
             Else
                 If SK_ModGlobal.pmsProcessStatus(ppp, "") Then GoTo CloseConn

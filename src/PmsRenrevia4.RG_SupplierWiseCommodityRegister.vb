@@ -95,7 +95,7 @@ Partial Public Class PmsRenrevia4
         Dim i, tc As Integer
         Dim maxhead As Integer
         Dim lt1 As Integer
-        Dim step1 As Integer
+        Dim ProcessId As Integer
         Dim ch3 As Integer
         Dim j3 As Integer
         ' Sized before the count is known; it is redimensioned once the tax accounts are counted.
@@ -290,10 +290,10 @@ Partial Public Class PmsRenrevia4
             pcp = party.AbsolutePosition
             Desc = "Supplier wise Commodity Register From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(pcp) = 1 Then
-                step1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Desc)
+                ProcessId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Desc)
             Else
-                If SK_ModGlobal.pmsProcessStatus(step1, "") = True Then
-                    Call pmsCloseProcess(step1)
+                If SK_ModGlobal.pmsProcessStatus(ProcessId, "") = True Then
+                    Call pmsCloseProcess(ProcessId)
                     If Mycn.State = 1 Then
                         Mycn.Close()
                     End If
@@ -963,7 +963,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_TextMatrix(i, myform.MSHFlexGrid1.get_Cols - 1, Format(Val(tottaxamt), "########0.00"))
 
         myform.Show()
-        Call pmsCloseProcess(step1)
+        Call pmsCloseProcess(ProcessId)
         ' Only the first 200 characters of the caption text are logged.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         If Mycn.State = 1 Then

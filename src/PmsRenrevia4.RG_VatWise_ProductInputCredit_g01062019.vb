@@ -39,8 +39,8 @@ Partial Public Class PmsRenrevia4
         Dim sQrypackreturn As Object
         Dim sQryprocessingout As Object
         Dim sQryprocessingin As Object
-        Dim Quality As Object
-        Dim Quality1 As Object
+        Dim TaxName As Object
+        Dim PrevTaxName As Object
         Dim qty As Object
         Dim oqty As Double
         Dim frmtitle As Object
@@ -375,9 +375,9 @@ Partial Public Class PmsRenrevia4
                 rsp.MoveNext()
             Loop
             If rsp.EOF Then Exit Do
-            Quality = rsp.Fields("taxacc").Value
+            TaxName = rsp.Fields("taxacc").Value
 
-            If Quality <> Quality1 Then
+            If TaxName <> PrevTaxName Then
                 myform.MSHFlexGrid1.Row = j
                 myform.MSHFlexGrid1.Col = 1
                 myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
@@ -721,7 +721,7 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.CellFontBold = True
                 myform.MSHFlexGrid1.set_TextMatrix(j, lngLoop, Format(TotNetAmt, "########0.00"))
             End If
-            Quality1 = rsp.Fields("taxacc").Value
+            PrevTaxName = rsp.Fields("taxacc").Value
             j = j + 1
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rsp.MoveNext()

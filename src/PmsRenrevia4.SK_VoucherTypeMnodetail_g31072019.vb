@@ -23,7 +23,7 @@ Partial Public Class PmsRenrevia4
 
         Dim Ent_Type As Integer
 
-        Dim CTR As Integer, [cstr] As String, Fno As Integer
+        Dim CTR As Integer, [cstr] As String, ProcessId As Integer
         Dim TypeCtr As Integer
         Dim msg1 As String, msg2 As String, msg3 As String, msg4 As String
         Dim Party_Name As String, Pname As String, vchtype As String, IsChecked As Integer
@@ -160,13 +160,13 @@ Partial Public Class PmsRenrevia4
                         strProcess = "Multi Type Voucher Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
                         If Val(ctrno) = 1 Then
-                            Fno = pmsSetProcess("Please Wait !!! Preparing Report.....", strProcess)
+                            ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", strProcess)
                         Else
-                            If pmsProcessStatus(Fno, "") = True Then
+                            If pmsProcessStatus(ProcessId, "") = True Then
                                 rs.Close()
                                 rs1.Close()
                                 pmsCon.Close()
-                                pmsCloseProcess(Fno)
+                                pmsCloseProcess(ProcessId)
                                 Exit Sub
                             End If
                         End If
@@ -279,7 +279,7 @@ Partial Public Class PmsRenrevia4
             .Label3.Font = New Font(.Label3.Font.name.ToString, .Label3.Font.size, FontStyle.Bold)
             .Label3.Text = "Multi Type Voucher Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             .Show()
-            pmsCloseProcess(Fno)
+            pmsCloseProcess(ProcessId)
         End With
 
         pmsCon.Close()

@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
         Dim i, k As Integer
         Dim nof As Integer
         Dim j, b, l As Integer
-        Dim proccessflag As Integer
+        Dim ProcessId As Integer
 
         Dim Heading(0 To 14) As String
         Dim temp, cmpstr, addr, temp1, temp2 As String
@@ -132,12 +132,12 @@ Partial Public Class PmsRenrevia4
             ' The first record opens the progress window. Later records poll it, and a true status
             ' ends the run with no total row and no user log.
             If Val(loopcounter) = 1 Then
-                proccessflag = pmsSetProcess("Please Wait !!! Preparing Report.....", temp)
+                ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", temp)
             Else
-                If pmsProcessStatus(proccessflag, "") = True Then
+                If pmsProcessStatus(ProcessId, "") = True Then
                     rs8.Close()
                     con2.Close()
-                    pmsCloseProcess(proccessflag)
+                    pmsCloseProcess(ProcessId)
                     Exit Sub
                 End If
             End If
@@ -203,7 +203,7 @@ Partial Public Class PmsRenrevia4
         ' The log keeps at most the first 200 characters of the title label.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
-        pmsCloseProcess(proccessflag)
+        pmsCloseProcess(ProcessId)
         con2.Close()
         rs8 = Nothing
         GC.Collect()

@@ -27,8 +27,8 @@ Partial Public Class PmsRenrevia4
         Dim rn As Integer
         Dim clin As Integer = 0
         Dim par_nar As String
-        Dim rowp As Integer
-        Dim SlColumn As Long
+        Dim ProcessId As Integer
+        Dim RecPos As Long
 
 
         Dim ClDbR2 As New ADODB.Connection
@@ -110,17 +110,17 @@ Partial Public Class PmsRenrevia4
 
             If Pv1 > 0 Then
                 Do While Not rsr2.EOF = True
-                    SlColumn = rsr2.AbsolutePosition
+                    RecPos = rsr2.AbsolutePosition
                     StrProcess = "Monthly Cash Flow Summary From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' The first record opens the progress window. Later records poll it, and a
                     ' True result stops the report part way.
-                    If Val(SlColumn) = 1 Then
-                        rowp = pmsSetProcess("Please Wait !!! Preparing Report.....", StrProcess)
+                    If Val(RecPos) = 1 Then
+                        ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", StrProcess)
                     Else
-                        If pmsProcessStatus(rowp, "") Then
+                        If pmsProcessStatus(ProcessId, "") Then
                             If rsr2.State = 1 Then rsr2.Close()
                             rsr2 = Nothing
-                            pmsCloseProcess(rowp)
+                            pmsCloseProcess(ProcessId)
                             ClDbR2.Close()
                             Exit Sub
                         End If
@@ -206,7 +206,7 @@ Partial Public Class PmsRenrevia4
 
             .Show()
 
-            pmsCloseProcess(rowp)
+            pmsCloseProcess(ProcessId)
             ' The label text is cut to 200 characters for the log.
             WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
         End With

@@ -6,7 +6,7 @@ Partial Public Class PmsRenrevia4
         Dim myrs As New ADODB.Recordset
         myact.Open(constring)
         Dim sqlstr, sqlstr1, pkey, pkey1, rptheader As String
-        Dim Rsno, rr2, RecNo As Integer
+        Dim Rsno, rr2, ProcessId As Integer
         Dim irow, sno As Long
         Dim prnt_msg, [OPERATOR] As String
         '****
@@ -137,10 +137,10 @@ Partial Public Class PmsRenrevia4
                 Dim currec As Long = myrs.AbsolutePosition
                 prnt_msg = "Party Product Credit Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                 If Val(currec) = 1 Then
-                    RecNo = pmsSetProcess("Please Wait !!! Preparing Report.....", prnt_msg)
+                    ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", prnt_msg)
                 Else
-                    If pmsProcessStatus(RecNo, "") Then
-                        pmsCloseProcess(RecNo)
+                    If pmsProcessStatus(ProcessId, "") Then
+                        pmsCloseProcess(ProcessId)
                         If myrs.State = 1 Then myrs.Close()
                         myact.Close()
                         Exit Function
@@ -323,7 +323,7 @@ Partial Public Class PmsRenrevia4
         Else
             myform.Hide()
         End If
-        pmsCloseProcess(RecNo)
+        pmsCloseProcess(ProcessId)
         myform = Nothing
 
         myact.Close()

@@ -23,7 +23,7 @@ Partial Public Class PmsRenrevia4
 		Dim roundtot, r_credit As Double
 		Dim stitle, strUnion, stmp, strSql2 As String
 		Dim cnt As Long
-		Dim frstrec As Integer
+		Dim ProcessId As Integer
 		Dim Pname As String
 		Dim prevbal As Double
 		Dim grp_code As Integer
@@ -287,8 +287,8 @@ Partial Public Class PmsRenrevia4
 			cnt = t
 			stitle = "Group Trial From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 			If Val(cnt) = 1 Then
-				frstrec = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", stitle)
-			ElseIf SK_ModGlobal.pmsProcessStatus(frstrec, "") Then
+				ProcessId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", stitle)
+			ElseIf SK_ModGlobal.pmsProcessStatus(ProcessId, "") Then
 				Exit Sub
 			End If
 			pn = RsLedgerAcc.Fields("groupaccno").Value
@@ -1030,7 +1030,7 @@ Partial Public Class PmsRenrevia4
 			If rsTrCr.State = 1 Then rsTrCr.Close()
 			rsTrCr = Nothing
 		End If
-		Call pmsCloseProcess(frstrec)
+		Call pmsCloseProcess(ProcessId)
 		'******User Logs *************
 		'UPGRADE_WARNING: Couldn't resolve default property of object myform.text. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 		'UPGRADE_WARNING: Couldn't resolve default property of object myform.Label3.text. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'

@@ -135,7 +135,7 @@ Partial Public Class PmsRenrevia4
                 Else
                     holdsubh = "pcode"
                 End If
-                Dim dpage As Integer
+                Dim ProcessId As Integer
                 Dim I2 As Integer
 
                 CTot = 0
@@ -203,13 +203,13 @@ Partial Public Class PmsRenrevia4
                                     ' query uses MM/dd/yyyy.
                                     cpmsg = "Party Wise Report Form : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                                     If Val(l) = 1 Then
-                                        dpage = pmsSetProcess("Please Wait !!! Preparing Report.....", cpmsg)
+                                        ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", cpmsg)
                                     Else
-                                        If pmsProcessStatus(dpage, "") Then
+                                        If pmsProcessStatus(ProcessId, "") Then
                                             rst9.Close()
                                             rstoddinv.Close()
                                             cn.Close()
-                                            pmsCloseProcess(dpage)
+                                            pmsCloseProcess(ProcessId)
                                             Exit Sub
                                         End If
                                     End If
@@ -322,7 +322,7 @@ Partial Public Class PmsRenrevia4
                             rst9.Close()
                             rstoddinv.MoveNext()
                         End While
-                        pmsCloseProcess(dpage)
+                        pmsCloseProcess(ProcessId)
                     End If
 
                     rstoddinv.Close()
