@@ -72,7 +72,7 @@ Partial Public Class PmsRenrevia4
         Sql = "select party.accounttype as accounttype from party where party.pcode in(" & PC & ")"
         r6 = New ADODB.Recordset
         r6.Open(Sql, cny, adOpenStatic, adLockUnspecified)
-        rstcount = CInt(r6.RecordCount)
+        rstcount = r6.RecordCount
 
         Dim p_brk As Double
         ' ::: Initialise the Opening Value :::
@@ -184,7 +184,7 @@ Partial Public Class PmsRenrevia4
         ' A static cursor is used so that RecordCount returns the real row count. A forward-only
         ' cursor would report -1 there.
         r8.Open(cmd8, , adOpenStatic, adLockUnspecified)
-        tcount = CInt(r8.RecordCount)
+        tcount = r8.RecordCount
         If r8.RecordCount > 0 Then
             r8.MoveFirst()
         End If
