@@ -36,16 +36,16 @@ Partial Public Class PmsRenrevia4
         Dim tpurc As Double
         Dim trct As Double
         Dim tpmt As Double
-        Dim tjrnl As Double
-        Dim xstotea, xrepaytot As Double
+        Dim tbalance As Double
+        Dim xtouttot, xdebittot As Double
         Dim xs11 As Double
         Dim xs15 As Double
         Dim xs1 As Double
         Dim xs2 As Double
         Dim xs4 As Double
         Dim st1 As Double
-        Dim xptotin As Double
-        Dim xvamt, xvindust As Double
+        Dim xcredittot As Double
+        Dim xvamt, xpurotheradj As Double
         Dim opng As Double
         Dim xstotin As Double
         Dim cstotal As Double
@@ -82,7 +82,7 @@ Partial Public Class PmsRenrevia4
         tpurc = 0
         trct = 0
         tpmt = 0
-        tjrnl = 0
+        tbalance = 0
         xstotin = 0
         opng = 0
 
@@ -146,8 +146,8 @@ Partial Public Class PmsRenrevia4
         ' opening balance is returned.
         If xmydate1 < cdtt Then
         Else
-            tjrnl = opng
-            MR_ReturnBalanceAccntGrp = tjrnl
+            tbalance = opng
+            MR_ReturnBalanceAccntGrp = tbalance
             tsrs111.Close()
             rsc11000.Close()
             Cn4.Close()
@@ -226,24 +226,24 @@ Partial Public Class PmsRenrevia4
 
             If Rs4.State = 1 Then
                 If Not IsDBNull(Rs4.Fields("billtot").Value) Then
-                    xstotea = Format(Rs4.Fields("billtot").Value, "#########0.00")
+                    xtouttot = Format(Rs4.Fields("billtot").Value, "#########0.00")
                 Else
-                    xstotea = 0
+                    xtouttot = 0
                 End If
             Else
-                xstotea = 0
+                xtouttot = 0
             End If
 
             If Not IsDBNull(Rs15.Fields("purtot").Value) Then
-                xrepaytot = Format(Rs15.Fields("purtot").Value, "#########0.00")
+                xdebittot = Format(Rs15.Fields("purtot").Value, "#########0.00")
             Else
-                xrepaytot = 0
+                xdebittot = 0
             End If
 
             If Not IsDBNull(Rs14.Fields("purtot").Value) Then
-                xptotin = Format(Rs14.Fields("purtot").Value, "#########0.00")
+                xcredittot = Format(Rs14.Fields("purtot").Value, "#########0.00")
             Else
-                xptotin = 0
+                xcredittot = 0
             End If
 
             If Not IsDBNull(Rs5.Fields("purtot").Value) Then
@@ -299,16 +299,16 @@ Partial Public Class PmsRenrevia4
             If Rs20.State = 1 Then Rs20.Close()
             ' The purchase other-adjustment total is used only when the net debit-note amount is
             ' exactly 0, and its sign is dropped, so -45.5 and 45.5 both subtract 45.50. If debit
-            ' notes are nonzero, xvindust stays 0.
+            ' notes are nonzero, xpurotheradj stays 0.
             If xvamt = 0 Then
                 Rs20 = Nothing
                 Rs20 = New Recordset
                 Rs20.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid$(xmydate1, 4, 2) & "-" & Mid$(xmydate1, 1, 2) & "-" & Mid$(xmydate1, 7, 4) & "# and #" & Mid$(xmydate2, 4, 2) & "-" & Mid$(xmydate2, 1, 2) & "-" & Mid$(xmydate2, 7, 4) & "# ", Cn4, adOpenStatic, adLockUnspecified)
                 If Not IsDBNull(Rs20.Fields("puractot").Value) Then
                     If Rs20.Fields("puractot").Value > 0 Then
-                        xvindust = Format(Rs20.Fields("puractot").Value, "#########0.00")
+                        xpurotheradj = Format(Rs20.Fields("puractot").Value, "#########0.00")
                     Else
-                        xvindust = Format(Rs20.Fields("puractot").Value * -1, "#########0.00")
+                        xpurotheradj = Format(Rs20.Fields("puractot").Value * -1, "#########0.00")
                     End If
 
                 Else
@@ -430,7 +430,7 @@ Partial Public Class PmsRenrevia4
         ' Debit-side amounts are added and credit-side amounts subtracted. For example, opening
         ' 1000, money debits 300, sales 500, money credits 200 and purchases 400 give 1000 + 300 +
         ' 500 - (200 + 400) = 1200. Totals of branches that did not run stay 0.
-        tjrnl = cstotal + xstotin + xstotea + opng + xrepaytot + xs3 + xs11 + xs15 - (R3 + xs1 + xs2 + xs4 + st1 + xptotin + xvindust + xvamt)
+        tbalance = cstotal + xstotin + xtouttot + opng + xdebittot + xs3 + xs11 + xs15 - (R3 + xs1 + xs2 + xs4 + st1 + xcredittot + xpurotheradj + xvamt)
 
 
         ' Only recordsets still open are closed; the others were never opened or are already
@@ -609,7 +609,7 @@ Partial Public Class PmsRenrevia4
             End If
         End If
 
-        MR_ReturnBalanceAccntGrp = tjrnl
+        MR_ReturnBalanceAccntGrp = tbalance
 
     End Function
 

@@ -16,23 +16,23 @@ Partial Public Class PmsRenrevia4
         ' company row or a NULL opening is skipped.
         On Error GoTo ErrHandler
 
-        Dim xpname, xquery As String
+        Dim unionsql, xquery As String
         Dim errlog As New clsPmsErrorLog
         Dim cnn As New ADODB.Connection
         cnn.Open(constring)
 
         Dim fdt, tdt As Date
-        Dim xMytablec, xMytablep, xDescription, xDescription1, xDescription2, xDescription3, xDescription4, xDescription5, xDescription6, xDescription7 As New ADODB.Recordset
-        Dim xDescription8, xdescription9 As New ADODB.Recordset
+        Dim xMytablec, xMytablep, xDescription, xDescription1, xDescription2, xDescription3, xDescription4, xDescription5, rsledgerdr, rssaledisc As New ADODB.Recordset
+        Dim rspurdisc, rsledgercr As New ADODB.Recordset
         Dim xDescription10, xDescription11, xDescription12, xDescription13, xDescription14, xDescription15, xDescription16, xDescription17 As New ADODB.Recordset
         Dim DR, CR, xcropening, xdropening, xnetbalance As Double
-        Dim dtot, ctot, omitdt, omitct As Object
-        Dim cashdiscountclosing, dramount, cramount As Object
-        Dim drtotal, crtotal, drclosing, crclosing, cashdiscountpaid As Object
+        Dim disccol, ctot, saledisc, openingbal As Object
+        Dim ledgerdr, dramount, cramount As Object
+        Dim drtotal, crtotal, drclosing, crclosing, ledgercr As Object
         DR = 0
         CR = 0
-        omitdt = 0
-        omitct = 0
+        saledisc = 0
+        openingbal = 0
 
         If IsNothing(xMytablep333) = False Then
             xMytablep = Nothing
@@ -64,12 +64,12 @@ Partial Public Class PmsRenrevia4
             fdt = xMytablec.Fields("yearfrom").Value
             ' The opening balance is taken as net debit. With dropening 500 and cropening 200, it
             ' is 300.
-            omitct = xMytablep.Fields("dropening").Value - xMytablep.Fields("cropening").Value
+            openingbal = xMytablep.Fields("dropening").Value - xMytablep.Fields("cropening").Value
             On Error GoTo ErrHandler
             ' When the financial year starts after the end date, no posting can fall in range, so
             ' only the opening balance is returned.
             If fdt > cdtt2 Then
-                xdropening = CDbl(omitct)
+                xdropening = CDbl(openingbal)
 
                 If cnn.State = 1 Then cnn.Close() : cnn = Nothing
                 MR_ReturnDiscountBalance = xdropening
@@ -78,45 +78,45 @@ Partial Public Class PmsRenrevia4
             End If
             ' From here fdt holds the start of the range, not the year start.
             fdt = cdtt
-            ' dtot names the column summed in the three sale-side queries.
-            dtot = "cashdiscount"
+            ' disccol names the column summed in the three sale-side queries.
+            disccol = "cashdiscount"
             ' The Mid positions expect the date to convert to text as dd/mm/yyyy. For example,
             ' 25/03/2024 becomes #03-25-2024#, the month-first literal form Access reads.
-            xpname = "select sum(sale." & dtot & ") as billtot from  sale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
+            unionsql = "select sum(sale." & disccol & ") as billtot from  sale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
             ' Transfers count only when postinginaccount is true.
-            xpname = xpname + " union all " + "select sum(transferout." & dtot & ") as billtot from  transferout where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
-            xpname = xpname + " union all " + "select sum(wholesale." & dtot & ") as billtot from  wholesale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#"
+            unionsql = unionsql + " union all " + "select sum(transferout." & disccol & ") as billtot from  transferout where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
+            unionsql = unionsql + " union all " + "select sum(wholesale." & disccol & ") as billtot from  wholesale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#"
             ' Each branch sums one table. The outer SUM ignores NULL branches, so it is NULL only
             ' when every table has no rows in range.
-            xquery = "select sum(billtot) as billtot2 from (" + xpname + ")"
-            If xDescription7.State = 1 Then xDescription7.Close()
-            xDescription7 = Nothing
-            xDescription7 = New ADODB.Recordset
-            xDescription7.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            xquery = "select sum(billtot) as billtot2 from (" + unionsql + ")"
+            If rssaledisc.State = 1 Then rssaledisc.Close()
+            rssaledisc = Nothing
+            rssaledisc = New ADODB.Recordset
+            rssaledisc.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            xpname = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
-            xpname = xpname + " union all " + "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
+            unionsql = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
+            unionsql = unionsql + " union all " + "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
 
-            xpname = xpname + " union all " + "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
-            xquery = "select sum(billtot) as billtot2 from (" + xpname + ")"
+            unionsql = unionsql + " union all " + "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
+            xquery = "select sum(billtot) as billtot2 from (" + unionsql + ")"
 
-            If xDescription8.State = 1 Then xDescription8.Close()
-            xDescription8 = Nothing
-            xDescription8 = New ADODB.Recordset
-            xDescription8.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            If rspurdisc.State = 1 Then rspurdisc.Close()
+            rspurdisc = Nothing
+            rspurdisc = New ADODB.Recordset
+            rspurdisc.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             ' A NULL total means nothing was posted, and it is counted as 0.
-            If IsDBNull(xDescription7.Fields("billtot2").Value) = True Then
-                omitdt = 0
+            If IsDBNull(rssaledisc.Fields("billtot2").Value) = True Then
+                saledisc = 0
             Else
                 ' Format rounds to two decimals and yields text. Val turns it back into a number
                 ' when the balance is worked out.
-                omitdt = Format(xDescription7.Fields("billtot2").Value, "#########0.00")
+                saledisc = Format(rssaledisc.Fields("billtot2").Value, "#########0.00")
             End If
-            If IsDBNull(xDescription8.Fields("billtot2").Value) = True Then
+            If IsDBNull(rspurdisc.Fields("billtot2").Value) = True Then
                 ctot = 0
             Else
-                ctot = Format(xDescription8.Fields("billtot2").Value, "#########0.00")
+                ctot = Format(rspurdisc.Fields("billtot2").Value, "#########0.00")
             End If
             dramount = 0
             cramount = 0
@@ -127,52 +127,51 @@ Partial Public Class PmsRenrevia4
 
             ' Credits to this account from five ledgers. Because the WHERE clause filters on
             ' detail pcode, the left join keeps only matched detail rows.
-            xpname = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            unionsql = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
 
-            xpname = xpname + " union all " + "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
             ' footerdetail carries its own mdate, so it needs no header join.
-            xpname = xpname + " union all " + "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
-            xquery = "select sum(mfromtot) as mfromtot2 from (" + xpname + ")"
-            If xDescription9.State = 1 Then xDescription9.Close()
-            xDescription9 = Nothing
-            xDescription9 = New ADODB.Recordset
-            xDescription9.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            xquery = "select sum(mfromtot) as mfromtot2 from (" + unionsql + ")"
+            If rsledgercr.State = 1 Then rsledgercr.Close()
+            rsledgercr = Nothing
+            rsledgercr = New ADODB.Recordset
+            rsledgercr.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             ' The same five ledgers again, this time summing debits.
-            xpname = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            xpname = xpname + " union all " + "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
-            xquery = "select sum(mtotot) as mtotot2 from (" + xpname + ")"
-            If xDescription6.State = 1 Then xDescription6.Close()
-            xDescription6 = Nothing
-            xDescription6 = New ADODB.Recordset
-            xDescription6.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            xquery = "select sum(mtotot) as mtotot2 from (" + unionsql + ")"
+            If rsledgerdr.State = 1 Then rsledgerdr.Close()
+            rsledgerdr = Nothing
+            rsledgerdr = New ADODB.Recordset
+            rsledgerdr.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            If IsDBNull(xDescription6.Fields("mtotot2").Value) = True Then
-                cashdiscountclosing = 0
+            If IsDBNull(rsledgerdr.Fields("mtotot2").Value) = True Then
+                ledgerdr = 0
             Else
-                cashdiscountclosing = Format(xDescription6.Fields("mtotot2").Value, "#########0.00")
+                ledgerdr = Format(rsledgerdr.Fields("mtotot2").Value, "#########0.00")
             End If
 
-            If IsDBNull(xDescription9.Fields("mfromtot2").Value) = True Then
-                cashdiscountpaid = 0
+            If IsDBNull(rsledgercr.Fields("mfromtot2").Value) = True Then
+                ledgercr = 0
             Else
-                cashdiscountpaid = Format(xDescription9.Fields("mfromtot2").Value, "#########0.00")
+                ledgercr = Format(rsledgercr.Fields("mfromtot2").Value, "#########0.00")
             End If
-            ' cashdiscountclosing holds ledger debits and cashdiscountpaid holds ledger credits.
             ' For example, with opening 300, debits 150, sale discounts 80, credits 100 and
             ' purchase discounts 50, the balance is 300 + 150 + 80 - (100 + 50) = 380.
-            xnetbalance = Val(cashdiscountclosing) + Val(omitct) + Val(omitdt) - (Val(cashdiscountpaid) + Val(ctot))
-            If xDescription9.State = 1 Then xDescription9.Close()
-            If xDescription6.State = 1 Then xDescription6.Close()
-            If xDescription7.State = 1 Then xDescription7.Close()
-            If xDescription8.State = 1 Then xDescription8.Close()
+            xnetbalance = Val(ledgerdr) + Val(openingbal) + Val(saledisc) - (Val(ledgercr) + Val(ctot))
+            If rsledgercr.State = 1 Then rsledgercr.Close()
+            If rsledgerdr.State = 1 Then rsledgerdr.Close()
+            If rssaledisc.State = 1 Then rssaledisc.Close()
+            If rspurdisc.State = 1 Then rspurdisc.Close()
             If xMytablep.State = 1 Then xMytablep.Close()
             If xMytablec.State = 1 Then xMytablec.Close()
             If cnn.State = 1 Then

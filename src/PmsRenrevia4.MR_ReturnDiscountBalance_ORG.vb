@@ -19,7 +19,7 @@ Partial Public Class PmsRenrevia4
 		' Errors never stop the function; each statement after a failure still runs with whatever
 		' values were set before it.
 		On Error Resume Next
-		Dim saletot, vinst, mstring As Object
+		Dim saletot, openingbal, mstring As Object
 		Dim amtany As Object
 		Dim wholesaletot, transferouttot, credittot, purchasecrtot, transferintot As Object
 		Dim openingdrtot, openingcrtot, salecrtot, purchasetot, extradrtot, extracrtot As Object
@@ -47,7 +47,7 @@ Partial Public Class PmsRenrevia4
 		Dim rspurchasecr As New ADODB.Recordset
 		Dim rssale As New ADODB.Recordset
 		Dim rssalecr As New ADODB.Recordset
-		Dim rscr3 As New ADODB.Recordset
+		Dim rscompany As New ADODB.Recordset
 		Dim rsaclist As New ADODB.Recordset
 		Dim drsum As Double = 0
 		Dim crsum As Double = 0
@@ -55,7 +55,7 @@ Partial Public Class PmsRenrevia4
 		Dim crfromsum As Double = 0
 		Dim diffdrot As Double = 0
 		saletot = 0
-		vinst = 0
+		openingbal = 0
 		If IsNothing(xMytablep333) = False Then
 			rsaclist = Nothing
 			rsaclist = New ADODB.Recordset
@@ -69,29 +69,29 @@ Partial Public Class PmsRenrevia4
 			rsaclist.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 		End If
 		If IsNothing(xMytablec11000) = False Then
-			rscr3 = Nothing
-			rscr3 = New ADODB.Recordset
-			rscr3 = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
+			rscompany = Nothing
+			rscompany = New ADODB.Recordset
+			rscompany = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
 		Else
 			mstring = "select * from company"
-			rscr3 = Nothing
-			rscr3 = New ADODB.Recordset
-			rscr3.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+			rscompany = Nothing
+			rscompany = New ADODB.Recordset
+			rscompany.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 		End If
 		'open all tables
 
 		If rsaclist.RecordCount <= 0 Then Exit Function
 		datett = cdtt2
 		' Only the first company row is read for the year start.
-		xstartdate2 = rscr3.Fields.Item("yearfrom").Value
+		xstartdate2 = rscompany.Fields.Item("yearfrom").Value
 		'opening balance
-		vinst = rsaclist.Fields.Item("dropening").Value - rsaclist.Fields.Item("cropening").Value
+		openingbal = rsaclist.Fields.Item("dropening").Value - rsaclist.Fields.Item("cropening").Value
 
 		' When the financial year starts after the end date, no postings fall in range and only
 		' the opening balance is returned.
 		If xstartdate2 > cdtt2 Then
 			'out of range
-			diffdrot = CDbl(vinst)
+			diffdrot = CDbl(openingbal)
 			' The connection is closed before the early return because each call opens its own
 			' connection.
 			If connection.State = 1 Then
@@ -305,7 +305,7 @@ Partial Public Class PmsRenrevia4
 		End If
 
 		'total oros ke theseon
-		diffdrot = Val(moneydetailtot) + Val(voucherdetailtot) + Val(journaldetailtot) + Val(footerdetailtot) + Val(mjournaldetailtot) + Val(vinst) + Val(openingdrtot) + Val(saletot) + Val(wholesaletot) + Val(transferouttot) - (Val(moneydetailfromtot) + Val(voucherdetailfromtot) + Val(journaldetailfromtot) + Val(footerdetailfromtot) + Val(mjournaldetailfromtot) + Val(salecrtot) + Val(purchasetot) + Val(openingcrtot) + Val(credittot) + Val(purchasecrtot) + Val(transferintot))
+		diffdrot = Val(moneydetailtot) + Val(voucherdetailtot) + Val(journaldetailtot) + Val(footerdetailtot) + Val(mjournaldetailtot) + Val(openingbal) + Val(openingdrtot) + Val(saletot) + Val(wholesaletot) + Val(transferouttot) - (Val(moneydetailfromtot) + Val(voucherdetailfromtot) + Val(journaldetailfromtot) + Val(footerdetailfromtot) + Val(mjournaldetailfromtot) + Val(salecrtot) + Val(purchasetot) + Val(openingcrtot) + Val(credittot) + Val(purchasecrtot) + Val(transferintot))
 		If connection.State = 1 Then
 			connection.Close()
 			connection = Nothing

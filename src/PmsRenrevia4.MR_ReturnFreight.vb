@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
         ' Any failed open or field read closes the connection and is raised to the caller, but a
         ' missing company row is skipped.
         On Error GoTo ErrHandler
-        Dim totfreshmango, totfreshmand, sql, dummy, sqlt11, sqlt20, sqlt3, sqlt4, sqlt6, err_openbalancec11000, totdebit, err_freightp333, totcredit, totcreditb, mygrad As Object
+        Dim saleside, openingamt, sql, dummy, sqlt11, sqlt20, sqlt3, sqlt4, sqlt6, ledgercr, totdebit, purchaseside, totcredit, totcreditb, mygrad As Object
         Dim l_errbug As New clsPmsErrorLog
         Dim mycn As New ADODB.Connection
         mycn.Open(constring)
@@ -26,19 +26,19 @@ Partial Public Class PmsRenrevia4
         Dim err_transferin1 As New ADODB.Recordset
         Dim err_transferout1 As New ADODB.Recordset
         Dim err_giftout1 As New ADODB.Recordset
-        Dim err_purchasetot As New ADODB.Recordset
-        Dim err_purchaseb As New ADODB.Recordset
+        Dim rsledgerdr As New ADODB.Recordset
+        Dim rsledgercr As New ADODB.Recordset
         Dim err_stktran1 As New ADODB.Recordset
         Dim err_stktran2 As New ADODB.Recordset
         Dim err_mmstktran As New ADODB.Recordset
         Dim err_stktransell As New ADODB.Recordset
         Dim err_mtsstkout As New ADODB.Recordset
-        Dim err_purchasebtot As New ADODB.Recordset
-        Dim err_saleb As New ADODB.Recordset
+        Dim rspurchaseside As New ADODB.Recordset
+        Dim rssaleside As New ADODB.Recordset
         Dim saletot As New ADODB.Recordset
         Dim salebtot As New ADODB.Recordset
-        Dim tmptable As New ADODB.Recordset
-        Dim err_creditfreight As New ADODB.Recordset
+        Dim rscompany As New ADODB.Recordset
+        Dim rsparty As New ADODB.Recordset
         Dim fromdate, todate As Date
         Dim tottd As Double = 0
         Dim tott As Double = 0
@@ -46,48 +46,48 @@ Partial Public Class PmsRenrevia4
         Dim totfreshmango2t As Double = 0
         Dim netfreight As Double = 0
 
-        totfreshmango = 0
-        totfreshmand = 0
+        saleside = 0
+        openingamt = 0
 
-        If tmptable.State = 1 Then
-            tmptable.Close()
+        If rscompany.State = 1 Then
+            rscompany.Close()
         End If
-        If err_creditfreight.State = 1 Then
-            err_creditfreight.Close()
+        If rsparty.State = 1 Then
+            rsparty.Close()
         End If
 
         If Not IsNothing(xMytablep333) Then
-            err_creditfreight = Nothing
-            err_creditfreight = New ADODB.Recordset
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
             ' The filter is set on a clone, so the caller's party recordset keeps its own filter
             ' and position.
-            err_creditfreight = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
-            err_creditfreight.Filter = "pcode =" & acc
+            rsparty = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
+            rsparty.Filter = "pcode =" & acc
         Else
             sql = "select * from party where pcode=" & acc & " order by pname"
-            err_creditfreight = Nothing
-            err_creditfreight = New ADODB.Recordset
-            err_creditfreight.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
+            rsparty.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         End If
 
         If Not IsNothing(xMytablec11000) Then
-            tmptable = Nothing
-            tmptable = New ADODB.Recordset
-            tmptable = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
         Else
             sql = "select * from company"
-            tmptable = Nothing
-            tmptable = New ADODB.Recordset
-            tmptable.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         End If
 
         ' An unknown account returns Nothing, not zero, and nothing else is read.
-        If err_creditfreight.RecordCount <= 0 Then
-            If err_creditfreight.State = 1 Then
-                err_creditfreight.Close()
+        If rsparty.RecordCount <= 0 Then
+            If rsparty.State = 1 Then
+                rsparty.Close()
             End If
-            If tmptable.State = 1 Then
-                tmptable.Close()
+            If rscompany.State = 1 Then
+                rscompany.Close()
             End If
             If mycn.State = 1 Then
                 mycn.Close()
@@ -100,13 +100,13 @@ Partial Public Class PmsRenrevia4
         todate = cdtt2
         '------------period from
         On Error Resume Next
-        fromdate = tmptable.Fields("yearfrom").Value
+        fromdate = rscompany.Fields("yearfrom").Value
         On Error GoTo ErrHandler
 
         ' A range starting before the company's year start returns the number 0, not the formatted
         ' text the normal path returns.
         If fromdate > cdtt Then
-            netfreight = totfreshmand
+            netfreight = openingamt
             If mycn.State = 1 Then
                 mycn.Close()
                 mycn = Nothing
@@ -137,12 +137,12 @@ Partial Public Class PmsRenrevia4
             ' skips those Nulls and is Null only if every part is empty.
             sql = "select sum(mfromtot) as mfromtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & " union all " & sqlt6 & ")"
 
-            If err_purchaseb.State = 1 Then
-                err_purchaseb.Close()
+            If rsledgercr.State = 1 Then
+                rsledgercr.Close()
             End If
-            err_purchaseb = Nothing
-            err_purchaseb = New ADODB.Recordset
-            err_purchaseb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsledgercr = Nothing
+            rsledgercr = New ADODB.Recordset
+            rsledgercr.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             ' In the credit case the sale side takes values >= 0 plus positive debit-note
             ' adjustments. The debit case below takes the rest (< 0 and <= 0), so each amount
@@ -160,12 +160,12 @@ Partial Public Class PmsRenrevia4
 
             sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
 
-            If err_saleb.State = 1 Then
-                err_saleb.Close()
+            If rssaleside.State = 1 Then
+                rssaleside.Close()
             End If
-            err_saleb = Nothing
-            err_saleb = New ADODB.Recordset
-            err_saleb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rssaleside = Nothing
+            rssaleside = New ADODB.Recordset
+            rssaleside.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             ' The purchase side here takes negative values, and the debit case takes positive
             ' ones. Zero purchase rows fall in neither, which changes no total.
@@ -177,18 +177,18 @@ Partial Public Class PmsRenrevia4
                            " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight < 0 and postinginaccount = true "
 
             sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
-            If err_purchasebtot.State = 1 Then
-                err_purchasebtot.Close()
+            If rspurchaseside.State = 1 Then
+                rspurchaseside.Close()
             End If
-            err_purchasebtot = Nothing
-            err_purchasebtot = New ADODB.Recordset
-            err_purchasebtot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            If IsDBNull(err_purchaseb.Fields("mfromtot2").Value) = True Then
-                err_openbalancec11000 = 0
+            rspurchaseside = Nothing
+            rspurchaseside = New ADODB.Recordset
+            rspurchaseside.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If IsDBNull(rsledgercr.Fields("mfromtot2").Value) = True Then
+                ledgercr = 0
             Else
                 ' Format with no group separator keeps the text readable by Val later. A culture
                 ' whose decimal mark is not "." would break that.
-                err_openbalancec11000 = Format(err_purchaseb.Fields("mfromtot2").Value, "#########0.00")
+                ledgercr = Format(rsledgercr.Fields("mfromtot2").Value, "#########0.00")
             End If
         Else
             ' A DC other than 1 or 2 runs no query, so every total below stays at its starting
@@ -202,12 +202,12 @@ Partial Public Class PmsRenrevia4
                 sql = "select sum(mtotot) as mtotot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & _
                     " union all " & sqlt6 & ")"
 
-                If err_purchasetot.State = 1 Then
-                    err_purchasetot.Close()
+                If rsledgerdr.State = 1 Then
+                    rsledgerdr.Close()
                 End If
-                err_purchasetot = Nothing
-                err_purchasetot = New ADODB.Recordset
-                err_purchasetot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rsledgerdr = Nothing
+                rsledgerdr = New ADODB.Recordset
+                rsledgerdr.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                 ' In the debit case, purchase, transfer-in and credit-note freight above zero
@@ -220,13 +220,13 @@ Partial Public Class PmsRenrevia4
                          " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight > 0 and postinginaccount = true"
                 sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
 
-                If err_purchasebtot.State = 1 Then
-                    err_purchasebtot.Close()
+                If rspurchaseside.State = 1 Then
+                    rspurchaseside.Close()
                 End If
-                err_purchasebtot = Nothing
-                err_purchasebtot = New ADODB.Recordset
+                rspurchaseside = Nothing
+                rspurchaseside = New ADODB.Recordset
 
-                err_purchasebtot.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                rspurchaseside.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 sqlt11 = "select sum(sale." & dummy & ") as billtot from " & _
                       " sale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0 "
@@ -238,34 +238,34 @@ Partial Public Class PmsRenrevia4
                       " debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
                 sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
 
-                If err_saleb.State = 1 Then
-                    err_saleb.Close()
+                If rssaleside.State = 1 Then
+                    rssaleside.Close()
                 End If
-                err_saleb = Nothing
-                err_saleb = New ADODB.Recordset
-                err_saleb.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                If IsDBNull(err_purchasetot.Fields("mtotot2").Value) = True Then
+                rssaleside = Nothing
+                rssaleside = New ADODB.Recordset
+                rssaleside.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                If IsDBNull(rsledgerdr.Fields("mtotot2").Value) = True Then
                     totdebit = 0
                 Else
                     ' totdebit is set only in this branch. In the credit case it stays unassigned
                     ' and adds nothing.
-                    totdebit = Format(err_purchasetot.Fields("mtotot2").Value, "##########0.00")
+                    totdebit = Format(rsledgerdr.Fields("mtotot2").Value, "##########0.00")
                 End If
             End If
         End If
 
-        ' Both cases fill err_purchasebtot and err_saleb, so these reads are shared. A Null sum
+        ' Both cases fill rspurchaseside and rssaleside, so these reads are shared. A Null sum
         ' counts as zero.
-        If IsDBNull(err_purchasebtot.Fields("billtot2").Value) = True Then
-            err_freightp333 = 0
+        If IsDBNull(rspurchaseside.Fields("billtot2").Value) = True Then
+            purchaseside = 0
         Else
-            err_freightp333 = Format(err_purchasebtot.Fields("billtot2").Value, "#########0.00")
+            purchaseside = Format(rspurchaseside.Fields("billtot2").Value, "#########0.00")
         End If
 
-        If IsDBNull(err_saleb.Fields("billtot2").Value) = True Then
-            totfreshmango = 0
+        If IsDBNull(rssaleside.Fields("billtot2").Value) = True Then
+            saleside = 0
         Else
-            totfreshmango = Format(err_saleb.Fields("billtot2").Value, "#########0.00")
+            saleside = Format(rssaleside.Fields("billtot2").Value, "#########0.00")
         End If
 
         totcredit = 0
@@ -273,28 +273,28 @@ Partial Public Class PmsRenrevia4
         mygrad = 0
         ' The net is debits plus purchase side minus credits plus sale side. For example, in the
         ' debit case debits 500.00, purchase side 120.00 and sale side -30.00 give 500 + 120 - (0
-        ' + -30) = 650. totfreshmand is always 0 here.
-        netfreight = Val(totdebit) + Val(totfreshmand) + Val(err_freightp333) - (Val(err_openbalancec11000) + Val(totfreshmango))
+        ' + -30) = 650. openingamt is always 0 here.
+        netfreight = Val(totdebit) + Val(openingamt) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
 
         ' Everything opened on mycn is closed before the connection itself is closed.
-        If err_purchaseb.State = 1 Then
-            err_purchaseb.Close()
+        If rsledgercr.State = 1 Then
+            rsledgercr.Close()
         End If
-        If err_purchasetot.State = 1 Then
-            err_purchasetot.Close()
+        If rsledgerdr.State = 1 Then
+            rsledgerdr.Close()
         End If
 
-        If err_saleb.State = 1 Then
-            err_saleb.Close()
+        If rssaleside.State = 1 Then
+            rssaleside.Close()
         End If
-        If err_purchasebtot.State = 1 Then
-            err_purchasebtot.Close()
+        If rspurchaseside.State = 1 Then
+            rspurchaseside.Close()
         End If
-        If err_creditfreight.State = 1 Then
-            err_creditfreight.Close()
+        If rsparty.State = 1 Then
+            rsparty.Close()
         End If
-        If tmptable.State = 1 Then
-            tmptable.Close()
+        If rscompany.State = 1 Then
+            rscompany.Close()
         End If
         If mycn.State = 1 Then
             mycn.Close()

@@ -11,13 +11,13 @@ Partial Public Class PmsRenrevia4
         ' A failing statement raises its error to the caller, so no partial balance is returned
         ' in its place. A missing company row or a NULL opening is skipped.
         On Error GoTo 0
-        Dim SaleTot, otott, mysqlstring, Pfieldname, mysqlstring1, mysqlstring2, mysqlstring3, mysqlstring4, PurTot, mdtot, mctot, mmystring5b, FromTot, Totot As Object
-        Dim Mycn As New clsPmsErrorLog
+        Dim SaleTot, openingbal, mysqlstring, Pfieldname, mysqlstring1, mysqlstring2, mysqlstring3, mysqlstring4, PurTot, mdtot, mctot, mmystring5b, FromTot, Totot As Object
+        Dim errlog As New clsPmsErrorLog
         Dim myconn As New ADODB.Connection
         myconn.Open(constring)
         Dim dtt, dtt2 As Date
         Dim mtctot, mfctot, mdctot, mcctot, Frtot As Double
-        Dim rc1, myrectransferin2, myrecjournal, rstcredit, myreccddebit, myrecreceipt, rstpayment, rscheque, myrecofpi1, myrecofpi2 As New ADODB.Recordset
+        Dim rc1, myrectransferin2, myrecjournal, rstcredit, myreccddebit, myrecreceipt, rstpayment, rscheque, myrecledgerdr, myrecledgercr As New ADODB.Recordset
         Dim rstransferout, myrecmoney, myrecmsale, myrecwholesale, myrectransferout, myrecpurchase2, rstsale, myrecparty4, myreccomp As New ADODB.Recordset
         mtctot = 0
         mfctot = 0
@@ -25,7 +25,7 @@ Partial Public Class PmsRenrevia4
         mcctot = 0
         Frtot = 0
         SaleTot = 0
-        otott = 0
+        openingbal = 0
         If Not IsNothing(xMytablep333) Then
             myrecparty4 = Nothing
             myrecparty4 = New ADODB.Recordset
@@ -67,12 +67,12 @@ Partial Public Class PmsRenrevia4
         On Error Resume Next
         dtt = myreccomp.Fields("yearfrom").Value
         ' The opening balance is debit opening minus credit opening, for example 500 - 200 = 300.
-        otott = myrecparty4.Fields("dropening").Value - myrecparty4.Fields("cropening").Value
+        openingbal = myrecparty4.Fields("dropening").Value - myrecparty4.Fields("cropening").Value
         On Error GoTo 0
         ' When the year starts after the end date, no entries can fall in range, so only the
         ' opening balance is returned.
         If dtt > cdtt2 Then
-            Frtot = otott
+            Frtot = openingbal
             ' The connection is released here because this path returns before the cleanup at the
             ' end.
             If myconn.State = 1 Then
@@ -141,12 +141,12 @@ Partial Public Class PmsRenrevia4
         mmystring5b = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno" & " where mjournal.mdate between " & "#" & Mid$(dtt, 4, 2) & "-" & Mid$(dtt, 1, 2) & "-" & Mid$(dtt, 7, 4) & "#" & " and " & "#" & Mid$(dtt2, 4, 2) & "-" & Mid$(dtt2, 1, 2) & "-" & Mid$(dtt2, 7, 4) & "#" & " and mjournaldetail.pcode = " & LTrim$(Str$(acc))
         mysqlstring = "select sum(mfromtot) as mfromtot2 from (" & mysqlstring1 & " union all " & mysqlstring2 & " union all " & mysqlstring3 & " union all " & mysqlstring4 & " union all " & mmystring5b & ")"
 
-        If myrecofpi2.State = 1 Then
-            myrecofpi2.Close()
+        If myrecledgercr.State = 1 Then
+            myrecledgercr.Close()
         End If
-        myrecofpi2 = Nothing
-        myrecofpi2 = New ADODB.Recordset
-        myrecofpi2.Open(mysqlstring, myconn, ADODB.CursorTypeEnum.adOpenStatic)
+        myrecledgercr = Nothing
+        myrecledgercr = New ADODB.Recordset
+        myrecledgercr.Open(mysqlstring, myconn, ADODB.CursorTypeEnum.adOpenStatic)
 
         ' These are the debit-amount counterparts of the credit queries above, over the same five
         ' sources.
@@ -158,31 +158,31 @@ Partial Public Class PmsRenrevia4
 
         mysqlstring = "select sum(mtotot) as mtotot2 from (" & mysqlstring1 & " union all " & mysqlstring2 & " union all " & mysqlstring3 & " union all " & mysqlstring4 & " union all " & mmystring5b & ")"
 
-        If myrecofpi1.State = 1 Then
-            myrecofpi1.Close()
+        If myrecledgerdr.State = 1 Then
+            myrecledgerdr.Close()
         End If
-        myrecofpi1 = Nothing
-        myrecofpi1 = New ADODB.Recordset
-        myrecofpi1.Open(mysqlstring, myconn, ADODB.CursorTypeEnum.adOpenStatic)
-        If IsDBNull(myrecofpi2.Fields("mfromtot2").Value) Then
+        myrecledgerdr = Nothing
+        myrecledgerdr = New ADODB.Recordset
+        myrecledgerdr.Open(mysqlstring, myconn, ADODB.CursorTypeEnum.adOpenStatic)
+        If IsDBNull(myrecledgercr.Fields("mfromtot2").Value) Then
             FromTot = 0
         Else
-            FromTot = Format$(myrecofpi2.Fields("mfromtot2").Value, "##########0.00")
+            FromTot = Format$(myrecledgercr.Fields("mfromtot2").Value, "##########0.00")
         End If
-        If IsDBNull(myrecofpi1.Fields("mtotot2").Value) Then
+        If IsDBNull(myrecledgerdr.Fields("mtotot2").Value) Then
             Totot = 0
         Else
-            Totot = Format$(myrecofpi1.Fields("mtotot2").Value, "#########0.00")
+            Totot = Format$(myrecledgerdr.Fields("mtotot2").Value, "#########0.00")
         End If
         ' Debits, opening and purchase freight add, while credits and sale freight subtract. For
         ' example, 1000 + 300 + 200 - (400 + 150) = 950.
-        Frtot = Val(Totot) + Val(otott) + Val(PurTot) - (Val(FromTot) + Val(SaleTot))
+        Frtot = Val(Totot) + Val(openingbal) + Val(PurTot) - (Val(FromTot) + Val(SaleTot))
         ' Every recordset and the connection are closed before the result is returned.
-        If myrecofpi2.State = 1 Then
-            myrecofpi2.Close()
+        If myrecledgercr.State = 1 Then
+            myrecledgercr.Close()
         End If
-        If myrecofpi1.State = 1 Then
-            myrecofpi1.Close()
+        If myrecledgerdr.State = 1 Then
+            myrecledgerdr.Close()
         End If
         If rstsale.State = 1 Then
             rstsale.Close()

@@ -60,7 +60,7 @@ Partial Public Class PmsRenrevia4
         totws = 0
         uptodate = 0
         Dim saleamt As Object = 0
-        Dim puramt As Object = 0
+        Dim openingbal As Object = 0
         If Not IsNothing(xMytablep333) Then
             mtot23 = Nothing
             mtot23 = New ADODB.Recordset
@@ -94,11 +94,11 @@ Partial Public Class PmsRenrevia4
         dt2 = cdtt2
         dt1 = mtot22.Fields("yearfrom").Value
         ' Opening balance is debit minus credit, e.g. dropening 500, cropening 200 gives 300.
-        puramt = mtot23.Fields("dropening").Value - mtot23.Fields("cropening").Value
+        openingbal = mtot23.Fields("dropening").Value - mtot23.Fields("cropening").Value
         ' If the financial year begins after the range end, only the opening balance applies. It
         ' is returned as a plain number, not a formatted string.
         If dt1 > cdtt2 Then
-            uptodate = puramt
+            uptodate = openingbal
             If scnn.State = 1 Then
                 scnn.Close()
                 scnn = Nothing
@@ -289,7 +289,7 @@ Partial Public Class PmsRenrevia4
         ' and all dramount totals. Credits are sales, wholesale, transfers out, debit notes, and
         ' all cramount totals. For example, opening 100 + purchases 50 - sales 30 = 120. Val turns
         ' the formatted strings back into numbers.
-        uptodate = (Val(mtotot) + Val(vtotot) + Val(vttot) + Val(vtotot1) + Val(vtotot2) + Val(extradr1) + Val(extradr2) + Val(puramt) + Val(creditamt) + Val(purchaseamt) + Val(trintot)) - (Val(mfromtot) + Val(vfromtot) + Val(vftot) + Val(vfromtot1) + Val(vfromtot2) + Val(saleamt) + Val(wholesaleamt) + Val(trouttot) + Val(troutamt) + Val(debitamt))
+        uptodate = (Val(mtotot) + Val(vtotot) + Val(vttot) + Val(vtotot1) + Val(vtotot2) + Val(extradr1) + Val(extradr2) + Val(openingbal) + Val(creditamt) + Val(purchaseamt) + Val(trintot)) - (Val(mfromtot) + Val(vfromtot) + Val(vftot) + Val(vfromtot1) + Val(vfromtot2) + Val(saleamt) + Val(wholesaleamt) + Val(trouttot) + Val(troutamt) + Val(debitamt))
         ' State 1 is adStateOpen.
         If scnn.State = 1 Then
             scnn.Close()

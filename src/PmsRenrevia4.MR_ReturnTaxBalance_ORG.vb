@@ -31,7 +31,7 @@ Partial Public Class PmsRenrevia4
 		Dim tot As Double
 		Dim dblExcise As Double
 		Dim mstot As Object
-		Dim mbaseyermon As Object
+		Dim openingbal As Object
 		Dim mstring As String
 		Dim rs1 As New Recordset
 		Dim rs2 As New Recordset
@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
 		pcst = 0
 		tot = 0
 		mstot = 0
-		mbaseyermon = 0
+		openingbal = 0
 
 		If IsNothing(xMytablep333) = False Then
 			If rs16.State = 1 Then
@@ -108,11 +108,11 @@ Partial Public Class PmsRenrevia4
 		dt = CDate(rs17.Fields("yearfrom").value)
 		' The opening balance is signed as debit minus credit. For example, dropening 1500 and
 		' cropening 500 give 1000.
-		mbaseyermon = rs16.Fields("dropening").value - rs16.Fields("cropening").value
+		openingbal = rs16.Fields("dropening").value - rs16.Fields("cropening").value
 		' dt holds the company's year start only for this test. If the year starts after the end
 		' date, no movements are read and the opening balance alone is returned.
 		If CDate(dt) > CDate(cdtt2) Then
-			tot = mbaseyermon
+			tot = openingbal
 			If db.State = 1 Then
 				db.Close()
 				db = Nothing
@@ -125,7 +125,7 @@ Partial Public Class PmsRenrevia4
 		End If
 
 		Dim mpurch As Object
-		Dim mspurch As Object
+		Dim morgmrp As Object
 		Dim mexp As Object
 		Dim mgrett As Object
 		Dim dblMrp As Double
@@ -145,11 +145,11 @@ Partial Public Class PmsRenrevia4
 		While rs5.EOF <> True
 			Dim mtaxpr As String
 			mtaxpr = rs5.Fields("taxper").value
-			mspurch = 0
-			mspurch = rs5.Fields("orgmrp").value
+			morgmrp = 0
+			morgmrp = rs5.Fields("orgmrp").value
 			' A nonzero orgmrp takes priority. mrp is used only when orgmrp is zero.
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs5.Fields("mrp").value)
 			End If
@@ -173,10 +173,10 @@ Partial Public Class PmsRenrevia4
 		While rs5.EOF <> True
 			Dim mtaxpr As String
 			mtaxpr = rs5.Fields("taxper").value
-			mspurch = 0
-			mspurch = rs5.Fields("orgmrp").value
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			morgmrp = 0
+			morgmrp = rs5.Fields("orgmrp").value
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs5.Fields("mrp").value)
 			End If
@@ -196,10 +196,10 @@ Partial Public Class PmsRenrevia4
 		rs12 = New Recordset
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		While rs12.EOF <> True
-			mspurch = 0
-			mspurch = rs12.Fields("orgmrp").value
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			morgmrp = 0
+			morgmrp = rs12.Fields("orgmrp").value
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs12.Fields("mrp").value)
 			End If
@@ -218,10 +218,10 @@ Partial Public Class PmsRenrevia4
 		rs12 = New Recordset
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		While rs12.EOF <> True
-			mspurch = 0
-			mspurch = rs12.Fields("orgmrp").value
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			morgmrp = 0
+			morgmrp = rs12.Fields("orgmrp").value
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs12.Fields("mrp").value)
 			End If
@@ -277,10 +277,10 @@ Partial Public Class PmsRenrevia4
 			ElseIf rs12.Fields("status").value = "P" Then
 				ppfrom = rs12.Fields("rate2").value - rs12.Fields("rate1").value
 			End If
-			mspurch = 0
-			mspurch = rs12.Fields("orgmrp").value
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			morgmrp = 0
+			morgmrp = rs12.Fields("orgmrp").value
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs12.Fields("mrp").value)
 			End If
@@ -327,10 +327,10 @@ Partial Public Class PmsRenrevia4
 			ElseIf rs12.Fields("status").value = "P" Then
 				ppfrom = rs12.Fields("rate2").value - rs12.Fields("rate1").value
 			End If
-			mspurch = 0
-			mspurch = rs12.Fields("orgmrp").value
-			If mspurch <> 0 Then
-				dblMrp = CDbl(mspurch)
+			morgmrp = 0
+			morgmrp = rs12.Fields("orgmrp").value
+			If morgmrp <> 0 Then
+				dblMrp = CDbl(morgmrp)
 			Else
 				dblMrp = CDbl(rs12.Fields("mrp").value)
 			End If
@@ -460,7 +460,7 @@ Partial Public Class PmsRenrevia4
 		' Debit-side items are added and credit-side items subtracted. For example, opening 1000,
 		' purchase tax 200, credit-note tax 50 and payments 300, minus sales tax 450, debit-note
 		' tax 20 and receipts 100, gives 980.
-		tot = (Val(mmpay) + Val(mvpay) + Val(jvpay) + Val(jmpay) + Val(mtaxin) + Val(mcstin) + Val(mbaseyermon) + Val(mvat) + Val(mgrettot) + Val(mpurch)) - (Val(mmrec) + Val(mvrec) + Val(jvrec) + Val(jmrec) + Val(mstot) + Val(mtaxout) + Val(mcstout) + Val(msdonecom) + Val(mscon) + Val(mdebittot))
+		tot = (Val(mmpay) + Val(mvpay) + Val(jvpay) + Val(jmpay) + Val(mtaxin) + Val(mcstin) + Val(openingbal) + Val(mvat) + Val(mgrettot) + Val(mpurch)) - (Val(mmrec) + Val(mvrec) + Val(jvrec) + Val(jmrec) + Val(mstot) + Val(mtaxout) + Val(mcstout) + Val(msdonecom) + Val(mscon) + Val(mdebittot))
 		If db.State = 1 Then
 			db.Close()
 			db = Nothing
