@@ -50,7 +50,7 @@ Partial Public Class PmsRenrevia4
         Dim rmfromtot As Object, rmtotot As Object
 
 
-        Dim rmyForCollection2 As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
 
         Dim newACNT As ADODB.Connection
         newACNT = New ADODB.Connection

@@ -99,7 +99,7 @@ Partial Public Class PmsRenrevia4
         Dim lxcrbankamt4 As Object
         Dim lxdusbankamt9 As Object
         Dim lxdusbankamt10 As Object
-        Dim source_path As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
 
         Dim cnn As New ADODB.Connection
         cnn.Open(constring)

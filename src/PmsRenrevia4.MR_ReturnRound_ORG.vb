@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
         ' leaves its later field read failing too, so that assignment is skipped and the variable
         ' keeps its earlier value.
         On Error Resume Next
-        Dim MR_ReturnO As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim MR_addas As Object
         Dim MR_addby As Object
         Dim lcontyper As New ADODB.Connection

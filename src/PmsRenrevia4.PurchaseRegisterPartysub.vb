@@ -98,7 +98,7 @@ Partial Public Class PmsRenrevia4
         Dim GAMT As Object
         Dim F1 As Object
         Dim QRY As Object
-        Dim ConLoc As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim mCon As New ADODB.Connection
         mCon.Open(constring)
         Dim rsBill As New ADODB.Recordset

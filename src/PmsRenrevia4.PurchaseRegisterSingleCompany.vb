@@ -6,7 +6,7 @@ Partial Public Class PmsRenrevia4
 
     Public Function PurchaseRegisterSingleCompany(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_tprod As Object, ByVal P_TPROD1 As Object, ByVal choicedate As Object, ByVal qtype As Integer, ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
         On Error Resume Next
-        Dim CFO As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim grc, n, trow, nextstr As Integer

@@ -5,7 +5,7 @@ Partial Public Class PmsRenrevia4
     Function PurchaseRegisterSingleCompany_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next 'if any error in error log file it will skip writing error log
         Dim PRcToleranceMode As Integer
-        Dim CcSession As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim cnTe0 As New ADODB.Connection
         cnTe0.Open(constring)
         ' The grid and captions are cleared first, so a cancelled run leaves the form blank
