@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
         Dim mnbDate As String
         Dim shQry2 As String
         Dim mFrieght As Double
-        Dim mSalerEco As Double
+        Dim mRoundOff As Double
         Dim dblGross As Double
         Dim rstpurchasedetail As Recordset
         Dim tmpRstNoP1 As Recordset
@@ -247,7 +247,7 @@ Partial Public Class PmsRenrevia4
             ItemTot = 0
             DisAmou = 0
             TSTaxAm = 0
-            mSalerEco = 0
+            mRoundOff = 0
             mFrieght = 0
 
             tcount = 0
@@ -476,7 +476,7 @@ Partial Public Class PmsRenrevia4
 
                 .MSHFlexGrid1.set_TextMatrix(I, K + TaxCol, VB.Format(rstpurchasedetail.Fields("roundedoff").Value, "########0.00"))
                 TaxCol = TaxCol + 1
-                mSalerEco = mSalerEco + rstpurchasedetail.Fields("roundedoff").Value
+                mRoundOff = mRoundOff + rstpurchasedetail.Fields("roundedoff").Value
 
                 .MSHFlexGrid1.set_TextMatrix(I, K + TaxCol, VB.Format(rstpurchasedetail.Fields("gross").Value, "########0.00"))
                 GrsAmou = GrsAmou + rstpurchasedetail.Fields("gross").Value
@@ -567,7 +567,7 @@ Partial Public Class PmsRenrevia4
             .MSHFlexGrid1.Row = I
             .MSHFlexGrid1.Col = TaxCol + K
             .MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
-            .MSHFlexGrid1.set_TextMatrix(I, TaxCol + K, VB.Format(mSalerEco, "########0.00"))
+            .MSHFlexGrid1.set_TextMatrix(I, TaxCol + K, VB.Format(mRoundOff, "########0.00"))
             TaxCol = TaxCol + 1
 
             .MSHFlexGrid1.Row = I

@@ -8,20 +8,20 @@ Partial Public Class PmsRenrevia4
 
     Public Sub PurchaseRegisterPartysub_g(ByVal Form11 As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal mr As Object, ByVal choicedate As Object, ByVal calon As Object, ByVal P_Tax As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
         On Error Resume Next
-        Dim cnt As New ADODB.Connection
-        cnt.Open(constring)
+        Dim cn As New ADODB.Connection
+        cn.Open(constring)
         Dim pername, taxv, tottaxv, onamt, totonamt, netpur, totnetpur, purval, totpurval, onamttax, totonamttax As Object
         Dim filterrate, tax_on, v_d_m, gstfrm11, gstval, gstval2, gstval1, gstval3, gstfrm1, gstfrm13, ob_amtt, lll As Double
         Dim C_Tax_InQty, ballance, pvl_Dass_Tran, cstsuf, as_str, nrate, onfree, c_o, F_tax, based_on, cstsui1, ball_1 As Double
         Dim cstsuii, as_val1, ob_amt, bscost, tdisc, cstsui2, tgstval, t_rw, nobills, as_qty, PRODVALUE, mr1 As Double
-        Dim tgfreev, gstfrm12, orgbasic, T_OMR_TAX, outprice, uvintax1, qty3, QTYBILLED, mrp1, DISCOUNTAMOUNT, cstsui, tn1 As Double
-        Dim totamt, tcentaxtax, tgfrieghtv, tneton, tfrieght, tneton1, tgross, as_rate As Double
-        Dim PNO, salesval, itemtxt, prvvalue, descr, sql, sql2, wq, itval, pno11 As String
+        Dim tpurval, gstfrm12, orgbasic, T_OMR_TAX, outprice, uvintax1, qty3, QTYBILLED, mrp1, DISCOUNTAMOUNT, cstsui, tn1 As Double
+        Dim totamt, tgcashdisc, tgfrieghtv, tround, tfrieght, tcashdisc, tgross, as_rate As Double
+        Dim PNO, purchsno, itemtxt, prvvalue, descr, sql, sql2, wq, itval, pno11 As String
         Dim taxamt2, troundoff, tgstval1, tothadj, othadj, as_val3, totamt2, tadd As Double
         Dim process_check, abspos, pul_v_q, TDRR, maxrow, D_I, I, rows, taxrow, J, cent, k, medflag As Integer
         Dim pcode1, plantno, person1 As Long
         Dim ttaxamt, tonamt, taxamt5, taxamt4 As Integer
-        Dim tgcentaxtax As Double
+        Dim tgpurval As Double
         Dim db As New ADODB.Recordset
         Dim qd1 As New ADODB.Recordset
         Dim q11 As New ADODB.Recordset
@@ -38,24 +38,24 @@ Partial Public Class PmsRenrevia4
         sql = "select count(structurename) as mr from taxplanstructure"
         LOP = Nothing
         LOP = New ADODB.Recordset
-        LOP.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        LOP.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         sql = "Select * from parameter"
         DIS_R = Nothing
         DIS_R = New ADODB.Recordset
-        DIS_R.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        DIS_R.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         wq = "SELECT DISTINCT purchasedetail.sno FROM taxplan INNER JOIN purchasedetail ON taxplan.taxname = purchasedetail.taxper WHERE taxplan.account in (" & P_Tax & ")"
 
         q11 = Nothing
         q11 = New ADODB.Recordset
-        q11.Open("select count(*) as qq from  party where accounttype=20 and pcode in (" & P_Tax & ") ", cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        q11.Open("select count(*) as qq from  party where accounttype=20 and pcode in (" & P_Tax & ") ", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         maxrow = q11.Fields("qq").Value * 5 + 4
         Dim y(maxrow + 8), y1(maxrow + 23) As Object
 
         q11 = Nothing
         q11 = New ADODB.Recordset
-        q11.Open("select party.pname from  party where accounttype=20 and pcode in (" & P_Tax & ") order by pcode", cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        q11.Open("select party.pname from  party where accounttype=20 and pcode in (" & P_Tax & ") order by pcode", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If q11.RecordCount > 0 Then
             q11.MoveFirst()
@@ -63,7 +63,7 @@ Partial Public Class PmsRenrevia4
 
         q2 = Nothing
         q2 = New ADODB.Recordset
-        q2.Open("select party.* from  party where accounttype=2 order by pname", cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        q2.Open("select party.* from  party where accounttype=2 order by pname", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If q2.RecordCount > 0 Then
             q2.MoveFirst()
@@ -226,19 +226,19 @@ Partial Public Class PmsRenrevia4
 
         T_OMR_TAX = 0
         as_rate = 0
-        tgfreev = 0
+        tpurval = 0
         tgstval = 0
-        tgcentaxtax = 0
+        tgpurval = 0
         t_rw = 0
         nobills = 0
         as_qty = 0
-        tneton1 = 0
+        tcashdisc = 0
         tfrieght = 0
         othadj = 0
         tdisc = 0
         D_I = 0
         tadd = 0
-        tneton = 0
+        tround = 0
         PRODVALUE = 0
         totamt2 = 0
         taxamt2 = 0
@@ -284,9 +284,9 @@ Partial Public Class PmsRenrevia4
             person1 = q2.Fields("pcode").Value
 
             If db.State = 1 Then db.Close()
-            db.Open("select purchase.* from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & wq & (") and pcode=" & LTrim(RTrim(Str(person1))) & ")"), cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            db.Open("select purchase.* from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & wq & (") and pcode=" & LTrim(RTrim(Str(person1))) & ")"), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If dbt.State = 1 Then dbt.Close()
-            dbt.Open("select sum(gross) as aa1, count(*) as nobill from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & wq & (") and pcode=" & LTrim(RTrim(Str(person1))) & ")"), cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            dbt.Open("select sum(gross) as aa1, count(*) as nobill from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & wq & (") and pcode=" & LTrim(RTrim(Str(person1))) & ")"), cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If db.RecordCount > 0 Then
                 db.MoveFirst()
             End If
@@ -311,11 +311,11 @@ Partial Public Class PmsRenrevia4
             If ((mr1 > 0 And dbt.Fields("aa1").Value >= mr1) Or mr1 = 0) Then
 
                 Do While db.EOF = False
-                    salesval = db.Fields("sno").Value
+                    purchsno = db.Fields("sno").Value
                     pcode1 = db.Fields("pcode").Value
                     If dbc.State = 1 Then dbc.Close()
                     sql = "select * from party where pcode=" & pcode1
-                    dbc.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                    dbc.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     If dbc.RecordCount > 0 Then
                         itemtxt = ""
                         itemtxt = itemtxt + dbc.Fields("pname").Value
@@ -327,7 +327,7 @@ Partial Public Class PmsRenrevia4
 
                         If q4.State = 1 Then q4.Close()
                         sql = "select * from district where districtno=" & dbc.Fields("partydistrict").Value
-                        q4.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        q4.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If q4.RecordCount > 0 Then
                             Form11.MSHFlexGrid1.set_TextMatrix(rows, 3, q4.Fields("districtname").Value)
                         End If
@@ -352,17 +352,17 @@ Partial Public Class PmsRenrevia4
 
                     totamt = totamt + db.Fields("proddis").Value
 
-                    tgfreev = tgfreev + Format(db.Fields("total").Value + db.Fields("kotamt").Value, "#########0.00")
+                    tpurval = tpurval + Format(db.Fields("total").Value + db.Fields("kotamt").Value, "#########0.00")
                     tdisc = tdisc + db.Fields("proddis").Value
 
 
-                    tgcentaxtax = tgcentaxtax + Format(db.Fields("total").Value + db.Fields("kotamt").Value, "#########0.00")
+                    tgpurval = tgpurval + Format(db.Fields("total").Value + db.Fields("kotamt").Value, "#########0.00")
 
                     tadd = tadd + db.Fields("exciseamt").Value
-                    tneton = tneton + db.Fields("roundedoff").Value
+                    tround = tround + db.Fields("roundedoff").Value
                     j = 7
                     If qd1.State = 1 Then qd1.Close()
-                    qd1.Open("select purchasedetail.* from  purchasedetail  where sno ='" & Replace(LTrim(RTrim(salesval)), "'", "''") & "'", cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                    qd1.Open("select purchasedetail.* from  purchasedetail  where sno ='" & Replace(LTrim(RTrim(purchsno)), "'", "''") & "'", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     If qd1.RecordCount > 0 Then
                         qd1.MoveFirst()
                     End If
@@ -388,7 +388,7 @@ Partial Public Class PmsRenrevia4
 
                         sql = "select distinct taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(PNO)), "'", "''") & "' order by orderby"
                         If q1.State = 1 Then q1.Close()
-                        q1.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        q1.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If q1.RecordCount > 0 Then
                             q1.MoveFirst()
                             TDRR = q1.Fields("account").Value
@@ -535,7 +535,7 @@ Partial Public Class PmsRenrevia4
 
                                 If dbc.State = 1 Then dbc.Close()
                                 sql = "select * from party where pcode=" & q1.Fields("account").Value
-                                dbc.Open(sql, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                                dbc.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                                 lll = 0
                                 taxrow = 1
                                 If q11.RecordCount > 0 Then
@@ -608,8 +608,8 @@ Partial Public Class PmsRenrevia4
                     Loop
 
                     cent = cent + 1
-                    tneton1 = tneton1 + db.Fields("cashdiscountamount").Value
-                    tcentaxtax = tcentaxtax + db.Fields("cashdiscountamount").Value
+                    tcashdisc = tcashdisc + db.Fields("cashdiscountamount").Value
+                    tgcashdisc = tgcashdisc + db.Fields("cashdiscountamount").Value
                     tfrieght = tfrieght + db.Fields("frieght").Value
                     tgfrieghtv = tgfrieghtv + db.Fields("frieght").Value
                     othadj = othadj + db.Fields("otheradj").Value
@@ -624,7 +624,7 @@ Partial Public Class PmsRenrevia4
                 '-------------------------
                 If db.RecordCount > 0 Then
 
-                    Form11.MSHFlexGrid1.set_TextMatrix(rows, 7, Format(tgfreev, "########0.00"))
+                    Form11.MSHFlexGrid1.set_TextMatrix(rows, 7, Format(tpurval, "########0.00"))
                     Form11.MSHFlexGrid1.set_TextMatrix(rows, 8, Format(tadd, "########0.00"))
 
                     Form11.MSHFlexGrid1.set_TextMatrix(rows, 9, Format(totamt, "########0.00"))
@@ -632,7 +632,7 @@ Partial Public Class PmsRenrevia4
                     totamt2 = totamt2 + PRODVALUE
 
                     PRODVALUE = 0
-                    tgfreev = 0
+                    tpurval = 0
                     totamt = 0
                     tadd = 0
                     If q11.RecordCount > 0 Then
@@ -657,8 +657,8 @@ Partial Public Class PmsRenrevia4
                     Loop
 
                     cent = cent - 5
-                    Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tneton1, "########0.00"))
-                    tneton1 = 0
+                    Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tcashdisc, "########0.00"))
+                    tcashdisc = 0
                     cent = cent + 1
 
                     Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tfrieght, "########0.00"))
@@ -669,8 +669,8 @@ Partial Public Class PmsRenrevia4
                     othadj = 0
                     cent = cent + 1
 
-                    Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tneton, "########0.00"))
-                    tneton = 0
+                    Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tround, "########0.00"))
+                    tround = 0
                     cent = cent + 1
 
                     Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tgstval, "########0.00"))
@@ -696,7 +696,7 @@ Partial Public Class PmsRenrevia4
                         pno11 = ""
                         sql2 = "SELECT DISTINCT purchasedetail.pno1, product.prodpack FROM (purchasedetail LEFT JOIN product ON purchasedetail.pno1=product.pno1) LEFT JOIN purchase ON purchasedetail.sno=purchase.sno Where purchase.Pcode= " & Str(person1) & " ORDER BY purchasedetail.pno1"
                         If qpl.State = 1 Then qpl.Close()
-                        qpl.Open(sql2, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                        qpl.Open(sql2, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                         If qpl.RecordCount > 0 Then
                             qpl.MoveFirst()
@@ -753,7 +753,7 @@ Partial Public Class PmsRenrevia4
         Form11.MSHFlexGrid1.Row = rows
         Form11.MSHFlexGrid1.Col = 7
         Form11.MSHFlexGrid1.cellbackcolor = Color.Yellow
-        Form11.MSHFlexGrid1.set_TextMatrix(rows, 7, Format(tgcentaxtax, "########0.00"))
+        Form11.MSHFlexGrid1.set_TextMatrix(rows, 7, Format(tgpurval, "########0.00"))
 
         Form11.MSHFlexGrid1.Row = rows
         Form11.MSHFlexGrid1.Col = 8
@@ -807,7 +807,7 @@ Partial Public Class PmsRenrevia4
         Form11.MSHFlexGrid1.Row = rows
         Form11.MSHFlexGrid1.Col = j + cent
         Form11.MSHFlexGrid1.cellbackcolor = Color.Yellow
-        Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tcentaxtax, "########0.00"))
+        Form11.MSHFlexGrid1.set_TextMatrix(rows, j + cent, Format(tgcashdisc, "########0.00"))
         cent = cent + 1
 
         Form11.MSHFlexGrid1.Row = rows
@@ -878,7 +878,7 @@ Partial Public Class PmsRenrevia4
         Form11.Show()
         pmsCloseProcess(process_check)
         WriteUserlog(Form11.text, Mid(Form11.Label3.text, 1, 200), "", "")
-        cnt.Close()
+        cn.Close()
         db = Nothing
         dbc = Nothing
         qd1 = Nothing
