@@ -29,10 +29,10 @@ Partial Public Class PmsRenrevia4
         Dim fromcdt1, tocdt2 As Object
         Dim dr, nseries, selcount, rowno, nparty, ncol As Object
         Dim cbrsel1, allselect, rowselection, cbrsel2, allselect2, rowselection2, seltitle As Object
-        Dim nstr, adjstr0, ncount, adjflag, adjcnt, meraid, stck1date As Object
+        Dim nstr, adjstr0, ncount, adjflag, adjcnt, saleprefix, toutprefix As Object
         Dim anual, ctr, rcnt, nstatus, strStr, drs, nval As Object
         Dim rowselno, cbselno, openingno, gridcount, rcot, [cstr], cstr1 As Object
-        Dim ljrnstr1, ljrnstr, lvoucherdetstr1, rs20, invstr, dr1 As Object
+        Dim lsalestr1, lsalestr, ltoutstr1, rs20, invstr, dr1 As Object
         Dim drstr1, dramt, invdate, crstr1, showstr, drstr11, reccount As Object
         Dim drstr2, drstr3, drstr11dt1, ampmtr, drstr11dt2, drstr11dt3, drstr11dt4 As Object
         Dim dmopno, dmtop, pab, pbank, adjamt, adjstr, adjstr1 As Object
@@ -288,14 +288,14 @@ Partial Public Class PmsRenrevia4
             ' gives 'INV-' + invno. An empty word gives '' and leaves the number unchanged.
             ' ToutReportWord does the same for transfer-out numbers.
             If rs.Fields("SaleReportWord").Value.ToString <> "" Then
-                meraid = "'" & SqlText(rs.Fields("SaleReportWord").Value) & "-'"
+                saleprefix = "'" & SqlText(rs.Fields("SaleReportWord").Value) & "-'"
             Else
-                meraid = "''"
+                saleprefix = "''"
             End If
             If rs.Fields("ToutReportWord").Value.ToString <> "" Then
-                stck1date = "'" & SqlText(rs.Fields("ToutReportWord").Value) & "-'"
+                toutprefix = "'" & SqlText(rs.Fields("ToutReportWord").Value) & "-'"
             Else
-                stck1date = "''"
+                toutprefix = "''"
             End If
 
             If IsNothing(rs) = False Then
@@ -317,7 +317,7 @@ Partial Public Class PmsRenrevia4
 
             nval = "Gathering Information....."
             ' These fixed values decide which union at the invstr choice runs. rowselno = 1 with
-            ' cbselno = 0 gives ljrnstr1 UNION ljrnstr. With openingno = 0 the opening-balance
+            ' cbselno = 0 gives lsalestr1 UNION lsalestr. With openingno = 0 the opening-balance
             ' part is not added.
             rowselno = 1
             cbselno = 0
@@ -335,14 +335,14 @@ Partial Public Class PmsRenrevia4
                 If Val(ncol) > 0 Then
                     ' Party.Pcode = 0 in the WHERE requires a matching party row, because the left
                     ' join leaves a missing party as Null.
-                    ljrnstr1 = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
-                    ljrnstr = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
-                    lvoucherdetstr1 = "SELECT Left(Transferout.Invno," & ncol & ") As BSeries,district.districtname As district, " & stck1date & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,Transferout.Gross As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  And Left(Transferout.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    lsalestr1 = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    lsalestr = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    ltoutstr1 = "SELECT Left(Transferout.Invno," & ncol & ") As BSeries,district.districtname As district, " & toutprefix & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,Transferout.Gross As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  And Left(Transferout.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
 
                 Else
-                    ljrnstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 "
-                    ljrnstr = "SELECT 'BLANK' As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  "
-                    lvoucherdetstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & stck1date & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,Transferout.Gross As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# "
+                    lsalestr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 "
+                    lsalestr = "SELECT 'BLANK' As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,sale.Gross As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  "
+                    ltoutstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & toutprefix & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,Transferout.Gross As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# "
 
                 End If
 
@@ -357,10 +357,10 @@ Partial Public Class PmsRenrevia4
                         rs20 = New ADODB.Recordset
                         rs20.Open(strSQL, objCon, ADODB.CursorTypeEnum.adOpenStatic)
                         If rs20.RecordCount > 0 Then
-                            ljrnstr1 = ljrnstr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,Openingbalance.dramount As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))   And Openingbalance.Type = 'Distribution' AND OPENINGBALANCE.SERIESNAME IN(" & oparr1(rcot, 0) & ")"
+                            lsalestr1 = lsalestr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,Openingbalance.dramount As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))   And Openingbalance.Type = 'Distribution' AND OPENINGBALANCE.SERIESNAME IN(" & oparr1(rcot, 0) & ")"
                         End If
                     Else
-                        ljrnstr1 = ljrnstr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,Openingbalance.dramount As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))   And Openingbalance.Type = 'Distribution'"
+                        lsalestr1 = lsalestr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,Openingbalance.dramount As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))   And Openingbalance.Type = 'Distribution'"
                     End If
                 End If
                 If Not IsNothing(rs20) = True Then
@@ -370,25 +370,25 @@ Partial Public Class PmsRenrevia4
                     rs20 = Nothing
                 End If
 
-                ' UNION drops rows that repeat exactly. A sale matched by both ljrnstr1 and
-                ' ljrnstr appears once.
+                ' UNION drops rows that repeat exactly. A sale matched by both lsalestr1 and
+                ' lsalestr appears once.
                 If rowselno = 1 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 ElseIf rowselno = 2 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & lvoucherdetstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & ltoutstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & lvoucherdetstr1 & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & ltoutstr1 & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 ElseIf rowselno = 3 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & lvoucherdetstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & ltoutstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & lvoucherdetstr1 & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & ltoutstr1 & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 End If
 
@@ -719,15 +719,15 @@ Partial Public Class PmsRenrevia4
                 End If
 
                 If Val(ncol) > 0 Then
-                    ljrnstr1 = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    lsalestr1 = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
                     ' Sale.gross > sale.paid keeps only invoices with an unpaid balance.
-                    ljrnstr = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Sale.gross > sale.paid And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
-                    lvoucherdetstr1 = "SELECT Left(Transferout.Invno," & ncol & ") As BSeries,district.districtname As district, " & stck1date & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,(Transferout.Gross-Transferout.Paid) As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Transferout.gross > Transferout.Paid And Left(Transferout.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    lsalestr = "SELECT Left(Sale.Invno," & ncol & ") As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Sale.gross > sale.paid And Left(Sale.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
+                    ltoutstr1 = "SELECT Left(Transferout.Invno," & ncol & ") As BSeries,district.districtname As district, " & toutprefix & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,(Transferout.Gross-Transferout.Paid) As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Transferout.gross > Transferout.Paid And Left(Transferout.Invno," & ncol & ") In (" & oparr1(rcot, 0) & ")"
 
                 Else
-                    ljrnstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 "
-                    ljrnstr = "SELECT 'BLANK' As BSeries,district.districtname As district, " & meraid & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Sale.gross > sale.paid "
-                    lvoucherdetstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & stck1date & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,(Transferout.Gross-Transferout.Paid) As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Transferout.gross > Transferout.Paid"
+                    lsalestr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Party.Pcode =0 "
+                    lsalestr = "SELECT 'BLANK' As BSeries,district.districtname As district, " & saleprefix & " + sale.invno As Invno,len(Sale.Invno) As Linv, sale.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Sale.duedate As duedate,(sale.Gross- sale.Paid) As Gross, sale.Paid As paid, sale.remarks As Remarks FROM (sale LEFT JOIN party AS party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Sale.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Sale.gross > sale.paid "
+                    ltoutstr1 = "SELECT 'BLANK' As BSeries,district.districtname As district, " & toutprefix & " + Transferout.invno As Invno,len(Transferout.Invno) As Linv, Transferout.invdate As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city,Transferout.duedate As duedate,(Transferout.Gross-Transferout.Paid) As Gross, Transferout.Paid As paid, Transferout.remarks As Remarks FROM (Transferout LEFT JOIN party AS party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno Where Transferout.Invdate Between #" & fromcdt1 & "# And #" & tocdt2 & "# And Transferout.gross > Transferout.Paid"
                 End If
 
                 jrnstr = "select 'JRN' As BSeries,district.districtname,journal.mno as invno,LEN(journal.mno) as linv, journal.mdate as invdate, party.pname as party, party.address1 As Add1, party.address2 As Add2, party.city As city,journal.mopdate AS DUEDATE,(journaldetail.dramount-journaldetail.paid) as gross,journaldetail.paid as paid, journal.narration as remarks from (((journal left join journaldetail on journal.mno=journaldetail.mno) left join party on party.pcode=journaldetail.pcode)left join district on district.districtno=party.partydistrict)where journaldetail.dramount > journaldetail.paid and journal.Mdate Between #" & fromcdt1 & "# And #" & tocdt2 & "#  " & _
@@ -741,10 +741,10 @@ Partial Public Class PmsRenrevia4
                         rs20 = New ADODB.Recordset
                         rs20.Open(strSQL, objCon, ADODB.CursorTypeEnum.adOpenStatic)
                         If rs20.RecordCount > 0 Then
-                            ljrnstr1 = ljrnstr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,(Openingbalance.dramount-Openingbalance.paid) As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))  And Openingbalance.dramount > Openingbalance.Paid And Openingbalance.Type = 'Distribution' AND OPENINGBALANCE.SERIESNAME IN(" & oparr1(rcot, 0) & ")"
+                            lsalestr1 = lsalestr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,(Openingbalance.dramount-Openingbalance.paid) As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))  And Openingbalance.dramount > Openingbalance.Paid And Openingbalance.Type = 'Distribution' AND OPENINGBALANCE.SERIESNAME IN(" & oparr1(rcot, 0) & ")"
                         End If
                     Else
-                        ljrnstr1 = ljrnstr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,(Openingbalance.dramount-Openingbalance.paid) As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))  And Openingbalance.dramount > Openingbalance.Paid And Openingbalance.Type = 'Distribution'"
+                        lsalestr1 = lsalestr1 & " UNION SELECT 'OPENING' As BSeries,district.districtname As district,'O-DIST-' + Openingbalance.no1 AS Invno,Len(Openingbalance.no1) AS Linv, Openingbalance.date As Invdate, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As city, Openingbalance.duedate AS duedate,(Openingbalance.dramount-Openingbalance.paid) As Gross, Openingbalance.paid AS Paid, Openingbalance.narration As Remarks FROM ( Openingbalance LEFT JOIN party AS party ON Openingbalance.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno WHERE (((Openingbalance.dramount)>0))  And Openingbalance.dramount > Openingbalance.Paid And Openingbalance.Type = 'Distribution'"
                     End If
                 End If
 
@@ -757,21 +757,21 @@ Partial Public Class PmsRenrevia4
 
                 If rowselno = 1 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 ElseIf rowselno = 2 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & lvoucherdetstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & ltoutstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & lvoucherdetstr1 & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & ltoutstr1 & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 ElseIf rowselno = 3 Then
                     If cbselno = 1 Then
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & lvoucherdetstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & ltoutstr1 & " UNION " & jrnstr & " Order By BSeries,Invdate,Linv,Invno"
                     Else
-                        invstr = "" & ljrnstr1 & " UNION " & ljrnstr & " UNION " & lvoucherdetstr1 & " Order By BSeries,Invdate,Linv,Invno"
+                        invstr = "" & lsalestr1 & " UNION " & lsalestr & " UNION " & ltoutstr1 & " Order By BSeries,Invdate,Linv,Invno"
                     End If
                 End If
 
