@@ -21,12 +21,12 @@ Partial Public Class PmsRenrevia4
         Dim gd As Object = 0
         Dim i As Object
         Dim cnt, cnt1 As Object
-        Dim Stocki, Srgi, lot, msg1 As Object
-        Dim pno1 As Object
+        Dim thisdt, prevdt, rowkey, prevrowkey As Object
+        Dim curdt As Object
         Dim GTPROD1, gtochk As Object
         Dim Stockdt, fstdt, qrcd, qrcdt As Object
-        Dim PnoRate, outQty As Object
-        Dim mrqty As Object
+        Dim inQty, outQty As Object
+        Dim firstrow As Object
         Dim uom As Object
         Dim idx As Object
         Dim newdate, qrdate, frstindate, irec As Date
@@ -34,8 +34,8 @@ Partial Public Class PmsRenrevia4
         Dim n As Integer
         Dim response As Integer
         Dim stktrans As Boolean = False
-        Dim gc, prsale, msg, SDate1, BDate1, creditpno1, tinpno1, holdpno1, fpath, salepno1, lrtable As String
-        Dim toutpno1, debitpno1, Ddate1pno1, tinreturnpno1, breakagepno1, shortagepno1, replaceinpno1, replaceoutpno1 As String
+        Dim gc, prsale, opsql, openingpno1, purchasepno1, creditpno1, tinpno1, holdpno1, surpluspno1, salepno1, samplepno1 As String
+        Dim toutpno1, debitpno1, purreturnpno1, tinreturnpno1, breakagepno1, shortagepno1, replaceinpno1, replaceoutpno1 As String
         Dim releasepno1, packpno1, challanpno1, srpno1, toreturnpno1, preturnpno1, ProcessingOutpno1, ProcessingIOinpno1 As String
         Dim qty, aqty As Double
         Dim strsale, ActPrdt, todate, prodlist, pno1inc As String
@@ -221,106 +221,106 @@ Partial Public Class PmsRenrevia4
                         stktrans = True
                     End If
                 End If
-                Stocki = "" : Srgi = "" : lot = ""
-                msg1 = ""
+                thisdt = "" : prevdt = "" : rowkey = ""
+                prevrowkey = ""
                 If rs15.RecordCount > 0 Then
                     Do While Not rs15.EOF
 
-                        pno1 = Format(CDate(rs15.Fields("invdate").Value), "MM/dd/yy")
-                        Stocki = pno1
-                        If Stocki <> Srgi Then
-                            ActPrdt = pno1
+                        curdt = Format(CDate(rs15.Fields("invdate").Value), "MM/dd/yy")
+                        thisdt = curdt
+                        If thisdt <> prevdt Then
+                            ActPrdt = curdt
 
-                            SDate1 = "select prodstockopening.PNO1,sum(quantity+quantityfree) as temp from prodstockopening inner join product on prodstockopening.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and prodstockopening.PNO1 IN(" & P_TPROD1 & ") " & _
+                            openingpno1 = "select prodstockopening.PNO1,sum(quantity+quantityfree) as temp from prodstockopening inner join product on prodstockopening.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and prodstockopening.PNO1 IN(" & P_TPROD1 & ") " & _
                                                                     " GROUP BY prodstockopening.PNO1"
 
-                            BDate1 = "select  purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and purchasedetail.PNO1 IN(" & P_TPROD1 & ") AND  purchase.sdate < # " & pno1 & _
+                            purchasepno1 = "select  purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and purchasedetail.PNO1 IN(" & P_TPROD1 & ") AND  purchase.sdate < # " & curdt & _
                                 "#  GROUP BY purchasedetail.PNO1"
 
-                            creditpno1 = "select  creditdetail.PNO1,sum(quantity+quantityfree) as temp from (creditdetail inner join credit on creditdetail.creditno = credit.creditno)inner join product on creditdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and creditdetail.PNO1 IN(" & P_TPROD1 & ") AND  credit.creditdate < # " & pno1 & _
+                            creditpno1 = "select  creditdetail.PNO1,sum(quantity+quantityfree) as temp from (creditdetail inner join credit on creditdetail.creditno = credit.creditno)inner join product on creditdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and creditdetail.PNO1 IN(" & P_TPROD1 & ") AND  credit.creditdate < # " & curdt & _
                                 "#  and creditdetail.status='F' GROUP BY creditdetail.PNO1"
 
-                            tinpno1 = "select transferindetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (transferindetail inner join transferin on transferindetail.sno = transferin.sno)inner join product on transferindetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and transferindetail.PNO1 IN(" & P_TPROD1 & ") AND  (sdate < # " & pno1 & _
+                            tinpno1 = "select transferindetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (transferindetail inner join transferin on transferindetail.sno = transferin.sno)inner join product on transferindetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and transferindetail.PNO1 IN(" & P_TPROD1 & ") AND  (sdate < # " & curdt & _
                                 "#  ) GROUP BY transferindetail.PNO1"
 
-                            holdpno1 = "select  holddetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (holddetail inner join hold on holddetail.invno = hold.invno)inner join product on holddetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and holddetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            holdpno1 = "select  holddetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (holddetail inner join hold on holddetail.invno = hold.invno)inner join product on holddetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and holddetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#   GROUP BY holddetail.PNO1"
 
-                            fpath = "select  surplusdetail.PNO1,sum(quantity+freequantity) as temp from (surplusdetail inner join surplus on surplusdetail.invno = surplus.invno)inner join product on surplusdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and surplusdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            surpluspno1 = "select  surplusdetail.PNO1,sum(quantity+freequantity) as temp from (surplusdetail inner join surplus on surplusdetail.invno = surplus.invno)inner join product on surplusdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and surplusdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#  GROUP BY surplusdetail.PNO1"
 
-                            salepno1 = "select saledetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (saledetail inner join sale on saledetail.invno = sale.invno)inner join product on saledetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and saledetail.PNO1 IN(" & P_TPROD1 & ") AND sale.invdate < # " & pno1 & _
+                            salepno1 = "select saledetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (saledetail inner join sale on saledetail.invno = sale.invno)inner join product on saledetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and saledetail.PNO1 IN(" & P_TPROD1 & ") AND sale.invdate < # " & curdt & _
                               "#   GROUP BY saledetail.PNO1"
 
-                            lrtable = "select  sampledetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (sampledetail inner join sample on sampledetail.invno = sample.invno)inner join product on sampledetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and sampledetail.PNO1 IN(" & P_TPROD1 & ") AND (invdate < # " & pno1 & _
+                            samplepno1 = "select  sampledetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (sampledetail inner join sample on sampledetail.invno = sample.invno)inner join product on sampledetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and sampledetail.PNO1 IN(" & P_TPROD1 & ") AND (invdate < # " & curdt & _
                             "#  )GROUP BY sampledetail.PNO1"
 
-                            toutpno1 = "select  transferoutdetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno)inner join product on transferoutdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and transferoutdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            toutpno1 = "select  transferoutdetail.PNO1,sum(quantity+freequantity+repqty)*(-1) as temp from (transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno)inner join product on transferoutdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and transferoutdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#  GROUP BY transferoutdetail.PNO1"
 
-                            debitpno1 = "select  debitdetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from (debitdetail inner join debit on debitdetail.creditno = debit.creditno)inner join product on debitdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and debitdetail.PNO1 IN(" & P_TPROD1 & ") AND creditdate < # " & pno1 & _
+                            debitpno1 = "select  debitdetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from (debitdetail inner join debit on debitdetail.creditno = debit.creditno)inner join product on debitdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and debitdetail.PNO1 IN(" & P_TPROD1 & ") AND creditdate < # " & curdt & _
                              "#  and debitdetail.status='F' GROUP BY debitdetail.PNO1"
 
-                            Ddate1pno1 = "select  purreturndetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from purreturndetail inner join product on purreturndetail.PNO1=Product.pno1 where (creditno in (select purchase.sno from purchase WHERE Product.groupname IN(" & G_TPROD2 & ") and purreturndetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & pno1 & _
+                            purreturnpno1 = "select  purreturndetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from purreturndetail inner join product on purreturndetail.PNO1=Product.pno1 where (creditno in (select purchase.sno from purchase WHERE Product.groupname IN(" & G_TPROD2 & ") and purreturndetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & curdt & _
                                 "#  )) and purreturndetail.status='F' GROUP BY purreturndetail.PNO1"
 
-                            tinreturnpno1 = "select  tinreturndetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from tinreturndetail inner join product on tinreturndetail.PNO1=Product.pno1 where (creditno in (select transferin.sno from transferin WHERE Product.groupname IN(" & G_TPROD2 & ") and tinreturndetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & pno1 & _
+                            tinreturnpno1 = "select  tinreturndetail.PNO1,sum(quantity+quantityfree)*(-1) as temp from tinreturndetail inner join product on tinreturndetail.PNO1=Product.pno1 where (creditno in (select transferin.sno from transferin WHERE Product.groupname IN(" & G_TPROD2 & ") and tinreturndetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & curdt & _
                             "#  )) and tinreturndetail.status='F' GROUP BY tinreturndetail.PNO1"
 
-                            breakagepno1 = "select  breakagedetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (breakagedetail inner join breakage on breakagedetail.invno = breakage.invno)inner join product on breakagedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and breakagedetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            breakagepno1 = "select  breakagedetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (breakagedetail inner join breakage on breakagedetail.invno = breakage.invno)inner join product on breakagedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and breakagedetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                    "#   GROUP BY breakagedetail.PNO1"
 
-                            shortagepno1 = "select  shortagedetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (shortagedetail inner join shortage on shortagedetail.invno = shortage.invno)inner join product on shortagedetail.PNO1=Product.pno1  WHERE Product.groupname IN(" & G_TPROD2 & ") and shortagedetail.PNO1 IN(" & P_TPROD1 & ") AND (invdate < # " & pno1 & _
+                            shortagepno1 = "select  shortagedetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (shortagedetail inner join shortage on shortagedetail.invno = shortage.invno)inner join product on shortagedetail.PNO1=Product.pno1  WHERE Product.groupname IN(" & G_TPROD2 & ") and shortagedetail.PNO1 IN(" & P_TPROD1 & ") AND (invdate < # " & curdt & _
                                 "#  ) GROUP BY shortagedetail.PNO1"
 
-                            replaceinpno1 = "select replaceindetail.PNO1,sum(quantity+quantityfree) as temp from (replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno)inner join product on replaceindetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and replaceindetail.PNO1 IN(" & P_TPROD1 & ") AND creditdate < # " & pno1 & _
+                            replaceinpno1 = "select replaceindetail.PNO1,sum(quantity+quantityfree) as temp from (replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno)inner join product on replaceindetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and replaceindetail.PNO1 IN(" & P_TPROD1 & ") AND creditdate < # " & curdt & _
                                   "#   and replaceindetail.status='F' GROUP BY replaceindetail.PNO1"
 
-                            replaceoutpno1 = "select  replaceoutdetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno)inner join product on replaceoutdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and replaceoutdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            replaceoutpno1 = "select  replaceoutdetail.PNO1,sum(quantity+freequantity)*(-1) as temp from (replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno)inner join product on replaceoutdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and replaceoutdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                   "#   GROUP BY replaceoutdetail.PNO1"
 
-                            releasepno1 = "select  releasedetail.PNO1,sum(quantity+freequantity) as temp from (releasedetail inner join release on releasedetail.invno=release.invno)inner join product on releasedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and releasedetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            releasepno1 = "select  releasedetail.PNO1,sum(quantity+freequantity) as temp from (releasedetail inner join release on releasedetail.invno=release.invno)inner join product on releasedetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and releasedetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#  GROUP BY releasedetail.PNO1"
 
-                            packpno1 = "select  packdetail.PNO1,sum(quantity+freequantity+repqty-convqty)*(-1) as temp from (packdetail inner join pack on packdetail.invno = pack.invno)inner join product on packdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and packdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            packpno1 = "select  packdetail.PNO1,sum(quantity+freequantity+repqty-convqty)*(-1) as temp from (packdetail inner join pack on packdetail.invno = pack.invno)inner join product on packdetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and packdetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                           "#   GROUP BY packdetail.PNO1"
 
-                            challanpno1 = "select challandetail.PNO1,sum((qtybilled+qtyfree)-convqty) as temp from (challandetail inner join challan on challandetail.sno = challan.sno)inner join product on challandetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and challandetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & pno1 & _
+                            challanpno1 = "select challandetail.PNO1,sum((qtybilled+qtyfree)-convqty) as temp from (challandetail inner join challan on challandetail.sno = challan.sno)inner join product on challandetail.PNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and challandetail.PNO1 IN(" & P_TPROD1 & ") AND sdate < # " & curdt & _
                                  "#   GROUP BY challandetail.PNO1"
 
-                            srpno1 = "select  salesreturndetail.PNO1,sum(quantity+quantityfree) as temp from salesreturndetail inner join product on salesreturndetail.PNO1=Product.pno1 where creditno in (select sale.invno from sale WHERE Product.groupname IN(" & G_TPROD2 & ") and salesreturndetaiL.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            srpno1 = "select  salesreturndetail.PNO1,sum(quantity+quantityfree) as temp from salesreturndetail inner join product on salesreturndetail.PNO1=Product.pno1 where creditno in (select sale.invno from sale WHERE Product.groupname IN(" & G_TPROD2 & ") and salesreturndetaiL.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#  ) and salesreturndetaiL.status='F' GROUP BY salesreturndetaiL.PNO1"
-                            toreturnpno1 = "select  toutreturndetail.PNO1,sum(quantity+quantityfree) as temp from toutreturndetail inner join product on toutreturndetail.PNO1=Product.pno1 where creditno in (select transferout.invno from transferout WHERE Product.groupname IN(" & G_TPROD2 & ") and toutreturndetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & pno1 & _
+                            toreturnpno1 = "select  toutreturndetail.PNO1,sum(quantity+quantityfree) as temp from toutreturndetail inner join product on toutreturndetail.PNO1=Product.pno1 where creditno in (select transferout.invno from transferout WHERE Product.groupname IN(" & G_TPROD2 & ") and toutreturndetail.PNO1 IN(" & P_TPROD1 & ") AND invdate < # " & curdt & _
                                 "#  ) and toutreturndetail.status='F' GROUP BY toutreturndetail.PNO1"
 
-                            preturnpno1 = "select  packreturndetail.PNO1,sum(quantity+quantityfree) as temp from packreturndetail inner join product on packreturndetail.PNO1=Product.pno1 where creditno in (select pack.invno from pack WHERE  (invdate < # " & pno1 & "# ) and convert=false)  and Product.groupname IN(" & G_TPROD2 & ") and packreturndetail.PNO1 IN(" & P_TPROD1 & ") AND packreturndetail.status='F' GROUP BY packreturndetail.PNO1"
+                            preturnpno1 = "select  packreturndetail.PNO1,sum(quantity+quantityfree) as temp from packreturndetail inner join product on packreturndetail.PNO1=Product.pno1 where creditno in (select pack.invno from pack WHERE  (invdate < # " & curdt & "# ) and convert=false)  and Product.groupname IN(" & G_TPROD2 & ") and packreturndetail.PNO1 IN(" & P_TPROD1 & ") AND packreturndetail.status='F' GROUP BY packreturndetail.PNO1"
 
-                            ProcessingOutpno1 = "select  outPNO1 as pno1,sum(processingoutdetail.outpno1qty) AS temp from (processingoutdetail LEFT join PROCESSING on processingoutdetail.processingname = PROCESSING.processingname)inner join product on processingoutdetail.OUTPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingoutdetail.OUTPNO1 IN(" & P_TPROD1 & ") AND PROCESSING.dateofprocessing < # " & pno1 & _
+                            ProcessingOutpno1 = "select  outPNO1 as pno1,sum(processingoutdetail.outpno1qty) AS temp from (processingoutdetail LEFT join PROCESSING on processingoutdetail.processingname = PROCESSING.processingname)inner join product on processingoutdetail.OUTPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingoutdetail.OUTPNO1 IN(" & P_TPROD1 & ") AND PROCESSING.dateofprocessing < # " & curdt & _
                                 "#  GROUP BY outPNO1"
 
-                            ProcessingIOinpno1 = "select  inPNO1 as pno1,sum(processingINdetail.INpno1qty)*(-1) AS temp from (processingINdetail LEFT join PROCESSING on processingINdetail.processingname = PROCESSING.processingname)inner join product on processingINdetail.INPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingINdetail.INPNO1 IN(" & P_TPROD1 & ") AND PROCESSING.dateofprocessing < # " & pno1 & _
+                            ProcessingIOinpno1 = "select  inPNO1 as pno1,sum(processingINdetail.INpno1qty)*(-1) AS temp from (processingINdetail LEFT join PROCESSING on processingINdetail.processingname = PROCESSING.processingname)inner join product on processingINdetail.INPNO1=Product.pno1 WHERE Product.groupname IN(" & G_TPROD2 & ") and processingINdetail.INPNO1 IN(" & P_TPROD1 & ") AND PROCESSING.dateofprocessing < # " & curdt & _
                            "#  GROUP BY inPNO1"
 
-                            strsale = SDate1 & " union all " & BDate1 & " Union all " & creditpno1 & " Union all " & tinpno1 & " Union all " & holdpno1 & " Union all " & fpath & " Union all " & salepno1 & " Union all " & lrtable & " Union all " & toutpno1 & " Union all " & debitpno1 & " Union all " & Ddate1pno1 & " Union all " & tinreturnpno1 & " Union all " & breakagepno1 & " Union all " & shortagepno1 & " Union all " & replaceinpno1 & " Union all " & replaceoutpno1 & " Union all " & releasepno1 & " Union all " & packpno1 & " Union all " & challanpno1 & " Union all " & srpno1 & " Union all " & toreturnpno1 & " Union all " & preturnpno1 & " Union all " & ProcessingOutpno1 & " Union all " & ProcessingIOinpno1
+                            strsale = openingpno1 & " union all " & purchasepno1 & " Union all " & creditpno1 & " Union all " & tinpno1 & " Union all " & holdpno1 & " Union all " & surpluspno1 & " Union all " & salepno1 & " Union all " & samplepno1 & " Union all " & toutpno1 & " Union all " & debitpno1 & " Union all " & purreturnpno1 & " Union all " & tinreturnpno1 & " Union all " & breakagepno1 & " Union all " & shortagepno1 & " Union all " & replaceinpno1 & " Union all " & replaceoutpno1 & " Union all " & releasepno1 & " Union all " & packpno1 & " Union all " & challanpno1 & " Union all " & srpno1 & " Union all " & toreturnpno1 & " Union all " & preturnpno1 & " Union all " & ProcessingOutpno1 & " Union all " & ProcessingIOinpno1
 
-                            msg = "select PNO1,sum(temp) as op_qty from (" & strsale & ") GROUP BY PNO1 "
+                            opsql = "select PNO1,sum(temp) as op_qty from (" & strsale & ") GROUP BY PNO1 "
 
                             If rs9.State = 1 Then rs9.Close()
                             rs9 = Nothing
                             rs9 = New ADODB.Recordset
-                            rs9.Open(msg, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
+                            rs9.Open(opsql, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
                             qty = 0
                             If Not IsDBNull(rs9.Fields("op_qty").Value) Then
                                 qty = Val(rs9.Fields("op_qty").Value)
                             End If
                         End If
 
-                        Srgi = pno1
+                        prevdt = curdt
 
                         todate = Format(CDate(rs15.Fields("invdate").Value), "MM/dd/yy")
 
                         If rs5.State = 1 Then rs5.Close()
-                        BDate1 = "select  purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1 WHERE purchasedetail.PNO1 IN(" & P_TPROD1 & ") AND  purchase.sdate between # " & ActPrdt & "#" & _
+                        purchasepno1 = "select  purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1 WHERE purchasedetail.PNO1 IN(" & P_TPROD1 & ") AND  purchase.sdate between # " & ActPrdt & "#" & _
                                    " and # " & todate & "#" & _
                                      "  GROUP BY purchasedetail.PNO1"
 
@@ -328,7 +328,7 @@ Partial Public Class PmsRenrevia4
                                             " and # " & todate & "#" & _
                                             "   GROUP BY PNO1"
 
-                        challanpno1 = "select PNO1,sum(temp) as temp from (" & BDate1 & " union all " & challanpno1 & ") GROUP BY PNO1"
+                        challanpno1 = "select PNO1,sum(temp) as temp from (" & purchasepno1 & " union all " & challanpno1 & ") GROUP BY PNO1"
 
                         rs16 = Nothing
                         rs16 = New ADODB.Recordset
@@ -345,9 +345,9 @@ Partial Public Class PmsRenrevia4
                                 .MSHFlexGrid1.col = 2
                                 .MSHFlexGrid1.cellFontBold = True
                                 If chkval = True Then
-                                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Format(Val(PnoRate), "########0.000"))
+                                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Format(Val(inQty), "########0.000"))
                                 Else
-                                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Val(PnoRate))
+                                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Val(inQty))
                                 End If
 
                                 .MSHFlexGrid1.row = RowCnt1
@@ -363,7 +363,7 @@ Partial Public Class PmsRenrevia4
                                 .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
                             End If
 
-                            PnoRate = 0
+                            inQty = 0
                             outQty = 0
                             cnt = 0
                             Stockdt = ""
@@ -378,12 +378,12 @@ Partial Public Class PmsRenrevia4
 
                             RowCnt1 = .MSHFlexGrid1.rows
                             .MSHFlexGrid1.rows = .MSHFlexGrid1.rows + 1
-                            mrqty = Val(RowCnt1)
+                            firstrow = Val(RowCnt1)
                         End If
 
                         gtochk = stritem(idx)
                         c = 0
-                        If RowCnt1 = Val(mrqty) And Format(cdt1, "dd/MM/yy") <> Format(rs15.Fields("invdate").Value, "dd/MM/yy") Then
+                        If RowCnt1 = Val(firstrow) And Format(cdt1, "dd/MM/yy") <> Format(rs15.Fields("invdate").Value, "dd/MM/yy") Then
                             If chkval = True Then
                                 If Val(stritem5(idx)) > 0 Then
                                     .MSHFlexGrid1.set_TextMatrix(RowCnt1, 0, Format(cdt1, "dd/MM/yy"))
@@ -454,8 +454,8 @@ Partial Public Class PmsRenrevia4
                         End If
                         c = c + 1
 
-                        lot = .MSHFlexGrid1.get_TextMatrix(RowCnt1, 0).ToString & rs16.Fields("temp").Value.ToString
-                        If lot <> msg1 Or Val(rs16.Fields("temp").Value.ToString) = 0 Then
+                        rowkey = .MSHFlexGrid1.get_TextMatrix(RowCnt1, 0).ToString & rs16.Fields("temp").Value.ToString
+                        If rowkey <> prevrowkey Or Val(rs16.Fields("temp").Value.ToString) = 0 Then
                             If rs16.State = 1 Then
                                 If rs16.RecordCount > 0 Then
                                     If Not IsDBNull(rs16.Fields("temp").Value) Then
@@ -463,13 +463,13 @@ Partial Public Class PmsRenrevia4
                                         If chkval = True Then
                                             If Val(stritem5(idx)) > 0 Then
                                                 .MSHFlexGrid1.set_TextMatrix(RowCnt1, c, Format(Val(rs16.Fields("temp").Value / Val(stritem5(idx))), "########0.000"))
-                                                PnoRate = Val(PnoRate) + Val(rs16.Fields("temp").Value / Val(stritem5(idx)))
+                                                inQty = Val(inQty) + Val(rs16.Fields("temp").Value / Val(stritem5(idx)))
                                             Else
                                                 .MSHFlexGrid1.set_TextMatrix(RowCnt1, c, "0.000")
                                             End If
                                         Else
                                             .MSHFlexGrid1.set_TextMatrix(RowCnt1, c, Val(rs16.Fields("temp").Value.ToString))
-                                            PnoRate = Val(PnoRate) + Val(rs16.Fields("temp").Value.ToString)
+                                            inQty = Val(inQty) + Val(rs16.Fields("temp").Value.ToString)
                                         End If
                                     Else
                                         If chkval = True Then
@@ -493,7 +493,7 @@ Partial Public Class PmsRenrevia4
                                 End If
                             End If
                         End If
-                        msg1 = .MSHFlexGrid1.get_TextMatrix(RowCnt1, 0).ToString & rs16.Fields("temp").Value.ToString
+                        prevrowkey = .MSHFlexGrid1.get_TextMatrix(RowCnt1, 0).ToString & rs16.Fields("temp").Value.ToString
 
                         c = c + 1
                         .MSHFlexGrid1.set_TextMatrix(RowCnt1, c, rs15.Fields("qinv").Value)
@@ -634,9 +634,9 @@ loopcntr4:
                 .MSHFlexGrid1.col = 2
                 .MSHFlexGrid1.cellFontBold = True
                 If chkval = True Then
-                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Format(Val(PnoRate), "########0.000"))
+                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Format(Val(inQty), "########0.000"))
                 Else
-                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Val(PnoRate))
+                    .MSHFlexGrid1.set_TextMatrix(RowCnt1, 2, Val(inQty))
                 End If
 
                 .MSHFlexGrid1.row = RowCnt1
