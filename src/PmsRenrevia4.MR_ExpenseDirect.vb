@@ -16,10 +16,10 @@ Partial Public Class PmsRenrevia4
         ' whatever it held before.
         On Error Resume Next
         Dim LastTOT As Double
-        Dim openingstk As Object
-        Dim openingsale As Object
-        Dim wsnsale As Object
-        Dim openingpurchase As Object
+        Dim ledgercr As Object
+        Dim saleside As Object
+        Dim purchaseside As Object
+        Dim ledgerdr As Object
         Dim wsnpurchase As Object
         Dim colname As Object
         Dim detl As Object
@@ -189,7 +189,7 @@ Partial Public Class PmsRenrevia4
         tmpdouble3 = 0
         tmpdouble4 = 0
         LastTOT = 0
-        openingsale = 0
+        saleside = 0
         mfromtot = 0
         If rsOpeningHead.State = 1 Then rsOpeningHead.Close()
         If rsPartyHead.State = 1 Then rsPartyHead.Close()
@@ -304,11 +304,11 @@ Partial Public Class PmsRenrevia4
                     rs321p1.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                     If (IsDBNull(RS.Fields("mfromtot2").Value)) Then
-                        openingstk = 0
+                        ledgercr = 0
                     Else
                         ' Format keeps two decimals and no thousands separator, so Val below reads
                         ' the whole figure. A grouping comma would make Val stop at it.
-                        openingstk = Format(RS.Fields("mfromtot2").Value, "#########0.00")
+                        ledgercr = Format(RS.Fields("mfromtot2").Value, "#########0.00")
                     End If
                 Else
                     If DC = 1 Then
@@ -352,9 +352,9 @@ Partial Public Class PmsRenrevia4
                         rs31p1.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                         If (IsDBNull(rs331p1.Fields("mtotot2").Value)) Then
-                            openingpurchase = 0
+                            ledgerdr = 0
                         Else
-                            openingpurchase = Format(rs331p1.Fields("mtotot2").Value, "##########0.00")
+                            ledgerdr = Format(rs331p1.Fields("mtotot2").Value, "##########0.00")
                         End If
                     End If
                 End If
@@ -362,15 +362,15 @@ Partial Public Class PmsRenrevia4
                 ' Both branches open rs321p1 and rs31p1, so these reads serve either side. A Null
                 ' sum counts as 0.
                 If (IsDBNull(rs321p1.Fields("billtot2").Value)) Then
-                    wsnsale = 0
+                    purchaseside = 0
                 Else
-                    wsnsale = Format(rs321p1.Fields("billtot2").Value, "#########0.00")
+                    purchaseside = Format(rs321p1.Fields("billtot2").Value, "#########0.00")
                 End If
 
                 If (IsDBNull(rs31p1.Fields("billtot2").Value)) Then
-                    openingsale = 0
+                    saleside = 0
                 Else
-                    openingsale = Format(rs31p1.Fields("billtot2").Value, "#########0.00")
+                    saleside = Format(rs31p1.Fields("billtot2").Value, "#########0.00")
                 End If
                 wsnpurchase = 0
 
@@ -378,10 +378,10 @@ Partial Public Class PmsRenrevia4
                 nontaxabletot = 0
             End If
             ' Debit-side pieces are added and credit-side pieces subtracted. For example,
-            ' openingpurchase 1200.00, wsnsale 150.00, openingsale -30.00 and the rest 0 give 1200
-            ' + 150 - (-30) = 1380.00. The credit branch fills openingstk, wsnsale and
-            ' openingsale; the debit branch fills openingpurchase, wsnsale and openingsale.
-            LastTOT = Val(openingpurchase) + Val(mfromtot) + Val(wsnsale) - (Val(openingstk) + Val(openingsale))
+            ' ledgerdr 1200.00, purchaseside 150.00, saleside -30.00 and the rest 0 give 1200
+            ' + 150 - (-30) = 1380.00. The credit branch fills ledgercr, purchaseside and
+            ' saleside; the debit branch fills ledgerdr, purchaseside and saleside.
+            LastTOT = Val(ledgerdr) + Val(mfromtot) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
 
             If RS.State = 1 Then RS.Close()
             If rs331p1.State = 1 Then rs331p1.Close()

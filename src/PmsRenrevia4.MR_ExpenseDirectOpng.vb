@@ -10,7 +10,7 @@ Partial Public Class PmsRenrevia4
         ' values were already set.
         On Error Resume Next
         Dim s As Object
-        Dim my77, my66, my87, my3, my4, my8 As Object
+        Dim my77, openingbal, my87, purchaseside, saleside, my8 As Object
         Dim objmyerror As New clsPmsErrorLog
         Dim cnshop11 As New ADODB.Connection
         cnshop11.Open(constring)
@@ -22,15 +22,15 @@ Partial Public Class PmsRenrevia4
         Dim rsexpense41, rsexpense42 As New ADODB.Recordset
         Dim rsexpense51, rsexpense52 As New ADODB.Recordset
         Dim rsexpense61, rsexpense62 As New ADODB.Recordset
-        Dim rssale21, rssale22 As New ADODB.Recordset
-        Dim rssale11, rssale12 As New ADODB.Recordset
+        Dim rspurchaseside, rssale22 As New ADODB.Recordset
+        Dim rssale11, rssaleside As New ADODB.Recordset
         OpngC = 0
         OpngD = 0
         DebitCn = 0
         CreditDn = 0
         ClosingInCash = 0
-        my4 = 0
-        my66 = 0
+        saleside = 0
+        openingbal = 0
         Dim my222, my333, mymjournal As Object
         Dim myrecordset222 As New ADODB.Recordset
 
@@ -74,12 +74,12 @@ Partial Public Class PmsRenrevia4
         myOP = Nothing
         myOP = New ADODB.Recordset
         myOP.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
-        my66 = Val(myOP.Fields("opng").Value.ToString)
+        openingbal = Val(myOP.Fields("opng").Value.ToString)
         If myOP.State = 1 Then myOP.Close()
         ' If the financial year starts after the range ends, no movements can fall in the range,
         ' so only the opening balance is returned.
         If yfrom > cdtt2 Then
-            ClosingInCash = my66
+            ClosingInCash = openingbal
             If cnshop11.State = 1 Then cnshop11.Close() : cnshop11 = Nothing
             MR_ExpenseDirectOpng = Format(ClosingInCash, "#########0.00")
             Exit Function
@@ -99,10 +99,10 @@ Partial Public Class PmsRenrevia4
         ' UNION ALL keeps every subtotal. Plain UNION would collapse equal subtotals, for example
         ' two sums of 150, and undercount. All-null parts leave billtot2 null.
         s = "select sum(billtot) as billtot2 from (" & my333 & " union all " & my87 & " union all " & my77 & " union all " & my8 & ")"
-        If rssale12.State = 1 Then rssale12.Close()
-        rssale12 = Nothing
-        rssale12 = New ADODB.Recordset
-        rssale12.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
+        If rssaleside.State = 1 Then rssaleside.Close()
+        rssaleside = Nothing
+        rssaleside = New ADODB.Recordset
+        rssaleside.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
         my333 = "select sum(purchase." & my222 & ") as billtot from  purchase where sdate between " & "#" & Mid(mymdate, 4, 2) & "-" & Mid(mymdate, 1, 2) & "-" & Mid(mymdate, 7, 4) & "#" & " and " & "#" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# "
         my87 = "select sum(transferin." & my222 & ") as billtot from  transferin where sdate between " & "#" & Mid(mymdate, 4, 2) & "-" & Mid(mymdate, 1, 2) & "-" & Mid(mymdate, 7, 4) & "#" & " and " & "#" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and postinginaccount = true"
         my8 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(mymdate, 4, 2) & "-" & Mid(mymdate, 1, 2) & "-" & Mid(mymdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and postinginaccount = true"
@@ -110,22 +110,22 @@ Partial Public Class PmsRenrevia4
         ' count only when postinginaccount is true.
         s = "select sum(billtot) as billtot2 from (" & my333 & " union all " & my87 & " union all " & my8 & ")"
 
-        If rssale21.State = 1 Then rssale21.Close()
-        rssale21 = Nothing
-        rssale21 = New ADODB.Recordset
-        rssale21.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
+        If rspurchaseside.State = 1 Then rspurchaseside.Close()
+        rspurchaseside = Nothing
+        rspurchaseside = New ADODB.Recordset
+        rspurchaseside.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
         ' A null total means no rows, so it is treated as 0. Otherwise the value is rounded to two
         ' decimals as a string and parsed back by Val later.
-        If IsDBNull(rssale21.Fields("billtot2").Value) = True Then
-            my3 = 0
+        If IsDBNull(rspurchaseside.Fields("billtot2").Value) = True Then
+            purchaseside = 0
         Else
-            my3 = Format(rssale21.Fields("billtot2").Value, "########0.00")
+            purchaseside = Format(rspurchaseside.Fields("billtot2").Value, "########0.00")
         End If
 
-        If IsDBNull(rssale12.Fields("billtot2").Value) = True Then
-            my4 = 0
+        If IsDBNull(rssaleside.Fields("billtot2").Value) = True Then
+            saleside = 0
         Else
-            my4 = Format(rssale12.Fields("billtot2").Value, "#########0.00")
+            saleside = Format(rssaleside.Fields("billtot2").Value, "#########0.00")
         End If
 
         my333 = 0
@@ -172,12 +172,12 @@ Partial Public Class PmsRenrevia4
 
         ' Closing = debits + opening + purchase side - (credits + sale side). For example, 200 +
         ' 1000 + 300 - (50 + 100) = 1350.
-        ClosingInCash = Val(my333) + Val(my66) + Val(my3) - (Val(my222) + Val(my4))
+        ClosingInCash = Val(my333) + Val(openingbal) + Val(purchaseside) - (Val(my222) + Val(saleside))
         ' Recordsets are closed only when open (State 1), so ones never opened are skipped.
         If rsexpense32.State = 1 Then rsexpense32.Close()
         If rsexpense42.State = 1 Then rsexpense42.Close()
-        If rssale12.State = 1 Then rssale12.Close()
-        If rssale21.State = 1 Then rssale21.Close()
+        If rssaleside.State = 1 Then rssaleside.Close()
+        If rspurchaseside.State = 1 Then rspurchaseside.Close()
         If myrecordset222.State = 1 Then myrecordset222.Close()
         If Myrecordsetc.State = 1 Then Myrecordsetc.Close()
 

@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
         ' Errors do not stop the function. A failed Open or field read is skipped, and the
         ' affected total keeps whatever value it already held.
         On Error Resume Next
-        Dim xpurch, xtran, s, xcdisp, xxa, xxb, xxc, xxd, xxe, xxf, xpurdisc, xdramt, xcramt, xtot1, xtot2, xtot3, xtot4, xtot5, xtot6 As Object
+        Dim xsaledisc, xtran, s, xcdisp, xxa, xxb, xxc, xxd, xxe, xxf, xpurdisc, xdramt, xcramt, xtot1, xtot2, xtot3, xtot4, xtot5, xtot6 As Object
         Dim pt As New clsPmsErrorLog
         Dim cn9 As New ADODB.Connection
         cn9.Open(constring)
@@ -25,7 +25,7 @@ Partial Public Class PmsRenrevia4
         Dim xtotd As Double = 0
         Dim xtotc As Double = 0
         Dim xampt As Double = 0
-        xpurch = 0
+        xsaledisc = 0
         xtran = 0
         Dim rsta1 As New ADODB.Recordset
         Dim rstb1 As New ADODB.Recordset
@@ -126,11 +126,11 @@ Partial Public Class PmsRenrevia4
                             ' If no row in any table matches, the outer SUM is null, and the total
                             ' is taken as 0.
                             If IsDBNull(rs10.Fields("temp").Value) Then
-                                xpurch = 0
+                                xsaledisc = 0
                             Else
                                 ' Format rounds the sum to two decimals and gives text without
                                 ' group separators.
-                                xpurch = Format(rs10.Fields("temp").Value, "#########0.00")
+                                xsaledisc = Format(rs10.Fields("temp").Value, "#########0.00")
                             End If
                         End If
                         rs10.Close()
@@ -203,9 +203,9 @@ Partial Public Class PmsRenrevia4
                     If rs10.State = 1 Then
                         If rs10.RecordCount > 0 Then
                             If IsDBNull(rs10.Fields("temp").Value) Then
-                                xpurch = 0
+                                xsaledisc = 0
                             Else
-                                xpurch = Format(rs10.Fields("temp").Value, "#########0.00")
+                                xsaledisc = Format(rs10.Fields("temp").Value, "#########0.00")
                             End If
                         End If
                         rs10.Close()
@@ -270,7 +270,7 @@ Partial Public Class PmsRenrevia4
                 ' discount. For example, 1000.00 debits and 50.00 sales discount against 300.00
                 ' credits and 20.00 purchase discount give 730.00. Each total arrives as text from
                 ' Format, and Val reads it back as a number.
-                xampt = Val(xdramt) + Val(xpurch) - (Val(xcramt) + Val(xpurdisc))
+                xampt = Val(xdramt) + Val(xsaledisc) - (Val(xcramt) + Val(xpurdisc))
                 If rs12.State = 1 Then
                     rs12.Close()
                 End If

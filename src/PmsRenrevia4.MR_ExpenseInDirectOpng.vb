@@ -8,10 +8,10 @@ Partial Public Class PmsRenrevia4
         ' failed query leaves the earlier value of its variable in the sums.
         On Error Resume Next
 
-        Dim saledisc, xpurchasedisc, xpurchaseexpense, xsaleexpense, xpurchasedisco, xsaleexpenseo, xpurchasediscol, xpurchasediscocl, xsaleexpensecl, xsaleexpensecol, xadd, xadd2, xadd3 As Object
+        Dim saledisc, xpurchasedisc, xpurchaseexpense, xsaleexpense, saledisctot, purdisctot, xpurchasediscol, xpurchasediscocl, xsaleexpensecl, xsaleexpensecol, xadd, ledgercr, ledgerdr As Object
         Dim mainfromtot, mainfromtot2, maintotot, maintotot2, sfrdate, fromtot, fromtot2, totot, totot2, mfromdr, mfromcr, mcrdr, mcommondr, mcommoncr As Object
-        Dim abc As DateTime
-        Dim abc2 As DateTime
+        Dim fromdt As DateTime
+        Dim todt As DateTime
         Dim errlog As New clsPmsErrorLog
         Dim mss As Object
         Dim mycn As New ADODB.Connection
@@ -45,11 +45,11 @@ Partial Public Class PmsRenrevia4
         Dim lop As Double = 0
 
         Dim opng As Object
-        Dim sel As Object
-        Dim purch As Object
-        Dim exp As Object
+        Dim sql1 As Object
+        Dim sql2 As Object
+        Dim sql3 As Object
 
-        xpurchasedisco = 0
+        saledisctot = 0
         opng = 0
 
         ' A recordset passed in by the caller is cloned, so the filter below applies only to the
@@ -82,10 +82,10 @@ Partial Public Class PmsRenrevia4
         ' result.
         If Mytable20.RecordCount > 0 Then
 
-            abc2 = cdtt2
+            todt = cdtt2
             ' Only the first company row's yearfrom is read. It marks the start of the accounting
             ' year.
-            abc = Mytable8.Fields("yearfrom").Value
+            fromdt = Mytable8.Fields("yearfrom").Value
             ' The starting point is the opening balance of every party in the group, debit minus
             ' credit.
             mss = "select sum(dropening-cropening) as opng from party where accounttype=" & CStr(acc)
@@ -96,7 +96,7 @@ Partial Public Class PmsRenrevia4
             If Mytable7.State = 1 Then Mytable7.Close()
             ' If the year starts after the end date, no transactions can fall in the range, so the
             ' opening balances alone are returned, unformatted.
-            If abc > cdtt2 Then
+            If fromdt > cdtt2 Then
                 lop = opng
                 If mycn.State = 1 Then
                     mycn.Close()
@@ -105,8 +105,8 @@ Partial Public Class PmsRenrevia4
                 MR_ExpenseInDirectOpng = lop
                 Exit Function
             End If
-            ' From here abc is the start of the range and abc2 is its end.
-            abc = cdtt
+            ' From here fromdt is the start of the range and todt is its end.
+            fromdt = cdtt
             ' Only group 11 gets a discount column name, and the three sales-side queries below
             ' are built from it.
             If acc = 11 Then
@@ -117,16 +117,16 @@ Partial Public Class PmsRenrevia4
             ' Characters 1-2 are taken as the day, 4-5 as the month and 7-10 as the year, then
             ' rebuilt as #MM-dd-yyyy# date literals. This only works for a two-digit dd/MM/yyyy
             ' style short date.
-            sel = "select sum(sale." + saledisc + ") as billtot from  sale where invdate between " + "#" + Mid(abc, 4, 2) + "-" + Mid(abc, 1, 2) + "-" + Mid(abc, 7, 4) + "#" + " and " + "#" + Mid(abc2, 4, 2) + "-" + Mid(abc2, 1, 2) + "-" + Mid(abc2, 7, 4) + "# "
+            sql1 = "select sum(sale." + saledisc + ") as billtot from  sale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# "
             ' Transfers count only when postinginaccount is true. Sale and wholesale rows count
             ' whatever that flag is.
-            purch = "select sum(transferout." + saledisc + ") as billtot from  transferout where invdate between " + "#" + Mid(abc, 4, 2) + "-" + Mid(abc, 1, 2) + "-" + Mid(abc, 7, 4) + "#" + " and " + "#" + Mid(abc2, 4, 2) + "-" + Mid(abc2, 1, 2) + "-" + Mid(abc2, 7, 4) + "# and postinginaccount = true"
-            exp = "select sum(wholesale." + saledisc + ") as billtot from  wholesale where invdate between " + "#" + Mid(abc, 4, 2) + "-" + Mid(abc, 1, 2) + "-" + Mid(abc, 7, 4) + "#" + " and " + "#" + Mid(abc2, 4, 2) + "-" + Mid(abc2, 1, 2) + "-" + Mid(abc2, 7, 4) + "#"
+            sql2 = "select sum(transferout." + saledisc + ") as billtot from  transferout where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and postinginaccount = true"
+            sql3 = "select sum(wholesale." + saledisc + ") as billtot from  wholesale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "#"
 
             ' UNION ALL is needed because plain UNION would merge two subqueries that return the
             ' same total into one row and drop an amount. SUM skips null subtotals and gives null
             ' only when all of them are null.
-            mss = "select sum(billtot) as billtot2 from (" & sel & " union all " & purch & " union all " & exp & ")"
+            mss = "select sum(billtot) as billtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & ")"
 
             If Mytable18.State = 1 Then Mytable18.Close()
             Mytable18 = Nothing
@@ -134,11 +134,11 @@ Partial Public Class PmsRenrevia4
             Mytable18.Open(mss, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             ' Purchase-side cash discounts for the same range. Transferin and credit rows count
             ' only when posted to accounts.
-            sel = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# "
-            purch = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and postinginaccount = true"
-            exp = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and postinginaccount = true"
+            sql1 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# "
+            sql2 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and postinginaccount = true"
+            sql3 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and postinginaccount = true"
 
-            mss = "select sum(billtot) as billtot2 from (" & sel & " union all " & purch & " union all " & exp & ")"
+            mss = "select sum(billtot) as billtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & ")"
 
             If Mytable15.State = 1 Then Mytable15.Close()
             Mytable15 = Nothing
@@ -147,18 +147,18 @@ Partial Public Class PmsRenrevia4
 
 
             If IsDBNull(Mytable18.Fields("billtot2").Value) = True Then
-                xpurchasedisco = 0
+                saledisctot = 0
             Else
                 ' Format returns text with two decimals, for example 1234.5 becomes "1234.50". Val
                 ' reads it back as a number in the total.
-                xpurchasedisco = Format(Mytable18.Fields("billtot2").Value, "#########0.00")
+                saledisctot = Format(Mytable18.Fields("billtot2").Value, "#########0.00")
             End If
 
 
             If IsDBNull(Mytable15.Fields("billtot2").Value) = True Then
-                xsaleexpenseo = 0
+                purdisctot = 0
             Else
-                xsaleexpenseo = Format(Mytable15.Fields("billtot2").Value, "#########0.00")
+                purdisctot = Format(Mytable15.Fields("billtot2").Value, "#########0.00")
             End If
 
             xpurchasediscol = 0
@@ -172,45 +172,45 @@ Partial Public Class PmsRenrevia4
             ' Credits for the group are collected from five sources: money, voucher, journal,
             ' footerdetail and mjournal. Str adds a leading space to a non-negative number, and
             ' LTrim removes it.
-            sel = "select sum(moneydetail.cramount) as mfromtot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            purch = "select sum(voucherdetail.cramount) as mfromtot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            exp = "select sum(journaldetail.cramount) as mfromtot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            mfromcr = "select sum(footerdetail.cramount) as mfromtot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            mcommoncr = "select sum(mjournaldetail.cramount) as mfromtot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            sql1 = "select sum(moneydetail.cramount) as mfromtot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            sql2 = "select sum(voucherdetail.cramount) as mfromtot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            sql3 = "select sum(journaldetail.cramount) as mfromtot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            mfromcr = "select sum(footerdetail.cramount) as mfromtot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            mcommoncr = "select sum(mjournaldetail.cramount) as mfromtot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
 
 
             ' The five credit subtotals are added in one query. The debit query below mirrors it
             ' on dramount.
-            mss = "select sum(mfromtot) as mfromtot2 from (" & sel & " union all " & purch & " union all " & exp & " union all " & mfromcr & " union all " & mcommoncr & ")"
+            mss = "select sum(mfromtot) as mfromtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & " union all " & mfromcr & " union all " & mcommoncr & ")"
             If Mytable17.State = 1 Then Mytable17.Close()
             Mytable17 = Nothing
             Mytable17 = New ADODB.Recordset
             Mytable17.Open(mss, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            sel = "select sum(moneydetail.dramount) as mtotot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            purch = "select sum(voucherdetail.dramount) as mtotot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            exp = "select sum(journaldetail.dramount) as mtotot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            mfromdr = "select sum(footerdetail.dramount) as mtotot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            mcommondr = "select sum(mjournaldetail.dramount) as mtotot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between " & "#" & Mid(abc, 4, 2) & "-" & Mid(abc, 1, 2) & "-" & Mid(abc, 7, 4) & "#" & " and " & "#" & Mid(abc2, 4, 2) & "-" & Mid(abc2, 1, 2) & "-" & Mid(abc2, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
-            mss = "select sum(mtotot) as mtotot2 from (" & sel & " union all " & purch & " union all " & exp & " union all " & mfromdr & " union all " & mcommondr & ")"
+            sql1 = "select sum(moneydetail.dramount) as mtotot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            sql2 = "select sum(voucherdetail.dramount) as mtotot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            sql3 = "select sum(journaldetail.dramount) as mtotot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            mfromdr = "select sum(footerdetail.dramount) as mtotot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            mcommondr = "select sum(mjournaldetail.dramount) as mtotot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str(acc))
+            mss = "select sum(mtotot) as mtotot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & " union all " & mfromdr & " union all " & mcommondr & ")"
             If Mytable16.State = 1 Then Mytable16.Close()
             Mytable16 = Nothing
             Mytable16 = New ADODB.Recordset
             Mytable16.Open(mss, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             If IsDBNull(Mytable16.Fields("mtotot2").Value) = True Then
-                xadd3 = 0
+                ledgerdr = 0
             Else
-                xadd3 = Format(Mytable16.Fields("mtotot2").Value, "#########0.00")
+                ledgerdr = Format(Mytable16.Fields("mtotot2").Value, "#########0.00")
             End If
             If IsDBNull(Mytable17.Fields("mfromtot2").Value) = True Then
-                xadd2 = 0
+                ledgercr = 0
             Else
-                xadd2 = Format(Mytable17.Fields("mfromtot2").Value, "#########0.00")
+                ledgercr = Format(Mytable17.Fields("mfromtot2").Value, "#########0.00")
             End If
 
             ' The result is opening + debits + sales-side discounts - (credits + purchase-side
             ' discounts). For example, 1000 + 500 + 50 - (300 + 20) = 1230.
-            lop = Val(xadd3) + Val(opng) + Val(xpurchasedisco) - (Val(xadd2) + Val(xsaleexpenseo))
+            lop = Val(ledgerdr) + Val(opng) + Val(saledisctot) - (Val(ledgercr) + Val(purdisctot))
 
             If Mytable17.State = 1 Then Mytable17.Close()
             If Mytable16.State = 1 Then Mytable16.Close()

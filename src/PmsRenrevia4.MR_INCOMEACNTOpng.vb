@@ -96,12 +96,12 @@ Partial Public Class PmsRenrevia4
         ac3 = 0
         ac4 = 0
         ac5 = 0
-        Dim a4 As Object
-        Dim a5 As Object
+        Dim openingbal As Object
+        Dim saleside As Object
 
 
-        a4 = 0
-        a5 = 0
+        openingbal = 0
+        saleside = 0
 
         If Not IsNothing(xMytablep333) Then
             rysett26 = Nothing
@@ -151,14 +151,14 @@ Partial Public Class PmsRenrevia4
         rysett28 = Nothing
         rysett28 = New Recordset
         rysett28.Open(sql, newACNT, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        a4 = Val(rysett28.Fields("opng").Value.ToString)
+        openingbal = Val(rysett28.Fields("opng").Value.ToString)
 
         If rysett28.State = 1 Then : rysett28.Close() : End If
 
         ' If the company year starts after the end date, no postings can fall in range, so
         ' only the opening balance is returned.
         If tdt > cdtt2 Then
-            ac5 = a4
+            ac5 = openingbal
             If newACNT.State = 1 Then : newACNT.Close() : newACNT = Nothing : End If
             MR_INCOMEACNTOpng = ac5
             Exit Function
@@ -216,9 +216,9 @@ Partial Public Class PmsRenrevia4
         End If
 
         If IsDBNull(rysett23.Fields("billtot2").Value) Then
-            a5 = 0
+            saleside = 0
         Else
-            a5 = Format(rysett23.Fields("billtot2").Value, "#########0.00")
+            saleside = Format(rysett23.Fields("billtot2").Value, "#########0.00")
         End If
 
         sq11 = 0
@@ -270,7 +270,7 @@ Partial Public Class PmsRenrevia4
 
         ' Debits, the opening balance and the purchase-side total add; credits and the
         ' sales-side total subtract. For example, 500 + 1000 + 200 - (300 + 150) gives 1250.
-        ac5 = Val(rmtotot) + Val(a4) + Val(rounoff) - (Val(rmfromtot) + Val(a5))
+        ac5 = Val(rmtotot) + Val(openingbal) + Val(rounoff) - (Val(rmfromtot) + Val(saleside))
 
         If rysett11.State = 1 Then : rysett11.Close() : End If
         If rysett12.State = 1 Then : rysett12.Close() : End If
