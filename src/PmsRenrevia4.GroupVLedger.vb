@@ -6,12 +6,12 @@ Partial Public Class PmsRenrevia4
         On Error Resume Next
         Dim ConnectionAlias As New ADODB.Connection
         ConnectionAlias.Open(constring)
-        Dim xbal, limit As Double
+        Dim xbal, irate As Double
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
         Dim m_rs As New ADODB.Recordset
-        Dim adate As String
-        Dim intersum, udiscount As Double
+        Dim ainvno As String
+        Dim intersum, netdebit As Double
         Dim snewtrancounter As Integer
         Dim rsinterestdetail As New ADODB.Recordset
         Dim rsvoucher As New ADODB.Recordset
@@ -123,7 +123,7 @@ Partial Public Class PmsRenrevia4
             rssale = Nothing
             rssale = New ADODB.Recordset
             rssale.Open(docstr, ConnectionAlias, ADODB.CursorTypeEnum.adOpenStatic)
-            udiscount = 0
+            netdebit = 0
             If rsparty.State = 1 Then
                 rsparty.Close()
             End If
@@ -131,7 +131,7 @@ Partial Public Class PmsRenrevia4
             rsparty = New ADODB.Recordset
             rsparty.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and postinginaccount = true ", ConnectionAlias, ADODB.CursorTypeEnum.adOpenStatic)
             If Not IsDBNull(rsparty.Fields("puractot").Value) Then
-                udiscount = Val(Format(rsparty.Fields("puractot").Value, "#########0.00"))
+                netdebit = Val(Format(rsparty.Fields("puractot").Value, "#########0.00"))
             End If
             If rsparty.State = 1 Then
                 rsparty.Close()
@@ -140,7 +140,7 @@ Partial Public Class PmsRenrevia4
             strQuery12 = "select 'B' as doctype,party.pcode,party.pname,'PUR-' & purchase.sno AS billno,purchase.sno,purchase.sdate as billdate,purchase.gross,purchase.otheradj as lessdiscount,0 as amount,purchase.remarks,'' as acctype from purchase left join party on purchase.pcode=party.pcode where purchase.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             strQuery13 = "select 'C' as doctype,party.pcode,party.pname,'TIN-' & transferin.sno AS billno,transferin.sno,transferin.sdate as billdate,transferin.gross,transferin.otheradj as lessdiscount,0 as amount,transferin.remarks,'' as acctype from transferin left join party on transferin.pcode=party.pcode where transferin.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and transferin.postinginaccount = true "
             docstr = "select doctype,pcode,pname,billno,sno,billdate,gross,lessdiscount,amount,remarks,acctype from (" & strQuery11 & ") order by billdate,doctype,sno"
-            If udiscount = 0 Then
+            If netdebit = 0 Then
                 docstr = "select doctype,pcode,pname,billno,sno,billdate,gross,lessdiscount,amount,remarks,acctype from (" & strQuery11 & " union all " & strQuery12 & " union all " & strQuery13 & ") order by billdate,doctype,sno"
             End If
             rsdebit = Nothing
@@ -199,9 +199,9 @@ Partial Public Class PmsRenrevia4
                             If I - 1 <> act Then
                                 If rspur.RecordCount > 1 Then
                                     If ndate <> dcreditdate2 And trancounter <> 0 Then
-                                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                                        irate = rspartyinfo_drline.Fields("interestrate").Value
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                        intersum = intersum + (grossbal * limit / 36500)
+                                        intersum = intersum + (grossbal * irate / 36500)
                                         xbal = xbal + intersum
                                         If intersum > 0 Then
                                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -215,9 +215,9 @@ Partial Public Class PmsRenrevia4
                                         End If
                                     End If
                                 Else
-                                    limit = rspartyinfo_drline.Fields("interestrate").Value
+                                    irate = rspartyinfo_drline.Fields("interestrate").Value
                                     myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                    intersum = intersum + (grossbal * limit / 36500)
+                                    intersum = intersum + (grossbal * irate / 36500)
                                     xbal = xbal + intersum
                                     If intersum > 0 Then
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -251,9 +251,9 @@ Partial Public Class PmsRenrevia4
                             intersum = 0
                             rspur.MoveNext()
                         Loop
-                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                        irate = rspartyinfo_drline.Fields("interestrate").Value
                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                        intersum = intersum + (grossbal * limit / 36500)
+                        intersum = intersum + (grossbal * irate / 36500)
                         xbal = xbal + intersum
                         If intersum > 0 Then
                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -282,9 +282,9 @@ Partial Public Class PmsRenrevia4
                             If I - 1 <> act Then
                                 If rssale.RecordCount > 1 Then
                                     If ndate <> dcreditdate2 And trancounter <> 0 Then
-                                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                                        irate = rspartyinfo_drline.Fields("interestrate").Value
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                        intersum = intersum + (grossbal * limit / 36500)
+                                        intersum = intersum + (grossbal * irate / 36500)
                                         xbal = xbal + intersum
                                         If intersum > 0 Then
                                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -298,9 +298,9 @@ Partial Public Class PmsRenrevia4
                                         End If
                                     End If
                                 Else
-                                    limit = rspartyinfo_drline.Fields("interestrate").Value
+                                    irate = rspartyinfo_drline.Fields("interestrate").Value
                                     myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                    intersum = intersum + (grossbal * limit / 36500)
+                                    intersum = intersum + (grossbal * irate / 36500)
                                     xbal = xbal + intersum
                                     If intersum > 0 Then
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -336,9 +336,9 @@ Partial Public Class PmsRenrevia4
                             intersum = 0
                             rssale.MoveNext()
                         Loop
-                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                        irate = rspartyinfo_drline.Fields("interestrate").Value
                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                        intersum = intersum + (grossbal * limit / 36500)
+                        intersum = intersum + (grossbal * irate / 36500)
                         xbal = xbal + intersum
                         If intersum > 0 Then
                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -367,9 +367,9 @@ Partial Public Class PmsRenrevia4
                             If I - 1 <> act Then
                                 If rsdebit.RecordCount > 1 Then
                                     If ndate <> dcreditdate2 And trancounter <> 0 Then
-                                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                                        irate = rspartyinfo_drline.Fields("interestrate").Value
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                        intersum = intersum + (grossbal * limit / 36500)
+                                        intersum = intersum + (grossbal * irate / 36500)
                                         xbal = xbal + intersum
                                         If intersum > 0 Then
                                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -383,9 +383,9 @@ Partial Public Class PmsRenrevia4
                                         End If
                                     End If
                                 Else
-                                    limit = rspartyinfo_drline.Fields("interestrate").Value
+                                    irate = rspartyinfo_drline.Fields("interestrate").Value
                                     myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                    intersum = intersum + (grossbal * limit / 36500)
+                                    intersum = intersum + (grossbal * irate / 36500)
                                     xbal = xbal + intersum
                                     If intersum > 0 Then
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -434,9 +434,9 @@ Partial Public Class PmsRenrevia4
                             intersum = 0
                             rsdebit.MoveNext()
                         Loop
-                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                        irate = rspartyinfo_drline.Fields("interestrate").Value
                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                        intersum = intersum + (grossbal * limit / 36500)
+                        intersum = intersum + (grossbal * irate / 36500)
                         xbal = xbal + intersum
                         If intersum > 0 Then
                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -465,9 +465,9 @@ Partial Public Class PmsRenrevia4
                             If I - 1 <> act Then
                                 If rscredit.RecordCount > 1 Then
                                     If ndate <> dcreditdate2 And trancounter <> 0 Then
-                                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                                        irate = rspartyinfo_drline.Fields("interestrate").Value
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                        intersum = intersum + (grossbal * limit / 36500)
+                                        intersum = intersum + (grossbal * irate / 36500)
                                         xbal = xbal + intersum
                                         If intersum > 0 Then
                                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -481,9 +481,9 @@ Partial Public Class PmsRenrevia4
                                         End If
                                     End If
                                 Else
-                                    limit = rspartyinfo_drline.Fields("interestrate").Value
+                                    irate = rspartyinfo_drline.Fields("interestrate").Value
                                     myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                                    intersum = intersum + (grossbal * limit / 36500)
+                                    intersum = intersum + (grossbal * irate / 36500)
                                     xbal = xbal + intersum
                                     If intersum > 0 Then
                                         myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -517,9 +517,9 @@ Partial Public Class PmsRenrevia4
                             intersum = 0
                             rscredit.MoveNext()
                         Loop
-                        limit = rspartyinfo_drline.Fields("interestrate").Value
+                        irate = rspartyinfo_drline.Fields("interestrate").Value
                         myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rspartyinfo_drline.Fields("interestrate").Value
-                        intersum = intersum + (grossbal * limit / 36500)
+                        intersum = intersum + (grossbal * irate / 36500)
                         xbal = xbal + intersum
                         If intersum > 0 Then
                             myform.MSHFlexGrid1.TextMatrix(I - 1, 8) = Format(intersum, "######0.00") & "Dr"
@@ -540,7 +540,7 @@ Partial Public Class PmsRenrevia4
                         myform.MSHFlexGrid1.rows = myform.MSHFlexGrid1.rows + 1
                         myform.MSHFlexGrid1.TextMatrix(I, 0) = Format(rsbal.Fields("invdate").Value, "dd/MM/yyyy")
                         myform.MSHFlexGrid1.TextMatrix(I, 2) = LTrim(rsbal.Fields("invno").Value)
-                        adate = LTrim(rsbal.Fields("invno").Value)
+                        ainvno = LTrim(rsbal.Fields("invno").Value)
                         pname = ""
                         If UCase(rsbal.Fields("acctype").Value) = "DR" Then
                             If rsbal.Fields("doctype").Value <> "K" Then
