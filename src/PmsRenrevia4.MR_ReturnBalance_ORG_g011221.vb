@@ -14,19 +14,19 @@ Partial Public Class PmsRenrevia4
         Dim acctyp As Integer
         Dim todt, fromdt As Date
 
-        Dim totexcise, totexciseadd, totpurctotal, totprodwisedisc As Double
+        Dim creditactot, tinactot, totpurctotal, totdebitadj As Double
         Dim stocktot As Double
         Dim billtot As Double
         Dim purctot As Double, banktrbal As Double
-        Dim clstocktot, salectot, purcactot, openbal, moneyfromtot, moneytotot, voucherfromtot, vouchertotot, journalfromtot, journaltotot, allfromtot, alltotot As Double
+        Dim closingbal, salectot, toutactot, openbal, moneyfromtot, moneytotot, voucherfromtot, vouchertotot, journalfromtot, journaltotot, allfromtot, alltotot As Double
         Dim mjournalfromtot, mjournaltotot As Double
         Dim cnmst As ADODB.Connection
-        Dim debitamt, creditamt, crpurop, crpurcactot As Double
+        Dim debitamt, purchasetot, credittot, tintot As Double
         Dim errLog As New clsPmsErrorLog
         cnmst = New ADODB.Connection
         cnmst.Open(constring, , , -1)
 
-        Dim debitsale, debitsaleamt As Double
+        Dim touttot, saletot As Double
 
         Dim rs5 As New ADODB.Recordset
         Dim r As New ADODB.Recordset
@@ -58,8 +58,8 @@ Partial Public Class PmsRenrevia4
         purctot = 0
         billtot = 0
         banktrbal = 0
-        clstocktot = 0
-        debitsaleamt = 0
+        closingbal = 0
+        saletot = 0
         openbal = 0
 
         ' A cached party recordset is cloned and filtered instead of querying again. The clone
@@ -119,8 +119,8 @@ Partial Public Class PmsRenrevia4
             If fromdt >= cdtt Then
 
 
-                clstocktot = openbal
-                MR_ReturnBalance_ORG_g011221 = clstocktot
+                closingbal = openbal
+                MR_ReturnBalance_ORG_g011221 = closingbal
                 If rs5.State = 1 Then rs5.Close()
                 If rsc.State = 1 Then rsc.Close()
                 If rs.State = 1 Then rs.Close()
@@ -178,15 +178,15 @@ Partial Public Class PmsRenrevia4
                     ' to two decimals, and the text converts back to Double. For example, 12.3456
                     ' becomes 12.35.
                     If IsDBNull(r.Fields("billtot").Value) Then
-                        debitsaleamt = 0
+                        saletot = 0
                     Else
-                        debitsaleamt = Format(r.Fields("billtot").Value, "#########0.00")
+                        saletot = Format(r.Fields("billtot").Value, "#########0.00")
                     End If
 
                     If IsDBNull(r3.Fields("purtot").Value) Then
-                        crpurop = 0
+                        credittot = 0
                     Else
-                        crpurop = Format(r3.Fields("purtot").Value, "#########0.00")
+                        credittot = Format(r3.Fields("purtot").Value, "#########0.00")
                     End If
 
                     If IsDBNull(rs1.Fields("purtot").Value) Then
@@ -196,21 +196,21 @@ Partial Public Class PmsRenrevia4
                     End If
 
                     If IsDBNull(r0.Fields("billtot").Value) Then
-                        debitsale = 0
+                        touttot = 0
                     Else
-                        debitsale = Format(r0.Fields("billtot").Value, "#########0.00")
+                        touttot = Format(r0.Fields("billtot").Value, "#########0.00")
                     End If
 
                     If IsDBNull(r1.Fields("purtot").Value) Then
-                        creditamt = 0
+                        purchasetot = 0
                     Else
-                        creditamt = Format(r1.Fields("purtot").Value, "#########0.00")
+                        purchasetot = Format(r1.Fields("purtot").Value, "#########0.00")
                     End If
 
                     If IsDBNull(r2.Fields("purtot").Value) Then
-                        crpurcactot = 0
+                        tintot = 0
                     Else
-                        crpurcactot = Format(r2.Fields("purtot").Value, "#########0.00")
+                        tintot = Format(r2.Fields("purtot").Value, "#########0.00")
                     End If
                 End If
 
@@ -238,7 +238,7 @@ Partial Public Class PmsRenrevia4
                     rp1.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and postinginaccount = true ", cnmst, 3, -1, -1)
                     If IsDBNull(rp1.Fields("puractot").Value) Then
                     Else
-                        totexciseadd = Format(rp1.Fields("puractot").Value, "#########0.00")
+                        tinactot = Format(rp1.Fields("puractot").Value, "#########0.00")
                     End If
                 Else
                     If acc = 6 Then
@@ -249,7 +249,7 @@ Partial Public Class PmsRenrevia4
                         rp2.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and postinginaccount = true ", cnmst, 3, -1, -1)
                         If IsDBNull(rp2.Fields("puractot").Value) Then
                         Else
-                            totprodwisedisc = Format(rp2.Fields("puractot").Value, "#########0.00")
+                            totdebitadj = Format(rp2.Fields("puractot").Value, "#########0.00")
                         End If
 
 
@@ -259,14 +259,14 @@ Partial Public Class PmsRenrevia4
                         rp2 = New ADODB.Recordset
 
                         rp2.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# ", cnmst, 3, -1, -1)
-                        If IsDBNull(rp2.Fields("puractot").Value) Or totprodwisedisc <> 0 Then
+                        If IsDBNull(rp2.Fields("puractot").Value) Or totdebitadj <> 0 Then
                         Else
                             ' The sign is dropped, so -40 and 40 both give 40. The value is then
                             ' subtracted as a credit.
                             If rp2.Fields("puractot").Value > 0 Then
-                                totprodwisedisc = Format(rp2.Fields("puractot").Value, "#########0.00")
+                                totdebitadj = Format(rp2.Fields("puractot").Value, "#########0.00")
                             Else
-                                totprodwisedisc = Format(rp2.Fields("puractot").Value * -1, "#########0.00")
+                                totdebitadj = Format(rp2.Fields("puractot").Value * -1, "#########0.00")
                             End If
                         End If
                     Else
@@ -278,7 +278,7 @@ Partial Public Class PmsRenrevia4
                             rs4.Open("select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and postinginaccount = true", cnmst, 3, -1, -1)
                             If IsDBNull(rs4.Fields("saleactot").Value) Then
                             Else
-                                totexcise = Format(rs4.Fields("saleactot").Value, "#########0.00")
+                                creditactot = Format(rs4.Fields("saleactot").Value, "#########0.00")
                             End If
                         Else
                             If acc = 3 Then
@@ -315,7 +315,7 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 If IsDBNull(rs7.Fields("saleactot").Value) Then
                                 Else
-                                    purcactot = Format(rs7.Fields("saleactot").Value, "#########0.00")
+                                    toutactot = Format(rs7.Fields("saleactot").Value, "#########0.00")
                                 End If
                             End If
                         End If
@@ -440,7 +440,7 @@ Partial Public Class PmsRenrevia4
 
                 ' Debit-side totals plus the opening balance, minus credit-side totals. For
                 ' example, opening 300 with debits of 150 and credits of 100 gives 350.
-                clstocktot = Val(moneytotot) + Val(vouchertotot) + Val(journaltotot) + Val(alltotot) + Val(mjournaltotot) + Val(debitsaleamt) + Val(debitsale) + Val(openbal) + Val(debitamt) + Val(totpurctotal) + Val(totexciseadd) + Val(totexcise) - (Val(moneyfromtot) + Val(voucherfromtot) + Val(journalfromtot) + Val(allfromtot) + Val(mjournalfromtot) + Val(creditamt) + Val(crpurcactot) + Val(purcactot) + Val(salectot) + Val(crpurop) + Val(totprodwisedisc))
+                closingbal = Val(moneytotot) + Val(vouchertotot) + Val(journaltotot) + Val(alltotot) + Val(mjournaltotot) + Val(saletot) + Val(touttot) + Val(openbal) + Val(debitamt) + Val(totpurctotal) + Val(tinactot) + Val(creditactot) - (Val(moneyfromtot) + Val(voucherfromtot) + Val(journalfromtot) + Val(allfromtot) + Val(mjournalfromtot) + Val(purchasetot) + Val(tintot) + Val(toutactot) + Val(salectot) + Val(credittot) + Val(totdebitadj))
 
                 ' Each recordset that is still open is closed. The connection is closed last.
                 If IsNothing(rs11) = False Then
@@ -601,7 +601,7 @@ Partial Public Class PmsRenrevia4
                         cnmst = Nothing
                     End If
                 End If
-                MR_ReturnBalance_ORG_g011221 = clstocktot
+                MR_ReturnBalance_ORG_g011221 = closingbal
             End If
         Else
             If rsc.State = 1 Then rsc.Close()

@@ -19,15 +19,15 @@ Partial Public Class PmsRenrevia4
         cn.Open(constring)
         Dim delt, delt2 As Date
         Dim totalsaleamount, totalpurchaseamount, totaltransferinamount, blbalance, clbalance As Double
-        Dim rsacc, rscompany, rspurchase, rssale, rscredit, rsdebit, rstransferout, rs39333, rswholesale As New Recordset
-        Dim rsmoneydetail, rs3933, rsvoucherdetail, rsvoucherdetail1, rsfooterdetail, rsfooterdetail1, rsmjournaldetail, rsmjournaldetail1, rsjournaldetail, rsjournaldetail1 As New Recordset
+        Dim rsacc, rscompany, rspurchase, rssale, rscredit, rsdebit, rstransferout, rstransferin, rswholesale As New Recordset
+        Dim rsmoneydetail, rsmoneydetail1, rsvoucherdetail, rsvoucherdetail1, rsfooterdetail, rsfooterdetail1, rsmjournaldetail, rsmjournaldetail1, rsjournaldetail, rsjournaldetail1 As New Recordset
         Dim mqlbamount, mqlb, vqlbamount, vqlb, prevamount, ftrpreviousbalance As Object
         Dim saleamount, accopening, dropening, cropening As Object
         Dim purchaseamount As Object
         Dim transferinamount As Object
         Dim transferoutamount As Object
         Dim wholesaleamount As Object
-        Dim debitamount, creditamount, rs39333Amount As Object
+        Dim debitamount, creditamount, tinamount As Object
         Dim memberamount As Object
         Dim journalamount As Object
         Dim mfromamount, mtotamount, vfromamount, vtotamount, jfromamount, jtotamount As Object
@@ -138,9 +138,9 @@ Partial Public Class PmsRenrevia4
             ' condition is used for transfers out, credit notes and debit notes.
             consql = "select sum(transferin." + sna + ") as billtot from  transferin where sdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "# and postinginaccount = true"
 
-            rs39333 = Nothing
-            rs39333 = New ADODB.Recordset
-            rs39333.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rstransferin = Nothing
+            rstransferin = New ADODB.Recordset
+            rstransferin.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
             consql = "select sum(wholesale." + sna + ") as billtot from  wholesale where invdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "#"
@@ -179,10 +179,10 @@ Partial Public Class PmsRenrevia4
                 purchaseamount = Format(rspurchase.Fields.Item("billtot").Value, "########0.00")
             End If
 
-            If IsDBNull(rs39333.Fields.Item("billtot").Value) Then
-                rs39333Amount = 0
+            If IsDBNull(rstransferin.Fields.Item("billtot").Value) Then
+                tinamount = 0
             Else
-                rs39333Amount = Format(rs39333.Fields.Item("billtot").Value, "##########0.00")
+                tinamount = Format(rstransferin.Fields.Item("billtot").Value, "##########0.00")
             End If
 
             If IsDBNull(rscredit.Fields.Item("billtot").Value) Then
@@ -226,9 +226,9 @@ Partial Public Class PmsRenrevia4
             ' the credit column and once for the debit column. The two sums land on opposite sides
             ' of the balance.
             consql = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
-            rs3933 = Nothing
-            rs3933 = New ADODB.Recordset
-            rs3933.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsmoneydetail1 = Nothing
+            rsmoneydetail1 = New ADODB.Recordset
+            rsmoneydetail1.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             consql = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
             rsvoucherdetail = Nothing
@@ -282,10 +282,10 @@ Partial Public Class PmsRenrevia4
                 vfromamount = Format(rsvoucherdetail.Fields.Item("vfromtot").Value, "#########0.00")
             End If
 
-            If IsDBNull(rs3933.Fields.Item("mtotot").Value) Then
+            If IsDBNull(rsmoneydetail1.Fields.Item("mtotot").Value) Then
                 mtotamount = 0
             Else
-                mtotamount = Format(rs3933.Fields.Item("mtotot").Value, "#########0.00")
+                mtotamount = Format(rsmoneydetail1.Fields.Item("mtotot").Value, "#########0.00")
             End If
 
             If IsDBNull(rsvoucherdetail1.Fields.Item("vtotot").Value) Then
@@ -336,7 +336,7 @@ Partial Public Class PmsRenrevia4
             ' it. The debit side is the dr sums, purchases, transfers in and credit notes. The
             ' credit side is the cr sums, sales, wholesale, transfers out and debit notes. For
             ' example, an opening of 100 plus purchases of 50 minus sales of 30 gives 120.
-            clbalance = Val(mtotamount) + Val(vtotamount) + Val(jtotamount) + Val(mtotamount1) + Val(vtotamount1) + Val(accopening) + Val(transferinamount) + Val(purchaseamount) + Val(rs39333Amount) + Val(creditamount) - (Val(mfromamount) + Val(vfromamount) + Val(jfromamount) + Val(mfromamount1) + Val(vfromamount1) + Val(saleamount) + Val(wholesaleamount) + Val(transferoutamount) + Val(debitamount))
+            clbalance = Val(mtotamount) + Val(vtotamount) + Val(jtotamount) + Val(mtotamount1) + Val(vtotamount1) + Val(accopening) + Val(transferinamount) + Val(purchaseamount) + Val(tinamount) + Val(creditamount) - (Val(mfromamount) + Val(vfromamount) + Val(jfromamount) + Val(mfromamount1) + Val(vfromamount1) + Val(saleamount) + Val(wholesaleamount) + Val(transferoutamount) + Val(debitamount))
 
             If cn.State = 1 Then cn.Close() : cn = Nothing
 

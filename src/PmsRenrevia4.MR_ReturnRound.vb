@@ -28,7 +28,7 @@ Partial Public Class PmsRenrevia4
         Dim sql As Object
         Dim RSc11000 As New ADODB.Recordset
         Dim rs3333 As New ADODB.Recordset
-        Dim dc2 As Object, kk As Object, INDATE As Date, OUTDATE As Date
+        Dim dc2 As Object, saleside As Object, INDATE As Date, OUTDATE As Date
         Dim Rsp4 As New ADODB.Recordset
         Dim Rs1 As New ADODB.Recordset
         Dim Rs2 As New ADODB.Recordset
@@ -44,7 +44,7 @@ Partial Public Class PmsRenrevia4
         Dim Rs17 As New ADODB.Recordset
 
         Dim FnFromTot As Object, FnToTot As Object, fnMFromTot As Object, FnMtoTot As Object, FnMJournalTot As Object
-        Dim FnRoundFrom As Object, FnToTot2 As Object, FnMFromTot2 As Object, FnMToTot2 As Object
+        Dim FnRoundFrom As Object, ledgercr As Object, purchaseside As Object, ledgerdr As Object
         Dim VAR1 As Double, VAR2 As Double, VAR3 As Double, VAR4 As Double, FIN As Double
 
         VAR1 = 0
@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
         VAR3 = 0
         VAR4 = 0
         FIN = 0
-        kk = 0
+        saleside = 0
         dc2 = 0
 
         If Rs12.State = 1 Then Rs12.Close()
@@ -168,12 +168,12 @@ Partial Public Class PmsRenrevia4
 
                 ' A sum over no rows comes back as DBNull, so it is turned into 0 before use.
                 If IsDBNull(Rs10.Fields("mfromtot2").Value) = True Then
-                    FnToTot2 = 0
+                    ledgercr = 0
                 Else
                     ' Format returns a string, and Val reads it back below. Val stops at the first
                     ' character that is not part of a number, so this format must not gain group
                     ' separators.
-                    FnToTot2 = Format(Rs10.Fields("mfromtot2").Value, "##########0.00")
+                    ledgercr = Format(Rs10.Fields("mfromtot2").Value, "##########0.00")
                 End If
             Else
                 If DC = 1 Then
@@ -214,31 +214,31 @@ Partial Public Class PmsRenrevia4
                     rs16.Open(sql, pCN1, ADODB.CursorTypeEnum.adOpenStatic)
 
                     If IsDBNull(Rs13.Fields("mtotot2").Value) = True Then
-                        FnMToTot2 = 0
+                        ledgerdr = 0
                     Else
-                        FnMToTot2 = Format(Rs13.Fields("mtotot2").Value, "##########0.00")
+                        ledgerdr = Format(Rs13.Fields("mtotot2").Value, "##########0.00")
                     End If
                 End If
             End If
 
             If IsDBNull(rs16.Fields("billtot2").Value) = True Then
-                FnMFromTot2 = 0
+                purchaseside = 0
             Else
                 ' This format has one more # than the others, which does not change the output.
-                FnMFromTot2 = Format(rs16.Fields("billtot2").Value, "###########0.00")
+                purchaseside = Format(rs16.Fields("billtot2").Value, "###########0.00")
             End If
 
             If IsDBNull(Rs11.Fields("billtot2").Value) = True Then
-                kk = 0
+                saleside = 0
             Else
-                kk = Format(Rs11.Fields("billtot2").Value, "##########0.00")
+                saleside = Format(Rs11.Fields("billtot2").Value, "##########0.00")
             End If
 
             ' Voucher totals are added on the debit side and subtracted on the credit side. Debit
             ' example: vouchers 10.00, purchase rounding 0.40, sale rounding -0.30, giving 10.00 +
             ' 0.40 - (-0.30) = 10.70. Credit example: vouchers 5.00, sale rounding 0.45, purchase
             ' rounding -0.20, giving -0.20 - (5.00 + 0.45) = -5.65.
-            FIN = Val(FnMToTot2) + Val(dc2) + Val(FnMFromTot2) - (Val(FnToTot2) + Val(kk))
+            FIN = Val(ledgerdr) + Val(dc2) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
 
             ' Closing a clone leaves the caller's original recordset open.
             If Rs10.State = 1 Then Rs10.Close()

@@ -16,8 +16,8 @@ Partial Public Class PmsRenrevia4
         ' keeps its earlier value.
         On Error Resume Next
         Dim errlog As New clsPmsErrorLog
-        Dim MR_addas As Object
-        Dim MR_addby As Object
+        Dim moneycr As Object
+        Dim vouchercr As Object
         Dim lcontyper As New ADODB.Connection
         lcontyper.Open(constring)
         Dim lrstmysqlp As New ADODB.Recordset, lrstmysqlpt As New ADODB.Recordset
@@ -42,15 +42,15 @@ Partial Public Class PmsRenrevia4
         Dim lopeningopening As Double = 0.0
         Dim ltobeadded As Double = 0.0
         Dim lobalser As Double = 0.0
-        Dim totalbill62 As Object = 0
-        Dim totalbill65 As Object
-        Dim tobptransfer As Object
-        Dim tobpsale As Object
-        Dim lcap As Object, lopening As Object = 0, ltransferout As Object
-        Dim ltransferin As Object, lp354 As Object, lp703 As Object
-        Dim lp702 As Object, ls101 As Object, lw401 As Object, lp354_2 As Object, lp703_2 As Object
+        Dim saletot As Object = 0
+        Dim purchasetot As Object
+        Dim transferintot As Object
+        Dim wholesaletot As Object
+        Dim moneydr As Object, lopening As Object = 0, voucherdr As Object
+        Dim journaldr As Object, journalcr As Object, footercr As Object
+        Dim mjournalcr As Object, transferouttot As Object, lw401 As Object, footerdr As Object, mjournaldr As Object
         Dim mybillroundedoff As Object
-        Dim lcap_2 As Object, lgrandtransferout_2 As Object, ls350001 As Object
+        Dim credittot As Object, debittot As Object, ls350001 As Object
         Dim tobptransferin As Object, lw400001 As Object, tobpwholesale As Object
         Dim strSQL As Object, lrstmysqlmys As New ADODB.Recordset, xcdtt As Date, xcdtt2 As Date
 
@@ -166,33 +166,33 @@ Partial Public Class PmsRenrevia4
                 lrstmysqlp1 = New ADODB.Recordset
                 lrstmysqlp1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
                 If IsDBNull(lrstmysqlm2.Fields("mfromtot").Value) Then
-                    MR_addas = 0
+                    moneycr = 0
                 Else
                     ' Format rounds to two decimals and returns text, and Val turns it back into a
                     ' number for the total. For example, 1234.567 becomes "1234.57" and 0.5
                     ' becomes "0.50".
-                    MR_addas = Format(lrstmysqlm2.Fields("mfromtot").Value, "##########0.00")
+                    moneycr = Format(lrstmysqlm2.Fields("mfromtot").Value, "##########0.00")
                 End If
                 If IsDBNull(lrstmysqlv2.Fields("vfromtot").Value) Then
-                    MR_addby = 0
+                    vouchercr = 0
                 Else
-                    MR_addby = Format(lrstmysqlv2.Fields("vfromtot").Value, "##########0.00")
+                    vouchercr = Format(lrstmysqlv2.Fields("vfromtot").Value, "##########0.00")
                 End If
 
                 If IsDBNull(lrstmysqlj2.Fields("vfromtot").Value) Then
-                    lp354 = 0
+                    journalcr = 0
                 Else
-                    lp354 = Format(lrstmysqlj2.Fields("vfromtot").Value, "###########0.00")
+                    journalcr = Format(lrstmysqlj2.Fields("vfromtot").Value, "###########0.00")
                 End If
                 If IsDBNull(lrstmysqlb2.Fields("vfromtot").Value) Then
-                    lp703 = 0
+                    footercr = 0
                 Else
-                    lp703 = Format(lrstmysqlb2.Fields("vfromtot").Value, "#########0.00")
+                    footercr = Format(lrstmysqlb2.Fields("vfromtot").Value, "#########0.00")
                 End If
                 If IsDBNull(lrstmysqlmj2.Fields("vfromtot").Value) Then
-                    lp702 = 0
+                    mjournalcr = 0
                 Else
-                    lp702 = Format(lrstmysqlmj2.Fields("vfromtot").Value, "#########0.00")
+                    mjournalcr = Format(lrstmysqlmj2.Fields("vfromtot").Value, "#########0.00")
                 End If
 
             Else
@@ -248,72 +248,72 @@ Partial Public Class PmsRenrevia4
                     ' These five debit-side totals are added in the final sum. The five
                     ' credit-side totals from the other branch are subtracted.
                     If IsDBNull(lrstmysqlm.Fields("mtotot").Value) Then
-                        lcap = 0
+                        moneydr = 0
                     Else
-                        lcap = Format(lrstmysqlm.Fields("mtotot").Value, "##########0.00")
+                        moneydr = Format(lrstmysqlm.Fields("mtotot").Value, "##########0.00")
                     End If
                     If IsDBNull(lrstmysqlv.Fields("vtotot").Value) Then
-                        ltransferout = 0
+                        voucherdr = 0
                     Else
-                        ltransferout = Format(lrstmysqlv.Fields("vtotot").Value, "#########0.00")
+                        voucherdr = Format(lrstmysqlv.Fields("vtotot").Value, "#########0.00")
                     End If
                     If IsDBNull(lrstmysqlj.Fields("vtotot").Value) Then
-                        ltransferin = 0
+                        journaldr = 0
                     Else
-                        ltransferin = Format(lrstmysqlj.Fields("vtotot").Value, "########0.00")
+                        journaldr = Format(lrstmysqlj.Fields("vtotot").Value, "########0.00")
                     End If
                     If IsDBNull(lrstmysqlb.Fields("vtotot").Value) Then
-                        lp354_2 = 0
+                        footerdr = 0
                     Else
-                        lp354_2 = Format(lrstmysqlb.Fields("vtotot").Value, "##########0.00")
+                        footerdr = Format(lrstmysqlb.Fields("vtotot").Value, "##########0.00")
                     End If
                     If IsDBNull(lrstmysqlmj.Fields("vtotot").Value) Then
-                        lp703_2 = 0
+                        mjournaldr = 0
                     Else
-                        lp703_2 = Format(lrstmysqlmj.Fields("vtotot").Value, "#########0.00")
+                        mjournaldr = Format(lrstmysqlmj.Fields("vtotot").Value, "#########0.00")
                     End If
                 End If
             End If
             ' Both branches open these same recordsets with opposite sign filters, so the reads
             ' below serve either side.
             If IsDBNull(lrstmysqlp.Fields("billtot").Value) Then
-                totalbill62 = 0
+                saletot = 0
             Else
-                totalbill62 = Format(lrstmysqlp.Fields("billtot").Value, "##########0.00")
+                saletot = Format(lrstmysqlp.Fields("billtot").Value, "##########0.00")
             End If
             If IsDBNull(lrstmysqlp2.Fields("billtot").Value) Then
-                totalbill65 = 0
+                purchasetot = 0
             Else
-                totalbill65 = Format(lrstmysqlp2.Fields("billtot").Value, "###########0.00")
+                purchasetot = Format(lrstmysqlp2.Fields("billtot").Value, "###########0.00")
             End If
             If IsDBNull(lrstmysqlm1.Fields("billtot").Value) Then
-                tobptransfer = 0
+                transferintot = 0
             Else
-                tobptransfer = Format(lrstmysqlm1.Fields("billtot").Value, "#########0.00")
+                transferintot = Format(lrstmysqlm1.Fields("billtot").Value, "#########0.00")
             End If
-            tobpsale = 0
+            wholesaletot = 0
             If IsDBNull(lrstmysqlw.Fields("billtot").Value) Then
-                tobpsale = 0
+                wholesaletot = 0
             Else
-                tobpsale = Format(lrstmysqlw.Fields("billtot").Value, "#########0.00")
+                wholesaletot = Format(lrstmysqlw.Fields("billtot").Value, "#########0.00")
             End If
-            lcap_2 = 0
+            credittot = 0
             If IsDBNull(lrstmysqls.Fields("purtot").Value) Then
-                lcap_2 = 0
+                credittot = 0
             Else
-                lcap_2 = Format(lrstmysqls.Fields("purtot").Value, "##########0.00")
+                credittot = Format(lrstmysqls.Fields("purtot").Value, "##########0.00")
             End If
             If IsDBNull(lrstmysqlp1.Fields("purtot").Value) Then
-                lgrandtransferout_2 = 0
+                debittot = 0
             Else
-                lgrandtransferout_2 = Format(lrstmysqlp1.Fields("purtot").Value, "##########0.00")
+                debittot = Format(lrstmysqlp1.Fields("purtot").Value, "##########0.00")
             End If
             ls350001 = 0
             ls350001 = 0
             If IsDBNull(lrstmysqlt.Fields("billtot").Value) Then
-                ls101 = 0
+                transferouttot = 0
             Else
-                ls101 = Format(lrstmysqlt.Fields("billtot").Value, "#########0.00")
+                transferouttot = Format(lrstmysqlt.Fields("billtot").Value, "#########0.00")
             End If
             tobptransferin = 0
             lw400001 = 0
@@ -325,9 +325,9 @@ Partial Public Class PmsRenrevia4
             ' transfers-out and debit notes. Only the variables set by the branch that ran carry
             ' values. As a credit-side example: money 100, voucher 50, sale rounding 0.40 and
             ' purchase rounding -0.30 give -0.30 - (100 + 50 + 0.40) = -150.70.
-            ltobeadded = Val(lcap) + Val(ltransferout) + Val(ltransferin) + Val(lp354_2) + Val(lp703_2) _
-            + Val(tobptransferin) + Val(lw400001) + Val(lopening) + Val(lcap_2) _
-      + Val(totalbill65) + Val(tobptransfer) - (Val(MR_addas) + Val(MR_addby) + Val(lp354) + Val(lp703) + Val(lp702) + Val(totalbill62) + Val(tobpsale) + Val(ls101) + Val(ls350001) + Val(lgrandtransferout_2))
+            ltobeadded = Val(moneydr) + Val(voucherdr) + Val(journaldr) + Val(footerdr) + Val(mjournaldr) _
+            + Val(tobptransferin) + Val(lw400001) + Val(lopening) + Val(credittot) _
+      + Val(purchasetot) + Val(transferintot) - (Val(moneycr) + Val(vouchercr) + Val(journalcr) + Val(footercr) + Val(mjournalcr) + Val(saletot) + Val(wholesaletot) + Val(transferouttot) + Val(ls350001) + Val(debittot))
             ' State 1 is an open connection. Only this line and the early returns close it.
             If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
             ' The result is text such as "-150.70", not a Double.
