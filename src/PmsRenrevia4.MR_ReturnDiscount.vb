@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
         Dim x1 As New clsPmsErrorLog
         Dim ccon As New ADODB.Connection()
         ccon.Open(constring)
-        Dim s, sdate, s1, sdate1, s2, s3, s4 As Object
+        Dim s, s0, s1, s5, s2, s3, s4 As Object
         Dim tdate, edate As Date
         Dim rs As Double = 0
         Dim rs1 As Double = 0
@@ -98,16 +98,16 @@ Partial Public Class PmsRenrevia4
 
                     ' Mid takes characters 4-5, 1-2 and 7-10 of the date's text, so the date must
                     ' print as dd/mm/yyyy; that text becomes the literal #mm-dd-yyyy#.
-                    sdate = "select sum(sale." + itd + ") as billtot from  sale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " > 0 "
+                    s0 = "select sum(sale." + itd + ") as billtot from  sale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " > 0 "
 
                     s1 = "select sum(transferout." + itd + ") as billtot from  transferout where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " > 0 and postinginaccount = true"
 
 
-                    sdate1 = "select sum(wholesale." + itd + ") as billtot from  wholesale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " > 0 "
+                    s5 = "select sum(wholesale." + itd + ") as billtot from  wholesale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " > 0 "
 
                     ' UNION ALL keeps every subtotal. A plain UNION would drop equal rows, so a
                     ' sale total of 50 and a wholesale total of 50 would count once.
-                    s = "select sum(billtot) as temp from (" & sdate & Chr(13) & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & sdate1 & ") "
+                    s = "select sum(billtot) as temp from (" & s0 & Chr(13) & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s5 & ") "
 
 
                     tempm44 = Nothing
@@ -153,17 +153,17 @@ Partial Public Class PmsRenrevia4
 
                     ' Unlike the discount queries above, these five are limited to rows whose
                     ' pcode is this account.
-                    sdate = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
+                    s0 = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
                     s2 = "select sum(voucherdetail.dramount) as mtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
                     s1 = "select sum(journaldetail.dramount) as mtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
                     s3 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
 
-                    sdate1 = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
+                    s5 = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
 
 
                     ' Money, voucher, journal, footer and mjournal debits add into one total, so a
                     ' row counted in two of these tables counts twice.
-                    s = "select sum(mtotot) as temp from (" & sdate & Chr(13) & " UNION ALL " & Chr(13) & s2 & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s3 & " UNION ALL " & Chr(13) & sdate1 & ") "
+                    s = "select sum(mtotot) as temp from (" & s0 & Chr(13) & " UNION ALL " & Chr(13) & s2 & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s3 & " UNION ALL " & Chr(13) & s5 & ") "
                     tempm55 = Nothing
                     tempm55 = New ADODB.Recordset
                     tempm55.Open(s, ccon, 3)
@@ -183,12 +183,12 @@ Partial Public Class PmsRenrevia4
                     ' The same sources are read again with every sign test reversed, and credit
                     ' amounts are used in place of debit amounts.
                     If DC = 2 Then
-                        sdate = "select sum(sale." + itd + ") as billtot from  sale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " < 0 "
+                        s0 = "select sum(sale." + itd + ") as billtot from  sale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " < 0 "
                         s1 = "select sum(transferout." + itd + ") as billtot from  transferout where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " < 0 and postinginaccount = true"
 
 
-                        sdate1 = "select sum(wholesale." + itd + ") as billtot from  wholesale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " < 0 "
-                        s = "select sum(billtot) as temp from (" & sdate & Chr(13) & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & sdate1 & ") "
+                        s5 = "select sum(wholesale." + itd + ") as billtot from  wholesale where invdate between " + "#" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#" + " and " + "#" + Mid(edate, 4, 2) + "-" + Mid(edate, 1, 2) + "-" + Mid(edate, 7, 4) + "# and " + itd + " < 0 "
+                        s = "select sum(billtot) as temp from (" & s0 & Chr(13) & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s5 & ") "
 
                         tempm44 = Nothing
                         tempm44 = New ADODB.Recordset
@@ -230,15 +230,15 @@ Partial Public Class PmsRenrevia4
 
                         ' These credit totals follow the same five tables and the same account
                         ' filter as the debit totals in the DC 1 branch.
-                        sdate = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
+                        s0 = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
 
                         s2 = "select sum(voucherdetail.cramount) as mfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
                         s1 = "select sum(journaldetail.cramount) as mfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
                         s3 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
 
-                        sdate1 = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
+                        s5 = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between " & "#" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#" & " and " & "#" & Mid(edate, 4, 2) & "-" & Mid(edate, 1, 2) & "-" & Mid(edate, 7, 4) & "#" & ") and pcode = " & LTrim(Str(acc))
 
-                        s = "select sum(mfromtot) as temp from (" & sdate & Chr(13) & " UNION ALL " & Chr(13) & s2 & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s3 & " UNION ALL " & Chr(13) & sdate1 & ") "
+                        s = "select sum(mfromtot) as temp from (" & s0 & Chr(13) & " UNION ALL " & Chr(13) & s2 & " UNION ALL " & Chr(13) & s1 & " UNION ALL " & Chr(13) & s3 & " UNION ALL " & Chr(13) & s5 & ") "
                         tempm55 = Nothing
                         tempm55 = New ADODB.Recordset
                         tempm55.Open(s, ccon, 3)

@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         ' query that fails to open therefore adds nothing, and the State and IsDBNull checks below
         ' decide what is counted.
         On Error Resume Next
-        Dim ASONTOT, ASONTOT2, STR404, ASONTOTUNION, ASONTOTSALEPUR, debtamt, nameofac
+        Dim ASONTOT, ASONTOT2, OTHERADJAMT, ASONTOTUNION, ASONTOTSALEPUR, MJOURNALSQL, FOOTERSQL
         Dim clsPmsErrorLog1 As New clsPmsErrorLog
         Dim connectionstring As New Connection
         connectionstring.Open(constring)
@@ -251,14 +251,14 @@ Partial Public Class PmsRenrevia4
                 RSTOTHERADJ.Open(sqlstr, connectionstring, CursorTypeEnum.adOpenStatic)
                 If IsDBNull(RSTOTHERADJ.Fields("puractot").Value) = False Then
                     ' Both branches subtract the magnitude, so the sign of the sum does not
-                    ' matter. A sum of -50 or +50 lowers the total by 50. STR404 is a string and
+                    ' matter. A sum of -50 or +50 lowers the total by 50. OTHERADJAMT is a string and
                     ' is converted to a number in the subtraction.
                     If RSTOTHERADJ.Fields("puractot").Value > 0 Then
-                        STR404 = Format(RSTOTHERADJ.Fields("puractot").Value, "#########0.00")
-                        TOTSALERCB = TOTSALERCB - STR404
+                        OTHERADJAMT = Format(RSTOTHERADJ.Fields("puractot").Value, "#########0.00")
+                        TOTSALERCB = TOTSALERCB - OTHERADJAMT
                     Else
-                        STR404 = Format(RSTOTHERADJ.Fields("puractot").Value * (-1), "#########0.00")
-                        TOTSALERCB = TOTSALERCB - STR404
+                        OTHERADJAMT = Format(RSTOTHERADJ.Fields("puractot").Value * (-1), "#########0.00")
+                        TOTSALERCB = TOTSALERCB - OTHERADJAMT
                     End If
                 End If
             End If
@@ -348,11 +348,11 @@ Partial Public Class PmsRenrevia4
             ASONTOT = "select sum(moneydetail.cramount) as mtotfrom from  moneydetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
             ASONTOT2 = "select sum(voucherdetail.cramount) as mtotfrom from  voucherdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
             ASONTOTSALEPUR = "select sum(journaldetail.cramount) as mtotfrom from  journaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
-            debtamt = "select sum(mjournaldetail.cramount) as mtotfrom from  mjournaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
-            nameofac = "select sum(footerdetail.cramount) as mtotfrom from  footerdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
+            MJOURNALSQL = "select sum(mjournaldetail.cramount) as mtotfrom from  mjournaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
+            FOOTERSQL = "select sum(footerdetail.cramount) as mtotfrom from  footerdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
             ' This query assumes each of the five detail tables has its own mdate and pcode
             ' columns.
-            sqlstr = "select sum(mtotfrom) as mtotfrom2 from(" & ASONTOT & " union all " & ASONTOT2 & " union all " & ASONTOTSALEPUR & " union all " & debtamt & " union all " & nameofac & ")"
+            sqlstr = "select sum(mtotfrom) as mtotfrom2 from(" & ASONTOT & " union all " & ASONTOT2 & " union all " & ASONTOTSALEPUR & " union all " & MJOURNALSQL & " union all " & FOOTERSQL & ")"
             If RSTMTOTFROM.State = 1 Then RSTMTOTFROM.Close()
             RSTMTOTFROM = Nothing
             RSTMTOTFROM = New Recordset
@@ -360,9 +360,9 @@ Partial Public Class PmsRenrevia4
             ASONTOT = "select sum(moneydetail.dramount) as mtotto from  moneydetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
             ASONTOT2 = "select sum(voucherdetail.dramount) as mtotto from  voucherdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
             ASONTOTSALEPUR = "select sum(journaldetail.dramount) as mtotto from  journaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
-            debtamt = "select sum(mjournaldetail.dramount) as mtotto from  mjournaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
-            nameofac = "select sum(footerdetail.dramount) as mtotto from  footerdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
-            sqlstr = "select sum(mtotto) as mtotto2 from(" & ASONTOT & " union all " & ASONTOT2 & " union all " & ASONTOTSALEPUR & " union all " & debtamt & " union all " & nameofac & ")"
+            MJOURNALSQL = "select sum(mjournaldetail.dramount) as mtotto from  mjournaldetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
+            FOOTERSQL = "select sum(footerdetail.dramount) as mtotto from  footerdetail where mdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid$(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid$(cdtt2, 7, 4) & "# and pcode = " & LTrim(Str(PC))
+            sqlstr = "select sum(mtotto) as mtotto2 from(" & ASONTOT & " union all " & ASONTOT2 & " union all " & ASONTOTSALEPUR & " union all " & MJOURNALSQL & " union all " & FOOTERSQL & ")"
             If RSTMTOTTO.State = 1 Then RSTMTOTTO.Close()
             RSTMTOTTO = Nothing
             RSTMTOTTO = New Recordset
