@@ -17,7 +17,7 @@ Partial Public Class PmsRenrevia4
         ' Any failing statement is skipped and execution goes on with the next one, so errors
         ' never reach the caller.
         On Error Resume Next
-        Dim sat, opbal, s, mtax, mtaxable, netratepurchase, sgtot, sr, dgtot As Object
+        Dim saletax, opbal, s, mtax, mtaxable, linetax, sgtot, sr, dgtot As Object
         Dim mjcramount, jcramount, jdramount, mjdramount As Object
         Dim conn As New ADODB.Connection
         conn.Open(Constring)
@@ -43,7 +43,7 @@ Partial Public Class PmsRenrevia4
         moneyamo = 0.0
         cashamo = 0.0
         currentbalance = 0.0
-        sat = 0
+        saletax = 0
         opbal = 0
         If IsNothing(xMytablep333) = False Then
             qp2 = Nothing
@@ -104,7 +104,7 @@ Partial Public Class PmsRenrevia4
 
             mtax = 0
             mtaxable = 0
-            netratepurchase = 0
+            linetax = 0
             '-------------------------------------------------------------------------------------------------------------------
 
 qstk:
@@ -131,14 +131,14 @@ qstk:
                 End If
                 ' Purchase lines pass excise plus cstsuffered as an extra tax base. Val turns the
                 ' result into a number before it is added to the purchase tax total.
-                netratepurchase = TaxCal(qp.Fields("purchaserate").Value, mrpamount, qp.Fields("qtybilled").Value, qp.Fields("qtyfree").Value, qp.Fields("discountper").Value, taxtype, qp.Fields("excise").Value + qp.Fields("cstsuffered").Value, acc, 0, 0, 0, 0, 0, "")
-                mtax = mtax + Val(netratepurchase)
+                linetax = TaxCal(qp.Fields("purchaserate").Value, mrpamount, qp.Fields("qtybilled").Value, qp.Fields("qtyfree").Value, qp.Fields("discountper").Value, taxtype, qp.Fields("excise").Value + qp.Fields("cstsuffered").Value, acc, 0, 0, 0, 0, 0, "")
+                mtax = mtax + Val(linetax)
 
                 qp.MoveNext()
             End While
 
         '-------------------------------------------------------------------
-        netratepurchase = 0
+        linetax = 0
 ptirawak:
         ' Inward transfers count only when their header has postinginaccount set. They add to the
         ' same total as purchases.
@@ -156,16 +156,16 @@ ptirawak:
             Else
                 mrpamount = qp.Fields("mrp").Value
             End If
-            netratepurchase = TaxCal(qp.Fields("purchaserate").Value, mrpamount, qp.Fields("qtybilled").Value, qp.Fields("qtyfree").Value, qp.Fields("discountper").Value, taxtype, qp.Fields("excise").Value + qp.Fields("cstsuffered").Value, acc, 0, 0, 0, 0, 0, "")
-            mtax = mtax + Val(netratepurchase)
+            linetax = TaxCal(qp.Fields("purchaserate").Value, mrpamount, qp.Fields("qtybilled").Value, qp.Fields("qtyfree").Value, qp.Fields("discountper").Value, taxtype, qp.Fields("excise").Value + qp.Fields("cstsuffered").Value, acc, 0, 0, 0, 0, 0, "")
+            mtax = mtax + Val(linetax)
             qp.MoveNext()
         End While
 
         '-------------------------------------------------------------------
         mtaxable = 0
-        netratepurchase = 0
+        linetax = 0
 ptstawak:
-        ' Sales have no postinginaccount condition, unlike transfers. Their tax goes into sat,
+        ' Sales have no postinginaccount condition, unlike transfers. Their tax goes into saletax,
         ' which is subtracted in the final balance.
         s = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where invdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
          & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
@@ -182,16 +182,16 @@ ptstawak:
             End If
             ' taxrateas is never assigned, so it is passed as 0. Sales also pass disfornet plus
             ' discountrs and orgrate, which purchases do not.
-            netratepurchase = TaxCal(qs.Fields("rate").Value, mrpamount, qs.Fields("quantity").Value, qs.Fields("freequantity").Value, qs.Fields("discountper").Value, qs.Fields("taxper").Value, taxrateas, acc, 0, (qs.Fields("disfornet").Value + qs.Fields("discountrs").Value), qs.Fields("orgrate").Value, 0, 0, "")
-            sat = sat + Val(netratepurchase)
+            linetax = TaxCal(qs.Fields("rate").Value, mrpamount, qs.Fields("quantity").Value, qs.Fields("freequantity").Value, qs.Fields("discountper").Value, qs.Fields("taxper").Value, taxrateas, acc, 0, (qs.Fields("disfornet").Value + qs.Fields("discountrs").Value), qs.Fields("orgrate").Value, 0, 0, "")
+            saletax = saletax + Val(linetax)
             qs.MoveNext()
         End While
 
         '-------------------------------------------------
-        netratepurchase = 0
+        linetax = 0
 
         ' Outward transfers with postinginaccount set are subtracted together with sales, through
-        ' sat.
+        ' saletax.
         s = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where invdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
          & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qs = Nothing
@@ -206,8 +206,8 @@ ptstawak:
             Else
                 mrpamount = qs.Fields("mrp").Value
             End If
-            netratepurchase = TaxCal(qs.Fields("rate").Value, mrpamount, qs.Fields("quantity").Value, qs.Fields("freequantity").Value, qs.Fields("discountper").Value, (qs.Fields("taxper").Value), taxrateas, acc, 0, (qs.Fields("disfornet").Value + qs.Fields("discountrs").Value), qs.Fields("orgrate").Value, 0, 0, "")
-            sat = sat + Val(netratepurchase)
+            linetax = TaxCal(qs.Fields("rate").Value, mrpamount, qs.Fields("quantity").Value, qs.Fields("freequantity").Value, qs.Fields("discountper").Value, (qs.Fields("taxper").Value), taxrateas, acc, 0, (qs.Fields("disfornet").Value + qs.Fields("discountrs").Value), qs.Fields("orgrate").Value, 0, 0, "")
+            saletax = saletax + Val(linetax)
             qs.MoveNext()
         End While
 
@@ -225,7 +225,7 @@ ptstawak:
         qs.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Dim scheme As Object
         Dim reportrate As Double
-        Dim crrea, dream, totcr As Double
+        Dim schemebilled, schemefree, lineamt As Double
         Dim pluspos, schemelen, schemetotal As Object
         While qs.EOF = False
             ' For status F, B or E the taxable rate comes from rate1 and the scheme. For status P
@@ -233,29 +233,29 @@ ptstawak:
             If qs.Fields("status").Value = "F" Or qs.Fields("status").Value = "B" Or qs.Fields("status").Value = "E" Then
                 scheme = qs.Fields("scheme").Value
                 If scheme = "" Then
-                    totcr = qs.Fields("rate1").Value * qs.Fields("quantity").Value
+                    lineamt = qs.Fields("rate1").Value * qs.Fields("quantity").Value
                 Else
                     ' A scheme "a+b" charges a units in every a+b. For example, scheme "10+2" with
-                    ' rate1 12 and quantity 6 gives totcr = 10*12/12*6 = 60, so reportrate = 60/6
+                    ' rate1 12 and quantity 6 gives lineamt = 10*12/12*6 = 60, so reportrate = 60/6
                     ' = 10.
                     pluspos = InStr(scheme, "+")
                     schemelen = Len(LTrim(RTrim(scheme)))
                     ' Formatting and assigning back to a Double rounds each scheme part to two
                     ' decimals.
-                    crrea = VB.Strings.Format(VB.Val(Mid(scheme, 1, pluspos - 1)), "########0.00")
-                    dream = VB.Strings.Format(VB.Val(Mid(scheme, pluspos + 1, schemelen)), "#######0.00")
-                    schemetotal = crrea + dream
+                    schemebilled = VB.Strings.Format(VB.Val(Mid(scheme, 1, pluspos - 1)), "########0.00")
+                    schemefree = VB.Strings.Format(VB.Val(Mid(scheme, pluspos + 1, schemelen)), "#######0.00")
+                    schemetotal = schemebilled + schemefree
 
                     ' A scheme whose parts sum to zero gives a zero amount instead of dividing by
                     ' zero.
                     If schemetotal <> 0 Then
-                        totcr = (((crrea) * (qs.Fields("rate1").Value)) / schemetotal) * (qs.Fields("quantity").Value)
+                        lineamt = (((schemebilled) * (qs.Fields("rate1").Value)) / schemetotal) * (qs.Fields("quantity").Value)
                     Else
-                        totcr = 0
+                        lineamt = 0
                     End If
 
                 End If
-                reportrate = ((totcr) / qs.Fields("quantity").Value)
+                reportrate = ((lineamt) / qs.Fields("quantity").Value)
 
             Else
                 reportrate = 0
@@ -298,24 +298,24 @@ ptstawak:
             If qs.Fields("status").Value = "F" Or qs.Fields("status").Value = "B" Or qs.Fields("status").Value = "E" Then
                 scheme = qs.Fields("scheme").Value
                 If scheme = "" Then
-                    totcr = qs.Fields("rate1").Value * qs.Fields("quantity").Value
+                    lineamt = qs.Fields("rate1").Value * qs.Fields("quantity").Value
                 Else
                     pluspos = InStr(scheme, "+")
                     schemelen = Len(LTrim(RTrim(scheme)))
                     ' Unlike the credit-note branch, the scheme parts here are not rounded before
                     ' use.
-                    crrea = Val(Mid(scheme, 1, pluspos - 1))
-                    dream = Val(Mid(scheme, pluspos + 1, schemelen))
-                    schemetotal = crrea + dream
+                    schemebilled = Val(Mid(scheme, 1, pluspos - 1))
+                    schemefree = Val(Mid(scheme, pluspos + 1, schemelen))
+                    schemetotal = schemebilled + schemefree
                     If schemetotal <> 0 Then
-                        totcr = (((crrea) * (qs.Fields("rate1").Value)) / schemetotal) * (qs.Fields("quantity").Value)
+                        lineamt = (((schemebilled) * (qs.Fields("rate1").Value)) / schemetotal) * (qs.Fields("quantity").Value)
                     Else
-                        totcr = 0
+                        lineamt = 0
                     End If
 
 
                 End If
-                reportrate = ((totcr) / qs.Fields("quantity").Value)
+                reportrate = ((lineamt) / qs.Fields("quantity").Value)
             Else
                 reportrate = 0
                 If qs.Fields("status").Value = "P" Then
@@ -455,7 +455,7 @@ ptstawak:
         ' 0, so they add nothing. For example, an opening balance of 100 with debit sums 20,
         ' return tax 5 and purchase tax 30, against credit sums 10, sales tax 50 and debit-note
         ' tax 4, gives 155 - 64 = 91.
-        currentbalance = ((Val(money_dr_string)) + (Val(voucher_dr_string)) + (Val(journal_dr_string)) + (Val(mjournal_dr_string)) + (Val(mjcramount)) + (Val(jcramount)) + Val(opbal) + (Val(JOURNAL_JOURNALDETAIL_STRING)) + (Val(sgtot)) + (Val(mtax))) - ((Val(money_cr_string)) + (Val(voucher_cr_string)) + (Val(journal_cr_string)) + (Val(mjournal_cr_string)) + (Val(sat)) + (Val(jdramount)) + (Val(mjdramount)) + (Val(VOUCHER_VOUCHERDETAIL_STRING)) + (Val(MONEY_MONEYDETAIL_STRING)) + (Val(dgtot)))
+        currentbalance = ((Val(money_dr_string)) + (Val(voucher_dr_string)) + (Val(journal_dr_string)) + (Val(mjournal_dr_string)) + (Val(mjcramount)) + (Val(jcramount)) + Val(opbal) + (Val(JOURNAL_JOURNALDETAIL_STRING)) + (Val(sgtot)) + (Val(mtax))) - ((Val(money_cr_string)) + (Val(voucher_cr_string)) + (Val(journal_cr_string)) + (Val(mjournal_cr_string)) + (Val(saletax)) + (Val(jdramount)) + (Val(mjdramount)) + (Val(VOUCHER_VOUCHERDETAIL_STRING)) + (Val(MONEY_MONEYDETAIL_STRING)) + (Val(dgtot)))
 
         If conn.State = ConnectionState.Open Then
             conn.Close()

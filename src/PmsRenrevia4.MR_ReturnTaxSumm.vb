@@ -29,10 +29,10 @@ Partial Public Class PmsRenrevia4
         Dim Mtotal As Double
 
         Dim ST, MS, MV, MJ As Object
-        Dim Mmoneyamount, Mcreditamount2, Mmoneyamount2 As Object
-        Dim Mcreditamount, Msaleamount, Mpurchaseamount, Mtransferinamount, Mtransferoutamount As Object
+        Dim Moutputtax, Mcreditamount2, Mmoneyamount2 As Object
+        Dim Mledgerdr, Msaleamount, Mpurchaseamount, Mtransferinamount, Mtransferoutamount As Object
         Dim Mcreditnoteamount, Mdebitnoteamount, Mtaxtobeceditedtotal, Mvoucheramount, Mjournalamount As Object
-        Dim Mopeningamount, Mclosingamount, Mdebitamount2, Mtaxtobedebitedtotal, Mbalanceamount, Mdebitamount As Object
+        Dim Mopeningamount, Mclosingamount, Mdebitamount2, Mtaxtobedebitedtotal, Mbalanceamount, Minputtax As Object
         Dim Mcreditamount3, Mdebitamount3, pplist As Object
 
         Dim rsday As Recordset = New Recordset
@@ -57,7 +57,7 @@ Partial Public Class PmsRenrevia4
         Dim rsparty As Recordset = New Recordset
         Dim rsleft As Recordset = New Recordset
         Dim rsright As Recordset = New Recordset
-        Dim rsmoney As Recordset = New Recordset
+        Dim rsbilltax As Recordset = New Recordset
         Dim rsmdebit As Recordset = New Recordset
 
         Mcrtotal = 0
@@ -65,7 +65,7 @@ Partial Public Class PmsRenrevia4
         Mbalance = 0
         Mnetamount = 0
         Mtotal = 0
-        Mmoneyamount = 0
+        Moutputtax = 0
         Mcreditamount2 = 0
         If Not IsNothing(xMytablep333) Then
             rsparty = Nothing
@@ -118,7 +118,7 @@ Partial Public Class PmsRenrevia4
             End If
 
             xyear2 = cdtt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-            Mcreditamount = 0
+            Mledgerdr = 0
             Msaleamount = 0
             Mpurchaseamount = 0
             Mtransferinamount = 0
@@ -128,13 +128,13 @@ Partial Public Class PmsRenrevia4
             Mtaxtobeceditedtotal = 0
             Mvoucheramount = 0
             Mjournalamount = 0
-            Mmoneyamount = 0
+            Moutputtax = 0
             Mopeningamount = 0
             Mclosingamount = 0
             Mdebitamount2 = 0
             Mtaxtobedebitedtotal = 0
             Mbalanceamount = 0
-            Mdebitamount = 0
+            Minputtax = 0
             Dim pp As String
             Dim dra As System.Data.DataTable = New System.Data.DataTable
             ' Only accounts with accounttype 20 are treated as tax ledger accounts. Their pcodes
@@ -183,18 +183,18 @@ Partial Public Class PmsRenrevia4
                 MJ = "select sum(prodtax)as ss from  debit where debit.creditdate between #" & Mid(xyear2, 4, 2) & "-" & Mid(xyear2, 1, 2) & "-" & Mid(xyear2, 7, 4) & "# and #" & Mid(xyear1, 4, 2) & "-" & Mid(xyear1, 1, 2) & "-" & Mid(xyear1, 7, 4) & "# and postinginaccount = true "
 
                 ST = "select sum(ss) as ss2 from (" & MS & " union all " & MV & " union all " & MJ & ")"
-                If rsmoney.State = ConnectionState.Open Then
-                    rsmoney.Close()
+                If rsbilltax.State = ConnectionState.Open Then
+                    rsbilltax.Close()
                 End If
-                rsmoney = Nothing
-                rsmoney = New ADODB.Recordset
-                rsmoney.Open(ST, cnT, CursorTypeEnum.adOpenStatic)
+                rsbilltax = Nothing
+                rsbilltax = New ADODB.Recordset
+                rsbilltax.Open(ST, cnT, CursorTypeEnum.adOpenStatic)
 
-                If IsDBNull(rsmoney.Fields("ss2").Value) = True Then
+                If IsDBNull(rsbilltax.Fields("ss2").Value) = True Then
                 Else
                     ' Format rounds to two decimals and returns text. The late-bound addition to
                     ' the Object 0 turns it back into a number.
-                    Mmoneyamount = Mmoneyamount + Format(rsmoney.Fields("ss2").Value, "##########0.00")
+                    Moutputtax = Moutputtax + Format(rsbilltax.Fields("ss2").Value, "##########0.00")
                 End If
 
                 ' A NULL total means no credit postings to tax accounts in the range, so it counts
@@ -227,25 +227,25 @@ Partial Public Class PmsRenrevia4
                     MJ = "select sum(prodtax)as ss from transferin where transferin.sdate between #" & Mid(xyear2, 4, 2) & "-" & Mid(xyear2, 1, 2) & "-" & Mid(xyear2, 7, 4) & "# and #" & Mid(xyear1, 4, 2) & "-" & Mid(xyear1, 1, 2) & "-" & Mid(xyear1, 7, 4) & "# and postinginaccount = true"
                     ST = "select sum(ss) as ss2 from (" & MS & " union all " & MV & " union all " & MJ & ")"
 
-                    If rsmoney.State = ConnectionState.Open Then
-                        rsmoney.Close()
+                    If rsbilltax.State = ConnectionState.Open Then
+                        rsbilltax.Close()
                     End If
-                    rsmoney = Nothing
-                    rsmoney = New ADODB.Recordset
-                    rsmoney.Open(ST, cnT, CursorTypeEnum.adOpenStatic)
-                    If IsDBNull(rsmoney.Fields("ss2").Value) = True Then
+                    rsbilltax = Nothing
+                    rsbilltax = New ADODB.Recordset
+                    rsbilltax.Open(ST, cnT, CursorTypeEnum.adOpenStatic)
+                    If IsDBNull(rsbilltax.Fields("ss2").Value) = True Then
 
                     Else
-                        Mdebitamount = Mdebitamount + Format(rsmoney.Fields("ss2").Value, "###########0.00")
+                        Minputtax = Minputtax + Format(rsbilltax.Fields("ss2").Value, "###########0.00")
                     End If
                     Mmoneyamount2 = 0
 
                     If IsDBNull(rsmtot.Fields("mtotot2").Value) Then
-                        Mcreditamount = 0
+                        Mledgerdr = 0
                     Else
                         ' Although the variable is named as a credit amount, it holds the sum of
                         ' debit postings (dramount) to the tax accounts.
-                        Mcreditamount = Format(rsmtot.Fields("mtotot2").Value, "#########0.00")
+                        Mledgerdr = Format(rsmtot.Fields("mtotot2").Value, "#########0.00")
                     End If
 
                 Else
@@ -259,7 +259,7 @@ Partial Public Class PmsRenrevia4
             ' For DC=1 only the first and third terms are set, so the result is debits to tax
             ' accounts plus input tax. For DC=2 only the subtracted terms are set, so the result
             ' is negative: 100 of credits plus 250 of output tax gives -350.
-            Mtotal = Val(Mcreditamount) + Val(Mcreditamount2) + Val(Mdebitamount) - (Val(Mtaxtobeceditedtotal) + Val(Mmoneyamount))
+            Mtotal = Val(Mledgerdr) + Val(Mcreditamount2) + Val(Minputtax) - (Val(Mtaxtobeceditedtotal) + Val(Moutputtax))
 
             If rsmfromtot.State = ConnectionState.Open Then
                 rsmfromtot.Close()
@@ -267,8 +267,8 @@ Partial Public Class PmsRenrevia4
             If rsmtot.State = ConnectionState.Open Then
                 rsmtot.Close()
             End If
-            If rsmoney.State = ConnectionState.Open Then
-                rsmoney.Close()
+            If rsbilltax.State = ConnectionState.Open Then
+                rsbilltax.Close()
             End If
             If rsparty.State = ConnectionState.Open Then
                 rsparty.Close()
