@@ -16,11 +16,11 @@ Partial Public Class PmsRenrevia4
 		Dim db As Double
 		Dim mTOT As Object
 		Dim mfromtot As Object
-        Dim vtotot As Object
-		Dim vfromtot As Object
+        Dim vouchercr As Object
+		Dim journalcr As Object
 		Dim ss As Object
 		Dim ltot As Object
-		Dim ALV, AEV, AQV As Object
+		Dim moneydr, voucherdr, journaldr As Object
 		Dim Tot10, Tot40 As Object
 		Dim GED, ED40 As Object
 		Dim Tax40, totccnt As Object
@@ -104,16 +104,16 @@ Partial Public Class PmsRenrevia4
 		End If
 		
 		xdate = cdtt
-		ALV = 0
-		AEV = 0
-		AQV = 0
+		moneydr = 0
+		voucherdr = 0
+		journaldr = 0
 		Tot10 = 0
 		Tot40 = 0
 		GED = 0
 		ED40 = 0
 		mfromtot = 0
-		vtotot = 0
-		vfromtot = 0
+		vouchercr = 0
+		journalcr = 0
 		ss = 0
 		Tax40 = 0
 		totccnt = 0
@@ -174,14 +174,14 @@ Partial Public Class PmsRenrevia4
 				mfromtot = Format(Mytablepp18.Fields("mfromtot").Value, "#########0.00")
 			End If
 			If IsDBNull(Mytablepp13.Fields("vfromtot").Value) = True Then
-				vtotot = 0
+				vouchercr = 0
 			Else
-				vtotot = Format(Mytablepp13.Fields("vfromtot").Value, "###########0.00")
+				vouchercr = Format(Mytablepp13.Fields("vfromtot").Value, "###########0.00")
 			End If
 			If IsDBNull(Mytablejj13.Fields("vfromtot").Value) = True Then
-				vfromtot = 0
+				journalcr = 0
 			Else
-				vfromtot = Format(Mytablejj13.Fields("vfromtot").Value, "#########0.00")
+				journalcr = Format(Mytablejj13.Fields("vfromtot").Value, "#########0.00")
 			End If
 		ElseIf DC = 1 Then  
             '----------------MONEY RECEIVED AND VOUCHER MADE----AGAINST SALE OTHER NOTE----AS SECOND PARTY ,NOT PURCHASE------------
@@ -220,19 +220,19 @@ Partial Public Class PmsRenrevia4
 			'  20-11-2008
 			PUROTHER = 0
 			If IsDBNull(Mytableqq7.Fields("mtotot").Value) = True Then
-				ALV = 0
+				moneydr = 0
 			Else
-				ALV = Format(Mytableqq7.Fields("mtotot").Value, "#########0.00")
+				moneydr = Format(Mytableqq7.Fields("mtotot").Value, "#########0.00")
 			End If
 			If IsDBNull(Mytableqq5.Fields("vtotot").Value) = True Then
-				AEV = 0
+				voucherdr = 0
 			Else
-				AEV = Format(Mytableqq5.Fields("vtotot").Value, "#########0.00")
+				voucherdr = Format(Mytableqq5.Fields("vtotot").Value, "#########0.00")
 			End If
 			If IsDBNull(Mytableqj5.Fields("vtotot").Value) = True Then
-				AQV = 0
+				journaldr = 0
 			Else
-				AQV = Format(Mytableqj5.Fields("vtotot").Value, "#########0.00")
+				journaldr = Format(Mytableqj5.Fields("vtotot").Value, "#########0.00")
 			End If
 		End If
 		
@@ -243,7 +243,7 @@ Partial Public Class PmsRenrevia4
 		' add to the balance. Payments, journal and voucher credits, sale tax, transfer-out tax
 		' and debit-note tax subtract from it. Tot10, Tot40, mTOT, GED, Tax40, totccnt,
 		' GCRCHARGEDt and FR are always 0 here, so they change nothing.
-		db = Val(ALV) + Val(AEV) + Val(AQV) + Val(Tot10) + Val(Tot40) + Val(mTOT) + Val(GED) + Val(lnn) + Val(lo) - (Val(mfromtot) + Val(vtotot) + Val(vfromtot) + Val(ss) + Val(Tax40) + Val(totccnt) + Val(GCRCHARGEDt) + Val(FR) + Val(ltot)) 'completed on 14.11.2006
+		db = Val(moneydr) + Val(voucherdr) + Val(journaldr) + Val(Tot10) + Val(Tot40) + Val(mTOT) + Val(GED) + Val(lnn) + Val(lo) - (Val(mfromtot) + Val(vouchercr) + Val(journalcr) + Val(ss) + Val(Tax40) + Val(totccnt) + Val(GCRCHARGEDt) + Val(FR) + Val(ltot)) 'completed on 14.11.2006
 		' State 1 means the connection is open.
 		If CN3.State = 1 Then
 			CN3.Close()

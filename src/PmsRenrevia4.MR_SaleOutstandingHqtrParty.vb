@@ -22,13 +22,13 @@ Partial Public Class PmsRenrevia4
         Dim SaleRepCounter
         Dim GetHqtr
         Dim I
-        Dim mobile
-        Dim P_Code
-        Dim RecNo
+        Dim cityphone
+        Dim distno
+        Dim invdatestr
         Dim mgross
         Dim mname
         Dim HQR
-        Dim debitamount
+        Dim dueamt
         Dim creditlimit
         Dim TotalRec
         Dim count
@@ -65,7 +65,7 @@ Partial Public Class PmsRenrevia4
         Dim SaleSQL As String
         Dim chkqry As String
         Dim counter1 As Integer
-        Dim PmsDNo As String
+        Dim insertsql As String
         Dim invdate As Date
 
         'Recordset
@@ -329,13 +329,13 @@ Partial Public Class PmsRenrevia4
         pmsRs = New ADODB.Recordset
         pmsRs.Open(chkqry, pmsDB, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        mobile = ""
-        P_Code = 0
-        RecNo = ""
+        cityphone = ""
+        distno = 0
+        invdatestr = ""
         mgross = 0
         mname = ""
         HQR = ""
-        debitamount = 0
+        dueamt = 0
         creditlimit = 1000
         TotalRec = TotalRec + 1
         count = count + 1
@@ -463,35 +463,35 @@ Partial Public Class PmsRenrevia4
 
         pmsDB.Execute("delete from temp1")
 
-        PmsDNo = ""
+        insertsql = ""
         If mRcd > 0 Then
             While Not pmsRs2.EOF
                 lpartyname = pmsRs2.Fields("Party").Value.ToString().Replace("'", "''")
 
 
-                mobile = pmsRs2.Fields("City").Value.ToString().Replace("'", "''")
+                cityphone = pmsRs2.Fields("City").Value.ToString().Replace("'", "''")
                 If Not IsDBNull(pmsRs2.Fields("Ph1").Value) Then
                     If Len(pmsRs2.Fields("Ph1").Value) > 0 Then
-                        mobile = mobile & "," & pmsRs2.Fields("Ph1").Value.ToString().Replace("'", "''")
+                        cityphone = cityphone & "," & pmsRs2.Fields("Ph1").Value.ToString().Replace("'", "''")
                     End If
                 End If
 
 
-                P_Code = Val(pmsRs2.Fields("districtno").Value.ToString())
+                distno = Val(pmsRs2.Fields("districtno").Value.ToString())
 
                 invdate = pmsRs2.Fields("Invdt").Value
-                RecNo = pmsRs2.Fields("Invdate").Value.ToString()
+                invdatestr = pmsRs2.Fields("Invdate").Value.ToString()
                 HQR = pmsRs2.Fields("HQR").Value.ToString().Replace("'", "''")
-                debitamount = Val(pmsRs2.Fields("Dueamt2").Value.ToString())
+                dueamt = Val(pmsRs2.Fields("Dueamt2").Value.ToString())
 
                 Dim tempacc As String = ""
                 If mAccs <> "" Then
                     tempacc = mAccs.Replace("'", "")
                 End If
-                PmsDNo = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble,dstring4) values ('" & lpartyname & "','" & mobile & "'," & P_Code & ",'" & invdate & "','" & RecNo & "','" & HQR & "'," & debitamount & ",'" & tempacc & "')"
+                insertsql = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble,dstring4) values ('" & lpartyname & "','" & cityphone & "'," & distno & ",'" & invdate & "','" & invdatestr & "','" & HQR & "'," & dueamt & ",'" & tempacc & "')"
 
 
-                pmsDB.Execute(PmsDNo)
+                pmsDB.Execute(insertsql)
                 str3 = pmsRs2.Fields("Party").Value.ToString
                 pmsRs2.MoveNext()
 
@@ -503,7 +503,7 @@ Partial Public Class PmsRenrevia4
         End If
 
         pmsDB.Execute("delete from temp333")
-        PmsDNo = ""
+        insertsql = ""
         RCnt = 0
         pmsRs2 = Nothing
         pmsRs2 = New ADODB.Recordset
@@ -514,9 +514,9 @@ Partial Public Class PmsRenrevia4
         mRcd = pmsRs2.RecordCount
         While pmsRs2.State = 1 AndAlso Not pmsRs2.EOF
             HQR = pmsRs2.Fields("Invdt").Value
-            PmsDNo = "insert into temp333(dstring) values ('" & HQR & "')"
+            insertsql = "insert into temp333(dstring) values ('" & HQR & "')"
 
-            pmsDB.Execute(PmsDNo)
+            pmsDB.Execute(insertsql)
             pmsRs2.MoveNext()
         End While
 

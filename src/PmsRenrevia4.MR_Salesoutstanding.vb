@@ -138,7 +138,7 @@ Partial Public Class PmsRenrevia4
         '=============================================
         Dim sql As String
         Dim Caption As String
-        Dim optt, bottom As String
+        Dim optt, pcodelist As String
         d1 = Format(cdt1, "MM\/dd\/yyyy")
         d2 = Format(cdt2, "MM\/dd\/yyyy")
         ' These parameters are ByVal, so this assignment changes only the local copies.
@@ -162,36 +162,36 @@ Partial Public Class PmsRenrevia4
                 conn.Close()
                 Exit Function
             Else
-                Dim dem As Integer
-                dem = 0
+                Dim tickcount As Integer
+                tickcount = 0
                 ' Column 1 holds the tick flag and column 3 the party code. The codes are joined
                 ' as a comma list.
                 For it = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 1) = 1 Then
-                        If bottom = "" Then
-                            bottom = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
+                        If pcodelist = "" Then
+                            pcodelist = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
                         Else
-                            bottom = bottom & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
+                            pcodelist = pcodelist & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
                         End If
                         i = i + 1
-                        dem = dem + 1
+                        tickcount = tickcount + 1
                     End If
                 Next
                 ' With nothing ticked, every listed supplier is taken.
-                If dem = 0 Then
+                If tickcount = 0 Then
                     For it = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 1) = 0 Then
-                            If bottom = "" Then
-                                bottom = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
+                            If pcodelist = "" Then
+                                pcodelist = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
                             Else
-                                bottom = bottom & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
+                                pcodelist = pcodelist & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(it), 3)
                             End If
                         End If
                     Next
 
 
                 End If
-                If bottom = "" Then
+                If pcodelist = "" Then
                     MsgBox("Supplier Not Found... Exiting....!!!")
                     conn.Close()
                     Exit Function
@@ -210,9 +210,9 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 4) = d2
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
-        DispRecord(DispStack, 7) = bottom
+        DispRecord(DispStack, 7) = pcodelist
 
-        MR_Salesduereport(myform, constring, d1, d2, cdt1, cdt2, bottom, LoginOperator)
+        MR_Salesduereport(myform, constring, d1, d2, cdt1, cdt2, pcodelist, LoginOperator)
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         conn.Close()
