@@ -417,15 +417,15 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = Cproduct1
         DispRecord(DispStack, 8) = cpcProd
-        DispRecord(DispStack, 9) = CStr(pProductnames)
-        DispRecord(DispStack, 10) = CStr(pNumbers)
+        DispRecord(DispStack, 9) = pProductnames
+        DispRecord(DispStack, 10) = pNumbers
         DispRecord(DispStack, 11) = ClickResult
         DispRecord(DispStack, 12) = WithTransction
-        DispRecord(DispStack, 13) = CStr(CgProdCode)
-        DispRecord(DispStack, 14) = CStr(cpc)
+        DispRecord(DispStack, 13) = CgProdCode
+        DispRecord(DispStack, 14) = cpc
 
         'Just Call Print Function Like This
-        MR_ExtractRegister(myform, constring, cdatefrom, cdtto, cdt1, cdt2, Cproduct1, cpcProd, CStr(pProductnames), CStr(pNumbers), ClickResult, CStr(cgname), WithTransction, CStr(CgProdCode), CStr(cpc), LoginOperator, RptMenuPath, RptLegend, letterformat)
+        MR_ExtractRegister(myform, constring, cdatefrom, cdtto, cdt1, cdt2, Cproduct1, cpcProd, pProductnames, pNumbers, ClickResult, cgname, WithTransction, CgProdCode, cpc, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
         ' retval11 must already exist; the caller gets the new stack depth under "1" and the
         ' record array under "2".

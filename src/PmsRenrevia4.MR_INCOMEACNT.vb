@@ -136,7 +136,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' The range start is the requested cdtt, not yearfrom. yearfrom only serves as the lower
         ' bound check above.
-        [cdate] = CDate(cdtt).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        [cdate] = cdtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         cdate2 = CDate(cdate2).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         ' OS holds the round-off column name spliced into the queries below, and it is set only

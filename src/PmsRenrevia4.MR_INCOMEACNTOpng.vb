@@ -166,7 +166,7 @@ Partial Public Class PmsRenrevia4
 
         ' From here the range starts at cdtt, not at yearfrom. BETWEEN includes both end
         ' dates.
-        tdt = CDate(cdtt).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        tdt = cdtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         ttm = CDate(ttm).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         ' When acc is 15 or 8, the bill tables are summed on roundedoff.
         If (acc = 15) Then

@@ -246,7 +246,7 @@ Partial Public Class PmsRenrevia4
 
                     ' Only the party name has its quotes doubled. The credit and paid amounts go
                     ' in as numeric literals.
-                    dg = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(tstr1, "'", "''") & "','" & t2date & "','" & tstr10 & "','" & tstr12 & "'," & Replace(CStr(t2cramt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & tstr11 & ")"
+                    dg = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(tstr1, "'", "''") & "','" & t2date & "','" & tstr10 & "','" & tstr12 & "'," & Replace(t2cramt, Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & tstr11 & ")"
                     conn.Execute(dg)
                     rs.MoveNext()
                     If rs1.State = 1 Then

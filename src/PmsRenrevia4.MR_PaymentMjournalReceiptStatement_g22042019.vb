@@ -125,7 +125,7 @@ Partial Public Class PmsRenrevia4
             ' Only the day part of the date is kept.
             RbDate = CDate(P_Dt1).Date
         Else
-            RbDate = CDate(P_date).Date
+            RbDate = P_date.Date
         End If
         Asname = ""
         Assamn = ""

@@ -97,7 +97,7 @@ Partial Public Class PmsRenrevia4
         xtr10 = mytablexxx.Fields("accounttype").Value
         ' The end of the range is one day before cdtt, so movements dated cdtt itself are left out
         ' of the balance.
-        elf = CDate(cdtt).AddDays(-1)
+        elf = cdtt.AddDays(-1)
         ' The year start comes from the current row of the company recordset, which is the first
         ' row unless a passed-in recordset was moved.
         iyf = CDate(mytable1xxx.Fields("yearfrom").Value)

@@ -22,9 +22,9 @@ Partial Public Class PmsRenrevia4
 		' Latest Balance
 		Dim lDate As Date
 		' Maximum Transaction Date
-		lDate = CDate(cdtt2)
+		lDate = cdtt2
 		Dim billdt As Date
-		billdt = CDate(cdtt1)
+		billdt = cdtt1
 		Dim ErrorLogId As New clsPmsErrorLog
 
 

@@ -92,7 +92,7 @@ Partial Public Class PmsRenrevia4
             If xcdtt > cdtt Then
                 ltobeadded = lopening
                 If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
-                MR_ReturnRound_ORG = CDbl(ltobeadded)
+                MR_ReturnRound_ORG = ltobeadded
                 Exit Function
             End If
             ' From here xcdtt is the start of the query range, not the year start.
@@ -331,7 +331,7 @@ Partial Public Class PmsRenrevia4
             ' State 1 is an open connection. Only this line and the early returns close it.
             If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
             ' The result is text such as "-150.70", not a Double.
-            MR_ReturnRound_ORG = Format(CDbl(ltobeadded), "##########0.00")
+            MR_ReturnRound_ORG = Format(ltobeadded, "##########0.00")
         End With
     End Function
 

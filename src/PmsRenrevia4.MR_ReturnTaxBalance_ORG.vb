@@ -111,7 +111,7 @@ Partial Public Class PmsRenrevia4
 		openingbal = rs16.Fields("dropening").value - rs16.Fields("cropening").value
 		' dt holds the company's year start only for this test. If the year starts after the end
 		' date, no movements are read and the opening balance alone is returned.
-		If CDate(dt) > CDate(cdtt2) Then
+		If dt > cdtt2 Then
 			tot = openingbal
 			If db.State = 1 Then
 				db.Close()
@@ -135,7 +135,7 @@ Partial Public Class PmsRenrevia4
 		' The Mid calls assume CDate renders as dd/mm/yyyy and rebuild it as #mm-dd-yyyy#, the
 		' literal form these queries use. Only detail lines whose tax name is mapped to this
 		' account in taxplan are counted.
-		mstring = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where " & "sdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where " & "sdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs5.State = 1 Then
 			rs5.Close()
 		End If
@@ -163,7 +163,7 @@ Partial Public Class PmsRenrevia4
 		mexp = 0
 		' Transfers in count only when postinginaccount is true, and they add to the same purchase
 		' total as purchases.
-		mstring = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where " & "sdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "# and postinginaccount=true ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where " & "sdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount=true ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs5.State = 1 Then
 			rs5.Close()
 		End If
@@ -188,7 +188,7 @@ Partial Public Class PmsRenrevia4
 		mexp = 0
 		' Sales are selected by invdate and invno rather than sdate and sno. Their tax is
 		' collected in mstot, which is subtracted in the final balance.
-		mstring = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where " & "invdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "# ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where " & "invdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
@@ -210,7 +210,7 @@ Partial Public Class PmsRenrevia4
 			rs12.MoveNext()
 		End While
 		mexp = 0
-		mstring = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where " & "invdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "# and postinginaccount=true) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where " & "invdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount=true) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
@@ -240,7 +240,7 @@ Partial Public Class PmsRenrevia4
 		mgrettot = 0
 		mgrett12 = 0
 		' Credit and debit notes match the tax name through taxtype, not taxper.
-		mstring = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where " & "creditdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where " & "creditdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
@@ -296,7 +296,7 @@ Partial Public Class PmsRenrevia4
 		mgrett12 = 0
 		' Debit notes are read from the debit tables, but those tables use the creditno and
 		' creditdate column names.
-		mstring = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where " & "creditdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where " & "creditdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
@@ -359,56 +359,56 @@ Partial Public Class PmsRenrevia4
 		' For money, voucher, journal and mjournal entries, cramount sums are treated as receipts
 		' and subtracted, and dramount sums as payments and added. Each sum has its own recordset,
 		' so the repeated vfromtot and vtotot aliases do not clash.
-		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs10.State = 1 Then
 			rs10.Close()
 		End If
 		rs10 = Nothing
 		rs10 = New Recordset
 		rs10.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs11.State = 1 Then
 			rs11.Close()
 		End If
 		rs11 = Nothing
 		rs11 = New Recordset
 		rs11.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs13.State = 1 Then
 			rs13.Close()
 		End If
 		rs13 = Nothing
 		rs13 = New Recordset
 		rs13.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs1.State = 1 Then
 			rs1.Close()
 		End If
 		rs1 = Nothing
 		rs1 = New Recordset
 		rs1.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs6.State = 1 Then
 			rs6.Close()
 		End If
 		rs6 = Nothing
 		rs6 = New Recordset
 		rs6.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs2.State = 1 Then
 			rs2.Close()
 		End If
 		rs2 = Nothing
 		rs2 = New Recordset
 		rs2.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs7.State = 1 Then
 			rs7.Close()
 		End If
 		rs7 = Nothing
 		rs7 = New Recordset
 		rs7.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(CDate(dt), 4, 2) & "-" & Mid(CDate(dt), 1, 2) & "-" & Mid(CDate(dt), 7, 4) & "# and #" & Mid(CDate(df), 4, 2) & "-" & Mid(CDate(df), 1, 2) & "-" & Mid(CDate(df), 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 		If rs8.State = 1 Then
 			rs8.Close()
 		End If

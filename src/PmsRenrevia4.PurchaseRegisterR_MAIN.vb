@@ -332,9 +332,9 @@ Partial Public Class PmsRenrevia4
 
             ''---------------------------Rejected SK_FrmCusparty.Check1.Checked = True--------------------------
             If SK_FrmCusparty.Check1.Checked = True Then
-                bRejected = CInt(1)
+                bRejected = 1
             Else
-                bRejected = CInt(0)
+                bRejected = 0
             End If
 
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(1, 1) = 1 Then

@@ -222,8 +222,8 @@ Partial Public Class PmsRenrevia4
             ' A new output row starts when the source or the voucher number changes. type4 and
             ' narr4 start as Nothing, which CStr turns into "", so the first row always starts
             ' one.
-            If (LTrim$(RTrim(CStr(pcoded))) <> LTrim$(RTrim(CStr(type4)))) Or _
-                (LTrim$(RTrim(CStr(mnod))) <> LTrim$(RTrim(CStr(narr4)))) Then
+            If (LTrim$(RTrim(pcoded)) <> LTrim$(RTrim(CStr(type4)))) Or _
+                (LTrim$(RTrim(mnod)) <> LTrim$(RTrim(CStr(narr4)))) Then
                 dr = dt2.NewRow
                 dr(0) = Format(dt.Rows(j1).Item("mdate"), "dd/MM/yyyy")
                 dr(2) = dt.Rows(j1).Item("type").ToString

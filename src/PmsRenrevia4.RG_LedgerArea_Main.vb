@@ -134,7 +134,7 @@ Partial Public Class PmsRenrevia4
                 DispRecord(DispStack, 4) = System.Convert.ToString(ndate2)
                 DispRecord(DispStack, 5) = CStr(cdt1)
                 DispRecord(DispStack, 6) = CStr(cdt2)
-                DispRecord(DispStack, 7) = CStr(areain)
+                DispRecord(DispStack, 7) = areain
                 RG_LedgerAreaDetail(myform, constring, ndate1, ndate2, cdt1, cdt2, areain, LoginOperator, RptMenuPath, RptLegend, 0)
             Else
 
@@ -146,7 +146,7 @@ Partial Public Class PmsRenrevia4
                 DispRecord(DispStack, 4) = System.Convert.ToString(ndate2)
                 DispRecord(DispStack, 5) = CStr(cdt1)
                 DispRecord(DispStack, 6) = CStr(cdt2)
-                DispRecord(DispStack, 7) = CStr(areain)
+                DispRecord(DispStack, 7) = areain
                 RG_LedgerAreaSummary(myform, constring, ndate1, ndate2, cdt1, cdt2, areain, LoginOperator, RptMenuPath, RptLegend, 0)
 
             End If
