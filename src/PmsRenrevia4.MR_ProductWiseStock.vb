@@ -9,7 +9,7 @@ Partial Public Class PmsRenrevia4
         Dim rowcount As Object
         rowcount = 0
         Dim number, icount, K, Val1, W As Integer
-        Dim StartTime As Long
+        Dim recpos As Long
         Dim PrnText, MyProcess As String
         Dim query, ProductQuery, OpeningQuery, s1, s2, str2 As String
         Dim CostQuery2, CostQuery3, CostQuery4, CostQuery5, CostQuery6, CostQuery7, CostQuery8, CostQuery9, CostQuery10, CostQuery11, CostQuery12 As String
@@ -366,9 +366,9 @@ Partial Public Class PmsRenrevia4
             ColNo = Cyear
             Do While Not rsMine4.EOF
                 icount = rsMine4.AbsolutePosition
-                StartTime = icount
+                recpos = icount
                 PrnText = "PRODUCT WISE DAY WISE STOCK REPORT From " & cdt1 & " To " & cdt2
-                If Val(StartTime) = 1 Then
+                If Val(recpos) = 1 Then
                     number = pmsSetProcess("Please Wait !!! Preparing Report.....", PrnText)
                 Else
                     If pmsProcessStatus(number, "") Then
