@@ -48,16 +48,16 @@ Partial Public Class PmsRenrevia4
         cddt1 = cdt1
         cddt2 = cdt2
         SqlStr = "select groupaccount.groupname,groupaccount.groupaccno from  groupaccount where accountbook = 'B' order by groupname"
-        Dim ShowColValue As Object
+        Dim ShowColCaption As Object
+        Dim ShowColAlign As Object
         Dim ShowColWidth As Object
-        Dim ShowCollen As Object
         Dim reoprt As Object
 
-        ShowColValue = "Group Name, Group No"
-        ShowColWidth = "1,1"
-        ShowCollen = "3000,1000"
+        ShowColCaption = "Group Name, Group No"
+        ShowColAlign = "1,1"
+        ShowColWidth = "3000,1000"
         reoprt = "Select Group Wise Report"
-        SK_LoadCusparty(SqlStr, 0, ShowColValue, ShowCollen, ShowColWidth, 1, Con1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, reoprt, "", "", False)
+        SK_LoadCusparty(SqlStr, 0, ShowColCaption, ShowColWidth, ShowColAlign, 1, Con1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, reoprt, "", "", False)
         ' A grid holding only its header row has no groups, so the report stops before anything is
         ' pushed on the stack.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Con1.Close() : Exit Function

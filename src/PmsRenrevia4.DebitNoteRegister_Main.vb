@@ -9,12 +9,12 @@ Partial Public Class PmsRenrevia4
         ' dates to the date dialog.
         On Error GoTo DebitNoteRegisterErr
         Dim SSQL0 As String
-        Dim cserrmsg As String
-        Dim vdefltrgt As String
-        Dim Vlookin As String
-        Dim cheek As String
-        Dim Vdropboxeditable As String
-        Dim cListId As String
+        Dim captype As String
+        Dim widtype As String
+        Dim capparty As String
+        Dim aligntype As String
+        Dim widparty As String
+        Dim alignparty As String
         Dim Vsummary_mul As String
         Dim summary_mulcap As String
         Dim Vsummarytitle As String
@@ -104,17 +104,17 @@ Partial Public Class PmsRenrevia4
         Dim cpcodestr As String
 
         vincludekey = "|SL|All Debit Note, Adjusted Debit Note, Unadjusted Debit Note"
-        cserrmsg = "Select type"
-        vdefltrgt = "4000"
-        cheek = "1"
+        captype = "Select type"
+        widtype = "4000"
+        aligntype = "1"
 
         ' Lists only parties with accounttype 2. The filter on debit.creditdate also drops any
         ' party without a debit note in the range.
         SSQL0 = "select distinct party.pname, party.pcode from party left join Debit on Debit.pcode=party.pcode where party.accounttype=2 and debit.creditdate between # " & cdstr1 & "# and # " & cdstr2 & "# "
 
-        Vlookin = "Party Name, Party Code"
-        cListId = "1,1"
-        Vdropboxeditable = "5000,1000"
+        capparty = "Party Name, Party Code"
+        alignparty = "1,1"
+        widparty = "5000,1000"
 
         includes = "Incl. Return(Purchase), Incl. Return(Tin),|SL|Transacted Tax Only"
 
@@ -126,7 +126,7 @@ Partial Public Class PmsRenrevia4
 
         Vsummarytitle = "Select DebitNote / Party Wise AMT"
 
-        Sk_LoadCusparty(vincludekey, 1, cserrmsg, vdefltrgt, cheek, 2, cMndb, 0, "", "", SSQL0, 0, Vlookin, Vdropboxeditable, cListId, 1, cMndb, includes, 1, vlook2, vdeftltrgt2, vll3, 1, cMndb, Vsummary_mul, 1, mask, dtp, summary_mulcap, 2, cMndb, "", 0, 0, 0, 0, 0, 0, 0, False, Vsummarytitle, "", "", False)
+        Sk_LoadCusparty(vincludekey, 1, captype, widtype, aligntype, 2, cMndb, 0, "", "", SSQL0, 0, capparty, widparty, alignparty, 1, cMndb, includes, 1, vlook2, vdeftltrgt2, vll3, 1, cMndb, Vsummary_mul, 1, mask, dtp, summary_mulcap, 2, cMndb, "", 0, 0, 0, 0, 0, 0, 0, False, Vsummarytitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")

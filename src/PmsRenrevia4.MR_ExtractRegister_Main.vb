@@ -23,9 +23,9 @@ Partial Public Class PmsRenrevia4
         myform.Text = ""
 
         Dim cstring, cstring2, cqurystr As String
-        Dim cn4, cn5, cn6 As String
-        Dim cn7, cn8, cn9 As String
-        Dim cn13, cn14, cn15, cn16 As String
+        Dim caps1, widths1, aligns1 As String
+        Dim caps2, widths2, aligns2 As String
+        Dim optlist, optcaps, optwidths, optaligns As String
         Dim cdatefrom, cdtto As String
         Dim Cproduct1, cpcProd As String
         Dim da As Date
@@ -104,20 +104,20 @@ Partial Public Class PmsRenrevia4
 
         '*************************************************************************************************************
         cstring = "Select distinct [group].groupname,[group].gno from Product left join [group] on product.groupname=[group].groupname  order by [group].groupname"
-        cn4 = "Group,No."
-        cn5 = "3000,800"
-        cn6 = "1,1"
+        caps1 = "Group,No."
+        widths1 = "3000,800"
+        aligns1 = "1,1"
 
         cstring2 = "select GodownName,GodownNo from Godown ORDER BY GodownName"
-        cn7 = "Godown,No"
-        cn8 = "3000,800"
-        cn9 = "1,1"
+        caps2 = "Godown,No"
+        widths2 = "3000,800"
+        aligns2 = "1,1"
 
         SK_FrmCusparty.Text1.MaxLength = 5
         If Val(ccnt) > 0 Then
-            Sk_LoadCusparty(cstring, 0, cn4, cn5, cn6, 1, cn1, 0, "", "", cstring2, 0, cn7, cn8, cn9, 1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+            Sk_LoadCusparty(cstring, 0, caps1, widths1, aligns1, 1, cn1, 0, "", "", cstring2, 0, caps2, widths2, aligns2, 1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         Else
-            Sk_LoadCusparty(cstring, 0, cn4, cn5, cn6, 1, cn1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+            Sk_LoadCusparty(cstring, 0, caps1, widths1, aligns1, 1, cn1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         End If
 
         ' Rejecting the selection returns without a result and without running the report.
@@ -304,19 +304,19 @@ Partial Public Class PmsRenrevia4
 
         End If
 
-        cn7 = "Product,Group,Pno,NoofCase"
-        cn8 = "3000,2000,800,800"
-        cn9 = "1,1,1,1"
+        caps2 = "Product,Group,Pno,NoofCase"
+        widths2 = "3000,2000,800,800"
+        aligns2 = "1,1,1,1"
 
         ''Set Grid of Cusparty at Runttime for Product Code
-        cn13 = "|SL|All,Transacted"
-        ' These settings build the second grid from the option list in cn13. Its entries All and
+        optlist = "|SL|All,Transacted"
+        ' These settings build the second grid from the option list in optlist. Its entries All and
         ' Transacted become rows 1 and 2, which row 2 is read against below.
-        cn14 = "Select:"
-        cn15 = "1200"
-        cn16 = "1"
+        optcaps = "Select:"
+        optwidths = "1200"
+        optaligns = "1"
 
-        Sk_LoadCusparty(cstring2, 0, cn7, cn8, cn9, 1, cn1, 0, "", "Show Qty In Upper Limit", cn13, 1, cn14, cn15, cn16, 2, _
+        Sk_LoadCusparty(cstring2, 0, caps2, widths2, aligns2, 1, cn1, 0, "", "Show Qty In Upper Limit", optlist, 1, optcaps, optwidths, optaligns, 2, _
                                 cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, _
                                 False, "Product Selection ", "", "", False)
 

@@ -30,7 +30,7 @@ Partial Public Class PmsRenrevia4
         Dim pmother2 As New ADODB.Recordset
 
         Dim pmDatFrom, PmDatTo, pmdateflag As Object
-        Dim pmofsercnt, sercnt5, SSql4, pmrcnt, pmrcnt1, SSql5, pmrcnt2, pmrcnt3, pmstitle As Object
+        Dim pmofsercnt, sercnt5, sercaption, serwidth, seralign, SSql5, pmrcnt2, pmrcnt3, pmstitle As Object
         Dim pmdbplusval, vobrowwise, procnt, linv, alracc, sercnt2, pmpcamt, pmoflegcnt As Object
         Dim pmsaleword, pmsaleword_ot, pmstep1, pmstep, pmstep2, ppmstep, pm_prg_cnt, pmseri, pm_prg_label_cnt As Object
         Dim procflag, type_of_srch, pmcnt1, pmopdbcnt, cntr, opeqbwsld, pmcronacc As Object
@@ -108,10 +108,10 @@ Partial Public Class PmsRenrevia4
 
         SSQLs = "select SeriesDese,seriesname from billseries where BillType='SALE' and  SeriesDese<>''"
 
-        SSql4 = "Select SeriesName:"
+        sercaption = "Select SeriesName:"
 
-        pmrcnt = "3600"
-        pmrcnt1 = "1"
+        serwidth = "3600"
+        seralign = "1"
 
         Ssqlext = "SELECT distinct mjournal.Type from mjournal where mjournal.mdate "
 
@@ -141,7 +141,7 @@ Partial Public Class PmsRenrevia4
         pmrcnt3 = "1"
         pmstitle = "Select Voucher Type "
 
-        Call Sk_LoadCusparty(SSQLs, 0, SSql4, pmrcnt, pmrcnt1, 1, pmycon, 0, "", "", Ssqlext,
+        Call Sk_LoadCusparty(SSQLs, 0, sercaption, serwidth, seralign, 1, pmycon, 0, "", "", Ssqlext,
                                 1, SSql5, pmrcnt2, pmrcnt3, 1, pmycon,
                                  "", 0, "", "", "",
                                   0, Nothing, "", 0, "",

@@ -28,7 +28,7 @@ Partial Public Class PmsRenrevia4
         Dim dt1, dt2, db As Object
         Dim fromcdt1, tocdt2 As Object
         Dim dr, nseries, selcount, rowno, nparty, ncol As Object
-        Dim cbrsel1, allselect, rowselection, cbrsel2, allselect2, rowselection2, seltitle As Object
+        Dim sercaption, serwidth, seralign, typecaption, typewidth, typealign, seltitle As Object
         Dim nstr, adjstr0, ncount, adjflag, adjcnt, saleprefix, toutprefix As Object
         Dim anual, ctr, rcnt, nstatus, strStr, drs, nval As Object
         Dim rowselno, cbselno, openingno, gridcount, rcot, [cstr], cstr1 As Object
@@ -128,9 +128,9 @@ Partial Public Class PmsRenrevia4
         End If
         ReDim oparr1(nseries, 1)
         nqry = "select SeriesDese,seriesname from billseries where BillType='SALE' and  SeriesDese<>''"
-        cbrsel1 = "Select SeriesName:"
-        allselect = "3600"
-        rowselection = "1"
+        sercaption = "Select SeriesName:"
+        serwidth = "3600"
+        seralign = "1"
         ' Collects the distinct mjournal types used in the period, joined by commas, for the
         ' second selection grid.
         outstring2 = "SELECT distinct mjournal.Type from mjournal where mjournal.mdate between #" & fromcdt1 & "# and # " & tocdt2 & " #"
@@ -155,12 +155,12 @@ Partial Public Class PmsRenrevia4
             outstring2 = "Journal"
         End If
 
-        cbrsel2 = "Type:"
-        allselect2 = "3000"
-        rowselection2 = "1"
+        typecaption = "Type:"
+        typewidth = "3000"
+        typealign = "1"
         seltitle = "Select Voucher Type "
 
-        Call Sk_LoadCusparty(nqry, 0, cbrsel1, allselect, rowselection, 1, objCon, 0, "", "", outstring2, 1, cbrsel2, allselect2, rowselection2, 1, objCon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Call Sk_LoadCusparty(nqry, 0, sercaption, serwidth, seralign, 1, objCon, 0, "", "", outstring2, 1, typecaption, typewidth, typealign, 1, objCon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A ticked cbCheckReject skips the whole report. The function then returns Nothing with
         ' temp1 untouched.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then

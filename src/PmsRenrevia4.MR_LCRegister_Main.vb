@@ -30,7 +30,7 @@ Partial Public Class PmsRenrevia4
 		Dim Selecteddis As Object
 		Dim FieldName As String
 		Dim FieldWidth As String
-		Dim FieldMaxlengths As String
+		Dim FieldAligns As String
 		Dim FieldTypes As String
 		Dim FieldCaption As String
 		Dim SrcFieldName As String
@@ -186,7 +186,7 @@ Partial Public Class PmsRenrevia4
 		q1 = "Select distinct [group].groupname,[group].gno from Product left join [group] on product.groupname=[group].groupname  order by [group].groupname"
 		FieldName = "Group,No."
 		FieldWidth = "3000,800"
-		FieldMaxlengths = "1,1"
+		FieldAligns = "1,1"
 		SrcFieldName = "select GodownName,GodownNo from Godown ORDER BY GodownName"
 		SrcHead = "Godown,No"
 		SrcFieldWidth = "3000,800"
@@ -196,9 +196,9 @@ Partial Public Class PmsRenrevia4
 		
 		If Val(oSelectedgodown) > 0 Then
 			' The two calls differ only in whether the godown query is passed as the second grid.
-			Sk_LoadCusparty(q1, 0, FieldName, FieldWidth, FieldMaxlengths, 1, db, 0, "", "", SrcFieldName, 0, SrcHead, SrcFieldWidth, SrcFieldTypes, 1, db, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+			Sk_LoadCusparty(q1, 0, FieldName, FieldWidth, FieldAligns, 1, db, 0, "", "", SrcFieldName, 0, SrcHead, SrcFieldWidth, SrcFieldTypes, 1, db, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		Else
-			Sk_LoadCusparty(q1, 0, FieldName, FieldWidth, FieldMaxlengths, 1, db, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+			Sk_LoadCusparty(q1, 0, FieldName, FieldWidth, FieldAligns, 1, db, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		End If
 		'#######################
 		
@@ -350,13 +350,13 @@ Partial Public Class PmsRenrevia4
         '#############################################
         '###Loading the Grids "Porg" and "Beneficiary"
         q1 = " select distinct party.pname,party.pcode from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)  left join sale on quotation.invno=sale.lrno) left join saledetail on sale.invno=saledetail.invno)left join product on orderindetail.pno1=product.pno1)left join party on sale.pcode=party.pcode where SALE.invdate between # " & dt1str & "# and # " & dt2str & "# order by party.pname"
-        FieldName = "PARTY,PCODE" : FieldWidth = "2500,1200" : FieldMaxlengths = "1,1"
+        FieldName = "PARTY,PCODE" : FieldWidth = "2500,1200" : FieldAligns = "1,1"
         SrcFieldName = "|SL|Transacted,All" : SrcHead = "PARTY,PCODE" : SrcFieldWidth = "2500,1200" : SrcFieldTypes = "1,1"
         retrtc = "Select PARTY "
         SK_FrmCusparty.Text1.MaxLength = 5
         ' Products go into MSHFlexGrid1 and parties into MSHFlexGrid2 of the same form. The
         ' selection code below reads the grids by those numbers.
-        Sk_LoadCusparty(ct1, 0, PrdHead, PrdFieldWidth, PrdFieldTypes, 1, db, 0, "", "Show Qty In Upper Limit", q1, 0, FieldName, FieldWidth, FieldMaxlengths, 1, db, SrcFieldName, 1, SrcHead, SrcFieldWidth, SrcFieldTypes, 2, db, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Sk_LoadCusparty(ct1, 0, PrdHead, PrdFieldWidth, PrdFieldTypes, 1, db, 0, "", "Show Qty In Upper Limit", q1, 0, FieldName, FieldWidth, FieldAligns, 1, db, SrcFieldName, 1, SrcHead, SrcFieldWidth, SrcFieldTypes, 2, db, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         '#### Ending the loading of the Grids "PORG" and "Beneficiary"
         '#######Selecting the Porg
         If SK_FrmCusparty.cbCheckReject.Checked = True Then

@@ -8,12 +8,12 @@ Partial Public Class PmsRenrevia4
         Dim lcDt2
         Dim SDate
         Dim EDate
-        Dim TableName
-        Dim mTitle
-        Dim Counter
-        Dim HqRepName
-        Dim HqRepTitle
-        Dim HqRepCounter
+        Dim partycaps
+        Dim partywidths
+        Dim partyaligns
+        Dim hqcaps
+        Dim hqwidths
+        Dim hqaligns
         Dim R_RepName
         Dim R_RepTitle
         Dim R_RepCounter
@@ -123,13 +123,13 @@ Partial Public Class PmsRenrevia4
         lcDt2 = cdt2
 
         ReportType = "|SL|SALE,|CURP|TRANSFEROUT"
-        TableName = "SELECT"
-        mTitle = "3000"
-        Counter = "1"
+        partycaps = "SELECT"
+        partywidths = "3000"
+        partyaligns = "1"
         RptQry = "SELECT district.districtname As Name,district.districtno FROM district Order By districtname"
-        HqRepName = "HQtr Name,Code"
-        HqRepTitle = "3000,800"
-        HqRepCounter = "1,1"
+        hqcaps = "HQtr Name,Code"
+        hqwidths = "3000,800"
+        hqaligns = "1,1"
 
         mSql = "Select SeriesName From BillSeries WHERE BillType='SALE' ORDER BY SeriesName"
         R_RepName = "BILL-SERIES"
@@ -143,7 +143,7 @@ Partial Public Class PmsRenrevia4
 
         GetHqtr = "Select Invoice Type And HQtr "
 
-        Sk_LoadCusparty(ReportType, 1, TableName, mTitle, Counter, 1, pmsDB, 0, "", "", RptQry, 0, HqRepName, HqRepTitle, HqRepCounter, 1, pmsDB, mSql, 0, R_RepName, R_RepTitle, R_RepCounter, 1, pmsDB, SaleSQL, 0, SaleRepName, SaleRepTitle, SaleRepCounter, 1, pmsDB, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Sk_LoadCusparty(ReportType, 1, partycaps, partywidths, partyaligns, 1, pmsDB, 0, "", "", RptQry, 0, hqcaps, hqwidths, hqaligns, 1, pmsDB, mSql, 0, R_RepName, R_RepTitle, R_RepCounter, 1, pmsDB, SaleSQL, 0, SaleRepName, SaleRepTitle, SaleRepCounter, 1, pmsDB, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
@@ -267,12 +267,12 @@ Partial Public Class PmsRenrevia4
             ReportType = "Select party.pname,party.pcode from party left join partydetail on party.pcode=PartyDetail.pcode where party.partydistrict in (" & parStr & ") and partydetail.saletype in (" & pFlag & ")  order by party.pname"
         End If
 
-        TableName = "PARTY,PCODE"
-        mTitle = "3000,800"
-        Counter = "1,1"
+        partycaps = "PARTY,PCODE"
+        partywidths = "3000,800"
+        partyaligns = "1,1"
 
         GetHqtr = "Select Invoice Type And HQtr "
-        Sk_LoadCusparty(ReportType, 0, TableName, mTitle, Counter, 1, pmsDB, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Sk_LoadCusparty(ReportType, 0, partycaps, partywidths, partyaligns, 1, pmsDB, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
             If pmsDB.State = 1 Then pmsDB.Close()
             Exit Function

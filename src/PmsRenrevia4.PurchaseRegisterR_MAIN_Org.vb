@@ -71,7 +71,7 @@ Partial Public Class PmsRenrevia4
         Dim CallMSHFlexGrid3 As Boolean
         Dim cmd As String
         Dim cdtppt As Date
-        Dim BySortingCriteria, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, RecSQL, ccValue, SK_FrmCuspartyValueList, SK_TypeGridColWidth, SK_TypeGridAssignBlank, RecTypeSQL, SK_TypeGridCaption, cFromDate, cToDate As String
+        Dim BySortingCriteria, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, DateOptions, ccValue, SK_FrmCuspartyValueList, SK_TypeGridColWidth, SK_TypeGridAssignBlank, RecTypeSQL, SK_TypeGridCaption, cFromDate, cToDate As String
         Dim x3, x2 As Integer
         Dim PartyN, BySortingOption As String
         Dim SerialNo, cGridSelectedTotalCnt, cIsUsingZeroQty As Integer
@@ -112,7 +112,7 @@ Partial Public Class PmsRenrevia4
         SK_FrmCuspartyGridState = "PURCHASE TYPE"
         SK_FrmCuspartyColWidth = "2000"
         SK_FrmCuspartyassignBlank = "1"
-        RecSQL = "INV DATE,|SL|REC DATE"
+        DateOptions = "INV DATE,|SL|REC DATE"
         ccValue = "SELECT TYPE"
         SK_FrmCuspartyValueList = "|SL|PUR VAL,NET PUR, ON AMT"
         RecTypeSQL = "SELECT PurchaseType.PurchaseType,PurchaseType.Sno FROM PurchaseType ORDER BY PurchaseType.PurchaseType"
@@ -123,10 +123,10 @@ Partial Public Class PmsRenrevia4
         ' With no purchase types the first dialog is built without the type grid, and PartyN ends
         ' as "0".
         If RecSampleCn.RecordCount > 0 Then
-            Call Sk_LoadCusparty(cmd, 1, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", RecSQL, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, "1", 2, cn, SK_FrmCuspartyValueList, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, 2, cn, RecTypeSQL, 0, SK_TypeGridCaption, SK_TypeGridColWidth, SK_TypeGridAssignBlank, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+            Call Sk_LoadCusparty(cmd, 1, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", DateOptions, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, "1", 2, cn, SK_FrmCuspartyValueList, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, 2, cn, RecTypeSQL, 0, SK_TypeGridCaption, SK_TypeGridColWidth, SK_TypeGridAssignBlank, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
         Else
-            Call Sk_LoadCusparty(cmd, 1, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", RecSQL, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, "1", 2, cn, SK_FrmCuspartyValueList, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+            Call Sk_LoadCusparty(cmd, 1, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "DAY WISE TOTAL", DateOptions, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, "1", 2, cn, SK_FrmCuspartyValueList, 1, SK_FrmCuspartyGridState, SK_FrmCuspartyColWidth, SK_FrmCuspartyassignBlank, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
         End If
         ' A grid holding only its header row leaves nothing to choose.

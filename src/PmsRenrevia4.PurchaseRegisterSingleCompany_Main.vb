@@ -23,9 +23,9 @@ Partial Public Class PmsRenrevia4
         Dim ngodown As Integer
         Dim cFrom As String
         Dim cTo As String
-        Dim cW1 As String
-        Dim cW2 As String
-        Dim cW3 As String
+        Dim cTypeCap As String
+        Dim cTypeWidth As String
+        Dim cTypeAlign As String
         Dim cCap3sql66 As String
         Dim cCap4sql66 As String
         Dim cCap4 As String
@@ -96,9 +96,9 @@ Partial Public Class PmsRenrevia4
         cddt2 = cdt2
 
         cSql66 = "|SL|Purchase, Transferin"
-        cW1 = "Select type"
-        cW2 = "2000"
-        cW3 = "1"
+        cTypeCap = "Select type"
+        cTypeWidth = "2000"
+        cTypeAlign = "1"
         cCap3sql66 = "|SL|INV DATE, REC DATE "
 
         ' parties with purchases or transfers in the period
@@ -111,7 +111,7 @@ Partial Public Class PmsRenrevia4
         cColWidth4 = "4000,1000"
         cNumCol4 = "1,1"
         cCap = "Select Invoice Type / Date / Party Wise"
-        Call Sk_LoadCusparty(cSql66, 1, cW1, cW2, cW3, 1, cnTe0, 0, "", "", cCap3sql66, 1, cW1, cW2, cW3, 2, cnTe0, cCap4sql66, 0, cCap4, cColWidth4, cNumCol4, 1, cnTe0, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cCap, "", "", False)
+        Call Sk_LoadCusparty(cSql66, 1, cTypeCap, cTypeWidth, cTypeAlign, 1, cnTe0, 0, "", "", cCap3sql66, 1, cTypeCap, cTypeWidth, cTypeAlign, 2, cnTe0, cCap4sql66, 0, cCap4, cColWidth4, cNumCol4, 1, cnTe0, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cCap, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' user has aborted party selection so we should not show report of all parties
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")

@@ -37,9 +37,9 @@ Partial Public Class PmsRenrevia4
         ' missing.
         If UseReportDateUniv = False Then
             Dim rstemp As New ADODB.Recordset
-            Dim rssearch As String
-            rssearch = "SELECT yearfrom, yearto,prefix From company"
-            rstemp.Open(rssearch, db, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim companysql As String
+            companysql = "SELECT yearfrom, yearto,prefix From company"
+            rstemp.Open(companysql, db, ADODB.CursorTypeEnum.adOpenStatic)
             Dim sdate As Date
             ' A Date left at its default compares equal to "12:00:00 AM", so it counts as not
             ' supplied.
@@ -69,16 +69,16 @@ Partial Public Class PmsRenrevia4
         cddt1 = cdt1
         cddt2 = cdt2
 
-        Dim rstr As String, scod As String, shead As String, swid As String, salin As String, FirstCombo As String
+        Dim rstr As String, scaps As String, swidths As String, saligns As String, soptions As String, FirstCombo As String
         Dim rstr1 As String
         rstr = "select areaname,areano from area order by areaname"
-        scod = "SELECT AREA, NO"
-        shead = "3000,2000"
-        swid = "1,1"
-        salin = "|SL|DETAIL,SUMMARY"
+        scaps = "SELECT AREA, NO"
+        swidths = "3000,2000"
+        saligns = "1,1"
+        soptions = "|SL|DETAIL,SUMMARY"
         FirstCombo = "3000"
         rstr1 = "Select Invoice Type Area Wise Report"
-        Call Sk_LoadCusparty(rstr, 0, scod, shead, swid, 1, db, 0, "", "", salin, 1, "", FirstCombo, "1", 2, db, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rstr1, "", "", False)
+        Call Sk_LoadCusparty(rstr, 0, scaps, swidths, saligns, 1, db, 0, "", "", soptions, 1, "", FirstCombo, "1", 2, db, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rstr1, "", "", False)
 
         ' When the reject box is checked, nothing runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
