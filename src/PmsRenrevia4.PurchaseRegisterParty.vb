@@ -17,7 +17,6 @@ Partial Public Class PmsRenrevia4
         ' Any runtime error skips to the next statement, so a failed query or grid read does not
         ' stop the report.
         On Error Resume Next
-        Const errno As Integer = 5
         Dim errs As New clsPmsErrorLog
 
 
@@ -191,7 +190,7 @@ Partial Public Class PmsRenrevia4
         ' Columns 0-10 hold everything needed to rebuild this report from the stack. Keep this
         ' layout in step with the PurchaseRegisterPartysub arguments.
         DispStack = DispStack + 1
-        DispRecord(DispStack, 0) = "SALE REGISTER PARTY" + "|" + "PMS" + "|" + CStr(errno)
+        DispRecord(DispStack, 0) = "SALE REGISTER PARTY" + "|" + "PMS" + "|" + CStr(PMSMODULE5)
         DispRecord(DispStack, 1) = Form11
         DispRecord(DispStack, 2) = constring
         DispRecord(DispStack, 3) = rpdt1
