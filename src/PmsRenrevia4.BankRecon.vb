@@ -33,7 +33,7 @@ Partial Public Class PmsRenrevia4
         Dim j As Integer
         Dim BkBalance As Double
         Dim PrvBal As Double
-        Dim cheque_no(30) As String
+        Dim gridtext(30) As String
         Fdt1 = cdt1
         Fdt2 = cdt2
         Dim sqlstring As String
@@ -112,27 +112,27 @@ Partial Public Class PmsRenrevia4
         JK_Modprogress.JK_ShowProgressbar("Bank Reconcilliation...Preparing.... ", "Plz Wait...", myform, 0, 0, "")
         ' Header texts sit at indices 1 to 17 and map to grid columns 0 to 16. Indices 24 and 25
         ' are used later as scratch strings.
-        cheque_no(1) = "DATE"
-        cheque_no(2) = "PARTICULLARS"
-        cheque_no(3) = "NO"
-        cheque_no(4) = "NARRATION"
-        cheque_no(5) = "DEBIT AMT "
-        cheque_no(6) = "CREDIT AMT"
-        cheque_no(7) = "BALANCE "
-        cheque_no(8) = "CLEAR DT"
-        cheque_no(9) = "CH NO"
-        cheque_no(10) = "CLEARED(DR)"
-        cheque_no(11) = "CLEARED(CR)"
-        cheque_no(12) = "BAL(BANK)"
-        cheque_no(13) = "UNCL(DR)"
-        cheque_no(14) = "UNCL(CR)"
-        cheque_no(15) = "CLEAR(DR) DETAIL"
-        cheque_no(16) = "CLEAR(CR) DETAIL"
-        cheque_no(17) = "CITY"
+        gridtext(1) = "DATE"
+        gridtext(2) = "PARTICULLARS"
+        gridtext(3) = "NO"
+        gridtext(4) = "NARRATION"
+        gridtext(5) = "DEBIT AMT "
+        gridtext(6) = "CREDIT AMT"
+        gridtext(7) = "BALANCE "
+        gridtext(8) = "CLEAR DT"
+        gridtext(9) = "CH NO"
+        gridtext(10) = "CLEARED(DR)"
+        gridtext(11) = "CLEARED(CR)"
+        gridtext(12) = "BAL(BANK)"
+        gridtext(13) = "UNCL(DR)"
+        gridtext(14) = "UNCL(CR)"
+        gridtext(15) = "CLEAR(DR) DETAIL"
+        gridtext(16) = "CLEAR(CR) DETAIL"
+        gridtext(17) = "CITY"
         j = 0
         Do While j <= 16
             myform.MSHFlexGrid1.set_ColWidth(j, 1500)
-            myform.MSHFlexGrid1.set_TextMatrix(0, j, cheque_no(j + 1))
+            myform.MSHFlexGrid1.set_TextMatrix(0, j, gridtext(j + 1))
             j = j + 1
         Loop
         ' These overrides must follow the loop, which sets every column to 1500.
@@ -366,37 +366,37 @@ Partial Public Class PmsRenrevia4
                 bankr4 = Nothing
                 bankr4 = New ADODB.Recordset
                 bankr4.Open(sqlstring, cConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                ' cheque_no(24) and cheque_no(25) serve as scratch for the day's cleared detail.
+                ' gridtext(24) and gridtext(25) serve as scratch for the day's cleared detail.
                 ' Each item is written as prefix, entry number and amount, followed by ", ".
                 ' Example: "MRT-15(2500), JRL-7(300), ". Str always prints '.' as the decimal
                 ' separator.
-                cheque_no(24) = ""
+                gridtext(24) = ""
                 If bankr1.RecordCount > 0 Then
                     bankr1.MoveFirst()
                     Do Until bankr1.EOF
-                        cheque_no(24) = cheque_no(24) + "MRT-" + LTrim(RTrim(bankr1.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr1.Fields("dramount").Value))) & "), "
+                        gridtext(24) = gridtext(24) + "MRT-" + LTrim(RTrim(bankr1.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr1.Fields("dramount").Value))) & "), "
                         bankr1.MoveNext()
                     Loop
                 End If
                 If bankr3.RecordCount > 0 Then
                     bankr3.MoveFirst()
                     Do Until bankr3.EOF
-                        cheque_no(24) = cheque_no(24) + "JRL-" + LTrim(RTrim(bankr3.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr3.Fields("dramount").Value))) & "), "
+                        gridtext(24) = gridtext(24) + "JRL-" + LTrim(RTrim(bankr3.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr3.Fields("dramount").Value))) & "), "
                         bankr3.MoveNext()
                     Loop
                 End If
-                cheque_no(25) = ""
+                gridtext(25) = ""
                 If bankr2.RecordCount > 0 Then
                     bankr2.MoveFirst()
                     Do Until bankr2.EOF
-                        cheque_no(25) = cheque_no(25) + "VHR-" + LTrim(RTrim(bankr2.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr2.Fields("cramount").Value))) & "), "
+                        gridtext(25) = gridtext(25) + "VHR-" + LTrim(RTrim(bankr2.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr2.Fields("cramount").Value))) & "), "
                         bankr2.MoveNext()
                     Loop
                 End If
                 If bankr4.RecordCount > 0 Then
                     bankr4.MoveFirst()
                     Do Until bankr4.EOF
-                        cheque_no(25) = cheque_no(25) + "JRL-" + LTrim(RTrim(bankr4.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr4.Fields("cramount").Value))) & "), "
+                        gridtext(25) = gridtext(25) + "JRL-" + LTrim(RTrim(bankr4.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(bankr4.Fields("cramount").Value))) & "), "
                         bankr4.MoveNext()
                     Loop
                 End If
@@ -644,8 +644,8 @@ Partial Public Class PmsRenrevia4
                         avgcalc = (PrvBal * (-1) - (sumdrmr - jrlcr) + dummy) * 1 / 36500
                     End If
                     acvradd = acvradd + avgcalc
-                    myform.MSHFlexGrid1.set_TextMatrix(temp, 14, cheque_no(24))
-                    myform.MSHFlexGrid1.set_TextMatrix(temp, 15, cheque_no(25))
+                    myform.MSHFlexGrid1.set_TextMatrix(temp, 14, gridtext(24))
+                    myform.MSHFlexGrid1.set_TextMatrix(temp, 15, gridtext(25))
                 End If
                 cdt1 = cdt1.AddDays(1)
             Loop

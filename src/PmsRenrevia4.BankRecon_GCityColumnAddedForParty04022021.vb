@@ -304,10 +304,10 @@ Partial Public Class PmsRenrevia4
             Dim sumcredit As Double = 0
             Dim ienewdate As String
             Dim ienewdate1 As String
-            Dim ialldesc As String
+            Dim drrefs As String
             Dim mdr1 As Double
 
-            Dim voucher_dt As String
+            Dim crrefs As String
 
             ch = cdt1
             ' opamt is the running book balance and bankopdr the running bank balance for this
@@ -411,7 +411,7 @@ Partial Public Class PmsRenrevia4
                 mrstamt.Open(qry, cnn, ADODB.CursorTypeEnum.adOpenStatic)
 
 
-                ialldesc = ""
+                drrefs = ""
 
                 ' The detail text is a list of "prefix-mno(amount), " items, for example
                 ' "MRT-12(500), JRL-7(250), ". Str puts a leading space before positive numbers,
@@ -420,7 +420,7 @@ Partial Public Class PmsRenrevia4
                     brvstamt.MoveFirst()
                     Do While Not brvstamt.EOF
                         'money
-                        ialldesc = ialldesc & "MRT-" & LTrim(RTrim(brvstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brvstamt.Fields("dramount").Value))) & "), "
+                        drrefs = drrefs & "MRT-" & LTrim(RTrim(brvstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brvstamt.Fields("dramount").Value))) & "), "
 
                         brvstamt.MoveNext()
                     Loop
@@ -430,7 +430,7 @@ Partial Public Class PmsRenrevia4
                     brjstamt.MoveFirst()
                     Do While Not brjstamt.EOF
                         'Journal
-                        ialldesc = ialldesc & "JRL-" & LTrim(RTrim(brjstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brjstamt.Fields("dramount").Value))) & "), "
+                        drrefs = drrefs & "JRL-" & LTrim(RTrim(brjstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brjstamt.Fields("dramount").Value))) & "), "
 
                         brjstamt.MoveNext()
                     Loop
@@ -438,13 +438,13 @@ Partial Public Class PmsRenrevia4
 
                 ' Debit details collect money and journal Dr lines, and credit details collect
                 ' voucher and journal Cr lines. This is the same split as the cleared totals.
-                voucher_dt = ""
+                crrefs = ""
 
                 If brdstamt.RecordCount > 0 Then
                     brdstamt.MoveFirst()
                     Do While Not brdstamt.EOF
                         'voucher
-                        voucher_dt = voucher_dt & "VHR-" & LTrim(RTrim(brdstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brdstamt.Fields("cramount").Value))) & "), "
+                        crrefs = crrefs & "VHR-" & LTrim(RTrim(brdstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(brdstamt.Fields("cramount").Value))) & "), "
                         brdstamt.MoveNext()
                     Loop
                 End If
@@ -454,7 +454,7 @@ Partial Public Class PmsRenrevia4
                     mrstamt.MoveFirst()
                     Do While Not mrstamt.EOF
                         'Journal
-                        voucher_dt = voucher_dt & "JRL-" & LTrim(RTrim(mrstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(mrstamt.Fields("cramount").Value))) & "), "
+                        crrefs = crrefs & "JRL-" & LTrim(RTrim(mrstamt.Fields("mno").Value)) & "(" & LTrim(RTrim(Str(mrstamt.Fields("cramount").Value))) & "), "
 
                         mrstamt.MoveNext()
                     Loop
@@ -750,9 +750,9 @@ Partial Public Class PmsRenrevia4
                     nettotdubs = nettotdubs + daybs
 
                     ' Columns 14 and 15 show the debit and credit details built for this day.
-                    myform.MSHFlexGrid1.set_TextMatrix(endy, 14, ialldesc)
+                    myform.MSHFlexGrid1.set_TextMatrix(endy, 14, drrefs)
 
-                    myform.MSHFlexGrid1.set_TextMatrix(endy, 15, voucher_dt)
+                    myform.MSHFlexGrid1.set_TextMatrix(endy, 15, crrefs)
 
                 End If
 

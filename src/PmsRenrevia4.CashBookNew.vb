@@ -22,7 +22,7 @@ Partial Public Class PmsRenrevia4
         Dim msgno As Integer
         Dim pcno As Integer
         Dim pcount As Integer
-        Dim Msg1 As String
+        Dim sqlstr As String
         Dim ptable As String
         Dim Adjno1 As String
         Dim pcolumn As String
@@ -68,15 +68,15 @@ Partial Public Class PmsRenrevia4
         ' The cash book covers party code 1, plus every account of type 16 when ALL_AC is set. The
         ' opening balance is the sum of ReturnBalance for each of these parties at dtm1.
         If ALL_AC = True Then
-            Msg1 = "select party.pname,party.pcode from party where party.pcode=1 or party.accounttype=16"
+            sqlstr = "select party.pname,party.pcode from party where party.pcode=1 or party.accounttype=16"
 
         Else
-            Msg1 = "select party.pname,party.pcode from party where party.pcode=1 "
+            sqlstr = "select party.pname,party.pcode from party where party.pcode=1 "
 
         End If
         ptrs1 = Nothing
         ptrs1 = New ADODB.Recordset
-        ptrs1.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        ptrs1.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If ptrs1.RecordCount > 0 Then
             ptrs1.MoveFirst()
         End If
@@ -93,7 +93,7 @@ Partial Public Class PmsRenrevia4
             OPDrAmt += ReturnBalance(ptrs1.Fields("PCODE").Value, dtm1, constring)
             ptrs1.MoveNext()
         Loop
-        Msg1 = ""
+        sqlstr = ""
 
         myform.Show()
         If myform.MSHFlexGrid1.Visible = False Then
@@ -103,10 +103,10 @@ Partial Public Class PmsRenrevia4
         ' Gathers the money-entry numbers that are the source of adjustments against transfer-outs
         ' not posted in account, so the money query can leave them out. The union with 0 keeps the
         ' list from being empty, so NOT IN(...) always has at least one value.
-        Msg1 = "SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN transferout ON transferout.invno=adjustvalue.tono WHERE transferout.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFEROUT'"
+        sqlstr = "SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN transferout ON transferout.invno=adjustvalue.tono WHERE transferout.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFEROUT'"
         adjrs3 = Nothing
         adjrs3 = New ADODB.Recordset
-        adjrs3.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        adjrs3.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If adjrs3.RecordCount > 0 Then
             adjrs3.MoveFirst()
         End If
@@ -128,11 +128,11 @@ Partial Public Class PmsRenrevia4
         End If
 
         ' Same as above for transfer-ins. This list is applied to voucher entries.
-        Msg1 = " SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN TRANSFERIN ON TRANSFERIN.invno=adjustvalue.tono WHERE TRANSFERIN.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFERIN'"
+        sqlstr = " SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN TRANSFERIN ON TRANSFERIN.invno=adjustvalue.tono WHERE TRANSFERIN.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFERIN'"
 
         adjrs3 = Nothing
         adjrs3 = New ADODB.Recordset
-        adjrs3.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        adjrs3.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If adjrs3.RecordCount > 0 Then
             adjrs3.MoveFirst()
         End If
@@ -153,49 +153,49 @@ Partial Public Class PmsRenrevia4
 
 
 
-        Msg1 = ""
+        sqlstr = ""
 
 
 
-        Msg1 = "select moneydetail.* from moneydetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) AND MNO NOT IN(" & Adjno1 & ") order by [mdate],[pcode],val(mno)"
+        sqlstr = "select moneydetail.* from moneydetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) AND MNO NOT IN(" & Adjno1 & ") order by [mdate],[pcode],val(mno)"
 
         ' The date text assumes the Date converts to dd/MM/yyyy. Characters 4-5 become the month,
         ' 1-2 the day and 7-10 the year, giving the month-first #MM-dd-yyyy# literal. Sorting on
         ' mdate first is what the day loop depends on, and val(mno) sorts entry numbers
         ' numerically rather than as text.
-        Msg1 = "select moneydetail.* from moneydetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) AND MNO NOT IN(" & Adjno1 & ") order by [mdate],[pcode],val(mno)"
+        sqlstr = "select moneydetail.* from moneydetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) AND MNO NOT IN(" & Adjno1 & ") order by [mdate],[pcode],val(mno)"
 
         mrs = Nothing
         mrs = New ADODB.Recordset
-        mrs.Open(Msg1, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        mrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
 
-        Msg1 = "select voucherdetail.* from voucherdetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)AND MNO NOT IN(" & Adjno2 & ") order by [mdate],[pcode],val(mno)"
+        sqlstr = "select voucherdetail.* from voucherdetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)AND MNO NOT IN(" & Adjno2 & ") order by [mdate],[pcode],val(mno)"
         vrs = Nothing
         vrs = New ADODB.Recordset
-        vrs.Open(Msg1, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        vrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
 
 
-        Msg1 = "select journaldetail.* from journaldetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],val(mno)"
+        sqlstr = "select journaldetail.* from journaldetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],val(mno)"
         jrs = Nothing
         jrs = New ADODB.Recordset
-        jrs.Open(Msg1, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        jrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
 
 
-        Msg1 = "select footerdetail.* from footerdetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],val(mno)"
+        sqlstr = "select footerdetail.* from footerdetail where pcode  IN(" & TmpPcode & ") and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],val(mno)"
         ftrrs = Nothing
         ftrrs = New ADODB.Recordset
-        ftrrs.Open(Msg1, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        ftrrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
 
 
 
-        Msg1 = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & TmpPcode & ") and postinginaccount = true and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],(mno)"
+        sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & TmpPcode & ") and postinginaccount = true and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],(mno)"
 
         ' Only posted entries are taken here, and mno is sorted as text, not through val.
-        Msg1 = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & TmpPcode & ") and postinginaccount = true and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],(mno)"
+        sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & TmpPcode & ") and postinginaccount = true and (mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#  and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [mdate],[pcode],(mno)"
 
         mjrs = Nothing
         mjrs = New ADODB.Recordset
-        mjrs.Open(Msg1, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        mjrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
 
 
         ' Each counting pass leaves its recordset at EOF. The MoveFirst calls further down must
@@ -452,8 +452,8 @@ Partial Public Class PmsRenrevia4
                         ' line is a receipt and looks for the first CR line instead.
                         If UCase(rs.Fields("acctype").Value) = "CR" Then
                             If drs1.State = 1 Then drs1.Close()
-                            Msg1 = "select " & ptable & ".pcode from " & ptable & " where mno ='" & Replace(LTrim(rs.Fields("mno").Value), "'", "''") & "' and UCASE(acctype) = 'DR' order by autoinc"
-                            drs1.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                            sqlstr = "select " & ptable & ".pcode from " & ptable & " where mno ='" & Replace(LTrim(rs.Fields("mno").Value), "'", "''") & "' and UCASE(acctype) = 'DR' order by autoinc"
+                            drs1.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
                             TotCrBal = TotCrBal + rs.Fields("cramount").Value
@@ -469,10 +469,10 @@ Partial Public Class PmsRenrevia4
 
                                 myform.MSHFlexGrid1.set_TextMatrix(rowc, 2, pcolumn & LTrim(rs.Fields("mno").Value))
 
-                                Msg1 = "select narration from " & MnoTitle & " where mno ='" & Replace(rs.Fields("mno").Value & "", "'", "''") & "'"
+                                sqlstr = "select narration from " & MnoTitle & " where mno ='" & Replace(rs.Fields("mno").Value & "", "'", "''") & "'"
                                 mrs1 = Nothing
                                 mrs1 = New ADODB.Recordset
-                                mrs1.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                                mrs1.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                                 If mrs1.RecordCount > 0 Then
                                     If IsDBNull(mrs1.Fields("narration").Value) = False Then
@@ -486,10 +486,10 @@ Partial Public Class PmsRenrevia4
 
                                 ' The party name, address and city come from the opposite line's
                                 ' party code, not from the cash party.
-                                Msg1 = "SELECT PARTY.PNAME,address1,city " & " FROM PARTY WHERE PCODE IN (" & drs1.Fields("pcode").Value & ")"
+                                sqlstr = "SELECT PARTY.PNAME,address1,city " & " FROM PARTY WHERE PCODE IN (" & drs1.Fields("pcode").Value & ")"
                                 drs = Nothing
                                 drs = New ADODB.Recordset
-                                drs.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                                drs.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                                 If drs.RecordCount > 0 Then
 
                                     myform.MSHFlexGrid1.set_TextMatrix(rowc, 1, drs.Fields("pname").Value)
@@ -521,10 +521,10 @@ Partial Public Class PmsRenrevia4
 
 
                         ElseIf UCase(rs.Fields("acctype").Value) = "DR" Then
-                            Msg1 = "select " & ptable & ".pcode from " & ptable & " where mno ='" & Replace(LTrim(rs.Fields("mno").Value), "'", "''") & "' and UCASE(acctype) = 'CR' order by autoinc"
+                            sqlstr = "select " & ptable & ".pcode from " & ptable & " where mno ='" & Replace(LTrim(rs.Fields("mno").Value), "'", "''") & "' and UCASE(acctype) = 'CR' order by autoinc"
                             drs1 = Nothing
                             drs1 = New ADODB.Recordset
-                            drs1.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                            drs1.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                             DrTotalBal = DrTotalBal + rs.Fields("dramount").Value
                             TotBalance = TotBalance + rs.Fields("dramount").Value
                             OPDrAmt = OPDrAmt + rs.Fields("dramount").Value
@@ -532,10 +532,10 @@ Partial Public Class PmsRenrevia4
 
                                 myform.MSHFlexGrid1.set_TextMatrix(rowc, 2, pcolumn & LTrim(rs.Fields("mno").Value))
 
-                                Msg1 = "select narration from " & MnoTitle & " where mno ='" & Replace(rs.Fields("mno").Value & "", "'", "''") & "'"
+                                sqlstr = "select narration from " & MnoTitle & " where mno ='" & Replace(rs.Fields("mno").Value & "", "'", "''") & "'"
                                 mrs1 = Nothing
                                 mrs1 = New ADODB.Recordset
-                                mrs1.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                                mrs1.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                                 If mrs1.RecordCount > 0 Then
                                     If IsDBNull(mrs1.Fields("narration").Value) = False Then
@@ -547,12 +547,12 @@ Partial Public Class PmsRenrevia4
                                     mrs1 = Nothing
                                 End If
 
-                                Msg1 = ""
-                                Msg1 = "SELECT PARTY.PNAME,address1,city" & " FROM PARTY WHERE PCODE IN (" & drs1.Fields("pcode").Value & ")"
+                                sqlstr = ""
+                                sqlstr = "SELECT PARTY.PNAME,address1,city" & " FROM PARTY WHERE PCODE IN (" & drs1.Fields("pcode").Value & ")"
 
                                 drs = Nothing
                                 drs = New ADODB.Recordset
-                                drs.Open(Msg1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                                drs.Open(sqlstr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                                 If drs.RecordCount > 0 Then
 

@@ -13,7 +13,7 @@ Partial Public Class PmsRenrevia4
         ' Every runtime error is skipped and execution goes on, so a failing query or field read
         ' leaves cells blank instead of stopping the report.
         On Error Resume Next
-        Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, srt, t_no1, mon, vou, jour, v, cnt, acc, i, z, rsprint
+        Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, sqlstr, t_no1, mon, vou, jour, v, drtot, crtot, i, z, rsprint
         Dim pcode As String
         Dim rs, rks, rcbs, rss, rsv, rsj, rsvp, rsvh, rsvc, rsname, rsjit, rsfooter, x, del, tempstring, rsop, lrss, rkss, rmon, rvou, rjournal, rfoot, colname, ckh, dkh, rst, tempvar, day_dr_cr, day_Total, lastrow, t_no, n_fname, vr, nadd
         Dim rcr As Integer
@@ -41,11 +41,11 @@ Partial Public Class PmsRenrevia4
         Dim rspcode As New Recordset
         If ALL_AC = True Then
             ' Account 1 is always included. ALL_AC adds every party with accounttype 16.
-            srt = "select party.pname,party.pcode from party where party.pcode=1 or party.accounttype=16"
+            sqlstr = "select party.pname,party.pcode from party where party.pcode=1 or party.accounttype=16"
         Else
-            srt = "select party.pname,party.pcode from party where party.pcode=1 "
+            sqlstr = "select party.pname,party.pcode from party where party.pcode=1 "
         End If
-        rspcode.Open(srt, cnCon, adOpenStatic)
+        rspcode.Open(sqlstr, cnCon, adOpenStatic)
 
         If rspcode.RecordCount > 0 Then rspcode.MoveFirst()
         ' pcode becomes an unquoted comma list placed inside IN(...), so account codes must be
@@ -61,7 +61,7 @@ Partial Public Class PmsRenrevia4
             rspcode.MoveNext()
         End While
 
-        srt = ""
+        sqlstr = ""
         myform.Show()
         If myform.MSHFlexGrid1.Visible = False Then myform.MSHFlexGrid1.Visible = True
 
@@ -69,8 +69,8 @@ Partial Public Class PmsRenrevia4
         ' Collects the money numbers tied to transfer-outs not yet posted in accounts, so they are
         ' left out of the money rows. The UNION adds a 0 row and t_no is seeded with '0', so NOT
         ' IN never gets an empty list. For example, rows 12 and 15 give "'0','0','12','15'".
-        srt = "SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN transferout ON transferout.invno=adjustvalue.tono WHERE transferout.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFEROUT'"
-        rsmno.Open(srt, cnCon, adOpenStatic)
+        sqlstr = "SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN transferout ON transferout.invno=adjustvalue.tono WHERE transferout.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFEROUT'"
+        rsmno.Open(sqlstr, cnCon, adOpenStatic)
         If rsmno.RecordCount > 0 Then rsmno.MoveFirst()
         t_no = "'0'"
         While rsmno.EOF = False
@@ -84,8 +84,8 @@ Partial Public Class PmsRenrevia4
         End While
         rsmno.Close()
         ' Same as above for transfer-ins, whose numbers are excluded from voucher rows.
-        srt = " SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN TRANSFERIN ON TRANSFERIN.invno=adjustvalue.tono WHERE TRANSFERIN.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFERIN'"
-        rsmno.Open(srt, cnCon, adOpenStatic)
+        sqlstr = " SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN TRANSFERIN ON TRANSFERIN.invno=adjustvalue.tono WHERE TRANSFERIN.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFERIN'"
+        rsmno.Open(sqlstr, cnCon, adOpenStatic)
         If rsmno.RecordCount > 0 Then rsmno.MoveFirst()
         t_no1 = "'0'"
         While rsmno.EOF = False
@@ -98,7 +98,7 @@ Partial Public Class PmsRenrevia4
         End While
         rsmno.Close()
 
-        srt = ""
+        sqlstr = ""
 
         ' Both strings are parsed with the invariant culture, so they must be in a culture-neutral
         ' date form. cdt1 and cdt2 drive the day loop, and these values drive the queries.
@@ -106,24 +106,24 @@ Partial Public Class PmsRenrevia4
         Dim dtTo As Date = Date.Parse(p_Dt2.Trim(), System.Globalization.CultureInfo.InvariantCulture)
 
         ' The two ? placeholders are bound by position, from date first, then to date.
-        srt = "select moneydetail.* from moneydetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) AND MNO NOT IN(" & t_no & ") order by [mdate],[pcode],val(mno)"
-        srt = "select moneydetail.* from moneydetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) AND MNO NOT IN(" & t_no & ") order by [mdate],[pcode],val(mno)"
+        sqlstr = "select moneydetail.* from moneydetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) AND MNO NOT IN(" & t_no & ") order by [mdate],[pcode],val(mno)"
+        sqlstr = "select moneydetail.* from moneydetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) AND MNO NOT IN(" & t_no & ") order by [mdate],[pcode],val(mno)"
 
-        OpenWithDateRange(rsmon, srt, cnCon, dtFrom, dtTo)
-        srt = "select voucherdetail.* from voucherdetail where pcode  IN(" & pcode & ") and (mdate between ? and ?)AND MNO NOT IN(" & t_no1 & ") order by [mdate],[pcode],val(mno)"
-        OpenWithDateRange(rsvou, srt, cnCon, dtFrom, dtTo)
-
-
-        srt = "select journaldetail.* from journaldetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) order by [mdate],[pcode],val(mno)"
-        OpenWithDateRange(rsjour, srt, cnCon, dtFrom, dtTo)
+        OpenWithDateRange(rsmon, sqlstr, cnCon, dtFrom, dtTo)
+        sqlstr = "select voucherdetail.* from voucherdetail where pcode  IN(" & pcode & ") and (mdate between ? and ?)AND MNO NOT IN(" & t_no1 & ") order by [mdate],[pcode],val(mno)"
+        OpenWithDateRange(rsvou, sqlstr, cnCon, dtFrom, dtTo)
 
 
-        srt = "select footerdetail.* from footerdetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) order by [mdate],[pcode],val(mno)"
-        OpenWithDateRange(rsfoot, srt, cnCon, dtFrom, dtTo)
+        sqlstr = "select journaldetail.* from journaldetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) order by [mdate],[pcode],val(mno)"
+        OpenWithDateRange(rsjour, sqlstr, cnCon, dtFrom, dtTo)
 
-        srt = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
-        srt = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
-        OpenWithDateRange(rsmjournal, srt, cnCon, dtFrom, dtTo)
+
+        sqlstr = "select footerdetail.* from footerdetail where pcode  IN(" & pcode & ") and (mdate between ? and ?) order by [mdate],[pcode],val(mno)"
+        OpenWithDateRange(rsfoot, sqlstr, cnCon, dtFrom, dtTo)
+
+        sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
+        sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
+        OpenWithDateRange(rsmjournal, sqlstr, cnCon, dtFrom, dtTo)
 
         mon = 0
         mon = rsmon.RecordCount
@@ -293,8 +293,8 @@ Partial Public Class PmsRenrevia4
                     Exit Sub
                 End If
             End If
-            cnt = 0
-            acc = 0
+            drtot = 0
+            crtot = 0
             crdr = " "
             vrn = " "
             ' There are four sources in a fixed order: money, voucher, journal, then mjournal.
@@ -343,7 +343,7 @@ Partial Public Class PmsRenrevia4
                         v = rsmon.AbsolutePosition
                         coln = myform.MSHFlexGrid1.get_TextMatrix(vis, 0)
                         ' A CR row takes its counter-party from the DR line of the same mno, the
-                        ' first by autoinc. Credits lower the balance, and cr and acc are added
+                        ' first by autoinc. Credits lower the balance, and cr and crtot are added
                         ' even when details are hidden, so totals do not depend on Ca_CrDetail.
                         If UCase(rstemp.Fields("acctype").Value) = "CR" Then
                             'get the debitvalue of money
@@ -352,15 +352,15 @@ Partial Public Class PmsRenrevia4
                             End If
                             ' The table name comes from crdr, so each source is matched against
                             ' its own detail table.
-                            srt = "select " & crdr & ".pcode from " & crdr & " where mno ='" & Replace(LTrim((rstemp.Fields("mno").Value)), "'", "''") & "' and UCASE(acctype) = 'DR' order by autoinc"
-                            rstrans.Open(srt, cnCon, adOpenStatic)
+                            sqlstr = "select " & crdr & ".pcode from " & crdr & " where mno ='" & Replace(LTrim((rstemp.Fields("mno").Value)), "'", "''") & "' and UCASE(acctype) = 'DR' order by autoinc"
+                            rstrans.Open(sqlstr, cnCon, adOpenStatic)
                             cr = cr + rstemp.Fields("cramount").Value
-                            acc = acc + rstemp.Fields("cramount").Value
+                            crtot = crtot + rstemp.Fields("cramount").Value
                             Balance = Balance - rstemp.Fields("cramount").Value
                             If Ca_CrDetail = True Then
                                 myform.MSHFlexGrid1.set_TextMatrix((vis), (2), (vrn & LTrim((rstemp.Fields("mno").Value))))
-                                srt = "select narration from " & tempstring & " where mno ='" & Replace("" & rstemp.Fields("mno").Value, "'", "''") & "'"
-                                rsnarr.Open(srt, cnCon, adOpenStatic)
+                                sqlstr = "select narration from " & tempstring & " where mno ='" & Replace("" & rstemp.Fields("mno").Value, "'", "''") & "'"
+                                rsnarr.Open(sqlstr, cnCon, adOpenStatic)
                                 If rsnarr.RecordCount > 0 Then
                                     If Not IsDBNull(rsnarr.Fields("narration").Value) Then
                                         myform.MSHFlexGrid1.set_TextMatrix((vis), (3), (rsnarr.Fields("narration").Value))
@@ -368,8 +368,8 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 rsnarr.Close()
                                 'particulars
-                                srt = "SELECT PARTY.PNAME,address1,city  FROM PARTY WHERE PCODE IN (" & rstrans.Fields("pcode").Value & ")"
-                                rspart.Open(srt, cnCon, adOpenStatic)
+                                sqlstr = "SELECT PARTY.PNAME,address1,city  FROM PARTY WHERE PCODE IN (" & rstrans.Fields("pcode").Value & ")"
+                                rspart.Open(sqlstr, cnCon, adOpenStatic)
                                 If rspart.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix((vis), (1), (rspart.Fields("pname").Value))
                                     myform.MSHFlexGrid1.set_TextMatrix((vis), (7), (rspart.Fields("address1").Value))
@@ -391,15 +391,15 @@ Partial Public Class PmsRenrevia4
                             If rstrans.State = 1 Then
                                 rstrans.Close()
                             End If
-                            srt = "select " & crdr & ".pcode from " & crdr & " where mno ='" & Replace(LTrim((rstemp.Fields("mno").Value)), "'", "''") & "' and UCASE(acctype) = 'CR' order by autoinc"
-                            rstrans.Open(srt, cnCon, adOpenStatic)
+                            sqlstr = "select " & crdr & ".pcode from " & crdr & " where mno ='" & Replace(LTrim((rstemp.Fields("mno").Value)), "'", "''") & "' and UCASE(acctype) = 'CR' order by autoinc"
+                            rstrans.Open(sqlstr, cnCon, adOpenStatic)
                             dr = dr + rstemp.Fields("dramount").Value
-                            cnt = cnt + rstemp.Fields("dramount").Value
+                            drtot = drtot + rstemp.Fields("dramount").Value
                             Balance = Balance + rstemp.Fields("dramount").Value
                             If DrDetail = True Then
                                 myform.MSHFlexGrid1.set_TextMatrix((vis), (2), (vrn & LTrim((rstemp.Fields("mno").Value))))
-                                srt = "select narration from " & tempstring & " where mno ='" & Replace("" & rstemp.Fields("mno").Value, "'", "''") & "'"
-                                rsnarr.Open(srt, cnCon, adOpenStatic)
+                                sqlstr = "select narration from " & tempstring & " where mno ='" & Replace("" & rstemp.Fields("mno").Value, "'", "''") & "'"
+                                rsnarr.Open(sqlstr, cnCon, adOpenStatic)
                                 If rsnarr.RecordCount > 0 Then
                                     If Not IsDBNull(rsnarr.Fields("narration").Value) Then
                                         myform.MSHFlexGrid1.set_TextMatrix((vis), (3), (rsnarr.Fields("narration").Value))
@@ -407,9 +407,9 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 rsnarr.Close()
                                 'particulars
-                                srt = ""
-                                srt = "SELECT PARTY.PNAME,address1,city FROM PARTY WHERE PCODE IN (" & rstrans.Fields("pcode").Value & ")"
-                                rspart.Open(srt, cnCon, adOpenStatic)
+                                sqlstr = ""
+                                sqlstr = "SELECT PARTY.PNAME,address1,city FROM PARTY WHERE PCODE IN (" & rstrans.Fields("pcode").Value & ")"
+                                rspart.Open(sqlstr, cnCon, adOpenStatic)
                                 If rspart.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix((vis), (1), (rspart.Fields("pname").Value))
                                     myform.MSHFlexGrid1.set_TextMatrix((vis), (7), (rspart.Fields("address1").Value))
@@ -438,10 +438,10 @@ Partial Public Class PmsRenrevia4
             Next i
             ' With details hidden, each side gets one Day Total row, and only when that day's sum
             ' is above zero. The balance shown is the one after all of the day's rows.
-            If Ca_CrDetail = False And acc > 0 Then
+            If Ca_CrDetail = False And crtot > 0 Then
                 myform.MSHFlexGrid1.set_TextMatrix((vis), (0), Format(cdt1, "dd/MM/yyyy"))
                 myform.MSHFlexGrid1.set_TextMatrix((vis), (1), ("Day Total "))
-                myform.MSHFlexGrid1.set_TextMatrix((vis), (5), Format(acc, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix((vis), (5), Format(crtot, "########0.00"))
                 If Balance >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix((vis), (6), (Format(Balance, "########0.00") & " Dr."))
                 ElseIf Balance < 0 Then
@@ -450,10 +450,10 @@ Partial Public Class PmsRenrevia4
                 vis = vis + 1
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             End If
-            If DrDetail = False And cnt > 0 Then
+            If DrDetail = False And drtot > 0 Then
                 myform.MSHFlexGrid1.set_TextMatrix((vis), (0), Format(cdt1, "dd/MM/yyyy"))
                 myform.MSHFlexGrid1.set_TextMatrix((vis), (1), ("Day Total "))
-                myform.MSHFlexGrid1.set_TextMatrix((vis), (4), Format(cnt, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix((vis), (4), Format(drtot, "########0.00"))
                 If Balance >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix((vis), (6), (Format(Balance, "########0.00") & " Dr."))
                 ElseIf Balance < 0 Then

@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim sqlmcr, sqlvcr, sqljcr, sqlfcr, sqlmjcr, sqlmdr, sqlvdr, sqljdr, sqlfdr, sqlmjdr
         Dim ssql1111, ssqlu2, ssqlu3, ssqlu4, ssql5c, ssql6c, ssql6ca, ssql7c, ssql8c
         Dim ssql1, ssql2, ssql3, ssql4, ssql5, qrystr, qrystr2
-        Dim mpcode, ledi, doctype1, doctype, mtotch, strmfrom, strmfrom2, strmto2, mdrdesc
+        Dim mpcode, ledi, rowdate, prevdate, mtotch, strmfrom, strmfrom2, strmto2, mdrdesc
 
         ' Every IN (...) clause below takes this cleaned list, not P_TCOM1 itself.
         Dim pcodeList As String = PcodeInList(P_TCOM1)
@@ -486,11 +486,11 @@ Partial Public Class PmsRenrevia4
             If rs11.State = 1 Then
                 If rs11.RecordCount > 0 Then
 
-                    ' doctype and doctype1 hold invoice dates, not document types; comparing them
-                    ' detects the day changing between consecutive rows of rs11. mtotch counts the
-                    ' rs11 rows seen in this account's pass and is 0 only on the first one.
-                    doctype1 = Nothing
-                    doctype = Nothing
+                    ' Comparing rowdate with prevdate detects the day changing between consecutive
+                    ' rows of rs11. mtotch counts the rs11 rows seen in this account's pass and is 0
+                    ' only on the first one.
+                    rowdate = Nothing
+                    prevdate = Nothing
                     mtotch = 0
 
                     rs11.MoveFirst()
@@ -498,13 +498,13 @@ Partial Public Class PmsRenrevia4
                     While rs11.EOF = False
                         If JK_Modprogress.JK_ReSetProgressbar("Group Ledger Detail Report ", "Preparing...", 0, 0, "", -1) Then Exit Function
 
-                        doctype1 = rs11.Fields("invdate").Value
+                        rowdate = rs11.Fields("invdate").Value
                         ' Interest is posted onto the previous written row (I - 1) when the date
                         ' changes, and only after a ledger row has been written below the opening
                         ' row.
                         If ((I - 1) <> ledi) Then
                             If rs11.RecordCount > 1 Then
-                                If ((doctype1 <> doctype) And (mtotch <> 0)) Then
+                                If ((rowdate <> prevdate) And (mtotch <> 0)) Then
                                     irate = rs15.Fields("interestrate").Value
                                     myform.MSHFlexGrid1.TextMatrix(I - 1, 7) = rs15.Fields("interestrate").Value
                                     ' This is one day's interest at irate percent a year on the
@@ -550,7 +550,7 @@ Partial Public Class PmsRenrevia4
                             End If
 
                         End If
-                        doctype = rs11.Fields("invdate").Value
+                        prevdate = rs11.Fields("invdate").Value
                         mtotch = mtotch + 1
                         ' strmfrom, strmfrom2 and strmto2 are strings rounded to two places, so
                         ' 12.346 becomes "12.35". The comparisons with 0 and the sums below

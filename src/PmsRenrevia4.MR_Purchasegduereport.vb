@@ -5,7 +5,7 @@ Partial Public Class PmsRenrevia4
                                    , ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_tprod As String _
                                    , ByVal LoginOperator As String)
         On Error Resume Next
-        Dim mysql, objoperator, objoperator2, namescompare As String
+        Dim mysql, partyname, celltext, prevparty As String
         Dim Jcount, JCounter, J1Counter, Kcounter, gcol, gcol1, Kcounter1, Kcounter2, NextRowCol As Integer
         Dim GrandTotal As Integer = 0
         Dim g As New clsPmsErrorLog
@@ -78,13 +78,13 @@ Partial Public Class PmsRenrevia4
         myrs = New Recordset
         myrs.Open(mysql, mycon, 3)
         J1Counter = 2
-        namescompare = ""
-        objoperator = ""
+        prevparty = ""
+        partyname = ""
         While Not myrs.EOF
             If JK_ReSetProgressbar("Purchase OutStanding DueDate Wise Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
             Kcounter = 0
-            objoperator = myrs.Fields("pname").Value
-            If UCase(objoperator) <> UCase(namescompare) Then
+            partyname = myrs.Fields("pname").Value
+            If UCase(partyname) <> UCase(prevparty) Then
                 If JCounter > 1 Then
                     With myform
                         .MSHFlexGrid1.Row = J1Counter
@@ -129,11 +129,11 @@ Partial Public Class PmsRenrevia4
                     J1Counter = J1Counter + 1
                 End With
             End If
-            namescompare = myrs.Fields("pname").Value
+            prevparty = myrs.Fields("pname").Value
 
             For Kcounter2 = NextRowCol To myform.MSHFlexGrid1.get_Cols - 1
-                objoperator2 = myform.MSHFlexGrid1.get_TextMatrix(gcol1, Kcounter2)
-                If objoperator2 = Format(myrs.Fields("duedate").Value, "dd/MM/yy") Then Exit For
+                celltext = myform.MSHFlexGrid1.get_TextMatrix(gcol1, Kcounter2)
+                If celltext = Format(myrs.Fields("duedate").Value, "dd/MM/yy") Then Exit For
                 myform.MSHFlexGrid1.set_TextMatrix(J1Counter, Kcounter2, "0.00")
             Next
             myform.MSHFlexGrid1.set_TextMatrix(J1Counter, Kcounter, myrs.Fields("invno").Value)
