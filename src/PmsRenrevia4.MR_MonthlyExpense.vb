@@ -156,13 +156,13 @@ Partial Public Class PmsRenrevia4
             SK_FrmCusparty.Close()
 
             Dim ctitle, spacect, Lastdtect, vchct
-            Dim Lastdte, Lastdteamt, lastdtedr, invst
+            Dim partyname, cramtstr, monthlabel, paidkey
             Dim selstr, selstr1, selstr2, selstr3
-            Lastdteamt = ""
+            cramtstr = ""
             spacect = 0
-            lastdtedr = ""
+            monthlabel = ""
             Lastdtect = 0
-            invst = ""
+            paidkey = ""
             ctitle = ""
             vchct = 0
             Dim Inccnt
@@ -262,14 +262,14 @@ Partial Public Class PmsRenrevia4
                     ElseIf UCase(LTrim(RTrim(Mid(rs2.Fields("Invdate").Value.ToString, 1, 3)))) = "DEC" Then
                         smth = 12
                     End If
-                    Lastdte = rs2.Fields("Party").Value.ToString
-                    Lastdteamt = Convert.ToString(rs2.Fields("cramt").Value, System.Globalization.CultureInfo.InvariantCulture)
+                    partyname = rs2.Fields("Party").Value.ToString
+                    cramtstr = Convert.ToString(rs2.Fields("cramt").Value, System.Globalization.CultureInfo.InvariantCulture)
                     entrydt = rs2.Fields("Invdt").Value.ToString
-                    lastdtedr = rs2.Fields("Invdate").Value.ToString
+                    monthlabel = rs2.Fields("Invdate").Value.ToString
                     ' Builds the key for the paid column from the year digits and month
-                    ' number. Example: "Mar 24" gives smth 3 and invst "Paid243", and "Nov 24"
+                    ' number. Example: "Mar 24" gives smth 3 and paidkey "Paid243", and "Nov 24"
                     ' gives "Paid2411".
-                    invst = "Paid" & Right(rs2.Fields("Invdate").Value.ToString, 2) & Val(smth)
+                    paidkey = "Paid" & Right(rs2.Fields("Invdate").Value.ToString, 2) & Val(smth)
                     ' A credit row is still written when no payment matched or rs3 did not
                     ' open; its paid amount is then 0.
                     If rs3.State = 1 Then
@@ -285,7 +285,7 @@ Partial Public Class PmsRenrevia4
                     ' dstring1 the "MMM yy" label, dstring2 the paid key, ddouble the credited
                     ' total and ddouble1 the paid total. Only the party name has its quotes
                     ' doubled.
-                    selstr3 = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(Lastdte, "'", "''") & "','" & entrydt & "','" & lastdtedr & "','" & invst & "'," & Lastdteamt & "," & Str(seldrcr) & ")"
+                    selstr3 = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(partyname, "'", "''") & "','" & entrydt & "','" & monthlabel & "','" & paidkey & "'," & cramtstr & "," & Str(seldrcr) & ")"
                     con.Execute(selstr3)
                     rs2.MoveNext()
                     ' rs3 is closed after every row and a new one is opened on the next pass.

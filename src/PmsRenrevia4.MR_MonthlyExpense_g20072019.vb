@@ -97,15 +97,15 @@ Partial Public Class PmsRenrevia4
             Next j
         End If
         SK_FrmCusparty.Close()
-        Dim pur_cashamt As Object = ""
+        Dim cramtstr As Object = ""
         Dim pur_debitamt As Object = 0
-        Dim fdt As Object = ""
+        Dim monthlabel As Object = ""
         Dim tot_debitamt As Object = 0
-        Dim Ptype As Object = ""
+        Dim paidkey As Object = ""
         Dim Billtype As Object = ""
         Dim invsno As Object = 0
         Dim inv_party As Object
-        Dim bal_amt As Object
+        Dim paidamt As Object
         sSql = "Select yearfrom,yearto from company"
         strs = Nothing
         strs = New ADODB.Recordset
@@ -185,25 +185,25 @@ Partial Public Class PmsRenrevia4
                 End If
 
                 inv_party = mrs.Fields("Party").Value.ToString
-                pur_cashamt = mrs.Fields("cramt").Value.ToString
+                cramtstr = mrs.Fields("cramt").Value.ToString
                 newd = CDate(mrs.Fields("Invdt").Value.ToString)
-                fdt = mrs.Fields("Invdate").Value.ToString
+                monthlabel = mrs.Fields("Invdate").Value.ToString
                 ' The key joins the two-digit year and the month number. For example, "Mar 19"
                 ' gives "Paid193" and "Dec 19" gives "Paid1912".
-                Ptype = "Paid" & Right(mrs.Fields("Invdate").Value.ToString, 2) & CStr(Val(t_month))
+                paidkey = "Paid" & Right(mrs.Fields("Invdate").Value.ToString, 2) & CStr(Val(t_month))
                 ' The paid amount is 0 when the payment query did not open or found no rows.
                 If mrs1.State = 1 Then
                     If mrs1.RecordCount > 0 Then
-                        bal_amt = Val(mrs1.Fields("dramt").Value.ToString)
+                        paidamt = Val(mrs1.Fields("dramt").Value.ToString)
                     Else
-                        bal_amt = 0
+                        paidamt = 0
                     End If
                 Else
-                    bal_amt = 0
+                    paidamt = 0
                 End If
                 ' Columns: dstring party, ddate1 journal date, dstring1 month label, dstring2 paid
                 ' key, ddouble credited total, ddouble1 paid total.
-                sSql = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(inv_party, "'", "''") & "','" & newd & "','" & fdt & "','" & Ptype & "'," & Replace(CStr(pur_cashamt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & Replace(CStr(bal_amt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & ")"
+                sSql = "insert into temp1(dstring,ddate1,dstring1,dstring2,ddouble,ddouble1) values ('" & Replace(inv_party, "'", "''") & "','" & newd & "','" & monthlabel & "','" & paidkey & "'," & Replace(CStr(cramtstr), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & "," & Replace(CStr(paidamt), Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, ".") & ")"
                 cnn.Execute(sSql)
 
                 ' The journal cursor advances before mrs1 is closed, and mrs1 is reopened for each

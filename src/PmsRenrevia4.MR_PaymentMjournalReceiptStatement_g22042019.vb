@@ -8,7 +8,7 @@ Partial Public Class PmsRenrevia4
         ' On Error Resume Next
         Dim Raccountid, RaccountName As Object
         Dim Radrop, Radrop1 As Object
-        Dim Asname, Assamn As Object
+        Dim acckey, prevacckey As Object
         Dim clsObj As New clsPmsErrorLog
         Dim Cn As New ADODB.Connection
         Cn.Open(constring)
@@ -127,8 +127,8 @@ Partial Public Class PmsRenrevia4
         Else
             RbDate = P_date.Date
         End If
-        Asname = ""
-        Assamn = ""
+        acckey = ""
+        prevacckey = ""
         P_narration = ""
         P_pcode = 0
         P_pname = "BBF"
@@ -143,8 +143,8 @@ Partial Public Class PmsRenrevia4
             RaccountName = rcp.Fields("achead").Value.ToString()
             Radrop = 0
 
-            Asname = rcp.Fields("achead").Value.ToString() & Val(rcp.Fields("sno").Value.ToString())
-            If Asname <> Assamn Then
+            acckey = rcp.Fields("achead").Value.ToString() & Val(rcp.Fields("sno").Value.ToString())
+            If acckey <> prevacckey Then
                 ' An empty accountgrouphead leaves Radrop at 0, so only the earlier credits count.
                 If rcp1.EOF = False Then
                     rcp1.Filter = "sno=" & Val(rcp.Fields("sno").Value.ToString())
@@ -158,7 +158,7 @@ Partial Public Class PmsRenrevia4
             ' The filter is cleared so the next head's EOF check and filter work on the whole
             ' table.
             rcp1.Filter = ADODB.FilterGroupEnum.adFilterNone
-            Assamn = rcp.Fields("achead").Value.ToString() & Val(rcp.Fields("sno").Value.ToString())
+            prevacckey = rcp.Fields("achead").Value.ToString() & Val(rcp.Fields("sno").Value.ToString())
             ' Opening balance plus earlier credits. For example, DrOpening 1000 and earlier
             ' credits 250 give 1250.
             Radrop = Radrop + Val(rcp.Fields("amt").Value.ToString())
