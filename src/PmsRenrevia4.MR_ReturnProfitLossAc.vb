@@ -53,7 +53,7 @@ Partial Public Class PmsRenrevia4
         Dim recb232 As New ADODB.Recordset
         Dim recc As New ADODB.Recordset
         Dim recb28 As New ADODB.Recordset
-        Dim namcode As String
+        Dim pname As String
         Dim ptype As Object
         Dim fname As String
         Dim cstock As Double
@@ -321,7 +321,7 @@ Partial Public Class PmsRenrevia4
                         ' "1234.57" and then 1234.57. Both steps use the current culture's decimal
                         ' separator.
                         cstock = VB.Format(amt3, "#########0.00")
-                        namcode = recc.Fields("pname").Value
+                        pname = recc.Fields("pname").Value
                     Else
                         MsgBox("party Not Found")
                     End If

@@ -60,7 +60,7 @@ Partial Public Class PmsRenrevia4
         Dim item_DISC As Object
         Dim item_mrp As Object
         Dim ELPR As Object
-        Dim Taxper As Object
+        Dim TaxAcc As Object
         Dim CALC2 As Object
         Dim CALC3 As Object
         Dim lcAddTotAmt6 As Object
@@ -516,7 +516,7 @@ Partial Public Class PmsRenrevia4
                         rstaxplan.Open(mSql, mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                         If rstaxplan.RecordCount > 0 Then
                             rstaxplan.MoveFirst()
-                            Taxper = rstaxplan.Fields("account").Value
+                            TaxAcc = rstaxplan.Fields("account").Value
                         End If
                         ONAMT = 0.0#
                         CALC2 = 0

@@ -13,9 +13,9 @@ Partial Public Class PmsRenrevia4
         Dim subcaption As String
         Dim ro2, r As Long
         Dim chk_tot As Integer
-        Dim prgtxt1, str_Renamed, Party, prv_party, prevterm, secPurResp_Renamed, taxtype As String
+        Dim prgtxt1, str_Renamed, Party, prv_party, prevterm, cursno, taxtype As String
         Dim cln, totrow, mgrpp, grp_qty, grp_no As Integer
-        Dim gpur_tot, arate_tot, asales_rate, intotal, purchase_tot, netsales_tot, round_off_tot, cash_disc_tot, other_adj_tot, excise_rate_tot, frieght_other_adj_tot As Double
+        Dim gpur_tot, arate_tot, asales_rate, intotal, purchase_tot, netpur_tot, round_off_tot, cash_disc_tot, other_adj_tot, excise_rate_tot, frieght_other_adj_tot As Double
         Dim grand_totl, grand_totd, grand_totA, grand_totn, net_tot, stock_tot As Double
         Dim party_cash_disc, party_frieght, party_other_adj, party_round_off, party_gross As Double
         Dim itemtotal, purdisamt, dntotal, qty, orgmrp, atax, freeqty, purrate, discper, porgmrp, excise_cst, actualrate As Double
@@ -198,7 +198,7 @@ Partial Public Class PmsRenrevia4
             avggstot = 0
             avgntot = 0
             avgnstot = 0
-            netsales_tot = 0
+            netpur_tot = 0
             round_off_tot = 0
             cash_disc_tot = 0
             other_adj_tot = 0
@@ -400,7 +400,7 @@ Partial Public Class PmsRenrevia4
                 ElseIf rs1.Fields("type").Value = "TIN" Then
                     myform.MSHFlexGrid1.set_TextMatrix(n, 0, "TIN-" & LTrim(rs1.Fields("invno").Value))
                 End If
-                secPurResp_Renamed = rs1.Fields("sno").Value
+                cursno = rs1.Fields("sno").Value
                 myform.MSHFlexGrid1.set_TextMatrix(n, 1, Format(rs1.Fields("invdate").Value, "dd/MM/yy"))
                 myform.MSHFlexGrid1.set_TextMatrix(n, 2, RTrim(LTrim(Str(rs1.Fields("sno").Value))))
                 myform.MSHFlexGrid1.set_TextMatrix(n, 3, Format(rs1.Fields("sdate").Value, "dd/MM/yy"))
@@ -421,7 +421,7 @@ Partial Public Class PmsRenrevia4
                 End If
                 myform.MSHFlexGrid1.set_TextMatrix(n, 6, Format(rs1.Fields("proddis").Value, "########0.00"))
                 myform.MSHFlexGrid1.set_TextMatrix(n, 7, Format(rs1.Fields("total").Value - rs1.Fields("proddis").Value, "########0.00"))
-                netsales_tot = netsales_tot + Format(rs1.Fields("total").Value - rs1.Fields("proddis").Value, "########0.00")
+                netpur_tot = netpur_tot + Format(rs1.Fields("total").Value - rs1.Fields("proddis").Value, "########0.00")
                 grand_totn = grand_totn + Format(rs1.Fields("total").Value - rs1.Fields("proddis").Value, "########0.00")
                 disc_tot = disc_tot + Format(rs1.Fields("proddis").Value, "########0.00")
                 grand_totA = grand_totA + Format(rs1.Fields("proddis").Value, "########0.00")
@@ -430,9 +430,9 @@ Partial Public Class PmsRenrevia4
                 net_tot = net_tot + rs1.Fields("exciseamt").Value
                 mgrpp1 = 13
                 If rs1.Fields("type").Value = "PUR" Then
-                    str_Renamed = "select purchasedetail.* from  purchasedetail where sno ='" & Replace(LTrim(RTrim(secPurResp_Renamed)), "'", "''") & "'"
+                    str_Renamed = "select purchasedetail.* from  purchasedetail where sno ='" & Replace(LTrim(RTrim(cursno)), "'", "''") & "'"
                 ElseIf rs1.Fields("type").Value = "TIN" Then
-                    str_Renamed = "select transferindetail.* from  transferindetail where sno ='" & Replace(LTrim(RTrim(secPurResp_Renamed)), "'", "''") & "'"
+                    str_Renamed = "select transferindetail.* from  transferindetail where sno ='" & Replace(LTrim(RTrim(cursno)), "'", "''") & "'"
                 End If
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
@@ -776,7 +776,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.Row = n
             myform.MSHFlexGrid1.Col = 7
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-            myform.MSHFlexGrid1.set_TextMatrix(n, 7, Format(netsales_tot, "########0.00"))
+            myform.MSHFlexGrid1.set_TextMatrix(n, 7, Format(netpur_tot, "########0.00"))
             myform.MSHFlexGrid1.Row = n
             myform.MSHFlexGrid1.Col = 8
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow

@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim sqlstr As String
         Dim i As Integer, RowCounter As Integer
         Dim p As Long
-        Dim t As String, olddate As Date
+        Dim addr As String, olddate As Date
         Dim w5 As Double, w6 As String
         Dim PMSGRPfr, PMSGRPto As String
         Dim pbarvalue As Integer, tcase As Integer
@@ -30,7 +30,7 @@ Partial Public Class PmsRenrevia4
         Dim pdate2 As String = ""
         Dim pdate3 As String = ""
         Dim pdate4 As String = ""
-        Dim cc As Double = 0
+        Dim grosstot As Double = 0
         Dim Colname(14) As String
         Dim clm As Integer = 0
 
@@ -169,11 +169,11 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 4, rssum.Fields("pname").value)
             ' Address2 and city are appended with ", " only when non-blank, so "A1" with an empty
             ' address2 and city "C" gives "A1, C".
-            t = ""
-            t = t + rssum.Fields("address1").value
-            If Len(LTrim(RTrim(rssum.Fields("address2").value))) > 0 Then t = t + ", " + rssum.Fields("address2").value
-            If Len(LTrim(RTrim(rssum.Fields("city").value))) > 0 Then t = t + ", " + rssum.Fields("city").value
-            myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 5, t)
+            addr = ""
+            addr = addr + rssum.Fields("address1").value
+            If Len(LTrim(RTrim(rssum.Fields("address2").value))) > 0 Then addr = addr + ", " + rssum.Fields("address2").value
+            If Len(LTrim(RTrim(rssum.Fields("city").value))) > 0 Then addr = addr + ", " + rssum.Fields("city").value
+            myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 5, addr)
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 6, rssum.Fields("nofcases").value)
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 7, rssum.Fields("transport").value)
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 8, Format(rssum.Fields("gross").value, "########0.00"))
@@ -183,7 +183,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 12, "H. L. Medicine")
             ' The total adds the raw gross values, so display rounding in the cells does not
             ' affect it.
-            cc = cc + rssum.Fields("gross").value
+            grosstot = grosstot + rssum.Fields("gross").value
             myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 13, rssum.Fields("BSTNO").value)
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
@@ -209,7 +209,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Row = RowCounter
         myform.MSHFlexGrid1.col = 8
         myform.MSHFlexGrid1.cellbackcolor = System.Drawing.Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 8, Format(cc, "########0.00"))
+        myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 8, Format(grosstot, "########0.00"))
 
         Call pmsCloseProcess(pbarvalue)
 

@@ -27,8 +27,8 @@ Partial Public Class PmsRenrevia4
         Dim TotSurAmt1 As Double
         Dim Init As Object
         Dim Count As Integer
-        Dim TaxonPur As Double
-        Dim TotDiscountAmt As Double
+        Dim StoredTaxOnAmt As Double
+        Dim StoredTaxAmt As Double
         Dim Sql As Object
         Dim accno As String
         Dim BatchNo As String
@@ -271,19 +271,19 @@ Partial Public Class PmsRenrevia4
                 Rs1.Open("Select * From invtaxdetail Where Invno = '" & Replace(P_Invno & "", "'", "''") & "' And Type = " & P_Type & " And Account = " & Val(accno) & "", Con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockPessimistic)
                 Count = Rs1.RecordCount
                 If Count > 0 Then
-                    TaxonPur = Val(Rs1.Fields("TaxOnAmt").Value)
+                    StoredTaxOnAmt = Val(Rs1.Fields("TaxOnAmt").Value)
                 Else
-                    TaxonPur = 0
+                    StoredTaxOnAmt = 0
                 End If
                 If Count > 0 Then
-                    TotDiscountAmt = Val(Rs1.Fields("TaxAmt").Value)
+                    StoredTaxAmt = Val(Rs1.Fields("TaxAmt").Value)
                 Else
-                    TotDiscountAmt = 0
+                    StoredTaxAmt = 0
                 End If
                 ' The stored TaxOnAmt and TaxAmt are read back and this step's base and tax are
                 ' added to them.
-                Amt = Val(TaxonPur) + Val(SubTotalAmt)
-                Amt1 = Val(TotDiscountAmt) + Val(HTaxAmt)
+                Amt = Val(StoredTaxOnAmt) + Val(SubTotalAmt)
+                Amt1 = Val(StoredTaxAmt) + Val(HTaxAmt)
 
                 If Count = 0 Then
                     Rs1.AddNew()

@@ -13,12 +13,12 @@ Partial Public Class PmsRenrevia4
 
         Ucon.Open(constring)
 
-        Dim str, PrevAccname, PrevInvno, PrevPrdName, Prv_Prdname, Prv_InvDate, Inv_no, prv_partyadd2, Chk_Taxper, Taxper_Tax As String
+        Dim str, PrevAccname, PrevInvno, PrevPrdName, Prv_Prdname, Prv_InvDate, Inv_no, prv_partyphone, Chk_Taxper, Taxper_Tax As String
         Dim Cur_invno, Prev_Pno1, prev_invno1, chk_invno, Chk_Pno1, prv_batch, x, Prv_rate5, prevacccat As String
         Dim Totalsum, taxableAmt12charge, PrevPercComp, prevLessPerOnAmt, Prevaccno, Crnt_cgst, Crnt_sgst, prevRecPos, prevStpTaxAmt, taxonamt6 As Double
         Dim taxableamt6charge, Prevtaxableamt12, taxamtA, Prv_TotalSaleQty, prv_taxon12, prv_taxon11, taxonamtA, prv_taxable, prv_mrpnew, Prv_taxon13 As Double
         Dim prevTotDiscAmt, taxl, NewTaxOnAMt, PNetValue, prv_taxsur, prv_afterbefore, prv_taxon_rate, prevtaxonfree, prv_calculateon, prv_lessperonamt As Double
-        Dim Prv_pname As String, Prv_Salequantity, Prv_prate1, PSchDisc, NetPercent, TaxPercent, Prv_Mrp As Double, prv_prdcode, prv_name, prevacct, tmphsn As String, prevgrossamt As Double
+        Dim Prv_prodno As String, Prv_Salequantity, Prv_prate1, PSchDisc, NetPercent, TaxPercent, Prv_Mrp As Double, prv_prdcode, prv_name, prv_partyadd1, tmphsn As String, prevgrossamt As Double
         Dim qty5, PrdCount, taxonamt5, InvQty, taxamt5, Prv_GrandTotal_taxonamt, Prev_vatamt5, grand_totalpracno_Qty, Prev_staxamt5, prevvatamt6, TotalSaleAmount As Double
         Dim Type1, RCnt, prv_srno1, Rowcnt As Integer
         Dim opqty As Long
@@ -108,9 +108,9 @@ Partial Public Class PmsRenrevia4
             prevRecPos = Prd_Rec.Fields("RecPos").Value
 
             If Prd_Rec.Fields("Pno1").Value <> "" Then
-                Prv_pname = Prd_Rec.Fields("Pno1").Value
+                Prv_prodno = Prd_Rec.Fields("Pno1").Value
             Else
-                Prv_pname = 0
+                Prv_prodno = 0
             End If
 
             If Prd_Rec.Fields("Batchno").Value <> "" Then
@@ -131,13 +131,13 @@ Partial Public Class PmsRenrevia4
                 Prv_Mrp = 0
             End If
 
-            x = Prv_pname & prv_batch & Prv_prate1 & Prv_Mrp
+            x = Prv_prodno & prv_batch & Prv_prate1 & Prv_Mrp
 
             If x <> Prv_rate5 Then
                 taxableamt6charge = 0
                 taxonamt6 = 0
             End If
-            Prv_rate5 = Prv_pname & prv_batch & Prv_prate1 & Prv_Mrp
+            Prv_rate5 = Prv_prodno & prv_batch & Prv_prate1 & Prv_Mrp
 
             Taxper_Tax = Prd_Rec.Fields("Taxper").Value
 
@@ -149,10 +149,10 @@ Partial Public Class PmsRenrevia4
             Prv_InvDate = Prd_Rec.Fields("invdate").Value
             prevgrossamt = Prd_Rec.Fields("gross").Value
             tmphsn = Prd_Rec.Fields("bstno").Value
-            prevacct = Prd_Rec.Fields("address1").Value
+            prv_partyadd1 = Prd_Rec.Fields("address1").Value
             prv_name = Prd_Rec.Fields("PNAME").Value
-            prv_prdcode = Prv_pname
-            prv_partyadd2 = Prd_Rec.Fields("PHONE1").Value
+            prv_prdcode = Prv_prodno
+            prv_partyphone = Prd_Rec.Fields("PHONE1").Value
 
             If Prd_Rec.Fields("Accname").Value <> "" Then
                 PrevAccname = Prd_Rec.Fields("Accname").Value
@@ -354,8 +354,8 @@ Partial Public Class PmsRenrevia4
                 End If
                 rs_GST.Fields("TotalSaleAmount").Value = prevgrossamt
                 rs_GST.Fields("prdname").Value = prv_prdcode
-                rs_GST.Fields("prdunit").Value = prv_partyadd2
-                rs_GST.Fields("productpackname").Value = prevacct
+                rs_GST.Fields("prdunit").Value = prv_partyphone
+                rs_GST.Fields("productpackname").Value = prv_partyadd1
                 rs_GST.Fields("partyname").Value = prv_name
                 rs_GST.Fields("salepurInvno").Value = tmphsn
                 rs_GST.Fields("salepurDate").Value = Prv_InvDate

@@ -20,8 +20,8 @@ Partial Public Class PmsRenrevia4
         J = New clsPmsErrorLog
         Dim CN11 As New ADODB.Connection
         CN11.Open(constring)
-        Dim J1 As Double, PPrate As Double, Pvalue As Double, TSL As Double, Totmargin As Double, intProgress As Double, intProgress1 As Double _
-        , cnt As Integer, S11 As String, S1 As String, S111 As String, S1111 As Long, S11111 As Double, S2 As String, Pubscr As Integer, Pubpher As Integer _
+        Dim J1 As Double, PPrate As Double, Pqty As Double, TSL As Double, Totmargin As Double, intProgress As Double, intProgress1 As Double _
+        , cnt As Integer, S11 As String, S1 As String, S111 As String, recpos As Long, clstock As Double, S2 As String, Pubscr As Integer, Pubpher As Integer _
         , cdt As Date
         Dim RSS1 As New ADODB.Recordset
         Dim RSS2 As New ADODB.Recordset
@@ -104,10 +104,10 @@ Partial Public Class PmsRenrevia4
         Dim setproccessID As Integer
         While Not RSS1.EOF
             Pubscr = RSS1.AbsolutePosition
-            S1111 = Pubscr
+            recpos = Pubscr
             Dim S3 As String
             S3 = "Daily Sale Summary [DAILY-Z]" & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-            If Val(S1111) = 1 Then
+            If Val(recpos) = 1 Then
                 setproccessID = pmsSetProcess("Please Wait !!! Preparing Report.....", S3)
             Else
                 If pmsProcessStatus(setproccessID, "") Then
@@ -126,10 +126,10 @@ Partial Public Class PmsRenrevia4
             Form11.MSHFlexGrid1.set_TextMatrix(cnt, 2, RSS1.Fields("pname").Value)
             If frqty = 1 Then
                 Form11.MSHFlexGrid1.set_TextMatrix(cnt, 3, Format(Val(RSS1.Fields("Qty").Value + RSS1.Fields("Free").Value), "######0.00"))
-                Pvalue = Pvalue + RSS1.Fields("Qty").Value + RSS1.Fields("Free").Value
+                Pqty = Pqty + RSS1.Fields("Qty").Value + RSS1.Fields("Free").Value
             Else
                 Form11.MSHFlexGrid1.set_TextMatrix(cnt, 3, Format(RSS1.Fields("Qty").Value, "######0.00"))
-                Pvalue = Pvalue + RSS1.Fields("Qty").Value
+                Pqty = Pqty + RSS1.Fields("Qty").Value
 
             End If
             Form11.MSHFlexGrid1.set_TextMatrix(cnt, 4, Format(RSS1.Fields("purrate").Value, "######0.00"))
@@ -141,10 +141,10 @@ Partial Public Class PmsRenrevia4
             Form11.MSHFlexGrid1.set_TextMatrix(cnt, 8, Val(Form11.MSHFlexGrid1.get_TextMatrix(cnt, 7)) - Val(Form11.MSHFlexGrid1.get_TextMatrix(cnt, 5)))
             Totmargin = Totmargin + Val(Form11.MSHFlexGrid1.get_TextMatrix(cnt, 8))
             Form11.MSHFlexGrid1.set_TextMatrix(cnt, 8, Format(Val(Form11.MSHFlexGrid1.get_TextMatrix(cnt, 8)), "########0.00"))
-            S11111 = 0
-            S11111 = ReturnOpeningStock(RSS1.Fields("pno1").Value, cdt2.AddDays(1), constring, "", "")
+            clstock = 0
+            clstock = ReturnOpeningStock(RSS1.Fields("pno1").Value, cdt2.AddDays(1), constring, "", "")
 
-            Form11.MSHFlexGrid1.set_TextMatrix(cnt, 9, Format(S11111, "######0.00"))
+            Form11.MSHFlexGrid1.set_TextMatrix(cnt, 9, Format(clstock, "######0.00"))
             intProgress1 = intProgress1 + Val(Form11.MSHFlexGrid1.get_TextMatrix(cnt, 9))
             S1 = Month(cdt1) & "/01/" & Year(cdt1)
             S11 = "SELECT sum(saledetail.quantity) as qtysale FROM sale LEFT JOIN saledetail ON sale.invno = saledetail.invno where pno1=" & RSS1.Fields("pno1").Value & " and invdate between #" & S1 & "# and #" & p_Dt2 & "#"
@@ -166,7 +166,7 @@ Partial Public Class PmsRenrevia4
         Form11.MSHFlexGrid1.row = cnt
         Form11.MSHFlexGrid1.col = 3
         Form11.MSHFlexGrid1.cellbackcolor = Color.Yellow
-        Form11.MSHFlexGrid1.set_TextMatrix(cnt, 3, Format(Pvalue, "######0.00"))
+        Form11.MSHFlexGrid1.set_TextMatrix(cnt, 3, Format(Pqty, "######0.00"))
         Form11.MSHFlexGrid1.row = cnt
         Form11.MSHFlexGrid1.col = 5
         Form11.MSHFlexGrid1.cellbackcolor = Color.Yellow

@@ -6,32 +6,32 @@ Partial Public Class PmsRenrevia4
         On Error GoTo ErrHandler
 
         Dim cnconnection As ADODB.Connection
-        Dim rssale As ADODB.Recordset
+        Dim rstemp3 As ADODB.Recordset
         Dim rsiref As ADODB.Recordset
         Dim rsdsum As ADODB.Recordset
         Dim strsql As Object
         Dim stry As Object
 
-        Dim tvato As Object
-        Dim tvtax As Object
-        Dim tvno As Object
-        Dim tvtaxa As Object
-        Dim ttam As Object
+        Dim taxonamt As Object
+        Dim accname As Object
+        Dim accnames As Object
+        Dim taxamt As Object
         Dim ttaxamt As Object
+        Dim ttaxonamt As Object
 
         Dim va As Object
         Dim Errlog As New clsPmsErrorLog
-        Dim tab As Object
-        Dim trefno As Object
+        Dim acconamts As Object
+        Dim acctaxes As Object
 
         cnconnection = New ADODB.Connection
         cnconnection.Open(constring)
-        rssale = New ADODB.Recordset
+        rstemp3 = New ADODB.Recordset
         rsiref = New ADODB.Recordset
         rsdsum = New ADODB.Recordset
 
         cnconnection.Execute("delete * from temp3")
-        rssale.Open("select * from temp3", cnconnection, 3, 2)
+        rstemp3.Open("select * from temp3", cnconnection, 3, 2)
 
         If Series = "" Then
             If stype = 1 And ttype <> 1 Then
@@ -71,55 +71,55 @@ Partial Public Class PmsRenrevia4
             End If
 
             va = rsdsum.RecordCount
-            tvno = ""
-            tab = ""
-            trefno = ""
+            accnames = ""
+            acconamts = ""
+            acctaxes = ""
+            ttaxonamt = 0
             ttaxamt = 0
-            ttam = 0
             Do While Not rsdsum.EOF
                 If rsdsum.Fields("Accountname").Value <> "" Then
-                    tvtax = rsdsum.Fields("Accountname").Value
+                    accname = rsdsum.Fields("Accountname").Value
                 Else
-                    tvtax = "BLANK"
+                    accname = "BLANK"
                 End If
                 If rsdsum.Fields("TaxOnAmt").Value <> "" Then
-                    tvato = Format(rsdsum.Fields("TaxOnAmt").Value, "########0.00")
+                    taxonamt = Format(rsdsum.Fields("TaxOnAmt").Value, "########0.00")
                 Else
-                    tvato = "0.00"
+                    taxonamt = "0.00"
                 End If
                 If rsdsum.Fields("TaxAmt").Value <> "" Then
-                    tvtaxa = Format(rsdsum.Fields("TaxAmt").Value, "########0.00")
+                    taxamt = Format(rsdsum.Fields("TaxAmt").Value, "########0.00")
                 Else
-                    tvtaxa = "0.00"
+                    taxamt = "0.00"
                 End If
-                If tvno = "" Then
-                    tvno = tvtax
+                If accnames = "" Then
+                    accnames = accname
                 Else
-                    tvno = tvno & Chr(13) & tvtax
+                    accnames = accnames & Chr(13) & accname
                 End If
-                If tab = "" Then
-                    tab = tvato
+                If acconamts = "" Then
+                    acconamts = taxonamt
                 Else
-                    tab = tab & Chr(13) & tvato
+                    acconamts = acconamts & Chr(13) & taxonamt
                 End If
-                If trefno = "" Then
-                    trefno = tvtaxa
+                If acctaxes = "" Then
+                    acctaxes = taxamt
                 Else
-                    trefno = trefno & Chr(13) & tvtaxa
+                    acctaxes = acctaxes & Chr(13) & taxamt
                 End If
-                ttaxamt = Val(ttaxamt) + Val(tvato)
-                ttam = Val(ttam) + Val(tvtaxa)
+                ttaxonamt = Val(ttaxonamt) + Val(taxonamt)
+                ttaxamt = Val(ttaxamt) + Val(taxamt)
                 rsdsum.MoveNext()
             Loop
 
-            rssale.AddNew()
-            rssale.Fields("InvNo").Value = rsiref.Fields("invno").Value
-            rssale.Fields("AccName").Value = tvno
-            rssale.Fields("AccOnAmt").Value = tab
-            rssale.Fields("AccTax").Value = trefno
-            rssale.Fields("TotalOnTaxAmt").Value = ttaxamt
-            rssale.Fields("TotalTaxAmt").Value = ttam
-            rssale.Fields("string1").Value = rsiref.Fields("ptype").Value
+            rstemp3.AddNew()
+            rstemp3.Fields("InvNo").Value = rsiref.Fields("invno").Value
+            rstemp3.Fields("AccName").Value = accnames
+            rstemp3.Fields("AccOnAmt").Value = acconamts
+            rstemp3.Fields("AccTax").Value = acctaxes
+            rstemp3.Fields("TotalOnTaxAmt").Value = ttaxonamt
+            rstemp3.Fields("TotalTaxAmt").Value = ttaxamt
+            rstemp3.Fields("string1").Value = rsiref.Fields("ptype").Value
 
             If rsdsum.State = 1 Then rsdsum.Close()
 
@@ -128,9 +128,9 @@ Partial Public Class PmsRenrevia4
             strsql = "SELECT fromno FROM adjustvalue where tono='" & Replace(rsiref("invno").Value & "", "'", "''") & "' and type=15 and totype='" & stry & "'"
             rsdsum.Open(strsql, cnconnection, 3)
 
-            rssale("string2").Value = rsdsum.Fields("fromno").Value
+            rstemp3("string2").Value = rsdsum.Fields("fromno").Value
 
-            rssale.Update()
+            rstemp3.Update()
             rsiref.MoveNext()
         Loop
         If cnconnection.State = 1 Then cnconnection.Close()

@@ -23,7 +23,7 @@ Partial Public Class PmsRenrevia4
         Dim TStr_for_SubTotal_DB_Bal1 As Double
         Dim CR_Amt As Double
         Dim TSTR_FOR_GRAND_Total, TSTR_FOR_GRAND_Total_DB_Bal, TSTR_FOR_GRAND_Total_BalState As Double
-        Dim ob As String
+        Dim areano As String
         TStr_for_SubTotal_CR_Bal = 0
         TStr_for_SubTotal_DB_Bal = 0
         myform.Show()
@@ -182,8 +182,8 @@ Partial Public Class PmsRenrevia4
                 NewRS = Nothing : NewRS1 = Nothing : rs1 = Nothing : newrs2 = Nothing
                 Exit Sub
             End If
-            ob = newrs2.Fields("areano").Value
-            p_nm1 = "select party.* from party where partydistrict IN (select districtno from district where areano=" & ob & ") order by [pname]"
+            areano = newrs2.Fields("areano").Value
+            p_nm1 = "select party.* from party where partydistrict IN (select districtno from district where areano=" & areano & ") order by [pname]"
             rs1 = Nothing
             rs1 = New Recordset
             rs1.Open(p_nm1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
