@@ -21,8 +21,8 @@ Partial Public Class PmsRenrevia4
         Dim dtfrom, dtdate As Date
         Dim sqlstr As String
         Dim payable, receivable, jvcr, jvdr, openingactotbalance As Double
-        Dim bt, purctot, puractot, saleactot, ptot, stot, toutactot, sked, ret, otheradj, others As Double
-        Dim openingbalance, salectot, credit, bedisc, debitret As Double
+        Dim touttot, debittot, tinactot, creditactot, ptot, tintot, toutactot, salesactot, credittot, otheradj, others As Double
+        Dim openingbalance, salectot, ledgerdr, purchaseactot, ledgercr As Double
         Dim rst5 As New ADODB.Recordset
         Dim rst1 As New ADODB.Recordset
         Dim rst2 As New ADODB.Recordset
@@ -176,19 +176,19 @@ Partial Public Class PmsRenrevia4
                 salectot = Format(rst1.Fields!billtot.Value, "#########0.00")
             End If
             If IsDBNull(rst2.Fields!billtot.Value) Then
-                bt = 0
+                touttot = 0
             Else
-                bt = Format(rst2.Fields!billtot.Value, "#########0.00")
+                touttot = Format(rst2.Fields!billtot.Value, "#########0.00")
             End If
             If IsDBNull(rct2pur2.Fields!purtot.Value) Then
-                purctot = 0
+                debittot = 0
             Else
-                purctot = Format(rct2pur2.Fields!purtot.Value, "#########0.00")
+                debittot = Format(rct2pur2.Fields!purtot.Value, "#########0.00")
             End If
             If IsDBNull(rct2pur.Fields!purtot.Value) Then
-                ret = 0
+                credittot = 0
             Else
-                ret = Format(rct2pur.Fields!purtot.Value, "#########0.00")
+                credittot = Format(rct2pur.Fields!purtot.Value, "#########0.00")
             End If
             If IsDBNull(rst3.Fields!purtot.Value) Then
                 ptot = 0
@@ -196,15 +196,15 @@ Partial Public Class PmsRenrevia4
                 ptot = Format(rst3.Fields!purtot.Value, "#########0.00")
             End If
             If IsDBNull(rst4.Fields!purtot.Value) Then
-                stot = 0
+                tintot = 0
             Else
-                stot = Format(rst4.Fields!purtot.Value, "#########0.00")
+                tintot = Format(rst4.Fields!purtot.Value, "#########0.00")
             End If
         End If
 
 
-        bedisc = 0
-        sked = 0
+        purchaseactot = 0
+        salesactot = 0
 
 
         ' Codes 2, 6, 7 and 3 sum across all parties rather than by pcode, and at most one of
@@ -214,11 +214,11 @@ Partial Public Class PmsRenrevia4
             rct2slr2 = Nothing
             rct2slr2 = New ADODB.Recordset
             ' Net purchase value per bill is total + exciseamt + kotamt - proddis; its sum is
-            ' added to the balance as bedisc.
+            ' added to the balance as purchaseactot.
             rct2slr2.Open("select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2slr2.Fields!puractot.Value) Then
             Else
-                bedisc = Format(rct2slr2.Fields!puractot.Value, "#########0.00")
+                purchaseactot = Format(rct2slr2.Fields!puractot.Value, "#########0.00")
             End If
             If rct2tin.State = 1 Then rct2tin.Close()
             rct2tin = Nothing
@@ -226,7 +226,7 @@ Partial Public Class PmsRenrevia4
             rct2tin.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2tin.Fields!puractot.Value) Then
             Else
-                puractot = Format(rct2tin.Fields!puractot.Value, "#########0.00")
+                tinactot = Format(rct2tin.Fields!puractot.Value, "#########0.00")
             End If
         ElseIf acc = 6 Then
             others = 0
@@ -265,7 +265,7 @@ Partial Public Class PmsRenrevia4
             rct2cr = New ADODB.Recordset
             rct2cr.Open("select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2cr.Fields!saleactot.Value) = False Then
-                saleactot = Format(rct2cr.Fields!saleactot.Value, "#########0.00")
+                creditactot = Format(rct2cr.Fields!saleactot.Value, "#########0.00")
             End If
 
 
@@ -282,7 +282,7 @@ Partial Public Class PmsRenrevia4
                 rct1.Open("select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             End If
             If IsDBNull(rct1.Fields!saleactot.Value) = False Then
-                sked = Format(rct1.Fields!saleactot.Value, "#########0.00")
+                salesactot = Format(rct1.Fields!saleactot.Value, "#########0.00")
             End If
             If showtout = 0 Then
                 If rct2slr.State = 1 Then rct2slr.Close()
@@ -334,23 +334,21 @@ Partial Public Class PmsRenrevia4
         rct2miscret.Open(sqlstr, Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rct2misc.Fields!mfromtot2.Value) Then
-            debitret = 0
+            ledgercr = 0
         Else
-            debitret = Format(rct2misc.Fields!mfromtot2.Value, "#########0.00")
+            ledgercr = Format(rct2misc.Fields!mfromtot2.Value, "#########0.00")
         End If
         If IsDBNull(rct2miscret.Fields!mtotot2.Value) Then
-            credit = 0
+            ledgerdr = 0
         Else
-            credit = Format(rct2miscret.Fields!mtotot2.Value, "#########0.00")
+            ledgerdr = Format(rct2miscret.Fields!mtotot2.Value, "#########0.00")
         End If
 
 
-        ' Net balance: debit-side amounts are added and credit-side amounts subtracted. Note that
-        ' credit holds the dramount sums and debitret holds the cramount sums, so keep that
-        ' pairing when moving terms. Example: opening 1000.00, credit 500.00, salectot 2000.00,
-        ' debitret 1500.00 and ptot 300.00 give 1000 + 500 + 2000 - 1500 - 300 = 1700.00. Any term
-        ' that no branch filled stays 0.
-        openingactotbalance = credit + salectot + bt + openingbalance + purctot + bedisc + puractot + saleactot - (debitret + ptot + stot + toutactot + sked + ret + otheradj + others)
+        ' Net balance: debit-side amounts are added and credit-side amounts subtracted. Example:
+        ' opening 1000.00, ledgerdr 500.00, salectot 2000.00, ledgercr 1500.00 and ptot 300.00
+        ' give 1000 + 500 + 2000 - 1500 - 300 = 1700.00. Any term that no branch filled stays 0.
+        openingactotbalance = ledgerdr + salectot + touttot + openingbalance + debittot + purchaseactot + tinactot + creditactot - (ledgercr + ptot + tintot + toutactot + salesactot + credittot + otheradj + others)
 
 
 closeall:
