@@ -10,8 +10,8 @@ Partial Public Class PmsRenrevia4
         xtaxcon.Open(constring)
         Dim util As Double, xutilization As Double, xtaxtax1 As Double
         Dim xtaxrate As Double = 0, xtaxamt As Double = 0
-        Dim xtaxplan As New ADODB.Recordset
         Dim xparameter As New ADODB.Recordset
+        Dim xtaxplan As New ADODB.Recordset
         Dim ctax(3) As Double, xaccount As Double = 0
         Dim dd, ctran1, xtaxrate2 As Double
         Dim basep, basepp, per, xtaxonrate, xtaxonfree, xcalculateon, xLessPerOnAmt, xSph As Double
@@ -24,34 +24,34 @@ Partial Public Class PmsRenrevia4
         Dim xfinalrate As Double
         tempqty = 0 : xlesstax3 = 0 : xlesstax1 = 0 : xlesstax2 = 0
 
-        If xtaxplan.State = 1 Then xtaxplan.Close()
-        xtaxplan = Nothing
-        xtaxplan = New ADODB.Recordset
-        ' xtaxplan holds the parameter table. Only showkot is read from it, from its current row.
-        xtaxplan.Open("select * from parameter", xtaxcon, 3)
-
         If xparameter.State = 1 Then xparameter.Close()
         xparameter = Nothing
         xparameter = New ADODB.Recordset
+        ' Only showkot is read from the parameter table, from its current row.
+        xparameter.Open("select * from parameter", xtaxcon, 3)
+
+        If xtaxplan.State = 1 Then xtaxplan.Close()
+        xtaxplan = Nothing
+        xtaxplan = New ADODB.Recordset
         ' Doubling quotes lets plan names contain apostrophes. Rows run in orderby order, and
         ' later rows build on tax totals gathered from earlier rows, so the order changes the
         ' result.
-        xparameter.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", xtaxcon, 3)
+        xtaxplan.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", xtaxcon, 3)
 
-        If xparameter.RecordCount <= 0 Then
+        If xtaxplan.RecordCount <= 0 Then
             If xtaxcon.State = 1 Then xtaxcon.Close()
             Exit Function
         End If
         ' When no plan row posts to acname, this returns 0 without computing anything.
         If acname > 0 Then
             Dim janaidone As Double = 0
-            If xparameter.RecordCount > 0 Then
-                xparameter.MoveFirst()
-                Do While Not xparameter.EOF
-                    If xparameter.Fields("account").Value = acname Then
+            If xtaxplan.RecordCount > 0 Then
+                xtaxplan.MoveFirst()
+                Do While Not xtaxplan.EOF
+                    If xtaxplan.Fields("account").Value = acname Then
                         janaidone = janaidone + 1
                     End If
-                    xparameter.MoveNext()
+                    xtaxplan.MoveNext()
                 Loop
             End If
             If janaidone <= 0 Then
@@ -63,31 +63,31 @@ Partial Public Class PmsRenrevia4
         ' Actualrate replaces Rate1 only when some row of the plan has schemewisetaxplan above 0.
         If Actualrate > 0 Then
             Dim xwhere As Boolean
-            xparameter.MoveFirst()
+            xtaxplan.MoveFirst()
             xwhere = False
-            Do While Not xparameter.EOF
-                If xparameter.Fields("schemewisetaxplan").Value > 0 Then
+            Do While Not xtaxplan.EOF
+                If xtaxplan.Fields("schemewisetaxplan").Value > 0 Then
                     xwhere = True
                     Exit Do
                 End If
-                xparameter.MoveNext()
+                xtaxplan.MoveNext()
             Loop
 
             If xwhere = True Then
                 Rate1 = Actualrate
             End If
         End If
-        If xparameter.RecordCount > 0 Then xparameter.MoveFirst()
+        If xtaxplan.RecordCount > 0 Then xtaxplan.MoveFirst()
         Dim xdifrecord As Double = 0
-        Do While Not xparameter.EOF
-            xdifrecord = xparameter.Fields("TaxInQty").Value
+        Do While Not xtaxplan.EOF
+            xdifrecord = xtaxplan.Fields("TaxInQty").Value
             xfinalrate = 0
-            xSph = xparameter.Fields("taxsur").Value
-            xutilization = xparameter.Fields("afterbefore").Value
-            xtaxonrate = xparameter.Fields("taxonrate").Value
-            xtaxonfree = xparameter.Fields("taxonfree").Value
-            xcalculateon = xparameter.Fields("calculateon").Value
-            xLessPerOnAmt = xparameter.Fields("LessPerOnAmt").Value
+            xSph = xtaxplan.Fields("taxsur").Value
+            xutilization = xtaxplan.Fields("afterbefore").Value
+            xtaxonrate = xtaxplan.Fields("taxonrate").Value
+            xtaxonfree = xtaxplan.Fields("taxonfree").Value
+            xcalculateon = xtaxplan.Fields("calculateon").Value
+            xLessPerOnAmt = xtaxplan.Fields("LessPerOnAmt").Value
 
             ' taxonrate 1 taxes Rate1 less discounts. 2 taxes MRP with no discount. 3 backs the
             ' row's percent out of MRP: MRP 112 at 12 percent gives 100 per unit. Any other value
@@ -121,9 +121,9 @@ Partial Public Class PmsRenrevia4
                 Else
                     If xtaxonrate = 3 Then
                         If xtaxonfree = 0 Then
-                            basep = (100 / (100 + Val(xparameter.Fields("percent").Value))) * Mrp1 * Qty1
+                            basep = (100 / (100 + Val(xtaxplan.Fields("percent").Value))) * Mrp1 * Qty1
                         Else
-                            basep = (100 / (100 + Val(xparameter.Fields("percent").Value))) * Mrp1 * (Qty1 + Free1)
+                            basep = (100 / (100 + Val(xtaxplan.Fields("percent").Value))) * Mrp1 * (Qty1 + Free1)
                         End If
                         dd = 0
                     End If
@@ -163,7 +163,7 @@ Partial Public Class PmsRenrevia4
             util = 0
 
             ' showkot 2 adds KotAmt to the taxable amount.
-            If xtaxplan.Fields("showkot").Value = 2 Then
+            If xparameter.Fields("showkot").Value = 2 Then
                 xslesstax2 = basep + KotAmt
                 xtaxrate2 = xslesstax2
             Else
@@ -172,7 +172,7 @@ Partial Public Class PmsRenrevia4
             End If
 
             ' taxsur 2 rows tax earlier tax totals instead of the goods value.
-            If xparameter.Fields("taxsur").Value = 2 Then
+            If xtaxplan.Fields("taxsur").Value = 2 Then
                 If xcalculateon = 2 Then
                     xtaxrate2 = xlesstax3
                 ElseIf xcalculateon = 3 Then
@@ -185,44 +185,44 @@ Partial Public Class PmsRenrevia4
 
             ' afterbefore 1 takes the percent after the discount: 1000 less 100 at 5 percent gives
             ' 45. Otherwise the discount is ignored.
-            If xparameter.Fields("afterbefore").Value = 1 Then
+            If xtaxplan.Fields("afterbefore").Value = 1 Then
                 ' taxsur 3 amounts go to xaccount and are subtracted from xslesstax2. util stays
                 ' 0, so they never reach either return value.
-                If xparameter.Fields("taxsur").Value = 3 Then
-                    xkt = xkt + ((xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100)
-                    xaccount = xaccount + ((xtaxrate2 - dd) * xparameter.Fields("percent").Value) / 100
-                    xslesstax2 = xslesstax2 - ((xtaxrate2 - dd) * xparameter.Fields("percent").Value) / 100
+                If xtaxplan.Fields("taxsur").Value = 3 Then
+                    xkt = xkt + ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100)
+                    xaccount = xaccount + ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value) / 100
+                    xslesstax2 = xslesstax2 - ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value) / 100
                 Else
                     ' A nonzero TaxInQty charges a fixed amount per billed unit, excluding free
                     ' units: 4 units at 2.5 gives 10.
                     If Val(xdifrecord) = 0 Then
-                        xtaxrate = xtaxrate + ((xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100)
-                        xlesstax1 = xlesstax1 + (((xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100))
-                        util = (xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100
-                        xslesstax2 = xslesstax2 + (((xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100))
+                        xtaxrate = xtaxrate + ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100)
+                        xlesstax1 = xlesstax1 + (((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100))
+                        util = (xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100
+                        xslesstax2 = xslesstax2 + (((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100))
                     Else
-                        xtaxrate = xtaxrate + ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
-                        xlesstax1 = xlesstax1 + ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
-                        util = ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
-                        xslesstax2 = xslesstax2 + ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
+                        xtaxrate = xtaxrate + ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
+                        xlesstax1 = xlesstax1 + ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
+                        util = ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
+                        xslesstax2 = xslesstax2 + ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
                     End If
                 End If
             Else
-                If xparameter.Fields("taxsur").Value = 3 Then
-                    xkt = xkt + ((xtaxrate2 - dd) * xparameter.Fields("percent").Value / 100)
-                    xaccount = xaccount + ((xtaxrate2 - dd) * xparameter.Fields("percent").Value) / 100
-                    xslesstax2 = xslesstax2 - (((xtaxrate2 - dd) * xparameter.Fields("percent").Value) / 100)
+                If xtaxplan.Fields("taxsur").Value = 3 Then
+                    xkt = xkt + ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value / 100)
+                    xaccount = xaccount + ((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value) / 100
+                    xslesstax2 = xslesstax2 - (((xtaxrate2 - dd) * xtaxplan.Fields("percent").Value) / 100)
                 Else
                     If Val(xdifrecord) = 0 Then
-                        xtaxrate = xtaxrate + ((xtaxrate2) * xparameter.Fields("percent").Value / 100)
-                        xlesstax1 = xlesstax1 + ((xtaxrate2) * xparameter.Fields("percent").Value / 100)
-                        util = (xtaxrate2) * xparameter.Fields("percent").Value / 100
-                        xslesstax2 = xslesstax2 + ((xtaxrate2) * xparameter.Fields("percent").Value / 100)
+                        xtaxrate = xtaxrate + ((xtaxrate2) * xtaxplan.Fields("percent").Value / 100)
+                        xlesstax1 = xlesstax1 + ((xtaxrate2) * xtaxplan.Fields("percent").Value / 100)
+                        util = (xtaxrate2) * xtaxplan.Fields("percent").Value / 100
+                        xslesstax2 = xslesstax2 + ((xtaxrate2) * xtaxplan.Fields("percent").Value / 100)
                     Else
-                        xtaxrate = xtaxrate + (Qty1 * xparameter.Fields("TAXINQTY").Value)
-                        xlesstax1 = xlesstax1 + ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
-                        util = ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
-                        xslesstax2 = xslesstax2 + ((Qty1) * (xparameter.Fields("TAXINQTY").Value))
+                        xtaxrate = xtaxrate + (Qty1 * xtaxplan.Fields("TAXINQTY").Value)
+                        xlesstax1 = xlesstax1 + ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
+                        util = ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
+                        xslesstax2 = xslesstax2 + ((Qty1) * (xtaxplan.Fields("TAXINQTY").Value))
                     End If
                 End If
             End If
@@ -234,16 +234,16 @@ Partial Public Class PmsRenrevia4
                 xlesstax2 = xlesstax1
             End If
 
-            If xparameter.Fields("taxsur").Value = 1 Then
+            If xtaxplan.Fields("taxsur").Value = 1 Then
                 xtaxrate2 = xslesstax2
-            ElseIf xparameter.Fields("taxsur").Value = 3 Then
+            ElseIf xtaxplan.Fields("taxsur").Value = 3 Then
                 xtaxrate2 = xslesstax2
             End If
 
-            If xparameter.Fields("account").Value = acname Then
+            If xtaxplan.Fields("account").Value = acname Then
                 xtaxamt = xtaxamt + (util)
             End If
-            xparameter.MoveNext()
+            xtaxplan.MoveNext()
         Loop
         If xtaxcon.State = 1 Then
             xtaxcon.Close()
