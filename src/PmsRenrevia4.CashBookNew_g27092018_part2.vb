@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
         Dim rsac As ADODB.Recordset
         Dim cno As Object
         Dim mport As Object
-        Dim c, c1, c2, c3, V, m, rvda, lfpresult, drcnt, crcnt, nms, ncm, si, aryo, drt As Object
+        Dim c, grandcr, granddr, c3, V, m, rvda, lfpresult, daydr, daycr, nms, ncm, si, aryo, drt As Object
         Dim fpresult As Integer
         Dim i As Integer
         'ADO Variables for New Table journaldetail & journal
@@ -474,8 +474,8 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_ColWidth(8, 1500)
         c = 1
         i = 0
-        c1 = 0
-        c2 = 0
+        grandcr = 0
+        granddr = 0
         c3 = 0
 
         c = 2
@@ -513,8 +513,8 @@ Partial Public Class PmsRenrevia4
                     Exit Sub
                 End If
             End If
-            drcnt = 0
-            crcnt = 0
+            daydr = 0
+            daycr = 0
             nms = " "
             Mst = " "
             ' The four detail recordsets are walked together, one day at a time. rsac points at
@@ -570,10 +570,10 @@ Partial Public Class PmsRenrevia4
                                 sql = "select " & nms & ".pcode from " & nms & " where mno ='" & Replace(LTrim(rsac("mno").Value), "'", "''") & "' and UCASE(acctype) = 'DR' order by autoinc"
                                 rsfe.Open(sql, cn_jd, ADODB.CursorTypeEnum.adOpenStatic)
 
-                                ' c1 holds the grand credit total, crcnt the credit total for the
+                                ' grandcr holds the grand credit total, daycr the credit total for the
                                 ' day, and the running balance falls by the amount.
-                                c1 = c1 + rsac("cramount").Value
-                                crcnt = crcnt + rsac("cramount").Value
+                                grandcr = grandcr + rsac("cramount").Value
+                                daycr = daycr + rsac("cramount").Value
                                 h_OpBal = h_OpBal - rsac("cramount").Value
                                 ' With detail on, each entry gets its own row. With it off, only
                                 ' the day total after the loop is shown.
@@ -613,10 +613,10 @@ Partial Public Class PmsRenrevia4
                                 If rsfe.State = 1 Then rsfe.Close()
                                 sql = "select " & nms & ".pcode from " & nms & " where mno ='" & Replace(LTrim(rsac("mno").Value), "'", "''") & "' and UCASE(acctype) = 'CR' order by autoinc"
                                 rsfe.Open(sql, cn_jd, ADODB.CursorTypeEnum.adOpenStatic)
-                                ' c2 holds the grand debit total, drcnt the debit total for the
+                                ' granddr holds the grand debit total, daydr the debit total for the
                                 ' day, and the running balance rises by the amount.
-                                c2 = c2 + rsac("dramount").Value
-                                drcnt = drcnt + rsac("dramount").Value
+                                granddr = granddr + rsac("dramount").Value
+                                daydr = daydr + rsac("dramount").Value
                                 h_OpBal = h_OpBal + rsac("dramount").Value
                                 If DrDetail = True Then
                                     myform.MSHFlexGrid1.set_TextMatrix(c, 2, Mst & (LTrim(rsac("mno").Value)))
@@ -656,10 +656,10 @@ Partial Public Class PmsRenrevia4
 
             ' A day-total row is written only when per-entry credit rows were suppressed and the
             ' day had credits.
-            If Ca_CrDetail = False And crcnt > 0 Then
+            If Ca_CrDetail = False And daycr > 0 Then
                 myform.MSHFlexGrid1.set_TextMatrix(c, 0, Format(cdt1, "dd/MM/yyyy"))
                 myform.MSHFlexGrid1.set_TextMatrix(c, 1, "Day Total ")
-                myform.MSHFlexGrid1.set_TextMatrix(c, 5, Format(crcnt, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix(c, 5, Format(daycr, "########0.00"))
                 If h_OpBal >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(c, 6, Format(h_OpBal, "########0.00") & " Dr.")
                 ElseIf h_OpBal < 0 Then
@@ -670,10 +670,10 @@ Partial Public Class PmsRenrevia4
             End If
             ' Same rule for debits. When both apply, credits and debits get separate rows for the
             ' same day.
-            If DrDetail = False And drcnt > 0 Then
+            If DrDetail = False And daydr > 0 Then
                 myform.MSHFlexGrid1.set_TextMatrix(c, 0, Format(cdt1, "dd/MM/yyyy"))
                 myform.MSHFlexGrid1.set_TextMatrix(c, 1, "Day Total ")
-                myform.MSHFlexGrid1.set_TextMatrix(c, 4, Format(drcnt, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix(c, 4, Format(daydr, "########0.00"))
                 If h_OpBal >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(c, 6, Format(h_OpBal, "########0.00") & " Dr.")
                 ElseIf h_OpBal < 0 Then
@@ -689,9 +689,9 @@ Partial Public Class PmsRenrevia4
 
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         myform.MSHFlexGrid1.set_TextMatrix(c, 1, "Total :")
-        ' Closing balance = opening + total debits (c2) - total credits (c1).
-        myform.MSHFlexGrid1.set_TextMatrix(c, 4, Format(c2, "########0.00"))
-        myform.MSHFlexGrid1.set_TextMatrix(c, 5, Format(c1, "########0.00"))
+        ' Closing balance = opening + total debits (granddr) - total credits (grandcr).
+        myform.MSHFlexGrid1.set_TextMatrix(c, 4, Format(granddr, "########0.00"))
+        myform.MSHFlexGrid1.set_TextMatrix(c, 5, Format(grandcr, "########0.00"))
         If h_OpBal >= 0 Then
             myform.MSHFlexGrid1.set_TextMatrix(c, 6, Format(h_OpBal, "########0.00") & " Dr.")
         ElseIf h_OpBal < 0 Then

@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         Dim i As Integer
         Dim tno As Integer
         Dim INCOMEACNTn As Integer
-        Dim OS As String
+        Dim roundcol As String
         Dim Ossale As String
         Dim Ostransferout As String
         Dim Oswholesale As String
@@ -139,10 +139,10 @@ Partial Public Class PmsRenrevia4
         [cdate] = cdtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         cdate2 = CDate(cdate2).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
-        ' OS holds the round-off column name spliced into the queries below, and it is set only
+        ' roundcol holds the round-off column name spliced into the queries below, and it is set only
         ' for acc 15.
         If acc = 15 Then
-            OS = "roundedoff"
+            roundcol = "roundedoff"
         End If
 
         ' Each date literal is cut out of the Date's string form by position: characters 4-5, then
@@ -170,12 +170,12 @@ Partial Public Class PmsRenrevia4
             ' Rounding is split by sign. On the credit side, sale, transfer-out, wholesale and
             ' debit-note round-offs count when non-negative (debit notes only when positive). The
             ' purchase side below counts values of zero or less.
-            Ossale = "select sum(sale." & OS & ") as billtot from  sale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " >=0 "
+            Ossale = "select sum(sale." & roundcol & ") as billtot from  sale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " >=0 "
             ' Transfers, debit notes and credit notes count only when postinginaccount is true.
             ' Sale, wholesale and purchase rows have no such filter.
-            Ostransferout = "select sum(transferout." & OS & ") as billtot from  transferout where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " >=0 and postinginaccount = true"
-            Oswholesale = "select sum(wholesale." & OS & ") as billtot from  wholesale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " >= 0"
-            Osdebit = "select sum(debit." & OS & ") as billtot from  debit where creditdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & "> 0 and postinginaccount = true"
+            Ostransferout = "select sum(transferout." & roundcol & ") as billtot from  transferout where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " >=0 and postinginaccount = true"
+            Oswholesale = "select sum(wholesale." & roundcol & ") as billtot from  wholesale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " >= 0"
+            Osdebit = "select sum(debit." & roundcol & ") as billtot from  debit where creditdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & "> 0 and postinginaccount = true"
             Us = "select sum(billtot) as billtot2 from (" & Ossale & " union all " & Ostransferout & " union all " & Oswholesale & " union all " & Osdebit & ")"
             If Rs17.State = ADODB.ObjectStateEnum.adStateOpen Then
                 Rs17.Close()
@@ -185,9 +185,9 @@ Partial Public Class PmsRenrevia4
             Rs17.Open(Us, Cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            Ossale = "select sum(purchase." & OS & ") as billtot from  purchase where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " <=0 "
-            Ostransferout = "select sum(transferin." & OS & ") as billtot from  transferin where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " <=0 and postinginaccount = true"
-            Oswholesale = "select sum(credit.roundedoff) as billtot from  credit where creditdate between #" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "# and #" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & "<= 0 and postinginaccount = true"
+            Ossale = "select sum(purchase." & roundcol & ") as billtot from  purchase where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " <=0 "
+            Ostransferout = "select sum(transferin." & roundcol & ") as billtot from  transferin where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " <=0 and postinginaccount = true"
+            Oswholesale = "select sum(credit.roundedoff) as billtot from  credit where creditdate between #" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "# and #" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & "<= 0 and postinginaccount = true"
             Us = "select sum(billtot) as billtot2 from (" & Ossale & " union all " & Ostransferout & " union all " & Oswholesale & ")"
             If Rs21.State = ADODB.ObjectStateEnum.adStateOpen Then
                 Rs21.Close()
@@ -225,19 +225,19 @@ Partial Public Class PmsRenrevia4
             ' Debit side mirrors the credit side with the signs reversed: sale-side round-offs
             ' below zero, purchase-side ones above zero. A value of exactly zero is counted only
             ' on the credit side.
-            Ossale = "select sum(sale." & OS & ") as billtot from  sale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " <0 "
-            Ostransferout = "select sum(transferout." & OS & ") as billtot from  transferout where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " <0 and postinginaccount = true"
-            Oswholesale = "select sum(wholesale." & OS & ") as billtot from  wholesale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " < 0"
-            Osdebit = "select sum(debit." & OS & ") as billtot from  debit where creditdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & "< 0 and postinginaccount = true"
+            Ossale = "select sum(sale." & roundcol & ") as billtot from  sale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " <0 "
+            Ostransferout = "select sum(transferout." & roundcol & ") as billtot from  transferout where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " <0 and postinginaccount = true"
+            Oswholesale = "select sum(wholesale." & roundcol & ") as billtot from  wholesale where invdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " < 0"
+            Osdebit = "select sum(debit." & roundcol & ") as billtot from  debit where creditdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & "< 0 and postinginaccount = true"
             Us = "select sum(billtot) as billtot2 from (" & Ossale & " union all " & Ostransferout & " union all " & Oswholesale & " union all " & Osdebit & ")"
             Rs17 = Nothing
             Rs17 = New ADODB.Recordset
             Rs17.Open(Us, Cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            Ossale = "select sum(purchase." & OS & ") as billtot from  purchase where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " >0 "
-            Ostransferout = "select sum(transferin." & OS & ") as billtot from  transferin where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & " >0 and postinginaccount = true"
-            Oswholesale = "select sum(credit.roundedoff) as billtot from  credit where creditdate between #" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "# and #" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & OS & "> 0 and postinginaccount = true"
+            Ossale = "select sum(purchase." & roundcol & ") as billtot from  purchase where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " >0 "
+            Ostransferout = "select sum(transferin." & roundcol & ") as billtot from  transferin where sdate between " & "#" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "#" & " and " & "#" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & " >0 and postinginaccount = true"
+            Oswholesale = "select sum(credit.roundedoff) as billtot from  credit where creditdate between #" & Mid([cdate], 4, 2) & "-" & Mid([cdate], 1, 2) & "-" & Mid([cdate], 7, 4) & "# and #" & Mid(cdate2, 4, 2) & "-" & Mid(cdate2, 1, 2) & "-" & Mid(cdate2, 7, 4) & "# and " & roundcol & "> 0 and postinginaccount = true"
             Us = "select sum(billtot) as billtot2 from (" & Ossale & " union all " & Ostransferout & " union all " & Oswholesale & ")"
             If Rs21.State = ADODB.ObjectStateEnum.adStateOpen Then
                 Rs21.Close()

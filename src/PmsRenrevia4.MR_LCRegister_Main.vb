@@ -83,7 +83,7 @@ Partial Public Class PmsRenrevia4
 		Dim Selectedgodown As Object
 		Dim Selectedgodownno As Object
 		Dim godownno As Object
-		Dim oSelectedgodown As Object
+		Dim godowncount As Object
 		Dim oSelectedgodownno As Object
 		Dim ginogod As Object
 		Dim ctr1 As Object
@@ -171,12 +171,12 @@ Partial Public Class PmsRenrevia4
         stqur = New ADODB.Recordset
 		stqur.Open("select GodownName,GodownNo from Godown ORDER BY GodownName", db, ADODB.CursorTypeEnum.adOpenStatic)
 		If stqur.RecordCount > 0 Then
-			oSelectedgodown = 0
-			' oSelectedgodown holds the number of godowns. When it is zero the godown grid, the
-			' godown lists and the godown-based product queries are all skipped.
-			oSelectedgodown = stqur.RecordCount
+			godowncount = 0
+			' When godowncount is zero the godown grid, the godown lists and the godown-based
+			' product queries are all skipped.
+			godowncount = stqur.RecordCount
 		Else
-			oSelectedgodown = 0
+			godowncount = 0
 		End If
 		If stqur.State = 1 Then
 			stqur.Close()
@@ -194,7 +194,7 @@ Partial Public Class PmsRenrevia4
 		retrtc = "Select Group "
 		SK_FrmCusparty.Text1.MaxLength = 5
 		
-		If Val(oSelectedgodown) > 0 Then
+		If Val(godowncount) > 0 Then
 			' The two calls differ only in whether the godown query is passed as the second grid.
 			Sk_LoadCusparty(q1, 0, FieldName, FieldWidth, FieldAligns, 1, db, 0, "", "", SrcFieldName, 0, SrcHead, SrcFieldWidth, SrcFieldTypes, 1, db, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		Else
@@ -258,7 +258,7 @@ Partial Public Class PmsRenrevia4
             Next i
         End If
         
-		If Val(oSelectedgodown) > 0 Then
+		If Val(godowncount) > 0 Then
 			Selectedgodown = ""
 			Selectedgodownno = ""
 			j = 0
@@ -311,7 +311,7 @@ Partial Public Class PmsRenrevia4
 
         ' This query only fills Selectedpno1 with the products moved through the chosen godowns,
         ' either by sale or by pack detail. The product grid itself uses the ct1 built below.
-        If Val(oSelectedgodown) > 0 Then
+        If Val(godowncount) > 0 Then
             ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
             ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
             SrcFieldName = "Select distinct pname,groupname,pno1,noofcase from (" & ct1 & " union all " & ct2 & ") order by pname"
@@ -333,7 +333,7 @@ Partial Public Class PmsRenrevia4
             End If
         End If
 
-        If Val(oSelectedgodown) > 0 Then
+        If Val(godowncount) > 0 Then
             ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
             ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
             ct3 = "Select distinct pname,groupname,pno1,noofcase from (" & ct1 & " union all " & ct2 & ") "

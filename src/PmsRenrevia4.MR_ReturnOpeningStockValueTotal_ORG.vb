@@ -10,8 +10,8 @@ Partial Public Class PmsRenrevia4
         ' gets a number. Each query is followed by erlog.CheckError with the same label, so the
         ' label alone does not tell which query it came from.
         On Error Resume Next
-        Dim Accdt1, MyOpenValue As Double
-        Dim Accdt2, Accdt4 As Object
+        Dim stockvalue, MyOpenValue As Double
+        Dim invalue, outvalue As Object
         Dim erlog As New clsPmsErrorLog
         Dim adoconn As New ADODB.Connection
         adoconn.Open(constring)
@@ -42,16 +42,16 @@ Partial Public Class PmsRenrevia4
         DtEnd = cdtt2
         DtStart = cdtt1
 
-        ' Accdt1 holds the opening value, Accdt2 the incoming total and Accdt4 the outgoing total.
-        Accdt1 = MyOpenValue
-        Accdt2 = 0
-        Accdt4 = 0
+        ' stockvalue holds the opening value, invalue the incoming total and outvalue the outgoing total.
+        stockvalue = MyOpenValue
+        invalue = 0
+        outvalue = 0
 
         ' With the end date before the start date no movements are read. The result is then the
         ' opening total for Opy = 1 and 0 for every other Opy, including 2 and 3.
         If DtEnd < DtStart Then
             If adoconn.State = 1 Then adoconn.Close() : adoconn = Nothing
-            MR_ReturnOpeningStockValueTotal_ORG = Accdt1
+            MR_ReturnOpeningStockValueTotal_ORG = stockvalue
             Exit Function
         End If
 
@@ -68,7 +68,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         ' Credit notes count as incoming only when postinginaccount is true and status is 'F'.
@@ -79,7 +79,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         ' Transfers in count only when postinginreport is true.
@@ -90,7 +90,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  surplusdetail where invno in (select surplus.invno from  surplus where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and pno1 in (select product.pno1 from  product )"
@@ -100,7 +100,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "##########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         strsql = "select sum(quantity*rate1) as temp from  replaceindetail where (creditno in (select replacein.creditno from  replacein where creditdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and (status='F' and pno1 in (select product.pno1 from  product)))"
@@ -110,7 +110,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  releasedetail where invno in (select release.invno from  release where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and pno1 in (select product.pno1 from  product)"
@@ -120,7 +120,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "##########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         ' Only the quantity not yet converted is valued: 10 billed with 4 converted at rate 5 adds
@@ -132,7 +132,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "##########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         ' Sales returns are picked by the invdate of the sale whose invno their creditno matches,
@@ -145,7 +145,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate1) as temp from  toutreturndetail where (creditno in (select transferout.invno from  transferout where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and (status='F' and pno1 in (select product.pno1 from  product )))"
@@ -155,10 +155,10 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt2 = Accdt2 + Format(adorst.Fields("Temp").Value, "#########0.00")
+            invalue = invalue + Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
-        ' From here on every total is subtracted, so Accdt4 stays zero or negative while the sums
+        ' From here on every total is subtracted, so outvalue stays zero or negative while the sums
         ' are positive.
         strsql = "select sum(quantity*rate) as temp from  holddetail where invno in (select hold.invno from  hold where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and pno1 in (select product.pno1 from  product )"
         If adorst.State = 1 Then adorst.Close()
@@ -167,7 +167,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  saledetail where invno in (select sale.invno from  sale where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and pno1 in (select product.pno1 from  product )"
@@ -177,7 +177,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         ' Samples and transfers out below count only when postinginreport is true.
@@ -188,7 +188,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "##########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and postinginreport=true) and pno1 in (select product.pno1 from  product ))"
@@ -198,7 +198,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "##########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         ' Debit notes count only with status 'F'.
@@ -209,7 +209,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  breakagedetail where invno in (select breakage.invno from  breakage where ((invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#)) and pno1 in (select product.pno1 from  product))"
@@ -219,7 +219,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "##########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "##########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  shortagedetail where invno in (select shortage.invno from  shortage where ((invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#)) and pno1 in (select product.pno1 from  product ))"
@@ -229,7 +229,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         strsql = "select sum(quantity*rate) as temp from  replaceoutdetail where invno in (select replaceout.invno from  replaceout where invdate between #" & Mid(DtStart, 4, 2) & "-" & Mid(DtStart, 1, 2) & "-" & Mid(DtStart, 7, 4) & "# and #" & Mid(DtEnd, 4, 2) & "-" & Mid(DtEnd, 1, 2) & "-" & Mid(DtEnd, 7, 4) & "#) and pno1 in (select product.pno1 from  product)"
@@ -239,7 +239,7 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         ' As with challans, only the quantity not yet converted is valued.
@@ -250,22 +250,22 @@ Partial Public Class PmsRenrevia4
         adorst.Open(strsql, adoconn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified) : erlog.CheckError(constring, "MR_ReturnOpeningStockValue")
         If IsDBNull(adorst.Fields("Temp").Value) Then
         Else
-            Accdt4 = Accdt4 - Format(adorst.Fields("Temp").Value, "#########0.00")
+            outvalue = outvalue - Format(adorst.Fields("Temp").Value, "#########0.00")
         End If
 
         ' Opy 2 and 3 return their own total alone, so the opening value never enters them.
         If Opy = 2 Then
             If adoconn.State = 1 Then adoconn.Close()
-            MR_ReturnOpeningStockValueTotal_ORG = Accdt2
+            MR_ReturnOpeningStockValueTotal_ORG = invalue
         ElseIf Opy = 3 Then
             If adoconn.State = 1 Then adoconn.Close()
-            MR_ReturnOpeningStockValueTotal_ORG = Accdt4
+            MR_ReturnOpeningStockValueTotal_ORG = outvalue
         Else
-            ' Accdt4 is already negative, so subtracting Accdt4 * -1 adds it: opening 1000,
-            ' incoming 300 and Accdt4 of -200 give 1000 + 300 - 200 = 1100.
-            Accdt1 = Accdt1 + Accdt2 - (Accdt4 * -1)
+            ' outvalue is already negative, so subtracting outvalue * -1 adds it: opening 1000,
+            ' incoming 300 and outvalue of -200 give 1000 + 300 - 200 = 1100.
+            stockvalue = stockvalue + invalue - (outvalue * -1)
             If adoconn.State = 1 Then adoconn.Close() : adoconn = Nothing
-            MR_ReturnOpeningStockValueTotal_ORG = Accdt1
+            MR_ReturnOpeningStockValueTotal_ORG = stockvalue
         End If
 
     End Function

@@ -21,7 +21,7 @@ Partial Public Class PmsRenrevia4
         Dim addr As String, olddate As Date
         Dim w5 As Double, w6 As String
         Dim PMSGRPfr, PMSGRPto As String
-        Dim pbarvalue As Integer, tcase As Integer
+        Dim pbarvalue As Integer, invcount As Integer
         Dim p1 As Long
         Dim curRecNo As Integer, ltcase As String
         Dim rssum As New ADODB.Recordset
@@ -141,7 +141,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.set_ColAlignment(13, 1)
         myform.MSHFlexGrid1.set_ColAlignmentfixed(13, 1)
         RowCounter = 1
-        tcase = 0
+        invcount = 0
         Do While rssum.EOF <> True
             curRecNo = rssum.AbsolutePosition
             p1 = curRecNo
@@ -188,8 +188,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
             RowCounter = RowCounter + 1
-            ' tcase counts invoices, not the number of cases.
-            tcase = tcase + 1
+            invcount = invcount + 1
 
             rssum.MoveNext()
 
@@ -204,7 +203,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Row = RowCounter
         myform.MSHFlexGrid1.col = 4
         myform.MSHFlexGrid1.cellbackcolor = System.Drawing.Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 4, "TOTAL : " & Val(tcase))
+        myform.MSHFlexGrid1.set_TextMatrix(RowCounter, 4, "TOTAL : " & Val(invcount))
 
         myform.MSHFlexGrid1.Row = RowCounter
         myform.MSHFlexGrid1.col = 8

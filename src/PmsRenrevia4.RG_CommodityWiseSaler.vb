@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
 
         Dim str, PrevAccname, PrevInvno, PrevPrdName, Prv_Prdname, Prv_InvDate, Inv_no, prv_partyphone, Chk_Taxper, Taxper_Tax As String
         Dim Cur_invno, Prev_Pno1, prev_invno1, chk_invno, Chk_Pno1, prv_batch, x, Prv_rate5, prevacccat As String
-        Dim Totalsum, taxableAmt12charge, PrevPercComp, prevLessPerOnAmt, Prevaccno, Crnt_cgst, Crnt_sgst, prevRecPos, prevStpTaxAmt, taxonamt6 As Double
+        Dim Totalsum, taxableAmt12charge, PrevPercComp, prevLessPerOnAmt, Prevaccno, Crnt_taxamt, Crnt_taxonamt, prevRecPos, prevStpTaxAmt, taxonamt6 As Double
         Dim taxableamt6charge, Prevtaxableamt12, taxamtA, Prv_TotalSaleQty, prv_taxon12, prv_taxon11, taxonamtA, prv_taxable, prv_mrpnew, Prv_taxon13 As Double
         Dim prevTotDiscAmt, taxl, NewTaxOnAMt, PNetValue, prv_taxsur, prv_afterbefore, prv_taxon_rate, prevtaxonfree, prv_calculateon, prv_lessperonamt As Double
         Dim Prv_prodno As String, Prv_Salequantity, Prv_prate1, PSchDisc, NetPercent, TaxPercent, Prv_Mrp As Double, prv_prdcode, prv_name, prv_partyadd1, tmphsn As String, prevgrossamt As Double
@@ -318,8 +318,8 @@ Partial Public Class PmsRenrevia4
 
             RCnt = rs_GST.RecordCount
 
-            Crnt_sgst = 0
-            Crnt_cgst = 0
+            Crnt_taxonamt = 0
+            Crnt_taxamt = 0
             If RCnt > 0 Then
                 taxonamtA = rs_GST.Fields("TaxOnAmt").Value
             Else
@@ -339,10 +339,8 @@ Partial Public Class PmsRenrevia4
                 taxamtA = 0
             End If
 
-            ' Crnt_sgst accumulates the taxable value and Crnt_cgst accumulates the tax amount,
-            ' whatever the names suggest.
-            Crnt_sgst = Val(taxonamtA) + Val(prv_taxable)
-            Crnt_cgst = Val(taxamtA) + Val(Prv_taxon13)
+            Crnt_taxonamt = Val(taxonamtA) + Val(prv_taxable)
+            Crnt_taxamt = Val(taxamtA) + Val(Prv_taxon13)
 
             If Chk_Pno1 <> Prev_Pno1 Or RCnt = 0 Then
                 rs_GST.AddNew()
@@ -363,8 +361,8 @@ Partial Public Class PmsRenrevia4
             ' Quantity is written, not added, because Prv_TotalSaleQty already holds the product's
             ' running quantity for this invoice.
             rs_GST.Fields("quantity").Value = Prv_TotalSaleQty
-            rs_GST.Fields("TaxOnAmt").Value = Val(Crnt_sgst)
-            rs_GST.Fields("TaxAmt").Value = Val(Crnt_cgst)
+            rs_GST.Fields("TaxOnAmt").Value = Val(Crnt_taxonamt)
+            rs_GST.Fields("TaxAmt").Value = Val(Crnt_taxamt)
 
             If RCnt = 0 Then
                 rs_GST.Update()
