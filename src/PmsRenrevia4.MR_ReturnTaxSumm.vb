@@ -243,8 +243,6 @@ Partial Public Class PmsRenrevia4
                     If IsDBNull(rsmtot.Fields("mtotot2").Value) Then
                         Mledgerdr = 0
                     Else
-                        ' Although the variable is named as a credit amount, it holds the sum of
-                        ' debit postings (dramount) to the tax accounts.
                         Mledgerdr = Format(rsmtot.Fields("mtotot2").Value, "#########0.00")
                     End If
 
