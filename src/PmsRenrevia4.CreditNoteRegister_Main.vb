@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
         Dim taxnamestr As String
         Dim brokernamestr As String
         Dim citynamestr As String
-        Dim byFirm As Date
+        Dim yearstart As Date
         Dim ff_CreditNote As Integer
         Dim ff_UnadjustedCreditNote As Integer
         Dim ff_Adjust_CreditNote As Integer
@@ -44,27 +44,27 @@ Partial Public Class PmsRenrevia4
         cdt1 = cddt1
         cdt2 = cddt2
 
-        Dim rsCredit As Recordset
-        rsCredit = New Recordset
+        Dim rsCompany As Recordset
+        rsCompany = New Recordset
 
         If UseReportDateUniv = False Then
             sql = "SELECT yearfrom, yearto,prefix From company"
-            rsCredit.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsCompany.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             ' An unset Date equals CDate("12:00:00 AM"). If either bound is unset, the company's
-            ' financial year supplies both bounds and byFirm.
+            ' financial year supplies both bounds and yearstart.
             If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
-                cdt1 = rsCredit.Fields("yearfrom").Value
+                cdt1 = rsCompany.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
-                cdt2 = rsCredit.Fields("yearto").Value
+                cdt2 = rsCompany.Fields("yearto").Value
                 cdt1.AddDays(1)
-                byFirm = rsCredit.Fields("yearfrom").Value
+                yearstart = rsCompany.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
 
             Else
                 cdt1 = cddt1
                 cdt2 = cddt2
             End If
-            rsCredit.Close()
+            rsCompany.Close()
             ' A return of 5 from the date dialog ends the run with no report and no history entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
@@ -82,12 +82,12 @@ Partial Public Class PmsRenrevia4
         Dim ff_AdjustCreditNote_Netsalebyamt As Integer
 
         Dim ParameterFirm As Boolean
-        Dim cnrs As String
+        Dim typeoptions As String
         ParameterFirm = False
-        cnrs = "|SL|All Credit Note, Adjust Credit Note, Unadjusted Credit Note"
+        typeoptions = "|SL|All Credit Note, Adjust Credit Note, Unadjusted Credit Note"
         ' The party list unions account type 1 parties that have a credit note, sale or transfer
         ' out in the period. UNION drops parties found in more than one source.
-        Call sk_loadCusparty(cnrs, 1, "Select type", "4000,2000", "1", 2, cn, 0, "", "Sale With In Six Month", _
+        Call sk_loadCusparty(typeoptions, 1, "Select type", "4000,2000", "1", 2, cn, 0, "", "Sale With In Six Month", _
         "select distinct (party.pname), party.pcode from party left join credit on credit.pcode=party.pcode where party.accounttype=1 and credit.creditdate between # " & cDate1 & "# and # " & cDate2 & "#  union select distinct (party.pname), party.pcode from party left join sale on sale.pcode=party.pcode where party.accounttype=1 and sale.invdate between # " & cDate1 & "# and # " & cDate2 & "# union select distinct (party.pname), party.pcode from party left join transferout on transferout.pcode=party.pcode where party.accounttype=1 and transferout.invdate between # " & cDate1 & "# and # " & cDate2 & "# order by party.pname", _
         0, "Party Name, Party Code", PartyNameStr, "1,1", 1, cn, "Incl. Return(Sales), Incl. Return(Tout),|SL|Transacted Tax Only", 1, "Select type", "4000", "1", 1, cn, _
                  "SALE AMT,|SL| NET SALE, ON AMT", 1, taxnamestr, brokernamestr, citynamestr, 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select CreditNote / Party Wise AMT", "", "", False)
@@ -182,11 +182,11 @@ Partial Public Class PmsRenrevia4
             End If
             ' With no CDT series, the second dialog is skipped and TaxstrArr stays empty.
             sql = "select seriesname from billseries where billtype ='CDT' order by seriesname"
-            rsCredit = Nothing
-            rsCredit = New Recordset
-            rsCredit.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsCompany = Nothing
+            rsCompany = New Recordset
+            rsCompany.Open(sql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            If rsCredit.EOF = False Then
+            If rsCompany.EOF = False Then
                 Call sk_loadCusparty(sql, 0, "Select type", "4000,2000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type", "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
                     SK_FrmCusparty.Close()
@@ -250,12 +250,12 @@ Partial Public Class PmsRenrevia4
             DispRecord(DispStack, 11) = CStr(ff_AdjustCreditNote_Netsalebyamt)
             DispRecord(DispStack, 12) = CStr(ff_UnadjustedCreditNote)
             DispRecord(DispStack, 13) = TaxstrArr
-            DispRecord(DispStack, 14) = CStr(byFirm)
+            DispRecord(DispStack, 14) = CStr(yearstart)
             DispRecord(DispStack, 15) = CStr(ParameterFirm)
 
             ' The report runs before the history is handed back, so a report that fails still
             ' leaves the pushed record.
-            Call CreditNoteRegister(myform, constring, cDate1, cDate2, cdt1, cdt2, CrNotenamestr, ff_CreditNote, ff_Adjust_CreditNote, ff_AdjustedSales, ff_AdjustCreditNote_Netsalebyamt, ff_UnadjustedCreditNote, TaxstrArr, byFirm, ParameterFirm, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            Call CreditNoteRegister(myform, constring, cDate1, cDate2, cdt1, cdt2, CrNotenamestr, ff_CreditNote, ff_Adjust_CreditNote, ff_AdjustedSales, ff_AdjustCreditNote_Netsalebyamt, ff_UnadjustedCreditNote, TaxstrArr, yearstart, ParameterFirm, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
             ' Key "1" carries the new stack depth and key "2" the record array back to the caller.
             retval11.Add("1", DispStack)

@@ -15,19 +15,19 @@ Partial Public Class PmsRenrevia4
         Dim aligntype As String
         Dim widparty As String
         Dim alignparty As String
-        Dim Vsummary_mul As String
-        Dim summary_mulcap As String
+        Dim summaryoptions As String
+        Dim alignsummary As String
         Dim Vsummarytitle As String
-        Dim mask As String
-        Dim dtp As String
+        Dim capsummary As String
+        Dim widsummary As String
         Dim cdstr1 As String
         Dim cdstr2 As String
         Dim cmpyfromdate As Date
-        Dim vincludekey As String
-        Dim includes As String
-        Dim vlook2 As String
-        Dim vdeftltrgt2 As String
-        Dim vll3 As String
+        Dim typeoptions As String
+        Dim includeoptions As String
+        Dim capinclude As String
+        Dim widinclude As String
+        Dim aligninclude As String
         Dim bloptn As Boolean
         Dim cdisptax As Integer
 
@@ -103,7 +103,7 @@ Partial Public Class PmsRenrevia4
         Dim cnt As Integer
         Dim cpcodestr As String
 
-        vincludekey = "|SL|All Debit Note, Adjusted Debit Note, Unadjusted Debit Note"
+        typeoptions = "|SL|All Debit Note, Adjusted Debit Note, Unadjusted Debit Note"
         captype = "Select type"
         widtype = "4000"
         aligntype = "1"
@@ -116,17 +116,17 @@ Partial Public Class PmsRenrevia4
         alignparty = "1,1"
         widparty = "5000,1000"
 
-        includes = "Incl. Return(Purchase), Incl. Return(Tin),|SL|Transacted Tax Only"
+        includeoptions = "Incl. Return(Purchase), Incl. Return(Tin),|SL|Transacted Tax Only"
 
-        vlook2 = "Select type"
-        vdeftltrgt2 = "4000"
-        vll3 = "1"
+        capinclude = "Select type"
+        widinclude = "4000"
+        aligninclude = "1"
 
-        Vsummary_mul = "Pur Amt,|SL| Net Pur, On Amt"
+        summaryoptions = "Pur Amt,|SL| Net Pur, On Amt"
 
         Vsummarytitle = "Select DebitNote / Party Wise AMT"
 
-        Sk_LoadCusparty(vincludekey, 1, captype, widtype, aligntype, 2, cMndb, 0, "", "", SSQL0, 0, capparty, widparty, alignparty, 1, cMndb, includes, 1, vlook2, vdeftltrgt2, vll3, 1, cMndb, Vsummary_mul, 1, mask, dtp, summary_mulcap, 2, cMndb, "", 0, 0, 0, 0, 0, 0, 0, False, Vsummarytitle, "", "", False)
+        Sk_LoadCusparty(typeoptions, 1, captype, widtype, aligntype, 2, cMndb, 0, "", "", SSQL0, 0, capparty, widparty, alignparty, 1, cMndb, includeoptions, 1, capinclude, widinclude, aligninclude, 1, cMndb, summaryoptions, 1, capsummary, widsummary, alignsummary, 2, cMndb, "", 0, 0, 0, 0, 0, 0, 0, False, Vsummarytitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")

@@ -16,13 +16,13 @@ Partial Public Class PmsRenrevia4
         myform.Text = ""
         Dim fromyear As Date
         Dim rs3 As New ADODB.Recordset
-        Dim sSQLConn As String, vfilecode As Integer
+        Dim sSQLCompany As String, vfilecode As Integer
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Then
             Dim rs As New ADODB.Recordset
-            sSQLConn = "SELECT yearfrom, yearto,prefix From company"
-            rs.Open(sSQLConn, conn, ADODB.CursorTypeEnum.adOpenStatic)
+            sSQLCompany = "SELECT yearfrom, yearto,prefix From company"
+            rs.Open(sSQLCompany, conn, ADODB.CursorTypeEnum.adOpenStatic)
             ' A Date compared as text with "12:00:00 AM" is the default value, so it is treated as
             ' no date given and the company's financial year is used instead.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
