@@ -33,9 +33,9 @@ Partial Public Class PmsRenrevia4
         Dim pmofsercnt, sercnt5, sercaption, serwidth, seralign, SSql5, pmrcnt2, pmrcnt3, pmstitle As Object
         Dim pmdbplusval, vobrowwise, procnt, linv, alracc, sercnt2, pmpcamt, pmoflegcnt As Object
         Dim pmsaleword, pmsaleword_ot, pmstep1, pmstep, pmstep2, ppmstep, pm_prg_cnt, pmseri, pm_prg_label_cnt As Object
-        Dim procflag, type_of_srch, pmcnt1, pmopdbcnt, cntr, opeqbwsld, pmcronacc As Object
-        Dim pmsalesql, ssqlserde, ssql3, openingbal_rst, SaleTapeReport, mjournal_cnt As Object
-        Dim fulsername, pmgross_string, invdate, pmdb, pmgrprnt, prnt333, mjournalcnt As Object
+        Dim procflag, type_of_srch, pmcnt1, pmopdbcnt, cntr, labellist, serieslist As Object
+        Dim pmsalesql, ssqlserde, ssql3, openingbal_rst, rowsql, mjournal_cnt As Object
+        Dim rowlabel, pmgross_string, invdate, pmdb, secquoted, secprefix, mjournalcnt As Object
         Dim pmray3, pmray4, pmray5, pmdataflag1, pmray, pmbillno, pmremarks1, mop, mopno, payval As Object
         Dim mjournal_joins, journal_joins2, pmpayamt, psql5, pmcronmop, pmcronmopno As Object
         Dim pmray1, pmray2, pmray6, pmray7 As Object
@@ -312,8 +312,8 @@ Partial Public Class PmsRenrevia4
         pmopdbcnt = UBound(SeriesValue, 1) + 1
 
         cntr = 0
-        opeqbwsld = ""
-        pmcronacc = ""
+        labellist = ""
+        serieslist = ""
 
         While cntr <= pmofsercnt And Not pmseries.EOF
             linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
@@ -404,26 +404,26 @@ Partial Public Class PmsRenrevia4
 
             If procflag = 1 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             ElseIf procflag = 2 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             ElseIf procflag = 3 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             End If
             mjournal_rst = Nothing
             mjournal_rst = New ADODB.Recordset
-            mjournal_rst.Open(SaleTapeReport, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
+            mjournal_rst.Open(rowsql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
             mjournal_cnt = mjournal_rst.RecordCount
 
 
@@ -435,54 +435,54 @@ Partial Public Class PmsRenrevia4
             If SeriesValue(cntr, 0) <> "" Then
                 If mjournal_rst.State = 1 Then
                     If mjournal_rst.RecordCount > 0 Then
-                        If opeqbwsld = "" Then
-                            opeqbwsld = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                            pmcronacc = "'" & SeriesValue(cntr, 1) & "'"
+                        If labellist = "" Then
+                            labellist = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                            serieslist = "'" & SeriesValue(cntr, 1) & "'"
                         Else
-                            opeqbwsld = opeqbwsld & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                            pmcronacc = pmcronacc & "," & "'" & SeriesValue(cntr, 1) & "'"
+                            labellist = labellist & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                            serieslist = serieslist & "," & "'" & SeriesValue(cntr, 1) & "'"
                         End If
 
                         Do While Not mjournal_rst.EOF
 
-                            fulsername = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                            rowlabel = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
                             pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                             BillValue = CDate(mjournal_rst.Fields("Invdate").Value.ToString)
                             invdate = Format(mjournal_rst.Fields("Invdate").Value, "MMM yy")
-                            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & fulsername & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & rowlabel & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                             pmycon.Execute(ssql1)
 
                             mjournal_rst.MoveNext()
                         Loop
                     Else
-                        If opeqbwsld = "" Then
-                            opeqbwsld = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                            pmcronacc = "'" & SeriesValue(cntr, 1) & "'"
+                        If labellist = "" Then
+                            labellist = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                            serieslist = "'" & SeriesValue(cntr, 1) & "'"
                         Else
-                            opeqbwsld = opeqbwsld & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                            pmcronacc = pmcronacc & "," & "'" & SeriesValue(cntr, 1) & "'"
+                            labellist = labellist & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                            serieslist = serieslist & "," & "'" & SeriesValue(cntr, 1) & "'"
                         End If
-                        fulsername = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                        rowlabel = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
                         pmgross_string = 0
                         BillValue = Nothing
                         invdate = ""
-                        ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & fulsername & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                        ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & rowlabel & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                         pmycon.Execute(ssql1)
                     End If
                 End If
             Else
-                If opeqbwsld = "" Then
-                    opeqbwsld = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                    pmcronacc = "'" & SeriesValue(cntr, 1) & "'"
+                If labellist = "" Then
+                    labellist = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                    serieslist = "'" & SeriesValue(cntr, 1) & "'"
                 Else
-                    opeqbwsld = opeqbwsld & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
-                    pmcronacc = pmcronacc & "," & "'" & SeriesValue(cntr, 1) & "'"
+                    labellist = labellist & "," & "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                    serieslist = serieslist & "," & "'" & SeriesValue(cntr, 1) & "'"
                 End If
-                fulsername = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
+                rowlabel = "'0" & cntr + 1 & SeriesValue(cntr, 1) & "'"
                 pmgross_string = 0
                 BillValue = Nothing
                 invdate = ""
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & fulsername & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values (" & rowlabel & ",'" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
             End If
 
@@ -499,17 +499,17 @@ Partial Public Class PmsRenrevia4
 
         pmdb = pmopdbcnt + 1
 
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
 
-        PSql = "Select ddate1 as invdate," & pmgrprnt & "Total Sale (In Net)' as party,sum(ddouble) as Gross from temp1 where dstring in(" & opeqbwsld & ") group by ddate1,dstring"
+        PSql = "Select ddate1 as invdate," & secquoted & "Total Sale (In Net)' as party,sum(ddouble) as Gross from temp1 where dstring in(" & labellist & ") group by ddate1,dstring"
         mjournal_rst = Nothing
         mjournal_rst = New ADODB.Recordset
         mjournal_rst.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -520,21 +520,21 @@ Partial Public Class PmsRenrevia4
 
             Do While Not mjournal_rst.EOF
 
-                fulsername = mjournal_rst.Fields("party").Value
+                rowlabel = mjournal_rst.Fields("party").Value
                 pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                 BillValue = mjournal_rst.Fields("invdate").Value.ToString
                 invdate = Format(mjournal_rst.Fields("Invdate").Value, "dd/MM/yy")
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 mjournal_rst.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Total Sale (In Net)"
+            rowlabel = secprefix & "Total Sale (In Net)"
             pmgross_string = 0
             BillValue = Nothing
             invdate = ""
-            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
 
         End If
@@ -550,17 +550,17 @@ Partial Public Class PmsRenrevia4
         cntr = 0
         Do While cntr <= pmofsercnt And Not pmseries.EOF
             linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
-            pmgrprnt = ""
-            prnt333 = ""
+            secquoted = ""
+            secprefix = ""
             If Val(pmdb) <= 9 Then
-                pmgrprnt = "'0" & pmdb
-                prnt333 = "0" & pmdb
+                secquoted = "'0" & pmdb
+                secprefix = "0" & pmdb
             Else
-                pmgrprnt = "'" & pmdb
-                prnt333 = pmdb
+                secquoted = "'" & pmdb
+                secprefix = pmdb
             End If
 
-            PSql = "Select [money.mdate] as invdate," & pmgrprnt & "Collection from " & SeriesValue(cntr, 1) & "' as party,sum(adjustvalue.amount) as Gross " _
+            PSql = "Select [money.mdate] as invdate," & secquoted & "Collection from " & SeriesValue(cntr, 1) & "' as party,sum(adjustvalue.amount) as Gross " _
                                 & "from (([Money] left join moneydetail on [money].mno=moneydetail.mno)left join adjustvalue on " _
                                      & "(adjustvalue.tono=moneydetail.mno or adjustvalue.fromno=moneydetail.mno))left join sale on " _
                                      & "(adjustvalue.tono=sale.invno or adjustvalue.fromno=sale.invno)  where (adjustvalue.type=11 or adjustvalue.type=15)" _
@@ -573,22 +573,22 @@ Partial Public Class PmsRenrevia4
             If mjournal_cnt > 0 Then
                 Do While Not mjournal_rst.EOF
 
-                    fulsername = Replace(mjournal_rst.Fields("party").Value.ToString, "'", "''")
+                    rowlabel = Replace(mjournal_rst.Fields("party").Value.ToString, "'", "''")
                     pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                     BillValue = mjournal_rst.Fields("invdate").Value.ToString
                     invdate = Format(mjournal_rst.Fields("invdate").Value, "MMM yy")
 
-                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                     pmycon.Execute(ssql1)
 
                     mjournal_rst.MoveNext()
                 Loop
             Else
-                fulsername = prnt333 & "Collection from " & SeriesValue(cntr, 1)
+                rowlabel = secprefix & "Collection from " & SeriesValue(cntr, 1)
                 pmgross_string = 0
                 BillValue = Nothing
                 invdate = ""
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
             End If
             If mjournal_rst.State = 1 Then
@@ -600,21 +600,21 @@ Partial Public Class PmsRenrevia4
         Loop
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
 
-        SSQLs = "Select [money.mdate] as invdate," & pmgrprnt & "Other Collection' as party,sum(moneydetail.cramount) as Gross1,0 AS Gross2 from [Money] " _
+        SSQLs = "Select [money.mdate] as invdate," & secquoted & "Other Collection' as party,sum(moneydetail.cramount) as Gross1,0 AS Gross2 from [Money] " _
         & "left join moneydetail on [money].mno=moneydetail.mno where moneydetail.acctype='Cr' and " _
         & "[money].mdate between #" & pmFromDate & "# And #" & pmToDate & "# group by [money.mdate] "
 
-        Ssqlext = "Select [money.mdate] as invdate," & pmgrprnt & "Other Collection' as party,0 AS Gross1,sum(adjustvalue.amount) as Gross2 " _
+        Ssqlext = "Select [money.mdate] as invdate," & secquoted & "Other Collection' as party,0 AS Gross1,sum(adjustvalue.amount) as Gross2 " _
                                 & "from ([Money] left join moneydetail on [money].mno=moneydetail.mno)left join adjustvalue on " _
                                      & "(adjustvalue.tono=moneydetail.mno or adjustvalue.fromno=moneydetail.mno) where " _
                                      & "(adjustvalue.type=11 or adjustvalue.type=15) and moneydetail.acctype='Cr' and [money].mdate between #" _
@@ -630,21 +630,21 @@ Partial Public Class PmsRenrevia4
         If mjournal_cnt > 0 Then
             Do While Not mjournal_rst.EOF
 
-                fulsername = mjournal_rst.Fields("party").Value.ToString
+                rowlabel = mjournal_rst.Fields("party").Value.ToString
                 pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                 BillValue = mjournal_rst.Fields("invdate").Value.ToString
                 invdate = Format(mjournal_rst.Fields("invdate").Value, "MMM yy")
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 mjournal_rst.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Other Collection"
+            rowlabel = secprefix & "Other Collection"
             pmgross_string = 0
             BillValue = Nothing
             invdate = ""
-            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
 
         End If
@@ -654,18 +654,18 @@ Partial Public Class PmsRenrevia4
 
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
-        pmray3 = prnt333
+        pmray3 = secprefix
 
-        PSql = "Select [money.mdate] as invdate," & pmgrprnt & "Collection (Net)' as party,sum(moneydetail.cramount) as Gross from [Money] " _
+        PSql = "Select [money.mdate] as invdate," & secquoted & "Collection (Net)' as party,sum(moneydetail.cramount) as Gross from [Money] " _
         & "left join moneydetail on [money].mno=moneydetail.mno where moneydetail.acctype='Cr' and " _
         & "[money].mdate between #" & pmFromDate & "# And #" & pmToDate & "# group by [money.mdate] "
 
@@ -679,21 +679,21 @@ Partial Public Class PmsRenrevia4
         If mjournal_cnt > 0 Then
             Do While Not mjournal_rst.EOF
 
-                fulsername = mjournal_rst.Fields("party").Value.ToString
+                rowlabel = mjournal_rst.Fields("party").Value.ToString
                 pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                 BillValue = mjournal_rst.Fields("invdate").Value.ToString
                 invdate = Format(mjournal_rst.Fields("invdate").Value, "MMM yy")
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 mjournal_rst.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Collection (Net)"
+            rowlabel = secprefix & "Collection (Net)"
             pmgross_string = 0
             BillValue = Nothing
             invdate = ""
-            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
 
         End If
@@ -702,16 +702,16 @@ Partial Public Class PmsRenrevia4
         End If
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
-        pmray4 = prnt333
+        pmray4 = secprefix
 
         If pmseries.RecordCount > 0 Then
             pmseries.MoveFirst()
@@ -722,14 +722,14 @@ Partial Public Class PmsRenrevia4
 
         Do While cntr <= pmofsercnt
             linv = Len(Replace(Mid(SeriesValue(cntr, 0), 2, Len(SeriesValue(cntr, 0)) - 2), "''", "'"))
-            pmgrprnt = ""
-            prnt333 = ""
+            secquoted = ""
+            secprefix = ""
             If Val(pmdb) <= 9 Then
-                pmgrprnt = "'0" & pmdb
-                prnt333 = "0" & pmdb
+                secquoted = "'0" & pmdb
+                secprefix = "0" & pmdb
             Else
-                pmgrprnt = "'" & pmdb
-                prnt333 = pmdb
+                secquoted = "'" & pmdb
+                secprefix = pmdb
             End If
 
             If Val(linv) > 0 Then
@@ -818,48 +818,48 @@ Partial Public Class PmsRenrevia4
 
             If procflag = 1 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             ElseIf procflag = 2 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             ElseIf procflag = 3 Then
                 If type_of_srch = 1 Then
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " UNION " & ssql_jn & " Order By BSeries,Invdate,Linv,Invno"
                 Else
-                    SaleTapeReport = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
+                    rowsql = "" & pmsalesql & " UNION " & ssqlserde & " UNION " & ssql3 & " Order By BSeries,Invdate,Linv,Invno"
                 End If
             End If
 
             mjournal_rst = Nothing
             mjournal_rst = New ADODB.Recordset
-            mjournal_rst.Open(SaleTapeReport, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
+            mjournal_rst.Open(rowsql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
             mjournal_cnt = mjournal_rst.RecordCount
 
             If SeriesValue(cntr, 0) <> "" Then
                 If mjournal_cnt > 0 Then
                     Do While Not mjournal_rst.EOF
 
-                        fulsername = prnt333 & "Outstanding Of " & SeriesValue(cntr, 1)
+                        rowlabel = secprefix & "Outstanding Of " & SeriesValue(cntr, 1)
                         pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                         BillValue = CDate(mjournal_rst.Fields("Invdate").Value.ToString)
                         invdate = Format(mjournal_rst.Fields("Invdate").Value, "MMM yy")
-                        ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                        ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                         pmycon.Execute(ssql1)
 
                         mjournal_rst.MoveNext()
                     Loop
                 Else
-                    fulsername = prnt333 & "Outstanding Of " & SeriesValue(cntr, 1)
+                    rowlabel = secprefix & "Outstanding Of " & SeriesValue(cntr, 1)
                     pmgross_string = 0
                     BillValue = Nothing
                     invdate = ""
-                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                     pmycon.Execute(ssql1)
 
                 End If
@@ -874,14 +874,14 @@ Partial Public Class PmsRenrevia4
 
         pmdb = pmdb + 1
         pmray5 = pmray4
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
 
         If pmseries.RecordCount > 0 Then
@@ -892,14 +892,14 @@ Partial Public Class PmsRenrevia4
         pmdataflag1 = 0
 
         Do While cntr <= pmofsercnt
-            pmgrprnt = ""
-            prnt333 = ""
+            secquoted = ""
+            secprefix = ""
             If Val(pmdb) <= 9 Then
-                pmgrprnt = "'0" & pmdb
-                prnt333 = "0" & pmdb
+                secquoted = "'0" & pmdb
+                secprefix = "0" & pmdb
             Else
-                pmgrprnt = "'" & pmdb
-                prnt333 = pmdb
+                secquoted = "'" & pmdb
+                secprefix = pmdb
             End If
 
             PSql = "Select dstring,ddate1,dstring1,sum(ddouble) as outstndamt from temp1 where dstring='" & pmray5 & "Outstanding Of " & SeriesValue(cntr, 1) & "' group by dstring,ddate1,dstring1"
@@ -913,11 +913,11 @@ Partial Public Class PmsRenrevia4
                 Do While Not mjournal_rst.EOF
 
                     pmdataflag1 = 555
-                    fulsername = prnt333 & "Total Outstanding Of Sale"
+                    rowlabel = secprefix & "Total Outstanding Of Sale"
                     pmgross_string = mjournal_rst.Fields("outstndamt").Value.ToString
                     BillValue = mjournal_rst.Fields("ddate1").Value.ToString
                     invdate = mjournal_rst.Fields("dstring1").Value.ToString
-                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                    ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                     pmycon.Execute(ssql1)
 
                     mjournal_rst.MoveNext()
@@ -930,11 +930,11 @@ Partial Public Class PmsRenrevia4
         Loop
 
         If pmdataflag1 = 0 Then
-            fulsername = prnt333 & "Total Outstanding Of Sale"
+            rowlabel = secprefix & "Total Outstanding Of Sale"
             pmgross_string = 0
             BillValue = Nothing
             invdate = ""
-            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
@@ -943,16 +943,16 @@ Partial Public Class PmsRenrevia4
         End If
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
-        pmray = prnt333
+        pmray = secprefix
 
         pmgross_string = ""
         pmbillno = 0
@@ -988,14 +988,14 @@ Partial Public Class PmsRenrevia4
             & "group by party.pcode,party.pname,journaldetail.mno,journal.narration,journaldetail.mdate"
 
         If pmpcamt = 1 And pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
+            rowsql = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
         ElseIf pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " order by mjournaldetail.mdate,mjournaldetail.mno"
+            rowsql = mjournal_joins & " order by mjournaldetail.mdate,mjournaldetail.mno"
         ElseIf pmpcamt = 1 Then
-            SaleTapeReport = journal_joins2 & " order by journaldetail.mdate,journaldetail.mno"
+            rowsql = journal_joins2 & " order by journaldetail.mdate,journaldetail.mno"
         End If
 
-        PSql = "Select pcode,pname as party,type1,mno,invdt,narration,invdate,myear,mmonth,sum(pamt) as cramt from (" & SaleTapeReport & ") group by pcode,pname,type1,mno,invdt,narration,invdate,myear,mmonth order by invdt,type1,mno"
+        PSql = "Select pcode,pname as party,type1,mno,invdt,narration,invdate,myear,mmonth,sum(pamt) as cramt from (" & rowsql & ") group by pcode,pname,type1,mno,invdt,narration,invdate,myear,mmonth order by invdt,type1,mno"
         mjournal_rst = Nothing
         mjournal_rst = New ADODB.Recordset
         mjournal_rst.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -1022,7 +1022,7 @@ Partial Public Class PmsRenrevia4
                 pmofvouchercursor = New ADODB.Recordset
                 pmofvouchercursor.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
 
-                fulsername = prnt333 & "Bills For Expense"
+                rowlabel = secprefix & "Bills For Expense"
                 pmgross_string = mjournal_rst.Fields("cramt").Value.ToString
                 If mjournal_rst.Fields("type1").Value = 2 Then
                     pmbillno = "JRL-" & mjournal_rst.Fields("mno").Value.ToString
@@ -1037,12 +1037,12 @@ Partial Public Class PmsRenrevia4
                 pmcronmop = ""
                 pmcronmopno = ""
 
-                ssql1 = "insert into temp1(dstring,ddate1,ddate2,dstring1,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6) values ('" & fulsername & "','" & BillValue & "'," _
+                ssql1 = "insert into temp1(dstring,ddate1,ddate2,dstring1,ddouble,ddouble1,dstring3,dstring4,dstring5,dstring6) values ('" & rowlabel & "','" & BillValue & "'," _
                     & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & ",'" & invdate & "'," & pmgross_string & "," & pmpayamt & ",'" & Replace(pmbillno, "'", "''") & "','" _
                     & Replace(pmremarks1, "'", "''") & "','" & pmcronmop & "','" & pmcronmopno & "')"
                 pmycon.Execute(ssql1)
 
-                ssql1 = "insert into temp3(string1,AdjBillDate,string2,double1,string3,string4) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ",'" & Replace(pmbillno, "'", "''") & "','" & Replace(pmremarks1, "'", "''") & "')"
+                ssql1 = "insert into temp3(string1,AdjBillDate,string2,double1,string3,string4) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ",'" & Replace(pmbillno, "'", "''") & "','" & Replace(pmremarks1, "'", "''") & "')"
                 pmycon.Execute(ssql1)
 
                 mjournal_rst.MoveNext()
@@ -1051,13 +1051,13 @@ Partial Public Class PmsRenrevia4
                 End If
             Loop
         Else
-            fulsername = prnt333 & "Bills For Expense"
+            rowlabel = secprefix & "Bills For Expense"
             pmgross_string = 0
             pmbillno = ""
             BillValue = Nothing
             invdate = ""
             pmremarks1 = ""
-            ssql1 = "insert into temp3(string1,AdjBillDate,string2,double1,string3,string4) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ",'" & pmbillno & "','" & pmremarks1 & "')"
+            ssql1 = "insert into temp3(string1,AdjBillDate,string2,double1,string3,string4) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ",'" & pmbillno & "','" & pmremarks1 & "')"
             pmycon.Execute(ssql1)
         End If
 
@@ -1069,14 +1069,14 @@ Partial Public Class PmsRenrevia4
         End If
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
 
         mjournal_joins = "Select '1' as type1, party.pcode,party.pname,mjournaldetail.mno,voucher.mdate as invdt,mjournal.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear," _
@@ -1096,14 +1096,14 @@ Partial Public Class PmsRenrevia4
             & "group by party.pcode,party.pname,journaldetail.mno,journal.narration,voucher.mdate"
 
         If pmpcamt = 1 And pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
+            rowsql = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
         ElseIf pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " order by voucher.mdate,mjournaldetail.mno"
+            rowsql = mjournal_joins & " order by voucher.mdate,mjournaldetail.mno"
         ElseIf pmpcamt = 1 Then
-            SaleTapeReport = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
+            rowsql = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
         End If
 
-        PSql = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        PSql = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt,mmonth,myear from (" & rowsql & ") order by invdt,myear,mmonth"
         pmofvouchercursor = Nothing
         pmofvouchercursor = New ADODB.Recordset
         pmofvouchercursor.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -1111,7 +1111,7 @@ Partial Public Class PmsRenrevia4
         mjournalcnt = pmofvouchercursor.RecordCount
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
-                fulsername = prnt333 & "Expense Paid Against Bill"
+                rowlabel = secprefix & "Expense Paid Against Bill"
                 pmgross_string = pmofvouchercursor.Fields("dramt").Value.ToString
                 If pmofvouchercursor.State = 1 Then
                     If pmofvouchercursor.RecordCount > 0 Then
@@ -1127,29 +1127,29 @@ Partial Public Class PmsRenrevia4
                 Else
                     pmbilldt = Nothing
                 End If
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Expense Paid Against Bill"
+            rowlabel = secprefix & "Expense Paid Against Bill"
             pmgross_string = 0
             pmbilldt = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
-        pmray1 = prnt333
+        pmray1 = secprefix
 
         mjournal_joins = "Select '3' as type1, party.pcode,party.pname,voucherdetail.mno,voucher.mdate as invdt,voucher.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear," _
             & "iif(Format(voucher.mdate,'MMM')='Jan',1,iif(Format(voucher.mdate,'MMM')='Feb',2,iif(Format(voucher.mdate,'MMM')='Mar',3,iif(Format(voucher.mdate,'MMM')='Apr',4," _
@@ -1159,8 +1159,8 @@ Partial Public Class PmsRenrevia4
             & "where  voucherdetail.acctype='Dr' and voucher.mdate between #" & pmFromDate & "# and #" & pmToDate & "# " _
             & "group by party.pcode,party.pname,voucherdetail.mno,voucher.narration,voucher.mdate"
 
-        SaleTapeReport = mjournal_joins & " order by voucher.mdate,voucherdetail.mno"
-        SSQLs = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        rowsql = mjournal_joins & " order by voucher.mdate,voucherdetail.mno"
+        SSQLs = "Select distinct  type1,pcode,pname,mno,invdt,invdate,pamt as dramt1,0 as dramt2,mmonth,myear from (" & rowsql & ") order by invdt,myear,mmonth"
 
         mjournal_joins = "Select '1' as type1, party.pcode,party.pname,mjournaldetail.mno,voucher.mdate as invdt,mjournal.narration ,Format(voucher.mdate,'MMM yy') as invdate,Format(voucher.mdate,' yy') as myear," _
             & "iif(Format(voucher.mdate,'MMM')='Jan',1,iif(Format(voucher.mdate,'MMM')='Feb',2,iif(Format(voucher.mdate,'MMM')='Mar',3,iif(Format(voucher.mdate,'MMM')='Apr',4," _
@@ -1179,14 +1179,14 @@ Partial Public Class PmsRenrevia4
             & "group by party.pcode,party.pname,journaldetail.mno,journal.narration,voucher.mdate"
 
         If pmpcamt = 1 And pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
+            rowsql = mjournal_joins & " union all " & journal_joins2 & " order by invdt,type1,mno"
         ElseIf pmoflegcnt = 1 Then
-            SaleTapeReport = mjournal_joins & " order by voucher.mdate,mjournaldetail.mno"
+            rowsql = mjournal_joins & " order by voucher.mdate,mjournaldetail.mno"
         ElseIf pmpcamt = 1 Then
-            SaleTapeReport = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
+            rowsql = journal_joins2 & " order by voucher.mdate,journaldetail.mno"
         End If
 
-        Ssqlext = "Select distinct  type1,pcode,pname,mno,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & SaleTapeReport & ") order by invdt,myear,mmonth"
+        Ssqlext = "Select distinct  type1,pcode,pname,mno,invdt,invdate,0 as dramt1,pamt as dramt2,mmonth,myear from (" & rowsql & ") order by invdt,myear,mmonth"
         PSql = "Select pcode,pname,invdt,invdate,sum(dramt1) as dramt3,sum(dramt2) as dramt4,sum(dramt1-dramt2) as dramt,mmonth,myear from (" & SSQLs & " union all " & Ssqlext & ") group by pcode,pname,invdt,invdate,mmonth,myear order by invdt,myear,mmonth"
 
         pmofvouchercursor = Nothing
@@ -1196,7 +1196,7 @@ Partial Public Class PmsRenrevia4
         mjournalcnt = pmofvouchercursor.RecordCount
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
-                fulsername = prnt333 & "Other Expense"
+                rowlabel = secprefix & "Other Expense"
                 pmgross_string = pmofvouchercursor.Fields("dramt").Value.ToString
                 If pmofvouchercursor.State = 1 Then
                     If pmofvouchercursor.RecordCount > 0 Then
@@ -1212,29 +1212,29 @@ Partial Public Class PmsRenrevia4
                 Else
                     pmbilldt = Nothing
                 End If
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Other Expense"
+            rowlabel = secprefix & "Other Expense"
             pmgross_string = 0
             pmbilldt = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
         pmdb = pmdb + 1
-        pmgrprnt = ""
-        prnt333 = ""
+        secquoted = ""
+        secprefix = ""
         If Val(pmdb) <= 9 Then
-            pmgrprnt = "'0" & pmdb
-            prnt333 = "0" & pmdb
+            secquoted = "'0" & pmdb
+            secprefix = "0" & pmdb
         Else
-            pmgrprnt = "'" & pmdb
-            prnt333 = pmdb
+            secquoted = "'" & pmdb
+            secprefix = pmdb
         End If
-        pmray2 = prnt333
+        pmray2 = secprefix
 
         psql5 = "Select party.pcode,party.pname,voucherdetail.mdate as invdt,voucher.mno,voucher.mop,voucher.mopno,voucher.narration,Format(voucherdetail.mdate,'MMM yy') as invdate,Format(voucherdetail.mdate,' yy') as myear," _
             & "iif(Format(voucherdetail.mdate,'MMM')='Jan',1,iif(Format(voucherdetail.mdate,'MMM')='Feb',2,iif(Format(voucherdetail.mdate,'MMM')='Mar',3,iif(Format(voucherdetail.mdate,'MMM')='Apr',4," _
@@ -1252,7 +1252,7 @@ Partial Public Class PmsRenrevia4
         mjournalcnt = pmofvouchercursor.RecordCount
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
-                fulsername = prnt333 & "Total Expense"
+                rowlabel = secprefix & "Total Expense"
                 pmgross_string = pmofvouchercursor.Fields("dramt").Value.ToString
                 If pmofvouchercursor.State = 1 Then
                     If pmofvouchercursor.RecordCount > 0 Then
@@ -1268,15 +1268,15 @@ Partial Public Class PmsRenrevia4
                 Else
                     pmbilldt = Nothing
                 End If
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = prnt333 & "Total Expense"
+            rowlabel = secprefix & "Total Expense"
             pmgross_string = 0
             pmbilldt = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "'," & IIf(Not pmbilldt.HasValue, "NULL", "'" & pmbilldt & "'") & "," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
@@ -1294,19 +1294,19 @@ Partial Public Class PmsRenrevia4
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
 
-                fulsername = pmofvouchercursor.Fields("party").Value.ToString
+                rowlabel = pmofvouchercursor.Fields("party").Value.ToString
                 pmgross_string = pmofvouchercursor.Fields("gross").Value.ToString
                 BillValue = pmofvouchercursor.Fields("Invdate").Value.ToString
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = pmdb & "Diff. In Collection & Expense"
+            rowlabel = pmdb & "Diff. In Collection & Expense"
             pmgross_string = 0
             BillValue = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
@@ -1317,7 +1317,7 @@ Partial Public Class PmsRenrevia4
         pmdb = pmdb + 1
         pmray6 = pmdb
 
-        PSql = "Select ddate1 as invdate,'" & pmdb & "Total Receivable' as party,sum(ddouble) as Gross from temp1 where dstring in(" & opeqbwsld & ") group by ddate1,dstring"
+        PSql = "Select ddate1 as invdate,'" & pmdb & "Total Receivable' as party,sum(ddouble) as Gross from temp1 where dstring in(" & labellist & ") group by ddate1,dstring"
         mjournal_rst = Nothing
         mjournal_rst = New ADODB.Recordset
         mjournal_rst.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -1327,21 +1327,21 @@ Partial Public Class PmsRenrevia4
         If mjournalcnt > 0 Then
             Do While Not mjournal_rst.EOF
 
-                fulsername = mjournal_rst.Fields("party").Value
+                rowlabel = mjournal_rst.Fields("party").Value
                 pmgross_string = mjournal_rst.Fields("Gross").Value.ToString
                 BillValue = mjournal_rst.Fields("invdate").Value.ToString
                 invdate = Format(mjournal_rst.Fields("Invdate").Value, "dd/MM/yy")
-                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 mjournal_rst.MoveNext()
             Loop
         Else
-            fulsername = pmdb & "Total Receivable"
+            rowlabel = pmdb & "Total Receivable"
             pmgross_string = 0
             BillValue = Nothing
             invdate = ""
-            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & fulsername & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,dstring1,ddouble) values ('" & rowlabel & "','" & BillValue & "','" & invdate & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
         End If
 
@@ -1364,19 +1364,19 @@ Partial Public Class PmsRenrevia4
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
 
-                fulsername = pmofvouchercursor.Fields("party").Value.ToString
+                rowlabel = pmofvouchercursor.Fields("party").Value.ToString
                 pmgross_string = pmofvouchercursor.Fields("gross").Value.ToString
                 BillValue = pmofvouchercursor.Fields("Invdate").Value.ToString
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = pmdb & "Total Payable"
+            rowlabel = pmdb & "Total Payable"
             pmgross_string = 0
             BillValue = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
 
         End If
@@ -1399,19 +1399,19 @@ Partial Public Class PmsRenrevia4
         If mjournalcnt > 0 Then
             Do While Not pmofvouchercursor.EOF
 
-                fulsername = pmofvouchercursor.Fields("party").Value.ToString
+                rowlabel = pmofvouchercursor.Fields("party").Value.ToString
                 pmgross_string = pmofvouchercursor.Fields("gross").Value.ToString
                 BillValue = pmofvouchercursor.Fields("Invdate").Value.ToString
-                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+                ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
                 pmycon.Execute(ssql1)
 
                 pmofvouchercursor.MoveNext()
             Loop
         Else
-            fulsername = pmdb & "Difference in Receivable/Payable"
+            rowlabel = pmdb & "Difference in Receivable/Payable"
             pmgross_string = 0
             BillValue = Nothing
-            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & fulsername & "','" & BillValue & "'," & pmgross_string & ")"
+            ssql1 = "insert into temp1(dstring,ddate1,ddouble) values ('" & rowlabel & "','" & BillValue & "'," & pmgross_string & ")"
             pmycon.Execute(ssql1)
 
         End If

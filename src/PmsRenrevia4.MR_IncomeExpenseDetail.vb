@@ -56,7 +56,7 @@ Partial Public Class PmsRenrevia4
         Dim pmscolamt As Object
         Dim pmspcode As Object
         Dim osamt As Object
-        Dim d_strbalance As Object
+        Dim rowlabel As Object
         Dim jdobankamt As Object
         Dim jdocashamt As Object
         Dim d_flag As Object
@@ -71,8 +71,8 @@ Partial Public Class PmsRenrevia4
         Dim ssql6 As Object
         Dim ssql3 As Object
         Dim x As Object
-        Dim jscram As Object
-        Dim beno As Object
+        Dim rowamt As Object
+        Dim actype As Object
         Dim jscrpcode As Object
         Dim y As Object
         Dim lxcashamt As Object
@@ -83,7 +83,7 @@ Partial Public Class PmsRenrevia4
         Dim ssql5 As Object
         Dim ssql8 As Object
         Dim ssql9 As Object
-        Dim qdt_city As Object
+        Dim rowpname As Object
         Dim pdt As Object
         Dim pmsexpbank As Object
         Dim pmsexpamt As Object
@@ -421,7 +421,7 @@ Partial Public Class PmsRenrevia4
 
                         osamt = ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
 
-                        d_strbalance = srno & "OP CASH IN HAND"
+                        rowlabel = srno & "OP CASH IN HAND"
 
                         jdobankamt = 0
                         jdocashamt = 0
@@ -432,19 +432,19 @@ Partial Public Class PmsRenrevia4
                             jdocashamt = osamt
                         End If
 
-                        ssql7 = "insert into temp1(dstring,PDouble1,PDouble2) values ('" & d_strbalance & "'," & jdocashamt & "," & jdobankamt & ")"
+                        ssql7 = "insert into temp1(dstring,PDouble1,PDouble2) values ('" & rowlabel & "'," & jdocashamt & "," & jdobankamt & ")"
                         cnn.Execute(ssql7)
 
                         rsobs.MoveNext()
                     End While
                 Else
 
-                    d_strbalance = srno & "OP CASH IN HAND"
+                    rowlabel = srno & "OP CASH IN HAND"
 
                     jdobankamt = 0
                     jdocashamt = 0
 
-                    ssql7 = "insert into temp1(dstring,PDouble1,PDouble2) values ('" & d_strbalance & "'," & jdocashamt & "," & jdobankamt & ")"
+                    ssql7 = "insert into temp1(dstring,PDouble1,PDouble2) values ('" & rowlabel & "'," & jdocashamt & "," & jdobankamt & ")"
                     cnn.Execute(ssql7)
                 End If
 
@@ -479,7 +479,7 @@ Partial Public Class PmsRenrevia4
 
                         osamt = ReturnBalance(rsobs.Fields.Item("PCODE").Value, ls_datefrom, constring)
 
-                        d_strbalance = srno & "OP CASH AT BANK"
+                        rowlabel = srno & "OP CASH AT BANK"
 
                         jdobankamt = 0
                         jdocashamt = 0
@@ -490,7 +490,7 @@ Partial Public Class PmsRenrevia4
                             jdocashamt = osamt
                         End If
 
-                        ssql7 = "insert into temp1(dstring,PDouble3,PDouble4) values ('" & d_strbalance & "'," & jdocashamt & "," & jdobankamt & ")"
+                        ssql7 = "insert into temp1(dstring,PDouble3,PDouble4) values ('" & rowlabel & "'," & jdocashamt & "," & jdobankamt & ")"
                         cnn.Execute(ssql7)
 
                         rsobs.MoveNext()
@@ -498,12 +498,12 @@ Partial Public Class PmsRenrevia4
                     End While
                 Else
 
-                    d_strbalance = srno & "OP CASH AT BANK"
+                    rowlabel = srno & "OP CASH AT BANK"
 
                     jdobankamt = 0
                     jdocashamt = 0
 
-                    ssql7 = "insert into temp1(dstring,PDouble3,PDouble4) values ('" & d_strbalance & "'," & jdocashamt & "," & jdobankamt & ")"
+                    ssql7 = "insert into temp1(dstring,PDouble3,PDouble4) values ('" & rowlabel & "'," & jdocashamt & "," & jdobankamt & ")"
                     cnn.Execute(ssql7)
                 End If
 
@@ -651,35 +651,35 @@ Partial Public Class PmsRenrevia4
 
                         While rsmony.EOF = False
 
-                            d_strbalance = srno & "Outstanding For " & pmscust(sno, 1) & " For Current Period"
+                            rowlabel = srno & "Outstanding For " & pmscust(sno, 1) & " For Current Period"
 
                             If d_flag = "" Then
-                                d_flag = "'" & d_strbalance & "'"
+                                d_flag = "'" & rowlabel & "'"
                             Else
-                                d_flag = d_flag & ",'" & d_strbalance & "'"
+                                d_flag = d_flag & ",'" & rowlabel & "'"
                             End If
-                            jscram = Val(rsmony.Fields.Item("Gross2").Value.ToString)
+                            rowamt = Val(rsmony.Fields.Item("Gross2").Value.ToString)
                             aldate = Nothing
-                            beno = ""
+                            actype = ""
 
-                            ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & d_strbalance & "'," & jscram & ")"
+                            ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & rowlabel & "'," & rowamt & ")"
                             cnn.Execute(ssql7)
                             rsmony.MoveNext()
                         End While
                     Else
 
-                        d_strbalance = srno & "Outstanding For " & pmscust(sno, 1) & " For Current Period"
+                        rowlabel = srno & "Outstanding For " & pmscust(sno, 1) & " For Current Period"
 
                         If d_flag = "" Then
-                            d_flag = "'" & d_strbalance & "'"
+                            d_flag = "'" & rowlabel & "'"
                         Else
-                            d_flag = d_flag & ",'" & d_strbalance & "'"
+                            d_flag = d_flag & ",'" & rowlabel & "'"
                         End If
-                        jscram = 0
+                        rowamt = 0
                         aldate = Nothing
-                        beno = ""
+                        actype = ""
 
-                        ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & d_strbalance & "'," & jscram & ")"
+                        ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & rowlabel & "'," & rowamt & ")"
                         cnn.Execute(ssql7)
                     End If
                     If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -802,33 +802,33 @@ Partial Public Class PmsRenrevia4
 
                         While rsmony.EOF = False
 
-                            d_strbalance = srno & "Outstanding For " & pmscust(sno, 1) & " For Prev. Period"
+                            rowlabel = srno & "Outstanding For " & pmscust(sno, 1) & " For Prev. Period"
 
                             If d_flag = "" Then
-                                d_flag = "'" & d_strbalance & "'"
+                                d_flag = "'" & rowlabel & "'"
                             Else
-                                d_flag = d_flag & ",'" & d_strbalance & "'"
+                                d_flag = d_flag & ",'" & rowlabel & "'"
                             End If
-                            jscram = Val(rsmony.Fields.Item("Gross2").Value.ToString)
+                            rowamt = Val(rsmony.Fields.Item("Gross2").Value.ToString)
                             aldate = Nothing
-                            beno = ""
-                            ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & d_strbalance & "'," & jscram & ")"
+                            actype = ""
+                            ssql7 = "insert into temp1(dstring,Pdouble2) values ('" & rowlabel & "'," & rowamt & ")"
                             cnn.Execute(ssql7)
                             rsmony.MoveNext()
                         End While
                     Else
 
-                        d_strbalance = srno & "Outstanding For " & pmscust(sno, 1) & " For Prev. Period"
+                        rowlabel = srno & "Outstanding For " & pmscust(sno, 1) & " For Prev. Period"
 
                         If d_flag = "" Then
-                            d_flag = "'" & d_strbalance & "'"
+                            d_flag = "'" & rowlabel & "'"
                         Else
-                            d_flag = d_flag & ",'" & d_strbalance & "'"
+                            d_flag = d_flag & ",'" & rowlabel & "'"
                         End If
-                        jscram = 0
+                        rowamt = 0
                         aldate = Nothing
-                        beno = ""
-                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                        actype = ""
+                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                         cnn.Execute(ssql7)
 
                     End If
@@ -862,12 +862,12 @@ Partial Public Class PmsRenrevia4
                 If y > 0 Then
                     While rsmony.EOF = False
 
-                        d_strbalance = srno & "Total Outstanding"
+                        rowlabel = srno & "Total Outstanding"
 
                         If dr_str = "" Then
-                            dr_str = "'" & d_strbalance & "'"
+                            dr_str = "'" & rowlabel & "'"
                         Else
-                            dr_str = dr_str & ",'" & d_strbalance & "'"
+                            dr_str = dr_str & ",'" & rowlabel & "'"
                         End If
                         lxcashamt = 0
                         lxbankamt = 0
@@ -892,22 +892,22 @@ Partial Public Class PmsRenrevia4
                             lxcrcashamt = 0
                             lxcrbankamt = 0
                         End If
-                        ssql7 = "insert into temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
+                        ssql7 = "insert into temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
                         cnn.Execute(ssql7)
                         rsmony.MoveNext()
                     End While
                 Else
-                    d_strbalance = srno & "Total Outstanding"
+                    rowlabel = srno & "Total Outstanding"
                     If dr_str = "" Then
-                        dr_str = "'" & d_strbalance & "'"
+                        dr_str = "'" & rowlabel & "'"
                     Else
-                        dr_str = dr_str & ",'" & d_strbalance & "'"
+                        dr_str = dr_str & ",'" & rowlabel & "'"
                     End If
                     lxcashamt = 0
                     lxbankamt = 0
                     lxcrcashamt = 0
                     lxcrbankamt = 0
-                    ssql7 = "insert into temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
+                    ssql7 = "insert into temp1(dstring,Pdouble1,Pdouble2,Pdouble3,Pdouble4) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & ")"
                     cnn.Execute(ssql7)
                 End If
                 If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -947,14 +947,14 @@ Partial Public Class PmsRenrevia4
                 If y > 0 Then
                     While rsmony.EOF = False
 
-                        d_strbalance = rsmony.Fields.Item("party").Value.ToString
-                        jscram = rsmony.Fields.Item("Gross").Value.ToString
+                        rowlabel = rsmony.Fields.Item("party").Value.ToString
+                        rowamt = rsmony.Fields.Item("Gross").Value.ToString
                         aldate = Nothing
-                        beno = rsmony.Fields.Item("actype").Value.ToString
-                        If beno = "CASH" Then
-                            ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
-                        ElseIf beno = "BANK" Then
-                            ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                        actype = rsmony.Fields.Item("actype").Value.ToString
+                        If actype = "CASH" Then
+                            ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
+                        ElseIf actype = "BANK" Then
+                            ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                         End If
                         cnn.Execute(ssql7)
 
@@ -963,12 +963,12 @@ Partial Public Class PmsRenrevia4
                     End While
 
                 Else
-                    d_strbalance = srno & "Collection from " & pmscust(sno, 1)
+                    rowlabel = srno & "Collection from " & pmscust(sno, 1)
 
-                    jscram = 0
+                    rowamt = 0
                     aldate = Nothing
-                    beno = ""
-                    ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                    actype = ""
+                    ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                     cnn.Execute(ssql7)
                 End If
                 If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1005,26 +1005,26 @@ Partial Public Class PmsRenrevia4
             If y > 0 Then
                 While rsmony.EOF = False
 
-                    d_strbalance = rsmony.Fields.Item("party").Value.ToString
-                    jscram = rsmony.Fields.Item("Gross").Value.ToString
+                    rowlabel = rsmony.Fields.Item("party").Value.ToString
+                    rowamt = rsmony.Fields.Item("Gross").Value.ToString
                     aldate = Nothing
-                    beno = rsmony.Fields.Item("actype").Value.ToString
-                    If beno = "CASH" Then
-                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
-                    ElseIf beno = "BANK" Then
-                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                    actype = rsmony.Fields.Item("actype").Value.ToString
+                    If actype = "CASH" Then
+                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
+                    ElseIf actype = "BANK" Then
+                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                     End If
                     cnn.Execute(ssql7)
 
                     rsmony.MoveNext()
                 End While
             Else
-                d_strbalance = srno & "Advance & Other Collection"
+                rowlabel = srno & "Advance & Other Collection"
 
-                jscram = 0
+                rowamt = 0
                 aldate = Nothing
-                beno = ""
-                ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                actype = ""
+                ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                 cnn.Execute(ssql7)
             End If
             If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1050,36 +1050,36 @@ Partial Public Class PmsRenrevia4
             y = rsmony.RecordCount
             If y > 0 Then
                 While rsmony.EOF = False
-                    d_strbalance = rsmony.Fields.Item("party").Value.ToString
+                    rowlabel = rsmony.Fields.Item("party").Value.ToString
                     If dr_str = "" Then
-                        dr_str = "'" & d_strbalance & "'"
+                        dr_str = "'" & rowlabel & "'"
                     Else
-                        dr_str = dr_str & ",'" & d_strbalance & "'"
+                        dr_str = dr_str & ",'" & rowlabel & "'"
                     End If
-                    jscram = rsmony.Fields.Item("Gross").Value.ToString
+                    rowamt = rsmony.Fields.Item("Gross").Value.ToString
                     aldate = Nothing
-                    beno = rsmony.Fields.Item("actype").Value.ToString
-                    If beno = "CASH" Then
-                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
-                    ElseIf beno = "BANK" Then
-                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                    actype = rsmony.Fields.Item("actype").Value.ToString
+                    If actype = "CASH" Then
+                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
+                    ElseIf actype = "BANK" Then
+                        ssql7 = "insert into temp1(dstring,dstring1,Pdouble4) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                     End If
                     cnn.Execute(ssql7)
                     rsmony.MoveNext()
                 End While
 
             Else
-                d_strbalance = srno & "Total Collection"
+                rowlabel = srno & "Total Collection"
                 If dr_str = "" Then
-                    dr_str = "'" & d_strbalance & "'"
+                    dr_str = "'" & rowlabel & "'"
                 Else
-                    dr_str = dr_str & ",'" & d_strbalance & "'"
+                    dr_str = dr_str & ",'" & rowlabel & "'"
                 End If
 
-                jscram = 0
+                rowamt = 0
                 aldate = Nothing
-                beno = ""
-                ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                actype = ""
+                ssql7 = "insert into temp1(dstring,dstring1,Pdouble2) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                 cnn.Execute(ssql7)
 
             End If
@@ -1176,15 +1176,15 @@ Partial Public Class PmsRenrevia4
             rsgrand2 = New ADODB.Recordset
             rsgrand2.Open(ssql2, cnn, ADODB.CursorTypeEnum.adOpenStatic)
             x = rsgrand2.RecordCount
-            qdt_city = ""
+            rowpname = ""
             pdt = ""
 
             If x > 0 Then
 
                 While rsgrand2.EOF = False
 
-                    qdt_city = rsgrand2.Fields.Item("pname").Value.ToString
-                    If qdt_city <> pdt Then
+                    rowpname = rsgrand2.Fields.Item("pname").Value.ToString
+                    If rowpname <> pdt Then
                         srk = ""
                         srno = ""
 
@@ -1202,19 +1202,19 @@ Partial Public Class PmsRenrevia4
                     rsgrand1.Filter = "pcode=" & rsgrand2.Fields.Item("Pcode").Value
                     rsg.Filter = "pcode=" & rsgrand2.Fields.Item("Pcode").Value
 
-                    d_strbalance = srno & rsgrand2.Fields.Item("PNAME").Value.ToString
+                    rowlabel = srno & rsgrand2.Fields.Item("PNAME").Value.ToString
                     aldate = Nothing
 
-                    jscram = 0
+                    rowamt = 0
                     pmsexpbank = 0
                     If rsgrand.State = ADODB.ObjectStateEnum.adStateOpen Then
                         If rsgrand.RecordCount > 0 Then
-                            jscram = Val(rsgrand.Fields.Item("dramt").Value.ToString)
+                            rowamt = Val(rsgrand.Fields.Item("dramt").Value.ToString)
                         Else
-                            jscram = 0
+                            rowamt = 0
                         End If
                     Else
-                        jscram = 0
+                        rowamt = 0
                     End If
 
                     If rsgrand1.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1229,7 +1229,7 @@ Partial Public Class PmsRenrevia4
 
                     rsgrand.Filter = ADODB.FilterGroupEnum.adFilterNone
                     rsgrand1.Filter = ADODB.FilterGroupEnum.adFilterNone
-                    beno = ""
+                    actype = ""
 
                     pmsexpamt = 0
 
@@ -1245,20 +1245,20 @@ Partial Public Class PmsRenrevia4
 
                     rsg.Filter = ADODB.FilterGroupEnum.adFilterNone
                     If pmsexpamt > 0 Then
-                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7,Pdouble10) values ('" & Replace(d_strbalance, "'", "''") & "','" & beno & "'," & jscram & "," & pmsexpbank & "," & pmsexpamt & ")"
+                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7,Pdouble10) values ('" & Replace(rowlabel, "'", "''") & "','" & actype & "'," & rowamt & "," & pmsexpbank & "," & pmsexpamt & ")"
                     Else
-                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7,Pdouble9) values ('" & Replace(d_strbalance, "'", "''") & "','" & beno & "'," & jscram & "," & pmsexpbank & "," & pmsexpamt & ")"
+                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7,Pdouble9) values ('" & Replace(rowlabel, "'", "''") & "','" & actype & "'," & rowamt & "," & pmsexpbank & "," & pmsexpamt & ")"
                     End If
                     cnn.Execute(ssql7)
                     rsgrand2.MoveNext()
                 End While
             Else
 
-                d_strbalance = srno & "Expense Paid Against Bill"
+                rowlabel = srno & "Expense Paid Against Bill"
 
-                jscram = 0
+                rowamt = 0
                 pmspdate = Nothing
-                ssql7 = "insert into temp1(dstring3,ddate2,Pdouble5) values ('" & d_strbalance & "'," & IIf(pmspdate Is Nothing, "NULL", "'" & pmspdate & "'") & "," & jscram & ")"
+                ssql7 = "insert into temp1(dstring3,ddate2,Pdouble5) values ('" & rowlabel & "'," & IIf(pmspdate Is Nothing, "NULL", "'" & pmspdate & "'") & "," & rowamt & ")"
                 cnn.Execute(ssql7)
 
             End If
@@ -1302,15 +1302,15 @@ Partial Public Class PmsRenrevia4
             x = rsgrand2.RecordCount
             If x > 0 Then
                 While rsgrand2.EOF = False
-                    d_strbalance = srno & "Misc. And Other Expense"
-                    jscram = rsgrand2.Fields.Item("dramt").Value.ToString
+                    rowlabel = srno & "Misc. And Other Expense"
+                    rowamt = rsgrand2.Fields.Item("dramt").Value.ToString
 
                     aldate = Nothing
-                    beno = rsgrand2.Fields.Item("actype").Value.ToString
-                    If beno = "CASH" Then
-                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
-                    ElseIf beno = "BANK" Then
-                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble7) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                    actype = rsgrand2.Fields.Item("actype").Value.ToString
+                    If actype = "CASH" Then
+                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
+                    ElseIf actype = "BANK" Then
+                        ssql7 = "insert into temp1(dstring3,dstring4,Pdouble7) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                     End If
                     cnn.Execute(ssql7)
 
@@ -1318,10 +1318,10 @@ Partial Public Class PmsRenrevia4
                 End While
             Else
 
-                d_strbalance = srno & "Misc. And Other Expense"
-                jscram = 0
-                beno = ""
-                ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5) values ('" & d_strbalance & "','" & beno & "'," & jscram & ")"
+                rowlabel = srno & "Misc. And Other Expense"
+                rowamt = 0
+                actype = ""
+                ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5) values ('" & rowlabel & "','" & actype & "'," & rowamt & ")"
                 cnn.Execute(ssql7)
 
             End If
@@ -1347,11 +1347,11 @@ Partial Public Class PmsRenrevia4
             If x > 0 Then
 
                 While rsgrand2.EOF = False
-                    d_strbalance = srno & "Total Expense"
+                    rowlabel = srno & "Total Expense"
                     If dr_str = "" Then
-                        dr_str = "'" & d_strbalance & "'"
+                        dr_str = "'" & rowlabel & "'"
                     Else
-                        dr_str = dr_str & ",'" & d_strbalance & "'"
+                        dr_str = dr_str & ",'" & rowlabel & "'"
                     End If
                     lxcashamt = 0
                     lxbankamt = 0
@@ -1385,16 +1385,16 @@ Partial Public Class PmsRenrevia4
                         lxdobankamt = 0
                     End If
 
-                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxdocashamt & "," & lxdobankamt & ")"
+                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxdocashamt & "," & lxdobankamt & ")"
                     cnn.Execute(ssql7)
                     rsgrand2.MoveNext()
                 End While
             Else
-                d_strbalance = srno & "Total Expense"
+                rowlabel = srno & "Total Expense"
                 If dr_str = "" Then
-                    dr_str = "'" & d_strbalance & "'"
+                    dr_str = "'" & rowlabel & "'"
                 Else
-                    dr_str = dr_str & ",'" & d_strbalance & "'"
+                    dr_str = dr_str & ",'" & rowlabel & "'"
                 End If
                 lxcashamt = 0
                 lxbankamt = 0
@@ -1403,7 +1403,7 @@ Partial Public Class PmsRenrevia4
                 lxdocashamt = 0
                 lxdobankamt = 0
 
-                ssql7 = "insert into temp1(dstring1,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxdocashamt & "," & lxdobankamt & ")"
+                ssql7 = "insert into temp1(dstring1,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxdocashamt & "," & lxdobankamt & ")"
                 cnn.Execute(ssql7)
             End If
 
@@ -1460,24 +1460,24 @@ Partial Public Class PmsRenrevia4
             rsgrand1.Open(ssql2, cnn, ADODB.CursorTypeEnum.adOpenStatic)
             x = rsgrand1.RecordCount
 
-            d_strbalance = srno & "Liability For Current Period"
+            rowlabel = srno & "Liability For Current Period"
             If d_flag = "" Then
-                d_flag = "'" & d_strbalance & "'"
+                d_flag = "'" & rowlabel & "'"
             Else
-                d_flag = d_flag & ",'" & d_strbalance & "'"
+                d_flag = d_flag & ",'" & rowlabel & "'"
             End If
 
-            jscram = 0
+            rowamt = 0
             pmsexpbank = 0
 
             If rsgrand.State = ADODB.ObjectStateEnum.adStateOpen Then
                 If rsgrand.RecordCount > 0 Then
-                    jscram = Val(rsgrand.Fields.Item("dramt").Value.ToString)
+                    rowamt = Val(rsgrand.Fields.Item("dramt").Value.ToString)
                 Else
-                    jscram = 0
+                    rowamt = 0
                 End If
             Else
-                jscram = 0
+                rowamt = 0
             End If
 
             If rsgrand1.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1490,7 +1490,7 @@ Partial Public Class PmsRenrevia4
                 pmsexpbank = 0
             End If
 
-            ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7) values ('" & d_strbalance & "','" & beno & "'," & jscram & "," & pmsexpbank & ")"
+            ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7) values ('" & rowlabel & "','" & actype & "'," & rowamt & "," & pmsexpbank & ")"
             cnn.Execute(ssql7)
 
             '************Prev Year Liability *************************************************************************
@@ -1545,24 +1545,24 @@ Partial Public Class PmsRenrevia4
             rsgrand1.Open(ssql2, cnn, ADODB.CursorTypeEnum.adOpenStatic)
             x = rsgrand1.RecordCount
 
-            d_strbalance = srno & "Liability For Prev. Period"
+            rowlabel = srno & "Liability For Prev. Period"
             If d_flag = "" Then
-                d_flag = "'" & d_strbalance & "'"
+                d_flag = "'" & rowlabel & "'"
             Else
-                d_flag = d_flag & ",'" & d_strbalance & "'"
+                d_flag = d_flag & ",'" & rowlabel & "'"
             End If
 
-            jscram = 0
+            rowamt = 0
             pmsexpbank = 0
 
             If rsgrand.State = ADODB.ObjectStateEnum.adStateOpen Then
                 If rsgrand.RecordCount > 0 Then
-                    jscram = Val(rsgrand.Fields.Item("dramt").Value.ToString)
+                    rowamt = Val(rsgrand.Fields.Item("dramt").Value.ToString)
                 Else
-                    jscram = 0
+                    rowamt = 0
                 End If
             Else
-                jscram = 0
+                rowamt = 0
             End If
 
             If rsgrand1.State = ADODB.ObjectStateEnum.adStateOpen Then
@@ -1575,7 +1575,7 @@ Partial Public Class PmsRenrevia4
                 pmsexpbank = 0
             End If
 
-            ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7) values ('" & d_strbalance & "','" & beno & "'," & jscram & "," & pmsexpbank & ")"
+            ssql7 = "insert into temp1(dstring3,dstring4,Pdouble5,Pdouble7) values ('" & rowlabel & "','" & actype & "'," & rowamt & "," & pmsexpbank & ")"
             cnn.Execute(ssql7)
 
             '******************TOTAL LIABILITY********************************************************
@@ -1599,11 +1599,11 @@ Partial Public Class PmsRenrevia4
             If y > 0 Then
 
                 While rsmony.EOF = False
-                    d_strbalance = srno & "Total Liability"
+                    rowlabel = srno & "Total Liability"
                     If dr_str = "" Then
-                        dr_str = "'" & d_strbalance & "'"
+                        dr_str = "'" & rowlabel & "'"
                     Else
-                        dr_str = dr_str & ",'" & d_strbalance & "'"
+                        dr_str = dr_str & ",'" & rowlabel & "'"
                     End If
                     lxcashamt = 0
                     lxbankamt = 0
@@ -1637,16 +1637,16 @@ Partial Public Class PmsRenrevia4
                         lxdusdramt = 0
                     End If
 
-                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
+                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
                     cnn.Execute(ssql7)
                     rsmony.MoveNext()
                 End While
             Else
-                d_strbalance = srno & "Total Liability"
+                rowlabel = srno & "Total Liability"
                 If dr_str = "" Then
-                    dr_str = "'" & d_strbalance & "'"
+                    dr_str = "'" & rowlabel & "'"
                 Else
-                    dr_str = dr_str & ",'" & d_strbalance & "'"
+                    dr_str = dr_str & ",'" & rowlabel & "'"
                 End If
 
                 lxcashamt = 0
@@ -1656,7 +1656,7 @@ Partial Public Class PmsRenrevia4
                 lxduscramt = 0
                 lxdusdramt = 0
 
-                ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
+                ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt & "," & lxbankamt & "," & lxcrcashamt & "," & lxcrbankamt & "," & lxduscramt & "," & lxdusdramt & ")"
                 cnn.Execute(ssql7)
 
             End If
@@ -1685,7 +1685,7 @@ Partial Public Class PmsRenrevia4
             If y > 0 Then
 
                 While rsmony.EOF = False
-                    d_strbalance = srno & "GRAND TOTAL"
+                    rowlabel = srno & "GRAND TOTAL"
 
                     lxcashamt1 = 0
                     lxbankamt2 = 0
@@ -1719,12 +1719,12 @@ Partial Public Class PmsRenrevia4
                         lxdusbankamt10 = 0
                     End If
 
-                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt1 & "," & lxbankamt2 & "," & lxcrcashamt3 & "," & lxcrbankamt4 & "," & lxdusbankamt9 & "," & lxdusbankamt10 & ")"
+                    ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt1 & "," & lxbankamt2 & "," & lxcrcashamt3 & "," & lxcrbankamt4 & "," & lxdusbankamt9 & "," & lxdusbankamt10 & ")"
                     cnn.Execute(ssql7)
                     rsmony.MoveNext()
                 End While
             Else
-                d_strbalance = srno & "GRAND TOTAL"
+                rowlabel = srno & "GRAND TOTAL"
 
                 lxcashamt1 = 0
                 lxbankamt2 = 0
@@ -1733,7 +1733,7 @@ Partial Public Class PmsRenrevia4
                 lxdusbankamt9 = 0
                 lxdusbankamt10 = 0
 
-                ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & d_strbalance & "'," & lxcashamt1 & "," & lxbankamt2 & "," & lxcrcashamt3 & "," & lxcrbankamt4 & "," & lxdusbankamt9 & "," & lxdusbankamt10 & ")"
+                ssql7 = "insert into temp1(dstring3,Pdouble5,Pdouble6,Pdouble7,Pdouble8,Pdouble9,Pdouble10) values ('" & rowlabel & "'," & lxcashamt1 & "," & lxbankamt2 & "," & lxcrcashamt3 & "," & lxcrbankamt4 & "," & lxdusbankamt9 & "," & lxdusbankamt10 & ")"
                 cnn.Execute(ssql7)
             End If
             If rsmony.State = ADODB.ObjectStateEnum.adStateOpen Then
