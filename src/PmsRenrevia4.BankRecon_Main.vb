@@ -78,17 +78,17 @@ Partial Public Class PmsRenrevia4
         Todate = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        Dim cars, cms, shi, chi As String
+        Dim banksql, bankcaps, bankwidths, bankaligns As String
         Dim CountParty As Integer
         Dim y, p, e As Object
-        Dim ComboAmo As Integer
+        Dim tickcount As Integer
         Dim Record As Integer
-        cars = "SELECT party.pname AS pname, party.pcode AS pcode FROM party WHERE accounttype=17 ORDER BY pname"
-        cms = "Party Name, Party No"
-        shi = "6000,2000"
-        chi = "1,1"
+        banksql = "SELECT party.pname AS pname, party.pcode AS pcode FROM party WHERE accounttype=17 ORDER BY pname"
+        bankcaps = "Party Name, Party No"
+        bankwidths = "6000,2000"
+        bankaligns = "1,1"
         ReportName = " Select Party Wise Report"
-        Sk_LoadCusparty(cars, 0, cms, shi, chi, 1, conn, 1, "", "Only Transaction", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, True, ReportName, "", "", False)
+        Sk_LoadCusparty(banksql, 0, bankcaps, bankwidths, bankaligns, 1, conn, 1, "", "Only Transaction", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, True, ReportName, "", "", False)
         ' When the reject box is ticked, no report runs and nothing is returned.
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
             conn.Close()
@@ -111,11 +111,11 @@ Partial Public Class PmsRenrevia4
                         selectedPartyLedgCode = selectedPartyLedgCode & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(counter, 3)
                     End If
                     CountParty = CountParty + 1
-                    ComboAmo = ComboAmo + 1
+                    tickcount = tickcount + 1
                 End If
             Next
             ' When no row is ticked, every listed account is used.
-            If ComboAmo = 0 Then
+            If tickcount = 0 Then
                 For counter = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     If selectedPartyLedgCode = "" Then
                         selectedPartyLedgCode = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(counter, 3)

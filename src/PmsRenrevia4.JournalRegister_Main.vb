@@ -62,10 +62,10 @@ Partial Public Class PmsRenrevia4
 		cddt1 = cdt1
 		cddt2 = cdt2
 		sql = "Select groupname, groupaccno from groupaccount order by groupname"
-		Dim tfrom As Object = "1"
-		Dim tto As Object = "3000"
+		Dim colaligns As Object = "1"
+		Dim colwidths As Object = "3000"
 		Dim headings As Object = "Group Name,Gno"
-		Call Sk_LoadCusparty(sql, 0, headings, tto, tfrom, 1, jornalcus, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+		Call Sk_LoadCusparty(sql, 0, headings, colwidths, colaligns, 1, jornalcus, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
 		' A ticked reject box stops the routine without recording or running the report.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
