@@ -51,29 +51,29 @@ Partial Public Class PmsRenrevia4
                 End If
             End If
         End If
-        Dim ircount As Object, bckapp As Object
-        Dim indstq As Object, indsqq As Object
+        Dim subcount As Object, subconstring As Object
+        Dim fromdttext As Object, todttext As Object
 
         ' The month-first text form is kept apart from the Date values, and both forms go into the
         ' stack record.
-        indstq = Format(cdt1, "MM/dd/yyyy")
-        indsqq = Format(cdt2, "MM/dd/yyyy")
+        fromdttext = Format(cdt1, "MM/dd/yyyy")
+        todttext = Format(cdt2, "MM/dd/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
 
-        ircount = 0
-        bckapp = ""
+        subcount = 0
+        subconstring = ""
 
         If rscom.State = 1 Then rscom.Close()
-        ' If there are no sub-company rows, the jump to nr skips the file picker and bckapp stays
+        ' If there are no sub-company rows, the jump to nr skips the file picker and subconstring stays
         ' empty.
         rscom.Open("select count(*) as mx from  CompanySub", cnna, 3)
         If rscom.State = 1 Then
             If rscom.RecordCount > 0 Then
                 If Not IsDBNull(rscom.Fields("mx").Value) Then
                     If Val(rscom.Fields("mx").Value) > 0 Then
-                        ircount = ircount + rscom.Fields("mx").Value
+                        subcount = subcount + rscom.Fields("mx").Value
                     Else
                         GoTo nr
                     End If
@@ -97,12 +97,12 @@ Partial Public Class PmsRenrevia4
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             Exit Function
         End If
-        Dim i As Object, iccont As Object, advname As Object
+        Dim i As Object, iccont As Object, subfile As Object
         ' Passes 1 and 2 both read grid row 1, and later passes read row i-1. Row 1 is always
         ' taken, while other rows count only when their column 1 is checked. With three
-        ' sub-companies, rows 1, 1 and 2 are read, and bckapp keeps the file of the last one
+        ' sub-companies, rows 1, 1 and 2 are read, and subconstring keeps the file of the last one
         ' taken.
-        For i = 1 To (ircount)
+        For i = 1 To (subcount)
             If i >= 2 Then
                 iccont = i - 1
             Else
@@ -110,14 +110,14 @@ Partial Public Class PmsRenrevia4
             End If
             If i = 1 Or (i >= 2 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(iccont, 1) = 1) Then
                 If i = 1 Then
-                    advname = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(iccont, 4)
+                    subfile = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(iccont, 4)
                     WArea = Application.StartupPath
                     ' The file is expected as <name>.accdb in the program's startup folder.
-                    bckapp = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & WArea & "\" & advname & ".accdb;Persist Security Info=False;Jet OLEDB:Database Password="
+                    subconstring = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & WArea & "\" & subfile & ".accdb;Persist Security Info=False;Jet OLEDB:Database Password="
                 ElseIf i >= 2 Then
-                    advname = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(iccont, 4)
+                    subfile = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(iccont, 4)
                     WArea = Application.StartupPath
-                    bckapp = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & WArea & "\" & advname & ".accdb;Persist Security Info=False;Jet OLEDB:Database Password="
+                    subconstring = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & WArea & "\" & subfile & ".accdb;Persist Security Info=False;Jet OLEDB:Database Password="
                 End If
 
             End If
@@ -125,15 +125,15 @@ Partial Public Class PmsRenrevia4
         If rscom.State = 1 Then rscom.Close()
 nr:
 
-        Dim cuquery1 As Object, cuher1 As Object, cuhwi1 As Object, cuhdes1 As Object
+        Dim cuoptions1 As Object, cuher1 As Object, cuhwi1 As Object, cuhdes1 As Object
         Dim ss1 As Object
 
-        cuquery1 = "Show Detail"
+        cuoptions1 = "Show Detail"
         cuher1 = "1"
         cuhwi1 = "3000"
         cuhdes1 = "Select:"
         ss1 = "Select To Show Detail Report"
-        Sk_LoadCusparty(cuquery1, 1, cuhdes1, cuhwi1, cuher1, 1, cnna, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Sk_LoadCusparty(cuoptions1, 1, cuhdes1, cuhwi1, cuher1, 1, cnna, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
         Else
@@ -166,15 +166,15 @@ nr:
 
             DispRecord(DispStack, 1) = myform
             DispRecord(DispStack, 2) = constring
-            DispRecord(DispStack, 3) = CStr(indstq)
-            DispRecord(DispStack, 4) = CStr(indsqq)
+            DispRecord(DispStack, 3) = CStr(fromdttext)
+            DispRecord(DispStack, 4) = CStr(todttext)
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = CStr(rc)
             DispRecord(DispStack, 8) = CStr(rt)
-            DispRecord(DispStack, 9) = bckapp
+            DispRecord(DispStack, 9) = subconstring
 
-            MR_GstInputOutput(myform, constring, indstq, indsqq, cdt1, cdt2, rc, rt, bckapp, LoginOperator, RptMenuPath, RptLegend)
+            MR_GstInputOutput(myform, constring, fromdttext, todttext, cdt1, cdt2, rc, rt, subconstring, LoginOperator, RptMenuPath, RptLegend)
 
 
             ' The same dictionary is returned on every call, so results from an earlier call are
@@ -226,23 +226,23 @@ nr:
             End If
         End If
 
-        Dim indstq As Object, indsqq As Object
+        Dim fromdttext As Object, todttext As Object
 
-        indstq = Format(cdt1, "MM/dd/yyyy")
-        indsqq = Format(cdt2, "MM/dd/yyyy")
+        fromdttext = Format(cdt1, "MM/dd/yyyy")
+        todttext = Format(cdt2, "MM/dd/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
 
-        Dim cuquery1 As Object, cuher1 As Object, cuhwi1 As Object, cuhdes1 As Object
+        Dim cuoptions1 As Object, cuher1 As Object, cuhwi1 As Object, cuhdes1 As Object
         Dim ss1 As Object
 
-        cuquery1 = "Show Detail"
+        cuoptions1 = "Show Detail"
         cuher1 = "1"
         cuhwi1 = "3000"
         cuhdes1 = "Select:"
         ss1 = "Select To Show Detail Report"
-        Sk_LoadCusparty(cuquery1, 1, cuhdes1, cuhwi1, cuher1, 1, cnna, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ss1, "", "", False)
+        Sk_LoadCusparty(cuoptions1, 1, cuhdes1, cuhwi1, cuher1, 1, cnna, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ss1, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
         Else
@@ -271,12 +271,12 @@ nr:
 
             DispRecord(DispStack, 1) = myform
             DispRecord(DispStack, 2) = constring
-            DispRecord(DispStack, 3) = CStr(indstq)
-            DispRecord(DispStack, 4) = CStr(indsqq)
+            DispRecord(DispStack, 3) = CStr(fromdttext)
+            DispRecord(DispStack, 4) = CStr(todttext)
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
 
-            MR_GstInputOutput(myform, constring, indstq, indsqq, cdt1, cdt2, rc, rt, "", LoginOperator, RptMenuPath, RptLegend)
+            MR_GstInputOutput(myform, constring, fromdttext, todttext, cdt1, cdt2, rc, rt, "", LoginOperator, RptMenuPath, RptLegend)
 
 
             retval11.Clear()
