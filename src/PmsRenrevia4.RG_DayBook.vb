@@ -38,16 +38,14 @@ Partial Public Class PmsRenrevia4
 
         Dim mstring As String
 		Dim objerr As clsPmsErrorLog
-		Dim gconname As String
 		Dim cn As OleDbConnection
 		Dim cnn As ADODB.Connection
         objerr = New clsPmsErrorLog
-		gconname = constring
 		cn = New OleDbConnection
 		cn.ConnectionString = constring
 		cn.Open()
 		cnn = New ADODB.Connection
-		cnn.Open(gconname)
+		cnn.Open(constring)
 		' Jet reads #...# date literals month-first, so the range is formatted MM/dd/yyyy. For
 		' example, 3 Feb 2024 becomes #02/03/2024#.
 		star = Format(cdt1, "MM/dd/yyyy")
