@@ -14,12 +14,12 @@ Partial Public Class PmsRenrevia4
             pnm = New clsPmsErrorLog
 
             Dim CS As String
-            Dim Oraconnection As OleDb.OleDbConnection
+            Dim oleconnection As OleDb.OleDbConnection
 
             CS = constring
-            Oraconnection = New OleDb.OleDbConnection()
-            Oraconnection.ConnectionString = constring
-            Oraconnection.Open()
+            oleconnection = New OleDb.OleDbConnection()
+            oleconnection.ConnectionString = constring
+            oleconnection.Open()
             Application.DoEvents()
 
             Dim adb As OleDb.OleDbDataAdapter
@@ -68,7 +68,7 @@ Partial Public Class PmsRenrevia4
             ' Only the first row of PARAMETER is read, and only for the transfer-in and
             ' transfer-out labels in the adjustment text.
             sql1 = "SELECT * FROM PARAMETER"
-            adm = New OleDb.OleDbDataAdapter(sql1, Oraconnection)
+            adm = New OleDb.OleDbDataAdapter(sql1, oleconnection)
             adm.Fill(ds5)
             adm.Dispose()
 
@@ -139,7 +139,7 @@ Partial Public Class PmsRenrevia4
                 ds.Clear()
                 DiffAmt = 0
                 DiffAmt1 = 0
-                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                 adb.Fill(ds01)
                 adb.Dispose()
                 ' Opening balance up to the start date, used as the starting point for the running
@@ -244,7 +244,7 @@ Partial Public Class PmsRenrevia4
                 & " order by mdate, type1,type "
 
                 ds10.Clear()
-                adb = New OleDb.OleDbDataAdapter(sql20, Oraconnection)
+                adb = New OleDb.OleDbDataAdapter(sql20, oleconnection)
                 adb.Fill(ds10)
                 adb.Dispose()
 
@@ -398,14 +398,14 @@ Partial Public Class PmsRenrevia4
                             If ptype <> 11 And ptype <> 1 And ptype <> 2 And ptype <> 3 And ptype <> 4 And ptype <> 5 And ptype <> 6 Then
                                 sql2 = "select " & strdtd & ".pcode,party.pname as p2str from " & strdtd & " inner join party on " & strdtd & ".pcode = party.pcode where mno =? and acctype = 'Cr'"
                                 ds11.Clear()
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(type1))
                                 adb.Fill(ds11)
                                 adb.Dispose()
                             ElseIf ptype = 11 Then
                                 sql2 = "select " & strdtd & ".partycode,party.pname as p2str from " & strdtd & "  inner join party on " & strdtd & ".partycode = party.pcode where mno =? and acctype = 'Dr' "
                                 ds11.Clear()
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(type1))
                                 adb.Fill(ds11)
                                 adb.Dispose()
@@ -416,24 +416,24 @@ Partial Public Class PmsRenrevia4
                                 ' party 6, type 4 party 2, and type 3 party 7.
                                 sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 3"
                                 ds11.Clear()
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 adb.Fill(ds11)
                                 adb.Dispose()
                             ElseIf ptype = 5 Or ptype = 6 Then
                                 sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 6"
                                 ds11.Clear()
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 adb.Fill(ds11)
                                 adb.Dispose()
                             ElseIf ptype = 4 Then
                                 sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 2"
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 ds11.Clear()
                                 adb.Fill(ds11)
                                 adb.Dispose()
                             ElseIf ptype = 3 Then
                                 sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 7"
-                                adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                 ds11.Clear()
                                 adb.Fill(ds11)
                                 adb.Dispose()
@@ -462,14 +462,14 @@ Partial Public Class PmsRenrevia4
                                 If ptype <> 11 And ptype <> 1 And ptype <> 2 And ptype <> 3 And ptype <> 4 And ptype <> 5 And ptype <> 6 Then
                                     sql2 = "select " & strdtd & ".pcode,party.pname as p2str from " & strdtd & " inner join party on " & strdtd & ".pcode = party.pcode where mno =? and acctype = 'Dr' "
                                     ds11.Clear()
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(type1))
                                     adb.Fill(ds11)
                                     adb.Dispose()
                                 ElseIf ptype = 11 Then
                                     sql2 = "select " & strdtd & ".partycode,party.pname as p2str from " & strdtd & " inner join party on " & strdtd & ".partycode = party.pcode where mno =? and acctype = 'Cr' "
                                     ds11.Clear()
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(type1))
                                     adb.Fill(ds11)
                                     adb.Dispose()
@@ -477,24 +477,24 @@ Partial Public Class PmsRenrevia4
                                 ElseIf ptype = 1 Or ptype = 2 Then
                                     sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 3"
                                     ds11.Clear()
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     adb.Fill(ds11)
                                     adb.Dispose()
                                 ElseIf ptype = 5 Or ptype = 6 Then
                                     sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 6"
                                     ds11.Clear()
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     adb.Fill(ds11)
                                     adb.Dispose()
                                 ElseIf ptype = 4 Then
                                     sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 2"
                                     ds11.Clear()
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     adb.Fill(ds11)
                                     adb.Dispose()
                                 ElseIf ptype = 3 Then
                                     sql2 = "select party.pcode,party.pname as p2str from  party where pcode = 7"
-                                    adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                                    adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                                     ds11.Clear()
                                     adb.Fill(ds11)
                                     adb.Dispose()
@@ -585,7 +585,7 @@ Partial Public Class PmsRenrevia4
                         If ds10.Rows(j).Item("type") = "PUR-" Then
                             sql2 = "select adjustvalue.* from adjustvalue where type = 4 and totype = 'Purchase' and tono =?"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -603,7 +603,7 @@ Partial Public Class PmsRenrevia4
                             End If
                             sql2 = "select adjustvalue.* from adjustvalue where type = 21 and totype = 'Purchase' and tono =?"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -629,7 +629,7 @@ Partial Public Class PmsRenrevia4
                             ' "in(?)" with a single parameter matches just one number.
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 15 ) and totype = 'Distribution' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -647,7 +647,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 15 ) and totype = 'Opening' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -665,7 +665,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 15 ) and totype = 'TransferOut' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -685,7 +685,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 11)  and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -707,7 +707,7 @@ Partial Public Class PmsRenrevia4
                             ' was set against.
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 4 ) and totype = 'Purchase' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -725,7 +725,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 4 ) and totype = 'TransferIn' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -743,7 +743,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 4 ) and totype = 'Journal' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -761,7 +761,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 4 ) and totype = 'Opening' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -784,7 +784,7 @@ Partial Public Class PmsRenrevia4
                             ' opening distributions (O-Dist) and transfers out.
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 21 ) and totype = 'Purchase' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -802,7 +802,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 21 ) and totype = 'TransferIn' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -820,7 +820,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 21 ) and totype = 'OpeningCR' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -838,7 +838,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 21 ) and totype = 'CreditNote' and fromno in (?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -856,7 +856,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 21 ) and totype = 'Journal' and fromno in (?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -875,7 +875,7 @@ Partial Public Class PmsRenrevia4
 
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 20 ) and totype = 'Distribution' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -893,7 +893,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where type = 20  and totype = 'Opening' and fromno in (?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -911,7 +911,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 20 ) and totype = 'TransferOut' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -932,7 +932,7 @@ Partial Public Class PmsRenrevia4
                             ' tono, which here is the journal's own number.
                             sql2 = "select tono,amount,type,totype from  adjustvalue where (type = 4)  and totype = 'Journal' and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -950,7 +950,7 @@ Partial Public Class PmsRenrevia4
                             ' purchase, with its number as tono.
                             sql2 = "select adjustvalue.* from  adjustvalue where type = 4 and totype = 'Purchase' and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -965,7 +965,7 @@ Partial Public Class PmsRenrevia4
                             End If
                             sql2 = "select adjustvalue.* from  adjustvalue where type = 21 and totype = 'Purchase' and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -985,7 +985,7 @@ Partial Public Class PmsRenrevia4
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 1 or type = 11) and fromno in(?)"
                             narr = "("
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1010,7 +1010,7 @@ Partial Public Class PmsRenrevia4
                             ' journals (type 20) that were set against it, listed by their fromno.
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3 or type = 20 or type = 15) and totype = 'Distribution' and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1035,7 +1035,7 @@ Partial Public Class PmsRenrevia4
                             narr = "("
                             sql2 = "select adjustvalue.* from  adjustvalue where type = 1 and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1055,7 +1055,7 @@ Partial Public Class PmsRenrevia4
                             ' the journal's fromno.
                             sql2 = "select adjustvalue.* from  adjustvalue where type = 21 and totype = 'CreditNote' and tono in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1076,7 +1076,7 @@ Partial Public Class PmsRenrevia4
                             ' labelled SALE.
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'Distribution' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1096,7 +1096,7 @@ Partial Public Class PmsRenrevia4
                         If ds10.Rows(j).Item("type") = "DBT-" Then
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'TransferOut' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1116,7 +1116,7 @@ Partial Public Class PmsRenrevia4
                             ds12.Clear()
                             sql2 = "select adjustvalue.* from  adjustvalue where (type = 3) and totype = 'Opening' and fromno in(?)"
                             ds12.Clear()
-                            adb = New OleDb.OleDbDataAdapter(sql2, Oraconnection)
+                            adb = New OleDb.OleDbDataAdapter(sql2, oleconnection)
                             adb.SelectCommand.Parameters.AddWithValue("@mno", LTrim(ds10.Rows(j).Item("Mno")))
                             adb.Fill(ds12)
                             adb.Dispose()
@@ -1156,13 +1156,13 @@ Partial Public Class PmsRenrevia4
                 ds100 = New DataTable
                 Dim cmd1 As OleDb.OleDbCommand
 
-                If Oraconnection.State <> ConnectionState.Open Then
-                    Oraconnection.Open()
+                If oleconnection.State <> ConnectionState.Open Then
+                    oleconnection.Open()
                 End If
                 ' temp3 is emptied on the first pass only, and ds is cleared for each party, so
                 ' each pass adds that party's rows. When the loop ends, temp3 holds the rows of
                 ' all selected parties, each row with its own party's code.
-                cmd1 = New OleDb.OleDbCommand("DELETE FROM temp3", Oraconnection)
+                cmd1 = New OleDb.OleDbCommand("DELETE FROM temp3", oleconnection)
                 If p = 0 Then cmd1.ExecuteNonQuery()
 
                 Dim dr1 As DataRow
@@ -1176,7 +1176,7 @@ Partial Public Class PmsRenrevia4
                     ' The Fill gives ds100 the temp3 schema. After the DELETE above it holds no
                     ' rows, so Update only has inserts to send, and the command builder generates
                     ' them.
-                    adm = New OleDbDataAdapter("select * from temp3", Oraconnection)
+                    adm = New OleDbDataAdapter("select * from temp3", oleconnection)
                     c1 = New OleDb.OleDbCommandBuilder(adm)
                     adm.Fill(ds100)
                     ' Copying starts at hdr so the party heading (row 0) and the Op. Bal. row
@@ -1223,7 +1223,7 @@ Partial Public Class PmsRenrevia4
             Next
             ' Reached only when every party finished without an error reaching the outer Catch.
             SK_FrmCusparty.Close()
-            Oraconnection.Close()
+            oleconnection.Close()
             adocon.Close()
             ' Returns the title text "Ledger - name From : start To end" built from the raw pname
             ' and dates.
