@@ -16,42 +16,42 @@ Partial Public Class PmsRenrevia4
         Dim sSql As Object
         Dim rsA5 As New ADODB.Recordset
         Dim rsA7 As New ADODB.Recordset
-        Dim rsA8, rsA2, rsa9, rsb2, rsa1, rsb1, rsC8, rsc9, rsc4, rsd1, rsd2, rspop, rspopstoporbit As New ADODB.Recordset
+        Dim rsA8, rsA2, rsa9, rsb2, rsa1, rsb1, rsC8, rsc9, rsc4, rsd1, rsd2, rsparty, rscompany As New ADODB.Recordset
         Dim dbt, abc, xyz, acct, accttot As Double
         Dim qdt2, yearfrom As Date
         Dim op1, accta, s, bst, dbtbill, pur1, sal1, mfrom1, mto2, s1, s2 As Object
         sal1 = 0
         op1 = 0
         If IsNothing(xMytablep333) = False Then
-            rspop = Nothing
-            rspop = New ADODB.Recordset
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
             ' Works on a clone, so the filter below leaves the caller's recordset as it was.
-            rspop = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
-            rspop.Filter = "pcode =" & acc
+            rsparty = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
+            rsparty.Filter = "pcode =" & acc
         Else
             sSql = "select * from party where pcode=" & acc & " order by pname"
-            rspop = Nothing
-            rspop = New ADODB.Recordset
-            rspop.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
+            rsparty.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
         End If
         If IsNothing(xMytablec11000) = False Then
-            rspopstoporbit = Nothing
-            rspopstoporbit = New ADODB.Recordset
-            rspopstoporbit = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
         Else
             sSql = "select * from company"
-            rspopstoporbit = Nothing
-            rspopstoporbit = New ADODB.Recordset
-            rspopstoporbit.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
         End If
 
-        If rspop.RecordCount > 0 Then
-            accta = rspop.Fields("accounttype").Value
+        If rsparty.RecordCount > 0 Then
+            accta = rsparty.Fields("accounttype").Value
             ' Totals run from yearfrom through the day before cdtt, so postings dated cdtt are
             ' left out.
             qdt2 = cdtt.AddDays(-1)
             ' Takes yearfrom from the current, normally first, company row.
-            yearfrom = rspopstoporbit.Fields("yearfrom").Value
+            yearfrom = rscompany.Fields("yearfrom").Value
 
             ' The opening balance is debit minus credit, summed over every tax account, not just
             ' acc.
@@ -189,8 +189,8 @@ Partial Public Class PmsRenrevia4
                 cnAdoCon6 = Nothing
             End If
             ' When recordsets are passed in, this closes only the clones.
-            If rspop.State = ADODB.ObjectStateEnum.adStateOpen Then rspop.Close()
-            If rspopstoporbit.State = ADODB.ObjectStateEnum.adStateOpen Then rspopstoporbit.Close()
+            If rsparty.State = ADODB.ObjectStateEnum.adStateOpen Then rsparty.Close()
+            If rscompany.State = ADODB.ObjectStateEnum.adStateOpen Then rscompany.Close()
             MR_ReturnBalanceTaxSumm = accttot
         End If
 

@@ -27,22 +27,22 @@ Partial Public Class PmsRenrevia4
         tcn.Open(constring)
 
 
-        Dim bytdd As Date
-        Dim bytdd2 As Date
-        Dim xreturndays As Double = 0
+        Dim fromdt As Date
+        Dim todt As Date
+        Dim xbalance As Double = 0
         Dim mtotdebit As Double = 0
         Dim mtotcredit As Double = 0
         Dim dbr As Double = 0
         Dim mbal As Double = 0
-        Dim cnt As Object = 0
+        Dim openingamt As Object = 0
         Dim bytd6 As Object
         Dim bytd7 As Object
         Dim bytd8 As Object
-        Dim bytd9 As Object
-        Dim bytd1 As Object = 0
+        Dim disccol As Object
+        Dim saledisc As Object = 0
         Dim bytd2 As Object
         Dim bytd3 As Object
-        Dim bytd4 As Object
+        Dim purdisc As Object
         Dim bytd5 As Object
         Dim billtotdr As Object
         Dim billtotcr As Object
@@ -107,37 +107,37 @@ Partial Public Class PmsRenrevia4
         ' With no party row for acc nothing below runs, and the function ends without setting a
         ' return value.
         If tbma.RecordCount > 0 Then
-            bytdd2 = cdtt2
-            bytdd = tb33.Fields("yearfrom").Value
+            todt = cdtt2
+            fromdt = tb33.Fields("yearfrom").Value
 
             ' A range that starts before the financial year gives 0 and runs no queries. The end
             ' date cdtt2 is used as given.
-            If bytdd > cdtt Then
-                xreturndays = cnt
+            If fromdt > cdtt Then
+                xbalance = openingamt
                 If tcn.State = 1 Then
                     tcn.Close()
                     tcn = Nothing
                 End If
-                Return (xreturndays)
+                Return (xbalance)
             Else
-                bytdd = cdtt
+                fromdt = cdtt
             End If
 
 
-            ' bytd9 is the column summed from sale, transferout and wholesale.
-            bytd9 = "cashdiscount"
+            ' disccol is the column summed from sale, transferout and wholesale.
+            disccol = "cashdiscount"
 
             If DC = 1 Then
 
                 ' The date is taken apart by character position, which assumes it turns into text
                 ' as dd/mm/yyyy with two-digit day and month. It is rebuilt month first for the #
                 ' literal, so 05/03/2020 becomes #03-05-2020#. BETWEEN includes both end dates.
-                bytd6 = "select sum(sale." & bytd9 & ") as billtot from  sale where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " > 0 "
+                bytd6 = "select sum(sale." & disccol & ") as billtot from  sale where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " > 0 "
 
-                bytd2 = "select sum(transferout." & bytd9 & ") as billtot from  transferout where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " > 0 and postinginaccount = true"
+                bytd2 = "select sum(transferout." & disccol & ") as billtot from  transferout where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " > 0 and postinginaccount = true"
 
 
-                bytd3 = "select sum(wholesale." & bytd9 & ") as billtot from  wholesale where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " > 0 "
+                bytd3 = "select sum(wholesale." & disccol & ") as billtot from  wholesale where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " > 0 "
 
                 ' UNION ALL keeps equal sums from different tables. A plain UNION would merge two
                 ' identical totals into one row and undercount.
@@ -153,11 +153,11 @@ Partial Public Class PmsRenrevia4
                         ' SUM skips those, and it is NULL only when all three are empty, which is
                         ' read as 0.
                         If IsDBNull(tb31.Fields("temp").Value) Then
-                            bytd1 = 0
+                            saledisc = 0
                         Else
                             ' The total is stored as rounded text and turned back into a number
                             ' with Val in the final formula.
-                            bytd1 = Format(tb31.Fields("temp").Value, "#########0.00")
+                            saledisc = Format(tb31.Fields("temp").Value, "#########0.00")
                         End If
                     End If
                     tb31.Close()
@@ -165,11 +165,11 @@ Partial Public Class PmsRenrevia4
 
                 ' On the debit side only negative discounts on purchases, transfers in and credit
                 ' notes are taken. The outgoing documents above take only positive ones.
-                bytd5 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount < 0 "
+                bytd5 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamount < 0 "
 
-                bytd7 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
+                bytd7 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true"
 
-                bytd8 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true"
+                bytd8 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamt < 0 and postinginaccount = true"
 
                 ss = "select sum(billtot) as temp from (" & bytd5 & " UNION ALL " & Chr(13) & bytd7 & " UNION ALL " & Chr(13) & bytd8 & ") "
 
@@ -180,9 +180,9 @@ Partial Public Class PmsRenrevia4
                 If tb3.State = 1 Then
                     If tb3.RecordCount > 0 Then
                         If IsDBNull(tb3.Fields("temp").Value) Then
-                            bytd4 = 0
+                            purdisc = 0
                         Else
-                            bytd4 = Format(tb3.Fields("temp").Value, "#########0.00")
+                            purdisc = Format(tb3.Fields("temp").Value, "#########0.00")
                         End If
                     End If
                     tb3.Close()
@@ -190,17 +190,17 @@ Partial Public Class PmsRenrevia4
 
                 ' Str puts a leading space before a positive number, and LTrim removes it before
                 ' it goes into the SQL text.
-                bytd6 = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd6 = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd5 = "select sum(voucherdetail.dramount) as mtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd5 = "select sum(voucherdetail.dramount) as mtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd2 = "select sum(journaldetail.dramount) as mtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd2 = "select sum(journaldetail.dramount) as mtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
                 ' Footer lines are summed as one more source of entries for the account in the
                 ' range, next to money, voucher, journal and mjournal.
-                bytd7 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd7 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd3 = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd3 = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
                 ss = "select sum(mtotot) as temp from (" & bytd6 & Chr(13) & " UNION ALL " & Chr(13) & bytd5 & " UNION ALL " & Chr(13) & bytd2 & " UNION ALL " & Chr(13) & bytd7 & " UNION ALL " & Chr(13) & bytd3 & ") "
 
@@ -224,11 +224,11 @@ Partial Public Class PmsRenrevia4
                 ' The credit side reverses every sign test on the debit side: negative discounts
                 ' on outgoing documents and positive ones on incoming documents. Any DC value
                 ' other than 1 or 2 runs no queries.
-                bytd6 = "select sum(sale." & bytd9 & ") as billtot from  sale where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " < 0 "
+                bytd6 = "select sum(sale." & disccol & ") as billtot from  sale where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " < 0 "
 
-                bytd2 = "select sum(transferout." & bytd9 & ") as billtot from  transferout where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " < 0 and postinginaccount = true"
+                bytd2 = "select sum(transferout." & disccol & ") as billtot from  transferout where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " < 0 and postinginaccount = true"
 
-                bytd3 = "select sum(wholesale." & bytd9 & ") as billtot from  wholesale where invdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and " & bytd9 & " < 0 "
+                bytd3 = "select sum(wholesale." & disccol & ") as billtot from  wholesale where invdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and " & disccol & " < 0 "
 
                 ss = "select sum(billtot) as temp from (" & bytd6 & Chr(13) & " UNION ALL " & Chr(13) & bytd2 & " UNION ALL " & Chr(13) & bytd3 & ") "
 
@@ -240,20 +240,20 @@ Partial Public Class PmsRenrevia4
                 If tb31.State = 1 Then
                     If tb31.RecordCount > 0 Then
                         If IsDBNull(tb31.Fields("temp").Value) Then
-                            bytd1 = 0
+                            saledisc = 0
                         Else
-                            bytd1 = Format(tb31.Fields("temp").Value, "#########0.00")
+                            saledisc = Format(tb31.Fields("temp").Value, "#########0.00")
                         End If
 
                     End If
                     tb31.Close()
                 End If
 
-                bytd5 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount > 0 "
+                bytd5 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamount > 0 "
 
-                bytd7 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "#" & " and " & "#" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamount > 0 and postinginaccount = true"
+                bytd7 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamount > 0 and postinginaccount = true"
 
-                bytd8 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "# and cashdiscountamt > 0 and postinginaccount = true"
+                bytd8 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and cashdiscountamt > 0 and postinginaccount = true"
 
                 ss = "select sum(billtot) as temp from (" & bytd5 & " UNION ALL " & Chr(13) & bytd7 & " UNION ALL " & Chr(13) & bytd8 & ") "
 
@@ -265,9 +265,9 @@ Partial Public Class PmsRenrevia4
                 If tb3.State = 1 Then
                     If tb3.RecordCount > 0 Then
                         If IsDBNull(tb3.Fields("temp").Value) Then
-                            bytd4 = 0
+                            purdisc = 0
                         Else
-                            bytd4 = Format(tb3.Fields("temp").Value, "#########0.00")
+                            purdisc = Format(tb3.Fields("temp").Value, "#########0.00")
                         End If
                     End If
                     tb3.Close()
@@ -276,15 +276,15 @@ Partial Public Class PmsRenrevia4
 
                 ' The credit side sums cramount where the debit side sums dramount, so a single
                 ' call fills only one of mtotdr and mtotcr.
-                bytd6 = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd6 = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd5 = "select sum(voucherdetail.cramount) as mfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd5 = "select sum(voucherdetail.cramount) as mfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd2 = "select sum(journaldetail.cramount) as mfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd2 = "select sum(journaldetail.cramount) as mfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd7 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd7 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                bytd3 = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(bytdd, 4, 2) & "-" & Mid(bytdd, 1, 2) & "-" & Mid(bytdd, 7, 4) & "# and #" & Mid(bytdd2, 4, 2) & "-" & Mid(bytdd2, 1, 2) & "-" & Mid(bytdd2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                bytd3 = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
 
                 ss = "select sum(mfromtot) as temp from (" & bytd6 & Chr(13) & " UNION ALL " & Chr(13) & bytd5 & " UNION ALL " & Chr(13) & bytd2 & " UNION ALL " & Chr(13) & bytd7 & " UNION ALL " & Chr(13) & bytd3 & ") "
@@ -320,7 +320,7 @@ Partial Public Class PmsRenrevia4
             ' discounts and -10 in purchase discounts, the result is 100 + 25 - (-10) = 135.
             ' Because the incoming sum is negative on the debit side, subtracting it raises the
             ' balance.
-            xreturndays = Val(mtotdr) + Val(bytd1) - (Val(mtotcr) + Val(bytd4))
+            xbalance = Val(mtotdr) + Val(saledisc) - (Val(mtotcr) + Val(purdisc))
 
             ' Every query recordset is closed before the connection, so nothing stays open on tcn
             ' when it is released.
@@ -338,7 +338,7 @@ Partial Public Class PmsRenrevia4
 
             ' Only this path returns text. The early exits return a number or Nothing, so callers
             ' that compare the result should convert it first.
-            Return (Format(xreturndays, "########0.00"))
+            Return (Format(xbalance, "########0.00"))
         End If
 
         If tbma.State = 1 Then tbma.Close()

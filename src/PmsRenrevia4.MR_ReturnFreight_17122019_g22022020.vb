@@ -13,7 +13,7 @@ Partial Public Class PmsRenrevia4
 
         Dim mycon As New ADODB.Connection
         mycon.Open(constring, "", "", -1)
-        Dim MyRatemCR, MyAmountMCr As Object,
+        Dim ledgerdr, ledgercr As Object,
             MyRecordSet10, MyRecordSet11, MyRecordSet12,
             MyRecordSet13, MyRecordSet14, MyRecordSet15 As New ADODB.Recordset,
             WR4, WR5, WR6 As New ADODB.Recordset,
@@ -21,17 +21,17 @@ Partial Public Class PmsRenrevia4
             WR13, WR14, WR15, WR16, WR17, WR18 As New ADODB.Recordset
         Dim d1, d2, d3, d4 As Double
         Dim FreightTotal As Double
-        Dim id1, id2, id3 As Object
-        Dim WyF As Date
-        Dim WyT As Date
-        Dim CS1 As Object
+        Dim saleside, openingamt, purchaseside As Object
+        Dim fromdt As Date
+        Dim todt As Date
+        Dim sqlstr As Object
         d1 = 0
         d2 = 0
         d3 = 0
         d4 = 0
         FreightTotal = 0
-        id1 = 0
-        id2 = 0
+        saleside = 0
+        openingamt = 0
 
         If WR14.State = 1 Then
             WR14.Close()
@@ -47,20 +47,20 @@ Partial Public Class PmsRenrevia4
             WR18 = xMytablep333.Clone(ADODB.LockTypeEnum.adLockUnspecified)
             WR18.Filter = "pcode =" & acc
         Else
-            CS1 = "select * from party where pcode=" & acc & " order by pname"
+            sqlstr = "select * from party where pcode=" & acc & " order by pname"
             WR18 = Nothing
             WR18 = New ADODB.Recordset
-            WR18.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+            WR18.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
         End If
         If Not IsNothing(xMytablec11000) Then
             WR14 = Nothing
             WR14 = New ADODB.Recordset
             WR14 = xMytablec11000.Clone(ADODB.LockTypeEnum.adLockUnspecified)
         Else
-            CS1 = "select * from company"
+            sqlstr = "select * from company"
             WR14 = Nothing
             WR14 = New ADODB.Recordset
-            WR14.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+            WR14.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
         End If
 
         ' When no party row matches acc, the function closes the connection and returns without
@@ -73,15 +73,15 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
 
-        WyT = cdtt2
+        todt = cdtt2
         ' Reads the year start from the current row of the company recordset, which is the first
         ' row when it was opened here.
-        WyF = WR14.Fields("yearfrom").Value
+        fromdt = WR14.Fields("yearfrom").Value
 
-        ' A period starting before the year start returns 0 (id2 is still 0 here), not "0.00"
+        ' A period starting before the year start returns 0 (openingamt is still 0 here), not "0.00"
         ' text. The connection is closed first because this path skips the cleanup at the end.
-        If WyF > cdtt Then
-            FreightTotal = id2
+        If fromdt > cdtt Then
+            FreightTotal = openingamt
             If mycon.State = 1 Then
                 mycon.Close()
                 mycon = Nothing
@@ -89,14 +89,14 @@ Partial Public Class PmsRenrevia4
             MR_ReturnFreight_17122019_g22022020 = FreightTotal
             Exit Function
         End If
-        ' From here WyF is the requested start date, not the year start.
-        WyF = cdtt
+        ' From here fromdt is the requested start date, not the year start.
+        fromdt = cdtt
 
-        Dim ERT As Object
+        Dim freightcol As Object
         ' Name of the column summed in the sale, transfer, wholesale and purchase tables. It is
         ' set only when acc is 10.
         If acc = 10 Then
-            ERT = "frieght"
+            freightcol = "frieght"
         End If
 
         Dim m1, m2, m3, m4, m5 As Object
@@ -104,127 +104,127 @@ Partial Public Class PmsRenrevia4
             ' Each date literal is built from the date's text, which must read as dd/mm/yyyy with
             ' two-digit day and month. For example 05/09/2017 becomes #09-05-2017#. Any other
             ' short date format puts wrong parts into the month, day and year.
-            m1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-            m2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            m3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-            m4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            m5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            m1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            m2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            m3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            m4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            m5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
             ' The outer sum skips sources whose sum is null. The result is DBNull only when no
             ' source has rows in the range, and that is read as 0 below.
-            CS1 = "select sum(mfromtot) as mfromtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & " union all " & m5 & ")"
+            sqlstr = "select sum(mfromtot) as mfromtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & " union all " & m5 & ")"
             If MyRecordSet12.State = 1 Then
                 MyRecordSet12.Close()
             End If
             MyRecordSet12 = Nothing
             MyRecordSet12 = New ADODB.Recordset
-            MyRecordSet12.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+            MyRecordSet12.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
             'made on 11/09/2017
 
-            m1 = "select sum(sale." + ERT + ") as billtot from  sale where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " >=0 "
-            m2 = "select sum(transferout." + ERT + ") as billtot from  transferout where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " >=0 and postinginaccount = true"
-            m3 = "select sum(wholesale." + ERT + ") as billtot from  wholesale where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " >=0"
-            m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "#" & " and " & "#" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+            m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0 "
+            m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0 and postinginaccount = true"
+            m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0"
+            m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
 
 
-            CS1 = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
+            sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
             If WR12.State = 1 Then
                 WR12.Close()
             End If
             WR12 = Nothing
             WR12 = New ADODB.Recordset
-            WR12.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+            WR12.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
 
             ' 06/09/2017
 
-            m1 = "select sum(purchase." + ERT + ") as billtot from  purchase where sdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " < 0"
-            m2 = "select sum(transferin." + ERT + ") as billtot from  transferin where sdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " <0 and postinginaccount = true"
-            m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "#" & " and " & "#" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and freight < 0 and postinginaccount = true "
-            CS1 = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
+            m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0"
+            m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " <0 and postinginaccount = true"
+            m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and freight < 0 and postinginaccount = true "
+            sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
             If WR16.State = 1 Then
                 WR16.Close()
             End If
             WR16 = Nothing
             WR16 = New ADODB.Recordset
-            WR16.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+            WR16.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
 
 
-            ' Only the credit branch sets MyAmountMCr. It is kept as formatted text and turned
+            ' Only the credit branch sets ledgercr. It is kept as formatted text and turned
             ' back into a number with Val in the final sum.
-            If IsDBNull(MyRecordSet12.Fields("mfromtot2").Value) Then MyAmountMCr = 0 Else MyAmountMCr = Format(MyRecordSet12.Fields("mfromtot2").Value, "#########0.00")
+            If IsDBNull(MyRecordSet12.Fields("mfromtot2").Value) Then ledgercr = 0 Else ledgercr = Format(MyRecordSet12.Fields("mfromtot2").Value, "#########0.00")
         Else
-            ' The debit branch mirrors the credit branch: debit amounts go to MyRatemCR and the
+            ' The debit branch mirrors the credit branch: debit amounts go to ledgerdr and the
             ' freight signs are swapped.
             If DC = 1 Then
-                m1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-                m2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-                m3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-                m4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-                m5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "# and #" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+                m1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+                m2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+                m3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+                m4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+                m5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
-                CS1 = "select sum(mtotot) as mtotot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & " union all " & m5 & ")"
+                sqlstr = "select sum(mtotot) as mtotot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & " union all " & m5 & ")"
                 If MyRecordSet10.State = 1 Then
                     MyRecordSet10.Close()
                 End If
                 MyRecordSet10 = Nothing
                 MyRecordSet10 = New ADODB.Recordset
-                MyRecordSet10.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+                MyRecordSet10.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
                 ' 06/09/2017
-                m1 = "select sum(purchase." + ERT + ") as billtot from  purchase where sdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " > 0 "
-                m2 = "select sum(transferin." + ERT + ") as billtot from  transferin where sdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " > 0 and postinginaccount = true"
+                m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " > 0 "
+                m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " > 0 and postinginaccount = true"
 
-                m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "#" & " and " & "#" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and freight > 0 and postinginaccount = true"
 
 
-                CS1 = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
+                sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
                 If WR16.State = 1 Then
                     WR16.Close()
                 End If
                 WR16 = Nothing
                 WR16 = New ADODB.Recordset
-                WR16.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+                WR16.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
 
                 ' 29/08/2017
-                m1 = "select sum(sale." + ERT + ") as billtot from  sale where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " < 0 "
-                m2 = "select sum(transferout." + ERT + ") as billtot from  transferout where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " < 0 and postinginaccount = true"
-                m3 = "select sum(wholesale." + ERT + ") as billtot from  wholesale where invdate between " + "#" + Mid(WyF, 4, 2) + "-" + Mid(WyF, 1, 2) + "-" + Mid(WyF, 7, 4) + "#" + " and " + "#" + Mid(WyT, 4, 2) + "-" + Mid(WyT, 1, 2) + "-" + Mid(WyT, 7, 4) + "# and " + ERT + " < 0"
+                m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0 "
+                m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0 and postinginaccount = true"
+                m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0"
                 ' A zero adjustment falls on this side; the credit branch takes only adjustments
                 ' above 0.
-                m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(WyF, 4, 2) & "-" & Mid(WyF, 1, 2) & "-" & Mid(WyF, 7, 4) & "#" & " and " & "#" & Mid(WyT, 4, 2) & "-" & Mid(WyT, 1, 2) & "-" & Mid(WyT, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
 
 
-                CS1 = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
+                sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
                 If WR12.State = 1 Then
                     WR12.Close()
                 End If
                 WR12 = Nothing
                 WR12 = New ADODB.Recordset
-                WR12.Open(CS1, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+                WR12.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
-                ' Only the debit branch sets MyRatemCR.
-                If IsDBNull(MyRecordSet10.Fields("mtotot2").Value) Then MyRatemCR = 0 Else MyRatemCR = Format(MyRecordSet10.Fields("mtotot2").Value, "##########0.00")
+                ' Only the debit branch sets ledgerdr.
+                If IsDBNull(MyRecordSet10.Fields("mtotot2").Value) Then ledgerdr = 0 Else ledgerdr = Format(MyRecordSet10.Fields("mtotot2").Value, "##########0.00")
             End If
         End If
 
         ' WR16 and WR12 are opened only in the DC 1 and DC 2 branches.
-        If IsDBNull(WR16.Fields("billtot2").Value) Then id3 = 0 Else id3 = Format(WR16.Fields("billtot2").Value, "#########0.00")
-        If IsDBNull(WR12.Fields("billtot2").Value) Then id1 = 0 Else id1 = Format(WR12.Fields("billtot2").Value, "#########0.00")
+        If IsDBNull(WR16.Fields("billtot2").Value) Then purchaseside = 0 Else purchaseside = Format(WR16.Fields("billtot2").Value, "#########0.00")
+        If IsDBNull(WR12.Fields("billtot2").Value) Then saleside = 0 Else saleside = Format(WR12.Fields("billtot2").Value, "#########0.00")
         Dim C1, C2, C3 As Object
         C1 = 0
         C2 = 0
         C3 = 0
 
-        ' Net freight is debit money plus id3 minus credit money and id1; id2 is always 0. For
-        ' example, with DC = 1, MyRatemCR = 500.00, id3 = 120.00 and id1 = -30.00, the result is
-        ' 500 + 0 + 120 - (-30) = 650.
-        FreightTotal = Val(MyRatemCR) + Val(id2) + Val(id3) - (Val(MyAmountMCr) + Val(id1))
+        ' Net freight is debit money plus purchaseside minus credit money and saleside;
+        ' openingamt is always 0. For example, with DC = 1, ledgerdr = 500.00, purchaseside =
+        ' 120.00 and saleside = -30.00, the result is 500 + 0 + 120 - (-30) = 650.
+        FreightTotal = Val(ledgerdr) + Val(openingamt) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
         If MyRecordSet12.State = 1 Then
             MyRecordSet12.Close()
         End If

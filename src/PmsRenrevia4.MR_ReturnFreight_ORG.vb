@@ -21,7 +21,7 @@ Partial Public Class PmsRenrevia4
         ' With this in force, a failing Open or field read does not stop the function; execution
         ' goes on at the next statement, so each total below keeps whatever value it already had.
         On Error Resume Next
-        Dim Rsfield As Object
+        Dim freightcol As Object
 
         Dim i As Double
         Dim ii As Double
@@ -35,7 +35,7 @@ Partial Public Class PmsRenrevia4
         Dim vkr, ll, VKRa2 As Object
         Dim cdtf, cdtt1 As Date
 
-        Dim ns As Object
+        Dim sqlstr As Object
 
         Dim rs, rs1, rs2, rs3, rs4, rs5, rs6, rs7, rs8, rs9, rs10 As ADODB.Recordset
         Dim rs11, rs12, rs13, rs14, rs15, rs16, rs17, rs18, rs23, rs24 As ADODB.Recordset
@@ -81,10 +81,10 @@ Partial Public Class PmsRenrevia4
             rs12 = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
             rs12.Filter = "pcode =" & acc
         Else
-            ns = "select * from party where pcode=" & acc & " order by pname"
+            sqlstr = "select * from party where pcode=" & acc & " order by pname"
             rs12 = Nothing
             rs12 = New ADODB.Recordset
-            rs12.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs12.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
         End If
 
@@ -93,10 +93,10 @@ Partial Public Class PmsRenrevia4
             rs14 = New ADODB.Recordset
             rs14 = xMytablec11000.Clone(LockTypeEnum.adLockUnspecified)
         Else
-            ns = "select * from company"
+            sqlstr = "select * from company"
             rs14 = Nothing
             rs14 = New ADODB.Recordset
-            rs14.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs14.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
         End If
 
@@ -122,42 +122,42 @@ Partial Public Class PmsRenrevia4
         ' This column name is spliced into the sale, purchase, transfer and wholesale queries
         ' below. It is set only for account 10.
         If acc = 10 Then
-            Rsfield = "frieght"
+            freightcol = "frieght"
         End If
         If DC = 2 Then
             ' The date literal is cut from the date's text with Mid, so it relies on that text
             ' being dd/mm/yyyy, and rearranges it to month-day-year inside #...#. For example,
             ' 05/04/2023 gives Mid(4,2) = "04", Mid(1,2) = "05" and Mid(7,4) = "2023", which
             ' becomes #04-05-2023#.
-            ns = "select sum(moneydetail.cramount) as mfromtot from " & _
+            sqlstr = "select sum(moneydetail.cramount) as mfromtot from " & _
                     " moneydetail where mno in (select [money].mno from " & _
                     " [money] where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                     " and pcode = " & LTrim(Str(acc))
             rs6 = Nothing
             rs6 = New ADODB.Recordset
-            rs6.Open(ns, conn, CursorTypeEnum.adOpenStatic)
-            ns = "select sum(voucherdetail.cramount) as vfromtot from " & _
+            rs6.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
+            sqlstr = "select sum(voucherdetail.cramount) as vfromtot from " & _
                            " voucherdetail where mno in (select voucher.mno from " & _
                            " voucher where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                            " and pcode = " & LTrim(Str(acc))
 
             rs8 = Nothing
             rs8 = New ADODB.Recordset
-            rs8.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs8.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             ' Several queries reuse the alias vfromtot, and the field reads further down use these
             ' exact aliases. Renaming an alias means changing its matching read as well.
-            ns = "select sum(journaldetail.cramount) as vfromtot from " & _
+            sqlstr = "select sum(journaldetail.cramount) as vfromtot from " & _
                            " journaldetail where mno in (select journal.mno from " & _
                            " journal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                            " and pcode = " & LTrim(Str(acc))
 
             rs7 = Nothing
             rs7 = New ADODB.Recordset
-            rs7.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs7.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             ' Footer lines are picked by the footer rows' own mdate, not by a header table.
-            ns = "select sum(footerdetail.cramount) as vfromtot from " & _
+            sqlstr = "select sum(footerdetail.cramount) as vfromtot from " & _
                          " footerdetail where mno in (select footerdetail.mno from " & _
                          " footerdetail where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                          " and pcode = " & LTrim(Str(acc))
@@ -165,70 +165,70 @@ Partial Public Class PmsRenrevia4
 
             rs24 = Nothing
             rs24 = New ADODB.Recordset
-            rs24.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs24.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(mjournaldetail.cramount) as vfromtot from " & _
+            sqlstr = "select sum(mjournaldetail.cramount) as vfromtot from " & _
                 " mjournaldetail where mno in (select mjournal.mno from " & _
                 " mjournal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                 " and pcode = " & LTrim(Str(acc))
             rs4 = Nothing
             rs4 = New ADODB.Recordset
-            rs4.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs4.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             'sale
-            ns = "select sum(sale." & Rsfield & ") as billtot from " & _
+            sqlstr = "select sum(sale." & freightcol & ") as billtot from " & _
                             " sale where invdate between " & _
                              "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " >=0 "
+                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0 "
             rs13 = Nothing
             rs13 = New ADODB.Recordset
-            rs13.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs13.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(purchase." & Rsfield & ") as billtot from " & _
+            sqlstr = "select sum(purchase." & freightcol & ") as billtot from " & _
                                " purchase where sdate between " & _
                                "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " < 0"
+                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0"
             rs2 = Nothing
             rs2 = New ADODB.Recordset
-            rs2.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs2.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(transferout." & Rsfield & ") as billtot from " & _
+            sqlstr = "select sum(transferout." & freightcol & ") as billtot from " & _
                           " transferout where invdate between " & _
                             "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " >=0 and postinginaccount = true"
+                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0 and postinginaccount = true"
             rs10 = Nothing
             rs10 = New ADODB.Recordset
-            rs10.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs10.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(transferin." & Rsfield & ") as billtot from " & _
+            sqlstr = "select sum(transferin." & freightcol & ") as billtot from " & _
                                " transferin where sdate between " & _
                                "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " <0" & " and postinginaccount = true"
+                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " <0" & " and postinginaccount = true"
             rs11 = Nothing
             rs11 = New ADODB.Recordset
-            rs11.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs11.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(wholesale." & Rsfield & ") as billtot from " & _
+            sqlstr = "select sum(wholesale." & freightcol & ") as billtot from " & _
                             " wholesale where invdate between " & _
                              "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " >=0"
+                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0"
             rs9 = Nothing
             rs9 = New ADODB.Recordset
-            rs9.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs9.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             ' Credit notes always use the freight column and debit notes always use otheradj,
-            ' whatever Rsfield holds. Only rows with postinginaccount = true count.
-            ns = "select sum(credit.freight) as purtot from " & _
+            ' whatever freightcol holds. Only rows with postinginaccount = true count.
+            sqlstr = "select sum(credit.freight) as purtot from " & _
                                 " credit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and freight < 0 and postinginaccount = true "
             rs18 = Nothing
             rs18 = New ADODB.Recordset
-            rs18.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs18.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-            ns = "select sum(debit.otheradj) as purtot from " & _
+            sqlstr = "select sum(debit.otheradj) as purtot from " & _
                                 " debit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
             rs5 = Nothing
             rs5 = New ADODB.Recordset
-            rs5.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+            rs5.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             ' SUM over no rows gives Null, so each total falls back to 0. Otherwise it is kept as
             ' text with two decimals and turned back into a number with Val later.
@@ -240,104 +240,104 @@ Partial Public Class PmsRenrevia4
         Else
             If DC = 1 Then
 
-                ns = "select sum(moneydetail.dramount) as mtotot from " & _
+                sqlstr = "select sum(moneydetail.dramount) as mtotot from " & _
                        " moneydetail where mno in (select [money].mno from " & _
                        " [money] where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                        " and pcode = " & LTrim(Str(acc))
                 rs15 = Nothing
                 rs15 = New ADODB.Recordset
-                rs15.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs15.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(voucherdetail.dramount) as vtotot from " & _
+                sqlstr = "select sum(voucherdetail.dramount) as vtotot from " & _
                                " voucherdetail where mno in (select voucher.mno from " & _
                                " voucher where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                                " and pcode = " & LTrim(Str(acc))
                 rs17 = Nothing
                 rs17 = New ADODB.Recordset
-                rs17.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs17.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(journaldetail.dramount) as vtotot from " & _
+                sqlstr = "select sum(journaldetail.dramount) as vtotot from " & _
                                " journaldetail where mno in (select journal.mno from " & _
                                " journal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                                " and pcode = " & LTrim(Str(acc))
 
                 rs16 = Nothing
                 rs16 = New ADODB.Recordset
-                rs16.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs16.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(footerdetail.dramount) as vtotot from " & _
+                sqlstr = "select sum(footerdetail.dramount) as vtotot from " & _
                             " footerdetail where mno in (select footerdetail.mno from " & _
                             " footerdetail where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                             " and pcode = " & LTrim(Str(acc))
 
                 rs23 = Nothing
                 rs23 = New ADODB.Recordset
-                rs23.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs23.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(mjournaldetail.dramount) as vtotot from " & _
+                sqlstr = "select sum(mjournaldetail.dramount) as vtotot from " & _
                " mjournaldetail where mno in (select mjournal.mno from " & _
                " mjournal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
                " and pcode = " & LTrim(Str(acc))
 
                 rs3 = Nothing
                 rs3 = New ADODB.Recordset
-                rs3.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs3.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 ' Debit side: negative sale freight here, positive purchase freight, negative
                 ' transfer-out, positive transfer-in and negative wholesale.
-                ns = "select sum(sale." & Rsfield & ") as billtot from " & _
+                sqlstr = "select sum(sale." & freightcol & ") as billtot from " & _
                                " sale where invdate between " & _
                                "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " < 0 "
+                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0 "
                 rs13 = Nothing
                 rs13 = New ADODB.Recordset
-                rs13.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs13.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(purchase." & Rsfield & ") as billtot from " & _
+                sqlstr = "select sum(purchase." & freightcol & ") as billtot from " & _
                      " purchase where sdate between " & _
                      "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                     " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " > 0 "
+                     " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " > 0 "
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
-                rs2.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs2.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(transferout." & Rsfield & ") as billtot from " & _
+                sqlstr = "select sum(transferout." & freightcol & ") as billtot from " & _
                      " transferout where invdate between " & _
                         "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " < 0 and postinginaccount = true"
+                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0 and postinginaccount = true"
                 rs10 = Nothing
                 rs10 = New ADODB.Recordset
-                rs10.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs10.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(transferin." & Rsfield & ") as billtot from " & _
+                sqlstr = "select sum(transferin." & freightcol & ") as billtot from " & _
                      " transferin where sdate between " & _
                         "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " > 0 and postinginaccount = true"
+                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " > 0 and postinginaccount = true"
                 rs11 = Nothing
                 rs11 = New ADODB.Recordset
-                rs11.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs11.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(wholesale." & Rsfield & ") as billtot from " & _
+                sqlstr = "select sum(wholesale." & freightcol & ") as billtot from " & _
                      " wholesale where invdate between " & _
                         "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & Rsfield & " < 0"
+                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0"
                 rs9 = Nothing
                 rs9 = New ADODB.Recordset
-                rs9.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs9.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
-                ns = "select sum(credit.freight) as purtot from " & _
+                sqlstr = "select sum(credit.freight) as purtot from " & _
                       " credit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and freight > 0 and postinginaccount = true"
                 rs18 = Nothing
                 rs18 = New ADODB.Recordset
-                rs18.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs18.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 ' otheradj <= 0 goes to this side, so a zero adjustment is counted here and never
                 ' on the credit side, where the filter is > 0.
-                ns = "select sum(debit.otheradj) as purtot from " & _
+                sqlstr = "select sum(debit.otheradj) as purtot from " & _
                      " debit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
                 rs5 = Nothing
                 rs5 = New ADODB.Recordset
-                rs5.Open(ns, conn, CursorTypeEnum.adOpenStatic)
+                rs5.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 If IsDBNull(rs15.Fields("mtotot").Value) = True Then mtotot = 0 Else mtotot = Format(rs15.Fields("mtotot").Value, "##########0.00")
                 If IsDBNull(rs17.Fields("vtotot").Value) = True Then vtotot = 0 Else vtotot = Format(rs17.Fields("vtotot").Value, "#########0.00")

@@ -18,15 +18,15 @@ Partial Public Class PmsRenrevia4
         Dim myconUpgrade As New ADODB.Connection
         myconUpgrade.Open(constring)
         Dim myrs As New ADODB.Recordset
-        Dim tempstr, frmdt, todt As Object
+        Dim tempstr, tm7, tm8 As Object
         Dim cdt1, cdt2 As Date
-        Dim t1 As Double
+        Dim stockvalue As Double
         cdt2 = cdtt2
         cdt1 = cdtt1
-        t1 = 0
-        Dim clos, open1 As Object
-        clos = 0
-        open1 = 0
+        stockvalue = 0
+        Dim recvalue, issuevalue As Object
+        recvalue = 0
+        issuevalue = 0
         ' Opening stock is summed over all products with no date filter, and only mode 1 adds it.
         If Opy = 1 Then
             tempstr = "select sum( prodstockopening.quantity* prodstockopening.purchaserate) as temp from product left join prodstockopening on product.pno1=prodstockopening.pno1  "
@@ -39,7 +39,7 @@ Partial Public Class PmsRenrevia4
             Else
                 ' Format rounds to two decimals and returns text. Option Strict Off turns it back
                 ' into a number on addition.
-                t1 = t1 + VB.Format(myrs("Temp").Value, "#########0.00")
+                stockvalue = stockvalue + VB.Format(myrs("Temp").Value, "#########0.00")
             End If
         End If
         '============================== fro query adding ===============
@@ -50,15 +50,15 @@ Partial Public Class PmsRenrevia4
                 myconUpgrade.Close()
                 myconUpgrade = Nothing
             End If
-            MR_ReturnOpeningStockValueTotal_17122019 = t1
+            MR_ReturnOpeningStockValueTotal_17122019 = stockvalue
             Exit Function
         End If
         ' Mid expects the date as text with day at positions 1-2, month at 4-5 and year at 7-10,
         ' and reorders it for the # literal. For example, 05/03/2019 becomes #03-05-2019#. If the
         ' current culture lays dates out differently, the query gets a different date.
         tempstr = "select sum(purchasedetail.qtybilled*purchasedetail.purchaserate) as temp from (purchase left join purchasedetail on purchase.sno=purchasedetail.sno)left join product on purchasedetail.pno1=product.pno1 where purchase.sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
-        frmdt = "select sum(creditdetail.quantity*creditdetail.rate1) as temp from  (credit left join creditdetail on credit.creditno=creditdetail.creditno)left join product on creditdetail.pno1=product.pno1 where credit.creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and credit.postinginaccount = true and creditdetail.status='F' "
-        todt = "select sum(transferindetail.qtybilled*transferindetail.purchaserate) as temp from (transferin left join transferindetail on transferin.sno=transferindetail.sno)left join product on transferindetail.pno1=product.pno1 where transferin.sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and transferin.postinginreport=true "
+        tm7 = "select sum(creditdetail.quantity*creditdetail.rate1) as temp from  (credit left join creditdetail on credit.creditno=creditdetail.creditno)left join product on creditdetail.pno1=product.pno1 where credit.creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and credit.postinginaccount = true and creditdetail.status='F' "
+        tm8 = "select sum(transferindetail.qtybilled*transferindetail.purchaserate) as temp from (transferin left join transferindetail on transferin.sno=transferindetail.sno)left join product on transferindetail.pno1=product.pno1 where transferin.sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and transferin.postinginreport=true "
         Dim tm1, tm2, tm3, tm4, tm5, tm6 As Object
         tm1 = "select sum(surplusdetail.quantity*surplusdetail.rate) as temp from (surplus left join surplusdetail on surplus.invno=surplusdetail.invno)left join product on surplusdetail.pno1=product.pno1 where surplus.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
         tm2 = "select sum(replaceindetail.quantity*replaceindetail.rate1) as temp from (replacein left join replaceindetail on replacein.creditno=replaceindetail.creditno)left join product on replaceindetail.pno1=product.pno1 where replacein.creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and replaceindetail.status='F' "
@@ -71,22 +71,22 @@ Partial Public Class PmsRenrevia4
         ' UNION ALL keeps every subtotal. Plain UNION would drop one of two sources whose sums
         ' happen to be equal. The outer SUM skips Null subtotals from sources with no rows in
         ' range.
-        tempstr = "select sum(temp) as temp2 from (" & tempstr & vbCr & " UNION ALL " & vbCr & frmdt & " UNION ALL " & vbCr & _
-                   todt & " UNION ALL " & vbCr & _
+        tempstr = "select sum(temp) as temp2 from (" & tempstr & vbCr & " UNION ALL " & vbCr & tm7 & " UNION ALL " & vbCr & _
+                   tm8 & " UNION ALL " & vbCr & _
                    tm1 & " UNION ALL " & vbCr & tm2 & " UNION ALL " & vbCr & tm3 & " UNION ALL " & vbCr & tm4 & " UNION ALL " & vbCr & tm5 & " UNION ALL " & vbCr & tm6 & ") "
         myrs = Nothing
         myrs = New ADODB.Recordset
         myrs.Open(tempstr, myconUpgrade, CursorTypeEnum.adOpenStatic)
-        ' If every source is Null, the outer sum is Null and clos stays 0.
+        ' If every source is Null, the outer sum is Null and recvalue stays 0.
         If IsDBNull(myrs("Temp2").Value) = True Then
         Else
-            clos = clos + VB.Format(myrs("Temp2").Value, "#########0.00")
+            recvalue = recvalue + VB.Format(myrs("Temp2").Value, "#########0.00")
         End If
         If myrs.State = ObjectStateEnum.adStateOpen Then myrs.Close()
         '===================================================================================================
         tempstr = "select sum(holddetail.quantity*holddetail.rate) as temp from (hold LEFT JOIN holddetail ON hold.invno=holddetail.invno)left join product on holddetail.pno1=product.pno1 where hold.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
-        frmdt = "select sum(saledetail.quantity*saledetail.rate) as temp from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1 where sale.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
-        todt = "select sum(sampledetail.quantity*sampledetail.rate) as temp from (sample left join sampledetail on sample.invno=sampledetail.invno)left join product on sampledetail.pno1=product.pno1 where sample.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and sample.postinginreport=true "
+        tm7 = "select sum(saledetail.quantity*saledetail.rate) as temp from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1 where sale.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
+        tm8 = "select sum(sampledetail.quantity*sampledetail.rate) as temp from (sample left join sampledetail on sample.invno=sampledetail.invno)left join product on sampledetail.pno1=product.pno1 where sample.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and sample.postinginreport=true "
         tm1 = "select sum(transferoutdetail.quantity*transferoutdetail.rate) as temp from  (transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno)left join product on transferoutdetail.pno1=product.pno1 where transferout.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and transferout.postinginreport=true "
         tm2 = "select sum(debitdetail.quantity*debitdetail.rate1) as temp from (debit left join debitdetail on debit.creditno=debitdetail.creditno)left join product on debitdetail.pno1=product.pno1 where debit.creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and debitdetail.status='F' "
         tm3 = "select sum(breakagedetail.quantity*breakagedetail.rate) as temp from (breakage left join breakagedetail on breakage.invno=breakagedetail.invno)left join product on breakagedetail.pno1=product.pno1 where breakage.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
@@ -94,8 +94,8 @@ Partial Public Class PmsRenrevia4
         tm5 = "select sum(replaceoutdetail.quantity*replaceoutdetail.rate) as temp from (replaceout left join replaceoutdetail on replaceout.invno=replaceoutdetail.invno)left join product on replaceoutdetail.pno1=product.pno1 where replaceout.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
         ' As with challans, converted pack quantity is left out of the issued value.
         tm6 = "select sum((packdetail.quantity-packdetail.convqty)*packdetail.rate) as temp from (pack left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1 where pack.invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# "
-        tempstr = "select sum(temp) as temp2 from (" & tempstr & vbCr & " UNION ALL " & vbCr & frmdt & " UNION ALL " & vbCr & _
-                   todt & " UNION ALL " & vbCr & _
+        tempstr = "select sum(temp) as temp2 from (" & tempstr & vbCr & " UNION ALL " & vbCr & tm7 & " UNION ALL " & vbCr & _
+                   tm8 & " UNION ALL " & vbCr & _
                    tm1 & " UNION ALL " & vbCr & tm2 & " UNION ALL " & vbCr & tm3 & " UNION ALL " & vbCr & tm4 & " UNION ALL " & vbCr & tm5 & " UNION ALL " & vbCr & tm6 & ") "
         If myrs.State = ObjectStateEnum.adStateOpen Then myrs.Close()
         myrs = Nothing
@@ -104,31 +104,31 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(myrs("Temp2").Value) = True Then
         Else
 
-            ' Issued value is stored negated, so open1 is zero or negative from here on.
-            open1 = open1 - VB.Format(myrs("Temp2").Value, "#########0.00")
+            ' Issued value is stored negated, so issuevalue is zero or negative from here on.
+            issuevalue = issuevalue - VB.Format(myrs("Temp2").Value, "#########0.00")
         End If
         If Opy = 2 Then
             If myrs.State = ObjectStateEnum.adStateOpen Then myrs.Close()
             If myconUpgrade.State = ObjectStateEnum.adStateOpen Then myconUpgrade.Close()
-            MR_ReturnOpeningStockValueTotal_17122019 = clos
+            MR_ReturnOpeningStockValueTotal_17122019 = recvalue
             Exit Function
         End If
         If Opy = 3 Then
             If myrs.State = ObjectStateEnum.adStateOpen Then myrs.Close()
             If myconUpgrade.State = ObjectStateEnum.adStateOpen Then myconUpgrade.Close()
             ' Mode 3 therefore returns a negative figure for goods issued.
-            MR_ReturnOpeningStockValueTotal_17122019 = open1
+            MR_ReturnOpeningStockValueTotal_17122019 = issuevalue
             Exit Function
         End If
-        ' open1 * -1 is the positive issued value, so this is opening + received - issued. For
-        ' example, 1000 + 500 - (-300 * -1) = 1200. Outside mode 1, t1 is still 0 here.
-        t1 = t1 + clos - (open1 * -1)
+        ' issuevalue * -1 is the positive issued value, so this is opening + received - issued. For
+        ' example, 1000 + 500 - (-300 * -1) = 1200. Outside mode 1, stockvalue is still 0 here.
+        stockvalue = stockvalue + recvalue - (issuevalue * -1)
         If myrs.State = ObjectStateEnum.adStateOpen Then myrs.Close()
         If myconUpgrade.State = ObjectStateEnum.adStateOpen Then
             myconUpgrade.Close()
             myconUpgrade = Nothing
         End If
-        MR_ReturnOpeningStockValueTotal_17122019 = t1
+        MR_ReturnOpeningStockValueTotal_17122019 = stockvalue
         Exit Function
 
     End Function

@@ -11,7 +11,7 @@ Partial Public Class PmsRenrevia4
         ' Errors never reach the caller: a failing query or field read is skipped and the next
         ' line runs.
         On Error Resume Next
-        Dim rno, rno1, rno2, rno3, rno4, rno5, Vrno As Object
+        Dim ledgercr, openingamt, ledgerdr, rno3, saleside, purchaseside, Vrno As Object
         Dim s, smfrom, chk, ro222 As Object
         Dim svoucher22, sjournal, footerdetail, mjournaldetail As Object
         Dim errlog As New clsPmsErrorLog
@@ -48,8 +48,8 @@ Partial Public Class PmsRenrevia4
         Dim returnnewtot1, mfromtot, mbilltot, billtot1, mtot2, mbtot, openfromtot, billfromtot As Double
 
         mtot3 = 0
-        rno4 = 0
-        rno1 = 0
+        saleside = 0
+        openingamt = 0
         If rsopenc.State = ADODB.ObjectStateEnum.adStateOpen Then rsopenc.Close()
         If rsfrom.State = ADODB.ObjectStateEnum.adStateOpen Then rsfrom.Close()
         ' The filter is set on the clone, so the caller's recordset keeps its own filter and
@@ -85,11 +85,11 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
         dt2 = cdtt2
-        ' When the company year starts after cdtt, the result is 0, because rno1 is still 0 at
+        ' When the company year starts after cdtt, the result is 0, because openingamt is still 0 at
         ' this point.
         dt = rsopenc.Fields("yearfrom").Value
         If dt > cdtt Then
-            returnnewtot1 = rno1
+            returnnewtot1 = openingamt
             If cn.State = ADODB.ObjectStateEnum.adStateOpen Then
                 cn.Close()
                 cn = Nothing
@@ -163,11 +163,11 @@ Partial Public Class PmsRenrevia4
             rspurch.Open(s, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             If IsDBNull(rsound.Fields("mfromtot2").Value) Then
-                rno = 0
+                ledgercr = 0
             Else
                 ' Format rounds to two decimals and gives text. Val turns it back into a number
                 ' when the total is computed, so 12.346 is counted as 12.35.
-                rno = Format(rsound.Fields("mfromtot2").Value, "##########0.00")
+                ledgercr = Format(rsound.Fields("mfromtot2").Value, "##########0.00")
             End If
 
 
@@ -214,30 +214,30 @@ Partial Public Class PmsRenrevia4
             rspurch = New ADODB.Recordset
             rspurch.Open(s, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rsexp.Fields("mtotot2").Value) Then
-                rno2 = 0
+                ledgerdr = 0
             Else
-                rno2 = Format(rsexp.Fields("mtotot2").Value, "##########0.00")
+                ledgerdr = Format(rsexp.Fields("mtotot2").Value, "##########0.00")
             End If
 
         End If
         ' Both branches open rspurch and rssale, so their totals are read once after the branches.
         If IsDBNull(rspurch.Fields("billtot2").Value) Then
-            rno5 = 0
+            purchaseside = 0
         Else
-            rno5 = Format(rspurch.Fields("billtot2").Value, "###########0.00")
+            purchaseside = Format(rspurch.Fields("billtot2").Value, "###########0.00")
         End If
 
 
         If IsDBNull(rssale.Fields("billtot2").Value) Then
-            rno4 = 0
+            saleside = 0
         Else
-            rno4 = Format(rssale.Fields("billtot2").Value, "##########0.00")
+            saleside = Format(rssale.Fields("billtot2").Value, "##########0.00")
         End If
 
-        ' Only one of rno and rno2 is set in a call, and rno1 is 0. For example, with DC = 1, rno2
-        ' = 100.00, rno5 = 2.50 and rno4 = -1.20, the result is 100 + 0 + 2.50 - (0 - 1.20) =
-        ' 103.70.
-        returnnewtot1 = Val(rno2) + Val(rno1) + Val(rno5) - (Val(rno) + Val(rno4))
+        ' Only one of ledgercr and ledgerdr is set in a call, and openingamt is 0. For example,
+        ' with DC = 1, ledgerdr = 100.00, purchaseside = 2.50 and saleside = -1.20, the result is
+        ' 100 + 0 + 2.50 - (0 - 1.20) = 103.70.
+        returnnewtot1 = Val(ledgerdr) + Val(openingamt) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
 
         If rssale.State = ADODB.ObjectStateEnum.adStateOpen Then rssale.Close()
         If rsound.State = ADODB.ObjectStateEnum.adStateOpen Then rsound.Close()
