@@ -31,8 +31,8 @@ Partial Public Class PmsRenrevia4
         Dim finalitemamount, finaldisamount, finaltaxamount, finalsubtotval, finalTaxval As Double
         Dim tacc1 As String
         Dim purpr, itmdisrp As Double
-        Dim inpdate, cramount2, otvru, mtot, vtot, votot, mvotot, mtot1Amt, vtot1Amt, votot1Amt, frcnt As Object
-        Dim cstock, dstock, dstock15, dstock11, pvtot, purvru, vvtot, mmtot, cramount, ccrtot1, ddbtot As Object
+        Dim sqlstr, cramount2, otvru, mtot, vtot, votot, mvotot, mtot1Amt, vtot1Amt, votot1Amt, frcnt As Object
+        Dim mcrtot, vcrtot, jcrtot, mjcrtot, pvtot, purvru, vvtot, mmtot, cramount, ccrtot1, ddbtot As Object
         Dim cramount1, cramount11, tottaxtmp1, cnamt, ccrtot As Object
         Dim sch, itmdisamt, startposval1, lenpt, purpval, freeval, sumval As Object
         Dim Qtybill, Qtyfree, disper, tPurExc As Object
@@ -52,10 +52,10 @@ Partial Public Class PmsRenrevia4
             myTmptxrp = xMytablep333.Clone()
             myTmptxrp.Filter = "pcode =" & acc
         Else
-            inpdate = "select * from party where pcode=" & acc & " order by pname"
+            sqlstr = "select * from party where pcode=" & acc & " order by pname"
             myTmptxrp = Nothing
             myTmptxrp = New Recordset
-            myTmptxrp.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            myTmptxrp.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         End If
 
         If Not IsNothing(xMytablec11000) Then
@@ -63,10 +63,10 @@ Partial Public Class PmsRenrevia4
             MytTmptxrp = New Recordset
             MytTmptxrp = xMytablec11000.Clone()
         Else
-            inpdate = "select * from company"
+            sqlstr = "select * from company"
             MytTmptxrp = Nothing
             MytTmptxrp = New Recordset
-            MytTmptxrp.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            MytTmptxrp.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         End If
 
 
@@ -104,9 +104,9 @@ Partial Public Class PmsRenrevia4
         vtot1Amt = 0
         votot1Amt = 0
         frcnt = 0
-        cstock = 0
-        dstock = 0
-        dstock15 = 0
+        mcrtot = 0
+        vcrtot = 0
+        jcrtot = 0
         cramount2 = 0
         pvtot = 0
         purvru = 0
@@ -118,48 +118,48 @@ Partial Public Class PmsRenrevia4
         If DC = 2 Then
 
             'oPPosit MONEY1  C
-            inpdate = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from " _
+            sqlstr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from " _
               & " [money] where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             mmfromtot = Nothing
             mmfromtot = New Recordset
-            mmfromtot.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            mmfromtot.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             'oPPosit VOucher1  C
-            inpdate = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from " _
+            sqlstr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from " _
               & " voucher where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             vvfromtot = Nothing
             vvfromtot = New Recordset
-            vvfromtot.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            vvfromtot.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
             'DIDV C
-            inpdate = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from " _
+            sqlstr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from " _
               & " journal where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             SELVVFROMTOT15 = Nothing
             SELVVFROMTOT15 = New Recordset
-            SELVVFROMTOT15.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELVVFROMTOT15.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
             'DIDV C
-            inpdate = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from " _
+            sqlstr = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from " _
               & " mjournal where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             SELMVFROMTOT11 = Nothing
             SELMVFROMTOT11 = New Recordset
-            SELMVFROMTOT11.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELMVFROMTOT11.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             cramount1 = 0
             cramount11 = 0
             tottaxtmp1 = 0
             'oppOsit sale c
-            inpdate = "select saledetail.rate,saledetail.orgrate as orgrate, " & _
+            sqlstr = "select saledetail.rate,saledetail.orgrate as orgrate, " & _
             " saledetail.quantity,saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper," & _
             "saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp " & _
             " from  saledetail where invno in (select sale.invno " & _
@@ -168,7 +168,7 @@ Partial Public Class PmsRenrevia4
             " and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
 
                 cnamt = 0
@@ -193,7 +193,7 @@ Partial Public Class PmsRenrevia4
 
             ' Unlike sales, transfers out count only when postinginaccount is true. The debit
             ' notes, transfers in and credit notes below follow the same rule.
-            inpdate = "select transferoutdetail.rate,transferoutdetail.orgrate as orgrate, " & _
+            sqlstr = "select transferoutdetail.rate,transferoutdetail.orgrate as orgrate, " & _
             "transferoutdetail.quantity,transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper," & _
             "transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp " & _
             " from  transferoutdetail where invno in (select transferout.invno " & _
@@ -202,7 +202,7 @@ Partial Public Class PmsRenrevia4
             " and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
 
                 cnamt = 0
@@ -220,14 +220,14 @@ Partial Public Class PmsRenrevia4
             ddbtot = 0
             ccrtot = 0
             tottaxtmp1 = 0
-            inpdate = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno " & _
+            sqlstr = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno " & _
             " from  debit where creditdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#" & _
             " and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
                 tottaxtmp1 = 0
                 ' Status F, B or E derives a per-unit rate from a "buy+free" scheme. For scheme
@@ -272,82 +272,82 @@ Partial Public Class PmsRenrevia4
             Loop
             ' SUM returns NULL when no rows match, so a NULL total counts as zero.
             If IsDBNull(mmfromtot("mfromtot").Value) Then
-                cstock = 0
+                mcrtot = 0
             Else
                 ' The totals are kept as two-decimal strings, and Val turns them back into numbers
                 ' in the final sum.
-                cstock = Format((mmfromtot("mfromtot").Value), "#########0.00")
+                mcrtot = Format((mmfromtot("mfromtot").Value), "#########0.00")
             End If
 
             If IsDBNull(vvfromtot("vfromtot").Value) Then
-                dstock = 0
+                vcrtot = 0
             Else
-                dstock = Format((vvfromtot("vfromtot").Value), "###########0.00")
+                vcrtot = Format((vvfromtot("vfromtot").Value), "###########0.00")
             End If
 
             If IsDBNull(SELVVFROMTOT15("vfromtot").Value) Then
-                dstock15 = 0
+                jcrtot = 0
             Else
-                dstock15 = Format((SELVVFROMTOT15("vfromtot").Value), "##########0.00")
+                jcrtot = Format((SELVVFROMTOT15("vfromtot").Value), "##########0.00")
             End If
 
             If IsDBNull(SELMVFROMTOT11("vfromtot").Value) Then
-                dstock11 = 0
+                mjcrtot = 0
             Else
-                dstock11 = Format((SELMVFROMTOT11("vfromtot").Value), "##########0.00")
+                mjcrtot = Format((SELMVFROMTOT11("vfromtot").Value), "##########0.00")
             End If
 
         ElseIf DC = 1 Then
             ' DC = 1 sums debit amounts and the tax on credit notes, purchases and transfers in.
-            inpdate = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from " _
+            sqlstr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from " _
             & " [money] where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             mmtotot = Nothing
             mmtotot = New Recordset
-            mmtotot.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            mmtotot.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
 
-            inpdate = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from " _
+            sqlstr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from " _
               & " voucher where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             vtotot = Nothing
             vtotot = New Recordset
-            vtotot.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            vtotot.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             ' JOURANALDETAIL
 
-            inpdate = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from " _
+            sqlstr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from " _
               & " journal where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             SELVVTOTDR15 = Nothing
             SELVVTOTDR15 = New Recordset
-            SELVVTOTDR15.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELVVTOTDR15.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             ' MJOURANALDETAIL
-            inpdate = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from " _
+            sqlstr = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from " _
               & " mjournal where mdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
             SELMVTOTDR11 = Nothing
             SELMVTOTDR11 = New Recordset
-            SELMVTOTDR11.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELMVTOTDR11.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             'CREDITNOTE  creditdetai
 
             tottaxtmp1 = 0
             ccrtot = 0
-            inpdate = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno " & _
+            sqlstr = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno " & _
             " from  credit where creditdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
              & Mid(dbt_r, 4, 2) & "-" & Mid(dbt_r, 1, 2) & "-" & Mid(dbt_r, 7, 4) & "#" & _
             " and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
 
                 If SELSAL("status").Value = "F" Or SELSAL("status").Value = "B" Or SELSAL("status").Value = "E" Then
@@ -387,7 +387,7 @@ Partial Public Class PmsRenrevia4
             cramount11 = 0
             tottaxtmp1 = 0
 
-            inpdate = "select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise," & _
+            sqlstr = "select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise," & _
             "purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp" & _
             " from  purchasedetail where sno in (select purchase.sno" & _
             " from  purchase where sdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
@@ -396,7 +396,7 @@ Partial Public Class PmsRenrevia4
 
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
 
                 Qtybill = SELSAL("qtybilled").Value
@@ -421,7 +421,7 @@ Partial Public Class PmsRenrevia4
 
             ' Transfers in use the same columns and calculation as purchases, and their tax goes
             ' into the same cramount total.
-            inpdate = "select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise," & _
+            sqlstr = "select transferindetail.qtybilled,transferindetail.qtyfree,transferindetail.purchaserate,transferindetail.discountper,transferindetail.mrp,transferindetail.excise," & _
             "transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp" & _
             " from  transferindetail where sno in (select transferin.sno" & _
             " from  transferin where sdate between #" & Mid(depdatae, 4, 2) & "-" & Mid(depdatae, 1, 2) & "-" & Mid(depdatae, 7, 4) & "# and #" _
@@ -430,7 +430,7 @@ Partial Public Class PmsRenrevia4
 
             SELSAL = Nothing
             SELSAL = New Recordset
-            SELSAL.Open(inpdate, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            SELSAL.Open(sqlstr, MyCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             Do Until SELSAL.EOF
 
                 Qtybill = SELSAL("qtybilled").Value
@@ -485,7 +485,7 @@ Partial Public Class PmsRenrevia4
         ' For example 1000 + 200 + 30 + 70 = 1300.00. For DC = 2 the credits and the tax on sales,
         ' transfers out and debit notes are subtracted, so non-negative totals give a negative
         ' result.
-        finalTaxval = Val(mtot) + Val(vtot) + Val(votot) + Val(mvotot) + Val(mtot1Amt) + Val(vtot1Amt) + Val(otvru) + Val(votot1Amt) + Val(ccrtot1) + Val(cramount) - (Val(cstock) + Val(dstock) + Val(dstock15) + Val(dstock11) + Val(cramount2) + Val(pvtot) + Val(purvru) + Val(vvtot) + Val(mmtot) + Val(ddbtot))
+        finalTaxval = Val(mtot) + Val(vtot) + Val(votot) + Val(mvotot) + Val(mtot1Amt) + Val(vtot1Amt) + Val(otvru) + Val(votot1Amt) + Val(ccrtot1) + Val(cramount) - (Val(mcrtot) + Val(vcrtot) + Val(jcrtot) + Val(mjcrtot) + Val(cramount2) + Val(pvtot) + Val(purvru) + Val(vvtot) + Val(mmtot) + Val(ddbtot))
 
         ' A State of 1 means the connection is open.
         If MyCon.State = 1 Then
