@@ -122,21 +122,21 @@ Partial Public Class PmsRenrevia4
             cgroups = ""
             crow = 0
 
-            Dim cerrordyes As Integer
-            Dim cerrordno As Integer
+            Dim ctickcount As Integer
+            Dim cgridrow As Integer
             Dim cselected As String
 
 
-            cerrordyes = 0
+            ctickcount = 0
 
-            For cerrordno = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+            For cgridrow = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' Column 1 holds the tick flag, column 2 the group name and column 3 its number.
-                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 1) = 1 Then
+                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 1) = 1 Then
                     If cgroups = "" Then
                         ' Group numbers are joined with commas, for example "3,7".
-                        cgroups = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 3)
+                        cgroups = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 3)
                     Else
-                        cgroups = cgroups & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 3)
+                        cgroups = cgroups & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 3)
                     End If
 
                     ' An unassigned String compares equal to "", so the first pick starts the
@@ -144,35 +144,35 @@ Partial Public Class PmsRenrevia4
                     If cselected = "" Then
                         ' Single quotes are doubled so the names can sit in the IN list below, for
                         ' example A'B becomes 'A''B'.
-                        cselected = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                        cselected = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                     Else
-                        cselected = cselected & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                        cselected = cselected & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                     End If
 
                     crow = crow + 1
 
-                    cerrordyes = cerrordyes + 1
+                    ctickcount = ctickcount + 1
                 End If
-            Next cerrordno
+            Next cgridrow
 
             ' ---selects all if nothing is choosen
-            If cerrordyes = 0 Then
-                For cerrordno = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+            If ctickcount = 0 Then
+                For cgridrow = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     If cgroups = "" Then
-                        cgroups = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 3)
+                        cgroups = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 3)
                     Else
-                        cgroups = cgroups & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 3)
+                        cgroups = cgroups & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 3)
                     End If
 
                     If cselected = "" Then
 
-                        cselected = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                        cselected = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                     Else
-                        cselected = cselected & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                        cselected = cselected & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                     End If
 
                     crow = crow + 1
-                Next cerrordno
+                Next cgridrow
             End If
 
 
@@ -220,57 +220,57 @@ Partial Public Class PmsRenrevia4
                 Dim cno1 As String
                 cselected1 = ""
                 cselected3 = ""
-                cerrordyes = 0
+                ctickcount = 0
 
-                For cerrordno = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+                For cgridrow = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     ' For products, column 2 is the name, column 4 the Pno and column 5 the case
                     ' value.
-                    If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 1) = 1 Then
+                    If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 1) = 1 Then
                         If cselected1 = "" Then
-                            cselected1 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 4)
+                            cselected1 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 4)
                         Else
-                            cselected1 = cselected1 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 4)
+                            cselected1 = cselected1 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 4)
                         End If
                         If cselected3 = "" Then
-                            cselected3 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 5)
+                            cselected3 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 5)
                         Else
-                            cselected3 = cselected3 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 5)
+                            cselected3 = cselected3 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 5)
                         End If
                         If cno1 = "" Then
-                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                         Else
-                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                         End If
 
                         crow = crow + 1
 
-                        cerrordyes = cerrordyes + 1
+                        ctickcount = ctickcount + 1
 
                     End If
-                Next cerrordno
+                Next cgridrow
 
                 '---selects all if nothing is choosen
-                If cerrordyes = 0 Then
-                    For cerrordno = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+                If ctickcount = 0 Then
+                    For cgridrow = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If cselected1 = "" Then
-                            cselected1 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 4)
+                            cselected1 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 4)
                         Else
-                            cselected1 = cselected1 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 4)
+                            cselected1 = cselected1 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 4)
                         End If
                         If cselected3 = "" Then
-                            cselected3 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 5)
+                            cselected3 = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 5)
                         Else
-                            cselected3 = cselected3 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 5)
+                            cselected3 = cselected3 & "," & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 5)
                         End If
 
                         If cno1 = "" Then
-                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                            cno1 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                         Else
-                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cerrordno, 2), "'", "''") & "'"
+                            cno1 = cno1 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cgridrow, 2), "'", "''") & "'"
                         End If
 
                         crow = crow + 1
-                    Next cerrordno
+                    Next cgridrow
                 End If
 
                 If cselected1 = "" Then
