@@ -26,13 +26,13 @@ Partial Public Class PmsRenrevia4
         Dim ltaxp, utaxp As Integer
         Dim loadst, loc As String
         Dim stload, pa As Integer
-        Dim SXx As Long
+        Dim RecPos As Long
         Dim s4, s2, sp2, t2, gt1, VPRODISCOUNT As Double
         Dim VGT1234 As Integer
         Dim orgbasicamt As Double
         Dim I1, j1, V, D, q As Double
         Dim gctotdis, VGT2, VGT3, VGT4, VTNO As Double
-        Dim GA, TA, intka, RSA, gtotdiscount1 As Double
+        Dim disc1tot, disc2tot, disc3tot, disc4tot, disc5tot As Double
         Dim j, I As Integer
         Dim nglname(), adjampt(), tempar() As Object
         Dim z As Integer
@@ -80,7 +80,7 @@ Partial Public Class PmsRenrevia4
         ' The headings go into slots 1 to n4 + 20. There are up to nine fixed headings, five
         ' discount names, DISC, one per tax-account party, and five closing headings: 9 + 5 + 1 +
         ' n4 + 5 = n4 + 20.
-        Dim ayaz(n4 + 20) As Object
+        Dim colheads(n4 + 20) As Object
         Re = Nothing
         Re = New ADODB.Recordset
         Re.Open("select sale.* from sale where (invdate between #" & VB.Mid(CStr(cdt1), 4, 2) & "-" & VB.Mid(CStr(cdt1), 1, 2) & "-" & VB.Mid(CStr(cdt1), 7, 4) & "# and #" & VB.Mid(CStr(cdt2), 4, 2) & "-" & VB.Mid(CStr(cdt2), 1, 2) & "-" & VB.Mid(CStr(cdt2), 7, 4) & "#) order by invdate,invno", mycon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -137,23 +137,23 @@ Partial Public Class PmsRenrevia4
             ReP.MoveFirst()
         End If
         pa = 1
-        ayaz(pa) = "INV NO"
+        colheads(pa) = "INV NO"
         pa = pa + 1
-        ayaz(pa) = "INV DATE"
+        colheads(pa) = "INV DATE"
         pa = pa + 1
-        ayaz(pa) = "PARTY NAME"
+        colheads(pa) = "PARTY NAME"
         pa = pa + 1
-        ayaz(pa) = "ADDRESS"
+        colheads(pa) = "ADDRESS"
         pa = pa + 1
-        ayaz(pa) = "CITY"
+        colheads(pa) = "CITY"
         pa = pa + 1
-        ayaz(pa) = Rstaxpar.Fields("localtaxname").Value
+        colheads(pa) = Rstaxpar.Fields("localtaxname").Value
         pa = pa + 1
-        ayaz(pa) = Rstaxpar.Fields("centraltaxname").Value
+        colheads(pa) = Rstaxpar.Fields("centraltaxname").Value
         pa = pa + 1
-        ayaz(pa) = "STOCK TRS"
+        colheads(pa) = "STOCK TRS"
         pa = pa + 1
-        ayaz(pa) = "SALES"
+        colheads(pa) = "SALES"
         pa = pa + 1
         If Rstaxpar.Fields("threediscount").Value = True Then
             rar31.MoveFirst()
@@ -167,36 +167,36 @@ Partial Public Class PmsRenrevia4
                     rar31.MoveNext()
                 End While
             End If
-            ayaz(pa) = LTrim(RTrim(rar31.Fields("discount1print").Value))
+            colheads(pa) = LTrim(RTrim(rar31.Fields("discount1print").Value))
             pa = pa + 1
-            ayaz(pa) = LTrim(RTrim(rar31.Fields("discount2print").Value))
+            colheads(pa) = LTrim(RTrim(rar31.Fields("discount2print").Value))
             pa = pa + 1
-            ayaz(pa) = LTrim(RTrim(rar31.Fields("discount3print").Value))
+            colheads(pa) = LTrim(RTrim(rar31.Fields("discount3print").Value))
             pa = pa + 1
-            ayaz(pa) = LTrim(RTrim(rar31.Fields("discount4print").Value))
+            colheads(pa) = LTrim(RTrim(rar31.Fields("discount4print").Value))
             pa = pa + 1
-            ayaz(pa) = LTrim(RTrim(rar31.Fields("discount5print").Value))
+            colheads(pa) = LTrim(RTrim(rar31.Fields("discount5print").Value))
             pa = pa + 1
         End If
-        ayaz(pa) = "DISC"
+        colheads(pa) = "DISC"
         If Rsp.RecordCount > 0 Then
             Rsp.MoveFirst()
             While Rsp.EOF = False
                 pa = pa + 1
-                ayaz(pa) = Rsp.Fields("pname").Value
+                colheads(pa) = Rsp.Fields("pname").Value
                 Rsp.MoveNext()
             End While
         End If
         pa = pa + 1
-        ayaz(pa) = "CASH DISC"
+        colheads(pa) = "CASH DISC"
         pa = pa + 1
-        ayaz(pa) = "FREIGHT/OTHER ADJ"
+        colheads(pa) = "FREIGHT/OTHER ADJ"
         pa = pa + 1
-        ayaz(pa) = "ROUND OFF"
+        colheads(pa) = "ROUND OFF"
         pa = pa + 1
-        ayaz(pa) = "GROSS"
+        colheads(pa) = "GROSS"
         pa = pa + 1
-        ayaz(pa) = "NARRATION"
+        colheads(pa) = "NARRATION"
         myform.Show()
         ' The slots are indexed 1 to n4 in the pcode order of Rsp, the same order used for the
         ' party headings.
@@ -244,7 +244,7 @@ Partial Public Class PmsRenrevia4
 
         ' Heading slot I + 1 goes into grid column I, so Cols = pa covers every heading.
         For I = 0 To pa - 1
-            myform.MSHFlexGrid1.set_TextMatrix(0, I, ayaz(I + 1))
+            myform.MSHFlexGrid1.set_TextMatrix(0, I, colheads(I + 1))
         Next
         ' The last column holds narration. It is reset to left-aligned and widened after the
         ' right-aligned loop above.
@@ -283,9 +283,9 @@ Partial Public Class PmsRenrevia4
         While ReP.EOF = False
             ' The first record opens the progress display. For each later record, the report stops
             ' as soon as pmsProcessStatus returns True.
-            SXx = ReP.AbsolutePosition
+            RecPos = ReP.AbsolutePosition
             loadst = "Sale Register (Multi Disc) From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
-            If VB.Val(SXx) = 1 Then
+            If VB.Val(RecPos) = 1 Then
                 stload = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", loadst)
             Else
                 If SK_ModGlobal.pmsProcessStatus(stload, "") Then
@@ -365,11 +365,11 @@ Partial Public Class PmsRenrevia4
             End If
             p3 = 0
             p4 = 0
-            GA = 0
-            TA = 0
-            intka = 0
-            RSA = 0
-            gtotdiscount1 = 0
+            disc1tot = 0
+            disc2tot = 0
+            disc3tot = 0
+            disc4tot = 0
+            disc5tot = 0
             If ReC.RecordCount > 0 Then
                 ReC.MoveFirst()
             End If
@@ -400,7 +400,7 @@ Partial Public Class PmsRenrevia4
                     q5 = ReC.Fields("discount5").Value
                 End If
                 ' I1, j1, V, D and q are cleared for every detail line, so each line's cascade
-                ' starts from zero. GA, TA, intka, RSA and gtotdiscount1 keep summing across the
+                ' starts from zero. disc1tot, disc2tot, disc3tot, disc4tot and disc5tot keep summing across the
                 ' whole invoice.
                 I1 = 0
                 j1 = 0
@@ -422,7 +422,7 @@ Partial Public Class PmsRenrevia4
                     ' a Double. For example, 41.11110774 becomes 41.11111, so the sums are built
                     ' from rounded figures.
                     I1 = VB.Format(ReC.Fields("amount").Value * ReC.Fields("discount1").Value / 100, "########0.00###")
-                    GA = GA + I1
+                    disc1tot = disc1tot + I1
                 End If
                 If ReC.Fields("discount2").Value > 0 Then
                     If Rstaxpar.Fields("discount2total").Value = 1 Then
@@ -432,7 +432,7 @@ Partial Public Class PmsRenrevia4
                         DIS2FLAG = DIS2FLAG + ReC.Fields("amount").Value
                         j1 = VB.Format(ReC.Fields("amount").Value * ReC.Fields("discount2").Value / 100, "#########0.00###")
                     End If
-                    TA = TA + j1
+                    disc2tot = disc2tot + j1
                 End If
                 If ReC.Fields("discount3").Value > 0 Then
                     If Rstaxpar.Fields("discount3total").Value = 1 Then
@@ -442,7 +442,7 @@ Partial Public Class PmsRenrevia4
                         DIS3FLAG = DIS3FLAG + ReC.Fields("amount").Value
                         V = VB.Format(ReC.Fields("amount").Value * ReC.Fields("discount3").Value / 100, "#########0.00###")
                     End If
-                    intka = intka + V
+                    disc3tot = disc3tot + V
                 End If
                 If ReC.Fields("discount4").Value > 0 Then
                     If Rstaxpar.Fields("discount4total").Value = 1 Then
@@ -452,7 +452,7 @@ Partial Public Class PmsRenrevia4
                         DIS4FLAG = DIS4FLAG + ReC.Fields("amount").Value
                         D = VB.Format(ReC.Fields("amount").Value * ReC.Fields("discount4").Value / 100, "#########0.00###")
                     End If
-                    RSA = RSA + D
+                    disc4tot = disc4tot + D
                 End If
                 If ReC.Fields("discount5").Value > 0 Then
                     If Rstaxpar.Fields("discount5total").Value = 1 Then
@@ -462,7 +462,7 @@ Partial Public Class PmsRenrevia4
                         DIS5FLAG = DIS5FLAG + ReC.Fields("amount").Value
                         q = VB.Format(ReC.Fields("amount").Value * ReC.Fields("discount5").Value / 100, "#########0.00###")
                     End If
-                    gtotdiscount1 = gtotdiscount1 + q
+                    disc5tot = disc5tot + q
                 End If
                 rat1 = ReC.Fields("amount").Value
                 disc1 = ReC.Fields("discount").Value
@@ -545,38 +545,38 @@ Partial Public Class PmsRenrevia4
             ' that is above zero. If stored is 145.00 and computed is 144.97, then 0.03 goes to
             ' that column. If all five are zero, nothing is adjusted.
             If Rstaxpar.Fields("threediscount").Value = True Then
-                mydis = GA + TA + intka + RSA + gtotdiscount1
+                mydis = disc1tot + disc2tot + disc3tot + disc4tot + disc5tot
                 proddisc = ReP.Fields("prodwisediscount").Value
                 totdis = proddisc - mydis
-                If gtotdiscount1 > 0 Then
+                If disc5tot > 0 Then
                     ' Format returns text. With Option Strict Off, adding it to a Double converts
                     ' it to a number, so this is a numeric addition.
-                    gtotdiscount1 = gtotdiscount1 + VB.Format(totdis, "########0.00")
-                ElseIf RSA > 0 Then
-                    RSA = RSA + VB.Format(totdis, "########0.00")
-                ElseIf intka > 0 Then
-                    intka = intka + VB.Format(totdis, "########0.00")
-                ElseIf TA > 0 Then
-                    TA = TA + VB.Format(totdis, "########0.00")
-                ElseIf GA > 0 Then
-                    GA = GA + VB.Format(totdis, "########0.00")
+                    disc5tot = disc5tot + VB.Format(totdis, "########0.00")
+                ElseIf disc4tot > 0 Then
+                    disc4tot = disc4tot + VB.Format(totdis, "########0.00")
+                ElseIf disc3tot > 0 Then
+                    disc3tot = disc3tot + VB.Format(totdis, "########0.00")
+                ElseIf disc2tot > 0 Then
+                    disc2tot = disc2tot + VB.Format(totdis, "########0.00")
+                ElseIf disc1tot > 0 Then
+                    disc1tot = disc1tot + VB.Format(totdis, "########0.00")
                 End If
                 j = j + 1
-                myform.MSHFlexGrid1.set_TextMatrix(pa, 9, VB.Format(GA, "########0.00")) 'dis1
+                myform.MSHFlexGrid1.set_TextMatrix(pa, 9, VB.Format(disc1tot, "########0.00")) 'dis1
                 j = j + 1
-                myform.MSHFlexGrid1.set_TextMatrix(pa, 10, VB.Format(TA, "########0.00")) 'dis2
+                myform.MSHFlexGrid1.set_TextMatrix(pa, 10, VB.Format(disc2tot, "########0.00")) 'dis2
                 j = j + 1
-                myform.MSHFlexGrid1.set_TextMatrix(pa, 11, VB.Format(intka, "########0.00")) 'dis3
+                myform.MSHFlexGrid1.set_TextMatrix(pa, 11, VB.Format(disc3tot, "########0.00")) 'dis3
                 j = j + 1
-                myform.MSHFlexGrid1.set_TextMatrix(pa, 12, VB.Format(RSA, "########0.00")) 'dis4
+                myform.MSHFlexGrid1.set_TextMatrix(pa, 12, VB.Format(disc4tot, "########0.00")) 'dis4
                 j = j + 1
-                myform.MSHFlexGrid1.set_TextMatrix(pa, 13, VB.Format(gtotdiscount1, "########0.00")) 'dis5
+                myform.MSHFlexGrid1.set_TextMatrix(pa, 13, VB.Format(disc5tot, "########0.00")) 'dis5
                 j = j + 1
-                gctotdis = gctotdis + GA
-                VGT2 = VGT2 + TA
-                VGT3 = VGT3 + intka
-                VGT4 = VGT4 + RSA
-                VTNO = VTNO + gtotdiscount1
+                gctotdis = gctotdis + disc1tot
+                VGT2 = VGT2 + disc2tot
+                VGT3 = VGT3 + disc3tot
+                VGT4 = VGT4 + disc4tot
+                VTNO = VTNO + disc5tot
                 j = 14
             End If
             If Rsp.RecordCount > 0 Then
