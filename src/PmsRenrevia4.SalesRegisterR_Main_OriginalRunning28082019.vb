@@ -189,8 +189,8 @@ Partial Public Class PmsRenrevia4
                 sq_rcm1 = ""
                 Dim sq_legend As Object
                 sq_legend = ""
-                Dim rs_gay As Recordset
-                rs_gay = New Recordset
+                Dim rslegend As Recordset
+                rslegend = New Recordset
                 ' Each query lists the distinct tax accounts used in the period for one
                 ' transaction type. Only their union is used, to offer the tax choices.
                 If ck_sale = 1 Then
@@ -280,30 +280,30 @@ Partial Public Class PmsRenrevia4
                 ' The outer select exposes the union as one acc_cd column.
                 sq_legend = "select distinct acc_cd from (" & sq_all & ")"
 
-                rs_gay.Open(sq_legend, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rslegend.Open(sq_legend, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-                Dim db_sdgf As Object
-                db_sdgf = ""
+                Dim acccodes As Object
+                acccodes = ""
                 ' The codes are joined into an unquoted list for the IN clause below. Example:
                 ' 101,205.
-                Do While Not rs_gay.EOF
-                    If db_sdgf = "" Then
-                        db_sdgf = CStr(rs_gay.Fields("acc_cd").Value)
+                Do While Not rslegend.EOF
+                    If acccodes = "" Then
+                        acccodes = CStr(rslegend.Fields("acc_cd").Value)
                     Else
-                        db_sdgf = db_sdgf & "," & CStr(rs_gay.Fields("acc_cd").Value)
+                        acccodes = acccodes & "," & CStr(rslegend.Fields("acc_cd").Value)
                     End If
 
-                    rs_gay.MoveNext()
+                    rslegend.MoveNext()
                 Loop
                 ' When no tax account was used in the period, nothing is offered and no report
                 ' runs.
-                If db_sdgf = "" Then
+                If acccodes = "" Then
                     MsgBox("No Transaction Exist")
                     cn.Close()
                     Exit Function
                 End If
 
-                taxsql = "SELECT distinct party.pname,party.pcode FROM party  WHERE party.accounttype=20 AND PCODE IN (" & db_sdgf & ") ORDER BY party.pname"
+                taxsql = "SELECT distinct party.pname,party.pcode FROM party  WHERE party.accounttype=20 AND PCODE IN (" & acccodes & ") ORDER BY party.pname"
 
                 '------register party-----'
                 Sk_LoadCusparty(taxsql, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, 1, "", "Window Preview", "SHOW NO OF CASE,SHOW PRODUCT DETAIL,SHOW VAT WISE FREE PRODUCTS,|SL|TRANSACTED TAX ONLY,REGISTER PARTY,UNREGISTER PARTY,WITHOUT ZERO RATED TAX", 1, "", "4000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
@@ -451,9 +451,9 @@ Partial Public Class PmsRenrevia4
                     DispRecord(DispStack, 25) = CStr(ck_unregpty)
                     DispRecord(DispStack, 26) = CStr(ck_vatwise)
 
-                    DispRecord(DispStack, 27) = CStr(db_sdgf)
+                    DispRecord(DispStack, 27) = CStr(acccodes)
                     DispRecord(DispStack, 28) = ck_prty
-                    SalesRegisterR(myform, constring, cdt1, cdt2, hcdt1, hcdt2, ck_sale, ck_tout, ck_credit, ck_rcm, ck_debit, ck_schoff, n_par, ck_legend, ck_check, ck_vat, h_cdt1, t_prty, ck_noofcase, ck_prdet, ck_fresh, ck_nofree, ck_ptyfilter, ck_regpty, ck_unregpty, ck_vatwise, db_sdgf, ck_prty, "", LoginOperator, RptMenuPath, RptLegend, False)
+                    SalesRegisterR(myform, constring, cdt1, cdt2, hcdt1, hcdt2, ck_sale, ck_tout, ck_credit, ck_rcm, ck_debit, ck_schoff, n_par, ck_legend, ck_check, ck_vat, h_cdt1, t_prty, ck_noofcase, ck_prdet, ck_fresh, ck_nofree, ck_ptyfilter, ck_regpty, ck_unregpty, ck_vatwise, acccodes, ck_prty, "", LoginOperator, RptMenuPath, RptLegend, False)
                 End If
                 SK_FrmCusparty.Close()
 
