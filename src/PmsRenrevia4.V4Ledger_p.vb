@@ -282,17 +282,17 @@ Partial Public Class PmsRenrevia4
         While dt3 <= Cdt2
             DrRS = Nothing
             Dim pstring As String = " "
-            Dim jhg As String = " "
+            Dim invprefix As String = " "
             drc = 1
             While drc <= 2
                 If drc = 1 Then
                     DrRS = PurRS
                     pstring = "purchasedetail"
-                    jhg = "PUR-"
+                    invprefix = "PUR-"
                 ElseIf drc = 2 Then
                     DrRS = TransferinRS
                     pstring = "transferindetail"
-                    jhg = ParamRs1.Fields("tinreportword").Value + "-"
+                    invprefix = ParamRs1.Fields("tinreportword").Value + "-"
                 End If
                 If DrRS.RecordCount > 0 Then DrRS.MoveFirst()
                 While DrRS.EOF = False
@@ -315,7 +315,7 @@ Partial Public Class PmsRenrevia4
                             If RRS.RecordCount > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim((RRS.Fields("pname").Value)) & "  (" & Val(DrRS.Fields("gross").Value) & ")")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, jhg & LTrim((DrRS.Fields("sno").Value)))
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, invprefix & LTrim((DrRS.Fields("sno").Value)))
                             If PC = 9 Then
 
                                 ' On the purchase side a positive discount goes to column 4 and
@@ -355,21 +355,21 @@ Partial Public Class PmsRenrevia4
 
             DrRS = Nothing
             pstring = " "
-            jhg = " "
+            invprefix = " "
             drc = 1
             While drc <= 3
                 If drc = 1 Then
                     DrRS = SaleRS
                     pstring = "saledetail"
-                    jhg = "SALE-"
+                    invprefix = "SALE-"
                 ElseIf drc = 2 Then
                     DrRS = WholesaleRS
                     pstring = "wholesaledetail"
-                    jhg = "WHL-"
+                    invprefix = "WHL-"
                 ElseIf drc = 3 Then
                     DrRS = TransferoutRS
                     pstring = "transferoutdetail"
-                    jhg = ParamRs1.Fields("toutreportword").Value + "-"
+                    invprefix = ParamRs1.Fields("toutreportword").Value + "-"
 
                 End If
                 If DrRS.RecordCount > 0 Then DrRS.MoveFirst()
@@ -386,7 +386,7 @@ Partial Public Class PmsRenrevia4
                             If RRS.RecordCount > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 1, "To - " & LTrim((RRS.Fields("pname").Value)) & "  (" & Val(DrRS.Fields("gross").Value) & ")")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, jhg & LTrim(DrRS.Fields("invno").Value))
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, invprefix & LTrim(DrRS.Fields("invno").Value))
                             If PC = 9 Then
                                 ' The sales side mirrors the purchase side: a positive discount
                                 ' goes to column 3 and raises DBal. For example, 100 Dr with a
@@ -467,7 +467,7 @@ Partial Public Class PmsRenrevia4
             End While
             DrRS = Nothing
             pstring = " "
-            jhg = " "
+            invprefix = " "
             Dim jr1 As String = " "
             drc = 1
             ' The five passes pair each detail recordset with its header recordset DrRs1 and
@@ -479,34 +479,34 @@ Partial Public Class PmsRenrevia4
                     DrRs1 = VRS
                     pstring = "moneydetail"
                     jr1 = "[Money]"
-                    jhg = "MRT-"
+                    invprefix = "MRT-"
 
                 ElseIf drc = 2 Then
                     DrRS = JournalRS1
                     DrRs1 = LRS
                     pstring = "journaldetail"
                     jr1 = "Journal"
-                    jhg = "JRL-"
+                    invprefix = "JRL-"
 
                 ElseIf drc = 3 Then
                     DrRS = VoucherRS
                     DrRs1 = JRS
                     pstring = "voucherdetail"
                     jr1 = "Voucher"
-                    jhg = "VHR-"
+                    invprefix = "VHR-"
                 ElseIf drc = 4 Then
                     DrRS = FooterRS
                     DrRs1 = Nothing
                     pstring = "footerdetail"
                     jr1 = ""
-                    jhg = ""
+                    invprefix = ""
 
                 ElseIf drc = 5 Then
                     DrRS = MJournalRS1
                     DrRs1 = Nothing
                     pstring = "mjournaldetail"
                     jr1 = "Mjournal"
-                    jhg = ""
+                    invprefix = ""
 
                 End If
                 If DrRS.RecordCount > 0 Then DrRS.MoveFirst()
@@ -520,7 +520,7 @@ Partial Public Class PmsRenrevia4
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dt3, "dd/MM/yy"))
                             If drc <> 4 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, jhg & LTrim((DrRS.Fields("mno").Value)))
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, invprefix & LTrim((DrRS.Fields("mno").Value)))
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, (DrRS.Fields("type").Value) & "-" & LTrim((DrRS.Fields("mno").Value)))
                             End If

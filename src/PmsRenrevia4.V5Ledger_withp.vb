@@ -50,10 +50,10 @@ Partial Public Class PmsRenrevia4
         Dim Rs5 As New ADODB.Recordset
         Dim drt, crt As Double
         ' opb starts as the opening balance and becomes the running balance (positive means Dr.,
-        ' negative Cr.). copb sums the debit column and layp the credit column; both start at zero
+        ' negative Cr.). copb sums the debit column and crtot the credit column; both start at zero
         ' as VB Doubles do.
-        Dim opb, rst, layp, lays, RT, copb As Double
-        Dim rstr, baad As String
+        Dim opb, rst, crtot, lays, RT, copb As Double
+        Dim rstr, headtable As String
         Dim Reporting, Amtrtn As Double
         Dim Index, reccount As Integer
         Dim qty1, qty2 As Double
@@ -379,7 +379,7 @@ Partial Public Class PmsRenrevia4
 
                             ' Purchases and transfers in: positive freight is a debit in column 6
                             ' and raises opb; negative freight is shown unsigned in column 7 as a
-                            ' credit. Example: freight -25 puts 25 in column 7, adds 25 to layp
+                            ' credit. Example: freight -25 puts 25 in column 7, adds 25 to crtot
                             ' and lowers opb by 25.
                             If PC = 10 Then
                                 If Amtrtn > 0 Then
@@ -388,7 +388,7 @@ Partial Public Class PmsRenrevia4
                                     opb = opb + Amtrtn
                                 Else
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 7, Amtrtn * -1)
-                                    layp = layp + (Amtrtn * -1)
+                                    crtot = crtot + (Amtrtn * -1)
                                     opb = opb - Amtrtn * -1
                                 End If
                             End If
@@ -470,7 +470,7 @@ Partial Public Class PmsRenrevia4
                                 If Amtrtn > 0 Then
 
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 7, Amtrtn)
-                                    layp = layp + Amtrtn
+                                    crtot = crtot + Amtrtn
                                     opb = opb - Amtrtn
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, "")
 
@@ -532,7 +532,7 @@ Partial Public Class PmsRenrevia4
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 7, Amtrtn * -1)
 
-                                layp = layp + (Amtrtn * -1)
+                                crtot = crtot + (Amtrtn * -1)
                                 opb = opb - Amtrtn * -1
 
                             End If
@@ -582,7 +582,7 @@ Partial Public Class PmsRenrevia4
 
                             If Amtrtn > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 7, Amtrtn)
-                                layp = layp + Amtrtn
+                                crtot = crtot + Amtrtn
                                 opb = opb - Amtrtn
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 6, Amtrtn * -1)
@@ -607,7 +607,7 @@ Partial Public Class PmsRenrevia4
 
             rs7 = Nothing
             rstr = " "
-            baad = " "
+            headtable = " "
             Type1 = " "
             PChek = 1
             ' Five posting sources share one loop. rs8 is the header recordset for money, journal
@@ -620,32 +620,32 @@ Partial Public Class PmsRenrevia4
                         rs7 = PmoneyH
                         rs8 = PmoneyHA
                         rstr = "moneydetail"
-                        baad = "[Money]"
+                        headtable = "[Money]"
                         Type1 = "MRT-"
                     Case 2
                         rs7 = PJournalDA
                         rs8 = PjournalHA
                         rstr = "journaldetail"
-                        baad = "Journal"
+                        headtable = "Journal"
                         Type1 = "JRL-"
                     Case 3
                         rs7 = PVoucherDA
                         rs8 = PvoucherHA
                         rstr = "voucherdetail"
-                        baad = "Voucher"
+                        headtable = "Voucher"
                         Type1 = "VHR-"
                     Case 4
                         rs7 = PmodeD
                         rs8 = Nothing
                         rstr = "footerdetail"
-                        baad = ""
+                        headtable = ""
                         Type1 = ""
                     Case 5
 
                         rs7 = PMJournalD
                         rs8 = Nothing
                         rstr = "mjournaldetail"
-                        baad = "Mjournal"
+                        headtable = "Mjournal"
                         Type1 = ""
                 End Select
 
@@ -711,7 +711,7 @@ Partial Public Class PmsRenrevia4
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By " & rs2.Fields("p2str").Value)
 
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 7, rs7.Fields("cramount").Value)
-                                    layp = layp + rs7.Fields("cramount").Value
+                                    crtot = crtot + rs7.Fields("cramount").Value
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, "")
 
                                     opb = opb - rs7.Fields("cramount").Value
@@ -727,9 +727,9 @@ Partial Public Class PmsRenrevia4
                             If Not PChek = 4 Then
                                 prs2 = Nothing
                                 prs2 = New ADODB.Recordset
-                                ' The header row is fetched by mno from the table named in baad,
+                                ' The header row is fetched by mno from the table named in headtable,
                                 ' which supplies the narration for column 9.
-                                prs2.Open("select " & baad & ".* from  " & baad & " where mno='" & Replace(LTrim(rs7.Fields("mno").Value), "'", "''") & "'", CN, 3)
+                                prs2.Open("select " & headtable & ".* from  " & headtable & " where mno='" & Replace(LTrim(rs7.Fields("mno").Value), "'", "''") & "'", CN, 3)
                                 If prs2.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, prs2.Fields("narration").Value)
                                     If prs2.Fields("mop").Value <> "C" Then
@@ -765,7 +765,7 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Row = I
         myform.MSHFlexGrid1.Col = 1
         myform.MSHFlexGrid1.CellFontBold = True
-        myform.MSHFlexGrid1.set_TextMatrix(I, 7, layp)
+        myform.MSHFlexGrid1.set_TextMatrix(I, 7, crtot)
         myform.MSHFlexGrid1.Row = I
         myform.MSHFlexGrid1.Col = 4
         myform.MSHFlexGrid1.CellFontBold = True

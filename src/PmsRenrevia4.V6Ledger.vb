@@ -17,7 +17,7 @@ Partial Public Class PmsRenrevia4
         Dim xMytablep As ADODB.Recordset
         xMytablep = New ADODB.Recordset
         Dim mStr$
-        Dim welemp As Integer
+        Dim colno As Integer
         Dim fld2$
         Dim fld3$
         Dim ky$
@@ -262,10 +262,10 @@ Partial Public Class PmsRenrevia4
         mstr1(5) = "Credit Amt."
         mstr1(6) = "Balance"
         mstr1(7) = "Narration"
-        For welemp = 0 To 6
-            myform.MSHFlexGrid1.set_ColWidth(welemp, 1500)
-            myform.MSHFlexGrid1.set_TextMatrix(0, welemp, mstr1(welemp + 1))
-        Next welemp
+        For colno = 0 To 6
+            myform.MSHFlexGrid1.set_ColWidth(colno, 1500)
+            myform.MSHFlexGrid1.set_TextMatrix(0, colno, mstr1(colno + 1))
+        Next colno
 
         ' Alignment 1 is left-center and 7 is right-center, so the debit, credit and balance
         ' columns line up right.

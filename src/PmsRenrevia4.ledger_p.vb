@@ -27,7 +27,7 @@ Partial Public Class PmsRenrevia4
         Dim r14 As New ADODB.Recordset
         Dim tmp_rsun, tmp_rsund As New ADODB.Recordset
         Dim dat1, dat2 As Date
-        Dim Akountc, Akoutc As Double
+        Dim crtot, drtot As Double
         Dim rpos As Long
         Dim ret As Integer
         Dim brnm As String, p_var As Object
@@ -350,9 +350,9 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.TextMatrix(mc, 1) = "To " + r13.Fields("p2str").Value & "(" & r8.Fields("dramt").Value & ")"
                 myform.MSHFlexGrid1.TextMatrix(mc, 4) = ""
 
-                ' Akoutc accumulates debits and Akountc accumulates credits. Both go only to the
+                ' drtot accumulates debits and crtot accumulates credits. Both go only to the
                 ' TOTAL row. The running balance is carried separately in p_brk.
-                Akoutc = Akoutc + r8.Fields("dramt").Value
+                drtot = drtot + r8.Fields("dramt").Value
                 myform.MSHFlexGrid1.TextMatrix(mc, 3) = r8.Fields("dramt").Value
                 p_brk = p_brk + r8.Fields("dramt").Value
                 If Not IsNothing(r13) Then
@@ -370,7 +370,7 @@ Partial Public Class PmsRenrevia4
                 myform.MSHFlexGrid1.TextMatrix(mc, 1) = "By " + r13.Fields("p2str").Value & "(" & r8.Fields("cramt").Value & ")"
                 myform.MSHFlexGrid1.TextMatrix(mc, 4) = r8.Fields("cramt").Value
 
-                Akountc = Akountc + r8.Fields("cramt").Value
+                crtot = crtot + r8.Fields("cramt").Value
                 myform.MSHFlexGrid1.TextMatrix(mc, 3) = ""
                 p_brk = p_brk - r8.Fields("cramt").Value
                 If Not IsNothing(r13) Then
@@ -1019,13 +1019,13 @@ Partial Public Class PmsRenrevia4
 
         ' Credits go to column 4 and debits to column 3, the same columns used for the individual
         ' entries.
-        myform.MSHFlexGrid1.TextMatrix(mc, 4) = Akountc
+        myform.MSHFlexGrid1.TextMatrix(mc, 4) = crtot
 
         myform.MSHFlexGrid1.row = mc
         myform.MSHFlexGrid1.col = 4
         myform.MSHFlexGrid1.Cellfontbold = True
 
-        myform.MSHFlexGrid1.TextMatrix(mc, 3) = Akoutc
+        myform.MSHFlexGrid1.TextMatrix(mc, 3) = drtot
 
         myform.MSHFlexGrid1.row = mc
         myform.MSHFlexGrid1.col = 5
