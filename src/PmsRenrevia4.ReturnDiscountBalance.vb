@@ -25,8 +25,8 @@ Partial Public Class PmsRenrevia4
         Dim rscommision As New ADODB.Recordset
         Dim rsfooter As New ADODB.Recordset
         Dim rsfooter2 As New ADODB.Recordset
-        Dim mutall3 As New ADODB.Recordset
-        Dim rsseasonf1 As New ADODB.Recordset
+        Dim rsparty As New ADODB.Recordset
+        Dim rscompany As New ADODB.Recordset
         Dim rsout2cashdisc As New ADODB.Recordset
         Dim rsout2adischarge As New ADODB.Recordset
         Dim rspurcashdisc As New ADODB.Recordset
@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
         Dim rsbill7 As New ADODB.Recordset
         Dim rsbill5 As New ADODB.Recordset
         Dim fdrpbillot3 As Double, fcrpbillot3 As Double, fdrpbillot4 As Double, fcrpbillot4 As Double
-        Dim mynfctbal As Double, mynfdctbal As Double, mynvtotfjnlcramount As Double, mynvtotfjnldramount As Double
+        Dim moneycr As Double, moneydr As Double, vouchercr As Double, footerdr As Double
         Dim d11title As String
         Dim ftotal As Double
         Dim rssaledisc As Double, rswholesaledisc As Double, rspurchasedisc As Double, rscoutout2cashdisc As Double, rspurgodpluschal As Double, rsreturngodpluschal As Double
@@ -49,42 +49,42 @@ Partial Public Class PmsRenrevia4
         rsopeningcredit = 0
         rssaledisc = 0
         If Not IsNothing(xMytablep333) Then
-            mutall3 = Nothing
-            mutall3 = New ADODB.Recordset
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
             ' Cloning lets the Filter below apply to this copy only, so the caller's recordset
             ' keeps its own view and position.
-            mutall3 = xMytablep333.Clone
-            mutall3.Filter = "pcode =" & acc
+            rsparty = xMytablep333.Clone
+            rsparty.Filter = "pcode =" & acc
         Else
             querystr = "select * from party where pcode=" & acc & " order by pname"
-            If mutall3.State = 1 Then mutall3.Close()
-            mutall3 = Nothing
-            mutall3 = New ADODB.Recordset
+            If rsparty.State = 1 Then rsparty.Close()
+            rsparty = Nothing
+            rsparty = New ADODB.Recordset
             ' Cursor type 3 (static) is needed so RecordCount returns a real count for the check
             ' below; a forward-only cursor reports -1.
-            mutall3.Open(querystr, cnz, 3)
+            rsparty.Open(querystr, cnz, 3)
         End If
         If Not IsNothing(xMytablec11000) Then
-            rsseasonf1 = Nothing
-            rsseasonf1 = New ADODB.Recordset
-            rsseasonf1 = xMytablec11000.Clone
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany = xMytablec11000.Clone
         Else
-            If rsseasonf1.State = 1 Then rsseasonf1.Close()
+            If rscompany.State = 1 Then rscompany.Close()
             querystr = "select * from company"
-            rsseasonf1 = Nothing
-            rsseasonf1 = New ADODB.Recordset
-            rsseasonf1.Open(querystr, cnz, 3)
+            rscompany = Nothing
+            rscompany = New ADODB.Recordset
+            rscompany.Open(querystr, cnz, 3)
         End If
         ' No party row for acc means there is no balance to build, so nothing is returned.
-        If mutall3.RecordCount <= 0 Then
+        If rsparty.RecordCount <= 0 Then
             Exit Function
         End If
         ' The financial-year start is read from the first company row.
-        gvsDate = rsseasonf1.Fields("yearfrom").Value
+        gvsDate = rscompany.Fields("yearfrom").Value
         gdate22 = cdtt2
         ' The opening balance is taken as debit minus credit, so a credit opening gives a negative
         ' figure.
-        rsopeningdebit = mutall3.Fields("dropening").Value - mutall3.Fields("cropening").Value
+        rsopeningdebit = rsparty.Fields("dropening").Value - rsparty.Fields("cropening").Value
         ' When the whole range ends before the year starts, no transactions are summed. The
         ' opening figure is returned unformatted and without rounding.
         If gvsDate > cdtt2 Then
@@ -217,12 +217,12 @@ Partial Public Class PmsRenrevia4
         rsjournal2.Open(querystr, cnz, 3)
         ' Each detail total gets the same Null-to-zero and two-decimal rounding as the discount
         ' totals.
-        If IsDBNull(rsbill7.Fields("mfromtot").Value) Then mynfctbal = 0 _
-            Else mynfctbal = CDbl(Format(rsbill7.Fields("mfromtot").Value, "#########0.00"))
-        If IsDBNull(rsvoucher.Fields("vfromtot").Value) Then mynvtotfjnlcramount = 0 _
-            Else mynvtotfjnlcramount = CDbl(Format(rsvoucher.Fields("vfromtot").Value, "##########0.00"))
-        If IsDBNull(rsbill5.Fields("mtotot").Value) Then mynfdctbal = 0 _
-            Else mynfdctbal = CDbl(Format(rsbill5.Fields("mtotot").Value, "#########0.00"))
+        If IsDBNull(rsbill7.Fields("mfromtot").Value) Then moneycr = 0 _
+            Else moneycr = CDbl(Format(rsbill7.Fields("mfromtot").Value, "#########0.00"))
+        If IsDBNull(rsvoucher.Fields("vfromtot").Value) Then vouchercr = 0 _
+            Else vouchercr = CDbl(Format(rsvoucher.Fields("vfromtot").Value, "##########0.00"))
+        If IsDBNull(rsbill5.Fields("mtotot").Value) Then moneydr = 0 _
+            Else moneydr = CDbl(Format(rsbill5.Fields("mtotot").Value, "#########0.00"))
         If IsDBNull(rsvoucher2.Fields("vtotot").Value) Then ftotal = 0 _
             Else ftotal = CDbl(Format(rsvoucher2.Fields("vtotot").Value, "#########0.00"))
         If IsDBNull(rsmoneydetail.Fields("vfromtot").Value) Then fcrpbillot4 = 0 _
@@ -231,8 +231,8 @@ Partial Public Class PmsRenrevia4
             Else fdrpbillot3 = CDbl(Format(rsjournal.Fields("vtotot").Value, "#########0.00"))
         If IsDBNull(rsfooter.Fields("vfromtot").Value) Then cropeningbal = 0 _
             Else cropeningbal = CDbl(Format(rsfooter.Fields("vfromtot").Value, "########0.00"))
-        If IsDBNull(rsfooter2.Fields("vtotot").Value) Then mynvtotfjnldramount = 0 _
-            Else mynvtotfjnldramount = CDbl(Format(rsfooter2.Fields("vtotot").Value, "#########0.00"))
+        If IsDBNull(rsfooter2.Fields("vtotot").Value) Then footerdr = 0 _
+            Else footerdr = CDbl(Format(rsfooter2.Fields("vtotot").Value, "#########0.00"))
         If IsDBNull(rsmjournal.Fields("vfromtot").Value) Then fcrpbillot3 = 0 _
             Else fcrpbillot3 = CDbl(Format(rsmjournal.Fields("vfromtot").Value, "#########0.00"))
         ' The balance adds the detail debits, the opening figure and the sale, wholesale and
@@ -242,8 +242,8 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(rsjournal2.Fields("vtotot").Value) Then fdrpbillot4 = 0 _
           Else fdrpbillot4 = CDbl(Format(rsjournal2.Fields("vtotot").Value, "#########0.00"))
         '***********new calculation amount start*************
-        NewBal = (Val(mynfdctbal) + Val(ftotal) + Val(fdrpbillot3) + Val(mynvtotfjnldramount) + Val(fdrpbillot4) + Val(rsopeningdebit) + Val(rsiofsale) + Val(rssaledisc) + Val(rswholesaledisc) + Val(rspurgodpluschal)) - _
-               (Val(mynfctbal) + Val(mynvtotfjnlcramount) + Val(fcrpbillot4) + Val(cropeningbal) + Val(fcrpbillot3) + Val(rsiofpurchase) + Val(rsiofpreturn) + Val(rsiofsreturn) + Val(rsreturngodpluschal) + Val(rspurchasedisc) + Val(rscoutout2cashdisc))
+        NewBal = (Val(moneydr) + Val(ftotal) + Val(fdrpbillot3) + Val(footerdr) + Val(fdrpbillot4) + Val(rsopeningdebit) + Val(rsiofsale) + Val(rssaledisc) + Val(rswholesaledisc) + Val(rspurgodpluschal)) - _
+               (Val(moneycr) + Val(vouchercr) + Val(fcrpbillot4) + Val(cropeningbal) + Val(fcrpbillot3) + Val(rsiofpurchase) + Val(rsiofpreturn) + Val(rsiofsreturn) + Val(rsreturngodpluschal) + Val(rspurchasedisc) + Val(rscoutout2cashdisc))
         '***********new calculation amount end hree*************
         If cnz.State = 1 Then
             cnz.Close()

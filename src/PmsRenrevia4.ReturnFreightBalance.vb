@@ -97,10 +97,10 @@ Partial Public Class PmsRenrevia4
             ' From here s holds the range start instead of the year start.
             s = cdtt
 
-            Dim vfgg As String
+            Dim amtfield As String
 
             If acc = 10 Then
-                vfgg = "frieght"
+                amtfield = "frieght"
 
             End If
 
@@ -109,13 +109,13 @@ Partial Public Class PmsRenrevia4
             ' month-day-year for the # literal, which Access reads month first. This holds only
             ' while the current culture formats dates as dd/mm/yyyy with two-digit day and month.
             ' BETWEEN includes both end dates.
-            fldq = "select sum(sale." & vfgg & ") as billtot from  sale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
+            fldq = "select sum(sale." & amtfield & ") as billtot from  sale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
             If rs333.State = 1 Then rs333.Close()
             rs333 = Nothing
             rs333 = New ADODB.Recordset
             rs333.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(purchase." & vfgg & ") as billtot from  purchase where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
+            fldq = "select sum(purchase." & amtfield & ") as billtot from  purchase where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
             If rsfr1.State = 1 Then rsfr1.Close()
             rsfr1 = Nothing
             rsfr1 = New ADODB.Recordset
@@ -123,19 +123,19 @@ Partial Public Class PmsRenrevia4
 
             ' Transfers, credit notes and debit notes count only when postinginaccount is true.
             ' Sale, purchase and wholesale freight count regardless of that flag.
-            fldq = "select sum(transferout." & vfgg & ") as billtot from  transferout where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(transferout." & amtfield & ") as billtot from  transferout where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
             If rsfr3.State = 1 Then rsfr3.Close()
             rsfr3 = Nothing
             rsfr3 = New ADODB.Recordset
             rsfr3.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(transferin." & vfgg & ") as billtot from  transferin where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(transferin." & amtfield & ") as billtot from  transferin where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
             If rsfr4.State = 1 Then rsfr4.Close()
             rsfr4 = Nothing
             rsfr4 = New ADODB.Recordset
             rsfr4.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(wholesale." & vfgg & ") as billtot from  wholesale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#"
+            fldq = "select sum(wholesale." & amtfield & ") as billtot from  wholesale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#"
             If rsfr7.State = 1 Then rsfr7.Close()
             rsfr7 = Nothing
             rsfr7 = New ADODB.Recordset

@@ -42,7 +42,7 @@ Partial Public Class PmsRenrevia4
         Dim rsdistrict As New ADODB.Recordset
         Dim rsparameter As New ADODB.Recordset
         Dim rsdate As Date
-        Dim vewgodqty As Double
+        Dim accbal As Double
         Dim cpcode As Double
         Dim pcode As Long = 0
         Dim accountype As Long = 0
@@ -396,12 +396,12 @@ Partial Public Class PmsRenrevia4
             Next
             If postyn = 1 Then
 
-                vewgodqty = MR_ReturnBalanceTaxSumm(constring, pcode, cdt1, rspurac, rssaleac)
-                bal = vewgodqty
-                If vewgodqty >= 0 Then
-                    balDr = vewgodqty
+                accbal = MR_ReturnBalanceTaxSumm(constring, pcode, cdt1, rspurac, rssaleac)
+                bal = accbal
+                If accbal >= 0 Then
+                    balDr = accbal
                 Else
-                    balCr = vewgodqty * -1
+                    balCr = accbal * -1
                 End If
                 grpBal = grpBal + bal
                 If bal >= 0 Then
@@ -417,14 +417,14 @@ Partial Public Class PmsRenrevia4
                 dtTmp6 = MR_ReturnTaxSumm(constring, pcode, dtTmp1, dttmp2, 1, rspurac, rssaleac)
                 dtTmp5 = dtTmp5 + dtTmp6
                 tottaxval2 = tottaxval2 + dtTmp5
-                vewgodqty = vewgodqty + dtTmp5
+                accbal = accbal + dtTmp5
                 cpcode = cpcode + dtTmp5
 
                 dtTmp5 = 0
                 dtTmp6 = MR_ReturnTaxSumm(constring, pcode, dtTmp1, dttmp2, 2, rspurac, rssaleac)
                 dtTmp5 = dtTmp5 + dtTmp6
                 tottaxval = tottaxval + (dtTmp5 * -1)
-                vewgodqty = vewgodqty - (dtTmp5 * -1)
+                accbal = accbal - (dtTmp5 * -1)
                 cpcode = cpcode - (dtTmp5 * -1)
 
                 opDr = opDr + balDr
@@ -439,12 +439,12 @@ Partial Public Class PmsRenrevia4
                 grpCredit = grpCredit + tottaxval
                 grpDebit = grpDebit + tottaxval2
 
-                If vewgodqty > 0 Then
-                    grandDr = grandDr + vewgodqty
-                    grpClDr = grpClDr + vewgodqty
+                If accbal > 0 Then
+                    grandDr = grandDr + accbal
+                    grpClDr = grpClDr + accbal
                 Else
-                    grandCr = grandCr + (vewgodqty * -1)
-                    grpClCr = grpClCr + (vewgodqty * -1)
+                    grandCr = grandCr + (accbal * -1)
+                    grpClCr = grpClCr + (accbal * -1)
                 End If
             Else
                 lngRecs = 0
@@ -456,7 +456,7 @@ Partial Public Class PmsRenrevia4
                     balCr = 0
                     tottaxval = 0
                     tottaxval2 = 0
-                    vewgodqty = 0
+                    accbal = 0
                     postflag = 0
                     pcode = rsparty.Fields("pcode").Value
                     rsparty1 = Nothing
@@ -480,25 +480,25 @@ Partial Public Class PmsRenrevia4
 
                         accountype = rsparty1.Fields("accounttype").Value
                         If accountype = 20 Then
-                            vewgodqty = 0
+                            accbal = 0
                             If mityn = False Then
                                 rsstockinhandclo2.Filter = "accnt=" & pcode
                                 If rsstockinhandclo2.State = 1 Then
                                     If rsstockinhandclo2.RecordCount > 0 Then
-                                        vewgodqty = rsstockinhandclo2.Fields(pcode.ToString).Value
+                                        accbal = rsstockinhandclo2.Fields(pcode.ToString).Value
                                     End If
                                 End If
                                 rsstockinhandclo2.Filter = ADODB.FilterGroupEnum.adFilterNone
                             ElseIf mityn = True Then
                                 rspurac.Filter = "pcode=" & pcode
-                                vewgodqty = Val(rspurac.Fields("dropening").Value.ToString) - Val(rspurac.Fields("cropening").Value.ToString)
+                                accbal = Val(rspurac.Fields("dropening").Value.ToString) - Val(rspurac.Fields("cropening").Value.ToString)
                                 rspurac.Filter = ADODB.FilterGroupEnum.adFilterNone
                             End If
                             If mityn = False Then
                                 rsopcr.Filter = "pcode=" & LTrim(Str(pcode))
                                 If rsopcr.State = 1 Then
                                     If rsopcr.RecordCount > 0 Then
-                                        vewgodqty = vewgodqty - Val(rsopcr.Fields("mfromtot2").Value.ToString)
+                                        accbal = accbal - Val(rsopcr.Fields("mfromtot2").Value.ToString)
                                     End If
                                 End If
                                 rsopcr.Filter = ADODB.FilterGroupEnum.adFilterNone
@@ -506,40 +506,40 @@ Partial Public Class PmsRenrevia4
                                 rsopdr.Filter = "pcode=" & LTrim(Str(pcode))
                                 If rsopdr.State = 1 Then
                                     If rsopdr.RecordCount > 0 Then
-                                        vewgodqty = vewgodqty + Val(rsopdr.Fields("mtotot2").Value.ToString)
+                                        accbal = accbal + Val(rsopdr.Fields("mtotot2").Value.ToString)
                                     End If
                                 End If
                                 rsopdr.Filter = ADODB.FilterGroupEnum.adFilterNone
                             End If
 
                         ElseIf pcode = 8 Then
-                            vewgodqty = MR_ReturnRoundBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
+                            accbal = MR_ReturnRoundBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
                         ElseIf pcode = 9 Then
-                            vewgodqty = MR_ReturnDiscountBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
+                            accbal = MR_ReturnDiscountBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
                         ElseIf pcode = 10 Then
-                            vewgodqty = MR_ReturnFreightBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
+                            accbal = MR_ReturnFreightBalance(constring, pcode, yearfrom, cdt1.AddDays(-1), rspurac, rssaleac)
                         ElseIf pcode = 4 Then
                             If stype = 1 Then
-                                vewgodqty = MR_ReturnOpeningStockValueTotal(constring, yearfrom, cdt1.AddDays(-1), 1)
+                                accbal = MR_ReturnOpeningStockValueTotal(constring, yearfrom, cdt1.AddDays(-1), 1)
                                 If rsparameter.Fields("opstockvalue").Value <> 0 Then
-                                    vewgodqty = rsparameter.Fields("opstockvalue").Value
+                                    accbal = rsparameter.Fields("opstockvalue").Value
                                 End If
-                                vewgodqty = InputBox("Enter Opening Stock Value", "", Format(vewgodqty, "#########0.00"))
+                                accbal = InputBox("Enter Opening Stock Value", "", Format(accbal, "#########0.00"))
                                 If rsparameter.Fields("opstockvalue").Value = 0 Then
-                                    sql = "update parameter set opstockvalue=" & vewgodqty
+                                    sql = "update parameter set opstockvalue=" & accbal
                                     dbconn.Execute(sql)
                                 End If
                             Else
-                                vewgodqty = 0
+                                accbal = 0
                             End If
                         Else
-                            vewgodqty = MR_ReturnBalance(constring, pcode, cdt1, 1, 1, rspurac, rssaleac)
+                            accbal = MR_ReturnBalance(constring, pcode, cdt1, 1, 1, rspurac, rssaleac)
                         End If
-                        bal = vewgodqty
-                        If vewgodqty >= 0 Then
-                            balDr = vewgodqty
+                        bal = accbal
+                        If accbal >= 0 Then
+                            balDr = accbal
                         Else
-                            balCr = vewgodqty * (-1)
+                            balCr = accbal * (-1)
                         End If
                         pname = rsparty1.Fields("pname").Value
                         rsparty1 = Nothing
@@ -561,7 +561,7 @@ Partial Public Class PmsRenrevia4
                         End If
                         If Not IsDBNull(rspur.Fields("puractot").Value) Then
                             tottaxval2 = tottaxval2 + rspur.Fields("puractot").Value
-                            vewgodqty = vewgodqty + rspur.Fields("puractot").Value
+                            accbal = accbal + rspur.Fields("puractot").Value
                             cpcode = cpcode + rspur.Fields("puractot").Value
                         End If
 
@@ -578,7 +578,7 @@ Partial Public Class PmsRenrevia4
                         End If
                         If Not IsDBNull(rstrfinac.Fields("puractot").Value) Then
                             tottaxval2 = tottaxval2 + rstrfinac.Fields("puractot").Value
-                            vewgodqty = vewgodqty + rstrfinac.Fields("puractot").Value
+                            accbal = accbal + rstrfinac.Fields("puractot").Value
                             cpcode = cpcode + rstrfinac.Fields("puractot").Value
                         End If
                         If rspur.State = 1 Then rspur.Close()
@@ -591,7 +591,7 @@ Partial Public Class PmsRenrevia4
                         rscreditac.Open(sql, dbconn, ADODB.CursorTypeEnum.adOpenStatic)
                         If Not IsDBNull(rscreditac.Fields("puractot").Value) Then
                             tottaxval2 = tottaxval2 + rscreditac.Fields("puractot").Value
-                            vewgodqty = vewgodqty + rscreditac.Fields("puractot").Value
+                            accbal = accbal + rscreditac.Fields("puractot").Value
                             cpcode = cpcode + rscreditac.Fields("puractot").Value
                         End If
                         If rscreditac.State = 1 Then rscreditac.Close()
@@ -603,7 +603,7 @@ Partial Public Class PmsRenrevia4
                         rssale.Open(sql, dbconn, ADODB.CursorTypeEnum.adOpenStatic)
                         If Not IsDBNull(rssale.Fields("saleactot").Value) Then
                             tottaxval = tottaxval + rssale.Fields("saleactot").Value
-                            vewgodqty = vewgodqty - rssale.Fields("saleactot").Value
+                            accbal = accbal - rssale.Fields("saleactot").Value
                             cpcode = cpcode - rssale.Fields("saleactot").Value
                         End If
                         sql = "select sum(wholesale.total - wholesale.prodwisediscount) as saleactot from  wholesale where invdate between # " & P_Dt1 & "# and # " & P_Dt2 & " #"
@@ -612,7 +612,7 @@ Partial Public Class PmsRenrevia4
                         rssalewholedr.Open(sql, dbconn, ADODB.CursorTypeEnum.adOpenStatic)
                         If Not IsDBNull(rssalewholedr.Fields("saleactot").Value) Then
                             tottaxval = tottaxval + rssalewholedr.Fields("saleactot").Value
-                            vewgodqty = vewgodqty - rssalewholedr.Fields("saleactot").Value
+                            accbal = accbal - rssalewholedr.Fields("saleactot").Value
                             cpcode = cpcode - rssalewholedr.Fields("saleactot").Value
                         End If
                         sql = "select sum(transferout.total - transferout.prodwisediscount) as saleactot from  transferout where invdate between # " & P_Dt1 & "# and # " & P_Dt2 & " # and postinginaccount = true "
@@ -621,7 +621,7 @@ Partial Public Class PmsRenrevia4
                         rsstroutdr.Open(sql, dbconn, ADODB.CursorTypeEnum.adOpenStatic)
                         If Not IsDBNull(rsstroutdr.Fields("saleactot").Value) Then
                             tottaxval = tottaxval + rsstroutdr.Fields("saleactot").Value
-                            vewgodqty = vewgodqty - rsstroutdr.Fields("saleactot").Value
+                            accbal = accbal - rsstroutdr.Fields("saleactot").Value
                             cpcode = cpcode - rsstroutdr.Fields("saleactot").Value
                         End If
 
@@ -636,7 +636,7 @@ Partial Public Class PmsRenrevia4
                         rsdebitac.Open(sql, dbconn, ADODB.CursorTypeEnum.adOpenStatic)
                         If Not IsDBNull(rsdebitac.Fields("saleactot").Value) Then
                             tottaxval = tottaxval + rsdebitac.Fields("saleactot").Value
-                            vewgodqty = vewgodqty - rsdebitac.Fields("saleactot").Value
+                            accbal = accbal - rsdebitac.Fields("saleactot").Value
                             cpcode = cpcode - rsdebitac.Fields("saleactot").Value
                         End If
                         If rsdebitac.State = 1 Then rsdebitac.Close()
@@ -651,14 +651,14 @@ Partial Public Class PmsRenrevia4
                         dtTmp6 = MR_ReturnRound(constring, pcode, dtTmp1, dttmp2, 1, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval2 = tottaxval2 + dtTmp5
-                        vewgodqty = vewgodqty + dtTmp5
+                        accbal = accbal + dtTmp5
                         cpcode = cpcode + dtTmp5
 
                         dtTmp5 = 0
                         dtTmp6 = MR_ReturnRound(constring, pcode, dtTmp1, dttmp2, 2, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval = tottaxval + (dtTmp5 * -1)
-                        vewgodqty = vewgodqty - (dtTmp5 * -1)
+                        accbal = accbal - (dtTmp5 * -1)
                         cpcode = cpcode - (dtTmp5 * -1)
 
                     ElseIf pcode = 9 Then
@@ -669,14 +669,14 @@ Partial Public Class PmsRenrevia4
                         dtTmp6 = MR_ReturnDiscount(constring, pcode, dtTmp1, dttmp2, 1, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval2 = tottaxval2 + dtTmp5
-                        vewgodqty = vewgodqty + dtTmp5
+                        accbal = accbal + dtTmp5
                         cpcode = cpcode + dtTmp5
 
                         dtTmp5 = 0
                         dtTmp6 = MR_ReturnDiscount(constring, pcode, dtTmp1, dttmp2, 2, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval = tottaxval + (dtTmp5 * -1)
-                        vewgodqty = vewgodqty - (dtTmp5 * -1)
+                        accbal = accbal - (dtTmp5 * -1)
                         cpcode = cpcode - (dtTmp5 * -1)
 
                     ElseIf pcode = 10 Then
@@ -687,14 +687,14 @@ Partial Public Class PmsRenrevia4
                         dtTmp6 = MR_ReturnFreight(constring, pcode, dtTmp1, dttmp2, 1, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval2 = tottaxval2 + dtTmp5
-                        vewgodqty = vewgodqty + dtTmp5
+                        accbal = accbal + dtTmp5
                         cpcode = cpcode + dtTmp5
 
                         dtTmp5 = 0
                         dtTmp6 = MR_ReturnFreight(constring, pcode, dtTmp1, dttmp2, 2, rspurac, rssaleac)
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval = tottaxval + (dtTmp5 * -1)
-                        vewgodqty = vewgodqty - (dtTmp5 * -1)
+                        accbal = accbal - (dtTmp5 * -1)
                         cpcode = cpcode - (dtTmp5 * -1)
                     End If
 
@@ -726,7 +726,7 @@ Partial Public Class PmsRenrevia4
 
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval2 = tottaxval2 + dtTmp5
-                        vewgodqty = vewgodqty + dtTmp5
+                        accbal = accbal + dtTmp5
                         cpcode = cpcode + dtTmp5
 
                         dtTmp5 = 0
@@ -749,7 +749,7 @@ Partial Public Class PmsRenrevia4
 
                         dtTmp5 = dtTmp5 + dtTmp6
                         tottaxval = tottaxval + dtTmp5
-                        vewgodqty = vewgodqty - dtTmp5
+                        accbal = accbal - dtTmp5
                         cpcode = cpcode - dtTmp5
 
                     End If
@@ -832,14 +832,14 @@ Partial Public Class PmsRenrevia4
                         If rsttrsdb1.State = 1 Then
                             If Not IsDBNull(rsttrsdb1.Fields("mtotto2").Value) Then
                                 tottaxval2 = tottaxval2 + rsttrsdb1.Fields("mtotto2").Value
-                                vewgodqty = vewgodqty + rsttrsdb1.Fields("mtotto2").Value
+                                accbal = accbal + rsttrsdb1.Fields("mtotto2").Value
                                 cpcode = cpcode + rsttrsdb1.Fields("mtotto2").Value
                             End If
                         End If
                         If rsttrscr1.State = 1 Then
                             If Not IsDBNull(rsttrscr1.Fields("mtotfrom2").Value) Then
                                 tottaxval = tottaxval + rsttrscr1.Fields("mtotfrom2").Value
-                                vewgodqty = vewgodqty - rsttrscr1.Fields("mtotfrom2").Value
+                                accbal = accbal - rsttrscr1.Fields("mtotfrom2").Value
                                 cpcode = cpcode - rsttrscr1.Fields("mtotfrom2").Value
                             End If
                         End If
@@ -849,7 +849,7 @@ Partial Public Class PmsRenrevia4
                     If rssalew.State = 1 Then
                         If Not IsDBNull(rssalew.Fields("saletot2").Value) Then
                             tottaxval2 = tottaxval2 + rssalew.Fields("saletot2").Value
-                            vewgodqty = vewgodqty + rssalew.Fields("saletot2").Value
+                            accbal = accbal + rssalew.Fields("saletot2").Value
                             cpcode = cpcode + rssalew.Fields("saletot2").Value
                         End If
                     End If
@@ -857,7 +857,7 @@ Partial Public Class PmsRenrevia4
                     If rspurw.State = 1 Then
                         If Not IsDBNull(rspurw.Fields("purtot2").Value) Then
                             tottaxval = tottaxval + rspurw.Fields("purtot2").Value
-                            vewgodqty = vewgodqty - rspurw.Fields("purtot2").Value
+                            accbal = accbal - rspurw.Fields("purtot2").Value
                             cpcode = cpcode - rspurw.Fields("purtot2").Value
                         End If
                     End If
@@ -871,7 +871,7 @@ Partial Public Class PmsRenrevia4
                             Exit Sub
                         End If
                         If stype = 1 Then
-                            If (balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or vewgodqty <> 0 Or gtype = 0) And lngCount = 1 Then
+                            If (balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or accbal <> 0 Or gtype = 0) And lngCount = 1 Then
                                 myForm.MSHFlexGrid1.row = lngrows
                                 myForm.MSHFlexGrid1.col = 1
                                 myForm.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -908,16 +908,16 @@ Partial Public Class PmsRenrevia4
                             grpCredit = grpCredit + tottaxval
                             grpDebit = grpDebit + tottaxval2
 
-                            If vewgodqty > 0 Then
-                                myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(Val(vewgodqty), "########0.00"))
+                            If accbal > 0 Then
+                                myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(Val(accbal), "########0.00"))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format(0, "########0.00"))
-                                grandDr = grandDr + Format(vewgodqty, "##########0.00")
-                                grpClDr = grpClDr + vewgodqty
+                                grandDr = grandDr + Format(accbal, "##########0.00")
+                                grpClDr = grpClDr + accbal
                             Else
-                                myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format((Val(vewgodqty) * -1), "########0.00"))
+                                myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format((Val(accbal) * -1), "########0.00"))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(0, "########0.00"))
-                                grandCr = grandCr + Format((vewgodqty * -1), "###########0.00")
-                                grpClCr = grpClCr + (vewgodqty * -1)
+                                grandCr = grandCr + Format((accbal * -1), "###########0.00")
+                                grpClCr = grpClCr + (accbal * -1)
                             End If
                             myForm.MSHFlexGrid1.Rows = myForm.MSHFlexGrid1.Rows + 1
                             lngrows = lngrows + 1
@@ -947,16 +947,16 @@ Partial Public Class PmsRenrevia4
                         grpCredit = grpCredit + tottaxval
                         grpDebit = grpDebit + tottaxval2
 
-                        If vewgodqty > 0 Then
-                            grandDr = grandDr + vewgodqty
-                            grpClDr = grpClDr + vewgodqty
+                        If accbal > 0 Then
+                            grandDr = grandDr + accbal
+                            grpClDr = grpClDr + accbal
                         Else
-                            grandCr = grandCr + (vewgodqty * -1)
-                            grpClCr = grpClCr + (vewgodqty * -1)
+                            grandCr = grandCr + (accbal * -1)
+                            grpClCr = grpClCr + (accbal * -1)
                         End If
 
                         If k = 1 Then
-                            If (balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or vewgodqty <> 0 Or gtype = 0) And lngCount = 1 Then
+                            If (balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or accbal <> 0 Or gtype = 0) And lngCount = 1 Then
                                 myForm.MSHFlexGrid1.row = lngrows
                                 myForm.MSHFlexGrid1.col = 1
                                 myForm.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -965,7 +965,7 @@ Partial Public Class PmsRenrevia4
                                 lngrows = lngrows + 1
                                 lngCount = 2
                             End If
-                            If balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or vewgodqty <> 0 Or gtype = 0 Then
+                            If balDr <> 0 Or balCr <> 0 Or tottaxval <> 0 Or tottaxval2 <> 0 Or accbal <> 0 Or gtype = 0 Then
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 0, LTrim(RTrim(Str(rsparty.Fields("pcode").Value))))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 1, LTrim(RTrim(rsparty.Fields("pname").Value)))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 2, strpname)
@@ -975,11 +975,11 @@ Partial Public Class PmsRenrevia4
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 4, Format(balCr, "#########0.00"))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 5, Format(tottaxval2, "########0.00"))
                                 myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 6, Format(tottaxval, "########0.00"))
-                                If vewgodqty > 0 Then
-                                    myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(Val(vewgodqty), "########0.00"))
+                                If accbal > 0 Then
+                                    myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(Val(accbal), "########0.00"))
                                     myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format(0, "########0.00"))
                                 Else
-                                    myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format((Val(vewgodqty) * -1), "########0.00"))
+                                    myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 8, Format((Val(accbal) * -1), "########0.00"))
                                     myForm.MSHFlexGrid1.set_TextMatrix(lngrows, 7, Format(0, "########0.00"))
                                 End If
                                 myForm.MSHFlexGrid1.Rows = myForm.MSHFlexGrid1.Rows + 1
