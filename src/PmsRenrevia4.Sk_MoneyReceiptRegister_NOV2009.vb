@@ -17,8 +17,8 @@ Partial Public Class PmsRenrevia4
         Dim cA As String
         Dim cAdate As String
         Dim cA1, cA2 As Double, cB As Integer, cC As Integer, cD As Integer, cE As Integer, cF As String, cG As String, cH As String, cI As String, cJ As String, cK As String, cL As String
-        Dim cM As Double, bear As Double
-        Dim cO, cOabdays As Double, cP As Long, cQ As Long, cR As Integer, cS As Long, cT As String, cU As String
+        Dim cM As Double, grpdrtot As Double
+        Dim cO, linedramt As Double, cP As Long, cQ As Long, cR As Integer, cS As Long, cT As String, cU As String
         Dim iCols, iCrCol, iGroups As Integer, cLastMno As String
         Dim cV As New ADODB.Recordset
         If letterformat = 0 Then myform.Show() Else myform.Hide()
@@ -169,7 +169,7 @@ Partial Public Class PmsRenrevia4
                             .MSHFlexGrid1.row = cB
                             .MSHFlexGrid1.col = 3
                             .MSHFlexGrid1.cellfontbold = True
-                            .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(bear), "########0.00")
+                            .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(grpdrtot), "########0.00")
                             .MSHFlexGrid1.row = cB
                             .MSHFlexGrid1.col = 4
                             .MSHFlexGrid1.cellfontbold = True
@@ -191,7 +191,7 @@ Partial Public Class PmsRenrevia4
                         ' (CR) build up across all groups.
                         cD = 0
                         cM = 0.0#
-                        bear = 0.0#
+                        grpdrtot = 0.0#
 
                         iGroups = iGroups + 1
 
@@ -259,19 +259,19 @@ Partial Public Class PmsRenrevia4
 
 
                     If Not IsDBNull(cV.Fields("dramount").Value) AndAlso cV.Fields("dramount").Value.ToString() <> "" Then
-                        cOabdays = cV.Fields("Dramount").Value
+                        linedramt = cV.Fields("Dramount").Value
                     Else
-                        cOabdays = 0.0
+                        linedramt = 0.0
                     End If
 
                     ' Each running total is reformatted to two decimals after every addition, so
                     ' totals are sums of rounded values.
-                    bear = Val(bear) + Val(cOabdays)
-                    bear = Format(Val(bear), "########0.00")
+                    grpdrtot = Val(grpdrtot) + Val(linedramt)
+                    grpdrtot = Format(Val(grpdrtot), "########0.00")
                     cM = Val(cM) + Val(cO)
                     cM = Format(Val(cM), "########0.00")
 
-                    cA2 = Val(cA2) + Val(cOabdays)
+                    cA2 = Val(cA2) + Val(linedramt)
                     cA2 = Format(Val(cA2), "########0.00")
 
                     cA1 = Val(cA1) + Val(cO)
@@ -282,13 +282,13 @@ Partial Public Class PmsRenrevia4
                     ' In summary mode the group row is overwritten on every record. Once the group
                     ' ends, it holds the group's DR and CR totals.
                     If P_Rt1 = 1 Then
-                        .MSHFlexGrid1.TextMatrix(cB, 1) = Format(Val(bear), "########0.00")
+                        .MSHFlexGrid1.TextMatrix(cB, 1) = Format(Val(grpdrtot), "########0.00")
                         .MSHFlexGrid1.TextMatrix(cB, 2) = Format(Val(cM), "########0.00")
 
                     ElseIf P_Rt1 = 2 Then
                         ' In detail mode each row shows only that line's own amounts, not running
                         ' totals.
-                        .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(cOabdays), "########0.00")
+                        .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(linedramt), "########0.00")
                         .MSHFlexGrid1.TextMatrix(cB, 4) = Format(Val(cO), "########0.00")
                     End If
                     cLastMno = cV.Fields("Mno").Value
@@ -309,7 +309,7 @@ Partial Public Class PmsRenrevia4
                     .MSHFlexGrid1.row = cB
                     .MSHFlexGrid1.col = 3
                     .MSHFlexGrid1.cellfontbold = True
-                    .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(bear), "########0.00")
+                    .MSHFlexGrid1.TextMatrix(cB, 3) = Format(Val(grpdrtot), "########0.00")
 
                     .MSHFlexGrid1.row = cB
                     .MSHFlexGrid1.col = 4
