@@ -62,10 +62,10 @@ Partial Public Class PmsRenrevia4
         Dim subsur As Object
         Dim nsurcharge As Object
         Dim taxtosum As Object
-        Dim surname As Object
+        Dim taxsurcode As Object
         Dim after As Object
         Dim calcon As Object
-        Dim perlie As Object
+        Dim lessper As Object
         Dim value As Object
         Dim chargeable As Object
         Dim freeup As Object
@@ -130,12 +130,12 @@ Partial Public Class PmsRenrevia4
             cummper = 0
             Do While Not rsTemp23.EOF
                 cummper = cummper + partdat
-                surname = rsTemp23!taxsur.Value
+                taxsurcode = rsTemp23!taxsur.Value
                 after = rsTemp23!afterbefore.Value
                 taxon = rsTemp23!taxonrate.Value
                 taxonfree = rsTemp23!taxonfree.Value
                 calcon = rsTemp23!calculateon.Value
-                perlie = rsTemp23!lessperonamt.Value
+                lessper = rsTemp23!lessperonamt.Value
 
                 Select Case taxon
                     Case 1
@@ -171,8 +171,8 @@ Partial Public Class PmsRenrevia4
                 Else
                     value = value + partdat
                 End If
-                If perlie <> 0 Then
-                    value = value - (value * perlie / DividebyHundred)
+                If lessper <> 0 Then
+                    value = value - (value * lessper / DividebyHundred)
                 End If
                 If taxon = 1 Then
                     If freeup <> 0 Then

@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim rs1 As New ADODB.Recordset, rs2 As New ADODB.Recordset, rs3 As New ADODB.Recordset, rs4 As New ADODB.Recordset
         Dim rs5 As New ADODB.Recordset, rs6 As New ADODB.Recordset, rs7 As New ADODB.Recordset, rs8 As New ADODB.Recordset
         Dim rs20 As New ADODB.Recordset, rs21 As New ADODB.Recordset, tbseventeenj As New ADODB.Recordset, tbsevent As New ADODB.Recordset
-        Dim fvaramtf, lvaramtf, debitsumtxper, debitsumtaxpper, salertotadis As Double, scheme As String, fvarair, lvarair As Object
+        Dim fvaramtf, lvaramtf, debitsumtxper, debitsumtaxpper, salertotadis As Double, scheme As String, pluspos, schemelen As Object
         Dim debittx, spdis, purchasecctax, journaldebitsum, pafcr, pqty11, papcr As Double
         Dim sacc, sacc2 As Date, fromgrp, togrp, Targetgrp, cortax, acTaxSum As Double, param2 As String
         Dim rs10 As New ADODB.Recordset, rs11 As New ADODB.Recordset, rs12 As New ADODB.Recordset, rs13 As New ADODB.Recordset
@@ -228,10 +228,10 @@ Partial Public Class PmsRenrevia4
                         If scheme = "" Then
                             salertotadis = rs12!rate1 * rs12!quantity
                         Else
-                            fvarair = InStr(scheme, "+")
-                            lvarair = Len(LTrim(RTrim(scheme)))
-                            fvaramtf = Val(Mid(scheme, 1, fvarair - 1))
-                            lvaramtf = Val(Mid(scheme, fvarair + 1, lvarair))
+                            pluspos = InStr(scheme, "+")
+                            schemelen = Len(LTrim(RTrim(scheme)))
+                            fvaramtf = Val(Mid(scheme, 1, pluspos - 1))
+                            lvaramtf = Val(Mid(scheme, pluspos + 1, schemelen))
                             debitsumtaxpper = fvaramtf + lvaramtf
                             ' A scheme such as "10+2" means 10 paid units plus 2 free ones. The
                             ' paid value is spread over every unit. With rate1 100 and quantity
@@ -345,10 +345,10 @@ Partial Public Class PmsRenrevia4
                         If scheme = "" Then
                             salertotadis = rs12!rate1 * rs12!quantity
                         Else
-                            fvarair = InStr(scheme, "+")
-                            lvarair = Len(LTrim(RTrim(scheme)))
-                            fvaramtf = Val(Mid(scheme, 1, fvarair - 1))
-                            lvaramtf = Val(Mid(scheme, fvarair + 1, lvarair))
+                            pluspos = InStr(scheme, "+")
+                            schemelen = Len(LTrim(RTrim(scheme)))
+                            fvaramtf = Val(Mid(scheme, 1, pluspos - 1))
+                            lvaramtf = Val(Mid(scheme, pluspos + 1, schemelen))
                             debitsumtaxpper = fvaramtf + lvaramtf
                             salertotadis = ((fvaramtf * rs12!rate1) / debitsumtaxpper) * rs12!quantity
                         End If
