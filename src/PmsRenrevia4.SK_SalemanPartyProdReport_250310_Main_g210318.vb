@@ -24,23 +24,23 @@ Partial Public Class PmsRenrevia4
 		cdt1 = cddt1
 		cdt2 = cddt2
 		If UseReportDateUniv = False Then
-			Dim crsclntcscn As New Recordset
+			Dim rscompany As New Recordset
 			cSqlStr = "SELECT yearfrom, yearto,prefix From company"
-			crsclntcscn.Open(cSqlStr, ccn250310, CursorTypeEnum.adOpenStatic)
+			rscompany.Open(cSqlStr, ccn250310, CursorTypeEnum.adOpenStatic)
 			' A missing date or a bare midnight value counts as unset, and both dates then fall
 			' back to the company year range.
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
-				cdt1 = CDate(crsclntcscn.Fields("yearfrom").Value)
+				cdt1 = CDate(rscompany.Fields("yearfrom").Value)
 				cdt1.AddDays(-1)
-				cdt2 = CDate(crsclntcscn.Fields("yearto").Value)
+				cdt2 = CDate(rscompany.Fields("yearto").Value)
 				cdt1.AddDays(1)
-				h_cdt1 = CDate(crsclntcscn.Fields("yearfrom").Value)
+				h_cdt1 = CDate(rscompany.Fields("yearfrom").Value)
 				cdt1.AddDays(-1)
 			Else
 				cdt1 = cddt1
 				cdt2 = cddt2
 			End If
-			crsclntcscn.Close()
+			rscompany.Close()
 			' In this branch the date dialog always opens, even when both dates were given. A
 			' return of 5 ends the routine before any selection dialog.
 			If Sk_CallDateDialog(constring, 0) = 5 Then ccn250310.Close() : Exit Sub
