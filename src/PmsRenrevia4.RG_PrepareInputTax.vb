@@ -15,14 +15,14 @@ Partial Public Class PmsRenrevia4
         Dim rseg1 As New ADODB.Recordset()
         Dim WAccno As String = ""
         Dim rsTXP As New ADODB.Recordset()
-        Dim rstsegmentyw As New ADODB.Recordset()
+        Dim rsstructcount As New ADODB.Recordset()
 
 
         If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
 
         Dim SQLSTRING = "select count(structurename) as mr from taxplanstructure"
-        If rstsegmentyw.State = 1 Then rstsegmentyw.Close()
-        rstsegmentyw.Open(SQLSTRING, db, ADODB.CursorTypeEnum.adOpenStatic)
+        If rsstructcount.State = 1 Then rsstructcount.Close()
+        rsstructcount.Open(SQLSTRING, db, ADODB.CursorTypeEnum.adOpenStatic)
 
         SQLSTRING = "SELECT  distinct taxplan.account FROM (purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN taxplan ON purchasedetail.taxper = taxplan.taxname Where isnull( taxplan.account )=false and sdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
@@ -260,7 +260,7 @@ Partial Public Class PmsRenrevia4
         End While
 
 CloseAll:
-        If rstsegmentyw.State = 1 Then rstsegmentyw.Close()
+        If rsstructcount.State = 1 Then rsstructcount.Close()
         If rst2.State = 1 Then rst2.Close()
         If rstqty.State = 1 Then rstqty.Close()
         If rseg1.State = 1 Then rseg1.Close()

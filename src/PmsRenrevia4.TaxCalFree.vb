@@ -11,8 +11,8 @@ Partial Public Class PmsRenrevia4
 	''' </summary>
 	Function TaxCalFree(ByVal constring As String, ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Integer, ByVal acname As Integer, ByVal ddd As Integer) As Object
 		On Error GoTo ErrHandler
-		Dim alpha1, Cth, chk As Object
-		Dim beta1, omega, xohm, RateOn, mfreeon As Object
+		Dim aftbef, Cth, chk As Object
+		Dim taxonrate, taxonfree, calcon, RateOn, mfreeon As Object
 		Dim tot, DisTot, itotal, cth1, DisTot1 As Object
 		Dim x2 As Double
 		Dim taxsur As Object
@@ -55,15 +55,15 @@ Partial Public Class PmsRenrevia4
 		Do While Not rd2.EOF
 			taxsur = rd2.Fields("taxsur").Value
 			'TAX CALCULATION AFTER BEFORE
-			alpha1 = rd2.Fields("afterbefore").Value
+			aftbef = rd2.Fields("afterbefore").Value
 			
 			'tax on rate or free on
-			beta1 = rd2.Fields("taxonrate").Value
-			omega = rd2.Fields("taxonfree").Value
+			taxonrate = rd2.Fields("taxonrate").Value
+			taxonfree = rd2.Fields("taxonfree").Value
 			'calculation on mrp or net rate or tots
-			xohm = rd2.Fields("calculateon").Value
-			If beta1 = 1 Then
-				If omega = False Then
+			calcon = rd2.Fields("calculateon").Value
+			If taxonrate = 1 Then
+				If taxonfree = False Then
 					Cth = 0
 					chk = 0
 				Else
@@ -76,16 +76,16 @@ Partial Public Class PmsRenrevia4
 					cth1 = (Val(chk * Dis1)) / 100
 				End If
 			Else
-				If beta1 = 2 Then
-					If omega = False Then
+				If taxonrate = 2 Then
+					If taxonfree = False Then
 						Cth = 0
 					Else
 						Cth = Val(Mrp1) * Val(Free1)
 					End If
 					cth1 = 0
 				Else
-					If beta1 = 3 Then
-						If omega = False Then
+					If taxonrate = 3 Then
+						If taxonfree = False Then
 							Cth = 0
 						Else
 							' The MRP here includes this row's tax, so the tax is stripped first.
@@ -97,7 +97,7 @@ Partial Public Class PmsRenrevia4
 					End If
 				End If
 			End If
-			If xohm = 2 Then
+			If calcon = 2 Then
 				Cth = Val(Cth)
 			Else
 				' Unless calculateon is 2, tax from earlier rows joins the base, so tax compounds.
@@ -106,7 +106,7 @@ Partial Public Class PmsRenrevia4
 				Cth = Val(Cth + delta)
 			End If
 			
-			If beta1 = 1 Then
+			If taxonrate = 1 Then
 				If Addl <> 0 Then
 					' A per-unit extra amount, Addl times Qty1, is taxed too, but only on
 					' rate-based rows.
@@ -187,8 +187,8 @@ ErrHandler:
 	''' </summary>
 	Function TaxCalFreeOnAmount(ByVal constring As String, ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Double, ByVal acname As Integer, ByVal ddd As Double) As Object
 		On Error GoTo ErrHandler
-		Dim alpha1, Cth, chk As Object
-		Dim beta1, omega, xohm, RateOn As Object
+		Dim aftbef, Cth, chk As Object
+		Dim taxonrate, taxonfree, calcon, RateOn As Object
 		Dim DisTot, itotal, cth1 As Object
 		Dim tot1 As Double
 		Dim taxsur As Object
@@ -229,13 +229,13 @@ ErrHandler:
 		Do While Not rd2.EOF
 			taxsur = rd2.Fields("taxsur").Value
 			'TAX CALCULATION AFTER BEFORE
-			alpha1 = rd2.Fields("afterbefore").Value
+			aftbef = rd2.Fields("afterbefore").Value
 			
-			beta1 = rd2.Fields("taxonrate").Value
-			omega = rd2.Fields("taxonfree").Value
-			xohm = rd2.Fields("calculateon").Value
-			If beta1 = 1 Then
-				If omega = False Then
+			taxonrate = rd2.Fields("taxonrate").Value
+			taxonfree = rd2.Fields("taxonfree").Value
+			calcon = rd2.Fields("calculateon").Value
+			If taxonrate = 1 Then
+				If taxonfree = False Then
 					Cth = 0
 					chk = 0
 				Else
@@ -248,16 +248,16 @@ ErrHandler:
 					cth1 = Val((chk * Dis1) / 100)
 				End If
 			Else
-				If beta1 = 2 Then
-					If omega = False Then
+				If taxonrate = 2 Then
+					If taxonfree = False Then
 						Cth = 0
 					Else
 						Cth = Val(Mrp1) * Val(Free1)
 					End If
 					cth1 = 0
 				Else
-					If beta1 = 3 Then
-						If omega = False Then
+					If taxonrate = 3 Then
+						If taxonfree = False Then
 							Cth = 0
 						Else
 							Cth = Val(((100 / (100 + Val(rd2.Fields("percent").Value))) * Mrp1 * Free1))
@@ -267,14 +267,14 @@ ErrHandler:
 					End If
 				End If
 			End If
-			If xohm = 2 Then
+			If calcon = 2 Then
 				Cth = Val(Cth)
 			Else
 				' tot0 carries tax from earlier rows into the base, as delta does above.
 				Cth = Val(Cth) + Val(tot0)
 			End If
 			
-			If beta1 = 1 Then
+			If taxonrate = 1 Then
 				If Addl <> 0 Then
 					Cth = Val(Cth) + Val((Addl * Qty1))
 				End If
