@@ -97,7 +97,7 @@ Partial Public Class PmsRenrevia4
         Dim tcashdisc As Double
         Dim pr As Double
         Dim worktaxc As Double
-        Dim ground As Double
+        Dim roundofftot As Double
         Dim taxableamt As Double
         Dim ggross As Double
         Dim gproddisc As Double
@@ -388,7 +388,7 @@ Partial Public Class PmsRenrevia4
         gcashdisc = 0
         tcashdisc = 0
         gadj = 0
-        ground = 0
+        roundofftot = 0
         gproddisc = 0
         ncat = 0
         nbss = 0
@@ -875,7 +875,7 @@ Partial Public Class PmsRenrevia4
                     gadj = gadj + Format(rsPAR.Fields("frieght").Value + rsPAR.Fields("otheradj").Value, "########0.00")
                     tptgross = tptgross + Format(rsPAR.Fields("gross").Value, "########0.00")
                     colofs = colofs + 1
-                    ground = ground + Format(rsPAR.Fields("roundedoff").Value, "########0.00")
+                    roundofftot = roundofftot + Format(rsPAR.Fields("roundedoff").Value, "########0.00")
                     tptround = tptround + Format(rsPAR.Fields("roundedoff").Value, "########0.00")
                     colofs = colofs + 1
                     ggross = ggross + Format(rsPAR.Fields("gross").Value, "########0.00")
@@ -1224,7 +1224,7 @@ Partial Public Class PmsRenrevia4
             x.MSHFlexGrid1.Row = irow
             x.MSHFlexGrid1.Col = colofs + ccol
             x.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
-            x.MSHFlexGrid1.set_TextMatrix(irow, colofs + ccol, VB.Format(ground, "########0.00"))
+            x.MSHFlexGrid1.set_TextMatrix(irow, colofs + ccol, VB.Format(roundofftot, "########0.00"))
             colofs = colofs + 1
 
             x.MSHFlexGrid1.Row = irow

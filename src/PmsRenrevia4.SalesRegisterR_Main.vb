@@ -35,8 +35,8 @@ Partial Public Class PmsRenrevia4
         Dim unionquery As Object
         Dim showtaxdetail As Boolean
         Dim r As Object
-        Dim obutsale As Object
-        Dim obutsge As Object
+        Dim calon As Object
+        Dim multidisc As Object
         Dim sge As Object
         Dim no As Object
         Dim vat_acc As Object
@@ -49,11 +49,11 @@ Partial Public Class PmsRenrevia4
         Dim Accname As Object
         Dim acc_cd As String
         Dim rgquery As String
-        Dim dRepl延_Message As clsPmsErrorLog = New clsPmsErrorLog
-        Dim dcn延_ConnectDb As ADODB.Connection = New ADODB.Connection
+        Dim errlog As clsPmsErrorLog = New clsPmsErrorLog
+        Dim cn As ADODB.Connection = New ADODB.Connection
         Dim dtaTaxValue As System.Data.DataTable
         'OPEN DATABASE CONNECTION.
-        dcn延_ConnectDb.Open(constring)
+        cn.Open(constring)
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         Dim AccQuery As String = ""
@@ -66,7 +66,7 @@ Partial Public Class PmsRenrevia4
             sql = _
                 "SELECT yearfrom, yearto,prefix From company"
 
-            rstYear.Open(sql, dcn延_ConnectDb, 3)
+            rstYear.Open(sql, cn, 3)
             ' An unset Date parameter has the value midnight of day one, which equals
             ' CDate("12:00:00 AM"), so that value is treated as "no date given". It falls back to
             ' the company year, and h_cdt1 keeps the year start.
@@ -85,14 +85,14 @@ Partial Public Class PmsRenrevia4
             ' A return of 5 from the date dialog ends the function with no report and no return
             ' value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
         Else
             ' With the universal report date, the dialog only opens when a date is missing.
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    dcn延_ConnectDb.Close()
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -130,10 +130,10 @@ Partial Public Class PmsRenrevia4
 
         ' In the type grid, rows 1 to 3 are Sale, Transferout and Credit Return, in the order of
         ' the list in sql. The reads below depend on that order.
-        Sk_LoadCusparty(sql, 1, "Select Type", "3000", "1", 1, dcn延_ConnectDb, 0, "", "SHOW DAY TOTAL", uquery, 0, getgroup, getcolumn, getitem, 1, dcn延_ConnectDb, getyear, 1, getsale, gettout, getcdt, 2, dcn延_ConnectDb, "With Multi Discount,Hide SALE/TOUT/CDT Word", 1, "SELECT MULTI DISCOUNT", "5000", "1", 1, dcn延_ConnectDb)
+        Sk_LoadCusparty(sql, 1, "Select Type", "3000", "1", 1, cn, 0, "", "SHOW DAY TOTAL", uquery, 0, getgroup, getcolumn, getitem, 1, cn, getyear, 1, getsale, gettout, getcdt, 2, cn, "With Multi Discount,Hide SALE/TOUT/CDT Word", 1, "SELECT MULTI DISCOUNT", "5000", "1", 1, cn)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            dcn延_ConnectDb.Close()
+            cn.Close()
         Else
             If (SK_FrmCusparty.cbCheckReject.Checked) = True Then
                 Exit Function
@@ -141,7 +141,7 @@ Partial Public Class PmsRenrevia4
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -204,17 +204,17 @@ Partial Public Class PmsRenrevia4
             ' The first ticked of rows 1 and 2 gives 1 or 2. Anything else, including nothing
             ' ticked, gives 3.
             If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1) = 1 Then
-                obutsale = 1
+                calon = 1
             ElseIf SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(2, 1) = 1 Then
-                obutsale = 2
+                calon = 2
             Else
-                obutsale = 3
+                calon = 3
             End If
 
             If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(1, 1) = 1 Then
-                obutsge = 1
+                multidisc = 1
             Else
-                obutsge = 0
+                multidisc = 0
             End If
 
             Dim IsLASTBILL As Boolean  '20 FEB 2011
@@ -328,7 +328,7 @@ Partial Public Class PmsRenrevia4
             ' ()" out of the next query.
             If Accname = "" Then
                 MsgBox("No Transaction Exist")
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -339,15 +339,15 @@ Partial Public Class PmsRenrevia4
                          " ORDER BY party.pname"
 
             uquery = "SHOW NO OF CASE,SHOW PRODUCT DETAIL,SHOW TAX WISE FREE PRODUCTS,|SL|TRANSACTED TAX ONLY,REGISTER PARTY,UNREGISTER PARTY,WITHOUT ZERO RATED TAX"
-            Sk_LoadCusparty(sql, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, dcn延_ConnectDb, 1, "", "Window Preview", uquery, 1, "", "4000", "1", 1, dcn延_ConnectDb)
+            Sk_LoadCusparty(sql, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, 1, "", "Window Preview", uquery, 1, "", "4000", "1", 1, cn)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -386,7 +386,7 @@ Partial Public Class PmsRenrevia4
             ' i_serrpt now counts the selected tax rows, and that count is the value passed on.
             i_serrpt = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                dcn延_ConnectDb.Close()
+                cn.Close()
                 Exit Function
             End If
             ' sge is a comma list of column 3 of the ticked tax rows. When no row is ticked, every
@@ -412,10 +412,10 @@ Partial Public Class PmsRenrevia4
                 Next
             End If
             ' The report routines below get constring and open their own connections.
-            dcn延_ConnectDb.Close()
+            cn.Close()
 
             If SK_FrmCusparty.Check1.Checked = True Then
-                RG_GetSaleRTaxValue(constring, fdat, tdat, obutsale, acc_cd, ssale, stout) '14.2.2011
+                RG_GetSaleRTaxValue(constring, fdat, tdat, calon, acc_cd, ssale, stout) '14.2.2011
             Else
                 ' DispRecord must have room for row DispStack + 1. Columns 0 to 29 mirror the
                 ' SalesRegisterR arguments so the caller can run this report again. Because
@@ -435,9 +435,9 @@ Partial Public Class PmsRenrevia4
                 DispRecord(DispStack, 11) = CStr(spur)
                 DispRecord(DispStack, 12) = CStr(spurrt)
                 DispRecord(DispStack, 13) = acc_cd
-                DispRecord(DispStack, 14) = CStr(obutsale)
+                DispRecord(DispStack, 14) = CStr(calon)
                 DispRecord(DispStack, 15) = CStr(showtaxdetail)
-                DispRecord(DispStack, 16) = CStr(obutsge)
+                DispRecord(DispStack, 16) = CStr(multidisc)
                 DispRecord(DispStack, 17) = CStr(h_cdt1)
                 DispRecord(DispStack, 18) = CStr(sge)
                 DispRecord(DispStack, 19) = CStr(showproductdetail)
@@ -453,7 +453,7 @@ Partial Public Class PmsRenrevia4
                 DispRecord(DispStack, 29) = CStr(GetString) '14.2.2011
 
                 SalesRegisterR(myform, constring, cdt1, cdt2, fdat, tdat, ssale, stout, scdt, ssrt, spur, spurrt,
-                               acc_cd, obutsale, showtaxdetail, obutsge, h_cdt1, sge, showproductdetail, showtaxperiod,
+                               acc_cd, calon, showtaxdetail, multidisc, h_cdt1, sge, showproductdetail, showtaxperiod,
                                showtaxacwise, shownocase, TruncTran, truncpty, TruncItem, showwithoutgst,
                                Accname, i_serrpt, GetString, LoginOperator, RptMenuPath, RptLegend,
                                IsLASTBILL)
