@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         cdt1 = cddt1 : cdt2 = cddt2
         Dim s As String
         Dim rctitle As String
-        Dim staff As String
+        Dim companylist As String
         Dim cmdbut2 As String
         Dim cmd3 As String
         Dim prodstr As String
@@ -176,10 +176,10 @@ Partial Public Class PmsRenrevia4
         ' ticked.
         For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 1) = 1 Then
-                If staff = "" Then
-                    staff = SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
+                If companylist = "" Then
+                    companylist = SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
                 Else
-                    staff = staff & "," & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
+                    companylist = companylist & "," & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
                 End If
                 vpvalue = vpvalue + 1
                 nodeselectedicount = nodeselectedicount + 1
@@ -187,15 +187,15 @@ Partial Public Class PmsRenrevia4
         Next
         If nodeselectedicount = 0 Then
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
-                If staff = "" Then
-                    staff = SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
+                If companylist = "" Then
+                    companylist = SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
                 Else
-                    staff = staff & "," & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
+                    companylist = companylist & "," & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 3)
                 End If
                 vpvalue = vpvalue + 1
             Next
         End If
-        If staff = "" Then Exit Function
+        If companylist = "" Then Exit Function
 
         Dim IncludeSRValue As Integer
         ' Row 1 is the sale-return option and row 2 the transfer-return option, matching the order
@@ -227,12 +227,12 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 4) = CStr(cdt1)
         DispRecord(DispStack, 5) = CStr(cdt2)
         DispRecord(DispStack, 6) = licensestr
-        DispRecord(DispStack, 7) = staff
+        DispRecord(DispStack, 7) = companylist
         DispRecord(DispStack, 8) = ReportInvoiceType
         DispRecord(DispStack, 9) = CStr(IncludeSRValue)
         DispRecord(DispStack, 10) = CStr(IncludeTORValue)
         DispRecord(DispStack, 11) = CStr(gsyearDate)
-        Sk_PartyProdCreditRegister_NOV2009(myform, constring, tmst1, tmst2, cdt1, cdt2, licensestr, staff, ReportInvoiceType, IncludeSRValue, IncludeTORValue, gsyearDate, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        Sk_PartyProdCreditRegister_NOV2009(myform, constring, tmst1, tmst2, cdt1, cdt2, licensestr, companylist, ReportInvoiceType, IncludeSRValue, IncludeTORValue, gsyearDate, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' retval11 must already exist before this runs. Key 1 carries the stack depth and key 2
         ' the record array.
         retval11.Add("1", DispStack)
