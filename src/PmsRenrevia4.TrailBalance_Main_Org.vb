@@ -254,10 +254,10 @@ Partial Public Class PmsRenrevia4
         cdt2 = cddt2
 
         Dim cc, cd As Integer
-        Dim equip1 As String
+        Dim grouplist As String
         Dim q, p, N, ii As Integer
         Dim OK, su, sk_c, sup, faclt As Object
-        Dim up, charge, cslt, acc_1, TYP As Integer
+        Dim up, tickcount, cslt, acc_1, TYP As Integer
         Dim up1 As Integer
         Dim tmpDate As Date
         Dim XCONDITION As String
@@ -302,12 +302,12 @@ Partial Public Class PmsRenrevia4
         DHead = "3000, 1000"
         Dim SL1 As String
         SL1 = "|SL|SALE,|SL|TOUT"
-        Dim atipre, headval As String
+        Dim dlgtitle, headval As String
        
-        atipre = "Select Invoice Type Group Wise Report "
+        dlgtitle = "Select Invoice Type Group Wise Report "
         ' The same form is read after this call, so it must still be open until the grids below
         ' are read.
-        Sk_LoadCusparty("Only Dr, Only Cr, |SL| All", 1, "Select Type", "3000", "1", 2, cn, 0, "", "", CON1, 0, DTYPE1, DHead, DTYPE2, 1, cn, SL1, 1, "", "3000", "1", 1, cn, "Avoid Discontinue Party", 1, "", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, atipre, "", "", False)
+        Sk_LoadCusparty("Only Dr, Only Cr, |SL| All", 1, "Select Type", "3000", "1", 2, cn, 0, "", "", CON1, 0, DTYPE1, DHead, DTYPE2, 1, cn, SL1, 1, "", "3000", "1", 1, cn, "Avoid Discontinue Party", 1, "", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, dlgtitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim bal As Integer
@@ -328,32 +328,32 @@ Partial Public Class PmsRenrevia4
             up = 0
         End If
 
-        charge = 0
+        tickcount = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For cd = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 1) = 1 Then
-                If equip1 = "" Then
-                    equip1 = SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
+                If grouplist = "" Then
+                    grouplist = SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
                 Else
-                    equip1 = equip1 & ", " & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
+                    grouplist = grouplist & ", " & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
                 End If
                 ii = ii + 1
-                charge = charge + 1
+                tickcount = tickcount + 1
             End If
         Next
 
         ' No group ticked means every group is listed.
-        If charge = 0 Then
+        If tickcount = 0 Then
             For cd = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
-                If equip1 = "" Then
-                    equip1 = SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
+                If grouplist = "" Then
+                    grouplist = SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
                 Else
-                    equip1 = equip1 & ", " & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
+                    grouplist = grouplist & ", " & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cd, 3)
                 End If
                 ii = ii + 1
             Next
         End If
-        faclt = equip1
+        faclt = grouplist
 
         N = 1
         If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(1, 1) = 1 Then

@@ -17,7 +17,7 @@ Partial Public Class PmsRenrevia4
 		Dim um As Integer
 		Dim Val1 As Double
 		Dim RsPur, rsdeb, rsCred As ADODB.Recordset
-		Dim RsMoneyfrom, RsVoucherFrom, rsvoucherto, RsJournalfrom, RsPurchase, rsjournalto, rsmjournalfrom, rsmjournalto As ADODB.Recordset
+		Dim RsMoneyfrom, rssaletot, rswholesaletot, rstouttot, RsPurchase, rstintot, rscredittot, rsdebittot As ADODB.Recordset
 		Dim RsParty, RsDistrict, RsLedgerAcc, rsTrCr, rs9, rstout As ADODB.Recordset
 		Dim IsGSTLive As Boolean = ("," & Replace(pn, " ", "") & ",").Contains(",1,") OrElse ("," & Replace(pn, " ", "") & ",").Contains(",2,")
 		Dim roundtot, r_credit As Double
@@ -42,7 +42,7 @@ Partial Public Class PmsRenrevia4
 		Dim TotClBal, OPTotal, dbTotal, crTotal As Double
 		Dim Tempdate As Date
 		Dim credittot, debittot, balance As Double
-		Dim Tozero As Double = 0
+		Dim accbal As Double = 0
 		Dim fDate, tDate, yrFrom As Date
 		Dim pcode As Integer
 		Dim AddRess, city As String
@@ -247,41 +247,41 @@ Partial Public Class PmsRenrevia4
 		rs9 = New ADODB.Recordset
 		rs9.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		If Cl_Tp = 2 Then
-			RsVoucherFrom = Nothing
-			RsVoucherFrom = New ADODB.Recordset
-			RsVoucherFrom.Open("Select pcode,0 As saletot from  sale where invno='0' group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+			rssaletot = Nothing
+			rssaletot = New ADODB.Recordset
+			rssaletot.Open("Select pcode,0 As saletot from  sale where invno='0' group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		Else
-			RsVoucherFrom = Nothing
-			RsVoucherFrom = New ADODB.Recordset
-			RsVoucherFrom.Open("select pcode,sum(sale.gross) as saletot from  sale where invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+			rssaletot = Nothing
+			rssaletot = New ADODB.Recordset
+			rssaletot.Open("select pcode,sum(sale.gross) as saletot from  sale where invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		End If
 		strSql = "select pcode,sum(wholesale.gross) as saletot from  wholesale where invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# group by pcode  "
-		rsvoucherto = Nothing
-		rsvoucherto = New ADODB.Recordset
-		rsvoucherto.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
+		rswholesaletot = Nothing
+		rswholesaletot = New ADODB.Recordset
+		rswholesaletot.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		If Cl_Tp > 1 Then
 			strSql = "select pcode,sum(transferout.gross) as saletot from  transferout where invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  "
-			RsJournalfrom = Nothing
-			RsJournalfrom = New ADODB.Recordset
-			RsJournalfrom.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
+			rstouttot = Nothing
+			rstouttot = New ADODB.Recordset
+			rstouttot.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		Else
 			strSql = "select pcode,0 as saletot from  transferout where invno='0' and postinginaccount = true group by pcode "
-			RsJournalfrom = Nothing
-			RsJournalfrom = New ADODB.Recordset
-			RsJournalfrom.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
+			rstouttot = Nothing
+			rstouttot = New ADODB.Recordset
+			rstouttot.Open(strSql, ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		End If
 		RsPurchase = Nothing
 		RsPurchase = New ADODB.Recordset
 		RsPurchase.Open("select pcode,sum(purchase.invamt) as purtot from  purchase where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# group by pcode ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
-		rsjournalto = Nothing
-		rsjournalto = New ADODB.Recordset
-		rsjournalto.Open("select pcode,sum(transferin.invamt) as purtot from  transferin where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
-		rsmjournalfrom = Nothing
-		rsmjournalfrom = New ADODB.Recordset
-		rsmjournalfrom.Open("select pcode,sum(credit.gross) as credittot from  credit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#  and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
-		rsmjournalto = Nothing
-		rsmjournalto = New ADODB.Recordset
-		rsmjournalto.Open("select pcode,sum(debit.gross) as credittot from  debit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+		rstintot = Nothing
+		rstintot = New ADODB.Recordset
+		rstintot.Open("select pcode,sum(transferin.invamt) as purtot from  transferin where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+		rscredittot = Nothing
+		rscredittot = New ADODB.Recordset
+		rscredittot.Open("select pcode,sum(credit.gross) as credittot from  credit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#  and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+		rsdebittot = Nothing
+		rsdebittot = New ADODB.Recordset
+		rsdebittot.Open("select pcode,sum(debit.gross) as credittot from  debit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
 		Do While Not RsLedgerAcc.EOF
 			t = RsLedgerAcc.AbsolutePosition
 			cnt = t
@@ -314,7 +314,7 @@ Partial Public Class PmsRenrevia4
 			OPTotal = 0
 			dbTotal = 0
 			crTotal = 0
-			Tozero = 0
+			accbal = 0
 			TotClBal = 0
 			DifAmtTo = 0
 			DifAmtFrom = 0
@@ -378,7 +378,7 @@ Partial Public Class PmsRenrevia4
 							balance = MR_ReturnBalance_Org(pcode, cdt1, 0, 0, constring)
 						End If
 					End If
-					Tozero = Tozero + balance
+					accbal = accbal + balance
 					prevbal = balance
 					Pname = RsParty.Fields("pname").Value
 				Else
@@ -397,7 +397,7 @@ Partial Public Class PmsRenrevia4
 									'UPGRADE_WARNING: Couldn't resolve default property of object RsPur.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 									balance = balance + Val(RsPur.Fields("puractot").Value)
 									'UPGRADE_WARNING: Couldn't resolve default property of object RsPur.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-									Tozero = Tozero + Val(RsPur.Fields("puractot").Value)
+									accbal = accbal + Val(RsPur.Fields("puractot").Value)
 								End If
 								RsPur.MoveNext()
 							Loop
@@ -413,7 +413,7 @@ Partial Public Class PmsRenrevia4
 								'UPGRADE_WARNING: Couldn't resolve default property of object rsCred.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 								balance = balance + Val(rsCred.Fields("puractot").Value)
 								'UPGRADE_WARNING: Couldn't resolve default property of object rsCred.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-								Tozero = Tozero + Val(rsCred.Fields("puractot").Value)
+								accbal = accbal + Val(rsCred.Fields("puractot").Value)
 							End If
 						End If
 					End If
@@ -428,7 +428,7 @@ Partial Public Class PmsRenrevia4
 									'UPGRADE_WARNING: Couldn't resolve default property of object rstout.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 									balance = balance - Val(rstout.Fields("saleactot").Value)
 									'UPGRADE_WARNING: Couldn't resolve default property of object rstout.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-									Tozero = Tozero - Val(rstout.Fields("saleactot").Value)
+									accbal = accbal - Val(rstout.Fields("saleactot").Value)
 								End If
 								rstout.MoveNext()
 							Loop
@@ -444,7 +444,7 @@ Partial Public Class PmsRenrevia4
 								'UPGRADE_WARNING: Couldn't resolve default property of object rsdeb.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 								balance = balance - Val(rsdeb.Fields("saleactot").Value)
 								'UPGRADE_WARNING: Couldn't resolve default property of object rsdeb.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-								Tozero = Tozero - Val(rsdeb.Fields("saleactot").Value)
+								accbal = accbal - Val(rsdeb.Fields("saleactot").Value)
 							End If
 						End If
 					End If
@@ -454,13 +454,13 @@ Partial Public Class PmsRenrevia4
 					r_credit = ReturnOpeningStockValueTotal(cdt1, cdt2, 2, "")
 					debittot = debittot + r_credit
 					balance = balance + r_credit
-					Tozero = Tozero + r_credit
+					accbal = accbal + r_credit
 					r_credit = 0
 					'UPGRADE_WARNING: Couldn't resolve default property of object ReturnOpeningStockValueTotal(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					r_credit = ReturnOpeningStockValueTotal(cdt1, cdt2, 3, "")
 					credittot = credittot + r_credit * -1
 					balance = balance - r_credit * -1
-					Tozero = Tozero - r_credit * -1
+					accbal = accbal - r_credit * -1
 				ElseIf pcode = 8 Then
 					flag = 1
 					fDate = cdt1
@@ -475,7 +475,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance + CDbl(Format(roundtot, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero + CDbl(Format(roundtot, "##########0.00"))
+					accbal = accbal + CDbl(Format(roundtot, "##########0.00"))
 					roundtot = 0
 					'UPGRADE_WARNING: Couldn't resolve default property of object ReturnRound(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					r_credit = ReturnRound(pcode, fDate, tDate, 2, , , constring)
@@ -486,7 +486,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance - CDbl(Format(roundtot * -1, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero - CDbl(Format(roundtot * -1, "#########0.00"))
+					accbal = accbal - CDbl(Format(roundtot * -1, "#########0.00"))
 				ElseIf pcode = 9 Then 'Discount Acc Total
 					flag = 1
 					fDate = cdt1
@@ -501,7 +501,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance + CDbl(Format(roundtot, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero + CDbl(Format(roundtot, "##########0.00"))
+					accbal = accbal + CDbl(Format(roundtot, "##########0.00"))
 					roundtot = 0
 					'UPGRADE_WARNING: Couldn't resolve default property of object ReturnDiscount(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					r_credit = ReturnDiscount(pcode, fDate, tDate, 2, , , constring)
@@ -512,7 +512,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance - CDbl(Format(roundtot * -1, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero - CDbl(Format(roundtot * -1, "#########0.00"))
+					accbal = accbal - CDbl(Format(roundtot * -1, "#########0.00"))
 				ElseIf pcode = 10 Then 'Freight Acc Total
 					flag = 1
 					fDate = cdt1
@@ -523,14 +523,14 @@ Partial Public Class PmsRenrevia4
 					roundtot = roundtot + r_credit
 					debittot = debittot + roundtot
 					balance = balance + roundtot
-					Tozero = Tozero + roundtot
+					accbal = accbal + roundtot
 					roundtot = 0
 					'UPGRADE_WARNING: Couldn't resolve default property of object ReturnFreight(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					r_credit = ReturnFreight(pcode, fDate, tDate, 2, , , constring)
 					roundtot = roundtot + r_credit
 					credittot = credittot + roundtot * -1
 					balance = balance - roundtot * -1
-					Tozero = Tozero - roundtot * -1
+					accbal = accbal - roundtot * -1
 				End If
 				'UPGRADE_WARNING: Couldn't resolve default property of object grp_code. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 				If grp_code = 20 Then 'Return Tax Balance
@@ -547,7 +547,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance + CDbl(Format(roundtot, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero + CDbl(Format(roundtot, "##########0.00"))
+					accbal = accbal + CDbl(Format(roundtot, "##########0.00"))
 					roundtot = 0
 					'UPGRADE_WARNING: Couldn't resolve default property of object ReturnTax(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					r_credit = ReturnTax(pcode, fDate, tDate, 2, , , constring)
@@ -558,7 +558,7 @@ Partial Public Class PmsRenrevia4
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					balance = balance - CDbl(Format(roundtot * -1, "##########0.00"))
 					'UPGRADE_WARNING: Couldn't resolve default property of object Format(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-					Tozero = Tozero - CDbl(Format(roundtot * -1, "#########0.00"))
+					accbal = accbal - CDbl(Format(roundtot * -1, "#########0.00"))
 				End If
 				If RsMoneyfrom.State = 1 Then
 					If RsMoneyfrom.RecordCount > 0 Then
@@ -571,22 +571,22 @@ Partial Public Class PmsRenrevia4
 						rs9.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If RsVoucherFrom.State = 1 Then
-					If RsVoucherFrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object RsVoucherFrom.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						RsVoucherFrom.Filter = "pcode=" & LTrim(Str(pcode))
+				If rssaletot.State = 1 Then
+					If rssaletot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rssaletot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rssaletot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If rsvoucherto.State = 1 Then
-					If rsvoucherto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsvoucherto.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						rsvoucherto.Filter = "pcode=" & LTrim(Str(pcode))
+				If rswholesaletot.State = 1 Then
+					If rswholesaletot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rswholesaletot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rswholesaletot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If RsJournalfrom.State = 1 Then
-					If RsJournalfrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object RsJournalfrom.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						RsJournalfrom.Filter = "pcode=" & LTrim(Str(pcode))
+				If rstouttot.State = 1 Then
+					If rstouttot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rstouttot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rstouttot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
 				If RsPurchase.State = 1 Then
@@ -594,22 +594,22 @@ Partial Public Class PmsRenrevia4
 						RsPurchase.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If rsjournalto.State = 1 Then
-					If rsjournalto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsjournalto.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						rsjournalto.Filter = "pcode=" & LTrim(Str(pcode))
+				If rstintot.State = 1 Then
+					If rstintot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rstintot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rstintot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If rsmjournalfrom.State = 1 Then
-					If rsmjournalfrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalfrom.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						rsmjournalfrom.Filter = "pcode=" & LTrim(Str(pcode))
+				If rscredittot.State = 1 Then
+					If rscredittot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rscredittot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rscredittot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
-				If rsmjournalto.State = 1 Then
-					If rsmjournalto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalto.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						rsmjournalto.Filter = "pcode=" & LTrim(Str(pcode))
+				If rsdebittot.State = 1 Then
+					If rsdebittot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rsdebittot.Filter. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						rsdebittot.Filter = "pcode=" & LTrim(Str(pcode))
 					End If
 				End If
 				If flag = 0 Then
@@ -622,7 +622,7 @@ Partial Public Class PmsRenrevia4
 									'UPGRADE_WARNING: Couldn't resolve default property of object rs9.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 									balance = balance + Val(rs9.Fields("mtotto").Value)
 									'UPGRADE_WARNING: Couldn't resolve default property of object rs9.Fields().Value. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-									Tozero = Tozero + Val(rs9.Fields("mtotto").Value)
+									accbal = accbal + Val(rs9.Fields("mtotto").Value)
 								End If
 								rs9.MoveNext()
 							Loop
@@ -634,7 +634,7 @@ Partial Public Class PmsRenrevia4
 								If Not IsDBNull(RsMoneyfrom.Fields("mtotfrom").Value) Then
 									credittot = credittot + Val(RsMoneyfrom.Fields("mtotfrom").Value)
 									balance = balance - Val(RsMoneyfrom.Fields("mtotfrom").Value)
-									Tozero = Tozero - Val(RsMoneyfrom.Fields("mtotfrom").Value)
+									accbal = accbal - Val(RsMoneyfrom.Fields("mtotfrom").Value)
 								End If
 								RsMoneyfrom.MoveNext()
 							Loop
@@ -643,94 +643,94 @@ Partial Public Class PmsRenrevia4
 				End If
 				rs9.Filter = ADODB.FilterGroupEnum.adFilterNone
 				RsMoneyfrom.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If RsVoucherFrom.State = 1 Then
-					If RsVoucherFrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object RsVoucherFrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(RsVoucherFrom.Fields("saletot").Value) Then
-							debittot = debittot + Val(RsVoucherFrom.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object RsVoucherFrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance + Val(RsVoucherFrom.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object RsVoucherFrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero + Val(RsVoucherFrom.Fields("saletot").Value)
+				If rssaletot.State = 1 Then
+					If rssaletot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rssaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rssaletot.Fields("saletot").Value) Then
+							debittot = debittot + Val(rssaletot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rssaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance + Val(rssaletot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rssaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal + Val(rssaletot.Fields("saletot").Value)
 						End If
 					End If
 				End If
-				RsVoucherFrom.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If rsvoucherto.State = 1 Then
-					If rsvoucherto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsvoucherto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(rsvoucherto.Fields("saletot").Value) Then
-							debittot = debittot + Val(rsvoucherto.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsvoucherto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance + Val(rsvoucherto.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsvoucherto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero + Val(rsvoucherto.Fields("saletot").Value)
+				rssaletot.Filter = ADODB.FilterGroupEnum.adFilterNone
+				If rswholesaletot.State = 1 Then
+					If rswholesaletot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rswholesaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rswholesaletot.Fields("saletot").Value) Then
+							debittot = debittot + Val(rswholesaletot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rswholesaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance + Val(rswholesaletot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rswholesaletot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal + Val(rswholesaletot.Fields("saletot").Value)
 						End If
 					End If
 				End If
-				rsvoucherto.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If RsJournalfrom.State = 1 Then
-					If RsJournalfrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object RsJournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(RsJournalfrom.Fields("saletot").Value) Then
-							debittot = debittot + Val(RsJournalfrom.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object RsJournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance + Val(RsJournalfrom.Fields("saletot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object RsJournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero + Val(RsJournalfrom.Fields("saletot").Value)
+				rswholesaletot.Filter = ADODB.FilterGroupEnum.adFilterNone
+				If rstouttot.State = 1 Then
+					If rstouttot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rstouttot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rstouttot.Fields("saletot").Value) Then
+							debittot = debittot + Val(rstouttot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rstouttot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance + Val(rstouttot.Fields("saletot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rstouttot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal + Val(rstouttot.Fields("saletot").Value)
 						End If
 					End If
 				End If
-				RsJournalfrom.Filter = ADODB.FilterGroupEnum.adFilterNone
+				rstouttot.Filter = ADODB.FilterGroupEnum.adFilterNone
 				If RsPurchase.State = 1 Then
 					If RsPurchase.RecordCount > 0 Then
 						If Not IsDBNull(RsPurchase.Fields("purtot").Value) Then
 							credittot = credittot + Val(RsPurchase.Fields("purtot").Value)
 							balance = balance - Val(RsPurchase.Fields("purtot").Value)
-							Tozero = Tozero - Val(RsPurchase.Fields("purtot").Value)
+							accbal = accbal - Val(RsPurchase.Fields("purtot").Value)
 						End If
 					End If
 				End If
 				RsPurchase.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If rsjournalto.State = 1 Then
-					If rsjournalto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(rsjournalto.Fields("purtot").Value) Then
-							credittot = credittot + Val(rsjournalto.Fields("purtot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance - Val(rsjournalto.Fields("purtot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero - Val(rsjournalto.Fields("purtot").Value)
+				If rstintot.State = 1 Then
+					If rstintot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rstintot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rstintot.Fields("purtot").Value) Then
+							credittot = credittot + Val(rstintot.Fields("purtot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rstintot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance - Val(rstintot.Fields("purtot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rstintot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal - Val(rstintot.Fields("purtot").Value)
 						End If
 					End If
 				End If
-				rsjournalto.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If rsmjournalfrom.State = 1 Then
-					If rsmjournalfrom.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(rsmjournalfrom.Fields("credittot").Value) Then
-							credittot = credittot + Val(rsmjournalfrom.Fields("credittot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance - Val(rsmjournalfrom.Fields("credittot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalfrom.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero - Val(rsmjournalfrom.Fields("credittot").Value)
+				rstintot.Filter = ADODB.FilterGroupEnum.adFilterNone
+				If rscredittot.State = 1 Then
+					If rscredittot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rscredittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rscredittot.Fields("credittot").Value) Then
+							credittot = credittot + Val(rscredittot.Fields("credittot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rscredittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance - Val(rscredittot.Fields("credittot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rscredittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal - Val(rscredittot.Fields("credittot").Value)
 						End If
 					End If
 				End If
-				rsmjournalfrom.Filter = ADODB.FilterGroupEnum.adFilterNone
-				If rsmjournalto.State = 1 Then
-					If rsmjournalto.RecordCount > 0 Then
-						'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-						If Not IsDBNull(rsmjournalto.Fields("credittot").Value) Then
-							debittot = debittot + Val(rsmjournalto.Fields("credittot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							balance = balance + Val(rsmjournalto.Fields("credittot").Value)
-							'UPGRADE_WARNING: Couldn't resolve default property of object rsmjournalto.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-							Tozero = Tozero + Val(rsmjournalto.Fields("credittot").Value)
+				rscredittot.Filter = ADODB.FilterGroupEnum.adFilterNone
+				If rsdebittot.State = 1 Then
+					If rsdebittot.RecordCount > 0 Then
+						'UPGRADE_WARNING: Couldn't resolve default property of object rsdebittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+						If Not IsDBNull(rsdebittot.Fields("credittot").Value) Then
+							debittot = debittot + Val(rsdebittot.Fields("credittot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rsdebittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							balance = balance + Val(rsdebittot.Fields("credittot").Value)
+							'UPGRADE_WARNING: Couldn't resolve default property of object rsdebittot.Fields(). Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+							accbal = accbal + Val(rsdebittot.Fields("credittot").Value)
 						End If
 					End If
 				End If
-				rsmjournalto.Filter = ADODB.FilterGroupEnum.adFilterNone
+				rsdebittot.Filter = ADODB.FilterGroupEnum.adFilterNone
 				If stype = 0 Then
 					'UPGRADE_WARNING: Couldn't resolve default property of object myform.MSHFlexGrid1.set_TextMatrix. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 					myform.MSHFlexGrid1.set_TextMatrix(srow, 0, LTrim(RTrim(Str(rsTrCr.Fields("pcode").Value))))
@@ -970,9 +970,9 @@ Partial Public Class PmsRenrevia4
 			If RsDistrict.State = 1 Then RsDistrict.Close()
 			RsDistrict = Nothing
 		End If
-		If Not IsNothing(rsmjournalfrom) Then
-			If rsmjournalfrom.State = 1 Then rsmjournalfrom.Close()
-			rsmjournalfrom = Nothing
+		If Not IsNothing(rscredittot) Then
+			If rscredittot.State = 1 Then rscredittot.Close()
+			rscredittot = Nothing
 		End If
 		If Not IsNothing(RsPurchase) Then
 			If RsPurchase.State = 1 Then RsPurchase.Close()
@@ -994,25 +994,25 @@ Partial Public Class PmsRenrevia4
 			If rsCred.State = 1 Then rsCred.Close()
 			rsCred = Nothing
 		End If
-		If Not IsNothing(rsmjournalto) Then
-			If rsmjournalto.State = 1 Then rsmjournalto.Close()
-			rsmjournalto = Nothing
+		If Not IsNothing(rsdebittot) Then
+			If rsdebittot.State = 1 Then rsdebittot.Close()
+			rsdebittot = Nothing
 		End If
-		If Not IsNothing(rsjournalto) Then
-			If rsjournalto.State = 1 Then rsjournalto.Close()
-			rsjournalto = Nothing
+		If Not IsNothing(rstintot) Then
+			If rstintot.State = 1 Then rstintot.Close()
+			rstintot = Nothing
 		End If
-		If Not IsNothing(RsJournalfrom) Then
-			If RsJournalfrom.State = 1 Then RsJournalfrom.Close()
-			RsJournalfrom = Nothing
+		If Not IsNothing(rstouttot) Then
+			If rstouttot.State = 1 Then rstouttot.Close()
+			rstouttot = Nothing
 		End If
-		If Not IsNothing(rsvoucherto) Then
-			If rsvoucherto.State = 1 Then rsvoucherto.Close()
-			rsvoucherto = Nothing
+		If Not IsNothing(rswholesaletot) Then
+			If rswholesaletot.State = 1 Then rswholesaletot.Close()
+			rswholesaletot = Nothing
 		End If
-		If Not IsNothing(RsVoucherFrom) Then
-			If RsVoucherFrom.State = 1 Then RsVoucherFrom.Close()
-			RsVoucherFrom = Nothing
+		If Not IsNothing(rssaletot) Then
+			If rssaletot.State = 1 Then rssaletot.Close()
+			rssaletot = Nothing
 		End If
 		If Not IsNothing(rs9) Then
 			If rs9.State = 1 Then rs9.Close()
@@ -1043,11 +1043,11 @@ Partial Public Class PmsRenrevia4
 		If ocn.State = 1 Then ocn.Close()
 		ocn = Nothing
 		rsdeb = Nothing
-		rsmjournalto = Nothing
-		rsjournalto = Nothing
-		RsJournalfrom = Nothing
-		rsvoucherto = Nothing
-		RsVoucherFrom = Nothing
+		rsdebittot = Nothing
+		rstintot = Nothing
+		rstouttot = Nothing
+		rswholesaletot = Nothing
+		rssaletot = Nothing
 		rs9 = Nothing
 		rstout = Nothing
 		rsCred = Nothing
@@ -1055,7 +1055,7 @@ Partial Public Class PmsRenrevia4
 		RsLedgerAcc = Nothing
 		RsMoneyfrom = Nothing
 		RsPurchase = Nothing
-		rsmjournalfrom = Nothing
+		rscredittot = Nothing
 		RsDistrict = Nothing
 		RsParty = Nothing
 		GC.Collect()
