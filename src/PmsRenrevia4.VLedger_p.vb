@@ -22,7 +22,7 @@ Partial Public Class PmsRenrevia4
         Dim MCR As New ADODB.Recordset
         Dim VCR As New ADODB.Recordset
         Dim PCR As New ADODB.Recordset
-        Dim suscr As New ADODB.Recordset
+        Dim rsshare As New ADODB.Recordset
         Dim PRnR As New ADODB.Recordset
         Dim SPartyR As New ADODB.Recordset
         Dim PrintMonRs As New ADODB.Recordset
@@ -311,15 +311,15 @@ Partial Public Class PmsRenrevia4
                             ' space before a positive number, and LTrim removes it. Doubling each
                             ' quote keeps an apostrophe in RefNo inside the SQL literal.
                             Query = "select sum(total+excisecstamt+kotamount-discountamount) as TSale" & " from  " & PartAcType & "  where sno ='" & Replace(LTrim(RefNo), "'", "''") & "' and taxper in (select taxplan.taxname from  taxplan where taxplanaccount = " & LTrim(Str(PC)) & ") "
-                            suscr = Nothing
-                            suscr = New ADODB.Recordset
-                            suscr.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
+                            rsshare = Nothing
+                            rsshare = New ADODB.Recordset
+                            rsshare.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
                             ' SUM over no matching detail lines yields Null. A document with no
                             ' line under this account's tax plans prints no row and leaves the
                             ' balance and totals unchanged.
-                            If Not IsDBNull(suscr.Fields.Item("TSALE").Value) Then
-                                myform.MSHFlexGrid1.TextMatrix(I, 3) = suscr.Fields.Item("TSALE").Value
-                                TDr = TDr + suscr.Fields.Item("TSALE").Value
+                            If Not IsDBNull(rsshare.Fields.Item("TSALE").Value) Then
+                                myform.MSHFlexGrid1.TextMatrix(I, 3) = rsshare.Fields.Item("TSALE").Value
+                                TDr = TDr + rsshare.Fields.Item("TSALE").Value
                                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                 myform.MSHFlexGrid1.TextMatrix(I, 0) = Format([cdate], "dd/MM/yy")
                                 PartyR.Filter = "pcode=" & PrintRecordSet.Fields.Item("pcode").Value
@@ -328,7 +328,7 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 myform.MSHFlexGrid1.TextMatrix(I, 2) = Part & LTrim(RTrim(PrintRecordSet.Fields.Item("sno").Value))
                                 myform.MSHFlexGrid1.TextMatrix(I, 4) = ""
-                                VTotal = VTotal + suscr.Fields.Item("TSALE").Value
+                                VTotal = VTotal + rsshare.Fields.Item("TSALE").Value
                                 If VTotal > 0 Then
                                     myform.MSHFlexGrid1.TextMatrix(I, 5) = Format(Val(VTotal), "########0.00") & " Dr."
                                 Else
@@ -337,13 +337,13 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.TextMatrix(I, 6) = PrintRecordSet.Fields.Item("remarks").Value.ToString
                                 I = I + 1
                             End If
-                            If Not IsNothing(suscr) Then
+                            If Not IsNothing(rsshare) Then
                                 ' Each per-document total is closed and released before the next
                                 ' document, so only one is open at a time.
-                                If suscr.State = 1 Then
-                                    suscr.Close()
+                                If rsshare.State = 1 Then
+                                    rsshare.Close()
                                 End If
-                                suscr = Nothing
+                                rsshare = Nothing
                             End If
                         End If
                         PrintRecordSet.MoveNext()
@@ -359,12 +359,12 @@ Partial Public Class PmsRenrevia4
                     If DebitR.Fields.Item("creditdate").Value = [cdate] Then
                         RefNo = DebitR.Fields.Item("creditno").Value
                         Query = "select sum(amount-discount) as TSale" & " from  debitdetail  where creditno ='" & Replace(LTrim(RTrim(RefNo)), "'", "''") & "' and taxtype in (select taxplan.taxname from  taxplan where taxplanaccount = " & LTrim(Val(PC)) & ") "
-                        suscr = Nothing
-                        suscr = New ADODB.Recordset
-                        suscr.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
-                        If Not IsDBNull(suscr.Fields.Item("TSALE").Value) Then
-                            myform.MSHFlexGrid1.TextMatrix(I, 4) = suscr.Fields.Item("TSALE").Value
-                            TCr = TCr + suscr.Fields.Item("TSALE").Value
+                        rsshare = Nothing
+                        rsshare = New ADODB.Recordset
+                        rsshare.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
+                        If Not IsDBNull(rsshare.Fields.Item("TSALE").Value) Then
+                            myform.MSHFlexGrid1.TextMatrix(I, 4) = rsshare.Fields.Item("TSALE").Value
+                            TCr = TCr + rsshare.Fields.Item("TSALE").Value
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.TextMatrix(I, 0) = Format([cdate], "dd/MM/yy")
                             PartyR.Filter = "pcode=" & DebitR.Fields.Item("pcode").Value
@@ -372,7 +372,7 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.TextMatrix(I, 1) = "By - " & LTrim(RTrim(PartyR.Fields.Item("pname").Value)) & " " & Val(DebitR.Fields.Item("gross").Value)
                             End If
                             myform.MSHFlexGrid1.TextMatrix(I, 2) = "DBT - " & LTrim(RTrim(DebitR.Fields.Item("creditno").Value))
-                            VTotal = VTotal - suscr.Fields.Item("TSALE").Value
+                            VTotal = VTotal - rsshare.Fields.Item("TSALE").Value
                             If VTotal > 0 Then
                                 myform.MSHFlexGrid1.TextMatrix(I, 5) = Format(Val(VTotal), "########0.00") & " Dr."
                             Else
@@ -381,11 +381,11 @@ Partial Public Class PmsRenrevia4
                             myform.MSHFlexGrid1.TextMatrix(I, 6) = DebitR.Fields.Item("remarks").Value.ToString
                             I = I + 1
                         End If
-                        If Not IsNothing(suscr) Then
-                            If suscr.State = 1 Then
-                                suscr.Close()
+                        If Not IsNothing(rsshare) Then
+                            If rsshare.State = 1 Then
+                                rsshare.Close()
                             End If
-                            suscr = Nothing
+                            rsshare = Nothing
                         End If
                     End If
                     DebitR.MoveNext()
@@ -428,12 +428,12 @@ Partial Public Class PmsRenrevia4
                             ' with discounts 20 and 0, where only the first is under such a plan,
                             ' give TSale 480.
                             Query = "select sum(" & PartAcType & ".amount - " & PartAcType & ".discount) as TSale" & " from  " & PartAcType & "  where invno ='" & Replace(LTrim(RTrim(RefNo)), "'", "''") & "' and taxper in (select taxplan.taxname from  taxplan where  taxplanaccount =" & LTrim(Str(PC)) & ")"
-                            suscr = Nothing
-                            suscr = New ADODB.Recordset
-                            suscr.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
-                            If Not IsDBNull(suscr.Fields.Item("TSALE").Value) Then
-                                myform.MSHFlexGrid1.TextMatrix(I, 4) = suscr.Fields.Item("TSALE").Value
-                                TCr = TCr + suscr.Fields.Item("TSALE").Value
+                            rsshare = Nothing
+                            rsshare = New ADODB.Recordset
+                            rsshare.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
+                            If Not IsDBNull(rsshare.Fields.Item("TSALE").Value) Then
+                                myform.MSHFlexGrid1.TextMatrix(I, 4) = rsshare.Fields.Item("TSALE").Value
+                                TCr = TCr + rsshare.Fields.Item("TSALE").Value
                                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                 myform.MSHFlexGrid1.TextMatrix(I, 0) = Format([cdate], "dd/MM/yy")
                                 PartyR.Filter = "pcode=" & PrintRecordSet.Fields.Item("pcode").Value
@@ -442,7 +442,7 @@ Partial Public Class PmsRenrevia4
                                 End If
                                 myform.MSHFlexGrid1.TextMatrix(I, 2) = Part & LTrim(PrintRecordSet.Fields.Item("invno").Value)
                                 myform.MSHFlexGrid1.TextMatrix(I, 3) = ""
-                                VTotal = VTotal - suscr.Fields.Item("TSALE").Value
+                                VTotal = VTotal - rsshare.Fields.Item("TSALE").Value
                                 If VTotal > 0 Then
                                     myform.MSHFlexGrid1.TextMatrix(I, 5) = Format(Val(VTotal), "########0.00") & " Dr."
                                 Else
@@ -451,11 +451,11 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.TextMatrix(I, 6) = PrintRecordSet.Fields.Item("remarks").Value.ToString
                                 I = I + 1
                             End If
-                            If Not IsNothing(suscr) Then
-                                If suscr.State = 1 Then
-                                    suscr.Close()
+                            If Not IsNothing(rsshare) Then
+                                If rsshare.State = 1 Then
+                                    rsshare.Close()
                                 End If
-                                suscr = Nothing
+                                rsshare = Nothing
                             End If
                         End If
                         PrintRecordSet.MoveNext()
@@ -470,12 +470,12 @@ Partial Public Class PmsRenrevia4
                     If CreditR.Fields.Item("creditdate").Value = [cdate] Then
                         RefNo = CreditR.Fields.Item("creditno").Value
                         Query = "select sum(amount-discount) as TSale" & " from  creditdetail  where creditno ='" & Replace(LTrim(RTrim(RefNo)), "'", "''") & "' and taxtype in (select taxplan.taxname from  taxplan where taxplanaccount = " & LTrim(Val(PC)) & ") "
-                        suscr = Nothing
-                        suscr = New ADODB.Recordset
-                        suscr.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
-                        If Not IsDBNull(suscr.Fields.Item("TSALE").Value) Then
-                            myform.MSHFlexGrid1.TextMatrix(I, 3) = suscr.Fields.Item("TSALE").Value
-                            TDr = TDr + suscr.Fields.Item("TSALE").Value
+                        rsshare = Nothing
+                        rsshare = New ADODB.Recordset
+                        rsshare.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
+                        If Not IsDBNull(rsshare.Fields.Item("TSALE").Value) Then
+                            myform.MSHFlexGrid1.TextMatrix(I, 3) = rsshare.Fields.Item("TSALE").Value
+                            TDr = TDr + rsshare.Fields.Item("TSALE").Value
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.TextMatrix(I, 0) = Format([cdate], "dd/MM/yy")
                             PartyR.Filter = "pcode=" & CreditR.Fields.Item("pcode").Value
@@ -483,7 +483,7 @@ Partial Public Class PmsRenrevia4
                                 myform.MSHFlexGrid1.TextMatrix(I, 1) = "By - " & LTrim(RTrim(PartyR.Fields.Item("pname").Value)) & " " & Val(CreditR.Fields.Item("gross").Value)
                             End If
                             myform.MSHFlexGrid1.TextMatrix(I, 2) = "CDT - " & LTrim(RTrim(CreditR.Fields.Item("creditno").Value))
-                            VTotal = VTotal + suscr.Fields.Item("TSALE").Value
+                            VTotal = VTotal + rsshare.Fields.Item("TSALE").Value
                             If VTotal > 0 Then
                                 myform.MSHFlexGrid1.TextMatrix(I, 5) = Format(Val(VTotal), "########0.00") & " Dr."
                             Else
@@ -492,11 +492,11 @@ Partial Public Class PmsRenrevia4
                             myform.MSHFlexGrid1.TextMatrix(I, 6) = CreditR.Fields.Item("remarks").Value.ToString
                             I = I + 1
                         End If
-                        If Not IsNothing(suscr) Then
-                            If suscr.State = 1 Then
-                                suscr.Close()
+                        If Not IsNothing(rsshare) Then
+                            If rsshare.State = 1 Then
+                                rsshare.Close()
                             End If
-                            suscr = Nothing
+                            rsshare = Nothing
                         End If
                     End If
                     CreditR.MoveNext()
