@@ -26,14 +26,14 @@ Partial Public Class PmsRenrevia4
         Dim rsfooteroutb As New ADODB.Recordset
         Dim rss As New ADODB.Recordset
         Dim rspurout As New ADODB.Recordset
-        Dim rsawout As New ADODB.Recordset
+        Dim rssaleout As New ADODB.Recordset
         Dim rsbawout As New ADODB.Recordset
         Dim rsbtinout As New ADODB.Recordset
         Dim rsbtoutout As New ADODB.Recordset
-        Dim rshout As New ADODB.Recordset
-        Dim rsbhout As New ADODB.Recordset
-        Dim rsbrtsout As New ADODB.Recordset
-        Dim rsbrtsoutb As New ADODB.Recordset
+        Dim rswholesaleout As New ADODB.Recordset
+        Dim rsdebitout As New ADODB.Recordset
+        Dim rsmoneyout As New ADODB.Recordset
+        Dim rsmoneyoutb As New ADODB.Recordset
         Dim rscrncoutb As New ADODB.Recordset
         Dim rsqry As New ADODB.Recordset
         Dim rscom As New ADODB.Recordset
@@ -115,16 +115,16 @@ Partial Public Class PmsRenrevia4
 
             'Total of payment made from money
             '--------------------------------
-            If rsbrtsout.State = 1 Then rsbrtsout.Close()
+            If rsmoneyout.State = 1 Then rsmoneyout.Close()
             ' Each date is turned into text in the current culture and cut up by position, which
             ' assumes a dd/mm/yyyy form. Mid takes the month (chars 4-5), day (1-2) and year
             ' (7-10), so the literal reaches Jet as #mm-dd-yyyy#. A culture with another date
             ' order would swap day and month. BETWEEN includes both end dates. The money table is
             ' bracketed because MONEY is a reserved word in Jet SQL.
             qrys = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
-            rsbrtsout = Nothing
-            rsbrtsout = New ADODB.Recordset
-            rsbrtsout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+            rsmoneyout = Nothing
+            rsmoneyout = New ADODB.Recordset
+            rsmoneyout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
             'Total of payment made from voucher
             '--------------------------------
@@ -166,10 +166,10 @@ Partial Public Class PmsRenrevia4
             'Total of sale
             '-------------
             qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >=0 "
-            If rsawout.State = 1 Then rsawout.Close()
-            rsawout = Nothing
-            rsawout = New ADODB.Recordset
-            rsawout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+            If rssaleout.State = 1 Then rssaleout.Close()
+            rssaleout = Nothing
+            rssaleout = New ADODB.Recordset
+            rssaleout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
             'Total of purchase
             '-----------------
@@ -199,10 +199,10 @@ Partial Public Class PmsRenrevia4
             'Total of wholesale
             '-------------
             qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >= 0"
-            If rshout.State = 1 Then rshout.Close()
-            rshout = Nothing
-            rshout = New ADODB.Recordset
-            rshout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+            If rswholesaleout.State = 1 Then rswholesaleout.Close()
+            rswholesaleout = Nothing
+            rswholesaleout = New ADODB.Recordset
+            rswholesaleout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
             'Total of creditnote 
             '--------------------
 
@@ -220,18 +220,18 @@ Partial Public Class PmsRenrevia4
             qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "> 0 and postinginaccount = true"
 
 
-            If rsbhout.State = 1 Then rsbhout.Close()
-            rsbhout = Nothing
-            rsbhout = New ADODB.Recordset
-            rsbhout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+            If rsdebitout.State = 1 Then rsdebitout.Close()
+            rsdebitout = Nothing
+            rsdebitout = New ADODB.Recordset
+            rsdebitout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
             ' SUM over no matching rows returns Null, read here as 0. Format then CDbl rounds each
             ' total to two decimals before it is combined, e.g. 12.3456 becomes 12.35. The pattern
             ' has no thousands separator, so the text parses back in the same culture.
-            If IsDBNull(rsbrtsout.Fields("mfromtot").Value) Then
+            If IsDBNull(rsmoneyout.Fields("mfromtot").Value) Then
                 tot1 = 0
             Else
-                tot1 = CDbl(Format(rsbrtsout.Fields("mfromtot").Value, "##########0.00"))
+                tot1 = CDbl(Format(rsmoneyout.Fields("mfromtot").Value, "##########0.00"))
             End If
             If IsDBNull(rsvout.Fields("vfromtot").Value) Then
                 tot2 = 0
@@ -261,10 +261,10 @@ Partial Public Class PmsRenrevia4
                 '--------------------------------
                 qrys = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
 
-                If rsbrtsoutb.State = 1 Then rsbrtsoutb.Close()
-                rsbrtsoutb = Nothing
-                rsbrtsoutb = New ADODB.Recordset
-                rsbrtsoutb.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+                If rsmoneyoutb.State = 1 Then rsmoneyoutb.Close()
+                rsmoneyoutb = Nothing
+                rsmoneyoutb = New ADODB.Recordset
+                rsmoneyoutb.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
                 'Total of payment made from voucher
                 '--------------------------------
@@ -306,10 +306,10 @@ Partial Public Class PmsRenrevia4
                 '-------------
                 qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " <0 "
 
-                If rsawout.State = 1 Then rsawout.Close()
-                rsawout = Nothing
-                rsawout = New ADODB.Recordset
-                rsawout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+                If rssaleout.State = 1 Then rssaleout.Close()
+                rssaleout = Nothing
+                rssaleout = New ADODB.Recordset
+                rssaleout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
                 'Total of transferout
                 '-----------------
@@ -323,10 +323,10 @@ Partial Public Class PmsRenrevia4
                 'Total of wholesale
                 '-------------
                 qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " < 0"
-                If rshout.State = 1 Then rshout.Close()
-                rshout = Nothing
-                rshout = New ADODB.Recordset
-                rshout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+                If rswholesaleout.State = 1 Then rswholesaleout.Close()
+                rswholesaleout = Nothing
+                rswholesaleout = New ADODB.Recordset
+                rswholesaleout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
                 'Total of creditnote 
                 '--------------------
 
@@ -359,15 +359,15 @@ Partial Public Class PmsRenrevia4
                 qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "< 0 and postinginaccount = true"
 
 
-                If rsbhout.State = 1 Then rsbhout.Close()
-                rsbhout = Nothing
-                rsbhout = New ADODB.Recordset
-                rsbhout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
+                If rsdebitout.State = 1 Then rsdebitout.Close()
+                rsdebitout = Nothing
+                rsdebitout = New ADODB.Recordset
+                rsdebitout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
-                If IsDBNull(rsbrtsoutb.Fields("mtotot").Value) Then
+                If IsDBNull(rsmoneyoutb.Fields("mtotot").Value) Then
                     tot11 = 0
                 Else
-                    tot11 = CDbl(Format(rsbrtsoutb.Fields("mtotot").Value, "##########0.00"))
+                    tot11 = CDbl(Format(rsmoneyoutb.Fields("mtotot").Value, "##########0.00"))
                 End If
                 If IsDBNull(rsvoutb.Fields("vtotot").Value) Then
                     tot12 = 0
@@ -393,10 +393,10 @@ Partial Public Class PmsRenrevia4
         End If
         ' These rounding recordsets are filled by whichever DC branch ran, so the same variables
         ' carry either credit-side or debit-side sums.
-        If IsDBNull(rsawout.Fields("billtot").Value) Then
+        If IsDBNull(rssaleout.Fields("billtot").Value) Then
             total22 = 0
         Else
-            total22 = CDbl(Format(rsawout.Fields("billtot").Value, "##########0.00"))
+            total22 = CDbl(Format(rssaleout.Fields("billtot").Value, "##########0.00"))
         End If
 
         If IsDBNull(rspurout.Fields("billtot").Value) Then
@@ -410,10 +410,10 @@ Partial Public Class PmsRenrevia4
             tot6 = CDbl(Format(rsbtinout.Fields("billtot").Value, "#########0.00"))
         End If
         tot10 = 0
-        If IsDBNull(rshout.Fields("billtot").Value) Then
+        If IsDBNull(rswholesaleout.Fields("billtot").Value) Then
             tot10 = 0
         Else
-            tot10 = CDbl(Format(rshout.Fields("billtot").Value, "#########0.00"))
+            tot10 = CDbl(Format(rswholesaleout.Fields("billtot").Value, "#########0.00"))
         End If
         tot7 = 0
         If IsDBNull(rscrncoutb.Fields("purtot").Value) Then
@@ -421,10 +421,10 @@ Partial Public Class PmsRenrevia4
         Else
             tot7 = CDbl(Format(rscrncoutb.Fields("purtot").Value, "##########0.00"))
         End If
-        If IsDBNull(rsbhout.Fields("purtot").Value) Then
+        If IsDBNull(rsdebitout.Fields("purtot").Value) Then
             tot8 = 0
         Else
-            tot8 = CDbl(Format(rsbhout.Fields("purtot").Value, "##########0.00"))
+            tot8 = CDbl(Format(rsdebitout.Fields("purtot").Value, "##########0.00"))
         End If
         tot16 = 0
         'Total of purchasereturn 
