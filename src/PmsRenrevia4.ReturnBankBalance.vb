@@ -21,8 +21,8 @@ Partial Public Class PmsRenrevia4
         Dim juncF, juncT, openingD As Object
         Dim dCon1, dCon2 As Double
         Dim sqlstr As Object
-        Dim cnpcnoclass As New ADODB.Connection
-        cnpcnoclass.Open(constring)
+        Dim cn As New ADODB.Connection
+        cn.Open(constring)
         Dim mfrototrs As New ADODB.Recordset
         Dim mtotrs As New ADODB.Recordset
         Dim vfrototrs As New ADODB.Recordset
@@ -39,7 +39,7 @@ Partial Public Class PmsRenrevia4
         If companyrs.State = 1 Then companyrs.Close()
         companyrs = Nothing
         companyrs = New ADODB.Recordset
-        companyrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        companyrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
         ' Only the first company row is read. The period starts the day before yearfrom, and
         ' BETWEEN includes that day.
         cdt1 = CDate(companyrs.Fields("yearfrom").Value).AddDays(-1)
@@ -50,7 +50,7 @@ Partial Public Class PmsRenrevia4
         If ctrrs1.State = 1 Then ctrrs1.Close()
         ctrrs1 = Nothing
         ctrrs1 = New ADODB.Recordset
-        ctrrs1.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        ctrrs1.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
         dCon1 = 0
         dCon2 = 0
         ctot1 = 0
@@ -59,7 +59,7 @@ Partial Public Class PmsRenrevia4
         juncF = 0
         openingD = 0
         ' No matching party: nothing is computed, and the function's value stays Nothing.
-        If ctrrs1.RecordCount < 1 Then cnpcnoclass.Close() : Exit Function
+        If ctrrs1.RecordCount < 1 Then cn.Close() : Exit Function
         coacc = ctrrs1.Fields("accounttype").Value
         ' The period ends the day before cdtt, so entries dated cdtt itself are left out.
         idate = cdtt.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
@@ -75,7 +75,7 @@ Partial Public Class PmsRenrevia4
             ctot = openingD
             ' For example, 3800 becomes "3800.00".
             ReturnBankBalance = Format(ctot, "##########0.00")
-            cnpcnoclass.Close()
+            cn.Close()
             Exit Function
         End If
 
@@ -96,7 +96,7 @@ Partial Public Class PmsRenrevia4
         If mfrototrs.State = 1 Then mfrototrs.Close()
         mfrototrs = Nothing
         mfrototrs = New ADODB.Recordset
-        mfrototrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        mfrototrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         sqlstr = "select sum(moneydetail.dramount) as mtotot from moneydetail where mno in (select money.mno from [money] where money.cleardate between #" & _
       VB.Mid(idate1, 4, 2) & "-" & _
@@ -111,7 +111,7 @@ Partial Public Class PmsRenrevia4
         If mtotrs.State = 1 Then mtotrs.Close()
         mtotrs = Nothing
         mtotrs = New ADODB.Recordset
-        mtotrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        mtotrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         ' Vouchers use the same rule as money entries: cleardate in the period, or mop 'C' with
         ' mdate in the period.
@@ -128,7 +128,7 @@ Partial Public Class PmsRenrevia4
         If vfrototrs.State = 1 Then vfrototrs.Close()
         vfrototrs = Nothing
         vfrototrs = New ADODB.Recordset
-        vfrototrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        vfrototrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         sqlstr = "select sum(voucherdetail.dramount) as vtotot from voucherdetail where mno in (select voucher.mno from voucher where voucher.cleardate between #" & _
             VB.Mid(idate1, 4, 2) & "-" & _
@@ -143,7 +143,7 @@ Partial Public Class PmsRenrevia4
         If vtotrs.State = 1 Then vtotrs.Close()
         vtotrs = Nothing
         vtotrs = New ADODB.Recordset
-        vtotrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        vtotrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
 
         ' Journal entries count by mdate alone; no clearing date or mop is checked.
@@ -156,7 +156,7 @@ Partial Public Class PmsRenrevia4
         If jvfrototrs.State = 1 Then jvfrototrs.Close()
         jvfrototrs = Nothing
         jvfrototrs = New ADODB.Recordset
-        jvfrototrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        jvfrototrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         sqlstr = "select sum(journaldetail.dramount) as vtotot from journaldetail where mno in (select journal.mno from journal where journal.mdate between #" & _
              VB.Mid(idate1, 4, 2) & "-" & _
@@ -167,7 +167,7 @@ Partial Public Class PmsRenrevia4
         If jtotrs.State = 1 Then jtotrs.Close()
         jtotrs = Nothing
         jtotrs = New ADODB.Recordset
-        jtotrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        jtotrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         juncT = jtotrs.RecordCount
 
@@ -185,7 +185,7 @@ Partial Public Class PmsRenrevia4
         If ctrrs.State = 1 Then ctrrs.Close()
         ctrrs = Nothing
         ctrrs = New ADODB.Recordset
-        ctrrs.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        ctrrs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         sqlstr = "select sum(footerdetail.dramount) as vtotot from footerdetail " & _
                "where mno in (select footerdetail.mno from footerdetail where " & _
@@ -198,7 +198,7 @@ Partial Public Class PmsRenrevia4
         If ctrrs2.State = 1 Then ctrrs2.Close()
         ctrrs2 = Nothing
         ctrrs2 = New ADODB.Recordset
-        ctrrs2.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        ctrrs2.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         ' Money-journal entries use the same cleardate / mop 'C' rule as money entries.
         sqlstr = "select sum(mjournaldetail.cramount) as vfromtot from " & _
@@ -216,7 +216,7 @@ Partial Public Class PmsRenrevia4
         If ctrrs3.State = 1 Then ctrrs3.Close()
         ctrrs3 = Nothing
         ctrrs3 = New ADODB.Recordset
-        ctrrs3.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        ctrrs3.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         sqlstr = "select sum(mjournaldetail.dramount) as vtotot from mjournaldetail " & _
             "where mno in (select mjournal.mno from mjournal where mjournal.cleardate " & _
@@ -233,7 +233,7 @@ Partial Public Class PmsRenrevia4
         If ctrrs4.State = 1 Then ctrrs4.Close()
         ctrrs4 = Nothing
         ctrrs4 = New ADODB.Recordset
-        ctrrs4.Open(sqlstr, cnpcnoclass, ADODB.CursorTypeEnum.adOpenStatic)
+        ctrrs4.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         ' SUM over no rows gives NULL, which is taken as 0. Each total is rounded to two decimals
         ' as text here and turned back into a number by Val later.
@@ -300,7 +300,7 @@ Partial Public Class PmsRenrevia4
         ' Debits (dramount sums) plus opening, minus credits (cramount sums). For example, opening
         ' 3800, debits 700 and credits 1500 give 3000.
         ctot = CDbl(coaccc) + CDbl(craccC1) + CDbl(craccC3) + CDbl(craccC4) + CDbl(craccC5) + Val(openingD) - (CDbl(coarr) + CDbl(craccc) + CDbl(coaccC2) + CDbl(coaccC4) + CDbl(coaccC5))
-        If cnpcnoclass.State = 1 Then cnpcnoclass.Close()
+        If cn.State = 1 Then cn.Close()
         ReturnBankBalance = ctot
     End Function
 
