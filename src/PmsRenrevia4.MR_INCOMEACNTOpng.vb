@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
         ' Errors are not raised here. A failed Open or field read moves on to the next line,
         ' so the zeros set earlier are what flow into the total.
         On Error Resume Next
-        'this function कैन work where the difference amount in money & moneydetail etc is checked out
+        'this function can work where the difference amount in money & moneydetail etc is checked out
         'that is in money & moneydetail crtot will be equal to drtot
         Dim ipn As Object
         Dim iCrtot As Object
