@@ -610,7 +610,7 @@ Module SK_ModGlobal
     End Sub
     Public Function RG_GetSaleRateDataTable(ByVal OrgRate As Double, ByVal SaleRate As Double, ByVal rs As DataRow()) As Double
         'On Error Resume Next
-        Dim Cn As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim SaleRateWithSchm As Double = 0
         ' OrgRate replaces SaleRate only when it is positive and at least one row has
         ' schemewisetaxplan above 0. An empty row array keeps SaleRate.
