@@ -264,7 +264,6 @@ Partial Public Class PmsRenrevia4
         myform.MSHFlexGrid1.Rows = I + 1
         Dim dt3 As Date
         dt3 = Cdt1
-        Dim ikl As Double = 0
         myform.MSHFlexGrid1.set_TextMatrix(I, 1, "OP BALANCE : ")
         ' A zero opening balance leaves column 5 of the opening row empty.
         If DBal > 0 Then

@@ -19,7 +19,7 @@ Partial Public Class PmsRenrevia4
         Dim Runit1, Mbody, Fillcol, delhead, vou, rptword, sgstring, srunit1, sPcode, sparty, stype As String
         Dim Evodate As Date
         Dim barcode, MainKey As String
-        Dim vAmnt1, tamt, vrate, tprt, vbody, flt, ibm, ibt As Double
+        Dim vAmnt1, tamt, vrate, tprt, vbody, flt, ibt As Double
         Dim mno, fname As String
         Dim prs2 As New ADODB.Recordset
         Dim PmoneyH As New ADODB.Recordset
@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
         ' opb starts as the opening balance and becomes the running balance (positive means Dr.,
         ' negative Cr.). copb sums the debit column and crtot the credit column; both start at zero
         ' as VB Doubles do.
-        Dim opb, rst, crtot, lays, RT, copb As Double
+        Dim opb, rst, crtot, RT, copb As Double
         Dim rstr, headtable As String
         Dim Reporting, Amtrtn As Double
         Dim Index, reccount As Integer

@@ -42,7 +42,6 @@ Partial Public Class PmsRenrevia4
         Dim rsest1
         Dim pname
         Dim acctype
-        Dim induction1
         Dim pnamep1
 
         Dim xMytablem As ADODB.Recordset

@@ -37,7 +37,7 @@ Partial Public Class PmsRenrevia4
         Dim rstcount, tcount, mc As Integer
 
         Dim findrow, findtype, decpt As String
-        Dim rist, mstrrw, unreldt, mtype, rw2, autoinc, rching As String
+        Dim mstrrw, unreldt, mtype, rw2, autoinc As String
         Dim rsun11, rsun12, rsun5 As New ADODB.Recordset
         Dim relkind As String
         Dim rsund As Object

@@ -34,7 +34,7 @@ Partial Public Class PmsRenrevia4
         cdt2 = rscomp("yearto").Value
 
 
-        Dim cnt1, cnt2, iti As Integer
+        Dim cnt1, cnt2 As Integer
         Dim monarr(15) As String
         '-----------------------------
         cdt1 = cddt1
