@@ -34,7 +34,6 @@ Partial Public Class PmsRenrevia4
         Dim PmsCon As New ADODB.Connection
         PmsCon.Open(constring)
         Dim partyidx As Integer
-        Dim ani As Integer
         Dim taxonrate As Integer
         Dim ncat As Integer
         Dim pcnt As Integer
@@ -171,7 +170,6 @@ Partial Public Class PmsRenrevia4
         Dim x As Object
 
         x = myform
-        ani = 0
 
         seriescaption = "Series-:"
         seriesflag = 0

@@ -40,7 +40,6 @@ Partial Public Class PmsRenrevia4
         Dim p_stkdti As String
         Dim vv1 As String
         Dim caseno1 As String
-        Dim twork As String
         Dim caseno As String
         Dim Tinvno As String
         Dim gst2 As Double
@@ -471,7 +470,6 @@ Partial Public Class PmsRenrevia4
                         Else
                             If pmsProcessStatus(gr_ck, "") = True Then Mycon.Close() : Exit Sub
                         End If
-                        twork = "Gathering Information....."
                     End If
 
                     lineno = 1

@@ -115,9 +115,7 @@ Partial Public Class PmsRenrevia4
         ' ------------------- Extracting Checked Values From Cusparty----------------
 
         Dim ATILL, AREGL, ASERL As Integer
-        Dim Atprise As String
         Dim B As Object
-        Dim Asp As String
         Dim rchkval As Integer
         Dim j As Object
         Dim chkn1, chkn2 As String
@@ -125,7 +123,6 @@ Partial Public Class PmsRenrevia4
         Dim chkinp, chkinp2 As String
         Dim nop As Integer
         Dim nop2 As Integer
-        Dim nopored As Integer
         Dim myloop As Integer
         ' When the reject box is checked, the method stops before any grid is read and returns
         ' Nothing.

@@ -20,7 +20,6 @@ Partial Public Class PmsRenrevia4
         Dim si As String, S1A As String, S1B As String, S1C As String, S2A As String, S11 As String, S12 As String
         Dim S6 As String, S7 As String, s8 As String, S9 As String, S10 As String
         Dim S13 As String, S14 As String, S15 As String
-        Dim sixp As Int32
         Dim CDT As Int32
         Dim j As Int32, k As Int32
         Dim IgstCol As Int32, CessCol As Int32
@@ -391,7 +390,6 @@ Partial Public Class PmsRenrevia4
 
         k = P_Tgt.Cols
         P_Tgt.Cols = k + 1 : P_Tgt.TextMatrix(0, k) = "CGST" : P_Tgt.ColWidth(k) = 1300 : P_Tgt.ColAlignment(k) = 7 : P_Tgt.ColAlignmentFixed(k) = 7
-        sixp = k
         k = P_Tgt.Cols
         P_Tgt.Cols = k + 1 : P_Tgt.TextMatrix(0, k) = "SGST" : P_Tgt.ColWidth(k) = 1300 : P_Tgt.ColAlignment(k) = 7 : P_Tgt.ColAlignmentFixed(k) = 7
         j = k
