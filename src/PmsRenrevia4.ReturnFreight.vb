@@ -23,8 +23,6 @@ Partial Public Class PmsRenrevia4
 
         Dim net1v As Double
 
-        Dim bui1v As Double
-        Dim zzyy As Double
         Dim total1 As Double
         Dim total2 As Double
         Dim total3 As Double

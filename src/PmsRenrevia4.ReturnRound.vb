@@ -27,7 +27,6 @@ Partial Public Class PmsRenrevia4
         Dim rss As New ADODB.Recordset
         Dim rspurout As New ADODB.Recordset
         Dim rssaleout As New ADODB.Recordset
-        Dim rsbawout As New ADODB.Recordset
         Dim rsbtinout As New ADODB.Recordset
         Dim rsbtoutout As New ADODB.Recordset
         Dim rswholesaleout As New ADODB.Recordset
@@ -40,8 +39,6 @@ Partial Public Class PmsRenrevia4
         Dim recposb As Double
         Dim recpos As Double
         Dim sessb As Double
-        Dim sess As Double
-        Dim rsunrbal As New ADODB.Recordset
         Dim total22 As Double
         Dim total2 As Double
         Dim constart, exp As Date
