@@ -23,7 +23,6 @@ Partial Public Class PmsRenrevia4
 		myform.text = ""
 
 		Dim s, f As String
-		Dim rif As Date
 
 		objwork = myform
 		cdt1 = cddt1
@@ -42,7 +41,6 @@ Partial Public Class PmsRenrevia4
 				cdt1.AddDays(-1)
 				cdt2 = rs1.Fields("yearto").Value
 				cdt1.AddDays(1)
-				rif = rs1.Fields("yearfrom").Value
 				cdt1.AddDays(-1)
 			Else
 				cdt1 = cddt1

@@ -147,7 +147,7 @@ Partial Public Class PmsRenrevia4
         NewSqlConn2.Open(constring)
 
         Dim rate, sur, OnaMtpdrt1, OnaMtpdrt, Tax, TotTax, RTax, gTax, tax1, AppTo, Rateon, Freeon As Double
-        Dim RateUsed, MRPUsed, FreeUsed, DiscPer, Taxper, Sart, PerRupCh, TaxInQty, afterbefore, taxsur, gtaxsur, walatmp, TaxOnRateFree, PerOnAmt As Double
+        Dim RateUsed, MRPUsed, FreeUsed, DiscPer, Taxper, PerRupCh, TaxInQty, afterbefore, taxsur, gtaxsur, TaxOnRateFree, PerOnAmt As Double
         Dim rs As New ADODB.Recordset
         Dim start, amtTax1, oldstart, oldtax, DishAmt, alltax, Disc1, ActualRate1, NewRate1 As Double
         Dim amtTax, RsOffTax As Double
