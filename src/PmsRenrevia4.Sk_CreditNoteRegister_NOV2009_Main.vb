@@ -22,7 +22,7 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
     Dim ccdt1 As String
     Dim ccdt2 As String
     Dim RatWidth As String
-    Dim RatFidden As String
+    Dim RatAlign As String
     Dim seleca As String
     Dim str As String
     Dim str1 As String
@@ -281,9 +281,9 @@ Function Sk_CreditNoteRegister_NOV2009_Main(ByVal myform As Object, ByVal constr
             ' query order.
             RatHead = "P.CODE,PARTY NAME,HQtr,ADDRESS1,ADDRESS2,CITY,STATE,DISTRICT,PINCODE,PHONE1,PHONE2,PHONE3,LST NO,CST NO,DL NO,FAX NO,EMAIL,GROUP UNDER,CONTACT PERSON"
             RatWidth = "1000,3500,2500,3000,3000,2000,2000,2000,2000,1500,1500,1500,2000,2000,2000,2000,2000,2000,3000"
-            RatFidden = "1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1"
+            RatAlign = "1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1"
             LblCaption = "Select Party Wise Report"
-            Sk_LoadCusparty(strsql, 0, RatHead, RatWidth, RatFidden, 1, cn1, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LblCaption, "", "", False)
+            Sk_LoadCusparty(strsql, 0, RatHead, RatWidth, RatAlign, 1, cn1, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, LblCaption, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked Then
                 cn1.Close()
