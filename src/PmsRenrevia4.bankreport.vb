@@ -25,8 +25,8 @@ Partial Public Class PmsRenrevia4
         Dim cbal As Double
         Dim parg() As String
         Dim holdsubh As String
-        Dim rstoddinv As ADODB.Recordset
-        rstoddinv = New ADODB.Recordset
+        Dim rsbanksno As ADODB.Recordset
+        rsbanksno = New ADODB.Recordset
 
         Dim l As Long
         Dim cpmsg As String
@@ -153,16 +153,16 @@ Partial Public Class PmsRenrevia4
                     gstr = "Select distinct sno from bankcopydetail where pcode=" & Val(parg(i)) & " order by sno"
                     ' The recordset is closed and recreated before each party's query so that Open
                     ' is never called on an open recordset.
-                    If rstoddinv.State = ADODB.ObjectStateEnum.adStateOpen Then rstoddinv.Close()
-                    rstoddinv = Nothing
-                    rstoddinv = New ADODB.Recordset
+                    If rsbanksno.State = ADODB.ObjectStateEnum.adStateOpen Then rsbanksno.Close()
+                    rsbanksno = Nothing
+                    rsbanksno = New ADODB.Recordset
                     ' A static cursor is needed for RecordCount to give the real count. A
                     ' forward-only cursor reports -1, which would skip every party.
-                    rstoddinv.Open(gstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
-                    If rstoddinv.State <> 1 Then GoTo BankReportErr
-                    If rstoddinv.RecordCount > 0 Then
+                    rsbanksno.Open(gstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                    If rsbanksno.State <> 1 Then GoTo BankReportErr
+                    If rsbanksno.RecordCount > 0 Then
 
-                        While Not rstoddinv.EOF
+                        While Not rsbanksno.EOF
                             ' party is joined twice: once through bankcode for the bank name, and
                             ' once as onlyparty through the detail pcode for the party name. Dates
                             ' go into # # literals as MM/dd/yyyy, so the filter does not depend on
@@ -175,7 +175,7 @@ Partial Public Class PmsRenrevia4
                                 & " FROM ((bankcopy LEFT JOIN bankcopydetail ON bankcopy.sno = bankcopydetail.sno) " _
                                 & " LEFT JOIN party ON bankcopy.bankcode = party.pcode) LEFT JOIN party AS " _
                                 & " onlyparty ON bankcopydetail.pcode = onlyparty.pcode" _
-                                & " WHERE (((bankcopy.sno)=" & rstoddinv.Fields("sno").Value & ") AND " _
+                                & " WHERE (((bankcopy.sno)=" & rsbanksno.Fields("sno").Value & ") AND " _
                                 & " ((bankcopy.sdate) Between #" & Format(cdt1, "MM\/dd\/yyyy") & "# And #" & Format(cdt2, "MM\/dd\/yyyy") & "#))" _
                                 & " and bankcopydetail.pcode=" & Val(parg(i)) & " ORDER BY bankcopy.sno"
 
@@ -207,7 +207,7 @@ Partial Public Class PmsRenrevia4
                                     Else
                                         If pmsProcessStatus(ProcessId, "") Then
                                             rst9.Close()
-                                            rstoddinv.Close()
+                                            rsbanksno.Close()
                                             cn.Close()
                                             pmsCloseProcess(ProcessId)
                                             Exit Sub
@@ -320,12 +320,12 @@ Partial Public Class PmsRenrevia4
                                 End If
                             End If
                             rst9.Close()
-                            rstoddinv.MoveNext()
+                            rsbanksno.MoveNext()
                         End While
                         pmsCloseProcess(ProcessId)
                     End If
 
-                    rstoddinv.Close()
+                    rsbanksno.Close()
                 Next i
 
                 ' Two rows are added, so one blank row separates the last entry from the grand
