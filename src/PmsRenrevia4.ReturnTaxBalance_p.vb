@@ -76,7 +76,7 @@ Partial Public Class PmsRenrevia4
             Dim q, t1 As String
             Dim mrpv, mrp1234 As Double
             Dim cop, pluspos As String
-            Dim lop, kcop, gop, hcp, bcp As Double
+            Dim lop, schemelen, gop, hcp, bcp As Double
             Dim kk1, lll As Double
 
             ' The filters on purchase.sdate and taxplan.account drop rows the left joins leave
@@ -226,9 +226,9 @@ Partial Public Class PmsRenrevia4
                         lop = rsstocki.Fields("rate1").Value * rsstocki.Fields("quantity").Value
                     Else
                         pluspos = InStr(cop, "+")
-                        kcop = Len(LTrim(RTrim(cop)))
+                        schemelen = Len(LTrim(RTrim(cop)))
                         gop = Val(Mid(cop, 1, pluspos - 1))
-                        hcp = Val(Mid(cop, pluspos + 1, kcop))
+                        hcp = Val(Mid(cop, pluspos + 1, schemelen))
                         bcp = gop + hcp
                         ' A scheme such as "10+2" splits at the plus sign into 10 and 2, so the
                         ' effective rate is rate1 × 10 / 12 per unit. For example, a rate1 of 60
@@ -278,9 +278,9 @@ Partial Public Class PmsRenrevia4
                         lop = rsstocki.Fields("rate1").Value * rsstocki.Fields("quantity").Value
                     Else
                         pluspos = InStr(cop, "+")
-                        kcop = Len(LTrim(RTrim(cop)))
+                        schemelen = Len(LTrim(RTrim(cop)))
                         gop = Val(Mid(cop, 1, pluspos - 1))
-                        hcp = Val(Mid(cop, pluspos + 1, kcop))
+                        hcp = Val(Mid(cop, pluspos + 1, schemelen))
                         bcp = gop + hcp
                         lop = gop * rsstocki.Fields("rate1").Value / bcp * rsstocki.Fields("quantity").Value
                     End If
