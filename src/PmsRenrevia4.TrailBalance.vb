@@ -32,7 +32,7 @@ Partial Public Class PmsRenrevia4
         Dim cK As Integer
         Dim diffamt As Double
 
-        Dim rscredittot1 As New ADODB.Recordset
+        Dim rsdebittot As New ADODB.Recordset
         Dim rspurtot1 As New ADODB.Recordset
         Dim rssaletot2 As New ADODB.Recordset
         Dim rssaletot1 As New ADODB.Recordset
@@ -512,9 +512,9 @@ Partial Public Class PmsRenrevia4
         rscredittot = New ADODB.Recordset
         rscredittot.Open("select pcode,sum(credit.gross) as credittot from  credit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#  and postinginaccount = true group by pcode  ", DatGeneral, ADODB.CursorTypeEnum.adOpenStatic)
 
-        rscredittot1 = Nothing
-        rscredittot1 = New ADODB.Recordset
-        rscredittot1.Open("select pcode,sum(debit.gross) as credittot from  debit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", DatGeneral, ADODB.CursorTypeEnum.adOpenStatic)
+        rsdebittot = Nothing
+        rsdebittot = New ADODB.Recordset
+        rsdebittot.Open("select pcode,sum(debit.gross) as credittot from  debit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", DatGeneral, ADODB.CursorTypeEnum.adOpenStatic)
 
         Do While Not rsgroup.EOF
             If JK_Modprogress.JK_ReSetProgressbar("Group Trial Balance Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
@@ -943,9 +943,9 @@ Partial Public Class PmsRenrevia4
                         rscredittot.Filter = "pcode=" & LTrim(Str(pcode))
                     End If
                 End If
-                If rscredittot1.State = 1 Then
-                    If rscredittot1.RecordCount > 0 Then
-                        rscredittot1.Filter = "pcode=" & LTrim(Str(pcode))
+                If rsdebittot.State = 1 Then
+                    If rsdebittot.RecordCount > 0 Then
+                        rsdebittot.Filter = "pcode=" & LTrim(Str(pcode))
                     End If
                 End If
 
@@ -1057,16 +1057,16 @@ Partial Public Class PmsRenrevia4
                 End If
                 rscredittot.Filter = ADODB.FilterGroupEnum.adFilterNone
 
-                If rscredittot1.State = 1 Then
-                    If rscredittot1.RecordCount > 0 Then
-                        If Not IsDBNull(rscredittot1.Fields("credittot").Value) Then
-                            dramt1 = dramt1 + Val(rscredittot1.Fields("credittot").Value)
-                            bal = bal + Val(rscredittot1.Fields("credittot").Value)
-                            tbamt = tbamt + Val(rscredittot1.Fields("credittot").Value)
+                If rsdebittot.State = 1 Then
+                    If rsdebittot.RecordCount > 0 Then
+                        If Not IsDBNull(rsdebittot.Fields("credittot").Value) Then
+                            dramt1 = dramt1 + Val(rsdebittot.Fields("credittot").Value)
+                            bal = bal + Val(rsdebittot.Fields("credittot").Value)
+                            tbamt = tbamt + Val(rsdebittot.Fields("credittot").Value)
                         End If
                     End If
                 End If
-                rscredittot1.Filter = ADODB.FilterGroupEnum.adFilterNone
+                rsdebittot.Filter = ADODB.FilterGroupEnum.adFilterNone
 
                 If JK_Modprogress.JK_ReSetProgressbar("Group Trial Balance Report ", "Preparing...", 0, 0, "", -1) Then Exit Sub
 
@@ -1295,11 +1295,11 @@ Partial Public Class PmsRenrevia4
             End If
             rsPurchase1 = Nothing
         End If
-        If Not IsNothing(rscredittot1) Then
-            If rscredittot1.State = 1 Then
-                rscredittot1.Close()
+        If Not IsNothing(rsdebittot) Then
+            If rsdebittot.State = 1 Then
+                rsdebittot.Close()
             End If
-            rscredittot1 = Nothing
+            rsdebittot = Nothing
         End If
         If Not IsNothing(rspurtot1) Then
             If rspurtot1.State = 1 Then
@@ -1367,7 +1367,7 @@ Partial Public Class PmsRenrevia4
         End If
         DatGeneral = Nothing
         rsSale1 = Nothing
-        rscredittot1 = Nothing
+        rsdebittot = Nothing
         rspurtot1 = Nothing
         rssaletot2 = Nothing
         rssaletot1 = Nothing
