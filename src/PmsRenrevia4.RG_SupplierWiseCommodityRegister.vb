@@ -30,12 +30,12 @@ Partial Public Class PmsRenrevia4
         Dim taxvalue As Double
         Dim difval As Double
         Dim dis As Double
-        Dim Pcode As Double
+        Dim purrate As Double
         Dim taxonamt As Double
         Dim dpercent As Double
         Dim tdis As Double
         Dim taxper As String
-        Dim fed As Double
+        Dim linemrp As Double
         Dim bqty As Double
         Dim fqty As Double
         Dim taxable As Double
@@ -673,10 +673,10 @@ Partial Public Class PmsRenrevia4
                         taxper = ft7.Fields("taxper").Value
                         bqty = ft7.Fields("qtybilled").Value
                         fqty = ft7.Fields("qtyfree").Value
-                        ' Pcode holds the line's purchase rate and fed its MRP.
-                        Pcode = ft7.Fields("purchaserate").Value
+                        ' purrate holds the line's purchase rate and linemrp its MRP.
+                        purrate = ft7.Fields("purchaserate").Value
                         dpercent = ft7.Fields("discountper").Value
-                        fed = ft7.Fields("mrp").Value
+                        linemrp = ft7.Fields("mrp").Value
 
                         If ft1.State = 1 Then ft1.Close()
                         ' Loads the tax plan rows named by the line's taxper, in orderby order.
@@ -716,11 +716,11 @@ Partial Public Class PmsRenrevia4
                             ' discount below never covers free goods.
                             If basicamt = 1 Then
                                 If taxn1 = 0 Then
-                                    finbasicamt = Pcode * bqty
-                                    taxn = Pcode * bqty
+                                    finbasicamt = purrate * bqty
+                                    taxn = purrate * bqty
                                 Else
-                                    finbasicamt = Pcode * (bqty + fqty)
-                                    taxn = Pcode * (bqty)
+                                    finbasicamt = purrate * (bqty + fqty)
+                                    taxn = purrate * (bqty)
                                 End If
 
                                 ' Unless disc is positive, the discount used for tax is recomputed
@@ -735,18 +735,18 @@ Partial Public Class PmsRenrevia4
 
                             ElseIf basicamt = 2 Then
                                 If taxn1 = 0 Then
-                                    finbasicamt = fed * bqty
+                                    finbasicamt = linemrp * bqty
                                 Else
-                                    finbasicamt = fed * (bqty + fqty)
+                                    finbasicamt = linemrp * (bqty + fqty)
                                 End If
                                 tdis = 0
                             ElseIf basicamt = 3 Then
                                 If taxn1 = 0 Then
                                     ' Example: an MRP of 112 at 12% gives 100 per unit, so 10
                                     ' billed units give a base of 1000.
-                                    finbasicamt = (100 / (100 + Val(ft1.Fields("percent").Value))) * fed * bqty
+                                    finbasicamt = (100 / (100 + Val(ft1.Fields("percent").Value))) * linemrp * bqty
                                 Else
-                                    finbasicamt = (100 / (100 + Val(ft1.Fields("percent").Value))) * fed * (bqty + fqty)
+                                    finbasicamt = (100 / (100 + Val(ft1.Fields("percent").Value))) * linemrp * (bqty + fqty)
                                 End If
                                 tdis = 0
                             End If
