@@ -11,7 +11,6 @@ Partial Public Class PmsRenrevia4
 		Dim rs1 As Recordset
 		Dim strsql, gc1 As String
 		Dim from_date, to_date As String
-		Dim Campaign_filter, ace As Date
 		Dim CommodityNameList, C_Supplier, C_Code As String
 		Dim j As Object
 		Dim j1, i1, i11, ColWidth, ColAlignment As Short
@@ -35,7 +34,6 @@ Partial Public Class PmsRenrevia4
 				cdt1.AddDays(-1)
 				cdt2 = rs1.Fields("yearto").Value
 				cdt1.AddDays(+1)
-				ace = rs1.Fields("yearfrom").Value
 				cdt1.AddDays(-1)
 			Else
 				cdt1 = cddt1
