@@ -85,11 +85,11 @@ Partial Public Class PmsRenrevia4
         ' below as transfer out, transfer in, credit and debit.
         GroupWise1 = "|SL|TRANSFEROUT,TRANSFERIN,CREDIT,DEBIT"
         IncludeFree = "|SL|INCLUDE FREE"
-        Dim cutdownmsg As String
-        cutdownmsg = "Select Invoice Type Report"
+        Dim dlgtitle As String
+        dlgtitle = "Select Invoice Type Report"
         Dim calctype As Integer
         Dim vcalltype As Integer = 1
-        Sk_LoadCusparty(GroupWise1, vcalltype, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "", IncludeFree, 1, "SELECT TYPE", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
+        Sk_LoadCusparty(GroupWise1, vcalltype, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "", IncludeFree, 1, "SELECT TYPE", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, dlgtitle, "", "", False)
         ' A reject ends the method and returns Nothing, with no stack entry.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             cn.Close()
@@ -227,7 +227,7 @@ Partial Public Class PmsRenrevia4
 
         Dim GroupWise1 As String
         Dim PnameQuery As String
-        Dim cutdownmsg As String
+        Dim dlgtitle As String
         Dim calctype As Integer
         Dim vcalltype As Integer
 
@@ -237,8 +237,8 @@ Partial Public Class PmsRenrevia4
         vcalltype = 1
 
         GroupWise1 = "|SL|GROUP WISE,COMPANY WISE"
-        cutdownmsg = "Select Group  Or Company Wise Report"
-        Sk_LoadCusparty(GroupWise1, vcalltype, "", "3000", "1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
+        dlgtitle = "Select Group  Or Company Wise Report"
+        Sk_LoadCusparty(GroupWise1, vcalltype, "", "3000", "1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, dlgtitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             cn.Close()
             Exit Function
@@ -256,7 +256,7 @@ Partial Public Class PmsRenrevia4
                     PnameQuery = "GROUP,CODE"
                     ' The group table name is in brackets because GROUP is a reserved SQL word.
                     GroupWise1 = "SELECT groupname,gno FROM [group] order by groupname"
-                    cutdownmsg = "Select Group Wise Report"
+                    dlgtitle = "Select Group Wise Report"
                 Else
                     If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
                         calctype = 2
@@ -270,10 +270,10 @@ Partial Public Class PmsRenrevia4
                     cn.Close()
                     Exit Function
                 End If
-                cutdownmsg = "Select Group / Company Wise Report"
+                dlgtitle = "Select Group / Company Wise Report"
                 ' The second picker lists the chosen table. Column 2 holds the name and column 3
                 ' holds the code.
-                Sk_LoadCusparty(GroupWise1, 0, PnameQuery, "3000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cutdownmsg, "", "", False)
+                Sk_LoadCusparty(GroupWise1, 0, PnameQuery, "3000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, dlgtitle, "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
                     cn.Close()
                     Exit Function

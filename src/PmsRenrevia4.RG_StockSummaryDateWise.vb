@@ -67,7 +67,7 @@ Partial Public Class PmsRenrevia4
         Dim InqueryPUIOP As String
         Dim InqueryPUOOP As String
 
-        Dim dfgsRow As Double
+        Dim linecount As Double
         Dim GrandTQty As Double
         Dim INQTY As Double
         Dim TotalQty As Double
@@ -345,7 +345,7 @@ Partial Public Class PmsRenrevia4
             ' absent from the report.
             sqlstr = "SELECT invdate, FORMAT(SUM(OQTY),'#########0.0') AS[OPQTY],FORMAT(SUM(OAMT),'#########0.00') AS [OPAMT],FORMAT(SUM(INQTY),'#########0.0') AS [INQTY], FORMAT(SUM(INAMT),'#########0.00') AS [INAMT],FORMAT(SUM(OUTQTY),'########0.0') AS [OUTQTY], FORMAT(SUM(OUTAMT),'########0.00') AS [OUTAMT] FROM ( " & InputQuery & " ) group by invdate order by invdate"
 
-            dfgsRow = 0
+            linecount = 0
             Row = 1
             GrandTQty = 0
             TotalQty = 0
@@ -396,7 +396,7 @@ Partial Public Class PmsRenrevia4
                 TotalQty = TotalQty + Val(rs24.Fields("OUTAMT").Value)
                 INQTY = INQTY + Val(rs24.Fields("INQTY").Value)
                 OUTQTY = OUTQTY + Val(rs24.Fields("OUTQTY").Value)
-                dfgsRow = dfgsRow + 1
+                linecount = linecount + 1
                 Row = Row + 1
                 ' Rows starts at 3 and grows by one per date, so one spare row always follows the
                 ' last date filled.
@@ -419,7 +419,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.Row = Row
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-            myform.MSHFlexGrid1.set_TextMatrix(Row, 0, "TOTAL : " & dfgsRow)
+            myform.MSHFlexGrid1.set_TextMatrix(Row, 0, "TOTAL : " & linecount)
 
             myform.MSHFlexGrid1.Col = 3
             myform.MSHFlexGrid1.Row = Row
@@ -483,7 +483,7 @@ Partial Public Class PmsRenrevia4
 
             sqlstr = "SELECT invdate, FORMAT(SUM(OQTY),'#########0.0') AS[OPQTY],FORMAT(SUM(OAMT),'#########0.00') AS [OPAMT],FORMAT(SUM(INQTY),'#########0.0') AS [INQTY], FORMAT(SUM(INAMT),'#########0.00') AS [INAMT],FORMAT(SUM(OUTQTY),'########0.0') AS [OUTQTY], FORMAT(SUM(OUTAMT),'########0.00') AS [OUTAMT] FROM ( " & InputQuery & " ) group by invdate order by invdate"
 
-            dfgsRow = 0
+            linecount = 0
             Row = 1
             GrandTQty = 0
             TotalQty = 0
@@ -512,7 +512,7 @@ Partial Public Class PmsRenrevia4
 
                 INQTY = INQTY + Val(rs24.Fields("INQTY").Value)
                 OUTQTY = OUTQTY + Val(rs24.Fields("OUTQTY").Value)
-                dfgsRow = dfgsRow + 1
+                linecount = linecount + 1
                 Row = Row + 1
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                 rs24.MoveNext()
@@ -530,7 +530,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.Row = Row
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-            myform.MSHFlexGrid1.set_TextMatrix(Row, 0, "TOTAL : " & dfgsRow)
+            myform.MSHFlexGrid1.set_TextMatrix(Row, 0, "TOTAL : " & linecount)
 
             myform.MSHFlexGrid1.Col = 2
             myform.MSHFlexGrid1.Row = Row
