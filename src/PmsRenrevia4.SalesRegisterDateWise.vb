@@ -112,7 +112,7 @@ Partial Public Class PmsRenrevia4
 
         Dim rs As New Recordset
         Dim rsPAR As New Recordset
-        Dim deadprod As New Recordset
+        Dim rstaxacc As New Recordset
         Dim rsps As New Recordset
         Dim rst As New Recordset
         Dim rstx As New Recordset
@@ -206,15 +206,15 @@ Partial Public Class PmsRenrevia4
 
         strsql = "select count(*) as qq from " & _
              " party where accounttype=20 " & strasc & " "
-        deadprod = Nothing
-        deadprod = New Recordset
-        deadprod.Open(strsql, PmsCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rstaxacc = Nothing
+        rstaxacc = New Recordset
+        rstaxacc.Open(strsql, PmsCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-        colcount = deadprod.Fields("qq").Value
+        colcount = rstaxacc.Fields("qq").Value
 
-        If Not IsNothing(deadprod) Then
-            If deadprod.State = 1 Then deadprod.Close()
-            deadprod = Nothing
+        If Not IsNothing(rstaxacc) Then
+            If rstaxacc.State = 1 Then rstaxacc.Close()
+            rstaxacc = Nothing
         End If
 
         strsql = "select count(*) as tt from " & _
@@ -236,9 +236,9 @@ Partial Public Class PmsRenrevia4
         strsql = "select party.* from " & _
                        " party where accounttype=20 " & strasc
 
-        deadprod = Nothing
-        deadprod = New Recordset
-        deadprod.Open(strsql, PmsCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rstaxacc = Nothing
+        rstaxacc = New Recordset
+        rstaxacc.Open(strsql, PmsCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         irow = 1
         Column(irow) = "DATE"
@@ -253,9 +253,9 @@ Partial Public Class PmsRenrevia4
         irow = irow + 1
         Column(irow) = "FREE VAL"
 
-        If deadprod.RecordCount > 0 Then
-            deadprod.MoveFirst()
-            Do While deadprod.EOF = False
+        If rstaxacc.RecordCount > 0 Then
+            rstaxacc.MoveFirst()
+            Do While rstaxacc.EOF = False
                 irow = irow + 1
                 Column(irow) = "SALE AMT"
                 irow = irow + 1
@@ -263,16 +263,16 @@ Partial Public Class PmsRenrevia4
                 irow = irow + 1
                 Column(irow) = "ON AMT"
                 irow = irow + 1
-                Column(irow) = deadprod.Fields("pname").Value
+                Column(irow) = rstaxacc.Fields("pname").Value
                 irow = irow + 1
                 If calon = 1 Then
-                    Column(irow) = "SALE AMT+" & deadprod.Fields("pname").Value
+                    Column(irow) = "SALE AMT+" & rstaxacc.Fields("pname").Value
                 ElseIf calon = 2 Then
-                    Column(irow) = "NET SALE+" & deadprod.Fields("pname").Value
+                    Column(irow) = "NET SALE+" & rstaxacc.Fields("pname").Value
                 Else
-                    Column(irow) = "ON AMT +" & deadprod.Fields("pname").Value
+                    Column(irow) = "ON AMT +" & rstaxacc.Fields("pname").Value
                 End If
-                deadprod.MoveNext()
+                rstaxacc.MoveNext()
             Loop
         End If
 
@@ -578,17 +578,17 @@ Partial Public Class PmsRenrevia4
 
         pcnt = 1
 
-        If deadprod.RecordCount > 0 Then
-            deadprod.MoveFirst()
-            Do While deadprod.EOF = False
-                strc(pcnt) = deadprod.Fields("pname").Value
+        If rstaxacc.RecordCount > 0 Then
+            rstaxacc.MoveFirst()
+            Do While rstaxacc.EOF = False
+                strc(pcnt) = rstaxacc.Fields("pname").Value
                 arraysale(pcnt) = 0
                 arraysalead(pcnt) = 0
                 arraysaleamt(pcnt) = 0
                 arraysalen(pcnt) = 0
                 tsaleppurc(pcnt) = 0
                 pcnt = pcnt + 1
-                deadprod.MoveNext()
+                rstaxacc.MoveNext()
             Loop
         End If
 
@@ -602,16 +602,16 @@ Partial Public Class PmsRenrevia4
                 If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                 pcnt = 1
-                If deadprod.RecordCount > 0 Then
-                    deadprod.MoveFirst()
-                    Do While deadprod.EOF = False
-                        strc(pcnt) = deadprod.Fields("pname").Value
+                If rstaxacc.RecordCount > 0 Then
+                    rstaxacc.MoveFirst()
+                    Do While rstaxacc.EOF = False
+                        strc(pcnt) = rstaxacc.Fields("pname").Value
                         arraysale(pcnt) = 0
                         arraysalead(pcnt) = 0
                         arraysalen(pcnt) = 0
                         arraysaleamt(pcnt) = 0
                         pcnt = pcnt + 1
-                        deadprod.MoveNext()
+                        rstaxacc.MoveNext()
                     Loop
                 End If
                 curinvno = rsPAR.Fields("invno").Value
@@ -789,10 +789,10 @@ Partial Public Class PmsRenrevia4
 
                         ctr = 0
                         pcnt = 1
-                        If deadprod.RecordCount > 0 Then deadprod.MoveFirst()
-                        Do While deadprod.EOF = False
+                        If rstaxacc.RecordCount > 0 Then rstaxacc.MoveFirst()
+                        Do While rstaxacc.EOF = False
                             If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
-                            If rsps.Fields("pname").Value = deadprod.Fields("pname").Value Then
+                            If rsps.Fields("pname").Value = rstaxacc.Fields("pname").Value Then
                                 If rspt.Fields("mr").Value > 0 Then
 
                                     If Not IsDBNull(rsps.Fields("GSTTYPE").Value) Then
@@ -819,7 +819,7 @@ Partial Public Class PmsRenrevia4
                             End If
                             If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
                             pcnt = pcnt + 1
-                            deadprod.MoveNext()
+                            rstaxacc.MoveNext()
                         Loop
                     End If
                     If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
@@ -832,7 +832,7 @@ Partial Public Class PmsRenrevia4
                     rsps = Nothing
                 End If
 
-                If deadprod.RecordCount > 0 Then deadprod.MoveFirst()
+                If rstaxacc.RecordCount > 0 Then rstaxacc.MoveFirst()
 
                 ccol = 5
                 colofs = 1
@@ -948,10 +948,10 @@ Partial Public Class PmsRenrevia4
                     Loop
 
                     pcnt = 1
-                    Do While deadprod.EOF = False
+                    Do While rstaxacc.EOF = False
                         If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
-                        strc(pcnt) = deadprod.Fields("pname").Value
+                        strc(pcnt) = rstaxacc.Fields("pname").Value
                         arraysale(pcnt) = 0
                         arraysalead(pcnt) = 0
                         arraysaleamt(pcnt) = 0
@@ -963,7 +963,7 @@ Partial Public Class PmsRenrevia4
                         daytaxamt(pcnt) = 0
                         tsalepvpurc(pcnt) = 0
                         pcnt = pcnt + 1
-                        deadprod.MoveNext()
+                        rstaxacc.MoveNext()
                     Loop
 
                     colofs = colofs - 5
@@ -1071,8 +1071,8 @@ Partial Public Class PmsRenrevia4
             Loop
 
             pcnt = 1
-            Do While deadprod.EOF = False
-                strc(pcnt) = deadprod.Fields("pname").Value
+            Do While rstaxacc.EOF = False
+                strc(pcnt) = rstaxacc.Fields("pname").Value
                 arraysale(pcnt) = 0
                 arraysalead(pcnt) = 0
                 arraysaleamt(pcnt) = 0
@@ -1084,7 +1084,7 @@ Partial Public Class PmsRenrevia4
                 daytaxamt(pcnt) = 0
                 tsalepvpurc(pcnt) = 0
                 pcnt = pcnt + 1
-                deadprod.MoveNext()
+                rstaxacc.MoveNext()
             Loop
 
             colofs = colofs - 5
@@ -1147,12 +1147,12 @@ Partial Public Class PmsRenrevia4
             x.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
             x.MSHFlexGrid1.set_TextMatrix(irow, 5, VB.Format(gfreeval, "########0.00"))
 
-            If deadprod.RecordCount > 0 Then
-                deadprod.MoveFirst()
+            If rstaxacc.RecordCount > 0 Then
+                rstaxacc.MoveFirst()
             End If
             colofs = 1
             partyidx = 1
-            Do While deadprod.EOF = False
+            Do While rstaxacc.EOF = False
                 If JK_Modprogress.JK_ReSetProgressbar("Sales Register Date Wise Report ", "Preparing...", 0, 0, "", -1) Then PmsCon.Close() : Exit Sub
 
                 x.MSHFlexGrid1.Row = irow
@@ -1184,7 +1184,7 @@ Partial Public Class PmsRenrevia4
                 x.MSHFlexGrid1.Col = ccol + colofs + 4
                 x.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
 
-                deadprod.MoveNext()
+                rstaxacc.MoveNext()
 
                 colofs = colofs + 5
                 partyidx = partyidx + 1
@@ -1198,9 +1198,9 @@ Partial Public Class PmsRenrevia4
                 rs = Nothing
             End If
 
-            If Not IsNothing(deadprod) Then
-                If deadprod.State = 1 Then deadprod.Close()
-                deadprod = Nothing
+            If Not IsNothing(rstaxacc) Then
+                If rstaxacc.State = 1 Then rstaxacc.Close()
+                rstaxacc = Nothing
             End If
             If Not IsNothing(rspt) Then
                 If rspt.State = 1 Then rspt.Close()
@@ -1265,7 +1265,7 @@ Partial Public Class PmsRenrevia4
             PmsCon.Close()
 
             rsPAR = Nothing
-            deadprod = Nothing
+            rstaxacc = Nothing
             rsps = Nothing
             rst = Nothing
             rs = Nothing
