@@ -48,7 +48,6 @@ Partial Public Class PmsRenrevia4
         Dim TMPIT3 As Double
         Dim tablename, tablename1, Tranname, Tmno As String
         Dim rcm22 As Double
-        Dim bydo1 As Double
         Dim tampcramount As Double
         Dim tampcramount1 As Double
         Dim TMPStrNot As String
@@ -164,7 +163,6 @@ Partial Public Class PmsRenrevia4
         End If
         If rshtoutw.RecordCount > 0 Then rshtoutw.MoveFirst()
 
-        bydo1 = 0
 
         tSQLStr = "select transferout.* from  transferout where invdate between ? and ? and postinginaccount = true Order by [invdate],autoinc"
         rshtoutwdet = Nothing

@@ -17,7 +17,6 @@ Partial Public Class PmsRenrevia4
         Dim tdr, tcr, vamt As Double
         Dim mdt, d As Date
         Dim Runit1, Mbody, Fillcol, delhead, vou, rptword, sgstring, srunit1, sPcode, sparty, stype As String
-        Dim Evodate As Date
         Dim barcode, MainKey As String
         Dim vAmnt1, tamt, vrate, tprt, vbody, flt, ibt As Double
         Dim mno, fname As String
