@@ -69,7 +69,7 @@ Partial Public Class PmsRenrevia4
 
         Dim pcode As Integer
         Dim taxpcode, begintime, endtime As Long
-        Dim totinvamt, scramt, totinvqty, bmot, fsebamt1, tbamt1 As Double
+        Dim totinvamt, scramt, totinvqty, fsebamt1, tbamt1 As Double
         Dim tstr1, tstr2, taxname, tstr3, tstr4, sumcols, pmscols, pmsnegcols, taxcols As String
         Dim tstr5, tstr6, tstr7, tstr8, tstr9, tstr10, tstr11, tstr12, tstr13, tstr14, tstr15, tstr16, tstr17 As String
         Dim tstr18, tstr19, tstr20, tstr21, tstr22, tstr23, tstr24, tstr25, tstr26, tstr27, tstr28, tstr29 As String
@@ -206,7 +206,6 @@ Partial Public Class PmsRenrevia4
         totinvamt = 0
         scramt = 0
         totinvqty = 0
-        bmot = 0
         fsebamt1 = 0
         tbamt1 = 0
         tstr1 = ""

@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
 		
 		Dim XSURAMT, RATE_ON, TAXON, AFTERBEFORE, TAXSUR, cramt, crr, crc, TAXINQTY As Double
 		Dim subtract, xcscomm As Double
-		Dim ach, ch As String
+		Dim ch As String
 		Dim TAXCALTOT, GTOT, TOTTAXAMT, xanewamt, TTAXAMT, xqty, TAXONAMT, TAXONRATE, CALONVAL, rowtax As Double
 		Dim chKachaPakka As String
 		
