@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         ' total below is queried through it.
         cm3.Open(constring)
         Dim s, ddd As Date
-        Dim cem, cb, acbtot As Double
+        Dim cb, acbtot As Double
         Dim frghtotcd, frghtotc1, frghtotc2, opbal, totcredit, totdebit As Double
         Dim fldq As String
         Dim obtot, frighttot, dramrates, cramrates, amountx, crnotetot, debitnotetot, expot As Double
@@ -44,7 +44,6 @@ Partial Public Class PmsRenrevia4
         Dim rsfr7 As New ADODB.Recordset
         Dim rsfr8 As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
-        cem = 0
         cb = 0
         acbtot = 0
         totcredit = 0

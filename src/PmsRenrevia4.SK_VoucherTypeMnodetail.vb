@@ -20,7 +20,6 @@ Partial Public Class PmsRenrevia4
         Dim Entype As Integer
 
         Dim headf As String
-        Dim footf As String
         Dim query1 As String
         Dim query2 As String
         Dim query5 As String
@@ -99,7 +98,6 @@ Partial Public Class PmsRenrevia4
                     End If
                 End If
 
-                footf = "Gathering Information....."
 
                 GridFillRecordset = Nothing
                 GridFillRecordset = New ADODB.Recordset

@@ -37,7 +37,6 @@ Partial Public Class PmsRenrevia4
         Dim TmpAcc As String
         Dim TmpCredit As Long
         Dim TmpCreditNo As Long
-        Dim ALLOKDDT As String
         Dim Bno As String
         Dim TBno As Integer
         Dim Prevbno As String

@@ -149,12 +149,11 @@ Partial Public Class PmsRenrevia4
         Dim rate, sur, OnaMtpdrt1, OnaMtpdrt, Tax, TotTax, RTax, gTax, tax1, AppTo, Rateon, Freeon As Double
         Dim RateUsed, MRPUsed, FreeUsed, DiscPer, Taxper, PerRupCh, TaxInQty, afterbefore, taxsur, gtaxsur, TaxOnRateFree, PerOnAmt As Double
         Dim rs As New ADODB.Recordset
-        Dim start, amtTax1, oldstart, oldtax, DishAmt, alltax, Disc1, ActualRate1, NewRate1 As Double
+        Dim start, amtTax1, oldstart, oldtax, alltax, Disc1, ActualRate1, NewRate1 As Double
         Dim amtTax, RsOffTax As Double
         Dim parmrs As New Recordset
         Dim parmvatshow As Double
 
-        DishAmt = 0
         amtTax = 0
         Disc1 = 0
         RsOffTax = 0
