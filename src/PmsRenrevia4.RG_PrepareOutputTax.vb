@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
 		Dim res As Object
 		Dim I As Object
 		
-		Dim mException As New clsPmsErrorLog
+		Dim errlog As New clsPmsErrorLog
 		
 		' Dates are placed between # delimiters in the SQL, so a date that already holds # is
 		' refused.

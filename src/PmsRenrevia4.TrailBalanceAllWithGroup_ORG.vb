@@ -17,7 +17,7 @@ Partial Public Class PmsRenrevia4
         Dim ByAc_O As Object, ByGn_O As Object, ByHn_o As Object
         Dim RangeFrom As Object, RangeTo As Object
 
-        Dim glang As New clsPmsErrorLog
+        Dim errlog As New clsPmsErrorLog
         Dim ScndAdoCon As New ADODB.Connection
         ScndAdoCon.Open(constring)
 
