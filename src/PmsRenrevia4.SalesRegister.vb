@@ -34,7 +34,7 @@ Partial Public Class PmsRenrevia4
         Dim gctotdis, VGT2, VGT3, VGT4, VTNO As Double
         Dim disc1tot, disc2tot, disc3tot, disc4tot, disc5tot As Double
         Dim j, I As Integer
-        Dim nglname(), adjampt(), tempar() As Object
+        Dim adjampt(), tempar() As Object
         Dim z As Integer
         ' An invoice-series filter ("INVNO LIKE 'A%' OR ...") narrows every document query.
         Dim sInvLike As String = IIf(P_InvLike = "", "", " and (" & P_InvLike & ")")
@@ -200,7 +200,6 @@ Partial Public Class PmsRenrevia4
         myform.Show()
         ' The slots are indexed 1 to n4 in the pcode order of Rsp, the same order used for the
         ' party headings.
-        ReDim nglname(n4)
         ReDim adjampt(n4)
         ReDim tempar(n4)
 
@@ -300,7 +299,6 @@ Partial Public Class PmsRenrevia4
             If Rsp.RecordCount > 0 Then
                 Rsp.MoveFirst()
                 While Rsp.EOF = False
-                    nglname(npr) = Rsp.Fields("pname").Value
                     adjampt(npr) = 0
                     npr = npr + 1
                     Rsp.MoveNext()

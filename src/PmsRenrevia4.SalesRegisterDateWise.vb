@@ -80,7 +80,6 @@ Partial Public Class PmsRenrevia4
         Dim sai As Double
         Dim taxonfree As Double
         Dim lperamt As Double
-        Dim nbss As Double
         Dim gadj As Double
         Dim gnettot As Double
         Dim gcashdisc As Double
@@ -389,7 +388,6 @@ Partial Public Class PmsRenrevia4
         roundofftot = 0
         gproddisc = 0
         ncat = 0
-        nbss = 0
         gfreeval = 0
 
         If dchk = 1 Then

@@ -25,8 +25,6 @@ Partial Public Class PmsRenrevia4
         Dim gettout As Object
         Dim getcdt As Object
         Dim getsrt As Object
-        Dim getspur As Object
-        Dim getspurrt As Object
         Dim getitem As Object
         Dim getcolumn As Object
         Dim getgroup As Object
@@ -125,8 +123,6 @@ Partial Public Class PmsRenrevia4
 
         getyear = "|SL|SALE AMT, NET AMT, ON AMT"
         getsrt = "SELECT TYPE"
-        getspur = "2000"
-        getspurrt = "1"
 
         ' In the type grid, rows 1 to 3 are Sale, Transferout and Credit Return, in the order of
         ' the list in sql. The reads below depend on that order.
