@@ -18,7 +18,7 @@ Partial Public Class PmsRenrevia4
         Dim idate, idate1 As String
         Dim ctot, ctot1, ctot2 As Double
         Dim coarr, coacc, craccc, coaccc, craccC1, coaccC2, craccC3, coaccC4, craccC4, coaccC5, craccC5 As Object
-        Dim juncF, juncT, openingD As Object
+        Dim juncT, openingD As Object
         Dim dCon1, dCon2 As Double
         Dim sqlstr As Object
         Dim cn As New ADODB.Connection
@@ -56,7 +56,6 @@ Partial Public Class PmsRenrevia4
         ctot1 = 0
         ctot2 = 0
         ctot = 0
-        juncF = 0
         openingD = 0
         ' No matching party: nothing is computed, and the function's value stays Nothing.
         If ctrrs1.RecordCount < 1 Then cn.Close() : Exit Function

@@ -62,7 +62,6 @@ Partial Public Class PmsRenrevia4
         Dim mydedcheck As Double
         Dim TTotalcheque As Double
         Dim ccard As Double
-        Dim MSEBAmount As Double
         Dim ERRMYTAG As String
         Dim tday As Date
         Dim tweek As Integer

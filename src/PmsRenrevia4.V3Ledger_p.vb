@@ -229,8 +229,6 @@ Partial Public Class PmsRenrevia4
                 drvoucherdetail.MoveNext()
             End While
         End If
-        Dim jousr As Integer
-        jousr = 0
         sql = "select journaldetail.* from (journaldetail left join journal on journaldetail.mno = journal.mno) where  journaldetail.pcode in (" & LTrim(Val(PC)) & ") and  journaldetail.mdate between # " & p_Dt1 & " # and # " & p_Dt2 & "# order by journaldetail.[mdate],val(journaldetail.mno)"
         drjournaldetail = Nothing
         drjournaldetail = New ADODB.Recordset
