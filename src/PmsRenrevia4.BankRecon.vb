@@ -52,7 +52,7 @@ Partial Public Class PmsRenrevia4
         Dim strClCr As String
         Dim FDRSTR As String
         Dim FCRSTR As String
-        Dim pbal, WLCNT As Double
+        Dim pbal As Double
         Dim mr As String
         Dim vr As String
         Dim jrl As String

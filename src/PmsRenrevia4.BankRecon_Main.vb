@@ -22,7 +22,7 @@ Partial Public Class PmsRenrevia4
         cdt1 = cddt1
         cdt2 = cddt2
         Dim yearfrom As Date
-        Dim Fromdate, Todate, razen, partyheads, docno, partyname As String
+        Dim Fromdate, Todate, partyheads, docno, partyname As String
         Dim yearto As String
         Dim dbno As Integer
         Dim newString As String

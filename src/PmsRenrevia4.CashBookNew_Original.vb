@@ -15,7 +15,7 @@ Partial Public Class PmsRenrevia4
         On Error Resume Next
         Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, sqlstr, t_no1, mon, vou, jour, v, drtot, crtot, i, z, rsprint
         Dim pcode As String
-        Dim rs, rks, rcbs, rss, rsv, rsj, rsvp, rsvh, rsvc, rsname, rsjit, rsfooter, x, del, tempstring, rsop, lrss, rkss, rmon, rvou, rjournal, rfoot, colname, ckh, dkh, rst, tempvar, day_dr_cr, day_Total, lastrow, t_no, n_fname, vr, nadd
+        Dim rs, rcbs, rss, rsv, rsj, rsvp, rsvh, rsvc, rsname, rsjit, rsfooter, x, del, tempstring, rsop, lrss, rmon, rvou, rjournal, rfoot, colname, rst, tempvar, day_dr_cr, day_Total, lastrow, t_no, n_fname, vr, nadd
         Dim rcr As Integer
         Dim crdr, vrn, coln, prnstring, cc
         Dim Balance As Double

@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
         Dim rsac As ADODB.Recordset
         Dim cno As Object
         Dim mport As Object
-        Dim c, grandcr, granddr, c3, V, m, rvda, lfpresult, daydr, daycr, nms, ncm, si, aryo, drt As Object
+        Dim c, grandcr, granddr, c3, V, m, rvda, lfpresult, daydr, daycr, nms, ncm, si, drt As Object
         Dim fpresult As Integer
         Dim i As Integer
         'ADO Variables for New Table journaldetail & journal
@@ -550,12 +550,10 @@ Partial Public Class PmsRenrevia4
                 ' day.
                 If rsac.EOF = True Then
                 Else
-                    aryo = 0
                     ' Consumes every pending row dated on or before the current day. The result is
                     ' correct only because each source query is ordered by mdate first and starts
                     ' at the report's first date.
                     While rsac("mdate").Value <= cdt1
-                        aryo = 1
                         myform.MSHFlexGrid1.set_TextMatrix(c, 0, Format(cdt1, "dd/MM/yyyy"))
                         m = rsm.AbsolutePosition
 
