@@ -42,7 +42,6 @@ Partial Public Class PmsRenrevia4
         Dim mopening As Double
         Dim mexpdt As Double
         Dim ledcount As Integer
-        Dim celm As Integer
         Dim rs6 As New ADODB.Recordset
         Dim rs7 As New ADODB.Recordset
         Dim rs9 As New ADODB.Recordset
@@ -79,7 +78,6 @@ Partial Public Class PmsRenrevia4
         dt1 = rs14.Fields("yearfrom").Value
 
         Dim kpcode As Long
-        Dim yeamount As Long
         Dim yrpt As Long
         Dim pname As String = ""
         Dim arrtotfield As String = ""
@@ -111,7 +109,6 @@ Partial Public Class PmsRenrevia4
             Dim pdt1 As Date = cdt1
             Dim pdt2 As Date = cdt2
 
-            yeamount = 0
             yrpt = 0
 
             ' Gives one row per tax account (accounttype 20). Each row adds a set of per-account
@@ -418,7 +415,6 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.TextMatrix(I, 1) = rs15.Fields("pname").Value
 
             I = I + 1
-            celm = 7
             df1 = cdt1
 
             ledcount = 0

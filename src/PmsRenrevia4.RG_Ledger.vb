@@ -121,7 +121,7 @@ Partial Public Class PmsRenrevia4
             ss1 = Split(pname, ",")
             Dim hdr As Integer
 
-            Dim ltype, UltType As String
+            Dim ltype As String
             Dim ptype, type1, da, strdnames As String
 
             Dim ad1 As DataTable
@@ -271,7 +271,6 @@ Partial Public Class PmsRenrevia4
                     hdr = 2
                 End If
                 ltype = cdt1
-                UltType = 0
                 j = 0
                 Dim dr As DataTable = Nothing
                 strdtd = " "
