@@ -103,7 +103,6 @@ Partial Public Class PmsRenrevia4
 		Dim rs4 As ADODB.Recordset
 		Dim shortcut As String
 		Dim addsearch As String
-		Dim asd As Double
 		Dim banquey As String
 		Dim Citya As String
 		Dim Cityb As String

@@ -47,14 +47,11 @@ Partial Public Class PmsRenrevia4
         Dim sql15p As Object
         Dim sql16 As Object
         Dim sql17 As Object
-        Dim oGrep As Object
         Dim ovtp As Object
         Dim rsfil As Object
         Dim sql1 As Object
         Dim sqlt As Object
         Dim i As Object
-        Dim oFt As Object
-        Dim ofl As Object
         Dim ofF As Object
         Dim catdesc As Object
         Dim rs11 As Object
@@ -104,7 +101,6 @@ Partial Public Class PmsRenrevia4
         Dim mdat As Object
         Dim oDb As Object
         Dim conAddress As Object
-        Dim oFt2 As Object
         Dim sqlc As Object
         Dim ob As Object
         Dim tCnt As Object
@@ -116,7 +112,6 @@ Partial Public Class PmsRenrevia4
         Dim nettaxabletot As Object
         Dim InTaxr As Object
         Dim ExTaxr As Object
-        Dim auyt As Object
         Dim atb As Object
         Dim ack As Object
         Dim atv As Object
@@ -137,9 +132,7 @@ Partial Public Class PmsRenrevia4
         Dim xFrom As Object
         Dim xfound As Object
         Dim xReplyTo As Object
-        Dim grep21p As Object
         Dim cmsql As Object
-        Dim grep41p As Object
         Dim oRepErr As New clsPmsErrorLog
         Dim cnn As New ADODB.Connection
         cnn.Open(constring)

@@ -43,8 +43,6 @@ Partial Public Class PmsRenrevia4
         Dim s5 As Object
         Dim sres
         Dim s7
-        Dim aoffc As Object
-        Dim stken2 As Object, stken22 As Object, stken3 As Object
         Dim opncol As Object
         Dim opntkn1 As Object, opntkn2 As Object, opntkn3 As Object, opntkn4 As Object, itm2 As Object
         Dim rmfromtot As Object, rmtotot As Object

@@ -31,7 +31,7 @@ Partial Public Class PmsRenrevia4
 
         Dim pmDatFrom, PmDatTo, pmdateflag As Object
         Dim pmofsercnt, sercnt5, sercaption, serwidth, seralign, SSql5, pmrcnt2, pmrcnt3, pmstitle As Object
-        Dim pmdbplusval, vobrowwise, procnt, linv, alracc, sercnt2, pmpcamt, pmoflegcnt As Object
+        Dim pmdbplusval, vobrowwise, procnt, linv, sercnt2, pmpcamt, pmoflegcnt As Object
         Dim pmsaleword, pmsaleword_ot, pmstep1, pmstep, pmstep2, ppmstep, pm_prg_cnt, pmseri, pm_prg_label_cnt As Object
         Dim procflag, type_of_srch, pmcnt1, pmopdbcnt, cntr, labellist, serieslist As Object
         Dim pmsalesql, ssqlserde, ssql3, openingbal_rst, rowsql, mjournal_cnt As Object
@@ -203,7 +203,6 @@ Partial Public Class PmsRenrevia4
         End If
 
         seral = ""
-        alracc = ""
 
         sercnt2 = 0
         pmpcamt = 0

@@ -36,13 +36,11 @@ Partial Public Class PmsRenrevia4
         Dim pmscountsupp As Object
         Dim snm As Object
         Dim sbill As Object
-        Dim vdrscr As Object
         Dim v1 As Object
         Dim v2 As Object
         Dim v3 As Object
         Dim rptName As Object
         Dim prg As Object
-        Dim slok As Object
         Dim collschk As Object
         Dim scr_prn As Object
         Dim s_abc As Object
@@ -373,7 +371,6 @@ Partial Public Class PmsRenrevia4
                 rsmony = Nothing
             End If
 
-            vdrscr = 1000
             v1 = v1 + 1
             v2 = v2 + 1
             v3 = v2
@@ -382,7 +379,6 @@ Partial Public Class PmsRenrevia4
             If Val(v3) = 1 Then
                 prg = pmsSetProcess("Please Wait !!! Preparing Report.....", rptName)
             End If
-            slok = "Gathering Information....."
             collschk = 1
             scr_prn = 0
             s_abc = 0
