@@ -126,7 +126,6 @@ Partial Public Class PmsRenrevia4
         myform.mshflexgrid1.fixedrows = 1
         With myform
             intcnt = 1
-            Dim Statspp As String = "purchaserate"
             alpno = P_TPROD1
             mpno = Split(P_TPROD1, ",")
             mpno2 = Split(P_TPROD2, ",")

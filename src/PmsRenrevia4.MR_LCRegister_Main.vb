@@ -72,7 +72,6 @@ Partial Public Class PmsRenrevia4
 		Dim QueryMaster2 As String
 		Dim MasterRec3 As Recordset
 		Dim QueryMaster3 As String
-		Dim udtQYr As String
 		Dim q1 As String
 		Dim MasterRec4 As Recordset
 		Dim retrtc As String

@@ -167,7 +167,6 @@ Partial Public Class PmsRenrevia4
         End If
 
 
-        Dim vcps As Object
         Dim vrws As Object
         Dim vremrow As Object
         Dim rscont As Object
@@ -175,7 +174,6 @@ Partial Public Class PmsRenrevia4
         Dim std_row As Object
         Dim tot_amount As Object
 
-        vcps = 0
         vrws = 1
         vremrow = arrcol + 1
         Dim stor As Object
@@ -441,9 +439,7 @@ Partial Public Class PmsRenrevia4
         End If
         temp_arrcol = 1
 
-        Dim XXXdc
         Dim rscont_temp As Object
-        XXXdc = aa
         Do While rs_product.EOF = False
             trancount = rs_product.AbsolutePosition
             innertrancount = trancount

@@ -14,7 +14,6 @@ Partial Public Class PmsRenrevia4
     Public Sub MR_STOCKRegister_g20062019(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TPROD1 As String, ByVal P_TPROD2 As String, ByVal trans As Integer, ByVal chkval As Boolean, ByVal P_TPROD3 As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         'Electronic Stock Report
         On Error Resume Next
-        Dim zz As Object
         Dim qprcout As Object
         Dim l_lastsix As Object
         Dim s As Object
@@ -22,7 +21,6 @@ Partial Public Class PmsRenrevia4
         Dim K1 As Object
         Dim Cn As New ADODB.Connection
         Cn.Open(constring)
-        zz = 0
         Dim cc1, cc2 As Date
         Dim CNT, row1, c As Integer
         Dim cnt1, cnt2 As String

@@ -15,7 +15,6 @@ Partial Public Class PmsRenrevia4
         Dim Opt1Status As Boolean
         Dim Opt2status As Boolean
         Dim sql As Object
-        Dim zz As String
         Dim zz1 As String
         Dim str0, str1, str2, Str3, Str4 As String
         Dim str5, str6, str7, Str9 As String
@@ -40,7 +39,6 @@ Partial Public Class PmsRenrevia4
 
         '--------Accodring to Custom definition taking ReportdateUniv variable
 
-        zz = ""
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Then

@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         Dim rsTmp As ADODB.Recordset
         Dim lconn As New ADODB.Connection
         Dim i, myPrBal, cnt7, myInd As Integer, strSql As String
-        Dim pName As String, ialRpt As String
+        Dim pName As String
         Dim myProc As Integer, saveMsg As String, savenValue As Double, SavePnoBal As Double
         Dim Mypno() As Object
         Dim MyPnoQty() As Object
@@ -176,7 +176,6 @@ Partial Public Class PmsRenrevia4
                     Exit Sub
                 End If
             End If
-            ialRpt = "Gathering Information....."
             cnt7 = 0
             Form11.MSHFlexGrid1.set_TextMatrix(myInd, cnt7, Format(rsTmp.Fields("invdate").Value, "dd/MM/yy"))
             cnt7 = cnt7 + 1
