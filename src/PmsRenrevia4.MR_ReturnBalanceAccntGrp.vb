@@ -34,7 +34,6 @@ Partial Public Class PmsRenrevia4
 
         Dim tsale As Double
         Dim tpurc As Double
-        Dim trct As Double
         Dim tpmt As Double
         Dim tbalance As Double
         Dim xtouttot, xdebittot As Double
@@ -80,7 +79,6 @@ Partial Public Class PmsRenrevia4
 
         tsale = 0
         tpurc = 0
-        trct = 0
         tpmt = 0
         tbalance = 0
         xstotin = 0

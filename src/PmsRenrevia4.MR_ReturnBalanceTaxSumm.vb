@@ -17,7 +17,7 @@ Partial Public Class PmsRenrevia4
         Dim rsA5 As New ADODB.Recordset
         Dim rsA7 As New ADODB.Recordset
         Dim rsA8, rsA2, rsa9, rsb2, rsa1, rsb1, rsC8, rsc9, rsc4, rsd1, rsd2, rsparty, rscompany As New ADODB.Recordset
-        Dim dbt, abc, xyz, acct, accttot As Double
+        Dim dbt, acct, accttot As Double
         Dim qdt2, yearfrom As Date
         Dim op1, accta, s, bst, dbtbill, pur1, sal1, mfrom1, mto2, s1, s2 As Object
         sal1 = 0

@@ -66,7 +66,6 @@ Partial Public Class PmsRenrevia4
         Dim tbm21 As New ADODB.Recordset
         Dim tb24 As New ADODB.Recordset
         Dim tb25 As New ADODB.Recordset
-        Dim tbbd1 As New ADODB.Recordset
         Dim tbkdet1 As New ADODB.Recordset
         Dim tbm2 As New ADODB.Recordset
         Dim tbaccyn As New ADODB.Recordset

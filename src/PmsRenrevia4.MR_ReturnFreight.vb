@@ -42,8 +42,6 @@ Partial Public Class PmsRenrevia4
         Dim fromdate, todate As Date
         Dim tottd As Double = 0
         Dim tott As Double = 0
-        Dim totfreshmango2td As Double = 0
-        Dim totfreshmango2t As Double = 0
         Dim netfreight As Double = 0
 
         saleside = 0

@@ -32,7 +32,7 @@ Partial Public Class PmsRenrevia4
         Dim mfromtot, vfromtot, jfromtot, ffromtot, mjfromtot As Object
         Dim mtotot, vtotot, jtotot, ftotot, mjtotot As Object
         Dim purtot, wsaletot, touttot, tintot, crtot, drtot As Object
-        Dim vkr, ll, VKRa2 As Object
+        Dim ll, VKRa2 As Object
         Dim cdtf, cdtt1 As Date
 
         Dim sqlstr As Object
@@ -357,7 +357,6 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(rs11.Fields("billtot").Value) = True Then tintot = 0 Else tintot = Format(rs11.Fields("billtot").Value, "#########0.00")
         If IsDBNull(rs18.Fields("purtot").Value) = True Then crtot = 0 Else crtot = Format(rs18.Fields("purtot").Value, "#########0.00")
         If IsDBNull(rs5.Fields("purtot").Value) = True Then drtot = 0 Else drtot = Format(rs5.Fields("purtot").Value, "##########0.00")
-        vkr = 0
         ll = 0
         ' Debit-side totals, purchase, transfer-in and credit-note freight are added; credit-side
         ' totals, sale, wholesale, transfer-out and debit-note amounts are subtracted. With only

@@ -41,7 +41,6 @@ Partial Public Class PmsRenrevia4
         Dim lrstmysqlm As New ADODB.Recordset, lrstmysqlmj As New ADODB.Recordset, lrstmysqlp1 As New ADODB.Recordset
         Dim lopeningopening As Double = 0.0
         Dim ltobeadded As Double = 0.0
-        Dim lobalser As Double = 0.0
         Dim saletot As Object = 0
         Dim purchasetot As Object
         Dim transferintot As Object

@@ -47,7 +47,7 @@ Partial Public Class PmsRenrevia4
         Dim rsSplit, rsSplitActDtl, rssplact As ADODB.Recordset
         Dim Ptyp, PYNm, tLiab1, TAmtt, TLiab2, tgstper1, tgst1, tgstper2, tgst2, tact, actOpval, cpval As Double
         Dim uno, Retval
-        Dim partycode, pop, rbm As Object
+        Dim partycode, pop As Object
         Dim rsopis As ADODB.Recordset
         rsopis = New ADODB.Recordset
         Dim DocNo, bankName, nameOfParty, SqlToExecute As String
@@ -56,15 +56,11 @@ Partial Public Class PmsRenrevia4
         Dim sno, salep As Double
         Dim CmDiscount As Double = 0
         Dim chk As Double = 0
-        Dim tsna As Boolean
         Dim chkyn As Object
-        Dim opera, operb As Object
         Dim rst2 As ADODB.Recordset
         rst2 = New ADODB.Recordset
-        Dim bjh As String
         Dim tb As Integer
         Dim rsPymtAdvDtl As ADODB.Recordset
-        Dim bjhval As Double
         Dim rsFoodFeeAdvDtl As ADODB.Recordset
         Dim rsOtherAdvDtl As ADODB.Recordset
         Dim rsAddnKit As ADODB.Recordset

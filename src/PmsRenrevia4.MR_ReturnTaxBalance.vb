@@ -24,7 +24,7 @@ Partial Public Class PmsRenrevia4
         Dim YearFrom, yearto As Date
         Dim qhistory, qp As New ADODB.Recordset
         Dim loop1 As Integer = 0
-        Dim debaba, mtaxamt, moneyamo, cashamo, currentbalance As Double
+        Dim mtaxamt, moneyamo, cashamo, currentbalance As Double
         Dim taxtype As String
         Dim q2 As New ADODB.Recordset
         Dim qm As New ADODB.Recordset
@@ -38,7 +38,6 @@ Partial Public Class PmsRenrevia4
         Dim qp2 As New ADODB.Recordset
         Dim qcompany2 As New ADODB.Recordset
         Dim qs As New ADODB.Recordset
-        debaba = 0.0
         mtaxamt = 0.0
         moneyamo = 0.0
         cashamo = 0.0

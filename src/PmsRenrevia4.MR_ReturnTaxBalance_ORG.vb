@@ -127,10 +127,8 @@ Partial Public Class PmsRenrevia4
 		Dim mpurch As Object
 		Dim morgmrp As Object
 		Dim mexp As Object
-		Dim mgrett As Object
 		Dim dblMrp As Double
 		mpurch = 0
-		mgrett = 0
 		mexp = 0
 		' The Mid calls assume CDate renders as dd/mm/yyyy and rebuild it as #mm-dd-yyyy#, the
 		' literal form these queries use. Only detail lines whose tax name is mapped to this
@@ -184,7 +182,6 @@ Partial Public Class PmsRenrevia4
 			mpurch = mpurch + Val(Format(mexp, "#########0.00"))
 			rs5.MoveNext()
 		End While
-		mgrett = 0
 		mexp = 0
 		' Sales are selected by invdate and invno rather than sdate and sno. Their tax is
 		' collected in mstot, which is subtracted in the final balance.
