@@ -112,8 +112,8 @@ Partial Public Class PmsRenrevia4
 		Dim tyear, tmonth As Object
 		Dim totaliamt() As Double
 		Dim totaltax() As Double
-		Dim alf As Object = ""
-		Dim alf1 As Object = ""
+		Dim structname As Object = ""
+		Dim prevstructname As Object = ""
 		Dim ifx As Object = 0
 		Dim numg As Integer = 0
 		numg = g
@@ -128,8 +128,8 @@ Partial Public Class PmsRenrevia4
 			
 			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
 			
-			alf = rs1.Fields("StructureName").Value
-			If alf <> alf1 Then
+			structname = rs1.Fields("StructureName").Value
+			If structname <> prevstructname Then
 				' ifx holds 0 before the first account and g after any account row, because the
 				' month loop leaves it there. So a subtotal is written whenever a previous group
 				' exists.
@@ -137,7 +137,7 @@ Partial Public Class PmsRenrevia4
 					myform.MSHFlexGrid1.Col = 0
 					myform.MSHFlexGrid1.Row = e
 					myform.MSHFlexGrid1.CellFontBold = True
-					myform.MSHFlexGrid1.set_TextMatrix(e, 0, alf1 & " TOTAL : ")
+					myform.MSHFlexGrid1.set_TextMatrix(e, 0, prevstructname & " TOTAL : ")
 					mval = 2
 					For ifx = 0 To g - 1
 						myform.MSHFlexGrid1.Col = mval
@@ -169,7 +169,7 @@ Partial Public Class PmsRenrevia4
 				Next ifx
 			End If
 			ifx = ifx + 1
-			alf1 = rs1.Fields("StructureName").Value
+			prevstructname = rs1.Fields("StructureName").Value
 			myform.MSHFlexGrid1.set_TextMatrix(e, 0, rs1.Fields("pname").Value)
 			myform.MSHFlexGrid1.set_TextMatrix(e, 1, rs1.Fields("percent").Value)
 			
@@ -230,7 +230,7 @@ Partial Public Class PmsRenrevia4
 			myform.MSHFlexGrid1.Col = 0
 			myform.MSHFlexGrid1.Row = e
 			myform.MSHFlexGrid1.CellFontBold = True
-			myform.MSHFlexGrid1.set_TextMatrix(e, 0, alf1 & " TOTAL : ")
+			myform.MSHFlexGrid1.set_TextMatrix(e, 0, prevstructname & " TOTAL : ")
 			mval = 2
 			For ifx = 0 To g - 1
 				
@@ -406,8 +406,8 @@ Partial Public Class PmsRenrevia4
 			totalosgstamt(ifx) = Val(myform.MSHFlexGrid1.get_TextMatrix(e1, mval + 1))
 			mval = mval + 2
 		Next ifx
-		alf = ""
-		alf1 = ""
+		structname = ""
+		prevstructname = ""
 		' Resets the group-break state so the first sales group gets no subtotal ahead of it.
 		ifx = 0
 		
@@ -417,13 +417,13 @@ Partial Public Class PmsRenrevia4
 		rs1.Open(txt, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		While Not rs1.EOF
 			If JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo ReportCleanup
-			alf = rs1.Fields("StructureName").Value
-			If alf <> alf1 Then
+			structname = rs1.Fields("StructureName").Value
+			If structname <> prevstructname Then
 				If ifx > 0 Then
 					myform.MSHFlexGrid1.Col = 0
 					myform.MSHFlexGrid1.Row = e
 					myform.MSHFlexGrid1.CellFontBold = True
-					myform.MSHFlexGrid1.set_TextMatrix(e, 0, alf1 & " TOTAL : ")
+					myform.MSHFlexGrid1.set_TextMatrix(e, 0, prevstructname & " TOTAL : ")
 					mval = 2
 					For ifx = 0 To g - 1
 						myform.MSHFlexGrid1.Col = mval
@@ -453,7 +453,7 @@ Partial Public Class PmsRenrevia4
 				Next ifx
 			End If
 			ifx = ifx + 1
-			alf1 = rs1.Fields("StructureName").Value
+			prevstructname = rs1.Fields("StructureName").Value
 			myform.MSHFlexGrid1.set_TextMatrix(e, 0, rs1.Fields("pname").Value)
 			myform.MSHFlexGrid1.set_TextMatrix(e, 1, rs1.Fields("percent").Value)
 			
@@ -504,7 +504,7 @@ Partial Public Class PmsRenrevia4
 			myform.MSHFlexGrid1.Col = 0
 			myform.MSHFlexGrid1.Row = e
 			myform.MSHFlexGrid1.CellFontBold = True
-			myform.MSHFlexGrid1.set_TextMatrix(e, 0, alf1 & " TOTAL : ")
+			myform.MSHFlexGrid1.set_TextMatrix(e, 0, prevstructname & " TOTAL : ")
 			mval = 2
 			For ifx = 0 To g - 1
 				myform.MSHFlexGrid1.Col = mval
