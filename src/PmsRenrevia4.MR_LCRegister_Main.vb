@@ -84,7 +84,7 @@ Partial Public Class PmsRenrevia4
 		Dim godownno As Object
 		Dim godowncount As Object
 		Dim oSelectedgodownno As Object
-		Dim ginogod As Object
+		Dim grouplist As Object
 		Dim ctr1 As Object
 		
 		Dim ctri As Object
@@ -217,9 +217,9 @@ Partial Public Class PmsRenrevia4
 		
         groupsname = ""
         j = 0
-        ' Column 1 holds the tick (1 when ticked). Column 2 is the group name, quoted into ginogod
+        ' Column 1 holds the tick (1 when ticked). Column 2 is the group name, quoted into grouplist
         ' for a SQL IN list, and column 3 goes unquoted into groupsname. For example, ticking
-        ' Bolts and O'Ring gives ginogod = 'Bolts','O''Ring'.
+        ' Bolts and O'Ring gives grouplist = 'Bolts','O''Ring'.
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                 If groupsname = "" Then
@@ -227,12 +227,12 @@ Partial Public Class PmsRenrevia4
                 Else
                     groupsname = groupsname & "," & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 3)
                 End If
-                ' ginogod starts as Nothing, which compares equal to "" here, so the first name is
+                ' grouplist starts as Nothing, which compares equal to "" here, so the first name is
                 ' added without a leading comma.
-                If ginogod = "" Then
-                    ginogod = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
+                If grouplist = "" Then
+                    grouplist = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    ginogod = ginogod & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
+                    grouplist = grouplist & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 Selectedgroups = Selectedgroups + 1
                 j = j + 1
@@ -248,10 +248,10 @@ Partial Public Class PmsRenrevia4
                 Else
                     groupsname = groupsname & "," & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 3)
                 End If
-                If ginogod = "" Then
-                    ginogod = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
+                If grouplist = "" Then
+                    grouplist = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    ginogod = ginogod & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
+                    grouplist = grouplist & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 Selectedgroups = Selectedgroups + 1
             Next i
@@ -311,8 +311,8 @@ Partial Public Class PmsRenrevia4
         ' This query only fills Selectedpno1 with the products moved through the chosen godowns,
         ' either by sale or by pack detail. The product grid itself uses the ct1 built below.
         If Val(godowncount) > 0 Then
-            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
-            ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
+            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & grouplist & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
+            ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & grouplist & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
             SrcFieldName = "Select distinct pname,groupname,pno1,noofcase from (" & ct1 & " union all " & ct2 & ") order by pname"
 
             stqur = Nothing
@@ -333,15 +333,15 @@ Partial Public Class PmsRenrevia4
         End If
 
         If Val(godowncount) > 0 Then
-            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
-            ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & ginogod & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
+            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & grouplist & ") and saledetail.godownname in(" & Selectedgodownno & ")   "
+            ct2 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & grouplist & ") and packdetail.godownname in(" & Selectedgodownno & ")   "
             ct3 = "Select distinct pname,groupname,pno1,noofcase from (" & ct1 & " union all " & ct2 & ") "
             ' ct4 adds the remaining products of the chosen groups, so ct3 and ct4 together list
             ' every product in those groups, each once because of distinct.
-            ct4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & ginogod & ")" & If(Selectedpno1 = "", "", " and pno1 not in (" & Selectedpno1 & ")")
+            ct4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & grouplist & ")" & If(Selectedpno1 = "", "", " and pno1 not in (" & Selectedpno1 & ")")
             ct1 = "Select distinct pname,groupname,pno1,noofcase from (" & ct3 & " union all " & ct4 & ") order by pname"
         Else
-            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & ginogod & ")  order by product.pname "
+            ct1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & grouplist & ")  order by product.pname "
         End If
         PrdHead = "Product,Group,Pno,NoofCase"
         PrdFieldWidth = "3000,2000,800,800"
@@ -490,7 +490,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 7) = crpno1
         DispRecord(DispStack, 8) = CStr(crun)
         DispRecord(DispStack, 9) = CStr(groupsname)
-        DispRecord(DispStack, 10) = CStr(ginogod)
+        DispRecord(DispStack, 10) = CStr(grouplist)
         DispRecord(DispStack, 11) = CStr(Selectedproducts)
         DispRecord(DispStack, 12) = CStr(Selectedpname)
         DispRecord(DispStack, 13) = CStr(Selectedlabels)
@@ -498,7 +498,7 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 15) = CStr(Selectedgodown)
         DispRecord(DispStack, 16) = CStr(Selectedgodownno)
         '##
-        Call MR_LCRegister(myform, constring, dt1str, dt2str, cdt1, cdt2, crpno1, crun, groupsname, ginogod, Selectedproducts, Selectedpname, Selectedlabels, retval3, Selectedgodown, Selectedgodownno, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        Call MR_LCRegister(myform, constring, dt1str, dt2str, cdt1, cdt2, crpno1, crun, groupsname, grouplist, Selectedproducts, Selectedpname, Selectedlabels, retval3, Selectedgodown, Selectedgodownno, LoginOperator, RptMenuPath, RptLegend, letterformat)
         '##
         retval11.Clear()
         ' DispStack is passed ByVal, so the caller sees the new stack depth only through retval11.
