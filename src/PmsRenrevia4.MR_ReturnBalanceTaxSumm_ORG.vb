@@ -19,7 +19,7 @@ Partial Public Class PmsRenrevia4
         Dim Mycnn1 As New ADODB.Connection
         Mycnn1.Open(constring)
         Dim iyf As Date
-        Dim elf As Date
+        Dim enddt As Date
         Dim temp As Double
         Dim Mycompany As ADODB.Recordset
         Dim mytableop As New ADODB.Recordset
@@ -97,7 +97,7 @@ Partial Public Class PmsRenrevia4
         xtr10 = mytablexxx.Fields("accounttype").Value
         ' The end of the range is one day before cdtt, so movements dated cdtt itself are left out
         ' of the balance.
-        elf = cdtt.AddDays(-1)
+        enddt = cdtt.AddDays(-1)
         ' The year start comes from the current row of the company recordset, which is the first
         ' row unless a passed-in recordset was moved.
         iyf = CDate(mytable1xxx.Fields("yearfrom").Value)
@@ -139,9 +139,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(sale.prodwisetax) as billtot from  sale where invdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# "
         mytable = Nothing
         mytable = New ADODB.Recordset
@@ -151,9 +151,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(transferout.prodwisetax) as billtot from  transferout where invdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# and postinginaccount = true "
         mytable1 = Nothing
         mytable1 = New ADODB.Recordset
@@ -165,9 +165,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(debit.prodtax) as purtot from  debit where creditdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# and postinginaccount = true "
 
         mytable2 = Nothing
@@ -177,9 +177,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(purchase.prodtax) as purtot from  purchase where sdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# "
         mytable3 = Nothing
         mytable3 = New ADODB.Recordset
@@ -190,9 +190,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(transferin.prodtax) as purtot from  transferin where sdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# and postinginaccount = true "
         mytable4 = Nothing
         mytable4 = New ADODB.Recordset
@@ -203,9 +203,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(credit.prodtax) as purtot from  credit where creditdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "# and postinginaccount = true"
 
 
@@ -217,9 +217,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable13 = Nothing
@@ -228,9 +228,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable14 = Nothing
@@ -241,9 +241,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable15 = Nothing
@@ -252,9 +252,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable16 = Nothing
@@ -264,9 +264,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable17 = Nothing
@@ -275,9 +275,9 @@ Partial Public Class PmsRenrevia4
         tempstr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(iyf, 4, 2) _
                   & "-" & Mid(iyf, 1, 2) _
                   & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(elf, 4, 2) _
-                  & "-" & Mid(elf, 1, 2) _
-                  & "-" & Mid(elf, 7, 4) _
+                  & "# and #" & Mid(enddt, 4, 2) _
+                  & "-" & Mid(enddt, 1, 2) _
+                  & "-" & Mid(enddt, 7, 4) _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable18 = Nothing
