@@ -44,17 +44,17 @@ Partial Public Class PmsRenrevia4
         End If
         ' When no plan row posts to acname, this returns 0 without computing anything.
         If acname > 0 Then
-            Dim janaidone As Double = 0
+            Dim acrows As Double = 0
             If xtaxplan.RecordCount > 0 Then
                 xtaxplan.MoveFirst()
                 Do While Not xtaxplan.EOF
                     If xtaxplan.Fields("account").Value = acname Then
-                        janaidone = janaidone + 1
+                        acrows = acrows + 1
                     End If
                     xtaxplan.MoveNext()
                 Loop
             End If
-            If janaidone <= 0 Then
+            If acrows <= 0 Then
                 PmsTaxCal = 0
                 If xtaxcon.State = 1 Then xtaxcon.Close()
                 Exit Function
