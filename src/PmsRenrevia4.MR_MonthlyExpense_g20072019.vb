@@ -71,9 +71,9 @@ Partial Public Class PmsRenrevia4
         End If
         Dim mno As String = ""
         Dim ssql1 As String = ""
-        Dim tre_c As Integer
+        Dim tickcount As Integer
         Dim j As Object
-        tre_c = 0
+        tickcount = 0
         ' A row counts as ticked when column 1 holds 1. Its type in column 2 is trimmed and its
         ' quotes doubled, giving an IN list such as 'JV','PV'.
         For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -83,11 +83,11 @@ Partial Public Class PmsRenrevia4
                 Else
                     mno = mno & ",'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2))), "'", "''") & "'"
                 End If
-                tre_c = tre_c + 1
+                tickcount = tickcount + 1
             End If
         Next j
         ' If no row is ticked, every listed voucher type is used.
-        If tre_c = 0 Then
+        If tickcount = 0 Then
             For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If mno = "" Then
                     mno = "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(j, 2))), "'", "''") & "'"
@@ -112,14 +112,12 @@ Partial Public Class PmsRenrevia4
         strs.Open(sSql, cnn, 3)
         Dim ipart As Integer = 1000
         Dim ncol As Object
-        Dim trise As Object
         Dim ncol1 As Object
         Dim pbar As Object
         Dim ntotrec As Object
         Dim ctotrec As Object
         ncol += 1
-        trise += 1
-        ncol1 = trise
+        ncol1 += 1
         Dim caption As String = "Monthly Expense Report From - " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         If Val(ncol1) = 1 Then
             pbar = pmsSetProcess("Please Wait !!! Preparing Report.....", caption)
