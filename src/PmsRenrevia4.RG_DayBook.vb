@@ -27,7 +27,7 @@ Partial Public Class PmsRenrevia4
 		Dim ii1, ii2, j1 As Object
 		Dim pcode4, narr4, type4 As Object
 		Dim qstr1 As Object
-		Dim star, endd As Object
+		Dim startdt, endd As Object
 		Dim cmd, cmd2 As Object
 		Dim taxname, taxamt As Object
 		Dim k As Object
@@ -48,7 +48,7 @@ Partial Public Class PmsRenrevia4
 		cnn.Open(constring)
 		' Jet reads #...# date literals month-first, so the range is formatted MM/dd/yyyy. For
 		' example, 3 Feb 2024 becomes #02/03/2024#.
-		star = Format(cdt1, "MM/dd/yyyy")
+		startdt = Format(cdt1, "MM/dd/yyyy")
 		endd = Format(cdt2, "MM/dd/yyyy")
 		
 		' Both report tables are emptied first, so they hold only this run's range.
@@ -109,13 +109,13 @@ Partial Public Class PmsRenrevia4
 		
         ' Quotes are doubled so a label containing an apostrophe stays inside the SQL string
         ' literal.
-        str1 = "select sale.roundedoff, sale.pcode, 1 as type1, '" & Replace(MainSale, "'", "''") & "' as type,sale.invoicetype as invoicetype,sale.invno as invno,sale.invdate as invdate,sale.gross as debitamt,party.pname as pname from sale inner join party on sale.pcode=party.pcode where invdate between #" & star & "# and #" & endd & "#"
-        str2 = "select transferout.roundedoff, transferout.pcode, 2 as type1, '" & Replace(MainTout, "'", "''") & "' as type,transferout.invoicetype as invoicetype,transferout.invno as invno,transferout.invdate as invdate,transferout.gross as debitamt,party.pname as pname from transferout inner join party on transferout.pcode=party.pcode where invdate between #" & star & "# and #" & endd & "# AND postinginaccount=true"
+        str1 = "select sale.roundedoff, sale.pcode, 1 as type1, '" & Replace(MainSale, "'", "''") & "' as type,sale.invoicetype as invoicetype,sale.invno as invno,sale.invdate as invdate,sale.gross as debitamt,party.pname as pname from sale inner join party on sale.pcode=party.pcode where invdate between #" & startdt & "# and #" & endd & "#"
+        str2 = "select transferout.roundedoff, transferout.pcode, 2 as type1, '" & Replace(MainTout, "'", "''") & "' as type,transferout.invoicetype as invoicetype,transferout.invno as invno,transferout.invdate as invdate,transferout.gross as debitamt,party.pname as pname from transferout inner join party on transferout.pcode=party.pcode where invdate between #" & startdt & "# and #" & endd & "# AND postinginaccount=true"
 		' Credit and debit notes carry invoicetype '0', so they get no Cash or Credit label below.
-		str3 = "select credit.roundedoff, credit.pcode, 3 as type1, 'CDT' as type,'0' as invoicetype,credit.creditno as invno,credit.creditdate as invdate,credit.gross as debitamt,party.pname as pname from credit inner join party on credit.pcode=party.pcode where creditdate between #" & star & "# and #" & endd & "# AND postinginaccount=true"
-        cmd = "select purchase.roundedoff, purchase.pcode, 4 as type1, '" & Replace(MainPur, "'", "''") & "' as type,purchase.InvoiceType as invoicetype,purchase.sno as invno,purchase.sdate as invdate,purchase.gross as debitamt,party.pname as pname from purchase inner join party on purchase.pcode=party.pcode where sdate between #" & star & "# and #" & endd & "#"
-        cmd2 = "select transferin.roundedoff, transferin.pcode, 5 as type1, '" & Replace(MainTin, "'", "''") & "' as type,transferin.InvoiceType as invoicetype,transferin.sno as invno,transferin.sdate as invdate,transferin.gross as debitamt,party.pname as pname from transferin inner join party on transferin.pcode=party.pcode where sdate between #" & star & "# and #" & endd & "# AND postinginaccount=true"
-        str4 = "select debit.roundedoff,debit.pcode, 6 as type1, 'DBT' as type,'0' as invoicetype,debit.creditno AS invno ,debit.creditdate as invdate,debit.gross as debitamt,party.pname as pname from debit inner join party on debit.pcode=party.pcode where creditdate between #" & star & "# and #" & endd & "# AND postinginaccount=true"
+		str3 = "select credit.roundedoff, credit.pcode, 3 as type1, 'CDT' as type,'0' as invoicetype,credit.creditno as invno,credit.creditdate as invdate,credit.gross as debitamt,party.pname as pname from credit inner join party on credit.pcode=party.pcode where creditdate between #" & startdt & "# and #" & endd & "# AND postinginaccount=true"
+        cmd = "select purchase.roundedoff, purchase.pcode, 4 as type1, '" & Replace(MainPur, "'", "''") & "' as type,purchase.InvoiceType as invoicetype,purchase.sno as invno,purchase.sdate as invdate,purchase.gross as debitamt,party.pname as pname from purchase inner join party on purchase.pcode=party.pcode where sdate between #" & startdt & "# and #" & endd & "#"
+        cmd2 = "select transferin.roundedoff, transferin.pcode, 5 as type1, '" & Replace(MainTin, "'", "''") & "' as type,transferin.InvoiceType as invoicetype,transferin.sno as invno,transferin.sdate as invdate,transferin.gross as debitamt,party.pname as pname from transferin inner join party on transferin.pcode=party.pcode where sdate between #" & startdt & "# and #" & endd & "# AND postinginaccount=true"
+        str4 = "select debit.roundedoff,debit.pcode, 6 as type1, 'DBT' as type,'0' as invoicetype,debit.creditno AS invno ,debit.creditdate as invdate,debit.gross as debitamt,party.pname as pname from debit inner join party on debit.pcode=party.pcode where creditdate between #" & startdt & "# and #" & endd & "# AND postinginaccount=true"
 
         ' UNION drops rows that are identical across the six sources. type1 keeps each source
         ' distinct and makes the sort group by source, then by date.
@@ -192,10 +192,10 @@ Partial Public Class PmsRenrevia4
         '*********************************************************************************************
         'Main Query
 
-        str1 = "SELECT 7 as type1, money.mno, money.mdate, money.narration, moneydetail.pcode, moneydetail.dramount, moneydetail.cramount, party.pname, moneydetail.acctype, money.type FROM ([money] LEFT JOIN moneydetail ON money.mno = moneydetail.mno) LEFT JOIN party ON moneydetail.pcode = party.pcode where [money].mdate between #" & star & "# and #" & endd & "# "
-        str2 = "SELECT 8 as type1, voucher.mno, voucher.mdate, voucher.narration, voucherdetail.pcode, voucherdetail.dramount, voucherdetail.cramount, party.pname, voucherdetail.acctype, voucher.type FROM ([voucher] LEFT JOIN voucherdetail ON voucher.mno = voucherdetail.mno) LEFT JOIN party ON voucherdetail.pcode = party.pcode where voucher.mdate between #" & star & "# and #" & endd & "# "
-        str3 = "SELECT 9 as type1, journal.mno, journal.mdate, journal.narration, journaldetail.pcode, journaldetail.dramount, journaldetail.cramount, party.pname, journaldetail.acctype, journal.type FROM ([journal] LEFT JOIN journaldetail ON journal.mno = journaldetail.mno) LEFT JOIN party ON journaldetail.pcode = party.pcode where journal.mdate between #" & star & "# and #" & endd & "# "
-        cmd = "SELECT 10 as type1,mjournal.mno, mjournal.mdate, mjournal.narration, mjournaldetail.pcode, mjournaldetail.dramount, mjournaldetail.cramount, party.pname, mjournaldetail.acctype, mjournal.type FROM ([mjournal] LEFT JOIN mjournaldetail ON mjournal.mno = mjournaldetail.mno) LEFT JOIN party ON mjournaldetail.pcode = party.pcode where mjournal.mdate between #" & star & "# and #" & endd & "# "
+        str1 = "SELECT 7 as type1, money.mno, money.mdate, money.narration, moneydetail.pcode, moneydetail.dramount, moneydetail.cramount, party.pname, moneydetail.acctype, money.type FROM ([money] LEFT JOIN moneydetail ON money.mno = moneydetail.mno) LEFT JOIN party ON moneydetail.pcode = party.pcode where [money].mdate between #" & startdt & "# and #" & endd & "# "
+        str2 = "SELECT 8 as type1, voucher.mno, voucher.mdate, voucher.narration, voucherdetail.pcode, voucherdetail.dramount, voucherdetail.cramount, party.pname, voucherdetail.acctype, voucher.type FROM ([voucher] LEFT JOIN voucherdetail ON voucher.mno = voucherdetail.mno) LEFT JOIN party ON voucherdetail.pcode = party.pcode where voucher.mdate between #" & startdt & "# and #" & endd & "# "
+        str3 = "SELECT 9 as type1, journal.mno, journal.mdate, journal.narration, journaldetail.pcode, journaldetail.dramount, journaldetail.cramount, party.pname, journaldetail.acctype, journal.type FROM ([journal] LEFT JOIN journaldetail ON journal.mno = journaldetail.mno) LEFT JOIN party ON journaldetail.pcode = party.pcode where journal.mdate between #" & startdt & "# and #" & endd & "# "
+        cmd = "SELECT 10 as type1,mjournal.mno, mjournal.mdate, mjournal.narration, mjournaldetail.pcode, mjournaldetail.dramount, mjournaldetail.cramount, party.pname, mjournaldetail.acctype, mjournal.type FROM ([mjournal] LEFT JOIN mjournaldetail ON mjournal.mno = mjournaldetail.mno) LEFT JOIN party ON mjournaldetail.pcode = party.pcode where mjournal.mdate between #" & startdt & "# and #" & endd & "# "
 
         str1 = str1 & " UNION " & str2 & " UNION " & str3 & " UNION " & cmd & " order by type1,mdate,mno asc,acctype desc"
 
