@@ -16,8 +16,8 @@ Partial Public Class PmsRenrevia4
         Dim sdt As String, d8 As String
         Dim ysdt As Date
         Dim direct As Integer
-        Dim snap1 As New ADODB.Connection
-        snap1.Open(constring)
+        Dim cn As New ADODB.Connection
+        cn.Open(constring)
         myform.mshflexgrid1.Rows = 0
         myform.mshflexgrid1.Cols = 0
         myform.Label3.Text = ""
@@ -29,30 +29,30 @@ Partial Public Class PmsRenrevia4
 
 
         If UseReportDateUniv = False Then
-            Dim snap As New ADODB.Recordset
+            Dim rscompany As New ADODB.Recordset
             txt1$ = "SELECT yearfrom, yearto,prefix From company"
-            snap.Open(txt1$, snap1, ADODB.CursorTypeEnum.adOpenStatic)
+            rscompany.Open(txt1$, cn, ADODB.CursorTypeEnum.adOpenStatic)
             ' A date that fails IsDate, or whose text is only midnight, counts as unset and is
             ' replaced by the company's financial year.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                cdt1 = snap.Fields("yearfrom").Value
+                cdt1 = rscompany.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
-                cdt2 = snap.Fields("yearto").Value
+                cdt2 = rscompany.Fields("yearto").Value
                 cdt1.AddDays(1)
-                ysdt = snap.Fields("yearfrom").Value
+                ysdt = rscompany.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
             Else
                 cdt1 = cddt1
                 cdt2 = cddt2
             End If
 
-            snap.Close()
+            rscompany.Close()
 
 
             ' A result of 5 from the date dialog ends the function before any selection, stack
             ' push or report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                snap1.Close()
+                cn.Close()
                 Exit Function
 
             End If
@@ -61,7 +61,7 @@ Partial Public Class PmsRenrevia4
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    snap1.Close()
+                    cn.Close()
                     Exit Function
 
                 End If
@@ -94,7 +94,7 @@ Partial Public Class PmsRenrevia4
         cCritCaption = "Select Product "
         SK_FrmCusparty.Text1.MaxLength = 5
 
-        Call Sk_LoadCusparty(txt1$, 0, cCaption, cWidth, cAlign, 1, snap1, 0, "", "", cTitle, 1, cTitleCaption, cTitleWidth, cTitleAlign, 2, snap1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        Call Sk_LoadCusparty(txt1$, 0, cCaption, cWidth, cAlign, 1, cn, 0, "", "", cTitle, 1, cTitleCaption, cTitleWidth, cTitleAlign, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         Dim I As Integer
         Dim string1 As String
@@ -107,17 +107,17 @@ Partial Public Class PmsRenrevia4
         ' When the reject box is ticked, nothing is pushed or run and the function returns
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            snap1.Close()
+            cn.Close()
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                snap1.Close()
+                cn.Close()
                 Exit Function
             End If
 
 
             notranssur = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                snap1.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -191,7 +191,7 @@ Partial Public Class PmsRenrevia4
             retval11.Add("2", DispRecord)
 
 
-            snap1.Close()
+            cn.Close()
             Return retval11
         End If
 
