@@ -31,7 +31,7 @@ Partial Public Class PmsRenrevia4
 
         Dim pmDatFrom, PmDatTo, pmdateflag As Object
         Dim pmofsercnt, sercnt5, sercaption, serwidth, seralign, SSql5, pmrcnt2, pmrcnt3, pmstitle As Object
-        Dim pmdbplusval, vobrowwise, procnt, linv, sercnt2, pmpcamt, pmoflegcnt As Object
+        Dim pmdbplusval, rowno, procnt, linv, sercnt2, pmpcamt, pmoflegcnt As Object
         Dim pmsaleword, pmsaleword_ot, pmstep1, pmstep, pmstep2, ppmstep, pm_prg_cnt, pmseri, pm_prg_label_cnt As Object
         Dim procflag, type_of_srch, pmcnt1, pmopdbcnt, cntr, labellist, serieslist As Object
         Dim pmsalesql, ssqlserde, ssql3, openingbal_rst, rowsql, mjournal_cnt As Object
@@ -159,15 +159,15 @@ Partial Public Class PmsRenrevia4
         End If
 
 
-        For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 1) = 1 Then
+        For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 1) = 1 Then
                 procnt = procnt + 1
                 pmdbplusval = pmdbplusval + 1
             End If
         Next
 
         If pmdbplusval = 0 Then
-            For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+            For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 procnt = procnt + 1
                 pmdbplusval = pmdbplusval + 1
             Next
@@ -179,12 +179,12 @@ Partial Public Class PmsRenrevia4
 
         pmdbplusval = 0
 
-        For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+        For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 
-            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 1) = 1 Then
-                linv = Len(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 3))
-                SeriesValue(pmdbplusval, 0) = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 3), "'", "''") & "'"
-                SeriesValue(pmdbplusval, 1) = Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 2), "'", "''")
+            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 1) = 1 Then
+                linv = Len(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 3))
+                SeriesValue(pmdbplusval, 0) = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 3), "'", "''") & "'"
+                SeriesValue(pmdbplusval, 1) = Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 2), "'", "''")
                 procnt = procnt + 1
                 pmdbplusval = pmdbplusval + 1
             End If
@@ -192,11 +192,11 @@ Partial Public Class PmsRenrevia4
 
         If pmdbplusval = 0 Then
 
-            For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+            For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 
-                linv = Len(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 3))
-                SeriesValue(pmdbplusval, 0) = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 3), "'", "''") & "'"
-                SeriesValue(pmdbplusval, 1) = Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(vobrowwise), 2), "'", "''")
+                linv = Len(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 3))
+                SeriesValue(pmdbplusval, 0) = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 3), "'", "''") & "'"
+                SeriesValue(pmdbplusval, 1) = Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(rowno), 2), "'", "''")
                 procnt = procnt + 1
                 pmdbplusval = pmdbplusval + 1
             Next
@@ -212,14 +212,14 @@ Partial Public Class PmsRenrevia4
         sercnt2 = Val(SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
 
         If sercnt2 > 1 Then
-            For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 2
+            For rowno = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 2
 
-                If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(vobrowwise), 1) = 1 Then
+                If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(rowno), 1) = 1 Then
                     pmoflegcnt = 1
                     If seral = "" Then
-                        seral = "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(vobrowwise), 2))), "'", "''") & "'"
+                        seral = "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(rowno), 2))), "'", "''") & "'"
                     Else
-                        seral = seral & "," & "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(vobrowwise), 2))), "'", "''") & "'"
+                        seral = seral & "," & "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(rowno), 2))), "'", "''") & "'"
                     End If
 
                     procnt = procnt + 1
@@ -230,13 +230,13 @@ Partial Public Class PmsRenrevia4
             Next
 
             If prcnt1 = 0 Then
-                For vobrowwise = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 2
+                For rowno = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 2
 
                     If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(Val(SK_FrmCusparty.MSHFlexGrid2.Rows - 1), 1) = 0 Then
                         If seral = "" Then
-                            seral = "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(vobrowwise), 2))), "'", "''") & "'"
+                            seral = "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(rowno), 2))), "'", "''") & "'"
                         Else
-                            seral = seral & "," & "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(vobrowwise), 2))), "'", "''") & "'"
+                            seral = seral & "," & "'" & Replace(LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(rowno), 2))), "'", "''") & "'"
                         End If
 
                         procnt = procnt + 1
