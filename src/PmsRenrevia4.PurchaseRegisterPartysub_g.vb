@@ -14,7 +14,7 @@ Partial Public Class PmsRenrevia4
         Dim filterrate, tax_on, v_d_m, gstfrm11, gstval, gstval2, gstval1, gstval3, gstfrm1, gstfrm13, ob_amtt, lll As Double
         Dim C_Tax_InQty, ballance, pvl_Dass_Tran, cstsuf, as_str, nrate, onfree, c_o, F_tax, based_on, cstsui1, ball_1 As Double
         Dim cstsuii, as_val1, ob_amt, bscost, tdisc, cstsui2, tgstval, t_rw, nobills, as_qty, PRODVALUE, mr1 As Double
-        Dim tpurval, gstfrm12, orgbasic, T_OMR_TAX, outprice, uvintax1, qty3, QTYBILLED, mrp1, DISCOUNTAMOUNT, cstsui, tn1 As Double
+        Dim tpurval, gstfrm12, orgbasic, T_OMR_TAX, outprice, purrate, qty3, QTYBILLED, mrp1, DISCOUNTAMOUNT, cstsui, tn1 As Double
         Dim totamt, tgcashdisc, tgfrieghtv, tround, tfrieght, tcashdisc, tgross, as_rate As Double
         Dim PNO, purchsno, itemtxt, prvvalue, descr, sql, sql2, wq, itval, pno11 As String
         Dim taxamt2, troundoff, tgstval1, tothadj, othadj, as_val3, totamt2, tadd As Double
@@ -373,7 +373,7 @@ Partial Public Class PmsRenrevia4
                         PNO = qd1.Fields("taxper").Value
                         QTYBILLED = qd1.Fields("qtybilled").Value
                         qty3 = qd1.Fields("qtyfree").Value
-                        uvintax1 = qd1.Fields("purchaserate").Value
+                        purrate = qd1.Fields("purchaserate").Value
                         outprice = qd1.Fields("discountper").Value
                         orgbasic = 0
 
@@ -384,7 +384,7 @@ Partial Public Class PmsRenrevia4
                             mrp1 = qd1.Fields("mrp").Value
                         End If
                         cstsuf = qd1.Fields("Excise").Value + qd1.Fields("CstSuffered").Value
-                        PRODVALUE = PRODVALUE + (uvintax1 * qty3)
+                        PRODVALUE = PRODVALUE + (purrate * qty3)
 
                         sql = "select distinct taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(PNO)), "'", "''") & "' order by orderby"
                         If q1.State = 1 Then q1.Close()
@@ -414,11 +414,11 @@ Partial Public Class PmsRenrevia4
 
                             If nrate = 1 Then
                                 If onfree = 0 Then
-                                    based_on = uvintax1 * QTYBILLED
-                                    pvl_Dass_Tran = uvintax1 * QTYBILLED
+                                    based_on = purrate * QTYBILLED
+                                    pvl_Dass_Tran = purrate * QTYBILLED
                                 Else
-                                    based_on = uvintax1 * (QTYBILLED + qty3)
-                                    pvl_Dass_Tran = uvintax1 * QTYBILLED
+                                    based_on = purrate * (QTYBILLED + qty3)
+                                    pvl_Dass_Tran = purrate * QTYBILLED
                                 End If
 
                                 '-------------------- 21-NOV-17 GST ON MRP
