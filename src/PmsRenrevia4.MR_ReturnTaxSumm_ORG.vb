@@ -31,7 +31,7 @@ Partial Public Class PmsRenrevia4
 		Dim s As Object
         Dim xdate As Date
 		Dim xdate2 As Date
-        Dim ojset As New PmsErrorLogNet.clsPmsErrorLog
+        Dim errlog As New PmsErrorLogNet.clsPmsErrorLog
 		Dim CN3 As ADODB.Connection
 		Dim Mytablep33 As New ADODB.Recordset
 		Dim Mytablec11 As New ADODB.Recordset
