@@ -17,8 +17,8 @@ Partial Public Class PmsRenrevia4
         Dim rsc1
         Dim TempGrpStr100, TempStr131
         Dim TempStr121 As String
-        Dim GGNM
-        Dim CONO
+        Dim godownnos
+        Dim godownnames
         Dim yearstart As Date
         Dim letterformat1 As Integer
 
@@ -181,23 +181,23 @@ Partial Public Class PmsRenrevia4
                 Next i
             End If
 
-            ' The godown grid follows the group grid's rules: GGNM collects column 3 and CONO
+            ' The godown grid follows the group grid's rules: godownnos collects column 3 and godownnames
             ' the quoted column 2 names.
             If Val(godowncnt) > 0 Then
-                GGNM = ""
-                CONO = ""
+                godownnos = ""
+                godownnames = ""
                 cnt = 0
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                     If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
-                        If GGNM = "" Then
-                            GGNM = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                        If godownnos = "" Then
+                            godownnos = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                         Else
-                            GGNM = GGNM & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                            godownnos = godownnos & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                         End If
-                        If CONO = "" Then
-                            CONO = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
+                        If godownnames = "" Then
+                            godownnames = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            CONO = CONO & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
+                            godownnames = godownnames & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                         End If
                         selcnt = selcnt + 1
                         cnt = cnt + 1
@@ -206,15 +206,15 @@ Partial Public Class PmsRenrevia4
 
                 If cnt = 0 Then
                     For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
-                        If GGNM = "" Then
-                            GGNM = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                        If godownnos = "" Then
+                            godownnos = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                         Else
-                            GGNM = GGNM & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                            godownnos = godownnos & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                         End If
-                        If CONO = "" Then
-                            CONO = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
+                        If godownnames = "" Then
+                            godownnames = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            CONO = CONO & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
+                            godownnames = godownnames & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                         End If
                         selcnt = selcnt + 1
                     Next i
@@ -236,8 +236,8 @@ Partial Public Class PmsRenrevia4
                 ' The condition on saledetail.godownname drops products with no sale detail
                 ' line in the chosen godowns, so only transacted products remain. The pack
                 ' query below does the same for packdetail.
-                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and saledetail.godownname in(" & CONO & ")   "
-                newstr14 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and packdetail.godownname in(" & CONO & ")   "
+                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and saledetail.godownname in(" & godownnames & ")   "
+                newstr14 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and packdetail.godownname in(" & godownnames & ")   "
 
                 PRODQRY = "Select distinct pname,groupname,pno1,noofcase from (" & newstr13 & " union all " & newstr14 & ") order by pname"
                 rs123 = Nothing
@@ -264,8 +264,8 @@ Partial Public Class PmsRenrevia4
                 End If
             End If
             If Val(godowncnt) > 0 Then
-                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and saledetail.godownname in(" & CONO & ")   "
-                newstr14 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and packdetail.godownname in(" & CONO & ")   "
+                newstr13 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and saledetail.godownname in(" & godownnames & ")   "
+                newstr14 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail  on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & TempStr131 & ") and packdetail.godownname in(" & godownnames & ")   "
 
                 PRODQRY3p = "Select distinct pname,groupname,pno1,noofcase from (" & newstr13 & " union all " & newstr14 & ") "
                 ' Adding the chosen groups' products that are absent from the transacted list
@@ -409,11 +409,11 @@ Partial Public Class PmsRenrevia4
 
             DispRecord(DispStack, 13) = CStr(newstr50)
             DispRecord(DispStack, 14) = checkrejectqty
-            DispRecord(DispStack, 15) = CStr(GGNM)
+            DispRecord(DispStack, 15) = CStr(godownnos)
 
-            DispRecord(DispStack, 16) = CStr(CONO)
+            DispRecord(DispStack, 16) = CStr(godownnames)
 
-            Call MR_ProductWiseStock(myform, constring, cpstr44, cpstr45, cdt1, cdt2, letterformat1, TempGrpStr100, TempStr131, TempStr121, newstr52, newstr50, checkrejectqty, GGNM, CONO, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            Call MR_ProductWiseStock(myform, constring, cpstr44, cpstr45, cdt1, cdt2, letterformat1, TempGrpStr100, TempStr131, TempStr121, newstr52, newstr50, checkrejectqty, godownnos, godownnames, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
             ' ListDictionary.Add throws on a key already present, so the shared retval11 is
             ' cleared before both entries are written on every run.
