@@ -59,7 +59,7 @@ Partial Public Class PmsRenrevia4
         Dim item_RATE As Object
         Dim item_DISC As Object
         Dim item_mrp As Object
-        Dim ELPR As Object
+        Dim excisecst As Object
         Dim TaxAcc As Object
         Dim CALC2 As Object
         Dim CALC3 As Object
@@ -504,7 +504,7 @@ Partial Public Class PmsRenrevia4
                             dblConsRate = rsBill1.Fields("mrp").Value
                         End If
 
-                        ELPR = rsBill1.Fields("Excise").Value + rsBill1.Fields("CstSuffered").Value
+                        excisecst = rsBill1.Fields("Excise").Value + rsBill1.Fields("CstSuffered").Value
 
                         TotalFreeDis = TotalFreeDis + item_RATE * item_TAXINQTY
 
@@ -582,8 +582,8 @@ Partial Public Class PmsRenrevia4
                             End If
 
                             If TAXONRATE = 1 Then
-                                If ELPR <> 0 Then
-                                    lctaxableamt6 = lctaxableamt6 + ELPR * item_BILLQTY
+                                If excisecst <> 0 Then
+                                    lctaxableamt6 = lctaxableamt6 + excisecst * item_BILLQTY
                                 End If
                             End If
 
