@@ -673,7 +673,6 @@ Partial Public Class PmsRenrevia4
                         taxper = ft7.Fields("taxper").Value
                         bqty = ft7.Fields("qtybilled").Value
                         fqty = ft7.Fields("qtyfree").Value
-                        ' purrate holds the line's purchase rate and linemrp its MRP.
                         purrate = ft7.Fields("purchaserate").Value
                         dpercent = ft7.Fields("discountper").Value
                         linemrp = ft7.Fields("mrp").Value
