@@ -125,6 +125,22 @@ Public Class LedgerTests
         cn.Close()
     End Sub
 
+    ' The tax ledger from 5 April names the other side of a journal of 20 April to the tax account.
+    <Fact>
+    Public Sub TaxLedger_NamesTheContraPartyOfAJournalInThePeriod()
+        Execute("insert into journal (mno, csno, mdate, type, narration) values ('J9', 9, '2024-04-20 00:00:00', 1, 'Tax')")
+        Execute("insert into journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) values ('J9', '2024-04-20 00:00:00', 'JRL', 21, 'Dr', 30, 0, 0, 0, 3), ('J9', '2024-04-20 00:00:00', 'JRL', 101, 'Cr', 0, 30, 0, 0, 4)")
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim parties As New ADODB.Recordset
+        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim company As New ADODB.Recordset
+        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        report.V2Ledger(form, con, #4/5/2024#, #5/31/2024#, 21, parties, company)
+        Assert.Equal("To Alpha Traders|30.00", Cells(2, "JRL-J9", 1, 3))
+        cn.Close()
+    End Sub
+
     ' A cheque entry's narration carries the cheque of its own header row (the first voucher, V1, is cash);
     ' the stock ledger keeps the paise of a day's sales value.
     <Fact>
