@@ -79,33 +79,31 @@ Partial Public Class PmsRenrevia4
 		' 0.
 		Dim strslt1, strslt2, strslt3, strslt4, strslt5, strslt6, strslt7, strslt8, strslt9 As Object
 
-		' The dates are turned into text with the current culture and cut by character position.
-		' This assumes a dd/MM/yyyy rendering and rebuilds it as #MM-dd-yyyy#, which Access reads
-		' month first. Under any other short date format the slices pick the wrong parts. BETWEEN
-		' includes both end dates.
-		strslt1 = "select sum(purchasedetail.qtybilled*purchasedetail.purchaserate) as temp from (purchase " & "left join purchasedetail on purchase.sno=purchasedetail.sno)" & "left join product on purchasedetail.pno1=Product.pno1 " & "where purchase.sdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+		' The dates are written as #MM-dd-yyyy#, which Access reads month first. BETWEEN includes
+		' both end dates.
+		strslt1 = "select sum(purchasedetail.qtybilled*purchasedetail.purchaserate) as temp from (purchase " & "left join purchasedetail on purchase.sno=purchasedetail.sno)" & "left join product on purchasedetail.pno1=Product.pno1 " & "where purchase.sdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		' Credit notes count only when posted to account and the detail status is 'F'. Transfers
 		' in, later, count only when postinginreport is true.
-		strslt2 = "select sum(creditdetail.quantity*creditdetail.rate1) as temp from (Credit " & "left join creditdetail on Credit.Creditno=Creditdetail.Creditno)" & "left join product on Creditdetail.pno1=Product.pno1 " & "where credit.creditdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and Credit.postinginaccount = true and Creditdetail.status='F' "
+		strslt2 = "select sum(creditdetail.quantity*creditdetail.rate1) as temp from (Credit " & "left join creditdetail on Credit.Creditno=Creditdetail.Creditno)" & "left join product on Creditdetail.pno1=Product.pno1 " & "where credit.creditdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# and Credit.postinginaccount = true and Creditdetail.status='F' "
 
-		strslt3 = "select sum(transferindetail.qtybilled*transferindetail.purchaserate) as temp from (transferin " & "left join transferindetail on transferin.sno=transferindetail.sno)" & "left join product on transferindetail.pno1=Product.pno1 " & "where transferin.sdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and transferin.postinginreport=true "
+		strslt3 = "select sum(transferindetail.qtybilled*transferindetail.purchaserate) as temp from (transferin " & "left join transferindetail on transferin.sno=transferindetail.sno)" & "left join product on transferindetail.pno1=Product.pno1 " & "where transferin.sdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# and transferin.postinginreport=true "
 
-		strslt4 = "select sum(surplusdetail.quantity*surplusdetail.rate) as temp from (surplus " & "left join surplusdetail on surplus.invno=surplusdetail.invno)" & "left join product on surplusdetail.pno1=Product.pno1 " & "where surplus.invdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+		strslt4 = "select sum(surplusdetail.quantity*surplusdetail.rate) as temp from (surplus " & "left join surplusdetail on surplus.invno=surplusdetail.invno)" & "left join product on surplusdetail.pno1=Product.pno1 " & "where surplus.invdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
-		strslt5 = "select sum(replaceindetail.quantity*replaceindetail.rate1) as temp from (replacein " & "left join replaceindetail on replacein.creditno=replaceindetail.creditno)" & "left join product on replaceindetail.pno1=Product.pno1 " & "where replacein.creditdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and replaceindetail.status='F' "
+		strslt5 = "select sum(replaceindetail.quantity*replaceindetail.rate1) as temp from (replacein " & "left join replaceindetail on replacein.creditno=replaceindetail.creditno)" & "left join product on replaceindetail.pno1=Product.pno1 " & "where replacein.creditdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# and replaceindetail.status='F' "
 
-		strslt6 = "select sum(releasedetail.quantity*releasedetail.rate) as temp from (release " & "left join releasedetail on release.invno=releasedetail.invno)" & "left join product on releasedetail.pno1=Product.pno1 " & "where release.invdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+		strslt6 = "select sum(releasedetail.quantity*releasedetail.rate) as temp from (release " & "left join releasedetail on release.invno=releasedetail.invno)" & "left join product on releasedetail.pno1=Product.pno1 " & "where release.invdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		' Only the part of qtybilled not yet converted (qtybilled - convqty) is valued. For
 		' example, 10 billed with 4 converted at rate 5 gives 30.
-		strslt7 = "select sum((challandetail.qtybilled-challandetail.convqty)*challandetail.purchaserate) as temp from (Challan " & "left join challandetail on Challan.sno=Challandetail.sno)" & "left join product on Challandetail.pno1=Product.pno1 " & "where challan.sdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+		strslt7 = "select sum((challandetail.qtybilled-challandetail.convqty)*challandetail.purchaserate) as temp from (Challan " & "left join challandetail on Challan.sno=Challandetail.sno)" & "left join product on Challandetail.pno1=Product.pno1 " & "where challan.sdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		' Return lines are matched to sale.invno through creditno and filtered by sale.invdate,
 		' the sale's own date.
-		strslt8 = "select sum(salesreturndetail.quantity*salesreturndetail.rate1) as temp from (sale " & "left join salesreturndetail on sale.invno=salesreturndetail.creditno)" & "left join product on salesreturndetail.pno1=Product.pno1 " & "where sale.invdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and salesreturndetail.status='F' "
+		strslt8 = "select sum(salesreturndetail.quantity*salesreturndetail.rate1) as temp from (sale " & "left join salesreturndetail on sale.invno=salesreturndetail.creditno)" & "left join product on salesreturndetail.pno1=Product.pno1 " & "where sale.invdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# and salesreturndetail.status='F' "
 
-		strslt9 = "select sum(toutreturndetail.quantity*toutreturndetail.rate1) as temp from (transferout " & "left join toutreturndetail on transferout.invno=toutreturndetail.creditno)" & "left join product on toutreturndetail.pno1=Product.pno1 " & "where transferout.invdate between " & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and toutreturndetail.status='F' "
+		strslt9 = "select sum(toutreturndetail.quantity*toutreturndetail.rate1) as temp from (transferout " & "left join toutreturndetail on transferout.invno=toutreturndetail.creditno)" & "left join product on toutreturndetail.pno1=Product.pno1 " & "where transferout.invdate between " & "#" & Format(billdt, "MM-dd-yyyy") & "# and " & "#" & Format(lDate, "MM-dd-yyyy") & "# and toutreturndetail.status='F' "
 
 		' UNION ALL keeps equal subtotals. A plain UNION would drop duplicates, so two sources of
 		' 100 each would count once.
@@ -130,8 +128,8 @@ Partial Public Class PmsRenrevia4
 				& "left join holddetail on hold.invno=holddetail.invno)" _
 				& "left join product on holddetail.pno1=Product.pno1 " _
 				& "where hold.invdate between " _
-				& "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-				& "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+				& "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+				& "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		' Sales are valued at saledetail.rate, while several increase sources use purchaserate or
 		' rate1. Totals therefore mix the rate each table stores.
@@ -139,58 +137,58 @@ Partial Public Class PmsRenrevia4
 			   & "left join saledetail on sale.invno=saledetail.invno)" _
 			   & "left join product on saledetail.pno1=Product.pno1 " _
 			   & "where sale.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		strslt3 = "select sum(sampledetail.quantity*sampledetail.rate) as temp from (sample " _
 			   & "left join sampledetail on sample.invno=sampledetail.invno)" _
 			   & "left join product on sampledetail.pno1=Product.pno1 " _
 			   & "where sample.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and sample.postinginreport=true "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# and sample.postinginreport=true "
 
 		strslt4 = "select sum(transferoutdetail.quantity*transferoutdetail.rate) as temp from (transferout " _
 			   & "left join transferoutdetail on transferout.invno=transferoutdetail.invno)" _
 			   & "left join product on transferoutdetail.pno1=Product.pno1 " _
 			   & "where transferout.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and transferout.postinginreport=true "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# and transferout.postinginreport=true "
 
 		strslt5 = "select sum(debitdetail.quantity*debitdetail.rate1) as temp from (debit " _
 			   & "left join debitdetail on debit.creditno=debitdetail.creditno)" _
 			   & "left join product on debitdetail.pno1=Product.pno1 " _
 			   & "where debit.creditdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# and debitdetail.status='F' "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# and debitdetail.status='F' "
 
 		strslt6 = "select sum(breakagedetail.quantity*breakagedetail.rate) as temp from (breakage " _
 			   & "left join breakagedetail on breakage.invno=breakagedetail.invno)" _
 			   & "left join product on breakagedetail.pno1=Product.pno1 " _
 			   & "where breakage.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		strslt7 = "select sum(shortagedetail.quantity*shortagedetail.rate) as temp from (shortage " _
 			   & "left join shortagedetail on shortage.invno=shortagedetail.invno)" _
 			   & "left join product on shortagedetail.pno1=Product.pno1 " _
 			   & "where shortage.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		strslt8 = "select sum(replaceoutdetail.quantity*replaceoutdetail.rate) as temp from (replaceout " _
 			   & "left join replaceoutdetail on replaceout.invno=replaceoutdetail.invno)" _
 			   & "left join product on replaceoutdetail.pno1=Product.pno1 " _
 			   & "where replaceout.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		' As with challans, only quantity minus convqty is valued for packs.
 		strslt9 = "select sum((packdetail.quantity-packdetail.convqty)*packdetail.rate) as temp from (pack " _
 			   & "left join packdetail on pack.invno=packdetail.invno)" _
 			   & "left join product on packdetail.pno1=Product.pno1 " _
 			   & "where pack.invdate between " _
-			   & "#" & Mid(billdt, 4, 2) & "-" & Mid(billdt, 1, 2) & "-" & Mid(billdt, 7, 4) & "# and " _
-			   & "#" & Mid(lDate, 4, 2) & "-" & Mid(lDate, 1, 2) & "-" & Mid(lDate, 7, 4) & "# "
+			   & "#" & Format(billdt, "MM-dd-yyyy") & "# and " _
+			   & "#" & Format(lDate, "MM-dd-yyyy") & "# "
 
 		StrSql = "select sum(temp) as temp2 from (" & strslt1 & " union all " & strslt2 & " union all " & strslt3 & " union all " & strslt4 & " union all " & strslt5 & " union all " & strslt6 & " union all " & strslt7 & " union all " & strslt8 & " union all " & strslt9 & ")"
 

@@ -361,4 +361,12 @@ Public Class AccountsTests
         Assert.Equal(opening + 2860 - 2780, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 1)))
         Assert.Equal(opening + 2860 - 2780, CDbl(report.ReturnOpeningStockValueTotal(#4/1/2024#, #5/31/2024#, 1, con)))
     End Sub
+
+    ' Under a culture that writes dates month first without leading zeros, the same in and out values.
+    <Fact>
+    Public Sub StockValue_UnderAMonthFirstCulture()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Assert.Equal(2860.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 2)))
+        Assert.Equal(-2780.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 3)))
+    End Sub
 End Class
