@@ -368,5 +368,7 @@ Public Class AccountsTests
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal(2860.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 2)))
         Assert.Equal(-2780.0, CDbl(report.MR_ReturnOpeningStockValueTotal(con, #4/1/2024#, #5/31/2024#, 3)))
+        Assert.Equal(2860.0, CDbl(report.MR_ReturnOpeningStockValueTotal_17122019(con, #4/1/2024#, #5/31/2024#, 2)))
+        Assert.Equal(-2780.0, CDbl(report.MR_ReturnOpeningStockValueTotal_17122019(con, #4/1/2024#, #5/31/2024#, 3)))
     End Sub
 End Class
