@@ -113,39 +113,39 @@ Partial Public Class PmsRenrevia4
 
 		'SALES DR
 
-		mstring = "select sum(sale." + amtany + ") as billtot from  sale where invdate between " + "#" + Mid(xstartdate2, 4, 2) + "-" + Mid(xstartdate2, 1, 2) + "-" + Mid(xstartdate2, 7, 4) + "#" + " and " + "#" + Mid(datett, 4, 2) + "-" + Mid(datett, 1, 2) + "-" + Mid(datett, 7, 4) + "# "
+		mstring = "select sum(sale." + amtany + ") as billtot from  sale where invdate between " + "#" + Format(xstartdate2, "MM-dd-yyyy") + "#" + " and " + "#" + Format(datett, "MM-dd-yyyy") + "# "
 		rssale = Nothing
 		rssale = New ADODB.Recordset
 		rssale.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'PURCHASE CR
-		mstring = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "# "
+		mstring = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "# "
 		rspurchasecr = Nothing
 		rspurchasecr = New ADODB.Recordset
 		rspurchasecr.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'TRANSFEROUT DR
-		mstring = "select sum(transferout." + amtany + ") as billtot from  transferout where invdate between " + "#" + Mid(xstartdate2, 4, 2) + "-" + Mid(xstartdate2, 1, 2) + "-" + Mid(xstartdate2, 7, 4) + "#" + " and " + "#" + Mid(datett, 4, 2) + "-" + Mid(datett, 1, 2) + "-" + Mid(datett, 7, 4) + "# and postinginaccount = true"
+		mstring = "select sum(transferout." + amtany + ") as billtot from  transferout where invdate between " + "#" + Format(xstartdate2, "MM-dd-yyyy") + "#" + " and " + "#" + Format(datett, "MM-dd-yyyy") + "# and postinginaccount = true"
 		rstransferouttot = Nothing
 		rstransferouttot = New ADODB.Recordset
 		rstransferouttot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'TRANSFERIN CR
-		mstring = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "# and postinginaccount = true"
+		mstring = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "# and postinginaccount = true"
 		rstransferintot = Nothing
 		rstransferintot = New ADODB.Recordset
 		rstransferintot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'WHOLESALE DR
 
-		mstring = "select sum(wholesale." + amtany + ") as billtot from  wholesale where invdate between " + "#" + Mid(xstartdate2, 4, 2) + "-" + Mid(xstartdate2, 1, 2) + "-" + Mid(xstartdate2, 7, 4) + "#" + " and " + "#" + Mid(datett, 4, 2) + "-" + Mid(datett, 1, 2) + "-" + Mid(datett, 7, 4) + "#"
+		mstring = "select sum(wholesale." + amtany + ") as billtot from  wholesale where invdate between " + "#" + Format(xstartdate2, "MM-dd-yyyy") + "#" + " and " + "#" + Format(datett, "MM-dd-yyyy") + "#"
 		rswholesaletot = Nothing
 		rswholesaletot = New ADODB.Recordset
 		rswholesaletot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'CREDIT BILLS 
 
-		mstring = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "# and postinginaccount = true"
+		mstring = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "# and postinginaccount = true"
 		rscrtable = Nothing
 		rscrtable = New ADODB.Recordset
 		rscrtable.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -195,60 +195,60 @@ Partial Public Class PmsRenrevia4
 
 		'SUMS OF MONEY
 
-		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsmoneydetailfromtot = Nothing
 		rsmoneydetailfromtot = New ADODB.Recordset
 		rsmoneydetailfromtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsmoneydetailtot = Nothing
 		rsmoneydetailtot = New ADODB.Recordset
 		rsmoneydetailtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'SUMS OF VOUCHER
 
-		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsvoucherdetailfromtot = Nothing
 		rsvoucherdetailfromtot = New ADODB.Recordset
 		rsvoucherdetailfromtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsvoucherdetailtot = Nothing
 		rsvoucherdetailtot = New ADODB.Recordset
 		rsvoucherdetailtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'SUMS OF JOURNAL DETAIL
 
-		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsjournaldetailfromtot = Nothing
 		rsjournaldetailfromtot = New ADODB.Recordset
 		rsjournaldetailfromtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsjournaldetailtot = Nothing
 		rsjournaldetailtot = New ADODB.Recordset
 		rsjournaldetailtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'SUMS OF FOR EACH DEPARTMENT
 
-		mstring = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsfooterdetailfromtot = Nothing
 		rsfooterdetailfromtot = New ADODB.Recordset
 		rsfooterdetailfromtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-		mstring = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsfooterdetailtot = Nothing
 		rsfooterdetailtot = New ADODB.Recordset
 		rsfooterdetailtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 		'SUMS OF mJOURNAL DETAIL
 
-		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsmjournaldetailfromtot = Nothing
 		rsmjournaldetailfromtot = New ADODB.Recordset
 		rsmjournaldetailfromtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xstartdate2, 4, 2) & "-" & Mid(xstartdate2, 1, 2) & "-" & Mid(xstartdate2, 7, 4) & "# and #" & Mid(datett, 4, 2) & "-" & Mid(datett, 1, 2) & "-" & Mid(datett, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(xstartdate2, "MM-dd-yyyy") & "# and #" & Format(datett, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		rsmjournaldetailtot = Nothing
 		rsmjournaldetailtot = New ADODB.Recordset
 		rsmjournaldetailtot.Open(mstring, connection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
