@@ -155,7 +155,7 @@ Partial Public Class PmsRenrevia4
 			saletot = 0
 		Else
 			' Format turns the sum into a two-decimal string, for example 1234.5 becomes
-			' "1234.50"; Val turns it back into a number for the total.
+			' "1234.50"; CDbl turns it back into a number for the total.
 			saletot = Format(rssale.Fields.Item("billtot").Value, "#########0.00")
 		End If
 		If IsDBNull(rswholesaletot.Fields.Item("billtot").Value) = True Then
@@ -305,7 +305,7 @@ Partial Public Class PmsRenrevia4
 		End If
 
 		'total oros ke theseon
-		diffdrot = Val(moneydetailtot) + Val(voucherdetailtot) + Val(journaldetailtot) + Val(footerdetailtot) + Val(mjournaldetailtot) + Val(openingbal) + Val(openingdrtot) + Val(saletot) + Val(wholesaletot) + Val(transferouttot) - (Val(moneydetailfromtot) + Val(voucherdetailfromtot) + Val(journaldetailfromtot) + Val(footerdetailfromtot) + Val(mjournaldetailfromtot) + Val(salecrtot) + Val(purchasetot) + Val(openingcrtot) + Val(credittot) + Val(purchasecrtot) + Val(transferintot))
+		diffdrot = CDbl(moneydetailtot) + CDbl(voucherdetailtot) + CDbl(journaldetailtot) + CDbl(footerdetailtot) + CDbl(mjournaldetailtot) + CDbl(openingbal) + CDbl(openingdrtot) + CDbl(saletot) + CDbl(wholesaletot) + CDbl(transferouttot) - (CDbl(moneydetailfromtot) + CDbl(voucherdetailfromtot) + CDbl(journaldetailfromtot) + CDbl(footerdetailfromtot) + CDbl(mjournaldetailfromtot) + CDbl(salecrtot) + CDbl(purchasetot) + CDbl(openingcrtot) + CDbl(credittot) + CDbl(purchasecrtot) + CDbl(transferintot))
 		If connection.State = 1 Then
 			connection.Close()
 			connection = Nothing

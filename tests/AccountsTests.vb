@@ -332,12 +332,14 @@ Public Class AccountsTests
     End Sub
 
     ' The year-start discount balance (J1 20, here 20.25) keeps its period under a month-first
-    ' culture.
+    ' culture and its paise under a decimal-comma culture.
     <Fact>
     Public Sub DiscountBalanceOrg_UnderOtherCultures()
         Execute("update journaldetail set dramount = 20.25 where mno = 'J1' and pcode = 9")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("20.25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Assert.Equal("20,25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
