@@ -290,7 +290,7 @@ Partial Public Class PmsRenrevia4
 				' Example: dropening 500 and cropening 200 give an opening of 300 Dr. xMytablep3
 				' comes from the caller, so its filter is cleared again.
 				xMytablep3.Filter = "pcode=" & PC
-				UpToAmt = Val(xMytablep3.Fields("dropening").Value.ToString) - Val(xMytablep3.Fields("cropening").Value.ToString)
+				UpToAmt = Val(Convert.ToString(xMytablep3.Fields("dropening").Value, System.Globalization.CultureInfo.InvariantCulture)) - Val(Convert.ToString(xMytablep3.Fields("cropening").Value, System.Globalization.CultureInfo.InvariantCulture))
 				xMytablep3.Filter = ADODB.FilterGroupEnum.adFilterNone
 			End If
 		End If
@@ -301,12 +301,12 @@ Partial Public Class PmsRenrevia4
 			If xmytable14.State = 1 Then
 				' Cash-type credits lower the opening and debits raise it. For example, 300 Dr
 				' less 120 of credits plus 50 of debits gives 230 Dr.
-				If xmytable14.RecordCount > 0 Then UpToAmt = UpToAmt - Val(xmytable14.Fields("mfromtot2").Value.ToString)
+				If xmytable14.RecordCount > 0 Then UpToAmt = UpToAmt - Val(Convert.ToString(xmytable14.Fields("mfromtot2").Value, System.Globalization.CultureInfo.InvariantCulture))
 			End If
 			xmytable14.Filter = ADODB.FilterGroupEnum.adFilterNone
 			xmytable15.Filter = "pcode=" & LTrim(Str(PC))
 			If xmytable15.State = 1 Then
-				If xmytable15.RecordCount > 0 Then UpToAmt = UpToAmt + Val(xmytable15.Fields("mtotot2").Value.ToString)
+				If xmytable15.RecordCount > 0 Then UpToAmt = UpToAmt + Val(Convert.ToString(xmytable15.Fields("mtotot2").Value, System.Globalization.CultureInfo.InvariantCulture))
 			End If
 			xmytable15.Filter = ADODB.FilterGroupEnum.adFilterNone
 		End If
@@ -366,9 +366,9 @@ Partial Public Class PmsRenrevia4
 					' gross is the tax amount of account PC on this document, formatted as text.
 					' Under Option Strict Off the comparisons and sums below turn it back into a
 					' number, for example "12.50" <> 0.
-					gross = Format(Val(xMytableledger.Fields(PC.ToString).Value.ToString), "########0.00")
-					gross2 = Format(Val(xMytableledger.Fields.Item("mfromtot2").Value.ToString), "########0.00")
-					gross3 = Format(Val(xMytableledger.Fields.Item("mtotot2").Value.ToString), "########0.00")
+					gross = Format(Val(Convert.ToString(xMytableledger.Fields(PC.ToString).Value, System.Globalization.CultureInfo.InvariantCulture)), "########0.00")
+					gross2 = Format(Val(Convert.ToString(xMytableledger.Fields.Item("mfromtot2").Value, System.Globalization.CultureInfo.InvariantCulture)), "########0.00")
+					gross3 = Format(Val(Convert.ToString(xMytableledger.Fields.Item("mtotot2").Value, System.Globalization.CultureInfo.InvariantCulture)), "########0.00")
 					' A row is shown when it carries a tax amount for PC. It is also shown when it
 					' is a G, H, J, K or L entry whose party name equals PC's name, compared
 					' trimmed and in upper case.

@@ -141,6 +141,21 @@ Public Class LedgerTests
         cn.Close()
     End Sub
 
+    ' Under a culture that writes decimals with a comma, the tax ledger keeps the paise of each bill's tax.
+    <Fact>
+    Public Sub TaxLedger_DecimalCommaCulture()
+        Dim cn As New ADODB.Connection
+        cn.Open(con)
+        Dim parties As New ADODB.Recordset
+        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim company As New ADODB.Recordset
+        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        report.V2Ledger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
+        Assert.Equal("3,60|160,20|156,60 Cr.", Cells(1, "Total", 3, 4, 5))
+        cn.Close()
+    End Sub
+
     ' A cheque entry's narration carries the cheque of its own header row (the first voucher, V1, is cash);
     ' the stock ledger keeps the paise of a day's sales value.
     <Fact>
