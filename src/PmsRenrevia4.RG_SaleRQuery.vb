@@ -123,7 +123,7 @@ Partial Public Class PmsRenrevia4
             While Rs1.EOF = False
                 P_Marray(mCntR, 0) = Rs1.Fields("Party").Value
                 P_Marray_SMan(mCntR, 0) = Rs1.Fields("Party").Value
-                P_Marray_SMan(mCntR, 0) = Rs1.Fields("Party").Value
+                P_Marray_GTot(mCntR, 0) = Rs1.Fields("Party").Value
                 P_Marray_Day(mCntR, 0) = Rs1.Fields("Party").Value
                 P_Marray_Tot(mCntR, 0) = Rs1.Fields("Party").Value
                 mCntR = mCntR + 1

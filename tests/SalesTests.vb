@@ -63,6 +63,14 @@ Public Class SalesTests
         Assert.Equal("135.00", Cell("GRAND TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
+    ' The accounts posted through the bill footers are named in each array the register is handed.
+    <Fact>
+    Public Sub SalesRegisterFooterAccountNames()
+        Dim names, sman, gtot, day, tot As Object
+        report.Sk_AcNameInFooterdetail(con, "'SALE','TOUT'", "05/01/2024", "05/31/2024", names, sman, gtot, day, tot)
+        Assert.Equal("Packing Charges", gtot(0, 0))
+    End Sub
+
     ' The multi-discount register: sales and transfers out, tax per tax account; the second tax row of a
     ' plan is worked on the amount plus the first row's tax (SGST 9% of 1000 + 81 - 100 = 88.29).
     <Fact>
