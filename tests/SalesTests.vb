@@ -193,7 +193,8 @@ Public Class SalesTests
         Assert.Equal("144.00", Cell("SALE TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
-    ' Products sold in the period with purchase and sale value, margin and the month's sale so far.
+    ' Products sold in the period with purchase and sale value, margin and the month's sale so far;
+    ' the history record keeps the products picked.
     <Fact>
     Public Sub DailySaleSummary()
         DialogAnswers.Dates("05/10/2024", "31/10/2024")
@@ -204,6 +205,7 @@ Public Class SalesTests
         Assert.Equal("480.00", Cell("0002", "MARGIN"))
         Assert.Equal("150.00", Cell("0001", "MARGIN"))
         Assert.Equal("630.00", Grid.TextMatrix(RowOf("TOTAL", 2), ColOf("MARGIN")))
+        Assert.Equal("2002,2001", records(1, 7))
     End Sub
 
     ' The monthly summary: purchase and sale rate and the quantity sold per product.
