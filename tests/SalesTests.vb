@@ -87,6 +87,18 @@ Public Class SalesTests
         Assert.Equal("144.00", Grid.TextMatrix(total, ColOf("OUTPUT CGST 9%")))
     End Sub
 
+    ' With three discounts on, the five discount names head the discount columns and DISC follows them.
+    <Fact>
+    Public Sub SalesRegisterThreeDiscountHeadings()
+        Execute("update parameter set threediscount = -1")
+        Execute("insert into distributionparameter (recordname, discount1print, discount2print, discount3print, discount4print, discount5print) values ('DISTRIBUTION', 'DIS1', 'DIS2', 'DIS3', 'DIS4', 'DIS5')")
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.Pick("SALE", "TRANSFEROUT")
+        report.SalesRegister_main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("100.00", Cell("SALE-TPA001", "DIS1"))
+        Assert.Equal("81.00", Cell("SALE-TPA001", "OUTPUT CGST 9%"))
+    End Sub
+
     ' The sale credit register keeps the bills of the series ticked.
     <Fact>
     Public Sub SaleCreditRegister()
