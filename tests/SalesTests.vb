@@ -366,6 +366,17 @@ Public Class SalesTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("OMEGA STORES"))
     End Sub
 
+    ' A tax account that only the credit notes carry still gets its columns.
+    <Fact>
+    Public Sub SaleRegisterCreditNoteTaxAccount()
+        Execute("update creditdetail set taxtype = 'IGST 18%' where creditno = 'C001'")
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "INCLUDE CREDIT NOTE"}, grid2:={"BILL WISE"}, grid3:={"DAILY"}, grid4:={"NET AMOUNT"})
+        DialogAnswers.Pick("A", "B")
+        report.Sk_SaleRegister_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("-18.00", Cell("CDT-C001", "OUTPUT IGST 18%"))
+    End Sub
+
     ' Registered parties only, and the sales value a party must exceed.
     <Fact>
     Public Sub PartyWiseRegisteredAndThreshold()
