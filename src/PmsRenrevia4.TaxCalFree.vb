@@ -288,39 +288,35 @@ ErrHandler:
 			tot1 = Cth
 			itotal = tot1
 			If Val(rd2.Fields("percent").Value) <> 0 Then
-				' When no deduction applies, the row adds its bare base with no tax.
-				If cth1 <> 0 Then
-					
-					If rd2.Fields("taxsur").Value = 2 Then
-						itotal = sub__tot
-					End If
-					If rd2.Fields("afterbefore").Value = 1 Then
-						If rd2.Fields("taxsur").Value = 3 Then
-							Dis2 = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							x1 = x1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							tot1 = tot1 - (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-						Else
-							sub__tot = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							tot0 = tot0 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							tot1 = tot1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-						End If
+				If rd2.Fields("taxsur").Value = 2 Then
+					itotal = sub__tot
+				End If
+				If rd2.Fields("afterbefore").Value = 1 Then
+					If rd2.Fields("taxsur").Value = 3 Then
+						Dis2 = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						x1 = x1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						tot1 = tot1 - (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
 					Else
-						If rd2.Fields("taxsur").Value = 3 Then
-							Dis2 = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							x1 = x1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-							tot1 = tot1 - (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
-						Else
-							sub__tot = (sub__tot - Dis2) + ((itotal * rd2.Fields("percent").Value) / 100)
-							tot0 = tot0 + ((itotal * rd2.Fields("percent").Value) / 100)
-							tot1 = tot1 + ((itotal * rd2.Fields("percent").Value) / 100)
-						End If
+						sub__tot = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						tot0 = tot0 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						tot1 = tot1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
 					End If
-					If rd2.Fields("taxsur").Value = 1 Then
+				Else
+					If rd2.Fields("taxsur").Value = 3 Then
+						Dis2 = (sub__tot - Dis2) + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						x1 = x1 + (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+						tot1 = tot1 - (((itotal - cth1) * rd2.Fields("percent").Value) / 100)
+					Else
+						sub__tot = (sub__tot - Dis2) + ((itotal * rd2.Fields("percent").Value) / 100)
+						tot0 = tot0 + ((itotal * rd2.Fields("percent").Value) / 100)
+						tot1 = tot1 + ((itotal * rd2.Fields("percent").Value) / 100)
+					End If
+				End If
+				If rd2.Fields("taxsur").Value = 1 Then
+					itotal = tot1
+				Else
+					If rd2.Fields("taxsur").Value = 3 Then
 						itotal = tot1
-					Else
-						If rd2.Fields("taxsur").Value = 3 Then
-							itotal = tot1
-						End If
 					End If
 				End If
 				' Each counted row adds its own base again, so a plan with two taxed rows counts

@@ -414,6 +414,12 @@ Public Class StockTaxTests
         Assert.Equal(66.6, CDbl(report.TaxCal(12, 15, 50, 5, 0, "CMP10", 0, 22, 0, 0, 0, 0, 0, con)), 6)
     End Sub
 
+    ' The free units' base plus tax of CMP10, row by row with no deduction: 60 + 6, then 6 + 0.6.
+    <Fact>
+    Public Sub TaxOnFreeUnitsAddsEachRowsTax()
+        Assert.Equal(72.6, CDbl(report.TaxCalFreeOnAmount(con, 12, 15, 50, 5, 0, "CMP10", 0, 0, 0)), 6)
+    End Sub
+
     ' The invoice tax breakdown rebuilt for SA1: one row per tax account on 600 + 570.
     <Fact>
     Public Sub InvoiceTaxBreakdown()
