@@ -277,7 +277,7 @@ Partial Public Class PmsRenrevia4
                         If Not IsDBNull(rsv("gross").Value) Then
                             totcal = totcal + rsv("gross").Value
                         Else
-                            totcal = 0
+                            totcal = totcal + 0
                         End If
                     Else
                         totcal = 0

@@ -187,6 +187,15 @@ Public Class BankCashTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("MRT-R1", 2))
     End Sub
 
+    ' The cash book of May opens with the receipt R1 of April, though no payment came before May
+    ' and R1's cash line leaves its credit column blank.
+    <Fact>
+    Public Sub CashBookOpeningWithReceiptsOnlyBeforeTheStart()
+        Execute("update moneydetail set cramount = null where mno = 'R1' and pcode = 1")
+        report.CashBookNew_g27092018_part2(form, con, "05/01/2024", "05/31/2024", #5/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin")
+        Assert.Equal("3000.00 Dr", Grid.TextMatrix(1, 6))
+    End Sub
+
     ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
