@@ -505,7 +505,7 @@ Partial Public Class PmsRenrevia4
                 If Val(m) = 1 Then
                     fpresult = pmsSetProcess("Please Wait !!! Preparing Report.....", rvda)
                 Else
-                    If (pmsProcessStatus(lfpresult, rvda)) Then
+                    If (pmsProcessStatus(fpresult, rvda)) Then
                         Exit Sub
                     End If
                 End If

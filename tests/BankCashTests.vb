@@ -196,6 +196,13 @@ Public Class BankCashTests
         Assert.Equal("3000.00 Dr", Grid.TextMatrix(1, 6))
     End Sub
 
+    ' The book goes on past its first day: the payment V1 of 05/05 follows the receipt R1 of 20/04.
+    <Fact>
+    Public Sub CashBookListsEveryDayOfTheRange()
+        report.CashBookNew_g27092018_part2(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin")
+        Assert.Equal({"05/05/2024", "1000.00", "2000.00 Dr."}, Cells(RowOf("VHR-V1", 2), "Date", "Credit Amt.", "Balance"))
+    End Sub
+
     ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
