@@ -117,7 +117,7 @@ Partial Public Class PmsRenrevia4
             tt = "select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
 
             q0 = "select sum(debit.gross) as billtot from debit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
-            q = q + " UNION " & tt + " UNION " & q0
+            q = q + " UNION ALL " & tt + " UNION ALL " & q0
 
             rstc = Nothing
             rstc = New ADODB.Recordset
@@ -147,7 +147,7 @@ Partial Public Class PmsRenrevia4
             tt = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
 
             q0 = "select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and pcode = " & VB.LTrim(Str(acc)) & " and postinginaccount = true"
-            q = q + " UNION " & tt + " UNION " & q0
+            q = q + " UNION ALL " & tt + " UNION ALL " & q0
 
             rstc = Nothing
             rstc = New ADODB.Recordset
@@ -310,7 +310,7 @@ Partial Public Class PmsRenrevia4
         q0 = "select sum(journaldetail.cramount) as mf1 from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and journaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
         q2 = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and footerdetail.pcode = " & VB.LTrim(Str(acc)) & ""
         q3 = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and mjournaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
-        q = q1 + " UNION " & tt + " UNION " & q0 + " UNION " & q2 + " UNION " & q3
+        q = q1 + " UNION ALL " & tt + " UNION ALL " & q0 + " UNION ALL " & q2 + " UNION ALL " & q3
         rstc = Nothing
         rstc = New ADODB.Recordset
         rstc.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -341,7 +341,7 @@ Partial Public Class PmsRenrevia4
         q0 = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and journaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
         q2 = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and footerdetail.pcode = " & VB.LTrim(Val(acc)) & ""
         q3 = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and mjournaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
-        q = q1 + " UNION " & tt + " UNION " & q0 + " UNION " & q2 + " UNION " & q3
+        q = q1 + " UNION ALL " & tt + " UNION ALL " & q0 + " UNION ALL " & q2 + " UNION ALL " & q3
 
         rstc = Nothing
         rstc = New ADODB.Recordset

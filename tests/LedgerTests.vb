@@ -189,6 +189,17 @@ Public Class LedgerTests
         Assert.Equal("0.00|80.00", String.Join("|", {3, 4}.Select(Function(c) Grid.TextMatrix(RowOf(0, "20/05/24", stock), c))))
     End Sub
 
+    ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
+    ' of the same amount: 500 + 1360 + 1360 - 67 - 1000.
+    <Fact>
+    Public Sub LedgerWithProductDetailOpensWithEqualBills()
+        Execute("insert into transferout (invno, invdate, pcode, gross, postinginaccount) values ('TO9', '2024-04-12 00:00:00', 101, 1360, -1)")
+        DialogAnswers.Dates("01/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("2153.00 Dr.", Cells(1, "OP BALANCE", 5))
+    End Sub
+
     ' WITH PRODUCT DETAIL lists each bill's products and quantities in their own columns.
     <Fact>
     Public Sub LedgerWithProductDetailColumns()
