@@ -11,7 +11,7 @@ Partial Public Class PmsRenrevia4
 	''' DispRecord and then runs the report with the same values. Any runtime error moves on to the
 	''' next statement.
 	''' </summary>
-	Sub SK_SalemanPartyProdReport_250310_Main_g210318(  ByVal myform As Object,  ByVal constring As String,  ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date,  ByVal DispStack As Integer,  ByVal DispRecord(,) As Object,  ByVal LoginOperator As String,  Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+	Sub SK_SalemanPartyProdReport_250310_Main_g210318(  ByVal myform As Object,  ByVal constring As String,  ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date,  ByRef DispStack As Integer,  ByVal DispRecord(,) As Object,  ByVal LoginOperator As String,  Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 		On Error Resume Next
 		Dim ccndate1 As String
 		

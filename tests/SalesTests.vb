@@ -183,6 +183,20 @@ Public Class SalesTests
         Assert.Equal("1400.00", Cell("GRAND TOTAL", "NET AMOUNT"))
     End Sub
 
+    ' Two runs one after the other: the caller's stack counter grows, so each run keeps its own row.
+    <Fact>
+    Public Sub SalesmanPartyProductRunsStackUp()
+        Dim stack As Integer = 0
+        For Each run In {1, 2}
+            DialogAnswers.Dates("01/10/2024", "31/10/2024")
+            DialogAnswers.PickGrids(grid1:={"DISTRIBUTION", "TRANSFEROUT"}, grid4:={"PARTY WISE"})
+            DialogAnswers.PickGrids(grid1:={"KAPPA TRADERS", "OMEGA STORES"})
+            report.SK_SalemanPartyProdReport_250310_Main_g210318(form, con, False, Nothing, Nothing, stack, records, "admin")
+        Next
+        Assert.Equal(2, stack)
+        Assert.Equal("Salesman Party  product", records(2, 0))
+    End Sub
+
     ' Party wise without the salesman grouping, the grand total still adds the party rows.
     <Fact>
     Public Sub SalesmanPartyGrandTotalWithoutSalesmen()
