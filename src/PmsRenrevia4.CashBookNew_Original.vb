@@ -277,7 +277,7 @@ Partial Public Class PmsRenrevia4
                     rcr = pmsSetProcess("Please Wait !!! Preparing Report.....", prnstring)
                 Else
                     ' A true result from pmsProcessStatus ends the report early.
-                    If pmsProcessStatus(rsprint, prnstring) Then
+                    If pmsProcessStatus(rcr, prnstring) Then
                         pmsCloseProcess(rcr)
                         If cnCon.State = 1 Then
                             cnCon.Close()

@@ -130,7 +130,7 @@ Partial Public Class PmsRenrevia4
 
 
         ' Each part is an aggregate that returns a single row, and the loop adds up those rows.
-        stnew = salestr & " UNION  " & transfertr & " UNION " & cashreceiptstr
+        stnew = salestr & " UNION ALL " & transfertr & " UNION ALL " & cashreceiptstr
         rs = Nothing
         rs = New ADODB.Recordset
         rs.Open(stnew, dc, adOpenStatic)
@@ -175,7 +175,7 @@ Partial Public Class PmsRenrevia4
                       & "-" & Mid(todate, 1, 2) _
                       & "-" & Mid(todate, 7, 4) & "# and postinginaccount = true"
 
-        stnew = pdramountstr & " UNION  " & transfertr & " UNION " & crramountstr
+        stnew = pdramountstr & " UNION ALL " & transfertr & " UNION ALL " & crramountstr
         rs = Nothing
         rs = New ADODB.Recordset
         rs.Open(stnew, dc, adOpenStatic)
@@ -247,7 +247,7 @@ Partial Public Class PmsRenrevia4
                       & "-" & Mid(todate, 7, 4) _
                       & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
-        stnew = pdramountstr & " UNION  " & transfertr & " UNION " & crramountstr & " UNION " & tmpcashbook2str & " UNION " & mvouchercontrstr
+        stnew = pdramountstr & " UNION ALL " & transfertr & " UNION ALL " & crramountstr & " UNION ALL " & tmpcashbook2str & " UNION ALL " & mvouchercontrstr
 
         rs = Nothing
         rs = New ADODB.Recordset
@@ -312,7 +312,7 @@ Partial Public Class PmsRenrevia4
                       & "-" & Mid(todate, 7, 4) _
                       & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
-        stnew = pdramountstr & " UNION  " & transfertr & " UNION " & crramountstr & " UNION " & tmpcashbook2str & " UNION " & mvouchercontrstr
+        stnew = pdramountstr & " UNION ALL " & transfertr & " UNION ALL " & crramountstr & " UNION ALL " & tmpcashbook2str & " UNION ALL " & mvouchercontrstr
 
         rs = Nothing
         rs = New ADODB.Recordset

@@ -92,7 +92,7 @@ Partial Public Class PmsRenrevia4
             cq1 = "Select sum(debit." & ki1 & ") As billtot from  debit where creditdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
             ' Each branch returns one summed row. The rows are added together below to give the
             ' sale-side rounding total mf1.
-            mf11 = sq1 & " UNION " & tq1 & " UNION " & rq1 & " UNION " & cq1
+            mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1
             sr = Nothing
             sr = New ADODB.Recordset
             sr.Open(mf11, tcon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -120,7 +120,7 @@ Partial Public Class PmsRenrevia4
             tq1 = "Select sum(transferin." & ki1 & ") As billtot from  transferin where sdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
             rq1 = "Select sum(credit." & ki1 & ") As billtot from  credit where creditdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
             ' Purchase-side rounding (mf2) is added to the balance, opposite in sign to mf1.
-            mf11 = sq1 & " UNION " & tq1 & " UNION " & rq1
+            mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1
 
             sr = Nothing
             sr = New ADODB.Recordset
@@ -150,7 +150,7 @@ Partial Public Class PmsRenrevia4
             rq1 = "Select sum(journaldetail.cramount) As mf1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
             cq1 = "Select sum(mjournaldetail.cramount) As mf1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
             sq2 = "Select sum(footerdetail.cramount) As mf1 from  footerdetail  where mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And pcode = " & LTrim(Str(acc)) & ""
-            mf11 = sq1 & " UNION " & tq1 & " UNION " & rq1 & " UNION " & cq1 & " UNION " & sq2
+            mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1 & " UNION ALL " & sq2
             sr = Nothing
             sr = New ADODB.Recordset
             sr.Open(mf11, tcon, ADODB.CursorTypeEnum.adOpenStatic)
@@ -177,7 +177,7 @@ Partial Public Class PmsRenrevia4
             rq1 = "Select sum(voucherdetail.dramount) As mt1 from  (voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And voucherdetail.pcode = " & LTrim(Str(acc)) & ""
             cq1 = "Select sum(journaldetail.dramount) As mt1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
             sq2 = "Select sum(footerdetail.dramount) As mt1 from  footerdetail  where mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And pcode = " & LTrim(Str(acc)) & ""
-            mf11 = sq1 & " UNION " & tq1 & " UNION " & rq1 & " UNION " & cq1 & " UNION " & sq2
+            mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1 & " UNION ALL " & sq2
             sr = Nothing
             sr = New ADODB.Recordset
             sr.Open(mf11, tcon, ADODB.CursorTypeEnum.adOpenStatic)

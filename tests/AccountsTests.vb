@@ -331,6 +331,15 @@ Public Class AccountsTests
         Assert.Equal("35.00", report.MR_ReturnDiscount(con, 9, #4/1/2024#, #5/31/2024#, 1))
     End Sub
 
+    ' A transfer out whose round off (-0.40) and cash discount (25) equal SA1's counts in the
+    ' ledgers' balances, and so do P2's and CN1's equal round offs: (-0.20 - 0.20) - (-0.40 - 0.40 + 0.40) and 20 + 25 + 25.
+    <Fact>
+    Public Sub RoundOffAndDiscountBalancesWithEqualParts()
+        Execute("update sale set cashdiscount = 25 where invno = 'SA1'")
+        Execute("insert into transferout (invno, invdate, pcode, cashdiscount, roundedoff, postinginaccount) values ('TO9', '2024-04-12 00:00:00', 101, 25, -0.4, -1)")
+        Assert.Equal("0.00|70.00", String.Join("|", report.ReturnRoundBalance_p(8, #4/1/2024#, #5/31/2024#, Nothing, con), report.ReturnDiscountBalance_p(9, #4/1/2024#, #5/31/2024#, Nothing, con)))
+    End Sub
+
     ' The year-start discount balance (J1 20, here 20.25) keeps its period under a month-first
     ' culture and its paise under a decimal-comma culture.
     <Fact>
