@@ -203,6 +203,13 @@ Public Class BankCashTests
         Assert.Equal({"05/05/2024", "1000.00", "2000.00 Dr."}, Cells(RowOf("VHR-V1", 2), "Date", "Credit Amt.", "Balance"))
     End Sub
 
+    ' The original cash book goes on past its first day too.
+    <Fact>
+    Public Sub CashBookOriginalListsEveryDayOfTheRange()
+        report.CashBookNew_Original(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin")
+        Assert.NotEqual(0, RowOf("VHR-V1", 2))
+    End Sub
+
     ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
