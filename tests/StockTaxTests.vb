@@ -220,6 +220,18 @@ Public Class StockTaxTests
         Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
     End Sub
 
+    ' The register's earlier bodies, as the caller may call them: each order line meets the bill
+    ' or pack line of its own product (OI9 also orders 5 Cough Syrup, not packed on PK9), and
+    ' Paracetamol, billed and packed, gets one column.
+    <Fact>
+    Public Sub LcRegisterEarlierBodiesJoinEachOrderLineToItsOwnProduct()
+        Execute("insert into orderindetail (sno, pno1, quantity) values ('9', 2, 5)")
+        report.MR_LCRegister_g26042018(form, con, "04/01/2024", "08/31/2024", #4/1/2024#, #8/31/2024#, "101", 1, "", "'TABLETS','SYRUPS'", "1,2", "", "", False, "admin")
+        Assert.Equal({"60", "50.00"}, {Cell("10/04/24", "QTY"), Cell("10/04/24", "Paracetamol 500 Tab")})
+        Assert.Equal({"25", "20.00"}, {Cell("12/08/24", "QTY"), Cell("12/08/24", "Paracetamol 500 Tab")})
+        Assert.Equal(1, Enumerable.Range(0, Grid.Cols).Count(Function(c) Grid.TextMatrix(0, c) = "Paracetamol 500 Tab"))
+    End Sub
+
     ' From April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
     <Fact>
     Public Sub LcRegisterGivesABilledAndPackedProductOneColumn()
