@@ -222,7 +222,7 @@ Public Class StockTaxTests
 
     ' The register's earlier bodies, as the caller may call them: each order line meets the bill
     ' or pack line of its own product (OI9 also orders 5 Cough Syrup, not packed on PK9), and
-    ' Paracetamol, billed and packed, gets one column.
+    ' Paracetamol, billed and packed, gets one column. The old body lists the group VERTUAL.
     <Fact>
     Public Sub LcRegisterEarlierBodiesJoinEachOrderLineToItsOwnProduct()
         Execute("insert into orderindetail (sno, pno1, quantity) values ('9', 2, 5)")
@@ -230,6 +230,11 @@ Public Class StockTaxTests
         Assert.Equal({"60", "50.00"}, {Cell("10/04/24", "QTY"), Cell("10/04/24", "Paracetamol 500 Tab")})
         Assert.Equal({"25", "20.00"}, {Cell("12/08/24", "QTY"), Cell("12/08/24", "Paracetamol 500 Tab")})
         Assert.Equal(1, Enumerable.Range(0, Grid.Cols).Count(Function(c) Grid.TextMatrix(0, c) = "Paracetamol 500 Tab"))
+        Execute("update product set groupname = 'VERTUAL'")
+        Dim original As Example.ReportForm = TestDb.NewForm()
+        report.MR_LCRegister_Original(original, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "admin")
+        Dim col As Integer = Enumerable.Range(0, original.MSHFlexGrid1.Cols).First(Function(c) original.MSHFlexGrid1.TextMatrix(0, c) = "QTY")
+        Assert.Equal({"60", "50.00"}, {original.MSHFlexGrid1.TextMatrix(1, col), original.MSHFlexGrid1.TextMatrix(1, col + 1)})
     End Sub
 
     ' From April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
