@@ -80,14 +80,14 @@ Partial Public Class PmsRenrevia4
             sSQL = "Select distinct product.pname,Product.pno1,Product.noofcase from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)" & _
                         "left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)" & _
                         "left join sale on quotation.invno=sale.lrno) " & _
-                        " left join saledetail on sale.invno=saledetail.invno)left join product on " & _
+                        " left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product on " & _
                         "orderindetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join district on " & _
                         "party.partydistrict=district.districtno where saledetail.PNO1 IN(" & P_TPROD7 & ") and " & _
                         "PARTY.PCODE in(" & P_TPROD1 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             y = "Select distinct product.pname,Product.pno1,Product.noofcase from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)" & _
                         "left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)" & _
                         "left join pack on quotation.invno=pack.lrno) " & _
-                        " left join packdetail on pack.invno=packdetail.invno)left join product on " & _
+                        " left join packdetail on (pack.invno=packdetail.invno and orderindetail.pno1=packdetail.pno1))left join product on " & _
                         "packdetail.pno1=product.pno1)left join party on pack.pcode=party.pcode)left join district on " & _
                         "party.partydistrict=district.districtno where packdetail.PNO1 IN(" & P_TPROD7 & ") and " & _
                         "PARTY.PCODE in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "

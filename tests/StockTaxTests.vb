@@ -220,6 +220,19 @@ Public Class StockTaxTests
         Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
     End Sub
 
+    ' Order OI8 also holds 10 Cough Syrup, billed on SA1 too; with Paracetamol alone picked, only
+    ' Paracetamol gets a column.
+    <Fact>
+    Public Sub LcRegisterGivesOnlyThePickedProductOfAnOrderAColumn()
+        Execute("insert into orderindetail (sno, pno1, quantity) values ('8', 2, 10)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"TABLETS"}, grid2:={"MAIN"})
+        DialogAnswers.PickGrids(grid1:={"Paracetamol 500 Tab"}, grid2:={"Alpha Traders"}, grid3:={"Transacted"})
+        report.MR_LCRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("50", Cell("10/04/24", "Paracetamol 500 Tab"))
+        Assert.Throws(Of Xunit.Sdk.XunitException)(Function() ColOf("Cough Syrup 100ml"))
+    End Sub
+
     ' The register's earlier bodies, as the caller may call them: each order line meets the bill
     ' or pack line of its own product (OI9 also orders 5 Cough Syrup, not packed on PK9), and
     ' Paracetamol, billed and packed, gets one column. The old body lists the group VERTUAL.
