@@ -2,7 +2,9 @@ Partial Public Class PmsRenrevia4
     Public Sub MR_LCRegister(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, _
                              ByVal P_TPROD1 As String, ByVal trans As Integer, ByVal G_TPROD1 As String, ByVal G_TPROD2 As String, ByVal P_TPROD7 As String, ByVal P_TPROD8 As String, ByVal P_TPROD9 As String, _
                              ByVal chkval As Boolean, ByVal G_DWN1 As String, ByVal G_DWN2 As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim E, GR, L, I, AI, AS5, AE, G, T1, W, DC, PK, CPCDAY, CPCDAY2, M, CPC2 As Object
         '
         Dim clsPmsErrorLogobj As New clsPmsErrorLog
@@ -97,6 +99,7 @@ Partial Public Class PmsRenrevia4
         PROD3 = Nothing
         PROD3 = New ADODB.Recordset
         PROD3.Open(sSQL, cn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         If PROD3.RecordCount > 0 Then
             L = Val(PROD3.RecordCount)
             ReDim A1(L, 2) 'store valid codes for product
@@ -235,7 +238,9 @@ Partial Public Class PmsRenrevia4
 
             PROD2 = Nothing
             PROD2 = New ADODB.Recordset
+            On Error GoTo 0
             PROD2.Open(sSQL, cn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            On Error Resume Next
 
             CPC = 0
             W = 0

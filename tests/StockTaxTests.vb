@@ -250,6 +250,13 @@ Public Class StockTaxTests
         Assert.Equal({"60", "50.00"}, {original.MSHFlexGrid1.TextMatrix(1, col), original.MSHFlexGrid1.TextMatrix(1, col + 1)})
     End Sub
 
+    ' A database that cannot be opened is reported to the caller; the register does not go on without it.
+    <Fact>
+    Public Sub LcRegisterOnAMissingDatabaseRaises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_LCRegister(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "", "'TABLETS'", "1", "", "", False, "", "'MAIN'", "admin"))
+    End Sub
+
     ' From April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
     <Fact>
     Public Sub LcRegisterGivesABilledAndPackedProductOneColumn()
