@@ -1,7 +1,9 @@
 Partial Public Class PmsRenrevia4
 
     Public Sub MR_LCRegister_Original(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TPROD1 As String, ByVal trans As Integer, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim cn As New ADODB.Connection
         Dim Gtotpurval As Single, gtsaleval As Single
         Dim a As Object, s_n As Object, b_sal As Object, Msg As String, c_sal As Object, bnf_amt As Object, h_percent As Object, c_pname1 As Object, ftotQty As Object, gstr As Object, l, k, m, S, C_Rate As Object, R, str3 As Object, GtotVal As Object, U, b_cname As Object, GtotQty As Object, a_p As Object, V_Rate As Object
@@ -37,6 +39,7 @@ Partial Public Class PmsRenrevia4
         rs1 = Nothing
         rs1 = New ADODB.Recordset
         rs1.Open(tmp1, cn, 3)
+        On Error Resume Next
 
         If rs1.RecordCount > 0 Then
             selLine = Val(rs1.RecordCount)
@@ -98,7 +101,9 @@ Partial Public Class PmsRenrevia4
         tmp1 = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,PARTY.PNAME AS PARTY,PARTY.PCODE,PARTY.PARTYDISTRICT,district.districtname,orderindetail.pno1,Product.saleableno,product.pname,sum(orderindetail.quantity) as ordqty,sum(Saledetail.quantity) as outqty,sale.invno,sale.csno,sale.invdate  from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno)  left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product on orderindetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join district on party.partydistrict=district.districtno where ucase(ltrim(rtrim(Product.groupname)))='VERTUAL' and PARTY.PCODE in(" & tmp2 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate,PARTY.PNAME ,PARTY.PCODE,PARTY.PARTYDISTRICT,district.districtname,orderindetail.pno1,Product.saleableno,product.pname ,sale.invno,sale.csno,sale.invdate order by sale.invdate,sale.csno,orderin.date,orderin.sno"
         rs2 = Nothing
         rs2 = New ADODB.Recordset
+        On Error GoTo 0
         rs2.Open(tmp1, cn, 3)
+        On Error Resume Next
         i = 0
 
 

@@ -4,7 +4,9 @@ Imports ADODB.ObjectStateEnum
 
 Partial Public Class PmsRenrevia4
     Public Sub MR_LCRegister_g26042018(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TPROD1 As String, ByVal trans As Integer, ByVal G_TPROD1 As String, ByVal G_TPROD2 As String, ByVal P_TPROD7 As String, ByVal P_TPROD8 As String, ByVal P_TPROD9 As String, ByVal chkval As Boolean, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim conn As New Connection
         conn.Open(constring)
         Dim Sno As Object
@@ -76,6 +78,7 @@ Partial Public Class PmsRenrevia4
         myDB13 = Nothing
         myDB13 = New Recordset
         myDB13.Open(strquerry, conn, adOpenStatic)
+        On Error Resume Next
         If myDB13.RecordCount > 0 Then
             d = Val(myDB13.RecordCount)
             ReDim myarray(d, 2)
@@ -147,7 +150,9 @@ Partial Public Class PmsRenrevia4
         strquerry = strquerry & " union all " & strquerry1
         myDB20 = Nothing
         myDB20 = New Recordset
+        On Error GoTo 0
         myDB20.Open(strquerry, conn, adOpenStatic)
+        On Error Resume Next
         ik = 0
         Dim sno1 As Object = 0
         Dim d1 As Object = ""

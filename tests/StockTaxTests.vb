@@ -255,6 +255,8 @@ Public Class StockTaxTests
     Public Sub LcRegisterOnAMissingDatabaseRaises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.Throws(Of InvalidOperationException)(Sub() report.MR_LCRegister(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "", "'TABLETS'", "1", "", "", False, "", "'MAIN'", "admin"))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_LCRegister_g26042018(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "", "'TABLETS'", "1", "", "", False, "admin"))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_LCRegister_Original(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "admin"))
     End Sub
 
     ' From April to August: Paracetamol was billed (SA1) and packed (PK9), and gets one column.
