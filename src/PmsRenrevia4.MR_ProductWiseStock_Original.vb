@@ -6,7 +6,9 @@ Imports VB = Microsoft.VisualBasic
 Imports System.Drawing.Printing
 Partial Public Class PmsRenrevia4
     Public Sub MR_ProductWiseStock_Original(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal trans As Integer, ByVal G_TPROD1 As String, ByVal G_TPROD2 As String, ByVal P_TPROD1 As String, ByVal P_TPROD2 As String, ByVal P_TPROD3 As String, ByVal chkval As Boolean, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim cn As New ADODB.Connection
 
         cn.Open(constring)
@@ -157,6 +159,7 @@ Partial Public Class PmsRenrevia4
         rs_product = Nothing
         rs_product = New ADODB.Recordset
         rs_product.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If rs_product.RecordCount > 0 Then
 
         Else
@@ -388,6 +391,7 @@ Partial Public Class PmsRenrevia4
 
         rs_rateval = Nothing
         rs_rateval = New ADODB.Recordset
+        On Error GoTo 0
         rs_rateval.Open("Select pno1,sum(temp) as temp2 from (" & tzstr1 & ") group by pno1", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
         pur_str = "select  purchase.sdate as invdate,purchasedetail.PNO1,sum(qtybilled+qtyfree+qtyrepl) as temp from (purchasedetail" & " inner join purchase on purchasedetail.sno = purchase.sno)inner join product on purchasedetail.PNO1=Product.pno1" & " WHERE " & "Product.groupname " & "IN" & "(" & G_TPROD2 & ")" & " and purchasedetail.PNO1 " & "IN" & "(" & P_TPROD1 & ")" & " AND " & " purchase.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & " GROUP BY purchase.sdate,purchasedetail.PNO1"
@@ -432,6 +436,7 @@ Partial Public Class PmsRenrevia4
         rs_amtval = Nothing
         rs_amtval = New ADODB.Recordset
         rs_amtval.Open("Select invdate,pno1,sum(temp) as temp2 from (" & tzstr2 & ") group by invdate,pno1", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         If rs_product.RecordCount > 0 Then
 

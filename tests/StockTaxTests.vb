@@ -352,6 +352,14 @@ Public Class StockTaxTests
         Assert.Equal("30.000", Cell("Paracetamol", "20 Apr 24"))
     End Sub
 
+    ' The report's earlier body on a database that cannot be opened is reported to the caller, not
+    ' shown as an empty grid.
+    <Fact>
+    Public Sub ProductWiseDayWiseStockOnAMissingDatabaseRaises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_ProductWiseStock_Original(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 0, "", "'TABLETS'", "1", "", "", False, "admin"))
+    End Sub
+
     ' The chosen kinds only (transfer out, credit note), free units counted; each row opens with
     ' the closing of the row above.
     <Fact>
