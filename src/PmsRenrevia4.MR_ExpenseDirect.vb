@@ -389,6 +389,10 @@ Partial Public Class PmsRenrevia4
 
             ' The result is text, so 1380 becomes "1380.00" and -30.5 becomes "-30.50".
             MR_ExpenseDirect = Format(LastTOT, "########0.00")
+        Else
+            If rsPartyHead.State = 1 Then rsPartyHead.Close()
+            If rsOpeningHead.State = 1 Then rsOpeningHead.Close()
+            If cnn.State = 1 Then cnn.Close()
         End If
 
 

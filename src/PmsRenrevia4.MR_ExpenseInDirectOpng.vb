@@ -229,6 +229,10 @@ Partial Public Class PmsRenrevia4
             MR_ExpenseInDirectOpng = Format(lop, "#########0.00")
 
             Exit Function
+        Else
+            If Mytable20.State = 1 Then Mytable20.Close()
+            If Mytable8.State = 1 Then Mytable8.Close()
+            If mycn.State = 1 Then mycn.Close()
         End If
 
     End Function
