@@ -4,7 +4,9 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 
     Public Function MR_IncomeExpenseDetail(ByVal constring As String) As Object
-        On Error Resume Next
+        ' A connection that cannot open stops the report and is passed on to the caller. Later
+        ' failing statements are skipped.
+        On Error GoTo 0
 
         Dim orcdt1 As Object
         Dim orcdt2 As Object
@@ -101,6 +103,7 @@ Partial Public Class PmsRenrevia4
 
         Dim cnn As New ADODB.Connection
         cnn.Open(constring)
+        On Error Resume Next
 
         Dim ssql, ssql_outst, ssql_incl, ssql2 As String
         Dim jstrcust As Integer

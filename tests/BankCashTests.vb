@@ -370,6 +370,12 @@ Public Class BankCashTests
         Assert.Equal({"1000|0|250"}, Query("select pdouble5, pdouble6, pdouble7 from temp1 where dstring3 = '13GRAND TOTAL'"))
     End Sub
 
+    ' A database that cannot be opened is an error to the caller, not an empty statement.
+    <Fact>
+    Public Sub IncomeAndExpenseDetail_DatabaseThatCannotOpen_Raises()
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpenseDetail(con.Replace("pms17.accdb", "missing.accdb")))
+    End Sub
+
     ' Two cash accounts: each opening row holds its own balance, not the ones before it added.
     <Fact>
     Public Sub IncomeAndExpenseDetail_TwoCashAccounts()
