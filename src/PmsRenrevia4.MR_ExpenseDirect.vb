@@ -11,10 +11,9 @@ Partial Public Class PmsRenrevia4
     ''' tables. They are cloned, so the caller's copies keep their own filter.
     ''' </summary>
     Public Function MR_ExpenseDirect(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Every runtime error is skipped and the next statement runs, so a failed connection,
-        ' query or field read never reaches the caller. A total whose assignment fails keeps
-        ' whatever it held before.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no total built from partial sums
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim LastTOT As Double
         Dim ledgercr As Object
         Dim saleside As Object
@@ -217,7 +216,9 @@ Partial Public Class PmsRenrevia4
         ' Nothing.
         If (rsPartyHead.RecordCount > 0) Then
             daten = cdtt2
+            On Error Resume Next
             dat = rsOpeningHead.Fields("yearfrom").Value
+            On Error GoTo 0
             ' A range starting before the company's yearfrom returns 0 without running any query.
             ' The value is the number 0, not the "0.00" text the normal path returns.
             If dat > cdtt Then

@@ -4,9 +4,9 @@ Option Explicit On
 Imports ADODB
 Partial Public Class PmsRenrevia4
     Public Function MR_ExpenseInDirectOpng(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Any statement that fails is skipped and execution carries on with the next one, so a
-        ' failed query leaves the earlier value of its variable in the sums.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no total built from partial sums
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
 
         Dim saledisc, xpurchasedisc, xpurchaseexpense, xsaleexpense, saledisctot, purdisctot, xpurchasediscol, xpurchasediscocl, xsaleexpensecl, xsaleexpensecol, xadd, ledgercr, ledgerdr As Object
         Dim mainfromtot, mainfromtot2, maintotot, maintotot2, sfrdate, fromtot, fromtot2, totot, totot2, mfromdr, mfromcr, mcrdr, mcommondr, mcommoncr As Object
@@ -85,7 +85,9 @@ Partial Public Class PmsRenrevia4
             todt = cdtt2
             ' Only the first company row's yearfrom is read. It marks the start of the accounting
             ' year.
+            On Error Resume Next
             fromdt = Mytable8.Fields("yearfrom").Value
+            On Error GoTo 0
             ' The starting point is the opening balance of every party in the group, debit minus
             ' credit.
             mss = "select sum(dropening-cropening) as opng from party where accounttype=" & CStr(acc)

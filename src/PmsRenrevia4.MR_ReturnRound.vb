@@ -8,10 +8,9 @@ Partial Public Class PmsRenrevia4
     ''' company tables can pass them in to skip those two queries.
     ''' </summary>
     Public Function MR_ReturnRound(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' With On Error Resume Next, a statement that raises an error is skipped and the next one
-        ' runs. A query that fails to open leaves its recordset unread, and the result is built
-        ' from whatever the later lines still manage to read.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no total built from partial sums
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim pb As New clsPmsErrorLog
         Dim pCN1 As New ADODB.Connection
         Dim pRS As ADODB.Recordset
@@ -98,7 +97,9 @@ Partial Public Class PmsRenrevia4
             OUTDATE = cdtt2
             ' The financial year start comes from the current (first) row of the company
             ' recordset.
+            On Error Resume Next
             INDATE = Rs12.Fields("yearfrom").Value
+            On Error GoTo 0
 
             ' A range that starts before the financial year start returns 0.00, because dc2 is still
             ' 0 here.

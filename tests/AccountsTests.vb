@@ -295,6 +295,16 @@ Public Class AccountsTests
         Assert.Equal(2680.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 2, #4/1/2024#, #5/31/2024#)))
     End Sub
 
+    ' Balances asked of a database that cannot be opened are an error to the caller, not a total
+    ' built from no sums.
+    <Fact>
+    Public Sub Balances_DatabaseThatCannotOpen_Raise()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRound(missing, 8, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirect(missing, 10, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
+    End Sub
+
     ' The debit note account's balance counts DN1 (80), though the period's purchases carry
     ' an other-adjustment total (0).
     <Fact>
