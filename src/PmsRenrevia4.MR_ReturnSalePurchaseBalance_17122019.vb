@@ -16,10 +16,9 @@ Partial Public Class PmsRenrevia4
     ''' 13 the customer path. Any other type returns 0 because no step adds to the total.
     ''' </summary>
     Public Function MR_ReturnSalePurchaseBalance_17122019(ByVal constring As String, ByRef PC As Integer, ByRef cdtt As Date, ByRef cdtt2 As Date)
-        ' Under Resume Next a statement that raises an error is skipped and the next one runs. A
-        ' query that fails to open therefore adds nothing, and the State and IsDBNull checks below
-        ' decide what is counted.
-        On Error Resume Next
+        ' A connection or query that fails raises its error to the caller, with the culture set
+        ' back, so no partial balance is returned in its place.
+        On Error GoTo 0
         Dim ASONTOT, ASONTOT2, OTHERADJAMT, ASONTOTUNION, ASONTOTSALEPUR, MJOURNALSQL, FOOTERSQL
         Dim clsPmsErrorLog1 As New clsPmsErrorLog
         Dim connectionstring As New Connection
@@ -57,6 +56,7 @@ Partial Public Class PmsRenrevia4
         dmyCulture.DateTimeFormat.DateSeparator = "/"
         dmyCulture.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
         System.Threading.Thread.CurrentThread.CurrentCulture = dmyCulture
+        On Error GoTo BalanceErr
         If RST201.State = 1 Then RST201.Close()
         If rst202.State = 1 Then rst202.Close()
         sqlstr = "select * from parameter"
@@ -367,8 +367,6 @@ Partial Public Class PmsRenrevia4
             RSTMTOTTO = Nothing
             RSTMTOTTO = New Recordset
             RSTMTOTTO.Open(sqlstr, connectionstring, CursorTypeEnum.adOpenStatic)
-            ' If the Open was skipped by Resume Next, State is not 1 and no debit postings are
-            ' added.
             If RSTMTOTTO.State = 1 Then
                 If IsDBNull(RSTMTOTTO.Fields("mtotto2").Value) = False Then
                     ' Posting totals are added at full precision, unlike the sale and purchase
@@ -410,5 +408,10 @@ Partial Public Class PmsRenrevia4
         ' TOTSALERCB starts at 0, so a party with no matching rows in any table returns 0.
         System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
         Return TOTSALERCB
+BalanceErr:
+        Dim ex As Exception = Err.GetException()
+        On Error GoTo 0
+        System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
+        Throw ex
     End Function
 End Class

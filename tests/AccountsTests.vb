@@ -300,6 +300,7 @@ Public Class AccountsTests
     <Fact>
     Public Sub Balances_DatabaseThatCannotOpen_Raise()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnSalePurchaseBalance_17122019(missing, 3, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRound(missing, 8, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirect(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
