@@ -53,14 +53,14 @@ Partial Public Class PmsRenrevia4
         opng = 0
 
         ' A recordset passed in by the caller is cloned, so the filter below applies only to the
-        ' clone. Without one, the party table is queried by pcode.
+        ' clone. Without one, the party table is queried for this account type.
         If IsNothing(xMytablep333) = False Then
             Mytable20 = Nothing
             Mytable20 = New ADODB.Recordset
             Mytable20 = xMytablep333.Clone(LockTypeEnum.adLockUnspecified)
             Mytable20.Filter = "accounttype =" & acc
         Else
-            mss = "select * from party where pcode=" & acc & " order by pname"
+            mss = "select * from party where accounttype=" & acc & " order by pname"
             Mytable20 = Nothing
             Mytable20 = New ADODB.Recordset
             Mytable20.Open(mss, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)

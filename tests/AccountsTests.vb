@@ -382,6 +382,14 @@ Public Class AccountsTests
         Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 8, #4/1/2024#, #5/31/2024#))
     End Sub
 
+    ' Without the caller's party rows, the indirect expense group is found by its account type,
+    ' also where no party has the code 11.
+    <Fact>
+    Public Sub IndirectExpenseOpening_WithoutAPartyCoded11()
+        Execute("delete from party where pcode = 11")
+        Assert.Equal("-20.00", report.MR_ExpenseInDirectOpng(con, 11, #4/1/2024#, #5/31/2024#))
+    End Sub
+
     ' Stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200
     ' + TO1 300 + DN1 80, opening (1) = the products' opening stock plus in less out.
     <Fact>
