@@ -300,8 +300,8 @@ Partial Public Class PmsRenrevia4
                     If (IsDBNull(RS.Fields("mfromtot2").Value)) Then
                         ledgercr = 0
                     Else
-                        ' Format keeps two decimals and no thousands separator, so Val below reads
-                        ' the whole figure. A grouping comma would make Val stop at it.
+                        ' Format keeps two decimals in the culture's decimal form, and CDbl below
+                        ' reads it back in the same culture.
                         ledgercr = Format(RS.Fields("mfromtot2").Value, "#########0.00")
                     End If
                 Else
@@ -375,7 +375,7 @@ Partial Public Class PmsRenrevia4
             ' ledgerdr 1200.00, purchaseside 150.00, saleside -30.00 and the rest 0 give 1200
             ' + 150 - (-30) = 1380.00. The credit branch fills ledgercr, purchaseside and
             ' saleside; the debit branch fills ledgerdr, purchaseside and saleside.
-            LastTOT = Val(ledgerdr) + Val(mfromtot) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
+            LastTOT = CDbl(ledgerdr) + CDbl(mfromtot) + CDbl(purchaseside) - (CDbl(ledgercr) + CDbl(saleside))
 
             If RS.State = 1 Then RS.Close()
             If rs331p1.State = 1 Then rs331p1.Close()

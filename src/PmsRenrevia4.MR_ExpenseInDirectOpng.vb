@@ -94,7 +94,7 @@ Partial Public Class PmsRenrevia4
             Mytable7 = Nothing
             Mytable7 = New ADODB.Recordset
             Mytable7.Open(mss, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            opng = Val(Mytable7.Fields("opng").Value.ToString)
+            opng = Val(Convert.ToString(Mytable7.Fields("opng").Value, System.Globalization.CultureInfo.InvariantCulture))
             If Mytable7.State = 1 Then Mytable7.Close()
             ' If the year starts after the end date, no transactions can fall in the range, so the
             ' opening balances alone are returned, unformatted.
@@ -151,8 +151,8 @@ Partial Public Class PmsRenrevia4
             If IsDBNull(Mytable18.Fields("billtot2").Value) = True Then
                 saledisctot = 0
             Else
-                ' Format returns text with two decimals, for example 1234.5 becomes "1234.50". Val
-                ' reads it back as a number in the total.
+                ' Format returns text with two decimals, for example 1234.5 becomes "1234.50" (or
+                ' "1234,50" where the culture writes a decimal comma). CDbl reads it back in the total.
                 saledisctot = Format(Mytable18.Fields("billtot2").Value, "#########0.00")
             End If
 
@@ -212,7 +212,7 @@ Partial Public Class PmsRenrevia4
 
             ' The result is opening + debits + sales-side discounts - (credits + purchase-side
             ' discounts). For example, 1000 + 500 + 50 - (300 + 20) = 1230.
-            lop = Val(ledgerdr) + Val(opng) + Val(saledisctot) - (Val(ledgercr) + Val(purdisctot))
+            lop = CDbl(ledgerdr) + CDbl(opng) + CDbl(saledisctot) - (CDbl(ledgercr) + CDbl(purdisctot))
 
             If Mytable17.State = 1 Then Mytable17.Close()
             If Mytable16.State = 1 Then Mytable16.Close()

@@ -171,9 +171,8 @@ Partial Public Class PmsRenrevia4
                 If IsDBNull(Rs10.Fields("mfromtot2").Value) = True Then
                     ledgercr = 0
                 Else
-                    ' Format returns a string, and Val reads it back below. Val stops at the first
-                    ' character that is not part of a number, so this format must not gain group
-                    ' separators.
+                    ' Format returns a string in the culture's decimal form, and CDbl reads it back
+                    ' below in the same culture.
                     ledgercr = Format(Rs10.Fields("mfromtot2").Value, "##########0.00")
                 End If
             Else
@@ -239,7 +238,7 @@ Partial Public Class PmsRenrevia4
             ' example: vouchers 10.00, purchase rounding 0.40, sale rounding -0.30, giving 10.00 +
             ' 0.40 - (-0.30) = 10.70. Credit example: vouchers 5.00, sale rounding 0.45, purchase
             ' rounding -0.20, giving -0.20 - (5.00 + 0.45) = -5.65.
-            FIN = Val(ledgerdr) + Val(dc2) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
+            FIN = CDbl(ledgerdr) + CDbl(dc2) + CDbl(purchaseside) - (CDbl(ledgercr) + CDbl(saleside))
 
             ' Closing a clone leaves the caller's original recordset open.
             If Rs10.State = 1 Then Rs10.Close()

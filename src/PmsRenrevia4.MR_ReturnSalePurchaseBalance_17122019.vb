@@ -55,6 +55,7 @@ Partial Public Class PmsRenrevia4
         Dim dmyCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
         dmyCulture.DateTimeFormat.DateSeparator = "/"
         dmyCulture.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
+        dmyCulture.NumberFormat.NumberDecimalSeparator = "."
         System.Threading.Thread.CurrentThread.CurrentCulture = dmyCulture
         On Error GoTo BalanceErr
         If RST201.State = 1 Then RST201.Close()

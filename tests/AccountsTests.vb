@@ -306,6 +306,21 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
+    ' 0.40, packing 20.50 (SA2) against an opening of 0.25, freight 100.50 (M1), SA1's first line
+    ' 600.50.
+    <Fact>
+    Public Sub Balances_DecimalCommaCulture()
+        Execute("update footerdetail set cramount = 20.5 where mno = 'SA2' and pcode = 32")
+        Execute("update party set dropening = 0.25 where pcode = 32")
+        Execute("update mjournaldetail set dramount = 100.5 where mno = 'M1' and pcode = 10")
+        Execute("update saledetail set amount = 600.5 where invno = 'SA1' and productpos = 1")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Dim balances As String() = {report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ExpenseInDirectOpng(con, 11, #4/1/2024#, #5/31/2024#), report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 1), CStr(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#))}
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"0,40", "-20,25", "370,50", "-2610,5"}, balances)
+    End Sub
+
     ' The debit note account's balance counts DN1 (80), though the period's purchases carry
     ' an other-adjustment total (0).
     <Fact>
