@@ -346,6 +346,13 @@ Partial Public Class PmsRenrevia4
 
             SK_FrmCusparty.Close()
 
+            ' The amounts go into the SQL and through Val as text, so the report runs with a decimal
+            ' point whatever the culture writes, and the culture is set back at its end.
+            Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+            Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
+            dotCulture.NumberFormat.NumberDecimalSeparator = "."
+            System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
+
             ssql7 = "delete from temp1"
             cnn.Execute(ssql7)
             ssql7 = "delete from temp333"
@@ -1741,6 +1748,7 @@ Partial Public Class PmsRenrevia4
 
             '***********************MAIN REPORT************************************************
             pmsCloseProcess(prg)
+            System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
 
             If rsgrand2.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rsgrand2.Close()

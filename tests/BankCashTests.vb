@@ -376,6 +376,19 @@ Public Class BankCashTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpenseDetail(con.Replace("pms17.accdb", "missing.accdb")))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, an opening cash balance with paise keeps
+    ' its row.
+    <Fact>
+    Public Sub IncomeAndExpenseDetail_DecimalCommaCulture()
+        Execute("update party set dropening = 2000.5 where pcode = 1")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        report.MR_IncomeExpenseDetail(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"2000.5"}, Query("select pdouble2 from temp1 where dstring = '00OP CASH IN HAND'"))
+    End Sub
+
     ' Two cash accounts: each opening row holds its own balance, not the ones before it added.
     <Fact>
     Public Sub IncomeAndExpenseDetail_TwoCashAccounts()
