@@ -71,7 +71,10 @@ Partial Public Class PmsRenrevia4
         rst202.Open(sqlstr, connectionstring, CursorTypeEnum.adOpenStatic)
         ' The static cursor gives a real RecordCount, so a count of 0 reliably means no party.
         If rst202.RecordCount > 0 Then
+            ' A party without a name is skipped here, as the name is not used.
+            On Error Resume Next
             VENNAM = rst202.Fields("pname").Value
+            On Error GoTo BalanceErr
             VFTYPE = rst202.Fields("accounttype").Value
         Else
             If rst202.State = 1 Then rst202.Close()

@@ -293,6 +293,9 @@ Public Class AccountsTests
         Assert.Equal(10500.0, CDbl(report.ReturnBankBalance(11, #6/1/2024#, con)))
         Assert.Equal(-2610.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#)))
         Assert.Equal(2680.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 2, #4/1/2024#, #5/31/2024#)))
+        ' A party without a name still has its balance.
+        Execute("update party set pname = NULL where pcode = 3")
+        Assert.Equal(-2610.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#)))
     End Sub
 
     ' Balances asked of a database that cannot be opened are an error to the caller, not a total
