@@ -149,7 +149,7 @@ Partial Public Class PmsRenrevia4
                                       "sale.invno,sale.csno,sale.invdate,godown.godownname  " & _
                                       "from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation " & _
                                       "on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno) " & _
-                                      " left join saledetail on sale.invno=saledetail.invno)left join product " & _
+                                      " left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product " & _
                                       "on orderindetail.pno1=product.pno1) left join godown on saledetail.godownname=godown.godownname " & _
                                               " where saledetail.pno1 in(" & P_TPROD1 & ") and godown.godownname in (" & G_DWN2 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                                                  " group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname," & _
@@ -160,7 +160,7 @@ Partial Public Class PmsRenrevia4
                                        "pack.invno,pack.csno,pack.invdate,godown.godownname  " & _
                                        "from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation " & _
                                        "on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno) " & _
-                                       " left join packdetail on pack.invno=packdetail.invno)left join product " & _
+                                       " left join packdetail on (pack.invno=packdetail.invno and orderindetail.pno1=packdetail.pno1))left join product " & _
                                        "on orderindetail.pno1=product.pno1) left join godown on packdetail.godownname=godown.godownname " & _
                                                "where packdetail.pno1 in(" & P_TPROD1 & ") and godown.godownname in (" & G_DWN2 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                                                  " group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname," & _
@@ -173,7 +173,7 @@ Partial Public Class PmsRenrevia4
                                        "sale.invno,sale.csno,sale.invdate  " & _
                                        "from ((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation " & _
                                        "on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno) " & _
-                                       " left join saledetail on sale.invno=saledetail.invno)left join product " & _
+                                       " left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product " & _
                                        "on orderindetail.pno1=product.pno1" & _
                                        " where saledetail.pno1 in(" & P_TPROD1 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                                        " group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname," & _
@@ -184,7 +184,7 @@ Partial Public Class PmsRenrevia4
                                        "pack.invno,pack.csno,pack.invdate  " & _
                                        "from ((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation " & _
                                        "on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno) " & _
-                                       " left join packdetail on pack.invno=packdetail.invno)left join product " & _
+                                       " left join packdetail on (pack.invno=packdetail.invno and orderindetail.pno1=packdetail.pno1))left join product " & _
                                        "on orderindetail.pno1=product.pno1" & _
                                                " where packdetail.pno1 in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                                                  " group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname," & _

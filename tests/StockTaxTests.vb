@@ -298,6 +298,20 @@ Public Class StockTaxTests
         Assert.Equal(Val(Cell("12/08/24", "OP BAL")) - 20, Val(Cell("12/08/24", "CLOSING QTY")))
     End Sub
 
+    ' Orders OI8 and OI9 also hold Cough Syrup: each order line meets the bill (SA1) or pack
+    ' (PK9) line of its own product, so Cough Syrup goes out 10 and Paracetamol 50 and 20,
+    ' each once.
+    <Fact>
+    Public Sub ExtractOfWarehouseStockRegisterJoinsEachOrderLineToItsOwnProduct()
+        Execute("insert into orderindetail (sno, pno1, quantity) values ('8', 2, 10), ('9', 2, 5)")
+        DialogAnswers.Dates("01/04/2024", "31/08/2024")
+        DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids()
+        report.MR_ExtractRegister_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("70", Cell("Total", "QTY"))
+        Assert.Equal({"40", "182"}, {Cell("31/08/24", "CLOSING QTY"), Cell("31/08/24", "CLOSING QTY", 3)})
+    End Sub
+
     ' The breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
     <Fact>
     Public Sub SalesReturnAndStockStatement()
