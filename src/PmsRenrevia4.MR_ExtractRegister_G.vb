@@ -157,7 +157,7 @@ Partial Public Class PmsRenrevia4
                     gc = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno as qinv," & _
                 "quotation.invdate as qdate,sum(orderindetail.quantity) as ordqty,sum(Saledetail.quantity) as outqty,sale.invno,sale.csno,sale.invdate," & _
                 "godown.godownname  from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno) " & _
-            " left join saledetail on sale.invno=saledetail.invno)left join product on orderindetail.pno1=product.pno1) left join godown on saledetail.godownname=godown.godownname" & _
+            " left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product on orderindetail.pno1=product.pno1) left join godown on saledetail.godownname=godown.godownname" & _
                 "  where saledetail.pno1 in(" & P_TPROD1 & ") and godown.godownname in (" & G_DWN2 & ") and sale.invdate between # " & p_Dt1 & "#" & _
             " and # " & p_Dt2 & "#  group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno,quotation.invdate " & _
             ",sale.invno,sale.csno,sale.invdate,godown.godownname "
@@ -165,7 +165,7 @@ Partial Public Class PmsRenrevia4
                     prsale = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno as qinv," & _
               "quotation.invdate as qdate,sum(orderindetail.quantity) as ordqty,sum(packdetail.quantity+packdetail.freequantity+packdetail.repqty-packdetail.convqty) as outqty,pack.invno,pack.csno,pack.invdate," & _
               "godown.godownname  from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno) " & _
-              " left join packdetail on pack.invno=packdetail.invno)left join product on orderindetail.pno1=product.pno1) left join godown on packdetail.godownname=godown.godownname" & _
+              " left join packdetail on (pack.invno=packdetail.invno and orderindetail.pno1=packdetail.pno1))left join product on orderindetail.pno1=product.pno1) left join godown on packdetail.godownname=godown.godownname" & _
               " where packdetail.pno1 in(" & P_TPROD1 & ") and godown.godownname in (" & G_DWN2 & ") and pack.invdate between # " & p_Dt1 & "#" & _
               " and # " & p_Dt2 & "#  group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno,quotation.invdate " & _
               ",pack.invno,pack.csno,pack.invdate,godown.godownname order by invdate,csno,orddate2,sno2"
@@ -175,7 +175,7 @@ Partial Public Class PmsRenrevia4
                     gc = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno as qinv," & _
                 "quotation.invdate as qdate,sum(orderindetail.quantity) as ordqty,sum(Saledetail.quantity) as outqty,sale.invno,sale.csno,sale.invdate " & _
                 " from ((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno) " & _
-            " left join saledetail on sale.invno=saledetail.invno)left join product on orderindetail.pno1=product.pno1" & _
+            " left join saledetail on (sale.invno=saledetail.invno and orderindetail.pno1=saledetail.pno1))left join product on orderindetail.pno1=product.pno1" & _
                 " where saledetail.pno1 in(" & P_TPROD1 & ") and sale.invdate between # " & p_Dt1 & "#" & _
             " and # " & p_Dt2 & "#  group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno,quotation.invdate " & _
             ",sale.invno,sale.csno,sale.invdate "
@@ -183,7 +183,7 @@ Partial Public Class PmsRenrevia4
                     prsale = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno as qinv," & _
               "quotation.invdate as qdate,sum(orderindetail.quantity) as ordqty,sum(packdetail.quantity+packdetail.freequantity+packdetail.repqty-packdetail.convqty) as outqty,pack.invno,pack.csno,pack.invdate " & _
               " from ((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno) " & _
-              " left join packdetail on pack.invno=packdetail.invno)left join product on orderindetail.pno1=product.pno1" & _
+              " left join packdetail on (pack.invno=packdetail.invno and orderindetail.pno1=packdetail.pno1))left join product on orderindetail.pno1=product.pno1" & _
               " where packdetail.pno1 in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "#" & _
               " and # " & p_Dt2 & "#  group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate ,orderindetail.pno1,Product.saleableno,product.pname,quotation.invno,quotation.invdate " & _
               ",pack.invno,pack.csno,pack.invdate order by invdate,csno,orddate2,sno2"

@@ -312,6 +312,16 @@ Public Class StockTaxTests
         Assert.Equal({"40", "182"}, {Cell("31/08/24", "CLOSING QTY"), Cell("31/08/24", "CLOSING QTY", 3)})
     End Sub
 
+    ' The register's other body, as the caller may call it, on the same orders: products in the
+    ' order given, Paracetamol's SA1 and PK9 counted once each.
+    <Fact>
+    Public Sub ExtractOfWarehouseStockRegisterOtherBodyJoinsEachOrderLineToItsOwnProduct()
+        Execute("insert into orderindetail (sno, pno1, quantity) values ('8', 2, 10), ('9', 2, 5)")
+        report.MR_ExtractRegister_G(form, con, "04/01/2024", "08/31/2024", #4/1/2024#, #8/31/2024#, "1,2", "'Paracetamol 500 Tab','Cough Syrup 100ml'", "TABLETS,SYRUPS", "'TABLETS','SYRUPS'", False, "1,1", False, "1", "'MAIN'", "admin")
+        Assert.Equal("70", Cell("Total", "QTY"))
+        Assert.Equal({"182", "40"}, {Cell("31/08/24", "CLOSING QTY"), Cell("31/08/24", "CLOSING QTY", 2)})
+    End Sub
+
     ' The breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
     <Fact>
     Public Sub SalesReturnAndStockStatement()
