@@ -57,7 +57,7 @@ Partial Public Class PmsRenrevia4
                 pname = rs.Fields("pname").Value
             End If
             days = DateDiff(DateInterval.Day, rs.Fields("invdate").Value, cdt2)
-            due = Val(Format(rs.Fields("due").Value, "########0.00"))
+            due = CDbl(Format(rs.Fields("due").Value, "########0.00"))
             For M = 0 To 4
                 If days <= limits(M) Then Exit For
             Next

@@ -444,4 +444,18 @@ Public Class LedgerTests
         Assert.Equal("500.00|1400.00|0.00|1900.00", Cells(1, "G TOTAL : 3", 3, 4, 5, 8))
         Assert.Equal("AGEWISE OUTSTANDING|PMS|5", records(1, 0))
     End Sub
+
+    ' Under a culture that writes decimals with a comma, a bill's unpaid part keeps its paise
+    ' (L2 500.25).
+    <Fact>
+    Public Sub AgeWiseOutstanding_DecimalCommaCulture()
+        Execute("update sale set gross = gross + 0.25 where invno = 'L2'")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        DialogAnswers.Dates("01/08/2024", "30/09/2024")
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        report.AgeOutStandingIndividual_MAIN(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal("500,25|500,25", Cells(0, "SALE-L2", 3, 8))
+        Assert.Equal("500,25|1400,00|0,00|1900,25", Cells(1, "G TOTAL : 3", 3, 4, 5, 8))
+    End Sub
 End Class
