@@ -96,7 +96,7 @@ Partial Public Class PmsRenrevia4
             If tsrs111.RecordCount > 0 Then
                 ' A null sum becomes 0 through Val, so a group whose parties have no openings
                 ' starts from 0.
-                opng = Val(tsrs111.Fields("opng").Value.ToString)
+                opng = Val(Convert.ToString(tsrs111.Fields("opng").Value, System.Globalization.CultureInfo.InvariantCulture))
             End If
         End If
 
@@ -291,7 +291,7 @@ Partial Public Class PmsRenrevia4
             ' only.
             Rs20.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid$(xmydate1, 4, 2) & "-" & Mid$(xmydate1, 1, 2) & "-" & Mid$(xmydate1, 7, 4) & "# and #" & Mid$(xmydate2, 4, 2) & "-" & Mid$(xmydate2, 1, 2) & "-" & Mid$(xmydate2, 7, 4) & "# and postinginaccount = true ", Cn4, adOpenStatic, adLockUnspecified)
             If Not IsDBNull(Rs20.Fields("puractot").Value) Then
-                xvamt = Val(Format(Rs20.Fields("puractot").Value, "#########0.00"))
+                xvamt = CDbl(Format(Rs20.Fields("puractot").Value, "#########0.00"))
             Else
             End If
             If Rs20.State = 1 Then Rs20.Close()
