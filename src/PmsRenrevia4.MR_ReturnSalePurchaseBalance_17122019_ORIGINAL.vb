@@ -289,23 +289,22 @@ Partial Public Class PmsRenrevia4
                 ' A sum over no matching lines comes back as Null, which is skipped so the balance
                 ' is unchanged.
                 If Not IsDBNull(rsSaleBalance.Fields("tsale2").Value) Then
-                    ' Format rounds the total to two decimals and Val reads it back, so 1234.567
-                    ' becomes "1234.57" and then 1234.57. Val accepts only a period as the decimal
-                    ' point, so this relies on a culture that formats with one.
-                    salebal = salebal + Val(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
+                    ' Format rounds the total to two decimals and CDbl reads it back in the same
+                    ' culture, so 1234.567 becomes "1234.57" and then 1234.57.
+                    salebal = salebal + CDbl(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
                 End If
             Else
                 If x1 <> "" Then
                     SqlToExecute = x1
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale").Value) Then
-                        salebal = salebal + Val(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
+                        salebal = salebal + CDbl(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
                     End If
                 ElseIf x2 <> "" Then
                     SqlToExecute = x2
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale").Value) Then
-                        salebal = salebal + Val(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
+                        salebal = salebal + CDbl(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
                     End If
                 End If
             End If
@@ -328,7 +327,7 @@ Partial Public Class PmsRenrevia4
                     SqlToExecute = "Select sum(debitdetail.amount-debitdetail.discount) as TSale from (debit left join debitdetail on debit.creditno=debitdetail.creditno) LEFT join product on debitdetail.pno1=product.pno1 where debit.creditdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount = true and taxtype in (select distinct taxplan.taxname from  taxplan where taxplanaccount = " & LTrim(Str(PC)) & ") "
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale").Value) Then
-                        salebal = salebal - Val(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
+                        salebal = salebal - CDbl(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
                     End If
                 End If
             End If
@@ -377,20 +376,20 @@ Partial Public Class PmsRenrevia4
                 SqlToExecute = "select sum(TSale) as TSale2 from (" & x3 & ControlChars.Cr & " UNION ALL " & ControlChars.Cr & x4 & ")"
                 rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                 If Not IsDBNull(rsSaleBalance.Fields("tsale2").Value) Then
-                    salebal = salebal - Val(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
+                    salebal = salebal - CDbl(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
                 End If
             Else
                 If x3 <> "" Then
                     SqlToExecute = "select sum(TSale) as TSale2 from (" & x3 & ")"
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale2").Value) Then
-                        salebal = salebal - Val(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
+                        salebal = salebal - CDbl(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
                     End If
                 ElseIf x4 <> "" Then
                     SqlToExecute = "select sum(TSale) as TSale2 from (" & x4 & ")"
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale2").Value) Then
-                        salebal = salebal - Val(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
+                        salebal = salebal - CDbl(Format(rsSaleBalance.Fields("tsale2").Value, "#########0.00"))
                     End If
                 End If
             End If
@@ -416,7 +415,7 @@ Partial Public Class PmsRenrevia4
                     SqlToExecute = "Select sum(creditdetail.amount-creditdetail.discount) as TSale from credit left join creditdetail on credit.creditno=creditdetail.creditno where credit.creditdate between #" & Mid(cdtt, 4, 2) & "-" & Mid(cdtt, 1, 2) & "-" & Mid(cdtt, 7, 4) & "# and #" & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount = true and taxtype in (select distinct taxplan.taxname from  taxplan where taxplanaccount = " & LTrim(Str(PC)) & ") "
                     rsSaleBalance.Open(SqlToExecute, Cons, adOpenStatic, adLockUnspecified)
                     If Not IsDBNull(rsSaleBalance.Fields("tsale").Value) Then
-                        salebal = salebal + Val(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
+                        salebal = salebal + CDbl(Format(rsSaleBalance.Fields("tsale").Value, "#########0.00"))
                     End If
                 End If
 
@@ -497,9 +496,9 @@ Partial Public Class PmsRenrevia4
                     ' A DR row adds its dramount and a CR row subtracts its cramount. The test
                     ' ignores case, and a row with any other acctype leaves the balance unchanged.
                     If UCase(rst2.Fields("acctype").Value) = "DR" Then
-                        salebal = salebal + Val(Format(rst2.Fields("dramount").Value, "#########0.00"))
+                        salebal = salebal + CDbl(Format(rst2.Fields("dramount").Value, "#########0.00"))
                     ElseIf UCase(rst2.Fields("acctype").Value) = "CR" Then
-                        salebal = salebal - Val(Format(rst2.Fields("cramount").Value, "#########0.00"))
+                        salebal = salebal - CDbl(Format(rst2.Fields("cramount").Value, "#########0.00"))
                     End If
                 End If
                 rst2.MoveNext()
