@@ -236,7 +236,7 @@ Partial Public Class PmsRenrevia4
             rct3.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct3.Fields!puractot.Value) Then
             Else
-                others = Val(Format(rct3.Fields!puractot.Value, "#########0.00"))
+                others = CDbl(Format(rct3.Fields!puractot.Value, "#########0.00"))
             End If
             ' rct3 is closed so it can be reopened for the second query.
             If rct3.State = 1 Then rct3.Close()

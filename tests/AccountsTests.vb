@@ -324,6 +324,20 @@ Public Class AccountsTests
         Assert.Equal({"0,40", "-20,25", "370,50", "-2610,5"}, balances)
     End Sub
 
+    ' Under a culture that writes decimals with a comma, the balances keep their paise: DN1 80.25
+    ' on the debit note account and the purchase group, Gamma's opening 300.25 in the creditors'
+    ' group, SA1's first line 600.50.
+    <Fact>
+    Public Sub AccountBalances_DecimalCommaCulture()
+        Execute("update debit set amount = 80.25 where creditno = 'DN1'")
+        Execute("update party set cropening = 300.25 where pcode = 201")
+        Execute("update saledetail set amount = 600.5 where invno = 'SA1' and productpos = 1")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Dim balances As Double() = {CDbl(report.MR_ReturnBalance(con, 6, #6/1/2024#)), CDbl(report.MR_ReturnBalanceAccntGrp(con, 12, #6/1/2024#)), CDbl(report.MR_ReturnBalanceAccntGrp(con, 2, #6/1/2024#)), CDbl(report.MR_ReturnSalePurchaseBalance_17122019_ORIGINAL(con, 3, #4/1/2024#, #5/31/2024#))}
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({-80.25, 2679.75, -2401.25, -2610.5}, balances)
+    End Sub
+
     ' The debit note account's balance counts DN1 (80), though the period's purchases carry
     ' an other-adjustment total (0).
     <Fact>
