@@ -155,7 +155,7 @@ Partial Public Class PmsRenrevia4
 			' Each line's tax is rounded to two decimals before it is added. The total can
 			' therefore differ from rounding the sum: three lines of 0.333 add up to 0.99, not
 			' 1.00.
-			mpurch = mpurch + Val(Format(mexp, "#########0.00"))
+			mpurch = mpurch + CDbl(Format(mexp, "#########0.00"))
 			rs5.MoveNext()
 		End While
 		mexp = 0
@@ -179,7 +179,7 @@ Partial Public Class PmsRenrevia4
 				dblMrp = CDbl(rs5.Fields("mrp").value)
 			End If
 			mexp = MR_TaxCal_ORG(rs5.Fields("purchaserate").value, dblMrp, rs5.Fields("qtybilled").value, rs5.Fields("qtyfree").value, rs5.Fields("discountper").value, mtaxpr, rs5.Fields("excise").value + rs5.Fields("cstsuffered").value, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
-			mpurch = mpurch + Val(Format(mexp, "#########0.00"))
+			mpurch = mpurch + CDbl(Format(mexp, "#########0.00"))
 			rs5.MoveNext()
 		End While
 		mexp = 0
@@ -203,7 +203,7 @@ Partial Public Class PmsRenrevia4
 			' Unlike purchases, sales pass the net discount plus the rupee discount and the
 			' original rate to the tax calculation.
 			mexp = MR_TaxCal_ORG(rs12.Fields("rate").value, dblMrp, rs12.Fields("quantity").value, rs12.Fields("freequantity").value, rs12.Fields("discountper").value, rs12.Fields("taxper").value, dblExcise, acc, 0, rs12.Fields("disfornet").value + rs12.Fields("discountrs").value, xMypara328, mytxpln2, rs12.Fields("orgrate").value, 0, 0, constring)
-			mstot = mstot + Val(Format(mexp, "#########0.00"))
+			mstot = mstot + CDbl(Format(mexp, "#########0.00"))
 			rs12.MoveNext()
 		End While
 		mexp = 0
@@ -223,7 +223,7 @@ Partial Public Class PmsRenrevia4
 				dblMrp = CDbl(rs12.Fields("mrp").value)
 			End If
 			mexp = MR_TaxCal_ORG(rs12.Fields("rate").value, dblMrp, rs12.Fields("quantity").value, rs12.Fields("freequantity").value, rs12.Fields("discountper").value, rs12.Fields("taxper").value, dblExcise, acc, 0, rs12.Fields("disfornet").value + rs12.Fields("discountrs").value, xMypara328, mytxpln2, rs12.Fields("orgrate").value, 0, 0, constring)
-			mstot = mstot + Val(Format(mexp, "#########0.00"))
+			mstot = mstot + CDbl(Format(mexp, "#########0.00"))
 			rs12.MoveNext()
 		End While
 		Dim vpurrate As Double
@@ -284,7 +284,7 @@ Partial Public Class PmsRenrevia4
 			mgrett12 = 0
 			mgrett12 = MR_TaxCal_ORG(ppfrom, dblMrp, rs12.Fields("quantity").value, rs12.Fields("quantityfree").value, rs12.Fields("discountper").value, rs12.Fields("taxtype").value, 0, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
 			If mgrett12 <> 0 Then
-				mgrettot = mgrettot + Val(Format(mgrett12, "#########0.00"))
+				mgrettot = mgrettot + CDbl(Format(mgrett12, "#########0.00"))
 			End If
 			rs12.MoveNext()
 		End While
@@ -333,7 +333,7 @@ Partial Public Class PmsRenrevia4
 			End If
 			mgrett12 = MR_TaxCal_ORG(ppfrom, dblMrp, rs12.Fields("quantity").value, rs12.Fields("quantityfree").value, rs12.Fields("discountper").value, rs12.Fields("taxtype").value, 0, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
 			If mgrett12 <> 0 Then
-				mdebittot = mdebittot + Val(Format(mgrett12, "#########0.00"))
+				mdebittot = mdebittot + CDbl(Format(mgrett12, "#########0.00"))
 			End If
 			rs12.MoveNext()
 		End While
@@ -457,7 +457,7 @@ Partial Public Class PmsRenrevia4
 		' Debit-side items are added and credit-side items subtracted. For example, opening 1000,
 		' purchase tax 200, credit-note tax 50 and payments 300, minus sales tax 450, debit-note
 		' tax 20 and receipts 100, gives 980.
-		tot = (Val(mmpay) + Val(mvpay) + Val(jvpay) + Val(jmpay) + Val(mtaxin) + Val(mcstin) + Val(openingbal) + Val(mvat) + Val(mgrettot) + Val(mpurch)) - (Val(mmrec) + Val(mvrec) + Val(jvrec) + Val(jmrec) + Val(mstot) + Val(mtaxout) + Val(mcstout) + Val(msdonecom) + Val(mscon) + Val(mdebittot))
+		tot = (CDbl(mmpay) + CDbl(mvpay) + CDbl(jvpay) + CDbl(jmpay) + CDbl(mtaxin) + CDbl(mcstin) + CDbl(openingbal) + CDbl(mvat) + CDbl(mgrettot) + CDbl(mpurch)) - (CDbl(mmrec) + CDbl(mvrec) + CDbl(jvrec) + CDbl(jmrec) + CDbl(mstot) + CDbl(mtaxout) + CDbl(mcstout) + CDbl(msdonecom) + CDbl(mscon) + CDbl(mdebittot))
 		If db.State = 1 Then
 			db.Close()
 			db = Nothing
