@@ -185,9 +185,8 @@ Partial Public Class PmsRenrevia4
                 tottaxtmp1 = MR_TaxCal_ORG(SELSAL("rate").Value, itmdisrp, SELSAL("quantity").Value, SELSAL("freequantity").Value, SELSAL("discountper").Value, SELSAL("taxper").Value, 0, acc, 0, SELSAL("disfornet").Value + SELSAL("discountrs").Value, xMypara328, mytxpln2, SELSAL("orgrate").Value, 0, 0, constring)
                 ' Each line's tax is rounded to two decimals before it is added, so the total is
                 ' the sum of the rounded lines. Two lines of 0.125 each add up to 0.26, not 0.25.
-                ' Val reads only "." as a decimal point, so this relies on Format producing "." in
-                ' the current culture.
-                cramount2 = cramount2 + Val(Format((tottaxtmp1), "###########0.00"))
+                ' CDbl reads the text back in the culture Format wrote it in.
+                cramount2 = cramount2 + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
 
@@ -213,7 +212,7 @@ Partial Public Class PmsRenrevia4
                     itmdisrp = SELSAL("mrp").Value
                 End If
                 tottaxtmp1 = MR_TaxCal_ORG(SELSAL("rate").Value, itmdisrp, SELSAL("quantity").Value, SELSAL("freequantity").Value, SELSAL("discountper").Value, SELSAL("taxper").Value, 0, acc, 0, SELSAL("disfornet").Value + SELSAL("discountrs").Value, xMypara328, mytxpln2, SELSAL("orgrate").Value, 0, 0, constring)
-                cramount2 = cramount2 + Val(Format((tottaxtmp1), "###########0.00"))
+                cramount2 = cramount2 + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
 
@@ -267,14 +266,14 @@ Partial Public Class PmsRenrevia4
                 End If
                 ' Debit-note lines pass zero for the discount amount and for orgrate.
                 tottaxtmp1 = MR_TaxCal_ORG(purpr, itmdisrp, SELSAL("quantity").Value, SELSAL("quantityfree").Value, SELSAL("discountper").Value, SELSAL("taxtype").Value, 0, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
-                ddbtot = ddbtot + Val(Format((tottaxtmp1), "###########0.00"))
+                ddbtot = ddbtot + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
             ' SUM returns NULL when no rows match, so a NULL total counts as zero.
             If IsDBNull(mmfromtot("mfromtot").Value) Then
                 mcrtot = 0
             Else
-                ' The totals are kept as two-decimal strings, and Val turns them back into numbers
+                ' The totals are kept as two-decimal strings, and CDbl turns them back into numbers
                 ' in the final sum.
                 mcrtot = Format((mmfromtot("mfromtot").Value), "#########0.00")
             End If
@@ -380,7 +379,7 @@ Partial Public Class PmsRenrevia4
                 tottaxtmp1 = MR_TaxCal_ORG(purpr, itmdisrp, SELSAL("quantity").Value, SELSAL("quantityfree").Value, SELSAL("discountper").Value, SELSAL("taxtype").Value, 0, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
                 ' Credit-note tax goes into ccrtot1, which is added in the final sum, while
                 ' debit-note tax in ddbtot is subtracted.
-                ccrtot1 = ccrtot1 + Val(Format((tottaxtmp1), "###########0.00"))
+                ccrtot1 = ccrtot1 + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
             cramount1 = 0
@@ -415,7 +414,7 @@ Partial Public Class PmsRenrevia4
                 ' Excise and CST suffered are passed together as one amount in the seventh
                 ' argument.
                 tottaxtmp1 = MR_TaxCal_ORG(SELSAL("purchaserate").Value, itmdisrp, SELSAL("qtybilled").Value, SELSAL("qtyfree").Value, SELSAL("discountper").Value, tacc1, SELSAL("excise").Value + SELSAL("cstsuffered").Value, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
-                cramount = Val(cramount) + Val(Format((tottaxtmp1), "###########0.00"))
+                cramount = Val(cramount) + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
 
@@ -447,7 +446,7 @@ Partial Public Class PmsRenrevia4
                 tPurExc = SELSAL("Excise").Value + SELSAL("CstSuffered").Value ''sUM UP exc and cst both 
                 tacc1 = SELSAL("taxper").Value
                 tottaxtmp1 = MR_TaxCal_ORG(SELSAL("purchaserate").Value, itmdisrp, SELSAL("qtybilled").Value, SELSAL("qtyfree").Value, SELSAL("discountper").Value, tacc1, SELSAL("excise").Value + SELSAL("cstsuffered").Value, acc, 0, 0, xMypara328, mytxpln2, 0, 0, 0, constring)
-                cramount = cramount + Val(Format((tottaxtmp1), "###########0.00"))
+                cramount = cramount + CDbl(Format((tottaxtmp1), "###########0.00"))
                 SELSAL.MoveNext()
             Loop
             tottaxtmp1 = 0
@@ -485,7 +484,7 @@ Partial Public Class PmsRenrevia4
         ' For example 1000 + 200 + 30 + 70 = 1300.00. For DC = 2 the credits and the tax on sales,
         ' transfers out and debit notes are subtracted, so non-negative totals give a negative
         ' result.
-        finalTaxval = Val(mtot) + Val(vtot) + Val(votot) + Val(mvotot) + Val(mtot1Amt) + Val(vtot1Amt) + Val(otvru) + Val(votot1Amt) + Val(ccrtot1) + Val(cramount) - (Val(mcrtot) + Val(vcrtot) + Val(jcrtot) + Val(mjcrtot) + Val(cramount2) + Val(pvtot) + Val(purvru) + Val(vvtot) + Val(mmtot) + Val(ddbtot))
+        finalTaxval = CDbl(mtot) + CDbl(vtot) + CDbl(votot) + CDbl(mvotot) + CDbl(mtot1Amt) + CDbl(vtot1Amt) + CDbl(otvru) + CDbl(votot1Amt) + CDbl(ccrtot1) + CDbl(cramount) - (CDbl(mcrtot) + CDbl(vcrtot) + CDbl(jcrtot) + CDbl(mjcrtot) + CDbl(cramount2) + CDbl(pvtot) + CDbl(purvru) + CDbl(vvtot) + CDbl(mmtot) + CDbl(ddbtot))
 
         ' A State of 1 means the connection is open.
         If MyCon.State = 1 Then

@@ -105,6 +105,19 @@ Public Class AccountsTests
         Assert.Equal("0.00|0.00|20.00|0.00|20.00|0.00", Cells(1, "Discount", TrialCols))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, the tax accounts keep the paise of their
+    ' openings (35.40) and of the period's sides (45.60 and 76.80), as under a decimal point.
+    <Fact>
+    Public Sub TrialBalanceGroupWiseOrg_DecimalCommaCulture()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        DialogAnswers.Dates("01/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        report.TrailBalanceAllWithGroup_ORG(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal("35,40|0,00|45,60|76,80|4,20|0,00", Cells(1, "Output CGST", TrialCols))
+        Assert.Equal("35,40|0,00|45,60|76,80|4,20|0,00", Cells(1, "Input CGST", TrialCols))
+    End Sub
+
     ' With the stock value and Stock-in-hand ticked (a group not shown party by party), the stock
     ' account's row carries the group's only header, and the opening stock value offered and
     ' accepted is saved for the next run.
