@@ -242,7 +242,7 @@ Partial Public Class PmsRenrevia4
             Dim party() As DataRow = dtParty.Select(f)
             If party.Length = 0 Then Return 0
             Dim balance As Double = Val(NullHandle(party(0)("dropening"))) - Val(NullHandle(party(0)("cropening")))
-            If acc = 4 And dtprodstockopening.Rows.Count > 0 Then balance = balance + Val(Format(NullHandle(dtprodstockopening.Rows(0)("ss2")), "#########0.00"))
+            If acc = 4 And dtprodstockopening.Rows.Count > 0 Then balance = balance + CDbl(Format(NullHandle(dtprodstockopening.Rows(0)("ss2")), "#########0.00"))
             If ccdt1 >= cdtt Then Return balance
             ' Sales, transfers out and debit notes are debits of a party of type 1 or 2; purchases,
             ' transfers in and credit notes are its credits.
