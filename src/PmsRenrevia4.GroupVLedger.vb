@@ -131,7 +131,7 @@ Partial Public Class PmsRenrevia4
             rsparty = New ADODB.Recordset
             rsparty.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and postinginaccount = true ", ConnectionAlias, ADODB.CursorTypeEnum.adOpenStatic)
             If Not IsDBNull(rsparty.Fields("puractot").Value) Then
-                netdebit = Val(Format(rsparty.Fields("puractot").Value, "#########0.00"))
+                netdebit = CDbl(Format(rsparty.Fields("puractot").Value, "#########0.00"))
             End If
             If rsparty.State = 1 Then
                 rsparty.Close()
