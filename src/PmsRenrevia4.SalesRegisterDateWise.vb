@@ -795,17 +795,17 @@ Partial Public Class PmsRenrevia4
 
                                     If Not IsDBNull(rsps.Fields("GSTTYPE").Value) Then
                                         If Val(rsps.Fields("GSTTYPE").Value) = 0 Then
-                                            tsgst = Val(tsgst) + Val(Format(Val(othamt), "########0.00"))
-                                            sgstamt = Val(sgstamt) + Val(Format(Val(othamt), "########0.00"))
+                                            tsgst = Val(tsgst) + CDbl(Format(Val(othamt), "########0.00"))
+                                            sgstamt = Val(sgstamt) + CDbl(Format(Val(othamt), "########0.00"))
                                         ElseIf Val(rsps.Fields("GSTTYPE").Value) = 1 Then
-                                            tigst = Val(tigst) + Val(Format(Val(othamt), "########0.00"))
-                                            igstamt = Val(igstamt) + Val(Format(Val(othamt), "########0.00"))
+                                            tigst = Val(tigst) + CDbl(Format(Val(othamt), "########0.00"))
+                                            igstamt = Val(igstamt) + CDbl(Format(Val(othamt), "########0.00"))
                                         ElseIf Val(rsps.Fields("GSTTYPE").Value) = 2 Then
-                                            tcgst = Val(tcgst) + Val(Format(Val(othamt), "########0.00"))
-                                            cgstamt = Val(cgstamt) + Val(Format(Val(othamt), "########0.00"))
+                                            tcgst = Val(tcgst) + CDbl(Format(Val(othamt), "########0.00"))
+                                            cgstamt = Val(cgstamt) + CDbl(Format(Val(othamt), "########0.00"))
                                         ElseIf Val(rsps.Fields("GSTTYPE").Value) = 4 Then
-                                            tcess = Val(tcess) + Val(Format(Val(othamt), "########0.00"))
-                                            cessamt = Val(cessamt) + Val(Format(Val(othamt), "########0.00"))
+                                            tcess = Val(tcess) + CDbl(Format(Val(othamt), "########0.00"))
+                                            cessamt = Val(cessamt) + CDbl(Format(Val(othamt), "########0.00"))
                                         End If
                                     End If
                                 End If
@@ -843,19 +843,19 @@ Partial Public Class PmsRenrevia4
                         rcolo(partyidx) = rcolo(partyidx) + Format(arraysalead(partyidx), "########0.00")
                     End If
 
-                    daytaxamt(partyidx) = Val(Format(daytaxamt(partyidx), "###########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
-                    dayonamt(partyidx) = Val(Format(dayonamt(partyidx), "###########0.00")) + Val(Format(arraysalead(partyidx), "########0.00"))
-                    daysaleamt(partyidx) = Val(Format(daysaleamt(partyidx), "############0.00")) + Format(arraysaleamt(partyidx), "########0.00")
-                    daynetamt(partyidx) = Val(Format(daynetamt(partyidx), "###########0.00")) + Format(arraysalen(partyidx), "########0.00")
+                    daytaxamt(partyidx) = CDbl(Format(daytaxamt(partyidx), "###########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
+                    dayonamt(partyidx) = CDbl(Format(dayonamt(partyidx), "###########0.00")) + CDbl(Format(arraysalead(partyidx), "########0.00"))
+                    daysaleamt(partyidx) = CDbl(Format(daysaleamt(partyidx), "############0.00")) + Format(arraysaleamt(partyidx), "########0.00")
+                    daynetamt(partyidx) = CDbl(Format(daynetamt(partyidx), "###########0.00")) + Format(arraysalen(partyidx), "########0.00")
                     If calon = 1 Then
-                        tsaleppurc(partyidx) = tsaleppurc(partyidx) + Val(Format(arraysaleamt(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
-                        tsalepvpurc(partyidx) = tsalepvpurc(partyidx) + Val(Format(arraysaleamt(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
+                        tsaleppurc(partyidx) = tsaleppurc(partyidx) + CDbl(Format(arraysaleamt(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
+                        tsalepvpurc(partyidx) = tsalepvpurc(partyidx) + CDbl(Format(arraysaleamt(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
                     ElseIf calon = 2 Then
-                        tsaleppurc(partyidx) = tsaleppurc(partyidx) + Val(Format(arraysalen(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
-                        tsalepvpurc(partyidx) = tsalepvpurc(partyidx) + Val(Format(arraysalen(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
+                        tsaleppurc(partyidx) = tsaleppurc(partyidx) + CDbl(Format(arraysalen(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
+                        tsalepvpurc(partyidx) = tsalepvpurc(partyidx) + CDbl(Format(arraysalen(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
                     Else
-                        tsaleppurc(partyidx) = tsaleppurc(pcnt) + Val(Format(arraysalead(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
-                        tsalepvpurc(partyidx) = tsalepvpurc(pcnt) + Val(Format(arraysalead(partyidx), "########0.00")) + Val(Format(arraysale(partyidx), "########0.00"))
+                        tsaleppurc(partyidx) = tsaleppurc(pcnt) + CDbl(Format(arraysalead(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
+                        tsalepvpurc(partyidx) = tsalepvpurc(pcnt) + CDbl(Format(arraysalead(partyidx), "########0.00")) + CDbl(Format(arraysale(partyidx), "########0.00"))
                     End If
                     partyidx = partyidx + 1
                     colofs = colofs + 5
@@ -935,11 +935,11 @@ Partial Public Class PmsRenrevia4
                         x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs + 3, VB.Format(daytaxamt(partyidx), "########0.00"))
                         x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs + 4, VB.Format(Val(dayonamt(partyidx)) + Val(daytaxamt(partyidx)), "########0.00"))
 
-                        gsaleamt(partyidx) = gsaleamt(partyidx) + Val(Format(daysaleamt(partyidx), "########0.00"))
-                        gnetamt(partyidx) = gnetamt(partyidx) + Val(Format(daynetamt(partyidx), "########0.00"))
-                        gonamt(partyidx) = gonamt(partyidx) + Val(Format(dayonamt(partyidx), "########0.00"))
-                        gtaxamt(partyidx) = gtaxamt(partyidx) + Val(Format(daytaxamt(partyidx), "########0.00"))
-                        gcalon(partyidx) = gcalon(partyidx) + Val(Format(tsalepvpurc(partyidx), "########0.00"))
+                        gsaleamt(partyidx) = gsaleamt(partyidx) + CDbl(Format(daysaleamt(partyidx), "########0.00"))
+                        gnetamt(partyidx) = gnetamt(partyidx) + CDbl(Format(daynetamt(partyidx), "########0.00"))
+                        gonamt(partyidx) = gonamt(partyidx) + CDbl(Format(dayonamt(partyidx), "########0.00"))
+                        gtaxamt(partyidx) = gtaxamt(partyidx) + CDbl(Format(daytaxamt(partyidx), "########0.00"))
+                        gcalon(partyidx) = gcalon(partyidx) + CDbl(Format(tsalepvpurc(partyidx), "########0.00"))
 
                         partyidx = partyidx + 1
                         colofs = colofs + 5
@@ -1058,11 +1058,11 @@ Partial Public Class PmsRenrevia4
                 x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs + 3, VB.Format(daytaxamt(partyidx), "########0.00"))
                 x.MSHFlexGrid1.set_TextMatrix(irow, ccol + colofs + 4, VB.Format(dayonamt(partyidx) + daytaxamt(partyidx), "########0.00"))
 
-                gsaleamt(partyidx) = gsaleamt(partyidx) + Val(Format(daysaleamt(partyidx), "########0.00"))
-                gnetamt(partyidx) = gnetamt(partyidx) + Val(Format(daynetamt(partyidx), "########0.00"))
-                gonamt(partyidx) = gonamt(partyidx) + Val(Format(dayonamt(partyidx), "########0.00"))
-                gtaxamt(partyidx) = gtaxamt(partyidx) + Val(Format(daytaxamt(partyidx), "########0.00"))
-                gcalon(partyidx) = gcalon(partyidx) + Val(Format(tsalepvpurc(partyidx), "########0.00"))
+                gsaleamt(partyidx) = gsaleamt(partyidx) + CDbl(Format(daysaleamt(partyidx), "########0.00"))
+                gnetamt(partyidx) = gnetamt(partyidx) + CDbl(Format(daynetamt(partyidx), "########0.00"))
+                gonamt(partyidx) = gonamt(partyidx) + CDbl(Format(dayonamt(partyidx), "########0.00"))
+                gtaxamt(partyidx) = gtaxamt(partyidx) + CDbl(Format(daytaxamt(partyidx), "########0.00"))
+                gcalon(partyidx) = gcalon(partyidx) + CDbl(Format(tsalepvpurc(partyidx), "########0.00"))
 
                 partyidx = partyidx + 1
                 colofs = colofs + 5

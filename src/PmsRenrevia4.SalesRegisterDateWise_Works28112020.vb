@@ -644,17 +644,17 @@ Partial Public Class PmsRenrevia4
                                     If rec5.Fields("mr").Value > 0 Then
                                         If IsDBNull(rec8.Fields("GSTTYPE").Value) = False Then
                                             If Val(rec8.Fields("GSTTYPE").Value) = 0 Then
-                                                gst0 = Val(gst0) + Val(Format(Val(aa11), "########0.00"))
-                                                gst0amt = Val(gst0amt) + Val(Format(Val(aa11), "########0.00"))
+                                                gst0 = Val(gst0) + CDbl(Format(Val(aa11), "########0.00"))
+                                                gst0amt = Val(gst0amt) + CDbl(Format(Val(aa11), "########0.00"))
                                             ElseIf Val(rec8.Fields("GSTTYPE").Value) = 1 Then
-                                                gst1 = Val(gst1) + Val(Format(Val(aa11), "########0.00"))
-                                                gst1amt = Val(gst1amt) + Val(Format(Val(aa11), "########0.00"))
+                                                gst1 = Val(gst1) + CDbl(Format(Val(aa11), "########0.00"))
+                                                gst1amt = Val(gst1amt) + CDbl(Format(Val(aa11), "########0.00"))
                                             ElseIf Val(rec8.Fields("GSTTYPE").Value) = 2 Then
-                                                gst2 = Val(gst2) + Val(Format(Val(aa11), "########0.00"))
-                                                gst2amt = Val(gst2amt) + Val(Format(Val(aa11), "########0.00"))
+                                                gst2 = Val(gst2) + CDbl(Format(Val(aa11), "########0.00"))
+                                                gst2amt = Val(gst2amt) + CDbl(Format(Val(aa11), "########0.00"))
                                             ElseIf Val(rec8.Fields("GSTTYPE").Value) = 4 Then
-                                                gst4 = Val(gst4) + Val(Format(Val(aa11), "########0.00"))
-                                                gst4amt = Val(gst4amt) + Val(Format(Val(aa11), "########0.00"))
+                                                gst4 = Val(gst4) + CDbl(Format(Val(aa11), "########0.00"))
+                                                gst4amt = Val(gst4amt) + CDbl(Format(Val(aa11), "########0.00"))
                                             End If
                                         End If
                                     End If
@@ -686,19 +686,19 @@ Partial Public Class PmsRenrevia4
                         Else
 
                         End If
-                        p_sale(i) = Val(Format(p_sale(i), "###########0.00")) + Val(Format(p_twtax(i), "########0.00"))
-                        p_sstk(i) = Val(Format(p_sstk(i), "###########0.00")) + Val(Format(p_twtax2(i), "########0.00"))
-                        p_nstk(i) = Val(Format(p_nstk(i), "############0.00")) + Format(p_ssale(i), "########0.00")
-                        p_on(i) = Val(Format(p_on(i), "###########0.00")) + Format(p_ttax(i), "########0.00")
+                        p_sale(i) = CDbl(Format(p_sale(i), "###########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
+                        p_sstk(i) = CDbl(Format(p_sstk(i), "###########0.00")) + CDbl(Format(p_twtax2(i), "########0.00"))
+                        p_nstk(i) = CDbl(Format(p_nstk(i), "############0.00")) + Format(p_ssale(i), "########0.00")
+                        p_on(i) = CDbl(Format(p_on(i), "###########0.00")) + Format(p_ttax(i), "########0.00")
                         If calon = 1 Then
-                            p_nstk2(i) = p_nstk2(i) + Val(Format(p_ssale(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
-                            p_ssale2(i) = p_ssale2(i) + Val(Format(p_ssale(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
+                            p_nstk2(i) = p_nstk2(i) + CDbl(Format(p_ssale(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
+                            p_ssale2(i) = p_ssale2(i) + CDbl(Format(p_ssale(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
                         ElseIf calon = 2 Then
-                            p_nstk2(i) = p_nstk2(i) + Val(Format(p_ttax(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
-                            p_ssale2(i) = p_ssale2(i) + Val(Format(p_ttax(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
+                            p_nstk2(i) = p_nstk2(i) + CDbl(Format(p_ttax(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
+                            p_ssale2(i) = p_ssale2(i) + CDbl(Format(p_ttax(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
                         Else
-                            p_nstk2(i) = p_nstk2(i) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
-                            p_ssale2(i) = p_ssale2(i) + Val(Format(p_twtax2(i), "########0.00")) + Val(Format(p_twtax(i), "########0.00"))
+                            p_nstk2(i) = p_nstk2(i) + CDbl(Format(p_twtax2(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
+                            p_ssale2(i) = p_ssale2(i) + CDbl(Format(p_twtax2(i), "########0.00")) + CDbl(Format(p_twtax(i), "########0.00"))
                         End If
                         jj = jj + 5
                     Next
@@ -744,11 +744,11 @@ Partial Public Class PmsRenrevia4
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 2, Format(p_sstk(i), "########0.00"))
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 3, Format(p_sale(i), "########0.00"))
                             .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(Val(p_ssale2(i)), "########0.00"))
-                            p_nstk1(i) = p_nstk1(i) + Val(Format(p_nstk(i), "########0.00"))
-                            p_ssale1(i) = p_ssale1(i) + Val(Format(p_on(i), "########0.00"))
-                            p_ttax1(i) = p_ttax1(i) + Val(Format(p_sstk(i), "########0.00"))
-                            p_sstk1(i) = p_sstk1(i) + Val(Format(p_sale(i), "########0.00"))
-                            p_ttax2(i) = p_ttax2(i) + Val(Format(p_ssale2(i), "########0.00"))
+                            p_nstk1(i) = p_nstk1(i) + CDbl(Format(p_nstk(i), "########0.00"))
+                            p_ssale1(i) = p_ssale1(i) + CDbl(Format(p_on(i), "########0.00"))
+                            p_ttax1(i) = p_ttax1(i) + CDbl(Format(p_sstk(i), "########0.00"))
+                            p_sstk1(i) = p_sstk1(i) + CDbl(Format(p_sale(i), "########0.00"))
+                            p_ttax2(i) = p_ttax2(i) + CDbl(Format(p_ssale2(i), "########0.00"))
                             jj = jj + 5
                         Next
 
@@ -823,11 +823,11 @@ Partial Public Class PmsRenrevia4
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 2, Format(p_sstk(i), "########0.00"))
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 3, Format(p_sale(i), "########0.00"))
                 .MSHFlexGrid1.set_TextMatrix(ii, c + jj + 4, Format(p_ssale2(i), "########0.00"))
-                p_nstk1(i) = p_nstk1(i) + Val(Format(p_nstk(i), "########0.00"))
-                p_ssale1(i) = p_ssale1(i) + Val(Format(p_on(i), "########0.00"))
-                p_ttax1(i) = p_ttax1(i) + Val(Format(p_sstk(i), "########0.00"))
-                p_sstk1(i) = p_sstk1(i) + Val(Format(p_sale(i), "########0.00"))
-                p_ttax2(i) = p_ttax2(i) + Val(Format(p_ssale2(i), "########0.00"))
+                p_nstk1(i) = p_nstk1(i) + CDbl(Format(p_nstk(i), "########0.00"))
+                p_ssale1(i) = p_ssale1(i) + CDbl(Format(p_on(i), "########0.00"))
+                p_ttax1(i) = p_ttax1(i) + CDbl(Format(p_sstk(i), "########0.00"))
+                p_sstk1(i) = p_sstk1(i) + CDbl(Format(p_sale(i), "########0.00"))
+                p_ttax2(i) = p_ttax2(i) + CDbl(Format(p_ssale2(i), "########0.00"))
                 jj = jj + 5
             Next
 

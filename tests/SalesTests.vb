@@ -127,6 +127,21 @@ Public Class SalesTests
         Assert.Equal(Grid.Cols, 6 + 3 * 5 + 10)
     End Sub
 
+    ' Under a culture that writes decimals with a comma, a bill line with paise keeps them in the day's
+    ' tax and the total (A002 at 100.25: 501.25, CGST 45.11).
+    <Fact>
+    Public Sub SalesRegisterDateWise_DecimalCommaCulture()
+        Execute("update saledetail set rate = 100.25, amount = 501.25 where invno = 'A002'")
+        DialogAnswers.Dates("01/10/2024", "31/10/2024")
+        DialogAnswers.PickGrids(grid1:={"Sale", "Transferout"}, grid2:={"A", "B", "T"}, grid3:={"On Amt"}, grid4:={"Transacted Tax Only"})
+        DialogAnswers.Pick("ALL")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        report.SalesRegisterDateWise_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal("126,11", Cell("05/10/24", "OUTPUT CGST 9%"))
+        Assert.Equal("144,11", Cell("TOTAL", "OUTPUT CGST 9%"))
+    End Sub
+
     ' One row per party with its sales, transfers out (posted only) and tax per tax account.
     <Fact>
     Public Sub SalesRegisterPartyWise()
