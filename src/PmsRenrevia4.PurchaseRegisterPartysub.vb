@@ -670,17 +670,17 @@ Partial Public Class PmsRenrevia4
                                         If RsGst.Fields("mr").Value > 0 Then
                                             If Not IsDBNull(rstaxplan.Fields("GSTTYPE").Value) Then
                                                 If Val(rstaxplan.Fields("GSTTYPE").Value) = 0 Then
-                                                    ntaxsgst = Val(ntaxsgst) + Val(Format(Val(strsur), "########0.00"))
-                                                    ttaxsgst = Val(ttaxsgst) + Val(Format(Val(strsur), "########0.00"))
+                                                    ntaxsgst = Val(ntaxsgst) + CDbl(Format(Val(strsur), "########0.00"))
+                                                    ttaxsgst = Val(ttaxsgst) + CDbl(Format(Val(strsur), "########0.00"))
                                                 ElseIf Val(rstaxplan.Fields("GSTTYPE").Value) = 1 Then
-                                                    ntaxigst = Val(ntaxigst) + Val(Format(Val(strsur), "########0.00"))
-                                                    ttaxigst = Val(ttaxigst) + Val(Format(Val(strsur), "########0.00"))
+                                                    ntaxigst = Val(ntaxigst) + CDbl(Format(Val(strsur), "########0.00"))
+                                                    ttaxigst = Val(ttaxigst) + CDbl(Format(Val(strsur), "########0.00"))
                                                 ElseIf Val(rstaxplan.Fields("GSTTYPE").Value) = 2 Then
-                                                    ntaxcgst = Val(ntaxcgst) + Val(Format(Val(strsur), "########0.00"))
-                                                    ttaxcgst = Val(ttaxcgst) + Val(Format(Val(strsur), "########0.00"))
+                                                    ntaxcgst = Val(ntaxcgst) + CDbl(Format(Val(strsur), "########0.00"))
+                                                    ttaxcgst = Val(ttaxcgst) + CDbl(Format(Val(strsur), "########0.00"))
                                                 ElseIf Val(rstaxplan.Fields("GSTTYPE").Value) = 4 Then
-                                                    ntaxcess = Val(ntaxcess) + Val(Format(Val(strsur), "########0.00"))
-                                                    ttaxcess = Val(ttaxcess) + Val(Format(Val(strsur), "########0.00"))
+                                                    ntaxcess = Val(ntaxcess) + CDbl(Format(Val(strsur), "########0.00"))
+                                                    ttaxcess = Val(ttaxcess) + CDbl(Format(Val(strsur), "########0.00"))
                                                 End If
                                             End If
                                         End If

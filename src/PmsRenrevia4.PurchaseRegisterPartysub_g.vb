@@ -548,22 +548,22 @@ Partial Public Class PmsRenrevia4
                                         If LOP.Fields("mr").Value > 0 Then
                                             If Not IsDBNull(q1.Fields("GSTTYPE").Value) Then
                                                 If Val(q1.Fields("GSTTYPE").Value) = 0 Then ''LOCAL GST
-                                                    gstfrm11 = Val(gstfrm11) + Val(Format(Val(as_val3), "########0.00"))
-                                                    gstval = Val(gstval) + Val(Format(Val(as_val3), "########0.00"))
+                                                    gstfrm11 = Val(gstfrm11) + CDbl(Format(Val(as_val3), "########0.00"))
+                                                    gstval = Val(gstval) + CDbl(Format(Val(as_val3), "########0.00"))
                                                 Else
 
                                                     If Val(q1.Fields("GSTTYPE").Value) = 1 Then ''CENTRAL GST
-                                                        gstfrm1 = Val(gstfrm1) + Val(Format(Val(as_val3), "########0.00"))
-                                                        gstval1 = Val(gstval1) + Val(Format(Val(as_val3), "########0.00"))
+                                                        gstfrm1 = Val(gstfrm1) + CDbl(Format(Val(as_val3), "########0.00"))
+                                                        gstval1 = Val(gstval1) + CDbl(Format(Val(as_val3), "########0.00"))
                                                     Else
 
                                                         If Val(q1.Fields("GSTTYPE").Value) = 2 Then ''IGST
-                                                            gstfrm12 = Val(gstfrm12) + Val(Format(Val(as_val3), "########0.00"))
-                                                            gstval2 = Val(gstval2) + Val(Format(Val(as_val3), "########0.00"))
+                                                            gstfrm12 = Val(gstfrm12) + CDbl(Format(Val(as_val3), "########0.00"))
+                                                            gstval2 = Val(gstval2) + CDbl(Format(Val(as_val3), "########0.00"))
                                                         Else
                                                             If Val(q1.Fields("GSTTYPE").Value) = 4 Then ''GSTCESS
-                                                                gstfrm13 = Val(gstfrm13) + Val(Format(Val(as_val3), "########0.00"))
-                                                                gstval3 = Val(gstval3) + Val(Format(Val(as_val3), "########0.00"))
+                                                                gstfrm13 = Val(gstfrm13) + CDbl(Format(Val(as_val3), "########0.00"))
+                                                                gstval3 = Val(gstval3) + CDbl(Format(Val(as_val3), "########0.00"))
                                                             End If
 
                                                         End If

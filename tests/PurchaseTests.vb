@@ -132,6 +132,17 @@ Public Class PurchaseTests
         Assert.False(HasRow("Sigma Agencies, Satara"))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, Omega's CGST (47.50) keeps its paise.
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_DecimalCommaCulture()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Input CGST", "Input SGST"}, text1:="0"))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        ' The GST columns follow the product codes.
+        Dim cgst As Integer = ColOf("Product Code") + 1
+        Assert.Equal({"47,50", "47,50"}, {Grid.TextMatrix(RowOf("Omega Suppliers, Pune"), cgst), Grid.TextMatrix(RowOf("TOTAL : 2"), cgst)})
+    End Sub
+
     ' Plan SURX: 10% to Input CGST, a 5% deduction (taxsur 3) to Input SGST, then 10% of the tax so far
     ' (taxsur 2) to Purchase Cess: 1.00 on each of Zeta's two lines of 10 x 10, the second as the first.
     Private Sub AddZetaBillOnPlanSurx()
