@@ -260,6 +260,13 @@ Partial Public Class PmsRenrevia4
         chkprnt1 = False
         SK_FrmCusparty.Close()
 
+        ' The amounts go into the SQL and through Val as text, so the report runs with a decimal
+        ' point whatever the culture writes, and the culture is set back at its end.
+        Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
+        dotCulture.NumberFormat.NumberDecimalSeparator = "."
+        System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
+
         ssql1 = "delete from temp1"
         pmycon.Execute(ssql1)
         ssql1 = "delete from temp333"
@@ -428,6 +435,7 @@ Partial Public Class PmsRenrevia4
 
             If pmsProcessStatus(pmseri, "") Then
                 pmycon.Close()
+                System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
                 Exit Function
             End If
 
@@ -1436,6 +1444,7 @@ Partial Public Class PmsRenrevia4
         pmycon.Execute(PSql)
 
         Call pmsCloseProcess(pmseri)
+        System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
 
         If pmofvouchercursor.State = 1 Then
             pmofvouchercursor.Close()

@@ -330,6 +330,18 @@ Public Class BankCashTests
         Assert.Equal(#5/31/2024#, ret("2"))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, a sale bill with paise keeps its row.
+    <Fact>
+    Public Sub IncomeAndExpense_DecimalCommaCulture()
+        Execute("update sale set gross = 1360.5 where invno = 'SA1'")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        report.MR_IncomeExpense(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"1360.5", "1364"}, Query("select ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
+    End Sub
+
     ' Two series of different prefix lengths: each series finds its own bills and dues.
     <Fact>
     Public Sub IncomeAndExpense_SeriesOfDifferentPrefixLengths()
