@@ -274,6 +274,12 @@ Partial Public Class PmsRenrevia4
             ' The form is closed only after both grids have been read, because every selection
             ' comes from them.
             SK_FrmCusparty.Close()
+            ' The amounts go into the SQL and through Val as text, so the report runs with a decimal
+            ' point whatever the culture writes, and the culture is set back at its end.
+            Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+            Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
+            dotCulture.NumberFormat.NumberDecimalSeparator = "."
+            System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
             ' temp1 and temp333 keep rows between runs, so they are emptied first. temp3 is
             ' emptied later, just before the expense bills are written.
             outstring = "delete from temp1"
@@ -403,6 +409,7 @@ Partial Public Class PmsRenrevia4
                     rs2.Close()
                     Call pmsCloseProcess(drs)
                     objCon.Close()
+                    System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
                     Exit Function
                 End If
                 If Not (oparr1(rcot, 0) = "") Then
@@ -1380,6 +1387,7 @@ Partial Public Class PmsRenrevia4
 
 
             Call pmsCloseProcess(drs)
+            System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
 
 
             If rs22.State = 1 Then

@@ -421,6 +421,18 @@ Public Class BankCashTests
         Assert.Equal({"01Sale bills|Apr 24|1360", "01Sale bills|May 24|1364"}, Query("select dstring, dstring1, ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
     End Sub
 
+    ' By bill, under a culture that writes decimals with a comma: a sale bill with paise keeps its row.
+    <Fact>
+    Public Sub IncomeAndExpenseDetailByBill_DecimalCommaCulture()
+        Execute("update sale set gross = 1360.5 where invno = 'SA1'")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        report.MR_IncomeExpenseDetail_G(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"1360.5", "1364"}, Query("select ddouble from temp1 where dstring = '01Sale bills' order by ddate1"))
+    End Sub
+
     ' By bill: two bills of one party paid with equal amounts on one day are both counted.
     <Fact>
     Public Sub IncomeAndExpenseDetailByBill_EqualPaymentsOnOneDay()
