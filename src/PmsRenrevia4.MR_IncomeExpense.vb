@@ -262,10 +262,7 @@ Partial Public Class PmsRenrevia4
 
         ' The amounts go into the SQL and through Val as text, so the report runs with a decimal
         ' point whatever the culture writes, and the culture is set back at its end.
-        Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-        Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
-        dotCulture.NumberFormat.NumberDecimalSeparator = "."
-        System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
+        Dim savedCulture As System.Globalization.CultureInfo = SK_SetDecimalPoint()
 
         ssql1 = "delete from temp1"
         pmycon.Execute(ssql1)

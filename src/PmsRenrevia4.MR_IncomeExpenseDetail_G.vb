@@ -276,10 +276,7 @@ Partial Public Class PmsRenrevia4
             SK_FrmCusparty.Close()
             ' The amounts go into the SQL and through Val as text, so the report runs with a decimal
             ' point whatever the culture writes, and the culture is set back at its end.
-            Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-            Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
-            dotCulture.NumberFormat.NumberDecimalSeparator = "."
-            System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
+            Dim savedCulture As System.Globalization.CultureInfo = SK_SetDecimalPoint()
             ' temp1 and temp333 keep rows between runs, so they are emptied first. temp3 is
             ' emptied later, just before the expense bills are written.
             outstring = "delete from temp1"

@@ -499,6 +499,18 @@ Module SK_ModGlobal
         SK_FrmDateDialog.Dispose()
 
     End Function
+
+    ''' <summary>
+    ''' Makes the current culture write a decimal point, for a report whose amounts go into SQL
+    ''' and through Val as text, and returns the culture to set back at the report's end.
+    ''' </summary>
+    Public Function SK_SetDecimalPoint() As System.Globalization.CultureInfo
+        Dim savedCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        Dim dotCulture As System.Globalization.CultureInfo = CType(savedCulture.Clone(), System.Globalization.CultureInfo)
+        dotCulture.NumberFormat.NumberDecimalSeparator = "."
+        System.Threading.Thread.CurrentThread.CurrentCulture = dotCulture
+        Return savedCulture
+    End Function
     Public Function pmsSetProcess(ByVal Title As String, ByVal Details As String) As Integer
         ' Title and Details reach the helper as one argument string joined by "|PMS|". Shell
         ' returns the started process id, which pmsCloseProcess and pmsProcessStatus expect; the
