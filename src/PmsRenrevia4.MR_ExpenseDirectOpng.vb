@@ -74,7 +74,7 @@ Partial Public Class PmsRenrevia4
         myOP = Nothing
         myOP = New ADODB.Recordset
         myOP.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
-        openingbal = Val(myOP.Fields("opng").Value.ToString)
+        openingbal = Val(Convert.ToString(myOP.Fields("opng").Value, System.Globalization.CultureInfo.InvariantCulture))
         If myOP.State = 1 Then myOP.Close()
         ' If the financial year starts after the range ends, no movements can fall in the range,
         ' so only the opening balance is returned.
@@ -115,7 +115,7 @@ Partial Public Class PmsRenrevia4
         rspurchaseside = New ADODB.Recordset
         rspurchaseside.Open(s, cnshop11, CursorTypeEnum.adOpenStatic)
         ' A null total means no rows, so it is treated as 0. Otherwise the value is rounded to two
-        ' decimals as a string and parsed back by Val later.
+        ' decimals as a string in the culture's decimal form and read back by CDbl later.
         If IsDBNull(rspurchaseside.Fields("billtot2").Value) = True Then
             purchaseside = 0
         Else
@@ -172,7 +172,7 @@ Partial Public Class PmsRenrevia4
 
         ' Closing = debits + opening + purchase side - (credits + sale side). For example, 200 +
         ' 1000 + 300 - (50 + 100) = 1350.
-        ClosingInCash = Val(my333) + Val(openingbal) + Val(purchaseside) - (Val(my222) + Val(saleside))
+        ClosingInCash = CDbl(my333) + CDbl(openingbal) + CDbl(purchaseside) - (CDbl(my222) + CDbl(saleside))
         ' Recordsets are closed only when open (State 1), so ones never opened are skipped.
         If rsexpense32.State = 1 Then rsexpense32.Close()
         If rsexpense42.State = 1 Then rsexpense42.Close()

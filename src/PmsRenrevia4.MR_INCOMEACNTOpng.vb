@@ -149,7 +149,7 @@ Partial Public Class PmsRenrevia4
         rysett28 = Nothing
         rysett28 = New Recordset
         rysett28.Open(sql, newACNT, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        openingbal = Val(rysett28.Fields("opng").Value.ToString)
+        openingbal = Val(Convert.ToString(rysett28.Fields("opng").Value, System.Globalization.CultureInfo.InvariantCulture))
 
         If rysett28.State = 1 Then : rysett28.Close() : End If
 
@@ -268,7 +268,7 @@ Partial Public Class PmsRenrevia4
 
         ' Debits, the opening balance and the purchase-side total add; credits and the
         ' sales-side total subtract. For example, 500 + 1000 + 200 - (300 + 150) gives 1250.
-        ac5 = Val(rmtotot) + Val(openingbal) + Val(rounoff) - (Val(rmfromtot) + Val(saleside))
+        ac5 = CDbl(rmtotot) + CDbl(openingbal) + CDbl(rounoff) - (CDbl(rmfromtot) + CDbl(saleside))
 
         If rysett11.State = 1 Then : rysett11.Close() : End If
         If rysett12.State = 1 Then : rysett12.Close() : End If
