@@ -121,8 +121,8 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(myrecpurchase2.Fields("billtot2").Value) Then
             PurTot = 0
         Else
-            ' Totals are kept as text with no thousands separator, so Val in the final sum reads
-            ' the whole number.
+            ' Totals are kept as text in the culture's decimal form, and CDbl in the final sum reads
+            ' them back in the same culture.
             PurTot = Format$(myrecpurchase2.Fields("billtot2").Value, "########0.00")
         End If
         If IsDBNull(rstsale.Fields("billtot2").Value) Then
@@ -176,7 +176,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' Debits, opening and purchase freight add, while credits and sale freight subtract. For
         ' example, 1000 + 300 + 200 - (400 + 150) = 950.
-        Frtot = Val(Totot) + Val(openingbal) + Val(PurTot) - (Val(FromTot) + Val(SaleTot))
+        Frtot = CDbl(Totot) + CDbl(openingbal) + CDbl(PurTot) - (CDbl(FromTot) + CDbl(SaleTot))
         ' Every recordset and the connection are closed before the result is returned.
         If myrecledgercr.State = 1 Then
             myrecledgercr.Close()

@@ -156,7 +156,7 @@ Partial Public Class PmsRenrevia4
         If IsDBNull(rspurchaseside.Fields("billtot2").Value) Then
             tdramt2 = 0
         Else
-            ' Format gives a string rounded to two decimals. Val turns it back into a number for
+            ' Format gives a string rounded to two decimals. CDbl turns it back into a number for
             ' the final sum.
             tdramt2 = Format(rspurchaseside.Fields("billtot2").Value, "##########0.00")
 
@@ -210,7 +210,7 @@ Partial Public Class PmsRenrevia4
         End If
         ' Opening plus debits minus credits. For example, opening 300, entry debits 200, bill
         ' debits 1000, entry credits 700 and bill credits 50 give 300 + 200 + 1000 - 750 = 750.
-        netmamount = Val(tdramt0) + Val(openingbal) + Val(tdramt2) - (Val(tcramt0) + Val(tcramt2))
+        netmamount = CDbl(tdramt0) + CDbl(openingbal) + CDbl(tdramt2) - (CDbl(tcramt0) + CDbl(tcramt2))
 
         If rsledgercr.State = 1 Then
             rsledgercr.Close()
