@@ -231,7 +231,7 @@ Partial Public Class PmsRenrevia4
             rs5.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             ' SUM over no rows gives Null, so each total falls back to 0. Otherwise it is kept as
-            ' text with two decimals and turned back into a number with Val later.
+            ' text with two decimals and turned back into a number with CDbl later.
             If IsDBNull(rs6.Fields("mfromtot").Value) = True Then mfromtot = 0 Else mfromtot = Format(rs6.Fields("mfromtot").Value, "#########0.00")
             If IsDBNull(rs8.Fields("vfromtot").Value) = True Then vfromtot = 0 Else vfromtot = Format(rs8.Fields("vfromtot").Value, "#########0.00")
             If IsDBNull(rs7.Fields("vfromtot").Value) = True Then jfromtot = 0 Else jfromtot = Format(rs7.Fields("vfromtot").Value, "#########0.00")
@@ -362,7 +362,7 @@ Partial Public Class PmsRenrevia4
         ' totals, sale, wholesale, transfer-out and debit-note amounts are subtracted. With only
         ' mtotot = 500, purtot = 20, crtot = 30 and saletot = -15 set, the result is 500 + 20 + 30
         ' - (-15) = 565.
-        iio = Val(mtotot) + Val(vtotot) + Val(jtotot) + Val(ftotot) + Val(mjtotot) + Val(vtot) + Val(VKRa2) + Val(purtot) + Val(tintot) + Val(crtot) - (Val(mfromtot) + Val(vfromtot) + Val(jfromtot) + Val(ffromtot) + Val(mjfromtot) + Val(saletot) + Val(wsaletot) + Val(touttot) + Val(drtot))
+        iio = CDbl(mtotot) + CDbl(vtotot) + CDbl(jtotot) + CDbl(ftotot) + CDbl(mjtotot) + CDbl(vtot) + CDbl(VKRa2) + CDbl(purtot) + CDbl(tintot) + CDbl(crtot) - (CDbl(mfromtot) + CDbl(vfromtot) + CDbl(jfromtot) + CDbl(ffromtot) + CDbl(mjfromtot) + CDbl(saletot) + CDbl(wsaletot) + CDbl(touttot) + CDbl(drtot))
 
         ' State 1 is the open state; the connection is closed only if the open succeeded.
         If conn.State = 1 Then
