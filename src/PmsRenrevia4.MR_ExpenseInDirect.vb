@@ -269,8 +269,8 @@ Partial Public Class PmsRenrevia4
                 ' The result is debits plus sales-side discount minus credits and purchase-side
                 ' discount. For example, 1000.00 debits and 50.00 sales discount against 300.00
                 ' credits and 20.00 purchase discount give 730.00. Each total arrives as text from
-                ' Format, and Val reads it back as a number.
-                xampt = Val(xdramt) + Val(xsaledisc) - (Val(xcramt) + Val(xpurdisc))
+                ' Format in the culture's decimal form, and CDbl reads it back as a number.
+                xampt = CDbl(xdramt) + CDbl(xsaledisc) - (CDbl(xcramt) + CDbl(xpurdisc))
                 If rs12.State = 1 Then
                     rs12.Close()
                 End If
