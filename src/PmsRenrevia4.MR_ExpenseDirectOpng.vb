@@ -60,7 +60,12 @@ Partial Public Class PmsRenrevia4
         End If
 
         ' A group with no parties returns Nothing rather than a formatted amount.
-        If myrecordset222.RecordCount <= 0 Then Exit Function
+        If myrecordset222.RecordCount <= 0 Then
+            If myrecordset222.State = 1 Then myrecordset222.Close()
+            If Myrecordsetc.State = 1 Then Myrecordsetc.Close()
+            If cnshop11.State = 1 Then cnshop11.Close() : cnshop11 = Nothing
+            Exit Function
+        End If
         Dim mymdate, yfrom As Date
         todate = cdtt2
         ' Reads yearfrom from the current company row, which is the first row of a freshly opened
