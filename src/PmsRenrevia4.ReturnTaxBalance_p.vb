@@ -293,7 +293,7 @@ Partial Public Class PmsRenrevia4
                 mrpv = 0
                 ' Unlike the credit-note loop, this reads orgmrp through Val of its text. A Null
                 ' orgmrp therefore becomes 0 and falls back to mrp.
-                mrpv = Val(rsstocki.Fields("orgmrp").Value.ToString)
+                mrpv = Val(Convert.ToString(rsstocki.Fields("orgmrp").Value, System.Globalization.CultureInfo.InvariantCulture))
                 If mrpv <> 0 Then
                     mrp1234 = mrpv
                 Else

@@ -248,6 +248,19 @@ Public Class LedgerTests
         Assert.Equal("O-Dist/OP1, Amt.7,)", Cells(3, "CDT-CN1", 11))
     End Sub
 
+    ' The tax account's opening that this ledger takes: with the input tax on MRP, debit note DN1's
+    ' MRP 12.50 keeps its paise under a culture that writes decimals with a comma.
+    <Fact>
+    Public Sub LedgerTaxOpening_MrpWithPaiseUnderDecimalCommaCulture()
+        Execute("update taxplan set taxonrate = 2 where account = 23")
+        Execute("update debitdetail set orgmrp = 12.5 where creditno = 'DN1'")
+        Dim balances As New List(Of String) From {report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, con)}
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        balances.Add(report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, con))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"109.50", "109,50"}, balances)
+    End Sub
+
     ' The printed party ledger and the bank pass book, written to temp3.
     <Fact>
     Public Sub PartyLedgerAndPassBookForPrinting()
