@@ -184,8 +184,8 @@ Partial Public Class PmsRenrevia4
             If IsDBNull(rsledgercr.Fields("mfromtot2").Value) = True Then
                 ledgercr = 0
             Else
-                ' Format with no group separator keeps the text readable by Val later. A culture
-                ' whose decimal mark is not "." would break that.
+                ' Format returns a string in the culture's decimal form, and CDbl reads it back
+                ' below in the same culture.
                 ledgercr = Format(rsledgercr.Fields("mfromtot2").Value, "#########0.00")
             End If
         Else
@@ -272,7 +272,7 @@ Partial Public Class PmsRenrevia4
         ' The net is debits plus purchase side minus credits plus sale side. For example, in the
         ' debit case debits 500.00, purchase side 120.00 and sale side -30.00 give 500 + 120 - (0
         ' + -30) = 650. openingamt is always 0 here.
-        netfreight = Val(totdebit) + Val(openingamt) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
+        netfreight = CDbl(totdebit) + CDbl(openingamt) + CDbl(purchaseside) - (CDbl(ledgercr) + CDbl(saleside))
 
         ' Everything opened on mycn is closed before the connection itself is closed.
         If rsledgercr.State = 1 Then
