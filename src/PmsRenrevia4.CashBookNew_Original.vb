@@ -13,7 +13,7 @@ Partial Public Class PmsRenrevia4
         ' Every runtime error is skipped and execution goes on, so a failing query or field read
         ' leaves cells blank instead of stopping the report.
         On Error Resume Next
-        Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, sqlstr, t_no1, mon, vou, jour, v, drtot, crtot, i, z, rsprint
+        Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, sqlstr, t_no1, mon, vou, jour, v, drtot, crtot, i, z
         Dim pcode As String
         Dim rs, rcbs, rss, rsv, rsj, rsvp, rsvh, rsvc, rsname, rsjit, rsfooter, x, del, tempstring, rsop, lrss, rmon, rvou, rjournal, rfoot, colname, rst, tempvar, day_dr_cr, day_Total, lastrow, t_no, n_fname, vr, nadd
         Dim rcr As Integer

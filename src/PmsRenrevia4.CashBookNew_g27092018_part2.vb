@@ -36,7 +36,7 @@ Partial Public Class PmsRenrevia4
         Dim rsac As ADODB.Recordset
         Dim cno As Object
         Dim mport As Object
-        Dim c, grandcr, granddr, c3, V, m, rvda, lfpresult, daydr, daycr, nms, ncm, si, drt As Object
+        Dim c, grandcr, granddr, c3, V, m, rvda, daydr, daycr, nms, ncm, si, drt As Object
         Dim fpresult As Integer
         Dim i As Integer
         'ADO Variables for New Table journaldetail & journal
