@@ -9,10 +9,10 @@ Imports System.Drawing.Color
 
 Partial Public Class PmsRenrevia4
     Public Function V2Ledger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        ' With On Error Resume Next a failing statement is skipped and the next one runs. A
-        ' missing field or an empty lookup leaves its grid cell or variable unchanged instead of
-        ' stopping the ledger.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row is skipped, and so is a failing step while the grid is filled (a missing field or
+        ' an empty lookup leaves its grid cell or variable unchanged).
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim conn As New ADODB.Connection
         ' One connection serves every query below. It is closed at the end only if it is still
@@ -91,7 +91,9 @@ Partial Public Class PmsRenrevia4
         ' ReturnTaxBalance_p to get the opening balance.
         rset_compdate.Open("select * from company", conn, CursorTypeEnum.adOpenStatic)
         Dim yearstartdate As Date
+        On Error Resume Next
         yearstartdate = rset_compdate.Fields("yearfrom").Value
+        On Error GoTo 0
         Dim obal As Double
         obal = ReturnTaxBalance_p(PC, yearstartdate, p_dt11, Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then
@@ -319,6 +321,7 @@ Partial Public Class PmsRenrevia4
         rset1 = Nothing
         rset1 = New ADODB.Recordset
         rset1.Open(cmd, conn, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
 
         Dim count As Integer

@@ -189,6 +189,14 @@ Public Class LedgerTests
         Assert.Equal("0.00|80.00", String.Join("|", {3, 4}.Select(Function(c) Grid.TextMatrix(RowOf(0, "20/05/24", stock), c))))
     End Sub
 
+    ' A party's ledger body asked of a database that cannot be opened is an error to the caller,
+    ' not an empty ledger (nor a ledger that never ends).
+    <Fact>
+    Public Sub LedgerBodiesByParty_DatabaseThatCannotOpen_Raise()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.V2Ledger_p(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 21, missing, 2))
+    End Sub
+
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
     ' of the same amount: 500 + 1360 + 1360 - 67 - 1000.
     <Fact>
