@@ -5,7 +5,10 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 
     Public Function V6Ledger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim Errlog As New clsPmsErrorLog
         Dim r0, rsm, rsv, rsj As New ADODB.Recordset
         Dim cnt As New ADODB.Connection
@@ -40,8 +43,10 @@ Partial Public Class PmsRenrevia4
         r3.Open(RS, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Dim pname, pcat As String
         If r3.RecordCount > 0 Then
+            On Error Resume Next
             pname = r3.Fields("pname").Value
             pcat = r3.Fields("accounttype").Value
+            On Error GoTo 0
 
         Else
             MsgBox("party Not Found")
@@ -67,11 +72,13 @@ Partial Public Class PmsRenrevia4
         rs16 = Nothing
         rs16 = New ADODB.Recordset
         rs16.Open("select * from company", cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         dt = rs16.Fields("yearfrom").Value
         cdt1 = rs16.Fields("yearfrom").Value
         cdt2 = rs16.Fields("yearto").Value
         Dim openingstock As Double
         openingstock = ReturnOpeningStockValueTotal_p(rs16.Fields("yearfrom").Value, p_dt11, 1, Nothing, Constring) 'gives value of Opstock Quanitity
+        On Error GoTo 0
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True
         End If
@@ -148,6 +155,7 @@ Partial Public Class PmsRenrevia4
         rsmj = Nothing
         rsmj = New ADODB.Recordset
         rsmj.Open(RS, cnt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         If rsmj.RecordCount > 0 Then
             rsmj.MoveFirst()
 
