@@ -4,7 +4,10 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 
     Public Function V3Ledger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim Err1 As New clsPmsErrorLog
         Dim RsMoney, RsVoucher, cnset, RsJournal As New ADODB.Recordset
         Dim Cn As New ADODB.Connection
@@ -61,8 +64,10 @@ Partial Public Class PmsRenrevia4
         rsset.Open(sqlstr, Cn, CursorTypeEnum.adOpenStatic)
 
         If rsset.RecordCount > 0 Then
+            On Error Resume Next
             GroupCode = rsset.Fields("pname").Value
             PartyGroup = rsset.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             Call MsgBox("Party Not Found...!!!")
             Cn.Close()
@@ -72,7 +77,9 @@ Partial Public Class PmsRenrevia4
         CpRs = Nothing
         CpRs = New ADODB.Recordset
         CpRs.Open("select * from company", Cn, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         CompFromDate = CpRs.Fields("yearfrom").Value
+        On Error GoTo 0
 
         Dim valueforbal As Double
 
@@ -249,6 +256,7 @@ Partial Public Class PmsRenrevia4
         rsmjournaldetail = Nothing
         rsmjournaldetail = New ADODB.Recordset
         rsmjournaldetail.Open(sqlstr, Cn, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If rsmjournaldetail.RecordCount > 0 Then
             rsmjournaldetail.MoveFirst()
         End If

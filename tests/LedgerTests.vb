@@ -196,6 +196,7 @@ Public Class LedgerTests
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.ThrowsAny(Of Exception)(Function() report.V2Ledger_p(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 21, missing, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.V6Ledger_p(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 4, missing, 2))
+        Assert.ThrowsAny(Of Exception)(Function() report.V3Ledger_withp(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 8, missing, 2))
     End Sub
 
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
