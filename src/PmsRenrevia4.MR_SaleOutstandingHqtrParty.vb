@@ -2,7 +2,9 @@ Partial Public Class PmsRenrevia4
 
     Public Function MR_SaleOutstandingHqtrParty(ByVal constring As String)
 
-        On Error Resume Next
+        ' A connection, report query or insert that fails raises to the caller. The dialogs are
+        ' read as before, with a failing step skipped, and so is a Null date of a due row.
+        On Error GoTo 0
         Dim BtnValue
         Dim lcDt1
         Dim lcDt2
@@ -58,6 +60,7 @@ Partial Public Class PmsRenrevia4
         'DB Connection
         Dim pmsDB As New ADODB.Connection
         pmsDB.Open(constring)
+        On Error Resume Next
 
         Dim ReportType As String
         Dim RptQry As String
@@ -366,6 +369,7 @@ Partial Public Class PmsRenrevia4
                 RptQry = " Select distinct pname,pcode from (" & DStr & ") order by pname"
         End If
 
+        On Error GoTo 0
         pmsRs2 = Nothing
         pmsRs2 = New ADODB.Recordset
         pmsRs2.Open(RptQry, pmsDB, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -479,7 +483,9 @@ Partial Public Class PmsRenrevia4
 
                 distno = Val(pmsRs2.Fields("districtno").Value.ToString())
 
+                On Error Resume Next
                 invdate = pmsRs2.Fields("Invdt").Value
+                On Error GoTo 0
                 invdatestr = pmsRs2.Fields("Invdate").Value.ToString()
                 HQR = pmsRs2.Fields("HQR").Value.ToString().Replace("'", "''")
                 dueamt = Val(pmsRs2.Fields("Dueamt2").Value.ToString())

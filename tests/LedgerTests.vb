@@ -402,6 +402,14 @@ Public Class LedgerTests
         Assert.Equal(expected, Query("select dstring, dstring3, dstring2, ddouble from temp1 order by dstring, ddate1"))
     End Sub
 
+    ' Asked of a database that cannot be opened, the monthly dues are an error to the caller, not a
+    ' report that ends as if it were done.
+    <Fact>
+    Public Sub MonthlySaleOutstanding_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_SaleOutstandingHqtrParty(missing))
+    End Sub
+
     ' Under a culture that writes decimals with a comma: a due amount keeps its fraction.
     <Fact>
     Public Sub MonthlySaleOutstanding_DecimalCommaCulture()
