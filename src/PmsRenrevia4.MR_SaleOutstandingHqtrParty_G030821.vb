@@ -13,9 +13,10 @@ Partial Public Class PmsRenrevia4
     ''' Nothing.
     ''' </summary>
     Function MR_SaleOutstandingHqtrParty_G030821(ByVal constring As String) As Object
-        ' Every failing statement is skipped and execution continues. A failed query or insert is
-        ' not reported, and the date dictionary can still be returned after it.
-        On Error Resume Next
+        ' A connection, report query or insert that fails raises to the caller, so no date
+        ' dictionary is returned after it. The dialogs are read as before, with a failing step
+        ' skipped, and so is a Null date of a due row.
+        On Error GoTo 0
         Dim dtfrom As Object
         Dim dtto As Object
         Dim dateflage As Object
@@ -64,6 +65,7 @@ Partial Public Class PmsRenrevia4
         Dim ErrorLog As New clsPmsErrorLog
         Dim db1 As New ADODB.Connection
         db1.Open(constring)
+        On Error Resume Next
         Dim record As String
         Dim strString As String
         Dim MainWhere As String
@@ -271,6 +273,7 @@ Partial Public Class PmsRenrevia4
                     MsgBox("SORRY, NO PARTY FOUND.!!, EXITING", MsgBoxStyle.OkOnly)
                 Else
                     SK_FrmCusparty.Close()
+                    On Error GoTo 0
                     str = "Select yearfrom,yearto from company"
                     Mrecord2 = Nothing
                     Mrecord2 = New ADODB.Recordset
@@ -404,7 +407,9 @@ Partial Public Class PmsRenrevia4
                             partyname = MRecord.Fields("Party").Value.ToString()
                             ptyphone = MRecord.Fields("Ph1").Value.ToString()
                             distno = Val(MRecord.Fields("districtno").Value.ToString())
+                            On Error Resume Next
                             invdt = CDate(MRecord.Fields("Invdt").Value)
+                            On Error GoTo 0
                             invmonth = MRecord.Fields("Invdate").Value.ToString()
                             hqrname = MRecord.Fields("HQR").Value.ToString()
                             dueamt = Val(Convert.ToString(MRecord.Fields("Dueamt2").Value, System.Globalization.CultureInfo.InvariantCulture))

@@ -408,6 +408,7 @@ Public Class LedgerTests
     Public Sub MonthlySaleOutstanding_DatabaseThatCannotOpen_Raises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.ThrowsAny(Of Exception)(Function() report.MR_SaleOutstandingHqtrParty(missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_SaleOutstandingHqtrParty_G030821(missing))
     End Sub
 
     ' Under a culture that writes decimals with a comma: a due amount keeps its fraction.
