@@ -488,13 +488,13 @@ Partial Public Class PmsRenrevia4
                 On Error GoTo 0
                 invdatestr = pmsRs2.Fields("Invdate").Value.ToString()
                 HQR = pmsRs2.Fields("HQR").Value.ToString().Replace("'", "''")
-                dueamt = Val(pmsRs2.Fields("Dueamt2").Value.ToString())
+                dueamt = Val(Convert.ToString(pmsRs2.Fields("Dueamt2").Value, System.Globalization.CultureInfo.InvariantCulture))
 
                 Dim tempacc As String = ""
                 If mAccs <> "" Then
                     tempacc = mAccs.Replace("'", "")
                 End If
-                insertsql = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble,dstring4) values ('" & lpartyname & "','" & cityphone & "'," & distno & ",'" & invdate & "','" & invdatestr & "','" & HQR & "'," & dueamt & ",'" & tempacc & "')"
+                insertsql = "insert into temp1(dstring,dstring1,dinteger,ddate1,dstring2,dstring3,ddouble,dstring4) values ('" & lpartyname & "','" & cityphone & "'," & distno & ",'" & invdate & "','" & invdatestr & "','" & HQR & "'," & Str(dueamt) & ",'" & tempacc & "')"
 
 
                 pmsDB.Execute(insertsql)

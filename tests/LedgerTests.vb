@@ -422,6 +422,13 @@ Public Class LedgerTests
         report.MR_SaleOutstandingHqtrParty_G030821(con)
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
         Assert.Equal({"Eta Pharmacy|800", "Zeta Chemists|600.5", "Zeta Chemists|500"}, Query("select dstring, ddouble from temp1 order by dstring, ddate1"))
+        DialogAnswers.Dates("01.10.2024", "31.10.2024")
+        DialogAnswers.PickGrids(grid1:={"SALE"}, grid2:={"North", "South"}, grid3:={"SA"})
+        DialogAnswers.Pick("Zeta Chemists", "Eta Pharmacy")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        report.MR_SaleOutstandingHqtrParty(con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"Eta Pharmacy|800", "Zeta Chemists|600.5", "Zeta Chemists|500"}, Query("select dstring, ddouble from temp1 order by dstring, ddate1"))
     End Sub
 
     ' Unpaid credit sales under their due dates, party totals and the grand total.
