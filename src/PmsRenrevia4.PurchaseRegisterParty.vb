@@ -14,9 +14,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Function PurchaseRegisterParty(ByVal Form11 As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As DateTime, ByVal cddt2 As DateTime, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' Any runtime error skips to the next statement, so a failed query or grid read does not
-        ' stop the report.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller; after it, a failed query or grid
+        ' read (a missing company row) skips to the next statement and does not stop the report.
+        On Error GoTo 0
         Dim errs As New clsPmsErrorLog
 
 
@@ -64,6 +64,7 @@ Partial Public Class PmsRenrevia4
         tblst = Nothing
         tblst = New ADODB.Recordset
         tblst.Open(tsql, rk_cn3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
 
         cdt1 = cddt1

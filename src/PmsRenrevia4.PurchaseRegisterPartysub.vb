@@ -6,7 +6,9 @@ Imports Microsoft.VisualBasic.Compatibility
 Partial Public Class PmsRenrevia4
     Public Sub PurchaseRegisterPartysub(ByVal Form11 As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal mr As Object, ByVal choicedate As Object, ByVal calon As Object, ByVal P_Tax As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
 
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field, a missing parameter row) is skipped.
+        On Error GoTo 0
 
         Dim mSql As Object
         Dim TaxStr As Object
@@ -160,6 +162,7 @@ Partial Public Class PmsRenrevia4
         End If
 
         RsSupplier.Open("select party.* from  party where accounttype=2 order by pname", mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         If RsSupplier.RecordCount > 0 Then
             RsSupplier.MoveFirst()
         End If
@@ -389,12 +392,14 @@ Partial Public Class PmsRenrevia4
             If rsBill.State = 1 Then
                 rsBill.Close()
             End If
+            On Error GoTo 0
             rsBill.Open("select purchase.* from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & TaxStr & ") and pcode=" & LTrim(RTrim(Str(PartyCode1))) & ")", mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             If prsBILL.State = 1 Then
                 prsBILL.Close()
             End If
             prsBILL.Open("select sum(gross) as aa1, count(*) as nobill from  purchase where ((" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " #) and  Purchase.sno in (" & TaxStr & ") and pcode=" & LTrim(RTrim(Str(PartyCode1))) & ")", mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            On Error Resume Next
 
             If rsBill.RecordCount > 0 Then
                 rsBill.MoveFirst()

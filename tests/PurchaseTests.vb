@@ -132,6 +132,20 @@ Public Class PurchaseTests
         Assert.False(HasRow("Sigma Agencies, Satara"))
     End Sub
 
+    ' On a database that cannot be opened the supplier-wise register raises, from its entry and from the
+    ' register body, instead of returning an empty register or spinning over its unopened queries.
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = Constring.Replace("pms17.accdb", "missing.accdb")
+        Dim report As New PmsRenrevia4
+        report.retval11 = New ListDictionary
+        Dim DispRecord(100, 30) As Object
+        DialogAnswers.Reset()
+        DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, text1:="0")
+        Assert.Throws(Of InvalidOperationException)(Function() report.PurchaseRegisterParty(Form, missing, True, June1, June30, 0, DispRecord, "admin"))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.PurchaseRegisterPartysub(Form, missing, "06/01/2024", "06/30/2024", June1, June30, 0, "sdate", 2, "23,24", "admin"))
+    End Sub
+
     ' Under a culture that writes decimals with a comma, Omega's CGST (47.50) keeps its paise.
     <Fact>
     Public Sub PurchaseRegisterSupplierWise_DecimalCommaCulture()
