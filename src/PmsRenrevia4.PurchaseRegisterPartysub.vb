@@ -486,7 +486,7 @@ Partial Public Class PmsRenrevia4
                     If rsBill1.State = 1 Then
                         rsBill1.Close()
                     End If
-                    rsBill1.Open("select purchasedetail.* from  purchasedetail  where sno ='" & LTrim(RTrim(SNO11)) & "'", mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                    rsBill1.Open("select purchasedetail.* from  purchasedetail  where sno ='" & Replace(LTrim(RTrim(SNO11)), "'", "''") & "'", mCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     If rsBill1.RecordCount > 0 Then
                         rsBill1.MoveFirst()
                     End If
@@ -513,7 +513,7 @@ Partial Public Class PmsRenrevia4
 
                         TotalFreeDis = TotalFreeDis + item_RATE * item_TAXINQTY
 
-                        mSql = "select distinct taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" + LTrim(RTrim(item_PERC)) + "' order by orderby"
+                        mSql = "select distinct taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" + Replace(LTrim(RTrim(item_PERC)), "'", "''") + "' order by orderby"
 
                         If rstaxplan.State = 1 Then
                             rstaxplan.Close()

@@ -178,6 +178,20 @@ Public Class PurchaseTests
         Assert.Equal("2.00", Cell("Zeta Traders, Pune", "Purchase Cess"))
     End Sub
 
+    ' Sigma's bill under a receipt number and a tax plan named with an apostrophe still gets its 168.00 of
+    ' Input SGST (the line and plan queries failed on the quote and the register spun over them).
+    <Fact>
+    Public Sub PurchaseRegisterSupplierWise_ApostropheInReceiptNoAndPlanName()
+        Dim cn As New ADODB.Connection
+        cn.Open(Constring)
+        cn.Execute("update taxplan set taxname = 'PUR12 MRP''s' where taxname = 'PUR12M'")
+        cn.Execute("update purchasedetail set taxper = 'PUR12 MRP''s', sno = 'P''1502' where sno = 'P1502'")
+        cn.Execute("update purchase set sno = 'P''1502' where sno = 'P1502'")
+        cn.Close()
+        Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Input CGST", "Input SGST"}, text1:="0"))
+        Assert.Equal("168.00", Cell("Sigma Agencies, Satara", "Input SGST"))
+    End Sub
+
     <Fact>
     Public Sub PurchaseRegisterSupplierDetail_EachLineStartsItsPlanAfresh()
         AddZetaBillOnPlanSurx()
