@@ -3,7 +3,9 @@ Imports VB = Microsoft.VisualBasic
 Partial Public Class PmsRenrevia4
 
     Public Sub SalesRegisterDateWise_Works28112020(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal qtype As Integer, ByVal p_tprod As String, ByVal calon As Integer, ByVal ti As Object, ByVal h_cdt1 As Date, ByVal trtax As Boolean, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field, a missing parameter row) is skipped.
+        On Error GoTo 0
         Dim mdb = New PmsErrorLog.clsPmsErrorLog
         Dim Mycon As New ADODB.Connection
         Mycon.Open(constring)
@@ -138,7 +140,9 @@ Partial Public Class PmsRenrevia4
         rec1 = Nothing
         rec1 = New ADODB.Recordset
         rec1.Open(p_stkdt0, Mycon, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         pzsize = rec1.Fields("billseriessize").Value
+        On Error GoTo 0
         If Not IsNothing(rec1) Then
             If rec1.State = 1 Then rec1.Close()
             rec1 = Nothing
@@ -161,6 +165,7 @@ Partial Public Class PmsRenrevia4
         rec9 = Nothing
         rec9 = New ADODB.Recordset
         rec9.Open(p_stkdti, Mycon, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         vv1 = ""
         f1name = " "
         Do While rec9.EOF <> True
@@ -443,7 +448,9 @@ Partial Public Class PmsRenrevia4
             End If
             rec7 = Nothing
             rec7 = New ADODB.Recordset
+            On Error GoTo 0
             rec7.Open(p_stkdt0, Mycon, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             lineno = 1
             If rec6.RecordCount > 0 Then
                 rec6.MoveFirst()

@@ -142,6 +142,14 @@ Public Class SalesTests
         Assert.Equal("144,11", Cell("TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
+    ' The date-wise register kept from November 2020, on a database that cannot be opened: it raises instead
+    ' of spinning over its unopened queries.
+    <Fact>
+    Public Sub SalesRegisterDateWise_Works28112020_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Sub() report.SalesRegisterDateWise_Works28112020(form, missing, "10/01/2024", "10/31/2024", #10/1/2024#, #10/31/2024#, 1, "'A','B','T'", 3, 1, #10/1/2024#, True, "admin"))
+    End Sub
+
     ' One row per party with its sales, transfers out (posted only) and tax per tax account.
     <Fact>
     Public Sub SalesRegisterPartyWise()
