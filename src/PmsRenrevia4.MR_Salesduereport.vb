@@ -1,6 +1,8 @@
 Partial Public Class PmsRenrevia4
     Public Sub MR_Salesduereport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_tprod As String, ByVal LoginOperator As String)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
 
         Dim CErrMsg As New clsPmsErrorLog
 
@@ -35,6 +37,7 @@ Partial Public Class PmsRenrevia4
         rs = Nothing
         rs = New ADODB.Recordset
         rs.Open(str, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         rc = rs.RecordCount
         ReDim p_prev_gross(rc)
         ReDim p_gross(rc)
@@ -90,7 +93,9 @@ Partial Public Class PmsRenrevia4
 
         rs = Nothing
         rs = New ADODB.Recordset
+        On Error GoTo 0
         rs.Open(str, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
         r = 2
         Dim p_prevName, pname As String

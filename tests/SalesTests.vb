@@ -150,6 +150,14 @@ Public Class SalesTests
         Assert.Throws(Of InvalidOperationException)(Sub() report.SalesRegisterDateWise_Works28112020(form, missing, "10/01/2024", "10/31/2024", #10/1/2024#, #10/31/2024#, 1, "'A','B','T'", 3, 1, #10/1/2024#, True, "admin"))
     End Sub
 
+    ' The sales-due report that Sales Outstanding runs, on a database that cannot be opened: it raises instead
+    ' of spinning over its unopened queries.
+    <Fact>
+    Public Sub SalesDueReport_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_Salesduereport(form, missing, "08/01/2024", "10/31/2024", #8/1/2024#, #10/31/2024#, "3001,3002", "admin"))
+    End Sub
+
     ' One row per party with its sales, transfers out (posted only) and tax per tax account.
     <Fact>
     Public Sub SalesRegisterPartyWise()
