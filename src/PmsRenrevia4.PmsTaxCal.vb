@@ -4,7 +4,9 @@ Partial Public Class PmsRenrevia4
     ''' the tax from rows whose account equals acname.
     ''' </summary>
     Public Function PmsTaxCal(ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Double, ByVal acname As Integer, ByVal ddd As Double, ByVal RsDis As Double, Optional ByVal Actualrate As Double = 0, Optional ByVal KotAmt As Double = 0, Optional ByVal jkonamt As Double = 0, Optional ByVal constring As String = "")
-        On Error Resume Next
+        ' A connection or plan query that cannot open raises to the caller instead of a tax of 0; a
+        ' NULL field in a plan row or a missing parameter row is skipped.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim xtaxcon As New ADODB.Connection
         xtaxcon.Open(constring)
@@ -37,6 +39,7 @@ Partial Public Class PmsRenrevia4
         ' later rows build on tax totals gathered from earlier rows, so the order changes the
         ' result.
         xtaxplan.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", xtaxcon, 3)
+        On Error Resume Next
 
         If xtaxplan.RecordCount <= 0 Then
             If xtaxcon.State = 1 Then xtaxcon.Close()

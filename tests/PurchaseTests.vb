@@ -72,6 +72,14 @@ Public Class PurchaseTests
         Assert.Equal({"1250.00", "52.50", "810.00", "134.40", "2267.40"}, {Grid.TextMatrix(total, tax5 - 1), Grid.TextMatrix(total, tax5), Grid.TextMatrix(total, tax12 - 1), Grid.TextMatrix(total, tax12), Grid.TextMatrix(total, ColOf("GROSS"))})
     End Sub
 
+    ' The tax of a line, as the register asks for it, on a database that cannot be opened: it raises instead of
+    ' returning no tax.
+    <Fact>
+    Public Sub PurchaseRegisterAc_LineTaxOnADatabaseThatCannotOpen_Raises()
+        Dim missing As String = Constring.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Function() New PmsRenrevia4().PmsTaxCal(100, 150, 5, 0, 0, "GST12", 0, 23, 0, 0, 0, 0, 0, missing))
+    End Sub
+
     <Fact>
     Public Sub PurchaseRegisterAc_OnAmountFollowsTheMrpPlan_AndZeroRatedLinesCanBeLeftOut()
         Run("PurchaseRegisterR_MAIN", Sub() AnswerPurchaseRegisterR({"PURCHASE"}, "ON AMT", {"CASH PURCHASE", "CREDIT PURCHASE"}, options:={"WITHOUT ZERO RATED TAX"}, taxQty:=True))
