@@ -10,9 +10,9 @@ Partial Public Class PmsRenrevia4
     ''' those queries are skipped.
     ''' </summary>
     Public Function MR_ReturnRoundBalance_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Any failing statement is skipped and execution carries on, so a failed query or missing
-        ' field does not stop the total being built.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no balance built from partial
+        ' sums is returned in its place. A missing company row or a NULL opening is skipped.
+        On Error GoTo 0
         Dim strsql As Object
         Dim stm As Object
         Dim purchaseamt As Object
@@ -92,9 +92,11 @@ Partial Public Class PmsRenrevia4
             Return MR_ReturnRoundBalance_ORG
         End If
         dt2 = cdtt2
+        On Error Resume Next
         dt1 = mtot22.Fields("yearfrom").Value
         ' Opening balance is debit minus credit, e.g. dropening 500, cropening 200 gives 300.
         openingbal = mtot23.Fields("dropening").Value - mtot23.Fields("cropening").Value
+        On Error GoTo 0
         ' If the financial year begins after the range end, only the opening balance applies. It
         ' is returned as a plain number, not a formatted string.
         If dt1 > cdtt2 Then
