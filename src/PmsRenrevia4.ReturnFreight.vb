@@ -12,9 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Function ReturnFreight(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional ByVal constring As String = "") As Object
 
-        ' Every failing statement is skipped. A bad connection string, a failed query or a missing
-        ' field does not raise; the totals it would have set stay at their zero defaults.
-        On Error Resume Next
+        ' A bad connection string or a failed query raises its error to the caller, so no net
+        ' amount built from zero totals is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
 
         Dim cl333 As New ADODB.Connection
         ' The connection is opened even when both recordsets are passed in, because every total
@@ -149,7 +149,9 @@ Partial Public Class PmsRenrevia4
         Else
 
             tt2 = cdtt2
+            On Error Resume Next
             yearfd = g33.Fields("yearfrom").Value
+            On Error GoTo 0
 
             ' A start date before the financial year start is not calculated. rd1 is never
             ' assigned, so this path returns 0 unformatted.

@@ -321,6 +321,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirect(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRoundBalance_ORG(missing, 8, #4/1/2024#, #5/31/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , missing))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
