@@ -40,7 +40,9 @@ Partial Public Class PmsRenrevia4
         End Function
 
         Public Function FillTable(ByVal query As String, ByVal constr As String) As DataTable
-            On Error Resume Next
+            ' A query that cannot run raises its error to the caller instead of returning an empty
+            ' table.
+            On Error GoTo 0
 
             Dim dt As DataTable = New DataTable
 
@@ -52,7 +54,9 @@ Partial Public Class PmsRenrevia4
         End Function
 
         Sub New(ByVal con As String, ByVal cdtt As Date, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-            On Error Resume Next
+            ' A table that cannot be loaded raises its error to the caller, so no balance is worked
+            ' out over an empty table. A missing company row is skipped.
+            On Error GoTo 0
 
             dtParty = New DataTable
             dtCompany = New DataTable
@@ -69,7 +73,9 @@ Partial Public Class PmsRenrevia4
             Str = "Select sum((quantity+quantityfree) *purchaserate) As ss2 from prodstockopening "
             dtprodstockopening = FillTable(Str, con)
 
+            On Error Resume Next
             ccdt1 = dtCompany.Rows(0).Item("yearfrom")
+            On Error GoTo 0
 
             Dim cdtt1 As Date = cdtt.AddDays(-1)
 
