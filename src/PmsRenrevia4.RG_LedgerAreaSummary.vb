@@ -1,12 +1,15 @@
 Partial Public Class PmsRenrevia4
 
     Sub RG_LedgerAreaSummary(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim i, k(), Acode, j As Integer
         Dim clsObj As New clsPmsErrorLog
         Dim sqlstr As String
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
         Dim apg_Rs As New ADODB.Recordset, cltot As Double
         Dim CalDrAmt, CalCrAmt As Double, Row, Sr As Integer
         Dim Alternate As Integer
@@ -124,6 +127,7 @@ Partial Public Class PmsRenrevia4
 
         apg_Rs = Nothing
         apg_Rs = New ADODB.Recordset
+        On Error GoTo 0
         apg_Rs.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
         cnt = apg_Rs.RecordCount
 
@@ -134,6 +138,7 @@ Partial Public Class PmsRenrevia4
         rs2 = Nothing
         rs2 = New ADODB.Recordset
         rs2.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         Do While Not rs2.EOF
             AreaNo = rs2.Fields("areano").Value
@@ -142,7 +147,9 @@ Partial Public Class PmsRenrevia4
 
             rs1 = Nothing
             rs1 = New ADODB.Recordset
+            On Error GoTo 0
             rs1.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
 
             If rs1.RecordCount > 0 Then
 

@@ -344,6 +344,13 @@ Public Class LedgerTests
         Assert.Equal("South|0.00 DR|1700.00|500.00|1200.00 DR", Cells(0, "102", 2, 6, 7, 8, 9))
     End Sub
 
+    ' The summary asked of a database that cannot be opened is an error to the caller, not an
+    ' empty report.
+    <Fact>
+    Public Sub AreaPartyLedgerSummary_DatabaseThatCannotOpen_Raises()
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_LedgerAreaSummary(form, con.Replace("pms17.accdb", "missing.accdb"), "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "1", "admin"))
+    End Sub
+
     ' SUMMARY over two areas writes the second area's heading on its own row after the first
     ' area's total (not "Hills" on City's "TOTAL : 9" row).
     <Fact>
