@@ -36,9 +36,9 @@ Partial Public Class PmsRenrevia4
                                         ByVal Free1 As Double, ByVal Dis1 As Double, ByVal acc_name As String, _
                                         ByVal P_Tax As String) As Object
 
-        ' Any failing step is skipped and the loop goes on, so a bad column or query yields
-        ' whatever total has built up by then.
-        On Error Resume Next
+        ' A connection or tax query that cannot open raises to the caller. A failing step in the
+        ' loop (a NULL field) is skipped, and the loop goes on.
+        On Error GoTo 0
         Dim OK, V_Amount, TaxAmt, b_before, r1, value1, LessPer, frt, dis, surchg, surchgb
         Dim surchg1, checkflag, disper1, value2, disamt1, checkflag1, value21, bef1, mar1, V_Net, LoadingAmt
         Dim LoadingOnTotalAmt, Loading, V_EDU_TAX1, V_H_EDU_TAX1, aftbef, bef2, surchgAmt, surchg2
@@ -86,6 +86,7 @@ Partial Public Class PmsRenrevia4
         strP_tax = "select taxplan.* from taxplan where taxname = '" & Replace(acc_name, "'", "''") & "'" & " and account in (" & accountList & ") " & "order by orderby asc"
 
         rsTax.Open(strP_tax, conbd, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         Loading = 0
 
         If rsTax.State = 1 Then

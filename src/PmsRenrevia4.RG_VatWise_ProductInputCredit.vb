@@ -3,7 +3,9 @@ Partial Public Class PmsRenrevia4
         Dim myProcess, mPrevtax As Object
         Dim OpeningCol As Integer
         Dim AmGtotalPur, AmGtotalMrp, AmGtotalDis, AmGtotalTax, AmGrdGtotal As Double
-        On Error Resume Next
+        ' A database or company file that cannot open raises to the caller; a failing step after
+        ' that (a NULL field) is skipped.
+        On Error GoTo 0
         Dim sql, sql1, strsql, mTaxSql, taxstring, mHeader, mCol, mColNo, sqlOpening As Object
         Dim sql2, sql3, sql4, sql5, sql6, sql7, sql8, sql9, sql10, sql11, sql12, sql13, sql14, sql15, sql16, sql17, sql18, sql19, sql20, sql21, sql22 As Object
         Dim sqls, mRow, MDSno, mMessage, mpname, mTaxname, mSnoSql, msp1, mTakeQty, mTakeAmt, mTakeDis As Object
@@ -21,6 +23,7 @@ Partial Public Class PmsRenrevia4
         If r_CnnStr <> "" Then
             ConnectionCompany.Open(r_CnnStr)
         End If
+        On Error Resume Next
 
         sql = "select distinct taxper from (purchasedetail left join purchase on purchase.sno=purchasedetail.sno) where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# group by purchasedetail.pno1,batchno,purchasedetail.taxper"
         sql1 = "select distinct taxper from (transferindetail left join transferin on transferindetail.sno=transferin.sno) where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  postinginreport=true group by transferindetail.pno1,batchno,transferindetail.taxper"

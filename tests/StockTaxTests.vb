@@ -133,6 +133,16 @@ Public Class StockTaxTests
         Assert.Equal(50.0, CDbl(report.RG_ReturnTaxValue(con, 100, 0, 10, 0, 0, "DED", "23,24")))
     End Sub
 
+    ' The tax of a line, and the input credit report, asked of a database (or company file) that
+    ' cannot be opened are an error to the caller, not a zero tax or an endless loop.
+    <Fact>
+    Public Sub ReturnTaxValue_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.RG_ReturnTaxValue(missing, 100, 0, 10, 0, 0, "GST12", "23,24"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_VatWise_ProductInputCredit(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "23,24", ""))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_VatWise_ProductInputCredit(form, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "23,24", missing))
+    End Sub
+
     ' The stock register of a product, day by day: purchases in, credit note and transfer in
     ' as other in, sales out (the 5 free of SA1 too) and the debit note as other out.
     <Fact>
