@@ -5,12 +5,13 @@ Partial Public Class PmsRenrevia4
     Public Sub RG_GstInputOutput_Original(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
 
 
-        ' Any failing statement is skipped and the next one runs. A failed query or grid call
-        ' therefore leaves its cells as they were instead of raising an error.
-        On Error Resume Next
+        ' A database that cannot open raises to the caller. After that any failing statement is
+        ' skipped and the next one runs, so a failed query or grid call leaves its cells as they were.
+        On Error GoTo 0
         Dim str2 As Object
         Dim cconn1 As New ADODB.Connection
         cconn1.Open(constring)
+        On Error Resume Next
 
         Dim rsmf As ADODB.Recordset
 

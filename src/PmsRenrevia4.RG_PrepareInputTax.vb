@@ -1,7 +1,9 @@
 Partial Public Class PmsRenrevia4
 
     Public Sub RG_PrepareInputTax(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller; a failing step while the
+        ' rows are worked out (a NULL field) is skipped.
+        On Error GoTo 0
         Dim myerr As New clsPmsErrorLog
         Dim db As New ADODB.Connection
 
@@ -64,6 +66,7 @@ Partial Public Class PmsRenrevia4
         stqry = strsql1 & " union all " & strsql2 & " union all " & strsql3 & " union all " & strsql4
 
         rst2.Open(stqry, db, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         If rst2.RecordCount = 0 Then GoTo CloseAll
         While Not rst2.EOF

@@ -78,6 +78,15 @@ Public Class StockTaxTests
         Assert.Equal("240.00", Cell("GRAND TOTAL", "TAX-JUN 24", 2))
     End Sub
 
+    ' A database that cannot be opened is an error to the caller, not a month grid of zeros, nor a
+    ' temp4 filled from nothing (the report's earlier form and the input tax step).
+    <Fact>
+    Public Sub MonthlyGstInputOutput_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_GstInputOutput_Original(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareInputTax(missing, "04/01/2024", "04/30/2024"))
+    End Sub
+
     ' The sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
