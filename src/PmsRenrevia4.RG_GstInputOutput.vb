@@ -12,10 +12,13 @@ Partial Public Class PmsRenrevia4
 	Function RG_GstInputOutput(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "") As Object
 
 
-		On Error Resume Next
+		' A database that cannot open raises to the caller; a failing step after that (a missing
+		' company row) is skipped.
+		On Error GoTo 0
 		Dim clsPmsErrorLogXX As New clsPmsErrorLog
 		Dim cn As New Connection
 		cn.Open(constring)
+		On Error Resume Next
 		cdt1 = cddt1
 		cdt2 = cddt2
 

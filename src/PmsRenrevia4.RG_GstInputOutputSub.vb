@@ -6,10 +6,10 @@ Partial Public Class PmsRenrevia4
 	
 	Public Sub RG_GstInputOutputSub(ByRef myform As Object, ByRef constring As Object, ByRef p_Dt1 As String, ByRef p_Dt2 As String, ByRef cdt1 As Date, ByRef cdt2 As Date, ByRef LoginOperator As Object, Optional ByRef RptMenuPath As String = "", Optional ByRef RptLegend As String = "")
 		
-		' Any failing statement is skipped and execution goes on at the next line. A query that
-		' fails leaves cells unwritten or holding stale recordset values instead of stopping the
-		' report.
-		On Error Resume Next
+		' A connection, the input tax step or the purchase account query that cannot open raises to
+		' the caller. After that a failing statement (a NULL field) is skipped and execution goes on
+		' at the next line.
+		On Error GoTo 0
 		Dim cn As ADODB.Connection
 		
 		Dim e, g, o, s, ival, fval, sval, dt4, dt5, txt, utxt, mval, e1 As Object
@@ -103,6 +103,7 @@ Partial Public Class PmsRenrevia4
 		' Open with no argument reuses the connection string kept from the first Open.
 		cn.Open()
 		rs1.Open(txt, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		
 		' A True return ends the report at once. Rows already written stay in the grid, and no
 		' user log is written.
