@@ -1,7 +1,9 @@
 Partial Public Class PmsRenrevia4
 
     Public Sub RG_PrepareOutputTax_Original(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller; a failing step while the
+        ' rows are worked out (a NULL field) is skipped.
+        On Error GoTo 0
         If InStr("" & P_Dt1, "#") > 0 OrElse InStr("" & P_Dt2, "#") > 0 Then Exit Sub
         Dim Conn As New ADODB.Connection
         Conn.Open(constring)
@@ -85,6 +87,7 @@ Partial Public Class PmsRenrevia4
         query4 = query1 & " union all " & query2 & " union all " & query23 & " union all " & query24 _
             & " union all " & query3a & " union all " & query3
         rsTemp.Open(query4, Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
         If rsTemp.RecordCount = 0 Then GoTo AdvanceTax
 
@@ -264,7 +267,9 @@ AdvanceTax:
         query23 = "SELECT Mjournal.mdate,party.pname,party.pcode, Mjournal.AdvanceTaxOnAmount, Mjournal.AdvanceTaxAmount as taxamt FROM (([Mjournal] INNER JOIN taxplan ON Mjournal.TaxPlanAdvance = taxplan.taxname) INNER JOIN party ON taxplan.account = party.pcode) INNER JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where GSTTYPE=1 and isAdvancePayment=1 and mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
         If rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
+        On Error GoTo 0
         rsTemp.Open(query & " UNION ALL " & query1 & " UNION ALL " & query2 & " UNION ALL " & query23, Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
 
         Do While Not rsTemp.EOF

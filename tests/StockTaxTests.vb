@@ -79,7 +79,8 @@ Public Class StockTaxTests
     End Sub
 
     ' A database that cannot be opened is an error to the caller, not a month grid of zeros, nor a
-    ' temp4 filled from nothing (the report, its body, its earlier form and the input tax step).
+    ' temp4 filled from nothing (the report, its body, its earlier form and the input and earlier
+    ' output tax steps).
     <Fact>
     Public Sub MonthlyGstInputOutput_DatabaseThatCannotOpen_Raises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
@@ -87,6 +88,7 @@ Public Class StockTaxTests
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_GstInputOutputSub(form, missing, "04/01/2024", "04/30/2024", #4/1/2024#, #4/30/2024#, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_GstInputOutput_Original(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareInputTax(missing, "04/01/2024", "04/30/2024"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareOutputTax_Original(missing, "04/01/2024", "04/30/2024"))
     End Sub
 
     ' The sale based report of one file, with detail: per month the output tax, the input tax at
