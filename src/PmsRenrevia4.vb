@@ -1,6 +1,8 @@
 Partial Public Class PmsRenrevia4
     Function ReturnOpeningStock(ByVal pco As Long, ByVal cdtt As Date, ByVal constring As String, Optional ByVal Gname As String = "", Optional ByVal BATCH_NO As String = "") As Object
-        On Error Resume Next
+        ' A connection or stock query that cannot open, or a missing company row, raises to the
+        ' caller, so no partial or zero stock is returned in its place.
+        On Error GoTo 0
         '***************************************************************************
 
         Dim ClsErr As New clsPmsErrorLog

@@ -581,4 +581,10 @@ Public Class StockTaxTests
         Assert.Equal(300.0, CDbl(report.ReturnOpeningStock(1, #5/1/2024#, con)))
         Assert.Equal(100.0, CDbl(report.ReturnOpeningStock(1, #4/1/2024#, con)))
     End Sub
+
+    ' A database that cannot be opened is an error to the caller, not an opening stock of 0.
+    <Fact>
+    Public Sub OpeningStockOnAMissingDatabaseRaises()
+        Assert.Throws(Of InvalidOperationException)(Function() report.ReturnOpeningStock(1, #5/1/2024#, con.Replace("pms17.accdb", "missing.accdb")))
+    End Sub
 End Class
