@@ -16,7 +16,9 @@ Partial Public Class PmsRenrevia4
                                   Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", _
                                   Optional ByVal letterformat As Integer = 0)
 
-        On Error Resume Next
+        ' A connection or register query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (an empty balance query, a field the row does not carry) is skipped.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim frptcon As New Connection
         frptcon.Open(constring)
@@ -85,6 +87,7 @@ Partial Public Class PmsRenrevia4
         rsstk = Nothing
         rsstk = New Recordset
         rsstk.Open("select GodownName,GodownNo from Godown ORDER BY GodownName", frptcon, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If rsstk.RecordCount > 0 Then
             tmpgrpcnt = 0
             tmpgrpcnt = rsstk.RecordCount
@@ -193,6 +196,7 @@ Partial Public Class PmsRenrevia4
                 End If
                 rs = Nothing
                 rs = New Recordset
+                On Error GoTo 0
                 rs.Open(tmpsql1, frptcon, CursorTypeEnum.adOpenStatic)
                 dtval = ""
                 If rs.RecordCount > 0 Then
@@ -216,6 +220,7 @@ Partial Public Class PmsRenrevia4
                         newentry = True
                     End If
                 End If
+                On Error Resume Next
                 invno = "" : csno = "" : newkey = "" : oldkey = ""
                 If rs.RecordCount > 0 Then
                     Do While Not rs.EOF
@@ -252,7 +257,9 @@ Partial Public Class PmsRenrevia4
                             If rstmpbal.State = 1 Then rstmpbal.Close()
                             rstmpbal = Nothing
                             rstmpbal = New Recordset
+                            On Error GoTo 0
                             rstmpbal.Open(tmpsqlop, frptcon, CursorTypeEnum.adOpenStatic)
+                            On Error Resume Next
                             qtyopbal = 0
                             If Not IsDBNull(rstmpbal.Fields("op_qty").Value) Then
                                 qtyopbal = Val(rstmpbal.Fields("op_qty").Value)
@@ -267,7 +274,9 @@ Partial Public Class PmsRenrevia4
                         tmpsql18 = "select PNO1,sum(temp) as temp from (" & tmpsql1c & " union all " & tmpsql18 & ") GROUP BY PNO1"
                         rsminv = Nothing
                         rsminv = New Recordset
+                        On Error GoTo 0
                         rsminv.Open(tmpsql18, frptcon, CursorTypeEnum.adOpenStatic)
+                        On Error Resume Next
                         atm = mpno2(i)
                         If atm <> btm Then
                             If cont > 1 Then

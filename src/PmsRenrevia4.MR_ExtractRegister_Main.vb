@@ -7,15 +7,17 @@ Partial Public Class PmsRenrevia4
                           ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
 
 
-        ' Any failing statement is skipped and execution continues with the next one, so a failed
-        ' query leaves its recordset closed; the State checks further down rely on that.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. After it, any failing statement is
+        ' skipped and execution continues with the next one, so a failed query leaves its recordset
+        ' closed; the State checks further down rely on that.
+        On Error GoTo 0
         Dim ccnt As Object
         Dim errlog As New clsPmsErrorLog
 
         Dim cn1 As New ADODB.Connection
 
         cn1.Open(constring)
+        On Error Resume Next
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
 
