@@ -7,9 +7,9 @@ Partial Public Class PmsRenrevia4
     ''' shown. myform is late-bound and must expose MSHFlexGrid1, Label3, Text and Show.
     ''' </summary>
     Public Sub StockReconciliationAllBreakage(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal LoginOperator As String, ByVal RptMenuPath As Object, ByVal RptLegend As Object, Optional ByVal letterformat As Int32 = 0)
-        ' Every runtime error is skipped and execution continues with the next statement, so the
-        ' grid is shown and the user log written even when a query fails.
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller, so no empty grid
+        ' is shown and logged; a failing step while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim returnvalue As Long
         Dim rowwise As Integer
         Dim classobject As PmsRenreviaNet.clsPmsErrorLog = New PmsRenreviaNet.clsPmsErrorLog
@@ -315,6 +315,7 @@ Partial Public Class PmsRenrevia4
         Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) group by breakagedetail.pno1,pname order by pname,breakagedetail.pno1"
 
         rs3.Open(sqlBreakage, cn, 3, -1)
+        On Error Resume Next
 
         If rs1.RecordCount > 0 Then
             rs1.MoveFirst()
@@ -400,6 +401,7 @@ Partial Public Class PmsRenrevia4
             ' Packing is shown as pack1 X pack2, with the leading space from Str trimmed off each
             ' part.
             myform.MSHFlexGrid1.set_TextMatrix(rowwise, 2, LTrim(RTrim(Str(rs.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(rs.Fields("pack2").Value))))
+            On Error GoTo 0
             ' Opening stock is every 'B' or 'E' movement dated strictly before cdt1. Credit,
             ' replace-in, sales, pack and transfer returns and breakage add to it; debit notes
             ' subtract. The period queries use between, which includes both cdt1 and cdt2, so a
@@ -427,6 +429,7 @@ Partial Public Class PmsRenrevia4
             query = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "#) and pno1 = " & LTrim(Str(returnvalue))
             If rs20.State = 1 Then rs20.Close()
             rs20.Open(query, cn, 3, -1)
+            On Error Resume Next
 
             ' SUM over no matching rows returns Null, so each field is tested with IsDBNull before
             ' it is added. Example: credit 10, replace-in 4, breakage 2 and debit 5 give an

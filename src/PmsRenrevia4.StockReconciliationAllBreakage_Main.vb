@@ -419,10 +419,12 @@ Partial Public Class PmsRenrevia4
     ''' Nothing.
     ''' </summary>
     Function StockReconciliationAllBreakage_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller; later failing statements are skipped.
+        On Error GoTo 0
         Dim bb As New clsPmsErrorLog
         Dim NewSqlConn2 As New Connection
         NewSqlConn2.Open(constring)
+        On Error Resume Next
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         cdt1 = cddt1
