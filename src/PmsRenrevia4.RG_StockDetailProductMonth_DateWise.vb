@@ -165,13 +165,15 @@ Partial Public Class PmsRenrevia4
     Public Function RG_StockSummaryTransactedRateWise(ByVal myform As Object, ByVal constring As Object, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal LetterFormat As Integer = 0) As Object
 
 
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller; later failing statements are skipped.
+        On Error GoTo 0
         Dim dummy
         Dim i
 
         Dim o As New clsPmsErrorLog
         Dim cn As New Connection
         cn.Open(constring)
+        On Error Resume Next
 
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)

@@ -1,6 +1,8 @@
 Partial Public Class PmsRenrevia4
     Public Sub RG_StockSummaryTransactedRate(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal QTP As Integer, ByVal grpnm As Object, ByVal COMPNM As Object, ByVal LoginOperator As String)
-        On Error Resume Next
+        ' A connection or summary query that cannot open is raised to the caller, so no empty
+        ' summary is shown and logged; a failing step while the grid is filled (a NULL group) is skipped.
+        On Error GoTo 0
         Dim objError As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
 
@@ -409,6 +411,7 @@ Partial Public Class PmsRenrevia4
         rec3 = New ADODB.Recordset
 
         rec3.Open(strsql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         Do While Not rec3.EOF
 
             CNT1 = rec3.AbsolutePosition

@@ -466,6 +466,15 @@ Public Class StockTaxTests
         Assert.Equal("190.00", Cell("Paracetamol", "CL QTY"))
     End Sub
 
+    ' A database that cannot be opened is reported to the caller, from the entry and from the
+    ' summary body, not shown and logged as an empty summary.
+    <Fact>
+    Public Sub StockSummaryOnTransactedRateOnAMissingDatabaseRaises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.Throws(Of InvalidOperationException)(Function() report.RG_StockSummaryTransactedRateWise(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.RG_StockSummaryTransactedRate(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 1, "'TABLETS'", "", "admin"))
+    End Sub
+
     ' A row per date with a movement; each product's opening balance is counted afresh
     ' (RG_ReturnPnoBal: billed units of purchases, sales, transfers out and credit notes).
     <Fact>
