@@ -10,9 +10,9 @@ Partial Public Class PmsRenrevia4
     ''' payments.
     ''' </summary>
     Public Sub CashBookNew(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal DrDetail As Object, ByVal Ca_CrDetail As Object, ByVal ALL_AC As Boolean, ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = FALSE)
-        ' Any failing statement is skipped and the next one still runs, so a failed query or a
-        ' missing field can leave a partly filled grid without any message.
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field, an entry without its opposite line) is skipped.
+        On Error GoTo 0
         Dim objPmsErrorLog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
@@ -196,6 +196,7 @@ Partial Public Class PmsRenrevia4
         mjrs = Nothing
         mjrs = New ADODB.Recordset
         mjrs.Open(sqlstr, cn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
 
         ' Each counting pass leaves its recordset at EOF. The MoveFirst calls further down must

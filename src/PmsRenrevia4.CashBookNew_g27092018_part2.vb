@@ -20,7 +20,10 @@ Partial Public Class PmsRenrevia4
     Public Sub CashBookNew_g27092018_part2(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal DrDetail As Object, ByVal Ca_CrDetail As Object, ByVal ALL_AC As Boolean, ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional RptMenuPath As String = "", Optional RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         'Code Originally Create in CashBookNew - start
 
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' in the opening balance or while the grid is filled (a missing company row, a NULL field)
+        ' is skipped.
+        On Error GoTo 0
 
         Dim sql, sqlf, sqlv, sqlac, Mst, sqltmp1, Sqltmp2, Sqltmp3, sqltmp4, Sqltmp5, SqlTmp6, Sqltmp7, Sqltmp8, sqltmp9, SqlTmp10, SqlTmp11, SqlTmp12, sqlTmp13, sqlTmp14, sqlTmp15, sqlTmp16, sqlTmp17, sqlTmp18 As Object
         Dim mtp, ftp, wtp As Object
@@ -57,6 +60,7 @@ Partial Public Class PmsRenrevia4
 
         cn = New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
 
         Dim rsc, rsm, rsff, rsmj, rsfe, rsnar As ADODB.Recordset
         rsc = New ADODB.Recordset
@@ -331,6 +335,7 @@ Partial Public Class PmsRenrevia4
         myform.Show()
         If myform.MSHFlexGrid1.Visible = False Then myform.MSHFlexGrid1.Visible = True
 
+        On Error GoTo 0
         rsa = New ADODB.Recordset
         ' The leading SELECT 0 guarantees at least one value. UNION removes duplicate numbers. The
         ' list excludes money entries that adjust transfers not posted in accounts.
@@ -410,6 +415,7 @@ Partial Public Class PmsRenrevia4
         sql = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & ypcode & ") and postinginaccount = true and (mdate between # " & q_Dt1 & "# and # " & q_Dt2 & " #) order by [mdate],[pcode],(mno)"
 
         rsmj.Open(sql, cn_jd, ADODB.CursorTypeEnum.adOpenDynamic)
+        On Error Resume Next
 
         ' Nine columns and one fixed heading row. Rows grows by one each time a row is filled.
         myform.MSHFlexGrid1.Rows = 2

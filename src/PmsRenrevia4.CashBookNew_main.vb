@@ -181,10 +181,12 @@ Partial Public Class PmsRenrevia4
                             ByVal DispRecord As Object(,), ByVal LoginOperator As String,
                             Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         ' Every early exit returns Nothing. Only the path that runs the report returns retval11.
-        On Error Resume Next
+        ' A connection that cannot open is raised to the caller; later failing steps are skipped.
+        On Error GoTo 0
         Dim ErrorLog As New clsPmsErrorLog
         Dim con As New ADODB.Connection
         con.Open(constring)
+        On Error Resume Next
 
         ' The grid and captions are cleared first, so output from an earlier report is not left
         ' showing.

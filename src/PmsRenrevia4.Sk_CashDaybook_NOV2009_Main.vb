@@ -3,11 +3,13 @@ Option Explicit On
 Imports ADODB
 Partial Public Class PmsRenrevia4
     Function Sk_CashDaybook_NOV2009_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection that cannot open is raised to the caller; later failing steps are skipped.
+        On Error GoTo 0
         Dim o As New clsPmsErrorLog
         Dim conn3 As Connection
         conn3 = New Connection
         conn3.Open(constring)
+        On Error Resume Next
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         myform.label3.Text = ""

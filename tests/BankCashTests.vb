@@ -210,6 +210,17 @@ Public Class BankCashTests
         Assert.NotEqual(0, RowOf("VHR-V1", 2))
     End Sub
 
+    ' A cash book asked of a database that cannot be opened is an error to the caller, not an
+    ' empty book: from each body and from both entry points that call the first.
+    <Fact>
+    Public Sub CashBook_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Sub() report.CashBookNew(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.CashBookNew_g27092018_part2(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin"))
+        Assert.ThrowsAny(Of Exception)(Function() report.CashBookNew_main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.ThrowsAny(Of Exception)(Function() report.Sk_CashDaybook_NOV2009_Main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+    End Sub
+
     ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
