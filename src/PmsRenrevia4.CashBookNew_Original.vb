@@ -10,9 +10,9 @@ Partial Public Class PmsRenrevia4
     ''' The connection is opened here and closed at the end.
     ''' </summary>
     Public Sub CashBookNew_Original(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal DrDetail As Object, ByVal Ca_CrDetail As Object, ByVal ALL_AC As Boolean, ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Every runtime error is skipped and execution goes on, so a failing query or field read
-        ' leaves cells blank instead of stopping the report.
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (a NULL field, an entry without its opposite line) is skipped.
+        On Error GoTo 0
         Dim srno, cr, dr, fcab, fmon, fvou, fjour, vis, cq, xs, ys, fhead, frow1, bal, moneydetail, vouchdetail, journaldetail, vpname, vheader, vcolhead, openbalance, sqlstr, t_no1, mon, vou, jour, v, drtot, crtot, i, z
         Dim pcode As String
         Dim rs, rcbs, rss, rsv, rsj, rsvp, rsvh, rsvc, rsname, rsjit, rsfooter, x, del, tempstring, rsop, lrss, rmon, rvou, rjournal, rfoot, colname, rst, tempvar, day_dr_cr, day_Total, lastrow, t_no, n_fname, vr, nadd
@@ -124,6 +124,7 @@ Partial Public Class PmsRenrevia4
         sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
         sqlstr = "select mjournaldetail.* from mjournaldetail where pcode  IN(" & pcode & ") and postinginaccount = true and (mdate between ? and ?) order by [mdate],[pcode],(mno)"
         OpenWithDateRange(rsmjournal, sqlstr, cnCon, dtFrom, dtTo)
+        On Error Resume Next
 
         mon = 0
         mon = rsmon.RecordCount

@@ -217,6 +217,7 @@ Public Class BankCashTests
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.ThrowsAny(Of Exception)(Sub() report.CashBookNew(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.CashBookNew_g27092018_part2(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.CashBookNew_Original(form, missing, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, True, True, False, #4/1/2024#, "admin"))
         Assert.ThrowsAny(Of Exception)(Function() report.CashBookNew_main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Function() report.Sk_CashDaybook_NOV2009_Main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
     End Sub
