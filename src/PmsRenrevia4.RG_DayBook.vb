@@ -9,9 +9,10 @@ Partial Public Class PmsRenrevia4
 	''' into temp1.
 	''' </summary>
 	Public Sub RG_DayBook(ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date)
-		' Any statement that raises an error is skipped and the next one runs, so this method
-		' never throws to its caller.
-		On Error Resume Next
+		' A connection, the emptying of the report tables or a report query that cannot run is
+		' raised to the caller; a failing step while the rows are built (a NULL field, a later line
+		' of the same entry) is skipped.
+		On Error GoTo 0
 		Dim ds As DataSet
 		Dim da As OleDbDataAdapter
 		Dim dt As DataTable
@@ -124,6 +125,7 @@ Partial Public Class PmsRenrevia4
         dt = New DataTable
 
         da.Fill(dt)
+        On Error Resume Next
         For k = 0 To dt.Rows.Count - 1
             dr3 = dt3.NewRow
             dr3(0) = Format(dt.Rows(k).Item("invdate"), "dd/MM/yyyy")
@@ -199,9 +201,11 @@ Partial Public Class PmsRenrevia4
 
         str1 = str1 & " UNION " & str2 & " UNION " & str3 & " UNION " & cmd & " order by type1,mdate,mno asc,acctype desc"
 
+        On Error GoTo 0
         da = New OleDbDataAdapter(str1, cn)
         dt = New DataTable
         da.Fill(dt)
+        On Error Resume Next
 
         dt2 = New DataTable
         dt2.Columns.Add("date")

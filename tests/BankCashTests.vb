@@ -261,6 +261,13 @@ Public Class BankCashTests
                      Query("select dstring3, dstring1, dstring5, dlong, dlong1 from temp1 where dstring3 in ('R1', 'V2', 'M1') order by dstring3 desc"))
     End Sub
 
+    ' A day book asked of a database that cannot be opened is an error to the caller, not empty
+    ' tables.
+    <Fact>
+    Public Sub DayBook_DatabaseThatCannotOpen_Raises()
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_DayBook(con.Replace("pms17.accdb", "missing.accdb"), #4/1/2024#, #5/31/2024#))
+    End Sub
+
     ' Cash flow by month.
     <Fact>
     Public Sub CashFlow()
