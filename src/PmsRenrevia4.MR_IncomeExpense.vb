@@ -12,10 +12,14 @@ Partial Public Class PmsRenrevia4
 
     Public Function MR_IncomeExpense(ByVal constring As String)
 
-        On Error Resume Next
+        ' A connection that cannot open, report tables that cannot be emptied or an expense bill
+        ' query that cannot run stop the report and are passed on to the caller, with the culture
+        ' set back. Other failing statements are skipped.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim pmycon As New ADODB.Connection
         pmycon.Open(constring)
+        On Error Resume Next
 
         Dim SSQLs, Ssqlext, ssql_jn, PSql As String
         Dim prcnt1 As Integer
@@ -264,10 +268,12 @@ Partial Public Class PmsRenrevia4
         ' point whatever the culture writes, and the culture is set back at its end.
         Dim savedCulture As System.Globalization.CultureInfo = SK_SetDecimalPoint()
 
+        On Error GoTo IncomeExpenseErr
         ssql1 = "delete from temp1"
         pmycon.Execute(ssql1)
         ssql1 = "delete from temp333"
         pmycon.Execute(ssql1)
+        On Error Resume Next
 
         ssql1 = ""
 
@@ -1002,7 +1008,9 @@ Partial Public Class PmsRenrevia4
         PSql = "Select pcode,pname as party,type1,mno,invdt,narration,invdate,myear,mmonth,sum(pamt) as cramt from (" & rowsql & ") group by pcode,pname,type1,mno,invdt,narration,invdate,myear,mmonth order by invdt,type1,mno"
         mjournal_rst = Nothing
         mjournal_rst = New ADODB.Recordset
+        On Error GoTo IncomeExpenseErr
         mjournal_rst.Open(PSql, pmycon, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         mjournalcnt = mjournal_rst.RecordCount
         pmbilldt = Nothing
@@ -1455,6 +1463,11 @@ Partial Public Class PmsRenrevia4
         crptdic.Add("2", cdt2)
         crptdic.Add("3", chkprnt1)
         Return crptdic
+IncomeExpenseErr:
+        Dim ex As Exception = Err.GetException()
+        On Error GoTo 0
+        System.Threading.Thread.CurrentThread.CurrentCulture = savedCulture
+        Throw ex
 
     End Function
 

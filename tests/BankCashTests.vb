@@ -349,6 +349,26 @@ Public Class BankCashTests
         Assert.Equal(#5/31/2024#, ret("2"))
     End Sub
 
+    ' A database that cannot be opened is an error to the caller, not an empty statement.
+    <Fact>
+    Public Sub IncomeAndExpense_DatabaseThatCannotOpen_Raises()
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpense(con.Replace("pms17.accdb", "missing.accdb")))
+    End Sub
+
+    ' Without multi-journal entries and with no voucher type ticked, the expense bill query
+    ' cannot run: an error to the caller with the culture set back, not a run that never ends.
+    <Fact>
+    Public Sub IncomeAndExpense_ExpenseBillQueryThatCannotRun_RaisesWithCultureSetBack()
+        Execute("delete from mjournaldetail")
+        Execute("delete from mjournal")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpense(con))
+        Assert.Equal(",", Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+    End Sub
+
     ' Under a culture that writes decimals with a comma, a sale bill with paise keeps its row.
     <Fact>
     Public Sub IncomeAndExpense_DecimalCommaCulture()
