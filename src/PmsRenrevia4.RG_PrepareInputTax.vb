@@ -77,7 +77,7 @@ Partial Public Class PmsRenrevia4
             Dim irate = rst2.Fields("purchaserate").Value
             Dim dis1 = rst2.Fields("discountper").Value
 
-            Dim OrgMrp = 0
+            Dim OrgMrp As Object = 0
 
 
             OrgMrp = rst2.Fields("orgmrp").Value
@@ -103,19 +103,19 @@ Partial Public Class PmsRenrevia4
             If rseg1.State = 1 Then rseg1.Close()
             rseg1.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(taxp)), "'", "''") & "' order by orderby", db, ADODB.CursorTypeEnum.adOpenStatic)
 
-            Dim ActualRate = 0
+            Dim ActualRate As Object = 0
             If Not IsDBNull(rst2.Fields("actualrate").Value) Then ActualRate = Val(rst2.Fields("actualrate").Value)
             irate = RG_GetSaleRate(ActualRate, rst2.Fields("purchaserate").Value, rseg1)
 
             If rseg1.RecordCount > 0 Then rseg1.MoveFirst()
-            Dim xEdu = 0
-            Dim amt = 0
-            Dim xCstExcAmt = 0
-            Dim xEduAmt = 0
-            Dim xCstAmt = 0
-            Dim irate3 = 0
-            Dim irate2 = 0
-            Dim xAmt1 = 0
+            Dim xEdu As Object = 0
+            Dim amt As Object = 0
+            Dim xCstExcAmt As Object = 0
+            Dim xEduAmt As Object = 0
+            Dim xCstAmt As Object = 0
+            Dim irate3 As Object = 0
+            Dim irate2 As Object = 0
+            Dim xAmt1 As Object = 0
             While Not rseg1.EOF
                 If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", -1) Then GoTo CloseAll
 

@@ -40,22 +40,22 @@ Public Class StockTaxTests
         DialogAnswers.Dates("01/04/2024", "30/04/2024")
         report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("4120.00", Cell("GRAND TOTAL", "ON AMT-APR 24"))
-        Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
+        Assert.Equal("494.40", Cell("GRAND TOTAL", "TAX-APR 24"))
         Assert.Equal("1470.00", Cell("Output CGST", "ON AMT-APR 24", 2))
         Assert.Equal("88.20", Cell("Output CGST", "TAX-APR 24", 2))
         Assert.Equal("352.80", Cell("GRAND TOTAL", "TAX-APR 24", 2))
-        Assert.Equal("-143.20", Cell("MONTHLY TAX PAYABLE ", "TAX-APR 24"))
+        Assert.Equal("-141.60", Cell("MONTHLY TAX PAYABLE ", "TAX-APR 24"))
         Assert.Equal("0.00", Cell("MONTHLY TAX PAYABLE (NET)", "TAX-APR 24"))
     End Sub
 
     ' Over one month: each tax structure's accounts close with its TOTAL row, as over several
-    ' months; April's input tax 496.00 falls half on the SGST and half on the CGST accounts.
+    ' months; April's input tax 494.40 falls half on the SGST and half on the CGST accounts.
     <Fact>
     Public Sub MonthlyGstInputOutput_OneMonthHasGroupTotals()
         DialogAnswers.Dates("01/04/2024", "30/04/2024")
         report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
-        Assert.Equal("248.00", Cell("SGST TOTAL : ", "TAX-APR 24"))
-        Assert.Equal("248.00", Cell("CGST TOTAL : ", "TAX-APR 24"))
+        Assert.Equal("247.20", Cell("SGST TOTAL : ", "TAX-APR 24"))
+        Assert.Equal("247.20", Cell("CGST TOTAL : ", "TAX-APR 24"))
     End Sub
 
     ' From the last day of December: the month columns start at January of the next year.
@@ -64,7 +64,7 @@ Public Class StockTaxTests
         DialogAnswers.Dates("31/12/2023", "30/04/2024")
         report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("ON AMT-JAN 24", Grid.TextMatrix(0, 2))
-        Assert.Equal("496.00", Cell("GRAND TOTAL", "TAX-APR 24"))
+        Assert.Equal("494.40", Cell("GRAND TOTAL", "TAX-APR 24"))
     End Sub
 
     ' In a month with an advance receipt (1000 on plan GST12, 6% on each of its four accounts) and
