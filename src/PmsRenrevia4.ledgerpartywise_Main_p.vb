@@ -7,10 +7,10 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Function ledgerpartywise_Main_p(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As Object, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
 
-        ' Any statement that raises an error is skipped and execution carries on with the next
-        ' one. A failed query, conversion or grid call leaves its target unchanged and the report
-        ' still runs to the end.
-        On Error Resume Next
+        ' A connection or company query that cannot open raises to the caller. After them any
+        ' statement that raises an error is skipped: a missing company row, a failed conversion
+        ' or grid call leaves its target unchanged and the report still runs to the end.
+        On Error GoTo 0
         Dim ErrorLog As New clsPmsErrorLog
         Dim errstr, maxcolwidth, align, headers, qstr As String
 
@@ -30,6 +30,7 @@ Partial Public Class PmsRenrevia4
         rscomp = New ADODB.Recordset
         'CHECK FINANCIAL YEARS
         rscomp.Open("select * from company", mcn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         cdt1 = rscomp("yearfrom").Value
         cdt2 = rscomp("yearto").Value
 
