@@ -80,12 +80,15 @@ Partial Public Class PmsRenrevia4
         Dim i As Integer
         Dim it As Object
         '============================
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller; a failing step after it (a missing
+        ' company row) is skipped.
+        On Error GoTo 0
         '=======================
         Dim CustomError As New clsPmsErrorLog
         '==========================
         Dim conn As New ADODB.Connection
         conn.Open(constring)
+        On Error Resume Next
 
         myform.MSHFlexGrid1.Rows = 0
         myform.MSHFlexGrid1.set_cols(0)

@@ -464,6 +464,14 @@ Public Class LedgerTests
         Assert.Equal("100.00|100.00|100.00|100.00|800.00|1000.00|500.00", Cells(1, "G TOTAL : 7", 2, 3, 4, 5, 6, 7, 8))
     End Sub
 
+    ' Sales Outstanding on a database that cannot be opened is an error to the caller, not a report
+    ' that ends with nothing shown.
+    <Fact>
+    Public Sub SalesOutstanding_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_Salesoutstanding(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+    End Sub
+
     ' Unpaid credit purchases under their due dates.
     <Fact>
     Public Sub PurchaseOutstanding()
