@@ -25,7 +25,9 @@ Partial Public Class PmsRenrevia4
         Dim sign, amt, onamt, tax As Double
         Dim used As Boolean
         Dim q(6) As Double
-        On Error Resume Next
+        ' A connection or register query that cannot open raises to the caller instead of an empty
+        ' register; after them a failing step while the register is built is skipped.
+        On Error GoTo 0
 
         If IsHidden Then
             myform.Hide()
@@ -63,6 +65,7 @@ Partial Public Class PmsRenrevia4
         nAcc = accs.Rows.Count
         da = New OleDb.OleDbDataAdapter("select taxname,account,[percent],taxonrate from taxplan order by taxname,orderby", constring)
         da.Fill(plan)
+        On Error Resume Next
 
         ' Per document: per account (value, qty, tax), then disc, freight, round off, gross.
         Dim vals(docs.Rows.Count, nAcc * 3 + 4) As Double

@@ -4,14 +4,16 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
 
     Function PurchaseRegisterR_MAIN(ByVal myform As Object, ByVal constring As Object, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal LetterFormat As Integer = 0)
-        ' Every failing statement is skipped silently, so a failed query or dialog leaves its
-        ' variables at their earlier values and the code runs on.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. After it every failing statement is
+        ' skipped silently, so a failed query or dialog leaves its variables at their earlier values
+        ' and the code runs on.
+        On Error GoTo 0
         Dim Clserror As New clsPmsErrorLog
         Dim cn As New ADODB.Connection 'CONNECTION 
         Dim rs As New ADODB.Recordset 'RECORDSET 
         Dim rs1 As New ADODB.Recordset 'RECORDSET 
         cn.Open(constring)
+        On Error Resume Next
         Dim Opt1Status As Boolean
         Dim Opt2status As Boolean
         Dim sql As Object
