@@ -57,12 +57,14 @@ Partial Public Class PmsRenrevia4
     End Function
 
     Function PurchaseRegisterR_MAIN_Org(ByVal myform As Object, ByVal constring As Object, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal LetterFormat As Integer = 0) As Object
-        ' On Error Resume Next lets every failing statement pass silently, so later steps run with
-        ' whatever values the failed step left behind.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. After it On Error Resume Next lets every
+        ' failing statement pass silently, so later steps run with whatever values the failed step
+        ' left behind.
+        On Error GoTo 0
         Dim i, RecPurSQL, RS, RecDebSQL, RecSexp, RecS1 As Object
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
         Dim RecSampleCn As New ADODB.Recordset
         Dim RecSampleR2 As New ADODB.Recordset
         cdt1 = cddt1

@@ -73,7 +73,7 @@ Public Class PurchaseTests
     End Sub
 
     ' The tax of a line, as the register asks for it, on a database that cannot be opened: it raises instead of
-    ' returning no tax; so do the register's entry, instead of never ending, and its body, instead of an empty register.
+    ' returning no tax; so do the register's entries, instead of never ending, and its body, instead of an empty register.
     <Fact>
     Public Sub PurchaseRegisterAc_LineTaxOnADatabaseThatCannotOpen_Raises()
         Dim missing As String = Constring.Replace("pms17.accdb", "missing.accdb")
@@ -84,6 +84,7 @@ Public Class PurchaseTests
         DialogAnswers.Reset()
         AnswerPurchaseRegisterR({"PURCHASE", "TRANSFERIN"}, "NET PUR", {"CASH PURCHASE", "CREDIT PURCHASE"})
         Assert.Throws(Of InvalidOperationException)(Function() report.PurchaseRegisterR_MAIN(Form, missing, True, June1, June30, 0, DispRecord, "admin"))
+        Assert.Throws(Of InvalidOperationException)(Function() report.PurchaseRegisterR_MAIN_Org(Form, missing, True, June1, June30, 0, DispRecord, "admin"))
         Assert.Throws(Of InvalidOperationException)(Sub() report.PurchaseRegisterR(Form, missing, "06/01/2024", "06/30/2024", June1, June30, 3, "sdate", 2, "1,2", False, June1, "23,24", 0, False, False, "", Nothing, "admin", False))
     End Sub
 
