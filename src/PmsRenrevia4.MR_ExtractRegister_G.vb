@@ -14,7 +14,9 @@ Partial Public Class PmsRenrevia4
                 ByVal G_DWN2 As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", _
                 Optional ByVal RptLegend As String = "", Optional letterformat As Integer = 0)
 
-        On Error Resume Next
+        ' A connection or register query that cannot open is raised to the caller; a failing step
+        ' while the grid is filled (an empty balance query, a field the row does not carry) is skipped.
+        On Error GoTo 0
 
         Dim MyCn As New ADODB.Connection
         MyCn.Open(constring)
@@ -46,6 +48,7 @@ Partial Public Class PmsRenrevia4
         rs76 = Nothing
         rs76 = New ADODB.Recordset
         rs76.Open("select GodownName,GodownNo from Godown ORDER BY GodownName", MyCn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         If rs76.RecordCount > 0 Then
             cnt1 = 0
@@ -193,6 +196,7 @@ Partial Public Class PmsRenrevia4
 
                 rs15 = Nothing
                 rs15 = New ADODB.Recordset
+                On Error GoTo 0
                 rs15.Open(gc, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
                 pno1inc = ""
                 If rs15.RecordCount > 0 Then
@@ -221,6 +225,7 @@ Partial Public Class PmsRenrevia4
                         stktrans = True
                     End If
                 End If
+                On Error Resume Next
                 thisdt = "" : prevdt = "" : rowkey = ""
                 prevrowkey = ""
                 If rs15.RecordCount > 0 Then
@@ -308,7 +313,9 @@ Partial Public Class PmsRenrevia4
                             If rs9.State = 1 Then rs9.Close()
                             rs9 = Nothing
                             rs9 = New ADODB.Recordset
+                            On Error GoTo 0
                             rs9.Open(opsql, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
+                            On Error Resume Next
                             qty = 0
                             If Not IsDBNull(rs9.Fields("op_qty").Value) Then
                                 qty = Val(rs9.Fields("op_qty").Value)
@@ -332,7 +339,9 @@ Partial Public Class PmsRenrevia4
 
                         rs16 = Nothing
                         rs16 = New ADODB.Recordset
+                        On Error GoTo 0
                         rs16.Open(challanpno1, MyCn, ADODB.CursorTypeEnum.adOpenStatic)
+                        On Error Resume Next
 
                         GTPROD1 = stritem(idx)
                         If GTPROD1 <> gtochk Then

@@ -345,13 +345,14 @@ Public Class StockTaxTests
         Assert.Equal({"182", "40"}, {Cell("31/08/24", "CLOSING QTY"), Cell("31/08/24", "CLOSING QTY", 2)})
     End Sub
 
-    ' A database that cannot be opened is reported to the caller, from the entry and from the
-    ' register body, not shown as an empty register.
+    ' A database that cannot be opened is reported to the caller, from the entry and from both
+    ' register bodies, not shown as an empty register.
     <Fact>
     Public Sub ExtractOfWarehouseStockRegisterOnAMissingDatabaseRaises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.Throws(Of InvalidOperationException)(Function() report.MR_ExtractRegister_Main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.Throws(Of InvalidOperationException)(Sub() report.MR_ExtractRegister(form, missing, "04/01/2024", "08/31/2024", #4/1/2024#, #8/31/2024#, "1,2", "'Paracetamol 500 Tab','Cough Syrup 100ml'", "TABLETS,SYRUPS", "'TABLETS','SYRUPS'", False, "1,1", False, "1", "'MAIN'", "admin"))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.MR_ExtractRegister_G(form, missing, "04/01/2024", "08/31/2024", #4/1/2024#, #8/31/2024#, "1,2", "'Paracetamol 500 Tab','Cough Syrup 100ml'", "TABLETS,SYRUPS", "'TABLETS','SYRUPS'", False, "1,1", False, "1", "'MAIN'", "admin"))
     End Sub
 
     ' The breakage BK9 (3 Paracetamol at 8) of tests/seed/50_stock.sql.
