@@ -7,10 +7,10 @@ Partial Public Class PmsRenrevia4
     ''' and labels are resolved only at run time.
     ''' </summary>
     Public Sub StockReconciliationAllBreakage_batch(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal btch As Boolean, ByVal LoginOperator As String, ByVal RptMenuPath As Object, ByVal RptLegend As Object, Optional ByVal letterformat As Integer = 0)
-        ' With Resume Next, a failing statement is skipped and execution goes on with the next
-        ' one. A failed query or field read leaves the cell unwritten, or leaves the running total
-        ' it fed unchanged, instead of stopping the report.
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller, so no empty grid
+        ' is shown; a failing step while the grid is filled (a NULL field read) is skipped and
+        ' leaves the cell unwritten, or the running total it fed unchanged.
+        On Error GoTo 0
         Dim pmsObj As New clsPmsErrorLog
         Dim pConn As New ADODB.Connection
         pConn.Open(constring)
@@ -300,6 +300,7 @@ Partial Public Class PmsRenrevia4
         ' quantity*rate, so free units add to the quantity but not to the value.
         pQuery = "select product.pname as Pname,batchno, breakagedetail.pno1, sum(quantity+freequantity) as m4ss1,sum(quantity*rate) as m4ss2 from breakagedetail inner join product on breakagedetail.pno1 = product.pno1  where invno in (select breakage.invno from breakage where invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) group by breakagedetail.pno1,pname,batchno order by pname,breakagedetail.pno1,batchno"
         Rs13.Open(pQuery, pConn, 3, -1)
+        On Error Resume Next
 
         ' The cursor type 3 (static) used on every Open gives a true RecordCount, which
         ' forward-only cursors do not. MoveFirst is skipped on an empty set because it raises an
@@ -349,6 +350,7 @@ Partial Public Class PmsRenrevia4
             myform.MSHFlexGrid1.set_TextMatrix(RecCnt2, 2, Rs1.Fields("batchno").Value)
 
             myform.MSHFlexGrid1.set_TextMatrix(RecCnt2, 3, LTrim(RTrim(Str(Rs1.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(Rs1.Fields("pack2").Value))))
+            On Error GoTo 0
 
             'OPEN
             pQuery = "select sum(quantity+quantityfree) as m4ss1,sum(amount) as m4ss2,batchno from creditdetail where creditno in (select credit.creditno from credit where creditdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
@@ -386,6 +388,7 @@ Partial Public Class PmsRenrevia4
             pQuery = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3,batchno from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Format(cdt1, "MM-dd-yyyy") & "#) and pno1 = " & LTrim(Str(Pno1)) & " and batchno='" & Replace(OldBatch, "'", "''") & "'  group by batchno "
             If Rs20.State = 1 Then Rs20.Close()
             Rs20.Open(pQuery, pConn, 3, -1)
+            On Error Resume Next
 
 
             ' Opening quantity adds credit, replace-in, sales return, pack return, transfer-out

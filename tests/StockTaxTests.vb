@@ -384,13 +384,14 @@ Public Class StockTaxTests
         Assert.Equal("5", Grid.TextMatrix(Enumerable.Range(1, Grid.Rows - 1).First(Function(r) Grid.TextMatrix(r, 2) = "B1"), ColOf("OP. QTY")))
     End Sub
 
-    ' A database that cannot be opened is reported to the caller, from the entry and from the
-    ' statement body, not shown and logged as an empty statement.
+    ' A database that cannot be opened is reported to the caller, from the entry and from both
+    ' statement bodies, not shown and logged as an empty statement.
     <Fact>
     Public Sub SalesReturnAndStockStatementOnAMissingDatabaseRaises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
         Assert.Throws(Of InvalidOperationException)(Function() report.StockReconciliationAllBreakage_Main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.Throws(Of InvalidOperationException)(Sub() report.StockReconciliationAllBreakage(form, missing, "08/01/2024", "08/31/2024", #8/1/2024#, #8/31/2024#, "admin", "", ""))
+        Assert.Throws(Of InvalidOperationException)(Sub() report.StockReconciliationAllBreakage_batch(form, missing, "08/01/2024", "08/31/2024", #8/1/2024#, #8/31/2024#, True, "admin", "", ""))
     End Sub
 
     ' Each product's closing stock on every day of the range (free units included).
