@@ -9,8 +9,9 @@ Partial Public Class PmsRenrevia4
 	''' per advance receipt.
 	''' </summary>
 	Public Sub RG_PrepareOutputTax(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-		' Every failing statement is skipped, and execution carries on with the next one.
-		On Error Resume Next
+		' A connection or query that cannot open raises to the caller; a failing step while the
+		' rows are worked out (a NULL field) is skipped.
+		On Error GoTo 0
 		
 		Dim QryStr As Object
 		Dim I1 As Object
@@ -104,6 +105,7 @@ Partial Public Class PmsRenrevia4
 		' with 0, and debit notes rename creditdate and taxtype.
 		QryStr7 = QryStr1 & " union all " & QryStr2 & " union all " & QryStr3 & " union all " & QryStr4 & " union all " & QryStr5 & " union all " & QryStr6
 		M_Tablebill.Open(QryStr7, PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		' The static cursor gives an exact count. With no detail lines, only advance receipts are
 		' written.
 		If M_Tablebill.RecordCount = 0 Then
@@ -299,7 +301,9 @@ AdvanceRows:
 		QryStr3 = "SELECT Mjournal.mdate,party.pname,party.pcode, Mjournal.AdvanceTaxOnAmount, Mjournal.AdvanceTaxAmount as taxamt FROM (([Mjournal] INNER JOIN taxplan ON Mjournal.TaxPlanAdvance = taxplan.taxname) INNER JOIN party ON taxplan.account = party.pcode) INNER JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where GSTTYPE=1 and isAdvancePayment=1 and mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 		' The same recordset is reused for the advance receipts.
 		If M_Tablebill.State = 1 Then M_Tablebill.Close()
+		On Error GoTo 0
 		M_Tablebill.Open(QryStr & " UNION ALL " & QryStr1 & " UNION ALL " & QryStr2 & " UNION ALL " & QryStr3, PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		
 		While Not M_Tablebill.EOF
 			taxr = M_Tablebill.Fields("AdvanceTaxOnAmount").Value
