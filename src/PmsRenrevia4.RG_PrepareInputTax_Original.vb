@@ -9,7 +9,9 @@ Partial Public Class PmsRenrevia4
 
 	
 	Public Sub RG_PrepareInputTax_Original(ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String)
-		On Error Resume Next
+		' A connection or query that cannot open raises to the caller; a failing step while the
+		' rows are worked out (a NULL field) is skipped.
+		On Error GoTo 0
 		Dim pcon As New ADODB.Connection
 		pcon.Open(constring)
 		pcon.Execute("delete from temp4")
@@ -63,6 +65,7 @@ Partial Public Class PmsRenrevia4
 
 		P_Str = P_Sql1 & " union all " & P_Sql2 & " union all " & P_Sql3 & " union all " & P_Sql4
 		P_Rs.Open(P_Str, pcon, ADODB.CursorTypeEnum.adOpenStatic)
+		On Error Resume Next
 		If P_Rs.RecordCount = 0 Then pcon.Close() : Exit Sub
 		Do While P_Rs.EOF = False
 			P_Record = P_Rs.AbsolutePosition

@@ -79,8 +79,8 @@ Public Class StockTaxTests
     End Sub
 
     ' A database that cannot be opened is an error to the caller, not a month grid of zeros, nor a
-    ' temp4 filled from nothing (the report, its body, its earlier form, the input and output tax
-    ' steps and the earlier output tax step).
+    ' temp4 filled from nothing (the report, its body, its earlier form and the input and output
+    ' tax steps with their earlier forms).
     <Fact>
     Public Sub MonthlyGstInputOutput_DatabaseThatCannotOpen_Raises()
         Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
@@ -88,6 +88,7 @@ Public Class StockTaxTests
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_GstInputOutputSub(form, missing, "04/01/2024", "04/30/2024", #4/1/2024#, #4/30/2024#, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_GstInputOutput_Original(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareInputTax(missing, "04/01/2024", "04/30/2024"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareInputTax_Original(missing, "04/01/2024", "04/30/2024"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareOutputTax_Original(missing, "04/01/2024", "04/30/2024"))
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareOutputTax(missing, "04/01/2024", "04/30/2024"))
     End Sub
