@@ -92,7 +92,7 @@ Partial Public Class PmsRenrevia4
 			End If
 			pExcise = P_Rs.Fields("Excise").Value + P_Rs.Fields("CstSuffered").Value
 			If pRsTaxPlan.State = 1 Then pRsTaxPlan.Close()
-			pRsTaxPlan.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(P_TotTax)), "'", "''") & "' order by orderby", pcon, ADODB.CursorTypeEnum.adOpenStatic)
+			pRsTaxPlan.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(P_TotTax & "")), "'", "''") & "' order by orderby", pcon, ADODB.CursorTypeEnum.adOpenStatic)
 
 
 			PActualRate = 0

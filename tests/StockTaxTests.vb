@@ -93,6 +93,15 @@ Public Class StockTaxTests
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_PrepareOutputTax(missing, "04/01/2024", "04/30/2024"))
     End Sub
 
+    ' A purchase line with no tax plan gives no input tax rows, and the other lines give theirs
+    ' (April's 12), instead of the earlier input tax step never ending on it.
+    <Fact>
+    Public Sub MonthlyGstInputOutput_PurchaseLineWithoutTaxPlan()
+        Execute("insert into purchasedetail (sno, pno1, qtybilled, purchaserate) values ('P1', 2, 1, 10)")
+        report.RG_PrepareInputTax_Original(con, "04/01/2024", "04/30/2024")
+        Assert.Equal(12, Query("select string1 from temp4 where string2='P'").Count)
+    End Sub
+
     ' The sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
