@@ -101,7 +101,7 @@ Partial Public Class PmsRenrevia4
             Dim ExciseRate = rst2.Fields("Excise").Value + rst2.Fields("CstSuffered").Value
 
             If rseg1.State = 1 Then rseg1.Close()
-            rseg1.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(taxp)), "'", "''") & "' order by orderby", db, ADODB.CursorTypeEnum.adOpenStatic)
+            rseg1.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(taxp & "")), "'", "''") & "' order by orderby", db, ADODB.CursorTypeEnum.adOpenStatic)
 
             Dim ActualRate As Object = 0
             If Not IsDBNull(rst2.Fields("actualrate").Value) Then ActualRate = Val(rst2.Fields("actualrate").Value)

@@ -94,12 +94,15 @@ Public Class StockTaxTests
     End Sub
 
     ' A purchase line with no tax plan gives no input tax rows, and the other lines give theirs
-    ' (April's 12), instead of the earlier input tax step never ending on it.
+    ' (April's 12), instead of either input tax step never ending on it.
     <Fact>
     Public Sub MonthlyGstInputOutput_PurchaseLineWithoutTaxPlan()
         Execute("insert into purchasedetail (sno, pno1, qtybilled, purchaserate) values ('P1', 2, 1, 10)")
         report.RG_PrepareInputTax_Original(con, "04/01/2024", "04/30/2024")
         Assert.Equal(12, Query("select string1 from temp4 where string2='P'").Count)
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("494.40", Cell("GRAND TOTAL", "TAX-APR 24"))
     End Sub
 
     ' The sale based report of one file, with detail: per month the output tax, the input tax at
