@@ -12,7 +12,8 @@ Partial Public Class PmsRenrevia4
     ''' account is shown under its tax structure; otherwise only the totals rows.
     ''' </summary>
     Public Sub MR_GstInputOutput(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal rc As Integer, ByVal rt As Double, ByVal bckapp As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
-        ' Any failing statement is skipped and the next one runs.
+        ' A company file or its query that cannot open raises to the caller; any other failing
+        ' statement is skipped and the next one runs.
         On Error Resume Next
         Dim o As New clsPmsErrorLog
         Dim cn As ADODB.Connection
@@ -31,6 +32,7 @@ Partial Public Class PmsRenrevia4
         Call JK_ShowProgressbar("GST SALE BASED TAX REPORT", "Preparing...", myform, 0, 0, "")
         For Each db In New String() {constring, bckapp}
             If db <> "" Then
+                On Error GoTo 0
                 cn = New ADODB.Connection
                 cn.Open(db)
                 cn.Execute("delete from temp4")
@@ -41,6 +43,7 @@ Partial Public Class PmsRenrevia4
                 ' Accounts come in the order of the monthly GST report: GSTTYPE 0, 2, 1, 3, 4, then
                 ' percent, then name.
                 rs.Open("select string1, string3, double2, double3, double4, structurename, pc from (temp4 left join taxplanstructure on temp4.double1=taxplanstructure.accountno) left join (select account, max([percent]) as pc from taxplan group by account) as tp on temp4.double1=tp.account where string2='S' order by iif(double4=0,1,iif(double4=2,2,iif(double4=1,3,iif(double4=3,4,iif(double4=4,5))))), pc, string1", cn, ADODB.CursorTypeEnum.adOpenStatic)
+                On Error Resume Next
                 Do While Not rs.EOF
                     If JK_ReSetProgressbar("GST SALE BASED TAX REPORT", "Preparing...", 0, 0, "", -1) Then Exit Sub
                     m = DateDiff("m", mFirst, CDate(rs.Fields("string3").Value))

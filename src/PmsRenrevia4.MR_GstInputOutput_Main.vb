@@ -9,13 +9,15 @@ Partial Public Class PmsRenrevia4
     ''' and the record array under "2", or Nothing if the user cancels.
     ''' </summary>
     Public Function MR_GstInputOutput_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "") As Object
-        ' Any failing statement is skipped, so a missing table or closed form lets the rest of the
+        ' A company file that cannot open raises to the caller, here or in the report body. Any other
+        ' failing statement is skipped, so a missing table or closed form lets the rest of the
         ' steps run on whatever values they already hold.
-        On Error Resume Next
+        On Error GoTo 0
 
         Dim pErrorLog As New clsPmsErrorLog
         Dim cnna As New ADODB.Connection
         cnna.Open(constring)
+        On Error Resume Next
         Dim rscom As New ADODB.Recordset
 
         cdt1 = cddt1
@@ -174,7 +176,9 @@ nr:
             DispRecord(DispStack, 8) = CStr(rt)
             DispRecord(DispStack, 9) = subconstring
 
+            On Error GoTo 0
             MR_GstInputOutput(myform, constring, fromdttext, todttext, cdt1, cdt2, rc, rt, subconstring, LoginOperator, RptMenuPath, RptLegend)
+            On Error Resume Next
 
 
             ' The same dictionary is returned on every call, so results from an earlier call are
@@ -191,11 +195,13 @@ nr:
     ''' filled.
     ''' </summary>
     Public Function MR_GstInputOutput_Main_SingleYear(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "") As Object
-        On Error Resume Next
+        ' A file that cannot open raises to the caller; any other failing statement is skipped.
+        On Error GoTo 0
 
         Dim pErrorLog As New clsPmsErrorLog
         Dim cnna As New ADODB.Connection
         cnna.Open(constring)
+        On Error Resume Next
         cdt1 = cddt1
         cdt2 = cddt2
 

@@ -138,6 +138,18 @@ Public Class StockTaxTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Output CGST"))
     End Sub
 
+    ' A company file that cannot be opened, the main one or a chosen sub-company's, is an error to
+    ' the caller, not a report that never ends.
+    <Fact>
+    Public Sub GstSaleBasedOnAFileThatCannotOpenRaises()
+        Execute("insert into companysub (cname, sno, dbname) values ('SUB COMPANY', 1, 'missingsub')")
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        DialogAnswers.PickGrids()
+        DialogAnswers.PickGrids()
+        Assert.Throws(Of InvalidOperationException)(Function() report.MR_GstInputOutput_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.Throws(Of InvalidOperationException)(Function() report.MR_GstInputOutput_Main_SingleYear(form, con.Replace("pms17.accdb", "missing.accdb"), False, Nothing, Nothing, 0, records, "admin"))
+    End Sub
+
     ' The purchase lots of GST12 with their closing quantities and input tax (and BatchName for
     ' the batch heading).
     <Fact>
