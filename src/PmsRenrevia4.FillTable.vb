@@ -7,8 +7,9 @@ Partial Public Class PmsRenrevia4
 
 
     Public Function FillTable(ByVal query As String, ByVal constr As String) As DataTable
-        ' Failures are skipped silently, so the table may come back empty or partly filled.
-        On Error Resume Next
+        ' A query that cannot run raises its error to the caller instead of returning an empty
+        ' table.
+        On Error GoTo 0
         FillTable = New DataTable
         Using adp As Object = New OleDbDataAdapter(query, constr)
             adp.Fill(FillTable)

@@ -11,10 +11,11 @@ Partial Public Class PmsRenrevia4
     ''' amount, and stype 1 includes party 4.
     ''' </summary>
     Public Sub TrailBalanceAllWithGroupSub_ORG(ByVal Form11 As Object, ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal yearfrom As Date, ByVal gtype As Object, ByVal groupstyle() As String, ByVal ai As Object, ByVal ptype As Integer, ByVal stype As Integer, ByVal SK_FrmCusparty1 As SK_FrmCusparty)
-        ' Every runtime error after this point is skipped and the next statement runs. A failed
-        ' query, a missing field or a bad conversion leaves the amounts it would have changed as
-        ' they were, and the report carries on.
-        On Error Resume Next
+        ' A connection, report query or balance table that cannot open raises its error to the
+        ' caller. Any other runtime error is skipped and the next statement runs: a missing field
+        ' or a bad conversion leaves the amounts it would have changed as they were, and the
+        ' report carries on.
+        On Error GoTo 0
         Dim strSql As Object
         Dim groupCount As Object
         Dim rowNo As Object
@@ -103,6 +104,7 @@ Partial Public Class PmsRenrevia4
         rsCompany = Nothing
         rsCompany = New ADODB.Recordset
         rsCompany.Open(strSql, conn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         Dim i As Integer = 0
         Dim l As Integer = 0
@@ -203,7 +205,7 @@ Partial Public Class PmsRenrevia4
         End If
         rsParameter2 = Nothing
 
-
+        On Error GoTo 0
         strSql = "select groupaccount.* from groupaccount  order by groupname"
         rsGroup = Nothing
         rsGroup = New ADODB.Recordset
@@ -246,8 +248,8 @@ Partial Public Class PmsRenrevia4
         groupCount = 0
         l = 0
 
-        ' With no account groups, or when they cannot be read, the sub returns here, leaving the
-        ' shown grid with only its header.
+        ' With no account groups the sub returns here, leaving the shown grid with only its
+        ' header.
         If rsGroup.State = 1 AndAlso rsGroup.RecordCount > 0 Then
             While Not rsGroup.EOF
                 groupCount = groupCount + 1
@@ -262,6 +264,7 @@ Partial Public Class PmsRenrevia4
         ' Built once before the group loop and reused for every party's opening balance and period
         ' sums.
         balanceTable = New PmsRenrevia4.clsReturnBalanceTable(constring, cdt1, P_Dt1, P_Dt2)
+        On Error Resume Next
         pym = 0
         ' The counting loop above left the recordset at EOF.
         If rsGroup.RecordCount > 0 Then rsGroup.MoveFirst()

@@ -7,9 +7,10 @@ Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
 Partial Public Class PmsRenrevia4
 
     Public Function TrailBalanceAllWithGroup_ORG(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing statement is skipped and the next one runs, so a failed step leaves its
-        ' variables at their defaults.
-        On Error Resume Next
+        ' A connection that cannot open is raised to the caller. After it any failing statement
+        ' is skipped and the next one runs, so a failed step leaves its variables at their
+        ' defaults.
+        On Error GoTo 0
         Dim H_cDt As Object
         Dim orgflg As Object, temporary As Object
         Dim stdt As Object
@@ -20,6 +21,7 @@ Partial Public Class PmsRenrevia4
         Dim errlog As New clsPmsErrorLog
         Dim ScndAdoCon As New ADODB.Connection
         ScndAdoCon.Open(constring)
+        On Error Resume Next
 
         Dim pono As Object
         Dim rstemp As New ADODB.Recordset

@@ -186,6 +186,17 @@ Public Class AccountsTests
         Assert.Equal("35.00|0.00|35.00 Dr.", Cells(1, "Discount", {6, 7, 8}))
     End Sub
 
+    ' The trial balances asked of a database that cannot be opened are an error to the caller,
+    ' not an empty grid or no report: from their entries, and run again as the caller's report
+    ' stack records them.
+    <Fact>
+    Public Sub TrialBalancesOrg_DatabaseThatCannotOpen_Raise()
+        Dim missing As String = con.Replace("pms17.accdb", "missing.accdb")
+        Assert.ThrowsAny(Of Exception)(Function() report.TrailBalanceAllWithGroup_ORG(form, missing, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.TrailBalanceAllWithGroupSub_ORG(form, missing, "05/01/2024", "05/31/2024", #5/1/2024#, #5/31/2024#, #4/1/2024#, 0, {""}, 1, 0, 0, Nothing))
+        Assert.ThrowsAny(Of Exception)(Function() report.FillTable("select * from party", missing))
+    End Sub
+
     ' The balance sheet with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
     ' debtors 773 + 1200. The loss is the profit and loss groups' result: sales 2610 + incomes 20 +
     ' closing stock 3000 - (opening 2800 + purchases 2680 + expenses 319.60 (discount 20, freight
