@@ -9,7 +9,9 @@ Imports Microsoft.Win32
 Partial Public Class PmsRenrevia4
 	'=================================================================
 	Public Sub TrailBalance_Org(ByRef myform As Object, ByRef constring As Object, ByRef p_Dt1 As String, ByRef p_Dt2 As String, ByRef cdt1 As Date, ByRef cdt2 As Date, ByRef stype As Object, ByRef pn As Object, ByRef h_cdt1 As Object, ByRef Cl_Tp As Integer, ByRef shw_Prty As Object, ByRef LoginOperator As Object, Optional ByRef RptMenuPath As String = "", Optional ByRef RptLegend As String = "")
-		On Error Resume Next
+		' A connection or report query that cannot open raises its error to the caller. Any other
+		' failing statement (a missing company row, a NULL field) is skipped.
+		On Error GoTo 0
 		p_Dt1 = Replace(p_Dt1, "#", "")
 		p_Dt2 = Replace(p_Dt2, "#", "")
 		Dim ocn As New ADODB.Connection
@@ -49,6 +51,7 @@ Partial Public Class PmsRenrevia4
 		Dim RsCompany As New ADODB.Recordset
 		strSql = "SELECT yearfrom, yearto,prefix From company"
 		RsCompany.Open(strSql, ocnCompany, ADODB.CursorTypeEnum.adOpenStatic)
+		On Error Resume Next
 		If Not IsDate(yrFrom) Or yrFrom = CDate("12:00:00 AM") Then
 			yrFrom = RsCompany.Fields("yearfrom").Value
 			yrFrom.AddDays(-1)
@@ -180,6 +183,7 @@ Partial Public Class PmsRenrevia4
 		'UPGRADE_WARNING: Couldn't resolve default property of object myform.MSHFlexGrid1.ColAlignmentFixed. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 		myform.MSHFlexGrid1.set_ColAlignmentFixed(11, 7)
 		srow = 2
+		On Error GoTo 0
 		RsParty = Nothing
 		RsParty = New ADODB.Recordset
 		strSql = "select party.* from party order by pcode"
@@ -282,6 +286,7 @@ Partial Public Class PmsRenrevia4
 		rsdebittot = Nothing
 		rsdebittot = New ADODB.Recordset
 		rsdebittot.Open("select pcode,sum(debit.gross) as credittot from  debit where creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount = true group by pcode  ", ocn, ADODB.CursorTypeEnum.adOpenStatic)
+		On Error Resume Next
 		Do While Not RsLedgerAcc.EOF
 			t = RsLedgerAcc.AbsolutePosition
 			cnt = t

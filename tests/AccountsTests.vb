@@ -195,6 +195,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.TrailBalanceAllWithGroup_ORG(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Sub() report.TrailBalanceAllWithGroupSub_ORG(form, missing, "05/01/2024", "05/31/2024", #5/1/2024#, #5/31/2024#, #4/1/2024#, 0, {""}, 1, 0, 0, Nothing))
         Assert.ThrowsAny(Of Exception)(Function() report.FillTable("select * from party", missing))
+        Assert.ThrowsAny(Of Exception)(Sub() report.TrailBalance_Org(form, missing, "05/01/2024", "05/31/2024", #5/1/2024#, #5/31/2024#, 0, "1", #4/1/2024#, 1, 1, "admin"))
     End Sub
 
     ' The balance sheet with saved stock values 2800 / 3000. Creditors 1399 + 1002; bank 10000 + 500 - 250;
