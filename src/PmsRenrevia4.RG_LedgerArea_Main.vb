@@ -11,13 +11,15 @@ Partial Public Class PmsRenrevia4
     Function RG_LedgerArea_Main(ByVal myform As System.Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object(,), ByVal LoginOperator As String _
                    , Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "" _
                     , Optional ByVal letterformat As Integer = 0) As Object
-        ' Any failing statement is skipped and the next one runs, so a failed query or dialog
-        ' leaves earlier values in place instead of stopping the launch.
-        On Error Resume Next
+        ' A connection that cannot open is raised to the caller. After it any failing statement
+        ' is skipped and the next one runs, so a failed query or dialog leaves earlier values in
+        ' place instead of stopping the launch.
+        On Error GoTo 0
         Dim objerr As New clsPmsErrorLog
 
         Dim db As New ADODB.Connection
         db.Open(constring)
+        On Error Resume Next
         With myform.mshflexgrid1
             .Rows = 0 : .set_cols(0)
         End With

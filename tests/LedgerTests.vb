@@ -350,6 +350,7 @@ Public Class LedgerTests
     <Fact>
     Public Sub AreaPartyLedgerSummary_DatabaseThatCannotOpen_Raises()
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_LedgerAreaSummary(form, con.Replace("pms17.accdb", "missing.accdb"), "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "1", "admin"))
+        Assert.ThrowsAny(Of Exception)(Function() report.RG_LedgerArea_Main(form, con.Replace("pms17.accdb", "missing.accdb"), False, Nothing, Nothing, 0, records, "admin"))
     End Sub
 
     ' SUMMARY over two areas writes the second area's heading on its own row after the first
