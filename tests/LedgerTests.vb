@@ -93,16 +93,21 @@ Public Class LedgerTests
         Assert.Equal("0.00|20.00|773.00 Dr.|1360.00|1087.00|773.00 Dr.", Cells(0, "May 2024", 3, 4, 5) & "|" & Cells(1, "Total", 3, 4, 5))
     End Sub
 
+    ''' <summary>A table of the test's database as the caller hands it to a ledger body (the party or company recordset).</summary>
+    Private Function OpenTable(ByVal cn As ADODB.Connection, ByVal table As String) As ADODB.Recordset
+        Dim rs As New ADODB.Recordset
+        rs.Open("select * from " & table, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Return rs
+    End Function
+
     ' The ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
     ' freight, stock. The tax ledger recomputes each bill's tax through the program's connection (ADOStrcnn).
     <Fact>
     Public Sub LedgerBodiesByAccountKind()
         Dim cn As New ADODB.Connection
         cn.Open(con)
-        Dim parties As New ADODB.Recordset
-        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim company As New ADODB.Recordset
-        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim parties As ADODB.Recordset = OpenTable(cn, "party")
+        Dim company As ADODB.Recordset = OpenTable(cn, "company")
         report.VLedger(form, con, #4/1/2024#, #5/31/2024#, 3, parties, company)
         Assert.Equal("To - Alpha Traders (1360.00)||1170.00|1170.00 Cr.", Cells(2, "SALE-SA1", 1, 3, 4, 5))
         Assert.Equal("60.00|2670.00|2610.00 Cr.", Cells(1, "Total", 3, 4, 5))
@@ -132,10 +137,8 @@ Public Class LedgerTests
         Execute("insert into journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) values ('J9', '2024-04-20 00:00:00', 'JRL', 21, 'Dr', 30, 0, 0, 0, 3), ('J9', '2024-04-20 00:00:00', 'JRL', 101, 'Cr', 0, 30, 0, 0, 4)")
         Dim cn As New ADODB.Connection
         cn.Open(con)
-        Dim parties As New ADODB.Recordset
-        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim company As New ADODB.Recordset
-        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim parties As ADODB.Recordset = OpenTable(cn, "party")
+        Dim company As ADODB.Recordset = OpenTable(cn, "company")
         report.V2Ledger(form, con, #4/5/2024#, #5/31/2024#, 21, parties, company)
         Assert.Equal("To Alpha Traders|30.00", Cells(2, "JRL-J9", 1, 3))
         cn.Close()
@@ -146,10 +149,8 @@ Public Class LedgerTests
     Public Sub TaxLedger_DecimalCommaCulture()
         Dim cn As New ADODB.Connection
         cn.Open(con)
-        Dim parties As New ADODB.Recordset
-        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim company As New ADODB.Recordset
-        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim parties As ADODB.Recordset = OpenTable(cn, "party")
+        Dim company As ADODB.Recordset = OpenTable(cn, "company")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         report.V2Ledger(form, con, #4/1/2024#, #5/31/2024#, 21, parties, company)
         Assert.Equal("3,60|160,20|156,60 Cr.", Cells(1, "Total", 3, 4, 5))
@@ -164,10 +165,8 @@ Public Class LedgerTests
         Execute("update saledetail set rate = 12.25 where invno = 'SA1' and pno1 = 1")
         Dim cn As New ADODB.Connection
         cn.Open(con)
-        Dim parties As New ADODB.Recordset
-        parties.Open("select * from party", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim company As New ADODB.Recordset
-        company.Open("select * from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim parties As ADODB.Recordset = OpenTable(cn, "party")
+        Dim company As ADODB.Recordset = OpenTable(cn, "company")
         report.V4Ledger(form, con, #4/1/2024#, #5/31/2024#, 31, parties, company)
         Assert.Equal("Rent for May No. 654321 Dt.28/05/24, Landlord, SBI C. Dt.30/05/24", Cells(2, "VHR-V2", 6))
         report.V6Ledger(form, con, #4/1/2024#, #5/31/2024#, 4, parties, company)
