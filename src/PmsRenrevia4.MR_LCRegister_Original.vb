@@ -138,7 +138,7 @@ Partial Public Class PmsRenrevia4
                 i = i + 1
                 rptForm.MSHFlexGrid1.set_TextMatrix(mRows, i, rs2.Fields("Sno").Value)
                 i = i + 1
-                rptForm.MSHFlexGrid1.set_TextMatrix(mRows, i, Format(rs2.Fields("ORDDATE").Value, "MM/dd/yy"))
+                rptForm.MSHFlexGrid1.set_TextMatrix(mRows, i, Format(rs2.Fields("ORDDATE").Value, "dd/MM/yy"))
                 i = i + 1
                 rptForm.MSHFlexGrid1.set_TextMatrix(mRows, i, rs2.Fields("ORDQTY").Value)
                 i = i + 1

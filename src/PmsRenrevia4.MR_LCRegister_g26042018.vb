@@ -198,7 +198,7 @@ Partial Public Class PmsRenrevia4
                 frm.MSHFlexGrid1.set_TextMatrix(clj, ik, myDB20.Fields("Sno").Value)
                 ik = ik + 1
                 d3 = Format(CDate(myDB20.Fields("ORDDATE").Value), "dd/MM/yy")
-                If d3 <> d4 Then frm.MSHFlexGrid1.set_TextMatrix(clj, ik, Format(myDB20.Fields("ORDDATE").Value, "MM/dd/yy"))
+                If d3 <> d4 Then frm.MSHFlexGrid1.set_TextMatrix(clj, ik, Format(myDB20.Fields("ORDDATE").Value, "dd/MM/yy"))
                 d4 = Format(CDate(myDB20.Fields("ORDDATE").Value), "dd/MM/yy")
                 ik = ik + 1
                 If chkval = True Then

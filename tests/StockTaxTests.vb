@@ -284,19 +284,20 @@ Public Class StockTaxTests
 
     ' The register's earlier bodies, as the caller may call them: each order line meets the bill
     ' or pack line of its own product (OI9 also orders 5 Cough Syrup, not packed on PK9), and
-    ' Paracetamol, billed and packed, gets one column. The old body lists the group VERTUAL.
+    ' Paracetamol, billed and packed, gets one column; OI8's date 30/04 is shown day first. The
+    ' old body lists the group VERTUAL.
     <Fact>
     Public Sub LcRegisterEarlierBodiesJoinEachOrderLineToItsOwnProduct()
         Execute("insert into orderindetail (sno, pno1, quantity) values ('9', 2, 5)")
         report.MR_LCRegister_g26042018(form, con, "04/01/2024", "08/31/2024", #4/1/2024#, #8/31/2024#, "101", 1, "", "'TABLETS','SYRUPS'", "1,2", "", "", False, "admin")
-        Assert.Equal({"60", "50.00"}, {Cell("10/04/24", "QTY"), Cell("10/04/24", "Paracetamol 500 Tab")})
+        Assert.Equal({"30/04/24", "60", "50.00"}, {Cell("10/04/24", "MRO DATE"), Cell("10/04/24", "QTY"), Cell("10/04/24", "Paracetamol 500 Tab")})
         Assert.Equal({"25", "20.00"}, {Cell("12/08/24", "QTY"), Cell("12/08/24", "Paracetamol 500 Tab")})
         Assert.Equal(1, Enumerable.Range(0, Grid.Cols).Count(Function(c) Grid.TextMatrix(0, c) = "Paracetamol 500 Tab"))
         Execute("update product set groupname = 'VERTUAL'")
         Dim original As Example.ReportForm = TestDb.NewForm()
         report.MR_LCRegister_Original(original, con, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "101", 1, "admin")
         Dim col As Integer = Enumerable.Range(0, original.MSHFlexGrid1.Cols).First(Function(c) original.MSHFlexGrid1.TextMatrix(0, c) = "QTY")
-        Assert.Equal({"60", "50.00"}, {original.MSHFlexGrid1.TextMatrix(1, col), original.MSHFlexGrid1.TextMatrix(1, col + 1)})
+        Assert.Equal({"30/04/24", "60", "50.00"}, {original.MSHFlexGrid1.TextMatrix(1, col - 1), original.MSHFlexGrid1.TextMatrix(1, col), original.MSHFlexGrid1.TextMatrix(1, col + 1)})
     End Sub
 
     ' A database that cannot be opened is reported to the caller; the register does not go on without it.
