@@ -17,7 +17,9 @@ Partial Public Class PmsRenrevia4
         Dim Ptext As String
         Dim refresult As Boolean
         Dim rflg As Boolean
-        On Error Resume Next
+        ' A connection or register query that cannot open raises its error to the caller. Any
+        ' other failing statement (a NULL field) is skipped.
+        On Error GoTo 0
         Dim ERRFILENO As Short
         Dim errordescription As String
         Dim ERRLINENO As String
@@ -70,6 +72,7 @@ Partial Public Class PmsRenrevia4
         Dim PrtCurrent As Integer
         cn = New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
         RsTmp = New ADODB.Recordset
         If letterformat = 0 Then
             myform.Show()
@@ -167,7 +170,9 @@ Partial Public Class PmsRenrevia4
             End If
             RsTmp = Nothing
             RsTmp = New ADODB.Recordset
+            On Error GoTo 0
             RsTmp.Open(Sqlstring & ORDERBY, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            On Error Resume Next
             TotNoOfRecs = RsTmp.RecordCount
             Dim RowCount As Long
             RowCount = TotNoOfRecs + 5

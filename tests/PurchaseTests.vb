@@ -400,4 +400,13 @@ Public Class PurchaseTests
         Assert.Equal({"DDT-DN/1502", "190.00"}, {Grid.TextMatrix(RowOf("Sigma Agencies"), 1), Cell("Sigma Agencies", "AMT")})
         Assert.Equal("290.00", Cell("GRAND TOTAL :", "AMT"))
     End Sub
+
+    ' Asked again of a database that cannot be opened, as the caller's report stack does, the register
+    ' raises instead of showing its headings alone.
+    <Fact>
+    Public Sub PriceDifferenceDebitNotes_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = Constring.Replace("pms17.accdb", "missing.accdb")
+        Dim report As New PmsRenrevia4
+        Assert.Throws(Of InvalidOperationException)(Sub() report.Sk_PartyProdDebitRegister_NOV2009(Form, missing, "06/01/2024", "06/30/2024", June1, June30, "'Omega Suppliers'", "", "'P'", 0, 0, June1, "admin"))
+    End Sub
 End Class
