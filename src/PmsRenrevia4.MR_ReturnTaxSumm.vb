@@ -12,9 +12,9 @@ Partial Public Class PmsRenrevia4
 
 
     Function MR_ReturnTaxSumm(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As Recordset = Nothing, Optional ByVal xMytablec11000 As Recordset = Nothing) As Object
-        ' Any runtime error is skipped and execution continues with the next statement, so a
-        ' failed query or field read leaves the affected amounts at their earlier values.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller, so no total built from
+        ' skipped sums is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim CLSPMSERROR1 As New clsPmsErrorLog
         Dim cnT As New Connection
 
@@ -103,7 +103,9 @@ Partial Public Class PmsRenrevia4
             ' xyear1 is the end of the range and xyear2 the start. Both are cut into Access date
             ' literals below.
             xyear1 = cdtt2.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+            On Error Resume Next
             xyear2 = CDate(rscompany.Fields("yearfrom").Value)
+            On Error GoTo 0
             ' If the range starts before the company's yearfrom (taken from the first company
             ' row), the result is 0. This path returns a Double, while the normal path returns a
             ' string.
