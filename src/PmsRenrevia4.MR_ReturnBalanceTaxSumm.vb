@@ -7,8 +7,9 @@ Partial Public Class PmsRenrevia4
     ''' queries.
     ''' </summary>
     Public Function MR_ReturnBalanceTaxSumm(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Errors do not propagate; a failing step falls through to the next line.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller, so no balance built from
+        ' skipped sums is returned in its place.
+        On Error GoTo 0
 
         Dim M_Error As New clsPmsErrorLog()
         Dim cnAdoCon6 As New ADODB.Connection
