@@ -1,9 +1,9 @@
 Partial Public Class PmsRenrevia4
     Function ReturnTax(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Integer, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional ByVal constring As String = "")
-        ' With this in force, a statement that fails is skipped. A total whose query or field read
-        ' fails keeps its previous value, usually the 0 it was reset to, and the function still
-        ' returns a figure.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller, so no total built from
+        ' skipped sums is returned in its place. A missing company row, and a NULL field read while
+        ' the bill lines are summed, are skipped.
+        On Error GoTo 0
         Dim clsPmsErrorLogObj As New clsPmsErrorLog
         Dim connInner As New ADODB.Connection
         ' The connection is opened even when both recordsets are supplied, because every query
@@ -58,7 +58,9 @@ Partial Public Class PmsRenrevia4
         If rs21.RecordCount <= 0 Then
             If connInner.State = 1 Then connInner.Close() : connInner = Nothing
         Else
+            On Error Resume Next
             sacc2 = cdtt2 : sacc = rs20!yearfrom
+            On Error GoTo 0
             ' If the company's year start from the first company row falls after the range start,
             ' the function returns Targetsum without running any query. Targetsum is always 0 at
             ' this point.
@@ -160,6 +162,7 @@ Partial Public Class PmsRenrevia4
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
                     fqty11 = 0
@@ -192,7 +195,9 @@ Partial Public Class PmsRenrevia4
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
+                On Error GoTo 0
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
 
@@ -219,7 +224,9 @@ Partial Public Class PmsRenrevia4
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
+                On Error GoTo 0
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
                     salerasum = 0
@@ -337,6 +344,7 @@ Partial Public Class PmsRenrevia4
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
 
@@ -386,7 +394,9 @@ Partial Public Class PmsRenrevia4
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
+                On Error GoTo 0
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
 
@@ -423,7 +433,9 @@ Partial Public Class PmsRenrevia4
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
+                On Error GoTo 0
                 rs12.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                On Error Resume Next
 
                 While Not rs12.EOF
                     pqty11 = rs12!qtybilled
