@@ -12,8 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' querying them again.
     ''' </summary>
     Function MR_ReturnBalanceTaxSumm_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Errors do not stop the function; execution simply continues with the next statement.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller, so no balance built from
+        ' skipped sums is returned in its place.
+        On Error GoTo 0
 
         Dim Mycnn As New clsPmsErrorLog
         Dim Mycnn1 As New ADODB.Connection

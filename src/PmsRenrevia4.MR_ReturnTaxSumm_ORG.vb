@@ -8,7 +8,9 @@ Partial Public Class PmsRenrevia4
 	''' </summary>
 	Public Function MR_ReturnTaxSumm_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
         'acc=purchase party 29-08-2008
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller, so no total built from
+        ' skipped sums is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
 		Dim TotDR As Double
 		Dim TotCR As Double
 		Dim mtotot As Double
@@ -90,7 +92,9 @@ Partial Public Class PmsRenrevia4
 		xdate2 = cdtt2
 		' yearfrom is read from the current row of the company recordset, which is the first row
 		' when the recordset has just been opened.
+		On Error Resume Next
 		xdate = Mytablec11.Fields("yearfrom").Value
+		On Error GoTo 0
 		' A period that starts before the company's yearfrom returns the number 0, not the
 		' formatted string "0.00".
 		If xdate > cdtt Then

@@ -337,6 +337,8 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() New PmsRenrevia4.clsReturnBalanceTable(missing, #5/1/2024#, "05/01/2024", "05/31/2024"))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxSumm(missing, 21, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceTaxSumm(missing, 21, #6/1/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxSumm_ORG(missing, 21, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceTaxSumm_ORG(missing, 21, #6/1/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnTax(21, #4/1/2024#, #5/31/2024#, 2, , , missing))
     End Sub
 
