@@ -10,10 +10,9 @@ Partial Public Class PmsRenrevia4
 	''' end dates.
 	''' </summary>
 	Public Function MR_ReturnOpeningStockValueTotal(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy As Object) As Object
-		' Every error is skipped and none reaches the caller. A failed connection or query leaves
-		' the affected total at its earlier value, usually 0, so the caller cannot tell a failure
-		' from an empty period.
-		On Error Resume Next
+		' A failed connection or query raises its error to the caller, so no total left at 0 or
+		' built in part is returned as if the period were empty.
+		On Error GoTo 0
 		Dim tclosing, topening As Object
 		Dim StrSql As Object
 		Dim cn As ADODB.Connection
