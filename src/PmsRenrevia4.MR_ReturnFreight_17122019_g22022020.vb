@@ -6,9 +6,9 @@ Partial Public Class PmsRenrevia4
     ''' let a caller reuse party and company data it already holds.
     ''' </summary>
     Function MR_ReturnFreight_17122019_g22022020(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Errors do not stop the function: a failed open or field read moves on to the next
-        ' statement.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no freight total built from
+        ' zero or partial sums is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim Myerror As New clsPmsErrorLog
 
         Dim mycon As New ADODB.Connection
@@ -76,7 +76,9 @@ Partial Public Class PmsRenrevia4
         todt = cdtt2
         ' Reads the year start from the current row of the company recordset, which is the first
         ' row when it was opened here.
+        On Error Resume Next
         fromdt = WR14.Fields("yearfrom").Value
+        On Error GoTo 0
 
         ' A period starting before the year start returns 0 (openingamt is still 0 here), not "0.00"
         ' text. The connection is closed first because this path skips the cleanup at the end.
