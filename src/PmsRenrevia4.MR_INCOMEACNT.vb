@@ -12,9 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' tables; passing them saves a query each.
     ''' </summary>
     Public Function MR_INCOMEACNT(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Every failing statement is skipped and execution carries on, so a bad query or missing
-        ' field leaves its total at its earlier value instead of stopping the function.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance built from zero or
+        ' partial totals is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
 
         Dim errlog As New clsPmsErrorLog
         Dim i As Integer
@@ -123,7 +123,9 @@ Partial Public Class PmsRenrevia4
 
         cdate2 = cdtt2
         ' Only the first company row's yearfrom is used.
+        On Error Resume Next
         [cdate] = Rs8.Fields("yearfrom").Value
+        On Error GoTo 0
         ' A range starting before the financial year start returns 0 without running any query.
         If [cdate] > cdtt Then
             INCOMEACNT = CDbl(SALETOT)

@@ -342,6 +342,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnTax(21, #4/1/2024#, #5/31/2024#, 2, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnOpeningStockValueTotal(missing, #4/1/2024#, #5/31/2024#, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_17122019_g22022020(missing, 10, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNT(missing, 15, #4/1/2024#, #5/31/2024#, 1))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
