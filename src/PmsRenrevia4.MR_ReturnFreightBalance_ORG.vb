@@ -9,10 +9,10 @@ Partial Public Class PmsRenrevia4
     ''' Passing preloaded party and company recordsets avoids running those two queries again.
     ''' </summary>
     Function MR_ReturnFreightBalance_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' With this in place, any failing step, such as a query that does not open or a missing
-        ' field, is passed over and the next line runs. The function then returns whatever the
-        ' later steps produce.
-        On Error Resume Next
+        ' A bad connection string or a failed query raises its error to the caller, so no balance
+        ' built from zero totals is returned in its place. A missing company row or a NULL opening
+        ' is skipped.
+        On Error GoTo 0
         Dim clserr As New clsPmsErrorLog
         Dim consql As Object
         Dim cn As New ADODB.Connection
@@ -89,10 +89,12 @@ Partial Public Class PmsRenrevia4
 
         mdate = cdtt2
         ' yearfrom is read from whichever company row the recordset is on.
+        On Error Resume Next
         delt2 = rscompany.Fields.Item("yearfrom").Value
         ' The opening balance is debit minus credit, so a debit opening is positive and a credit
         ' opening is negative.
         accopening = rsacc.Fields.Item("dropening").Value - rsacc.Fields.Item("cropening").Value
+        On Error GoTo 0
 
         ' If the financial year starts after the end of the range, no entries are summed and the
         ' closing balance is just the opening balance.

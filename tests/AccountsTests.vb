@@ -343,6 +343,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnOpeningStockValueTotal(missing, #4/1/2024#, #5/31/2024#, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_17122019_g22022020(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNT(missing, 15, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreightBalance_ORG(missing, 10, #4/1/2024#, #5/31/2024#))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
