@@ -9,9 +9,9 @@ Partial Public Class PmsRenrevia4
     ''' paths close that connection before returning, including one passed in by the caller.
     ''' </summary>
     Public Function ReturnFreightBalance_p(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "")
-        ' Under this, a failing query or field read does not stop the function. Later steps still
-        ' run with whatever values the variables already hold.
-        On Error Resume Next
+        ' A failed open or query, or no connection at all, raises its error to the caller, so no
+        ' balance built from zero sums is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim consql As clsPmsErrorLog
         consql = New clsPmsErrorLog
         Dim fildate, pdate As Date
@@ -39,7 +39,9 @@ Partial Public Class PmsRenrevia4
         rs18 = New Recordset
         rs18.Open("Select * from company", m_cn1, 3, -1)
         pdate = (cdtt2)
+        On Error Resume Next
         fildate = rs18.Fields("yearfrom").Value
+        On Error GoTo 0
         ' A period ending before the company's yearfrom returns "0.00" at once, because footeramt
         ' is still zero here.
         If fildate > cdtt2 Then
