@@ -8,11 +8,11 @@ Partial Public Class PmsRenrevia4
     ''' <summary>
     ''' Returns a stock value for cdtt1 to cdtt2. Opy 1 gives opening stock plus received minus
     ''' issued. 2 gives received value only. 3 gives issued value as a negative number. Any other
-    ''' value gives received minus issued, with no opening stock. On Error Resume Next means
-    ''' failures are not raised to the caller.
+    ''' value gives received minus issued, with no opening stock. A failed connection or query
+    ''' raises its error to the caller.
     ''' </summary>
     Function MR_ReturnOpeningStockValueTotal_17122019(ByVal constring As String, ByVal cdtt1 As Date, ByVal cdtt2 As Date, ByVal Opy As Object) As Object
-        On Error Resume Next
+        On Error GoTo 0
 
         Dim objUpgrade As New clsPmsErrorLog
         Dim myconUpgrade As New ADODB.Connection

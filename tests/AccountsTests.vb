@@ -341,6 +341,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceTaxSumm_ORG(missing, 21, #6/1/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnTax(21, #4/1/2024#, #5/31/2024#, 2, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnOpeningStockValueTotal(missing, #4/1/2024#, #5/31/2024#, 2))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnOpeningStockValueTotal_17122019(missing, #4/1/2024#, #5/31/2024#, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_17122019_g22022020(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNT(missing, 15, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreightBalance_ORG(missing, 10, #4/1/2024#, #5/31/2024#))
