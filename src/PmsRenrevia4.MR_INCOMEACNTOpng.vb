@@ -11,9 +11,9 @@ Partial Public Class PmsRenrevia4
     ''' group has no parties.
     ''' </summary>
     Public Function MR_INCOMEACNTOpng(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As Recordset = Nothing, Optional xMytablec11000 As Recordset = Nothing) As Object
-        ' Errors are not raised here. A failed Open or field read moves on to the next line,
-        ' so the zeros set earlier are what flow into the total.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance built from the
+        ' zeros set earlier is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         'this function can work where the difference amount in money & moneydetail etc is checked out
         'that is in money & moneydetail crtot will be equal to drtot
         Dim ipn As Object
@@ -141,7 +141,9 @@ Partial Public Class PmsRenrevia4
         Dim tdt As Object
         ttm = cdtt2
         ' Only the first company row is read for yearfrom.
+        On Error Resume Next
         tdt = rscmpny.Fields("yearfrom").Value
+        On Error GoTo 0
 
         ' This sums the party opening balances of the whole group, debit minus credit,
         ' whatever the date range.

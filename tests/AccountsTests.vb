@@ -344,6 +344,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnOpeningStockValueTotal_17122019(missing, #4/1/2024#, #5/31/2024#, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_17122019_g22022020(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNT(missing, 15, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNTOpng(missing, 15, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreightBalance_ORG(missing, 10, #4/1/2024#, #5/31/2024#))
     End Sub
 
