@@ -100,13 +100,11 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
         Dim i As Object, iccont As Object, subfile As Object
-        ' Passes 1 and 2 both read grid row 1, and later passes read row i-1. Row 1 is always
-        ' taken, while other rows count only when their column 1 is checked. With three
-        ' sub-companies, rows 1, 1 and 2 are read, and subconstring keeps the file of the last one
-        ' taken.
+        ' Pass i reads grid row i. Row 1 is always taken, while other rows count only when their
+        ' column 1 is checked, and subconstring keeps the file of the last one taken.
         For i = 1 To (subcount)
             If i >= 2 Then
-                iccont = i - 1
+                iccont = i
             Else
                 iccont = i
             End If

@@ -138,6 +138,21 @@ Public Class StockTaxTests
         Assert.Throws(Of Xunit.Sdk.XunitException)(Function() RowOf("Output CGST"))
     End Sub
 
+    ' Of two sub-companies, the one checked in the last row is the file taken, not row 1 again
+    ' (here a file that is missing).
+    <Fact>
+    Public Sub GstSaleBasedTakesTheLastSubCompanyChecked()
+        Dim file As String = con.Split(";"c).First(Function(p) p.StartsWith("Data Source=")).Substring(12).Replace("\"c, "/"c)
+        IO.File.Copy(file, IO.Path.Combine(Application.StartupPath, "stocksub.accdb"), True)
+        Execute("insert into companysub (cname, sno, dbname) values ('A SUB', 1, 'missingsub')")
+        Execute("insert into companysub (cname, sno, dbname) values ('SUB COMPANY', 2, 'stocksub')")
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        DialogAnswers.PickGrids(grid1:={"SUB COMPANY"})
+        DialogAnswers.PickGrids()
+        report.MR_GstInputOutput_Main(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("5880.00", Cell("TOTAL OUTPUT TAX", "ON AMT-APR 24"))
+    End Sub
+
     ' A company file that cannot be opened, the main one or a chosen sub-company's, is an error to
     ' the caller, not a report that never ends.
     <Fact>
