@@ -114,11 +114,11 @@ Partial Public Class PmsRenrevia4
 		While Not M_Tablebill.EOF
 			If JK_Modprogress.JK_ReSetProgressbar("MONTHLY GST INPUT AND OUTPUT ", "Preparing...", 0, 0, "", True) Then GoTo CloseAll
 			amount = M_Tablebill.Fields("amount").Value
-			discount = M_Tablebill.Fields("discount").Value
+			discount = Val(M_Tablebill.Fields("discount").Value.ToString)
 			etax = 0
 			tax = M_Tablebill.Fields("taxper").Value
 			qty = M_Tablebill.Fields("quantity").Value
-			Fqty = M_Tablebill.Fields("freequantity").Value
+			Fqty = Val(M_Tablebill.Fields("freequantity").Value.ToString)
 			Rate = M_Tablebill.Fields("rate").Value
 			Tradediscount1 = M_Tablebill.Fields("discountper").Value
 			Tradediscount = M_Tablebill.Fields("disfornet").Value + M_Tablebill.Fields("discountrs").Value
@@ -134,7 +134,7 @@ Partial Public Class PmsRenrevia4
 			' Components come in orderby order. That order matters because taxp, otaxsd and etax
 			' build up from one component to the next. Single quotes in the plan name are doubled
 			' for the SQL literal.
-			Tax1.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(tax)), "'", "''") & "' order by orderby", PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+			Tax1.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(tax & "")), "'", "''") & "' order by orderby", PConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 			Rate = RG_GetSaleRate(Val(M_Tablebill.Fields("orgrate").Value.ToString), Val(M_Tablebill.Fields("rate").Value.ToString), Tax1)
 			
 			If Tax1.RecordCount > 0 Then Tax1.MoveFirst()

@@ -102,11 +102,11 @@ Partial Public Class PmsRenrevia4
             End If
             statusstr = "Gathering Information....."
             lamount = rsTemp!amount.Value
-            disc = rsTemp!discount.Value
+            disc = Val("" & rsTemp!discount.Value)
             sur = 0
             taxper = rsTemp!taxper.Value
             quantity = rsTemp!quantity.Value
-            qtyfree = rsTemp!freequantity.Value
+            qtyfree = Val("" & rsTemp!freequantity.Value)
             rate = rsTemp!rate.Value
             disipr = rsTemp!discountper.Value
             discr = rsTemp!disfornet.Value + rsTemp!discountrs.Value
@@ -118,7 +118,7 @@ Partial Public Class PmsRenrevia4
                 mrp = rsTemp!mrp.Value
             End If
             If rsTemp23.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp23.Close()
-            rsTemp23.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim(taxper)), "'", "''") & "' order by orderby", Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsTemp23.Open("select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & Replace(LTrim(RTrim("" & taxper)), "'", "''") & "' order by orderby", Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             rate = RG_GetSaleRate(CDbl(rsTemp("orgrate").Value), CDbl(rsTemp("rate").Value), rsTemp23)
             If rsTemp23.RecordCount > 0 Then rsTemp23.MoveFirst()
             surcharge = 0

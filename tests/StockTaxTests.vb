@@ -105,6 +105,25 @@ Public Class StockTaxTests
         Assert.Equal("494.40", Cell("GRAND TOTAL", "TAX-APR 24"))
     End Sub
 
+    ' Output tax lines with fields left empty: a sale line with no discount counts in full (10 x 12
+    ' on GST12, 6% on Output CGST), a line on CMP10 with no free quantity is taxed on its sold units
+    ' (5 x 12, 10% on Output CGST), and a reverse charge line with no tax plan gives no rows,
+    ' instead of rows of nothing or of the line before, or a report that never ends (the output
+    ' tax step and its earlier form).
+    <Fact>
+    Public Sub MonthlyGstInputOutput_OutputLinesWithEmptyFields()
+        Execute("insert into saledetail (invno, recpos, pno1, quantity, rate, amount, taxper) values ('SA1', 3, 1, 10, 12, 120, 'GST12')")
+        Execute("insert into saledetail (invno, recpos, pno1, quantity, rate, amount, discount, discountper, taxper) values ('SA1', 4, 1, 5, 12, 60, 0, 0, 'CMP10')")
+        Execute("insert into purrevchargedetail (sno, pno1, quantity, purchaserate, total, invtype) values ('P1', 1, 1, 10, 10, 'PUR')")
+        DialogAnswers.Dates("01/04/2024", "30/04/2024")
+        report.RG_GstInputOutput(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("1650.00", Cell("Output CGST", "ON AMT-APR 24", 2))
+        Assert.Equal("101.40", Cell("Output CGST", "TAX-APR 24", 2))
+        Execute("delete from temp4")
+        report.RG_PrepareOutputTax_Original(con, "04/01/2024", "04/30/2024")
+        Assert.Equal({"1650|101.4"}, Query("select sum(double2), round(sum(double3), 2) from temp4 where double1=21"))
+    End Sub
+
     ' The sale based report of one file, with detail: per month the output tax, the input tax at
     ' 10% profit (352.80 * 100 / 110) and the rest to pay. The taxable value counts once for each SGST
     ' account (22 and 24: 2 x 1470), not again for the CGST accounts that carry the same base.
