@@ -78,14 +78,14 @@ Partial Public Class PmsRenrevia4
 			' layout list offered next has an entry to pick.
 			rsrecs.Open("select RemarksStyle from distributionparameter where RemarksStyle = 9006", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-			If rsrecs.Fields("RemarksStyle").Value = "9006" Then
+			If rsrecs.EOF = False Then
 			Else
 				cn.Execute("insert into distributionparameter(recordname, RemarksStyle, headline10) values ('TrialPrint',9006,'TrialBalance.rpt')")
 			End If
 			rsrecs = Nothing
 			rsrecs = New ADODB.Recordset
 			rsrecs.Open("select RemarksStyle from distributionparameter where RemarksStyle = 9007", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-			If rsrecs.Fields("RemarksStyle").Value = "9007" Then
+			If rsrecs.EOF = False Then
 			Else
 				cn.Execute("insert into distributionparameter(recordname, RemarksStyle, headline10) values ('Trial_DrillDown',9007,'Trial_DrillDown.rpt')")
 			End If

@@ -74,6 +74,7 @@ Public Class AccountsTests
         IO.Directory.CreateDirectory(IO.Path.Combine(folder, "Report_Rpt"))
         IO.File.WriteAllText(IO.Path.Combine(folder, "Report_Rpt", "Trial_DrillDown.rpt"), "rpt")
         Execute("update parameter set opstockvalue = 2800")
+        Execute("delete from distributionparameter where remarksstyle = 9006")
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         DialogAnswers.PickGrids(grid1:={"Trial_DrillDown.rpt"}, grid2:={"Show Drill Down"})
@@ -84,6 +85,8 @@ Public Class AccountsTests
         Assert.Equal("101|Sundry Debtors|500|0|1360|1087|773", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Alpha Traders'").Single())
         Assert.Equal("0|Sundry Creditors|0|300|1090|3191|-2401", Query("select pcode,string1,double1,double2,double3,double4,double5 from temp3 where accname = 'Group Total:' and string1 = 'Sundry Creditors'").Single())
         Assert.Equal("0|300|1090|3191|-2401", Query("select pdouble1,pdouble2,pdouble3,pdouble4,pdouble5 from temp1 where dstring = 'Sundry Creditors'").Single())
+        ' A database without the grouped format's row has it seeded again.
+        Assert.Equal("TrialPrint|TrialBalance.rpt", Query("select recordname,headline10 from distributionparameter where remarksstyle = 9006").Single())
     End Sub
 
     ' The optimised body's openings come from the tables it loads once for the year start to the
