@@ -14,9 +14,9 @@ Partial Public Class PmsRenrevia4
     ''' querying them again.
     ''' </summary>
     Function MR_ReturnTaxBalance(ByVal acc As Integer, ByVal Constring As String, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Any failing statement is skipped and execution goes on with the next one, so errors
-        ' never reach the caller.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row, a
+        ' NULL opening or a NULL field of a bill line is skipped.
+        On Error GoTo 0
         Dim saletax, opbal, s, mtax, mtaxable, linetax, sgtot, sr, dgtot As Object
         Dim mjcramount, jcramount, jdramount, mjdramount As Object
         Dim conn As New ADODB.Connection
@@ -78,10 +78,12 @@ Partial Public Class PmsRenrevia4
         End If
 
         yearto = cdtt2
+        On Error Resume Next
         YearFrom = qcompany2.Fields("yearfrom").Value
         ' A positive opening balance is a debit balance and a negative one is a credit balance,
         ' matching the sign of the final result.
         opbal = qp2.Fields("dropening").Value - qp2.Fields("cropening").Value
+        On Error GoTo 0
 
         ' If the company year starts after the range ends, no postings are counted and only the
         ' opening balance is returned.
@@ -107,15 +109,15 @@ Partial Public Class PmsRenrevia4
             '-------------------------------------------------------------------------------------------------------------------
 
 qstk:
-            ' Each date literal takes CStr output read as dd/mm/yyyy (characters 1-2 day, 4-5
-            ' month, 7-10 year) and rebuilds it as #mm-dd-yyyy#. A different short-date layout
-            ' would shift these positions. Only lines whose taxper is a tax name mapped to this
-            ' account in taxplan are counted.
-            s = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where sdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+            ' Each date literal is written #mm-dd-yyyy#, whatever the machine's short date
+            ' layout. Only lines whose taxper is a tax name mapped to this account in taxplan are
+            ' counted.
+            s = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where sdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
              & "#) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             qp = Nothing
             qp = New ADODB.Recordset
             qp.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            On Error Resume Next
             Dim mrp As Object
             Dim mrpamount, taxrateas As Double
             While qp.EOF = False
@@ -141,11 +143,13 @@ qstk:
 ptirawak:
         ' Inward transfers count only when their header has postinginaccount set. They add to the
         ' same total as purchases.
-        s = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where sdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where sdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
          & "# and postinginaccount=true ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qp = Nothing
         qp = New ADODB.Recordset
+        On Error GoTo 0
         qp.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         While qp.EOF = False
             taxtype = (qp.Fields("taxper").Value)
             mrp = 0
@@ -166,11 +170,13 @@ ptirawak:
 ptstawak:
         ' Sales have no postinginaccount condition, unlike transfers. Their tax goes into saletax,
         ' which is subtracted in the final balance.
-        s = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where invdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where invdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
          & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qs = Nothing
         qs = New ADODB.Recordset
+        On Error GoTo 0
         qs.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         While qs.EOF = False
             mrp = 0
             mrp = qs.Fields("orgmrp").Value
@@ -191,11 +197,13 @@ ptstawak:
 
         ' Outward transfers with postinginaccount set are subtracted together with sales, through
         ' saletax.
-        s = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where invdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where invdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
          & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qs = Nothing
         qs = New ADODB.Recordset
+        On Error GoTo 0
         qs.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
         While qs.EOF = False
             mrp = 0
@@ -217,11 +225,13 @@ ptstawak:
 
         ' Credit notes (sales returns) match taxplan on the taxtype column instead of taxper.
         ' Their tax adds to the balance through sgtot.
-        s = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where creditdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where creditdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
             & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qs = Nothing
         qs = New ADODB.Recordset
+        On Error GoTo 0
         qs.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         Dim scheme As Object
         Dim reportrate As Double
         Dim schemebilled, schemefree, lineamt As Double
@@ -287,11 +297,13 @@ ptstawak:
 
         ' Debit notes (purchase returns) use the same rate rules as credit notes. Their tax is
         ' subtracted through dgtot.
-        s = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where creditdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where creditdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
         & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
         qs = Nothing
         qs = New ADODB.Recordset
+        On Error GoTo 0
         qs.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         loop1 = 0
         While qs.EOF = False
             If qs.Fields("status").Value = "F" Or qs.Fields("status").Value = "B" Or qs.Fields("status").Value = "E" Then
@@ -344,53 +356,54 @@ ptstawak:
         VOUCHER_VOUCHERDETAIL_STRING = 0
         JOURNAL_JOURNALDETAIL_STRING = 0
         Dim money_cr_string, voucher_cr_string, money_dr_string, voucher_dr_string, journal_cr_string, journal_dr_string, mjournal_cr_string, mjournal_dr_string As Object
+        On Error GoTo 0
         ' Money, voucher, journal and mjournal postings match the account directly on pcode, not
         ' through taxplan. Each query returns a single SUM row.
-        s = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
            & "#) and pcode = " & LTrim(Str(acc)) & ""
         q2 = Nothing
         q2 = New ADODB.Recordset
         q2.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         ''
-        s = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
             & "#) and pcode = " & LTrim(Str(acc)) & ""
         qm = Nothing
         qm = New ADODB.Recordset
         qm.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         ''
-        s = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
            & "#) and pcode = " & LTrim(Str(acc)) & ""
         qv = Nothing
         qv = New ADODB.Recordset
         qv.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ''
-        s = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
             & "#) and pcode = " & LTrim(Str(acc)) & ""
         q = Nothing
         q = New ADODB.Recordset
         q.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        s = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
            & "#) and pcode = " & LTrim(Str(acc)) & ""
         qjo = Nothing
         qjo = New ADODB.Recordset
         qjo.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ''
-        s = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
             & "#) and pcode = " & LTrim(Str(acc)) & ""
         qj = Nothing
         qj = New ADODB.Recordset
         qj.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ''
-        s = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
            & "#) and pcode = " & LTrim(Str(acc)) & ""
         qmjo = Nothing
         qmjo = New ADODB.Recordset
         qmjo.Open((s), conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ''
-        s = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(CStr(YearFrom), 4, 2) & "-" & Mid(CStr(YearFrom), 1, 2) & "-" & Mid(CStr(YearFrom), 7, 4) & "# and #" & Mid(CStr(yearto), 4, 2) & "-" & Mid(CStr(yearto), 1, 2) & "-" & Mid(CStr(yearto), 7, 4) _
+        s = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & VB.Strings.Format(YearFrom, "MM-dd-yyyy") & "# and #" & VB.Strings.Format(yearto, "MM-dd-yyyy") _
             & "#) and pcode = " & LTrim(Str(acc)) & ""
         qmj = Nothing
         qmj = New ADODB.Recordset

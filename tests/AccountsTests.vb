@@ -336,6 +336,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirect(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRoundBalance_ORG(missing, 8, #4/1/2024#, #5/31/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance(23, missing, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() New PmsRenrevia4.clsReturnBalanceTable(missing, #5/1/2024#, "05/01/2024", "05/31/2024"))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxSumm(missing, 21, #4/1/2024#, #5/31/2024#, 1))
@@ -426,12 +427,14 @@ Public Class AccountsTests
     End Sub
 
     ' The year-start discount balance (J1 20, here 20.25) keeps its period under a month-first
-    ' culture and its paise under a decimal-comma culture.
+    ' culture and its paise under a decimal-comma culture; the GST12 input tax account's balance
+    ' (4.20) keeps its period too.
     <Fact>
-    Public Sub DiscountBalanceOrg_UnderOtherCultures()
+    Public Sub DiscountAndTaxBalances_UnderOtherCultures()
         Execute("update journaldetail set dramount = 20.25 where mno = 'J1' and pcode = 9")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("20.25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
+        Assert.Equal("4.20", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Assert.Equal("20,25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
     End Sub
