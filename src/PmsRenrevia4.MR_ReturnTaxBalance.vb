@@ -467,7 +467,7 @@ ptstawak:
         ' 0, so they add nothing. For example, an opening balance of 100 with debit sums 20,
         ' return tax 5 and purchase tax 30, against credit sums 10, sales tax 50 and debit-note
         ' tax 4, gives 155 - 64 = 91.
-        currentbalance = ((Val(money_dr_string)) + (Val(voucher_dr_string)) + (Val(journal_dr_string)) + (Val(mjournal_dr_string)) + (Val(mjcramount)) + (Val(jcramount)) + Val(opbal) + (Val(JOURNAL_JOURNALDETAIL_STRING)) + (Val(sgtot)) + (Val(mtax))) - ((Val(money_cr_string)) + (Val(voucher_cr_string)) + (Val(journal_cr_string)) + (Val(mjournal_cr_string)) + (Val(saletax)) + (Val(jdramount)) + (Val(mjdramount)) + (Val(VOUCHER_VOUCHERDETAIL_STRING)) + (Val(MONEY_MONEYDETAIL_STRING)) + (Val(dgtot)))
+        currentbalance = ((CDbl(money_dr_string)) + (CDbl(voucher_dr_string)) + (CDbl(journal_dr_string)) + (CDbl(mjournal_dr_string)) + (Val(mjcramount)) + (Val(jcramount)) + Val(opbal) + (Val(JOURNAL_JOURNALDETAIL_STRING)) + (Val(sgtot)) + (Val(mtax))) - ((CDbl(money_cr_string)) + (CDbl(voucher_cr_string)) + (CDbl(journal_cr_string)) + (CDbl(mjournal_cr_string)) + (Val(saletax)) + (Val(jdramount)) + (Val(mjdramount)) + (Val(VOUCHER_VOUCHERDETAIL_STRING)) + (Val(MONEY_MONEYDETAIL_STRING)) + (Val(dgtot)))
 
         If conn.State = ConnectionState.Open Then
             conn.Close()

@@ -427,16 +427,18 @@ Public Class AccountsTests
     End Sub
 
     ' The year-start discount balance (J1 20, here 20.25) keeps its period under a month-first
-    ' culture and its paise under a decimal-comma culture; the GST12 input tax account's balance
-    ' (4.20) keeps its period too.
+    ' culture and its paise under a decimal-comma culture; so does the GST12 input tax account's
+    ' balance (4.20 and a journal's 0.25).
     <Fact>
     Public Sub DiscountAndTaxBalances_UnderOtherCultures()
         Execute("update journaldetail set dramount = 20.25 where mno = 'J1' and pcode = 9")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("20.25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
-        Assert.Equal("4.20", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
+        Execute("insert into journaldetail (mno, pcode, dramount, cramount) values ('J1', 23, 0.25, 0)")
+        Assert.Equal("4.45", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Assert.Equal("20,25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
+        Assert.Equal("4,45", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the freight and round off balances keep
