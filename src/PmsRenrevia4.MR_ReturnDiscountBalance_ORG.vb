@@ -16,9 +16,9 @@ Partial Public Class PmsRenrevia4
 	''' is not found.
 	''' </summary>
 	Public Function MR_ReturnDiscountBalance_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-		' Errors never stop the function; each statement after a failure still runs with whatever
-		' values were set before it.
-		On Error Resume Next
+		' A connection or query that cannot open raises to the caller. A missing company row or a
+		' NULL opening is skipped.
+		On Error GoTo 0
 		Dim saletot, openingbal, mstring As Object
 		Dim amtany As Object
 		Dim wholesaletot, transferouttot, credittot, purchasecrtot, transferintot As Object
@@ -83,9 +83,11 @@ Partial Public Class PmsRenrevia4
 		If rsaclist.RecordCount <= 0 Then Exit Function
 		datett = cdtt2
 		' Only the first company row is read for the year start.
+		On Error Resume Next
 		xstartdate2 = rscompany.Fields.Item("yearfrom").Value
 		'opening balance
 		openingbal = rsaclist.Fields.Item("dropening").Value - rsaclist.Fields.Item("cropening").Value
+		On Error GoTo 0
 
 		' When the financial year starts after the end date, no postings fall in range and only
 		' the opening balance is returned.

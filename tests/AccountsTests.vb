@@ -337,6 +337,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRoundBalance_ORG(missing, 8, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance(23, missing, #4/1/2024#, #5/31/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnDiscountBalance_ORG(missing, 9, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() New PmsRenrevia4.clsReturnBalanceTable(missing, #5/1/2024#, "05/01/2024", "05/31/2024"))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxSumm(missing, 21, #4/1/2024#, #5/31/2024#, 1))
