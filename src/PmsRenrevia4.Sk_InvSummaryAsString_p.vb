@@ -12,7 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Function Sk_InvSummaryAsString_p(ByVal P_Inv As String, ByVal P_Tbl As String, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "") As Object
 
-        On Error Resume Next 'form phisical inv gives error if recordset does not have any record so cant move next
+        ' A connection or query that cannot open raises to the caller; a failing read of a line
+        ' (a NULL product name) is skipped.
+        On Error GoTo 0
 
         Dim Oerr As PmsRenreviaNet.clsPmsErrorLog
         Oerr = New PmsRenreviaNet.clsPmsErrorLog
@@ -59,11 +61,12 @@ Partial Public Class PmsRenrevia4
             Pid = Ors.RecordCount
         End If
 
+        On Error Resume Next
         If Pid > 0 Then
 
             While Not Ors.EOF
                 P_Prod = Ors.Fields("Product").Value
-                prdqty = Ors.Fields("Qty").Value
+                prdqty = Ors.Fields("Qty").Value & ""
                 P_qty = P_Prod & "-" & prdqty
                 ' No comma goes before the first pair.
                 If P_RetVar = "" Then

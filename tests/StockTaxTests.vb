@@ -626,6 +626,11 @@ Public Class StockTaxTests
         Assert.Equal("Paracetamol 500 Tab,Cough Syrup 100ml", report.Nk_InvSummaryAsString("SA1", 1, "sale", Nothing, con))
         Assert.Equal("50,10", report.Nk_InvSummaryAsString("SA1", 2, "sale", Nothing, con))
         Assert.Equal("12,60", report.Nk_InvSummaryAsString("SA1", 3, "sale", Nothing, con))
+        ' A database that cannot be opened raises instead of giving an empty summary, and a line
+        ' with no quantity shows none instead of the line before's.
+        Assert.ThrowsAny(Of Exception)(Function() report.Sk_InvSummaryAsString_p("SA1", "sale", Nothing, con.Replace("pms17.accdb", "missing.accdb")))
+        Execute("update saledetail set quantity = NULL where invno = 'SA1' and pno1 = 2")
+        Assert.Equal("Paracetamol 500 Tab-50,Cough Syrup 100ml-", report.Sk_InvSummaryAsString_p("SA1", "sale", Nothing, con))
     End Sub
 
     ' The original rate counts only under a scheme-wise tax plan.
