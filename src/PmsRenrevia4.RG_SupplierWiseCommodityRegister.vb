@@ -14,9 +14,10 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Sub RG_SupplierWiseCommodityRegister(myform As Object, constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, P_TCOM As String, qtype As Integer, LoginOperator As Object)
 
-        ' Any runtime error skips only the failing statement and execution continues, so a failing
-        ' query or grid call does not stop the report.
-        On Error Resume Next
+        ' A connection or tax account query that cannot open raises to the caller. After them any
+        ' runtime error skips only the failing statement and execution continues, so a failing
+        ' read or grid call does not stop the report.
+        On Error GoTo 0
         Dim PMSg As clsPmsErrorLog = New clsPmsErrorLog
         Dim Mycn As New ADODB.Connection
         Mycn.Open(constring)
@@ -137,6 +138,7 @@ Partial Public Class PmsRenrevia4
         ' pcode order fixes which column group and array index each tax account gets. Every later
         ' walk over ftp relies on this same order.
         ftp.Open("select party.* from party where accounttype=20 order by pcode", Mycn, adOpenStatic, adLockUnspecified)
+        On Error Resume Next
         If ftp.RecordCount > 0 Then
             ftp.MoveFirst()
         End If

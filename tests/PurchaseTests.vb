@@ -248,6 +248,14 @@ Public Class PurchaseTests
         Assert.Equal({"2350.00", "225.50"}, {Cell("G.Total", "NET AMT"), Cell("G.Total", "TAX(T)")})
     End Sub
 
+    ' On a database that cannot be opened the register body raises instead of a register of zeros.
+    <Fact>
+    Public Sub SupplierWiseCommodityRegister_DatabaseThatCannotOpen_Raises()
+        Dim missing As String = Constring.Replace("pms17.accdb", "missing.accdb")
+        Dim report As New PmsRenrevia4
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_SupplierWiseCommodityRegister(Form, missing, "06/01/2024", "06/30/2024", June1, June30, "1501,1502", 3, "admin"))
+    End Sub
+
     <Fact>
     Public Sub PurchaseRegisterMonthly_DayWiseRowsCarryEachAccountsTax_AndDebitNotesCountNegative()
         Run("Sk_PurchaseRegister_NOV2009_Main", Sub() DialogAnswers.PickGrids(grid1:={"PURCHASE", "TRANSFERIN", "INCLUDE DEBIT NOTE"}, grid2:={"DATE WISE"}, grid3:={"DAILY"}, grid4:={"NET AMT"}))
