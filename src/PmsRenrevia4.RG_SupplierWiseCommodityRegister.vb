@@ -672,7 +672,7 @@ Partial Public Class PmsRenrevia4
                         taxable = ft7.Fields("total").Value
                         tdis = ft7.Fields("discountamount").Value
                         dis = 0
-                        taxper = ft7.Fields("taxper").Value
+                        taxper = ft7.Fields("taxper").Value & ""
                         bqty = ft7.Fields("qtybilled").Value
                         fqty = ft7.Fields("qtyfree").Value
                         purrate = ft7.Fields("purchaserate").Value

@@ -248,6 +248,18 @@ Public Class PurchaseTests
         Assert.Equal({"2350.00", "225.50"}, {Cell("G.Total", "NET AMT"), Cell("G.Total", "TAX(T)")})
     End Sub
 
+    ' A purchase line with no tax plan (P1503) adds no tax, instead of taking the plan of the line before.
+    <Fact>
+    Public Sub SupplierWiseCommodityRegister_LineWithoutTaxPlan()
+        Dim cn As New ADODB.Connection
+        cn.Open(Constring)
+        cn.Execute("update purchasedetail set taxper = NULL where sno = 'P1503'")
+        cn.Close()
+        Run("RG_SupplierWiseCommodityRegister_Main", Sub() DialogAnswers.PickGrids(grid1:={"Omega Suppliers"}, grid2:={"PURCHASE", "TRANSFERIN"}))
+        Dim cgst As Integer = ColOf("Input CGST")
+        Assert.Equal({"1150.00", "57.50"}, {Grid.TextMatrix(RowOf("3004"), cgst - 2), Grid.TextMatrix(RowOf("3004"), cgst)})
+    End Sub
+
     ' On a database that cannot be opened the register body raises instead of a register of zeros.
     <Fact>
     Public Sub SupplierWiseCommodityRegister_DatabaseThatCannotOpen_Raises()
