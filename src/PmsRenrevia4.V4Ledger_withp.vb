@@ -26,9 +26,10 @@ Partial Public Class PmsRenrevia4
     End Function
 
     Public Function V4Ledger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer) As Object
-        ' With On Error Resume Next, a failing statement is skipped and the next one runs. A bad
-        ' field name or an empty lookup leaves a grid cell blank instead of stopping the report.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim sCon As Connection
         sCon = New Connection
@@ -100,8 +101,10 @@ Partial Public Class PmsRenrevia4
         rspc.Open(tSQLStr, sCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         ' When the party is missing, the message is shown and the function returns Nothing.
         If rspc.RecordCount > 0 Then
+            On Error Resume Next
             psname = rspc.Fields("pname").Value
             ptype = rspc.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             sCon.Close()
@@ -110,7 +113,9 @@ Partial Public Class PmsRenrevia4
         rscom = Nothing
         rscom = New Recordset
         rscom.Open("select * from company", sCon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         dt = rscom.Fields("yearfrom").Value
+        On Error GoTo 0
 
         ' tamt starts as the balance from the company's yearfrom up to p_dt11 and then carries the
         ' running balance. Positive means Dr, negative means Cr.
@@ -275,7 +280,7 @@ Partial Public Class PmsRenrevia4
         tSQLStr = "select mjournaldetail.* from  (mjournaldetail LEFT JOIN MJOURNAL ON MJOURNAL.MNO=MJOURNALDETAIL.MNO) WHERE MJOURNALDETAIL.pcode IN (" & LTrim(Val(PC)) & ") and  MJOURNALDETAIL.mdate between ? and ? order by MJOURNALDETAIL.[mdate],val(MJOURNALDETAIL.mno)"
         rsmjdetail = Nothing
         rsmjdetail = OpenDateRangeRecordset(sCon, tSQLStr, p_Dt1, p_Dt2)
-
+        On Error Resume Next
         If rsmjdetail.RecordCount > 0 Then
             rsmjdetail.MoveFirst()
         End If
