@@ -4,9 +4,10 @@ Partial Public Class PmsRenrevia4
     Public Function V5Ledger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, _
                         ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, _
                                         ByVal I As Integer)
-        ' After this line, a statement that fails is skipped and the next one runs. A failed
-        ' query or a missing field leaves cells blank instead of stopping the report.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim objLog As New clsPmsErrorLog
         Dim cnH As New ADODB.Connection
         cnH.Open(Constring)
@@ -57,8 +58,10 @@ Partial Public Class PmsRenrevia4
         ' The party must exist. If it does not, a message is shown and the function returns
         ' without filling the grid.
         If RSLocH.RecordCount > 0 Then
+            On Error Resume Next
             SHead = RSLocH.Fields("pname").Value
             AccountTypeH = RSLocH.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             cnH.Close()
@@ -70,7 +73,9 @@ Partial Public Class PmsRenrevia4
         RSCom = Nothing
         RSCom = New Recordset
         RSCom.Open("select * from company", cnH, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         CurDateH = RSCom.Fields("yearfrom").Value
+        On Error GoTo 0
         ' The opening balance is the freight balance from the start of the financial year (the
         ' first company row) to the day before p_dt11. For example, a report starting on 01/05
         ' opens with the balance as at 30/04.
@@ -243,6 +248,7 @@ Partial Public Class PmsRenrevia4
         MJournalAccH = Nothing
         MJournalAccH = New Recordset
         MJournalAccH.Open(StrH, cnH, CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If MJournalAccH.RecordCount > 0 Then
             MJournalAccH.MoveFirst()
         End If
