@@ -2,10 +2,9 @@ Imports System.Data.OleDb
 Partial Public Class PmsRenrevia4
 
     Public Function VLedger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        ' Any failing statement is skipped and the next one runs, so a failed query or field read
-        ' does not stop the report. The assignment that failed simply does not happen, and the row
-        ' keeps whatever cells were written.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A Null field of the
+        ' party is skipped, and so is a failing step while the grid is filled.
+        On Error GoTo 0
         Dim obj_clog As New clsPmsErrorLog
         Dim p_CntPmS2 As New ADODB.Connection
         ' The connection is opened on each call and closed at the end only if it is still open.
@@ -56,8 +55,10 @@ Partial Public Class PmsRenrevia4
         PartyR = New ADODB.Recordset
         PartyR.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
         If PartyR.RecordCount > 0 Then
+            On Error Resume Next
             PCName = PartyR.Fields.Item("pname").Value
             PartyType = PartyR.Fields.Item("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             PartyR.Close()
@@ -248,6 +249,7 @@ Partial Public Class PmsRenrevia4
         MJCR = Nothing
         MJCR = New ADODB.Recordset
         MJCR.Open(Query, p_CntPmS2, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If MJCR.RecordCount > 0 Then
             MJCR.MoveFirst()
         End If
