@@ -79,9 +79,9 @@ Partial Public Class PmsRenrevia4
         CompanyRS1.Open("select * from company", CNt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         Dim ffd As Date = CompanyRS1.Fields("yearfrom").Value
-        ' DBal starts as the opening balance, computed from the company's yearfrom up to p_dt11. A
-        ' positive value means Dr and a negative value means Cr.
-        Dim DBal As Double = ReturnDiscountBalance_p(PC, ffd, p_dt11, Nothing, Constring)
+        ' DBal starts as the opening balance, computed from the company's yearfrom up to the day
+        ' before p_dt11. A positive value means Dr and a negative value means Cr.
+        Dim DBal As Double = ReturnDiscountBalance_p(PC, ffd, p_dt11.AddDays(-1), Nothing, Constring)
 
         If myform.MSHFlexGrid1.Visible = False Then myform.MSHFlexGrid1.Visible = True
 

@@ -117,9 +117,9 @@ Partial Public Class PmsRenrevia4
         dt = rscom.Fields("yearfrom").Value
         On Error GoTo 0
 
-        ' tamt starts as the balance from the company's yearfrom up to p_dt11 and then carries the
-        ' running balance. Positive means Dr, negative means Cr.
-        tamt = ReturnDiscountBalance_p(PC, dt, p_dt11, Nothing, Constring)
+        ' tamt starts as the balance from the company's yearfrom up to the day before p_dt11 and then
+        ' carries the running balance. Positive means Dr, negative means Cr.
+        tamt = ReturnDiscountBalance_p(PC, dt, p_dt11.AddDays(-1), Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then myform.MSHFlexGrid1.Visible = True
 
         J3 = 0

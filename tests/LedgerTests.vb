@@ -203,6 +203,22 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, missing))
     End Sub
 
+    ' The discount ledger from 10 April opens with the purchase discount of 5 April alone; the sale
+    ' discount of 10 April is listed in the period and not counted in the opening as well.
+    <Fact>
+    Public Sub DiscountLedgerOpensWithTheDaysBeforeItsStart()
+        Execute("update sale set cashdiscount = 5")
+        Execute("update purchase set cashdiscountamount = 4")
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Discount"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("4.00 Cr.|1.00 Dr.|22.00 Dr.", Cells(1, "Op. Bal.", 8) & "|" & Cells(2, "SALE-SA1", 8) & "|" & Cells(1, "TOTAL", 8))
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Discount"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 1, records, "admin")
+        Assert.Equal("4.00 Cr.|1.00 Dr.|22.00 Dr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(2, "SALE-SA1", 5) & "|" & Cells(1, "TOTAL", 5))
+    End Sub
+
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
     ' of the same amount: 500 + 1360 + 1360 - 67 - 1000.
     <Fact>
