@@ -11,10 +11,10 @@ Partial Public Class PmsRenrevia4
     ''' of the total row.
     ''' </summary>
     Public Function V4Ledger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        ' Any statement that raises an error is skipped and execution continues with the next one.
-        ' A missing field, a failed query or a failed grid write therefore leaves that cell or row
-        ' unfilled without stopping the report.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim o As New clsPmsErrorLog
         Dim CNt As New Connection
         CNt.Open(Constring)
@@ -66,8 +66,10 @@ Partial Public Class PmsRenrevia4
         ' If no party matches PC, a message is shown and the function exits before the grid is
         ' touched.
         If partyfillRS1.RecordCount > 0 Then
+            On Error Resume Next
             partyname = partyfillRS1.Fields("pname").Value
             acctype = partyfillRS1.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             CNt.Close()
@@ -78,7 +80,9 @@ Partial Public Class PmsRenrevia4
         CompanyRS1 = New Recordset()
         CompanyRS1.Open("select * from company", CNt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
+        On Error Resume Next
         Dim ffd As Date = CompanyRS1.Fields("yearfrom").Value
+        On Error GoTo 0
         ' DBal starts as the opening balance, computed from the company's yearfrom up to the day
         ' before p_dt11. A positive value means Dr and a negative value means Cr.
         Dim DBal As Double = ReturnDiscountBalance_p(PC, ffd, p_dt11.AddDays(-1), Nothing, Constring)
@@ -258,6 +262,7 @@ Partial Public Class PmsRenrevia4
         MJournalRS1 = Nothing
         MJournalRS1 = New Recordset()
         MJournalRS1.Open(qry, CNt, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
 
         If MJournalRS1.RecordCount > 0 Then MJournalRS1.MoveFirst()
 
