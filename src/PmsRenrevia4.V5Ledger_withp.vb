@@ -1,9 +1,10 @@
 Partial Public Class PmsRenrevia4
     Public Function V5Ledger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer) As Object
 
-        ' Any failing statement from here on is skipped and execution continues with the next one,
-        ' so a missing field or an empty recordset does not stop the report.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled.
+        On Error GoTo 0
         Dim Er As New clsPmsErrorLog
         Dim CN As New ADODB.Connection
         CN.Open(Constring)
@@ -88,8 +89,10 @@ Partial Public Class PmsRenrevia4
         PP = New ADODB.Recordset
         PP.Open(strsql, CN, 3)
         If PP.RecordCount > 0 Then
+            On Error Resume Next
             pname = PP.Fields("pname").Value
             accname = PP.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             CN.Close()
@@ -103,7 +106,9 @@ Partial Public Class PmsRenrevia4
 
         ' The opening balance covers the span from the first company record's yearfrom up to
         ' p_dt11.
+        On Error Resume Next
         mdt = Rs5.Fields("yearfrom").Value
+        On Error GoTo 0
 
         opb = ReturnFreightBalance_p(PC, mdt, p_dt11, Nothing, Constring)
 
@@ -280,6 +285,7 @@ Partial Public Class PmsRenrevia4
         PMJournalD = Nothing
         PMJournalD = New ADODB.Recordset
         PMJournalD.Open(strsql, CN, 3)
+        On Error Resume Next
         If PMJournalD.RecordCount > 0 Then
             PMJournalD.MoveFirst()
         End If
