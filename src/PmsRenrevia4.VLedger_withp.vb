@@ -1,8 +1,9 @@
 Partial Public Class PmsRenrevia4
     Public Function VLedger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer) As Object
 
-
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A Null field of the
+        ' party is skipped, and so is a failing step while the grid is filled.
+        On Error GoTo 0
         Dim Clserror As clsPmsErrorLog
         Clserror = New clsPmsErrorLog
 
@@ -57,8 +58,10 @@ Partial Public Class PmsRenrevia4
         rs14 = New ADODB.Recordset
         rs14.Open(MQRY, cnn, ADODB.CursorTypeEnum.adOpenStatic)
         If rs14.RecordCount > 0 Then
+            On Error Resume Next
             mcmp1 = rs14.Fields("pname").Value
             mAcc = rs14.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             If rs14.State = 1 Then rs14.Close()
@@ -234,6 +237,7 @@ Partial Public Class PmsRenrevia4
         End If
         MQRY = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Val(PC)) & ") and  mdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#) order by [mdate],val(mno)"  ''towards credit universal
         rs11.Open(MQRY, cnn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If rs11.RecordCount > 0 Then
             rs11.MoveFirst()
         End If

@@ -201,6 +201,7 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Function() report.VLedger_p(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 3, missing, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.V4Ledger_p(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 9, missing, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.V5Ledger_withp(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 10, missing, 2))
+        Assert.ThrowsAny(Of Exception)(Function() report.VLedger_withp(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 3, missing, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.ledgerpartywise_Main_p(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, missing))
     End Sub
