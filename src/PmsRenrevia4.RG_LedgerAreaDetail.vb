@@ -6,13 +6,17 @@ Partial Public Class PmsRenrevia4
 
 
     Public Sub RG_LedgerAreaDetail(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller, as is the ledger
+        ' query left malformed by a fixed account (party 2, 3, 6 or 7) missing from the party table;
+        ' a failing step while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim i As Object
         Dim srn, tot_rows, num, k_cols, Cols As Integer
         Dim add1 As Object
         Dim objErrLog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        On Error Resume Next
         Dim strTitles(), p_nm1, p_nm2, p_nm3, p_nm4, p_nm5, p_nm6, p_nm7, p_nm8, p_nm9, p_nm10, p_nm11, p_nm12, p_nm13 As String
         Dim p_nm14, p_nm15, p_nm16, p_nm17, p_nm18, p_nm19, p_nm20, p_nm21, strProcess As String
         Dim NewRS, NewRS1, rs1, newrs2 As New ADODB.Recordset
@@ -161,6 +165,7 @@ Partial Public Class PmsRenrevia4
 
         NewRS = Nothing
         NewRS = New Recordset
+        On Error GoTo 0
         NewRS.Open(p_nm1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         srn = NewRS.RecordCount
         Cols = 2
@@ -168,6 +173,7 @@ Partial Public Class PmsRenrevia4
         newrs2 = Nothing
         newrs2 = New Recordset
         newrs2.Open(p_nm1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         If letterformat = 0 Then
 
             strProcess = "Ledger Area Wise " & Format(cdt1, "dd/MM/yy") & " To : " & Format(cdt2, "dd/MM/yy")
@@ -186,7 +192,9 @@ Partial Public Class PmsRenrevia4
             p_nm1 = "select party.* from party where partydistrict IN (select districtno from district where areano=" & areano & ") order by [pname]"
             rs1 = Nothing
             rs1 = New Recordset
+            On Error GoTo 0
             rs1.Open(p_nm1, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            On Error Resume Next
             If rs1.RecordCount > 0 Then
                 myform.MSHFlexGrid1.Row = Cols
                 myform.MSHFlexGrid1.Col = 1

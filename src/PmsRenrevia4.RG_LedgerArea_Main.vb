@@ -11,9 +11,9 @@ Partial Public Class PmsRenrevia4
     Function RG_LedgerArea_Main(ByVal myform As System.Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object(,), ByVal LoginOperator As String _
                    , Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "" _
                     , Optional ByVal letterformat As Integer = 0) As Object
-        ' A connection that cannot open is raised to the caller. After it any failing statement
-        ' is skipped and the next one runs, so a failed query or dialog leaves earlier values in
-        ' place instead of stopping the launch.
+        ' A connection that cannot open, or an error the detail ledger raises, goes to the caller.
+        ' After the open any other failing statement is skipped and the next one runs, so a failed
+        ' query or dialog leaves earlier values in place instead of stopping the launch.
         On Error GoTo 0
         Dim objerr As New clsPmsErrorLog
 
@@ -137,7 +137,9 @@ Partial Public Class PmsRenrevia4
                 DispRecord(DispStack, 5) = CStr(cdt1)
                 DispRecord(DispStack, 6) = CStr(cdt2)
                 DispRecord(DispStack, 7) = areain
+                On Error GoTo 0
                 RG_LedgerAreaDetail(myform, constring, ndate1, ndate2, cdt1, cdt2, areain, LoginOperator, RptMenuPath, RptLegend, 0)
+                On Error Resume Next
             Else
 
                 DispStack = DispStack + 1

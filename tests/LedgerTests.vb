@@ -367,12 +367,23 @@ Public Class LedgerTests
         Assert.Equal("South|0.00 DR|1700.00|500.00|1200.00 DR", Cells(0, "102", 2, 6, 7, 8, 9))
     End Sub
 
-    ' The summary asked of a database that cannot be opened is an error to the caller, not an
-    ' empty report.
+    ' The summary or detail asked of a database that cannot be opened is an error to the caller,
+    ' not an empty report.
     <Fact>
     Public Sub AreaPartyLedgerSummary_DatabaseThatCannotOpen_Raises()
         Assert.ThrowsAny(Of Exception)(Sub() report.RG_LedgerAreaSummary(form, con.Replace("pms17.accdb", "missing.accdb"), "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "1", "admin"))
+        Assert.ThrowsAny(Of Exception)(Sub() report.RG_LedgerAreaDetail(form, con.Replace("pms17.accdb", "missing.accdb"), "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "1", "admin"))
         Assert.ThrowsAny(Of Exception)(Function() report.RG_LedgerArea_Main(form, con.Replace("pms17.accdb", "missing.accdb"), False, Nothing, Nothing, 0, records, "admin"))
+    End Sub
+
+    ' Without the fixed accounts (parties 2, 3, 6 and 7) the detail's ledger query is malformed:
+    ' an error to the caller, not a report that never ends.
+    <Fact>
+    Public Sub AreaPartyLedgerDetail_WithoutTheFixedAccounts_Raises()
+        Execute("delete from party where pcode in (2, 3, 6, 7)")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"City"}, grid2:={"DETAIL"})
+        Assert.ThrowsAny(Of Exception)(Function() report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
     End Sub
 
     ' SUMMARY over two areas writes the second area's heading on its own row after the first
