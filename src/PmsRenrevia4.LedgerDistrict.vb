@@ -8,11 +8,15 @@ Partial Public Class PmsRenrevia4
     Public Sub LedgerDistrict(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TCOM As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
 
-        On Error Resume Next
+        ' A connection or report query that cannot open is raised to the caller, as is the ledger
+        ' query left malformed by a fixed account (party 2, 3, 6 or 7) missing from the party table;
+        ' a failing step while the grid is filled (a NULL field) is skipped.
+        On Error GoTo 0
         Dim oclsPmsErrorLog As New clsPmsErrorLog
 
         Dim Cn_LedgerDistrict As New ADODB.Connection
         Cn_LedgerDistrict.Open(constring)
+        On Error Resume Next
         Dim qstrc As String
         Dim qstrd As String
         Dim qstre As String
@@ -217,6 +221,7 @@ Partial Public Class PmsRenrevia4
 
         RCDT1 = Nothing
         RCDT1 = New ADODB.Recordset
+        On Error GoTo 0
         RCDT1.Open(SQL, Cn_LedgerDistrict, ADODB.CursorTypeEnum.adOpenStatic)
         iRcdCount = RCDT1.RecordCount
         row1 = 2
@@ -224,6 +229,7 @@ Partial Public Class PmsRenrevia4
         Rs_DistCode = Nothing
         Rs_DistCode = New ADODB.Recordset
         Rs_DistCode.Open(SQL, Cn_LedgerDistrict, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
 
         If letterformat = 0 Then
             sscaption = "Ledger HQtr Wise " & Format(cdt1, "dd/MM/yy") & " To : " & Format(cdt2, "dd/MM/yy")
@@ -246,7 +252,9 @@ Partial Public Class PmsRenrevia4
             SQL = "select party.*,party.phone1 +iif(len(trim(Party.phone2))=0 ,'', ',')+Party.Phone2 +iif(len(trim(Party.Phone1))=0 and len(trim(Party.Phone2))=0 ,'',',')+ Party.Phone3 as MOBNO from party where partydistrict IN (" & DISTRICTNO & ") order by [pname]"
             Rs_PName = Nothing
             Rs_PName = New ADODB.Recordset
+            On Error GoTo 0
             Rs_PName.Open(SQL, Cn_LedgerDistrict, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             If Rs_PName.RecordCount > 0 Then
                 myform.MSHFlexGrid1.Row = row1
                 myform.MSHFlexGrid1.Col = 1

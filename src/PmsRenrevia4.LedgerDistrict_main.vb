@@ -153,7 +153,9 @@ Partial Public Class PmsRenrevia4
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = cp
 
+            On Error GoTo 0
             LedgerDistrict(myform, constring, stdate1, stdate2, cdt1, cdt2, cp, LoginOperator, RptMenuPath, RptLegend, 0)
+            On Error Resume Next
             ' Key "1" holds the stack depth and key "2" the record array.
             Me.retval11.Add("1", DispStack)
             Me.retval11.Add("2", DispRecord)

@@ -346,6 +346,12 @@ Public Class LedgerTests
         Assert.Equal("1700.00|1899.00|199.00 CR", Cells(1, "D TOTAL", 6, 7, 8))
     End Sub
 
+    ' The head quarter ledger asked of a database that cannot be opened is an error to the caller.
+    <Fact>
+    Public Sub DistrictPartyLedger_DatabaseThatCannotOpen_Raises()
+        Assert.ThrowsAny(Of Exception)(Sub() report.LedgerDistrict(form, con.Replace("pms17.accdb", "missing.accdb"), "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, "2", "admin"))
+    End Sub
+
     ' The party ledgers of an area, in detail.
     <Fact>
     Public Sub AreaPartyLedgerDetail()
@@ -376,14 +382,17 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Function() report.RG_LedgerArea_Main(form, con.Replace("pms17.accdb", "missing.accdb"), False, Nothing, Nothing, 0, records, "admin"))
     End Sub
 
-    ' Without the fixed accounts (parties 2, 3, 6 and 7) the detail's ledger query is malformed:
-    ' an error to the caller, not a report that never ends.
+    ' Without the fixed accounts (parties 2, 3, 6 and 7) the ledger query of the area detail and
+    ' of the head quarter ledger is malformed: an error to the caller, not a report that never ends.
     <Fact>
-    Public Sub AreaPartyLedgerDetail_WithoutTheFixedAccounts_Raises()
+    Public Sub AreaAndDistrictPartyLedgers_WithoutTheFixedAccounts_Raise()
         Execute("delete from party where pcode in (2, 3, 6, 7)")
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"City"}, grid2:={"DETAIL"})
         Assert.ThrowsAny(Of Exception)(Function() report.RG_LedgerArea_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.Pick("South")
+        Assert.ThrowsAny(Of Exception)(Function() report.LedgerDistrict_main(form, con, False, Nothing, Nothing, 0, records, "admin"))
     End Sub
 
     ' SUMMARY over two areas writes the second area's heading on its own row after the first
