@@ -181,7 +181,8 @@ Partial Public Class PmsRenrevia4
                             ByVal DispRecord As Object(,), ByVal LoginOperator As String,
                             Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         ' Every early exit returns Nothing. Only the path that runs the report returns retval11.
-        ' A connection that cannot open is raised to the caller; later failing steps are skipped.
+        ' A connection or company query that cannot open, or an error the cash book raises, goes to
+        ' the caller; other failing steps (a missing company row) are skipped.
         On Error GoTo 0
         Dim ErrorLog As New clsPmsErrorLog
         Dim con As New ADODB.Connection
@@ -209,7 +210,9 @@ Partial Public Class PmsRenrevia4
             Dim AccessRecodset As New ADODB.Recordset
             Dim sql As String
             sql = "SELECT yearfrom, yearto,prefix From company"
+            On Error GoTo 0
             AccessRecodset.Open(sql, con, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
 
             ' An unset Date reads as midnight, so that value counts as no date given. The
             ' company's financial year is used instead.
@@ -302,7 +305,9 @@ Partial Public Class PmsRenrevia4
             DispRecord(DispStack, 9) = CStr(chkactivesp)
             DispRecord(DispStack, 10) = CStr(startdate)
 
+            On Error GoTo 0
             CashBookNew(myform, constring, dtm1, dtm2, cdt1, cdt2, saveselectedcash, savegrpflg, chkactivesp, startdate, LoginOperator, RptMenuPath, RptLegend, 0)
+            On Error Resume Next
             ' DispStack is passed by value, so the new stack depth reaches the caller only through
             ' retval11, next to the record array.
             retval11.Add("1", DispStack)

@@ -3,7 +3,8 @@ Option Explicit On
 Imports ADODB
 Partial Public Class PmsRenrevia4
     Function Sk_CashDaybook_NOV2009_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' A connection that cannot open is raised to the caller; later failing steps are skipped.
+        ' A connection or company query that cannot open, or an error the cash book raises, goes to
+        ' the caller; other failing steps (a missing company row) are skipped.
         On Error GoTo 0
         Dim o As New clsPmsErrorLog
         Dim conn3 As Connection
@@ -25,7 +26,9 @@ Partial Public Class PmsRenrevia4
             Dim rs4 As Recordset
             rs4 = New Recordset
             str1 = "SELECT yearfrom, yearto,prefix From company"
+            On Error GoTo 0
             rs4.Open(str1, conn3, CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             ' A date equal to midnight, the default Date value, counts as unset, so the company's
             ' financial year bounds are used instead.
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM")) = True Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) = True Then
@@ -73,7 +76,9 @@ Partial Public Class PmsRenrevia4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(xdatetime4)
+        On Error GoTo 0
         CashBookNew(myform, constring, startdate, enddate, cdt1, cdt2, True, True, False, xdatetime4, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        On Error Resume Next
         retval11.Add("1", DispStack)
         ' The array is a reference, so the entries written above already reach the caller's array.
         retval11.Add("2", DispRecord)

@@ -222,6 +222,21 @@ Public Class BankCashTests
         Assert.ThrowsAny(Of Exception)(Function() report.Sk_CashDaybook_NOV2009_Main(form, missing, False, Nothing, Nothing, 0, records, "admin"))
     End Sub
 
+    ' A cash book or company query that cannot run is an error to the caller of either entry, not
+    ' a book shown empty or ended as if the dates were cancelled.
+    <Fact>
+    Public Sub CashBook_QueryThatCannotRun_Raises()
+        Execute("alter table voucherdetail rename to voucherdetail_old")
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        Assert.ThrowsAny(Of Exception)(Function() report.Sk_CashDaybook_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+        DialogAnswers.Dates("01/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Detail"}, grid2:={"DR Detail", "CR Detail"})
+        Assert.ThrowsAny(Of Exception)(Function() report.CashBookNew_main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+        Execute("alter table company rename to company_old")
+        Assert.ThrowsAny(Of Exception)(Function() report.Sk_CashDaybook_NOV2009_Main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+        Assert.ThrowsAny(Of Exception)(Function() report.CashBookNew_main(form, con, False, Nothing, Nothing, 0, records, "admin"))
+    End Sub
+
     ' The cash book register runs through the same cash book with per-entry rows.
     <Fact>
     Public Sub CashDaybookRegister()
