@@ -201,9 +201,8 @@ Partial Public Class PmsRenrevia4
             If IsDBNull(Rs18.Fields("mfromtot2").Value) Then
                 Iroundedoff = 0
             Else
-                ' Totals are carried as fixed-point strings and turned back into numbers with Val.
-                ' The pattern has no thousands separator, but Val reads only a period as the
-                ' decimal point, so the culture must format with a period.
+                ' Totals are carried as fixed-point strings in the culture's decimal form and
+                ' turned back into numbers with CDbl in the same culture.
                 Iroundedoff = Format(Rs18.Fields("mfromtot2").Value, "##########0.00")
             End If
 
@@ -275,7 +274,7 @@ Partial Public Class PmsRenrevia4
         ' PURTOT 0.40 (sum of positives), BILLTOT -1.25 (sum of negatives) gives 120.50 + 0.40 -
         ' (-1.25) = 122.15. Credit example: PURTOT -0.60, Iroundedoff 80.00, BILLTOT 2.30 gives
         ' -0.60 - 82.30 = -82.90.
-        INCOMEACNT = Val(Droundedoff) + Val(SALETOT) + Val(PURTOT) - (Val(Iroundedoff) + Val(BILLTOT))
+        INCOMEACNT = CDbl(Droundedoff) + CDbl(SALETOT) + CDbl(PURTOT) - (CDbl(Iroundedoff) + CDbl(BILLTOT))
 
         ' Recordsets are closed before the connection they were opened on.
         If Rs18.State = ADODB.ObjectStateEnum.adStateOpen Then

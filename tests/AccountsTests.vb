@@ -483,16 +483,17 @@ Public Class AccountsTests
 
     ' Under a culture that writes decimals with a comma, the group balances keep their paise: the
     ' expense group's M1 100.50 and openings of 0.25 (Freight, Rent), the indirect expense group's
-    ' credit side packing 20.50 (SA2), the stock group's round off -0.40 against an opening of 0.25.
+    ' credit side packing 20.50 (SA2), the stock group's round off -0.40 against an opening of 0.25,
+    ' and its debit side SA1's 0.40.
     <Fact>
     Public Sub AccountGroupBalances_DecimalCommaCulture()
         Execute("update mjournaldetail set dramount = 100.5 where mno = 'M1' and pcode = 10")
         Execute("update party set dropening = 0.25 where pcode in (4, 10, 31)")
         Execute("update footerdetail set cramount = 20.5 where mno = 'SA2' and pcode = 32")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
-        Dim balances As String() = {report.MR_ExpenseDirectOpng(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ExpenseInDirect(con, 11, #4/1/2024#, #5/31/2024#, 2), report.MR_INCOMEACNTOpng(con, 15, #4/1/2024#, #5/31/2024#)}
+        Dim balances As String() = {report.MR_ExpenseDirectOpng(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ExpenseInDirect(con, 11, #4/1/2024#, #5/31/2024#, 2), report.MR_INCOMEACNTOpng(con, 15, #4/1/2024#, #5/31/2024#), report.MR_INCOMEACNT(con, 15, #4/1/2024#, #5/31/2024#, 1)}
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"321,00", "-20,50", "-0,15"}, balances)
+        Assert.Equal({"321,00", "-20,50", "-0,15", "0,40"}, balances)
     End Sub
 
     ' Stock value in (2) = P1 1600 + P2 800 + TI1 400 + CN1 60, out (3) = SA1 1200 + SA2 1200
