@@ -103,14 +103,13 @@ Partial Public Class PmsRenrevia4
 
         Dim m1, m2, m3, m4, m5 As Object
         If DC = 2 Then
-            ' Each date literal is built from the date's text, which must read as dd/mm/yyyy with
-            ' two-digit day and month. For example 05/09/2017 becomes #09-05-2017#. Any other
-            ' short date format puts wrong parts into the month, day and year.
-            m1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-            m2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            m3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-            m4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            m5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            ' Each date literal is written as #MM-dd-yyyy#, which Access reads month first. For
+            ' example 5 September 2017 becomes #09-05-2017#.
+            m1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            m2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            m3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            m4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            m5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
             ' The outer sum skips sources whose sum is null. The result is DBNull only when no
@@ -125,10 +124,10 @@ Partial Public Class PmsRenrevia4
 
             'made on 11/09/2017
 
-            m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0 "
-            m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0 and postinginaccount = true"
-            m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " >=0"
-            m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+            m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " >=0 "
+            m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " >=0 and postinginaccount = true"
+            m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " >=0"
+            m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Format(fromdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(todt, "MM-dd-yyyy") & "# and otheradj > 0 and postinginaccount = true"
 
 
             sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
@@ -142,9 +141,9 @@ Partial Public Class PmsRenrevia4
 
             ' 06/09/2017
 
-            m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0"
-            m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " <0 and postinginaccount = true"
-            m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and freight < 0 and postinginaccount = true "
+            m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " < 0"
+            m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " <0 and postinginaccount = true"
+            m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Format(fromdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(todt, "MM-dd-yyyy") & "# and freight < 0 and postinginaccount = true "
             sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
             If WR16.State = 1 Then
                 WR16.Close()
@@ -155,18 +154,18 @@ Partial Public Class PmsRenrevia4
 
 
 
-            ' Only the credit branch sets ledgercr. It is kept as formatted text and turned
-            ' back into a number with Val in the final sum.
+            ' Only the credit branch sets ledgercr. It is kept as formatted text in the culture's
+            ' decimal form and turned back into a number with CDbl in the final sum.
             If IsDBNull(MyRecordSet12.Fields("mfromtot2").Value) Then ledgercr = 0 Else ledgercr = Format(MyRecordSet12.Fields("mfromtot2").Value, "#########0.00")
         Else
             ' The debit branch mirrors the credit branch: debit amounts go to ledgerdr and the
             ' freight signs are swapped.
             If DC = 1 Then
-                m1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-                m2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-                m3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-                m4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-                m5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "# and #" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+                m1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+                m2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+                m3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+                m4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+                m5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(fromdt, "MM-dd-yyyy") & "# and #" & Format(todt, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
                 sqlstr = "select sum(mtotot) as mtotot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & " union all " & m5 & ")"
@@ -178,10 +177,10 @@ Partial Public Class PmsRenrevia4
                 MyRecordSet10.Open(sqlstr, mycon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 
                 ' 06/09/2017
-                m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " > 0 "
-                m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " > 0 and postinginaccount = true"
+                m1 = "select sum(purchase." + freightcol + ") as billtot from  purchase where sdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " > 0 "
+                m2 = "select sum(transferin." + freightcol + ") as billtot from  transferin where sdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " > 0 and postinginaccount = true"
 
-                m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                m3 = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Format(fromdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(todt, "MM-dd-yyyy") & "# and freight > 0 and postinginaccount = true"
 
 
                 sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & ")"
@@ -194,12 +193,12 @@ Partial Public Class PmsRenrevia4
 
 
                 ' 29/08/2017
-                m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0 "
-                m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0 and postinginaccount = true"
-                m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Mid(fromdt, 4, 2) + "-" + Mid(fromdt, 1, 2) + "-" + Mid(fromdt, 7, 4) + "#" + " and " + "#" + Mid(todt, 4, 2) + "-" + Mid(todt, 1, 2) + "-" + Mid(todt, 7, 4) + "# and " + freightcol + " < 0"
+                m1 = "select sum(sale." + freightcol + ") as billtot from  sale where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " < 0 "
+                m2 = "select sum(transferout." + freightcol + ") as billtot from  transferout where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " < 0 and postinginaccount = true"
+                m3 = "select sum(wholesale." + freightcol + ") as billtot from  wholesale where invdate between " + "#" + Format(fromdt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(todt, "MM-dd-yyyy") + "# and " + freightcol + " < 0"
                 ' A zero adjustment falls on this side; the credit branch takes only adjustments
                 ' above 0.
-                m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(fromdt, 4, 2) & "-" & Mid(fromdt, 1, 2) & "-" & Mid(fromdt, 7, 4) & "#" & " and " & "#" & Mid(todt, 4, 2) & "-" & Mid(todt, 1, 2) & "-" & Mid(todt, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                m4 = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Format(fromdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(todt, "MM-dd-yyyy") & "# and otheradj <= 0 and postinginaccount = true"
 
 
                 sqlstr = "select sum(billtot) as billtot2 from (" & m1 & " union all " & m2 & " union all " & m3 & " union all " & m4 & ")"
@@ -226,7 +225,7 @@ Partial Public Class PmsRenrevia4
         ' Net freight is debit money plus purchaseside minus credit money and saleside;
         ' openingamt is always 0. For example, with DC = 1, ledgerdr = 500.00, purchaseside =
         ' 120.00 and saleside = -30.00, the result is 500 + 0 + 120 - (-30) = 650.
-        FreightTotal = Val(ledgerdr) + Val(openingamt) + Val(purchaseside) - (Val(ledgercr) + Val(saleside))
+        FreightTotal = CDbl(ledgerdr) + CDbl(openingamt) + CDbl(purchaseside) - (CDbl(ledgercr) + CDbl(saleside))
         If MyRecordSet12.State = 1 Then
             MyRecordSet12.Close()
         End If
