@@ -114,22 +114,21 @@ Partial Public Class PmsRenrevia4
 
             End If
 
-            ' The date range is rebuilt as an Access date literal by cutting the date's text by
-            ' position. This assumes text of the form dd/mm/yyyy, which becomes #mm-dd-yyyy#.
-            ' BETWEEN includes both end dates.
-            consql = "select sum(sale." + sna + ") as billtot from  sale where invdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "# "
+            ' The date range is written as #MM-dd-yyyy# Access date literals, which Access reads
+            ' month first. BETWEEN includes both end dates.
+            consql = "select sum(sale." + sna + ") as billtot from  sale where invdate between " + "#" + Format(delt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(mdate, "MM-dd-yyyy") + "# "
             rssale = Nothing
             rssale = New ADODB.Recordset
             rssale.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
-            consql = "select sum(purchase." + sna + ") as billtot from  purchase where sdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "# "
+            consql = "select sum(purchase." + sna + ") as billtot from  purchase where sdate between " + "#" + Format(delt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(mdate, "MM-dd-yyyy") + "# "
 
             rspurchase = Nothing
             rspurchase = New ADODB.Recordset
             rspurchase.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(transferout." + sna + ") as billtot from  transferout where invdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "# and postinginaccount = true"
+            consql = "select sum(transferout." + sna + ") as billtot from  transferout where invdate between " + "#" + Format(delt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(mdate, "MM-dd-yyyy") + "# and postinginaccount = true"
 
             rstransferout = Nothing
             rstransferout = New ADODB.Recordset
@@ -138,14 +137,14 @@ Partial Public Class PmsRenrevia4
 
             ' Only transfers in that are marked for posting to accounts are counted. The same
             ' condition is used for transfers out, credit notes and debit notes.
-            consql = "select sum(transferin." + sna + ") as billtot from  transferin where sdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "# and postinginaccount = true"
+            consql = "select sum(transferin." + sna + ") as billtot from  transferin where sdate between " + "#" + Format(delt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(mdate, "MM-dd-yyyy") + "# and postinginaccount = true"
 
             rstransferin = Nothing
             rstransferin = New ADODB.Recordset
             rstransferin.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
-            consql = "select sum(wholesale." + sna + ") as billtot from  wholesale where invdate between " + "#" + Mid(delt, 4, 2) + "-" + Mid(delt, 1, 2) + "-" + Mid(delt, 7, 4) + "#" + " and " + "#" + Mid(mdate, 4, 2) + "-" + Mid(mdate, 1, 2) + "-" + Mid(mdate, 7, 4) + "#"
+            consql = "select sum(wholesale." + sna + ") as billtot from  wholesale where invdate between " + "#" + Format(delt, "MM-dd-yyyy") + "#" + " and " + "#" + Format(mdate, "MM-dd-yyyy") + "#"
 
             rswholesale = Nothing
             rswholesale = New ADODB.Recordset
@@ -153,13 +152,13 @@ Partial Public Class PmsRenrevia4
 
             ' Credit notes always sum the freight column, and debit notes sum otheradj, whatever
             ' sna holds.
-            consql = "select sum(credit.freight) as billtot from  credit where creditdate between " & "#" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "# and postinginaccount = true"
+            consql = "select sum(credit.freight) as billtot from  credit where creditdate between " & "#" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "# and postinginaccount = true"
 
             rscredit = Nothing
             rscredit = New ADODB.Recordset
             rscredit.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(debit.otheradj) as billtot from  debit where creditdate between " & "#" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "# and postinginaccount = true"
+            consql = "select sum(debit.otheradj) as billtot from  debit where creditdate between " & "#" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "# and postinginaccount = true"
 
 
             rsdebit = Nothing
@@ -167,8 +166,8 @@ Partial Public Class PmsRenrevia4
             rsdebit.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             ' SUM over no matching rows gives one row holding Null, so Null is read as zero. Other
-            ' totals are kept as two-decimal text and turned back into numbers with Val when the
-            ' balance is worked out.
+            ' totals are kept as two-decimal text in the culture's decimal form and turned back
+            ' into numbers with CDbl when the balance is worked out.
             If IsDBNull(rssale.Fields.Item("billtot").Value) Then
                 saleamount = 0
             Else
@@ -218,7 +217,7 @@ Partial Public Class PmsRenrevia4
             ' Str puts a leading space before a positive number, and LTrim removes it before the
             ' number is added to the SQL. The subquery limits the detail rows to entries whose
             ' header date falls in the range.
-            consql = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsmoneydetail = Nothing
             rsmoneydetail = New ADODB.Recordset
             rsmoneydetail.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -227,46 +226,46 @@ Partial Public Class PmsRenrevia4
             ' Money, voucher, journal, footer and mjournal entries are each summed twice, once for
             ' the credit column and once for the debit column. The two sums land on opposite sides
             ' of the balance.
-            consql = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsmoneydetail1 = Nothing
             rsmoneydetail1 = New ADODB.Recordset
             rsmoneydetail1.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsvoucherdetail = Nothing
             rsvoucherdetail = New ADODB.Recordset
             rsvoucherdetail.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             rsvoucherdetail1 = Nothing
             rsvoucherdetail1 = New ADODB.Recordset
             rsvoucherdetail1.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
-            consql = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             rsjournaldetail = Nothing
             rsjournaldetail = New ADODB.Recordset
             rsjournaldetail.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsjournaldetail1.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsfooterdetail = Nothing
             rsfooterdetail = New ADODB.Recordset
             rsfooterdetail.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsfooterdetail1.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            consql = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             rsmjournaldetail = Nothing
             rsmjournaldetail = New ADODB.Recordset
             rsmjournaldetail.Open(consql, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            consql = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(delt, 4, 2) & "-" & Mid(delt, 1, 2) & "-" & Mid(delt, 7, 4) & "#" & " and " & "#" & Mid(mdate, 4, 2) & "-" & Mid(mdate, 1, 2) & "-" & Mid(mdate, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            consql = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(delt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(mdate, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             rsmjournaldetail1 = Nothing
             rsmjournaldetail1 = New ADODB.Recordset
@@ -338,7 +337,7 @@ Partial Public Class PmsRenrevia4
             ' it. The debit side is the dr sums, purchases, transfers in and credit notes. The
             ' credit side is the cr sums, sales, wholesale, transfers out and debit notes. For
             ' example, an opening of 100 plus purchases of 50 minus sales of 30 gives 120.
-            clbalance = Val(mtotamount) + Val(vtotamount) + Val(jtotamount) + Val(mtotamount1) + Val(vtotamount1) + Val(accopening) + Val(transferinamount) + Val(purchaseamount) + Val(tinamount) + Val(creditamount) - (Val(mfromamount) + Val(vfromamount) + Val(jfromamount) + Val(mfromamount1) + Val(vfromamount1) + Val(saleamount) + Val(wholesaleamount) + Val(transferoutamount) + Val(debitamount))
+            clbalance = CDbl(mtotamount) + CDbl(vtotamount) + CDbl(jtotamount) + CDbl(mtotamount1) + CDbl(vtotamount1) + CDbl(accopening) + CDbl(transferinamount) + CDbl(purchaseamount) + CDbl(tinamount) + CDbl(creditamount) - (CDbl(mfromamount) + CDbl(vfromamount) + CDbl(jfromamount) + CDbl(mfromamount1) + CDbl(vfromamount1) + CDbl(saleamount) + CDbl(wholesaleamount) + CDbl(transferoutamount) + CDbl(debitamount))
 
             If cn.State = 1 Then cn.Close() : cn = Nothing
 
