@@ -62,44 +62,43 @@ Partial Public Class PmsRenrevia4
         If acc = 10 Then
             prevcnt = "frieght"
         End If
-        ' Mid reads the date's string form as dd/mm/yyyy and swaps the parts into month-day order
-        ' for the # literal. For example, day 05 and month 03 become 03-05. Two-digit day and
-        ' month are required for the positions to line up.
-        Dim fromdate As String = Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4)
-        Dim todate As String = Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4)
+        ' The dates are written in month-day order for the # literal. For example, day 05 and
+        ' month 03 become 03-05.
+        Dim fromdate As String = Format(fildate, "MM-dd-yyyy")
+        Dim todate As String = Format(pdate, "MM-dd-yyyy")
         prevcnt2 = "Select sum(sale." & prevcnt & ") As billtot from sale where invdate between #" & fromdate & "# And #" & todate & "# "
         rs9 = Nothing
         rs9 = New Recordset
         rs9.Open(prevcnt2, m_cn1, 3, -1)
         ' The queries below rebuild the same from and to strings inline instead of reusing
         ' fromdate and todate. Between includes both end dates.
-        prevcnt2 = "Select sum(purchase." & prevcnt & ") As billtot from purchase where sdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# "
+        prevcnt2 = "Select sum(purchase." & prevcnt & ") As billtot from purchase where sdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# "
         rs10 = Nothing
         rs10 = New Recordset
         rs10.Open(prevcnt2, m_cn1, 3, -1)
         ' Transfers, credit notes and debit notes count only rows with postinginaccount = True.
         ' Sale, purchase and wholesale have no such filter.
-        prevcnt2 = "Select sum(transferout." & prevcnt & ") As billtot from transferout where invdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And postinginaccount = True"
+        prevcnt2 = "Select sum(transferout." & prevcnt & ") As billtot from transferout where invdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And postinginaccount = True"
         rs11 = Nothing
         rs11 = New Recordset
         rs11.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(transferin." & prevcnt & ") As billtot from transferin where sdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And postinginaccount = True"
+        prevcnt2 = "Select sum(transferin." & prevcnt & ") As billtot from transferin where sdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And postinginaccount = True"
         rs12 = Nothing
         rs12 = New Recordset
         rs12.Open(prevcnt2, m_cn1, 3, -1)
 
-        prevcnt2 = "Select sum(wholesale." & prevcnt & ") As billtot from wholesale where invdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "#"
+        prevcnt2 = "Select sum(wholesale." & prevcnt & ") As billtot from wholesale where invdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "#"
         rs13 = Nothing
         rs13 = New Recordset
         rs13.Open(prevcnt2, m_cn1, 3, -1)
 
-        prevcnt2 = "Select sum(credit.freight) As billtot from credit where creditdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And postinginaccount = True"
+        prevcnt2 = "Select sum(credit.freight) As billtot from credit where creditdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And postinginaccount = True"
         rs15 = Nothing
         rs15 = New Recordset
         rs15.Open(prevcnt2, m_cn1, 3, -1)
 
         ' Debit notes contribute their otheradj column, not freight.
-        prevcnt2 = "Select sum(debit.otheradj) As billtot from debit where creditdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And postinginaccount = True"
+        prevcnt2 = "Select sum(debit.otheradj) As billtot from debit where creditdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And postinginaccount = True"
         rs17 = Nothing
         rs17 = New Recordset
         rs17.Open(prevcnt2, m_cn1, 3, -1)
@@ -148,48 +147,48 @@ Partial Public Class PmsRenrevia4
         creditb = 0
         ' The where test on money.mdate drops detail rows with no matching header, despite the
         ' left join.
-        prevcnt2 = "Select sum(moneydetail.cramount) As mfromtot from (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And moneydetail.pcode In( " & LTrim(Str(acc)) & ")"
+        prevcnt2 = "Select sum(moneydetail.cramount) As mfromtot from (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And moneydetail.pcode In( " & LTrim(Str(acc)) & ")"
         rs8 = Nothing
         rs8 = New Recordset
         rs8.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(moneydetail.dramount) As mtotot from (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(moneydetail.dramount) As mtotot from (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
         rs1 = Nothing
         rs1 = New Recordset
         rs1.Open(prevcnt2, m_cn1, 3, -1)
         prevcnt2 = "Select sum(voucherdetail.cramount) As vfromtot from " & _
-        "voucherdetail left join voucher On voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And voucherdetail.pcode =" & LTrim(Str(acc)) & ""
+        "voucherdetail left join voucher On voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And voucherdetail.pcode =" & LTrim(Str(acc)) & ""
         rs2 = Nothing
         rs2 = New Recordset
         rs2.Open(prevcnt2, m_cn1, 3, -1)
         prevcnt2 = "Select sum(voucherdetail.dramount) As vtotot from voucherdetail left join " & _
-        "voucher On voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And voucherdetail.pcode =" & LTrim(Str(acc)) & ""
+        "voucher On voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And voucherdetail.pcode =" & LTrim(Str(acc)) & ""
         rs3 = Nothing
         rs3 = New Recordset
         rs3.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(journaldetail.cramount) As vfromtot from  journaldetail left join journal On journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And journaldetail.pcode =" & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(journaldetail.cramount) As vfromtot from  journaldetail left join journal On journal.mno=journaldetail.mno where journal.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And journaldetail.pcode =" & LTrim(Str(acc)) & ""
         rs4 = Nothing
         rs4 = New Recordset
         rs4.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(journaldetail.dramount) As vtotot from journaldetail left join journal On journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And journaldetail.pcode =" & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(journaldetail.dramount) As vtotot from journaldetail left join journal On journal.mno=journaldetail.mno where journal.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And journaldetail.pcode =" & LTrim(Str(acc)) & ""
         rs5 = Nothing
         rs5 = New Recordset
         rs5.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(footerdetail.cramount) As vfromtot from footerdetail where mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And pcode =" & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(footerdetail.cramount) As vfromtot from footerdetail where mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And pcode =" & LTrim(Str(acc)) & ""
         rs7 = Nothing
         rs7 = New Recordset
         rs7.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(footerdetail.dramount) As vtotot from footerdetail where mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And pcode =" & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(footerdetail.dramount) As vtotot from footerdetail where mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And pcode =" & LTrim(Str(acc)) & ""
         rs6 = Nothing
         rs6 = New Recordset
         rs6.Open(prevcnt2, m_cn1, 3, -1)
-        prevcnt2 = "Select sum(mjournaldetail.cramount) As vfromtot from (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno) where mjournal.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
+        prevcnt2 = "Select sum(mjournaldetail.cramount) As vfromtot from (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno) where mjournal.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
         rs16 = Nothing
         rs16 = New Recordset
         rs16.Open(prevcnt2, m_cn1, 3, -1)
         ' This matches every mjournaldetail row for acc whose mno belongs to a journal dated in
         ' the period.
         prevcnt2 = "Select sum(mjournaldetail.dramount) As vtotot from mjournaldetail where mno In " & _
-                    "(Select mjournal.mno from (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno) where mjournal.mdate between #" & Mid(fildate, 4, 2) & "-" & Mid(fildate, 1, 2) & "-" & Mid(fildate, 7, 4) & "# And #" & Mid(pdate, 4, 2) & "-" & Mid(pdate, 1, 2) & "-" & Mid(pdate, 7, 4) & "#) And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
+                    "(Select mjournal.mno from (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno) where mjournal.mdate between #" & Format(fildate, "MM-dd-yyyy") & "# And #" & Format(pdate, "MM-dd-yyyy") & "#) And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
         m_rs = Nothing
         m_rs = New Recordset
         m_rs.Open(prevcnt2, m_cn1, 3, -1)

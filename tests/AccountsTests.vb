@@ -458,7 +458,7 @@ Public Class AccountsTests
     <Fact>
     Public Sub FreightBalances_UnderAMonthFirstCulture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
-        Assert.Equal("100.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#)))
+        Assert.Equal("100.00|50.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, con)))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
