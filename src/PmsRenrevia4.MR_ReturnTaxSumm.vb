@@ -259,7 +259,7 @@ Partial Public Class PmsRenrevia4
             ' For DC=1 only the first and third terms are set, so the result is debits to tax
             ' accounts plus input tax. For DC=2 only the subtracted terms are set, so the result
             ' is negative: 100 of credits plus 250 of output tax gives -350.
-            Mtotal = Val(Mledgerdr) + Val(Mcreditamount2) + Val(Minputtax) - (Val(Mtaxtobeceditedtotal) + Val(Moutputtax))
+            Mtotal = CDbl(Mledgerdr) + CDbl(Mcreditamount2) + CDbl(Minputtax) - (CDbl(Mtaxtobeceditedtotal) + CDbl(Moutputtax))
 
             If rsmfromtot.State = ConnectionState.Open Then
                 rsmfromtot.Close()

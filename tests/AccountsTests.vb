@@ -405,6 +405,22 @@ Public Class AccountsTests
         Assert.Equal("8.40", Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"))
     End Sub
 
+    ' With a journal of 30.25 to the tax account (J9), the tax sides and balances keep their paise
+    ' under a culture that writes decimals with a comma, and their period under one that writes
+    ' dates month first: debits 338.40 + 30.25.
+    <Fact>
+    Public Sub TaxBalances_UnderOtherCultures()
+        Execute("insert into journal (mno, csno, mdate, type, narration) values ('J9', 9, '2024-04-20 00:00:00', 1, 'Tax')")
+        Execute("insert into journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) values ('J9', '2024-04-20 00:00:00', 'JRL', 21, 'Dr', 30.25, 0, 0, 0, 3), ('J9', '2024-04-20 00:00:00', 'JRL', 101, 'Cr', 0, 30.25, 0, 0, 4)")
+        Dim balances As New List(Of String)
+        For Each culture In {"fr-FR", "en-US"}
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            balances.Add(String.Join("|", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1)))
+        Next
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"368,65", "368.65"}, balances)
+    End Sub
+
     ' Freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
     ' SA1 -0.40 on the debit side, DN1 0.40, P2 -0.20 and CN1 -0.20 on the credit side; discount
     ' J1 20.
