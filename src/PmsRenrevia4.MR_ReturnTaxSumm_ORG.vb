@@ -127,18 +127,18 @@ Partial Public Class PmsRenrevia4
 		lnn = 0
 		If DC = 2 Then
 			'NOTE: NOW WE R CALLING MONEY PAID,VOUCHER MADE AND JOURNAL(only books) only
-			s = "select sum(moneydetail.cramount) as mfromtot from " & " moneydetail where mno in (select [money].mno from " & " [money] where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+			s = "select sum(moneydetail.cramount) as mfromtot from " & " moneydetail where mno in (select [money].mno from " & " [money] where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
 			Mytablepp18 = Nothing
 			Mytablepp18 = New ADODB.Recordset
 			Mytablepp18.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			
-			s = "select sum(voucherdetail.cramount) as vfromtot from " & " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+			s = "select sum(voucherdetail.cramount) as vfromtot from " & " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
 			Mytablepp13 = Nothing
 			Mytablepp13 = New ADODB.Recordset
 			Mytablepp13.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             'added on 08-12-09
-            s = "select sum(journaldetail.cramount) as vfromtot from " & " journaldetail where mno in (select journal.mno from " & " journal where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+            s = "select sum(journaldetail.cramount) as vfromtot from " & " journaldetail where mno in (select journal.mno from " & " journal where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
             Mytablejj13 = Nothing
             Mytablejj13 = New ADODB.Recordset
             Mytablejj13.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -150,7 +150,7 @@ Partial Public Class PmsRenrevia4
             PUROTHER = 0
             ' The IN subquery selects every row of any invoice that has a row dated in the period.
             ' Sales have no postinginaccount condition.
-            s = "select sum(prodwisetax) as ss from " & " sale where invno in (select sale.invno " & " from " & " sale where invdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# )"
+            s = "select sum(prodwisetax) as ss from " & " sale where invno in (select sale.invno " & " from " & " sale where invdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "# )"
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -158,14 +158,14 @@ Partial Public Class PmsRenrevia4
 			' converts it back to a number.
 			If IsDBNull(Mytable5.Fields("ss").Value) = False Then ss = ss + Format(Mytable5.Fields("ss").Value, "##########0.00")
 			' Only transfers out that are flagged for posting to accounts are counted.
-			s = "select sum(prodwisetax)as ss from " & " transferout where invno in (select transferout.invno " & " from " & " transferout where invdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# and " & "postinginaccount=true" & ") "
+			s = "select sum(prodwisetax)as ss from " & " transferout where invno in (select transferout.invno " & " from " & " transferout where invdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "# and " & "postinginaccount=true" & ") "
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			If IsDBNull(Mytable5.Fields("ss").Value) = False Then ss = ss + Format(Mytable5.Fields("ss").Value, "##########0.00")
 			
 			'************************************************************End*************************************************
-			s = "select sum(prodtax)as ss from " & " debit where creditno in (select debit.creditno " & " from " & " debit where creditdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# and " & "postinginaccount" & " = true )"
+			s = "select sum(prodtax)as ss from " & " debit where creditno in (select debit.creditno " & " from " & " debit where creditdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "# and " & "postinginaccount" & " = true )"
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -189,34 +189,34 @@ Partial Public Class PmsRenrevia4
 			End If
 		ElseIf DC = 1 Then  
             '----------------MONEY RECEIVED AND VOUCHER MADE----AGAINST SALE OTHER NOTE----AS SECOND PARTY ,NOT PURCHASE------------
-            s = "select sum(moneydetail.dramount) as mtotot from " & " moneydetail where mno in (select [money].mno from " & " [money] where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+            s = "select sum(moneydetail.dramount) as mtotot from " & " moneydetail where mno in (select [money].mno from " & " [money] where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
 			Mytableqq7 = Nothing
 			Mytableqq7 = New ADODB.Recordset
 			Mytableqq7.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			
-			s = "select sum(voucherdetail.dramount) as vtotot from " & " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+			s = "select sum(voucherdetail.dramount) as vtotot from " & " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
 			Mytableqq5 = Nothing
 			Mytableqq5 = New ADODB.Recordset
 			Mytableqq5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             'd 08-12-09          
-            s = "select sum(journaldetail.dramount) as vtotot from " & " journaldetail where mno in (select journal.mno from " & " journal where mdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
+            s = "select sum(journaldetail.dramount) as vtotot from " & " journaldetail where mno in (select journal.mno from " & " journal where mdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) and pcode in (select party.pcode from " & " party where accounttype=20)"
             Mytableqj5 = Nothing
             Mytableqj5 = New ADODB.Recordset
             Mytableqj5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-            s = "select sum(prodtax)as ss from " & " credit where creditno in (select credit.creditno " & " from " & " credit where creditdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# and " & "postinginaccount" & " = true)"
+            s = "select sum(prodtax)as ss from " & " credit where creditno in (select credit.creditno " & " from " & " credit where creditdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "# and " & "postinginaccount" & " = true)"
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			If IsDBNull(Mytable5.Fields("ss").Value) = False Then lnn = lnn + Format(Mytable5.Fields("ss").Value, "###########0.00")
 			' Purchases have no postinginaccount condition, while transfers in below do.
-			s = "select sum(prodtax) as ss from " & " purchase where sno in (select purchase.sno" & " from " & " purchase where sdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "#) "
+			s = "select sum(prodtax) as ss from " & " purchase where sno in (select purchase.sno" & " from " & " purchase where sdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "#) "
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			If IsDBNull(Mytable5.Fields("ss").Value) = False Then lo = lo + Format(Mytable5.Fields("ss").Value, "###########0.00")
-			s = "select sum(prodtax)as ss from " & " transferin where sno in (select transferin.sno" & " from " & " transferin where sdate between #" & Mid(xdate, 4, 2) & "-" & Mid(xdate, 1, 2) & "-" & Mid(xdate, 7, 4) & "# and " & "#" & Mid(xdate2, 4, 2) & "-" & Mid(xdate2, 1, 2) & "-" & Mid(xdate2, 7, 4) & "# and " & "postinginaccount" & " = true)"
+			s = "select sum(prodtax)as ss from " & " transferin where sno in (select transferin.sno" & " from " & " transferin where sdate between #" & Format(xdate, "MM-dd-yyyy") & "# and " & "#" & Format(xdate2, "MM-dd-yyyy") & "# and " & "postinginaccount" & " = true)"
 			Mytable5 = Nothing
 			Mytable5 = New ADODB.Recordset
 			Mytable5.Open(s, CN3, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -247,7 +247,7 @@ Partial Public Class PmsRenrevia4
 		' add to the balance. Payments, journal and voucher credits, sale tax, transfer-out tax
 		' and debit-note tax subtract from it. Tot10, Tot40, mTOT, GED, Tax40, totccnt,
 		' GCRCHARGEDt and FR are always 0 here, so they change nothing.
-		db = Val(moneydr) + Val(voucherdr) + Val(journaldr) + Val(Tot10) + Val(Tot40) + Val(mTOT) + Val(GED) + Val(lnn) + Val(lo) - (Val(mfromtot) + Val(vouchercr) + Val(journalcr) + Val(ss) + Val(Tax40) + Val(totccnt) + Val(GCRCHARGEDt) + Val(FR) + Val(ltot)) 'completed on 14.11.2006
+		db = CDbl(moneydr) + CDbl(voucherdr) + CDbl(journaldr) + CDbl(Tot10) + CDbl(Tot40) + CDbl(mTOT) + CDbl(GED) + CDbl(lnn) + CDbl(lo) - (CDbl(mfromtot) + CDbl(vouchercr) + CDbl(journalcr) + CDbl(ss) + CDbl(Tax40) + CDbl(totccnt) + CDbl(GCRCHARGEDt) + CDbl(FR) + CDbl(ltot)) 'completed on 14.11.2006
 		' State 1 means the connection is open.
 		If CN3.State = 1 Then
 			CN3.Close()
