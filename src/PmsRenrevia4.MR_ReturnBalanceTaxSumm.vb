@@ -97,13 +97,12 @@ Partial Public Class PmsRenrevia4
             dt.Dispose()
 
 
-            ' Mid$ reads the date's text as day in characters 1-2, month in 4-5 and year in 7-10,
-            ' and rebuilds it as month-day-year between # signs.
-            sSql = "select sum(sale.prodwisetax) as billtot from  sale where invdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# "
+            ' The dates are written month-day-year between # signs, as Access reads them.
+            sSql = "select sum(sale.prodwisetax) as billtot from  sale where invdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# "
             ' Transfers out and debit notes count only when postinginaccount is true; sales always
             ' count.
-            s1 = "select sum(transferout.prodwisetax) as billtot from  transferout where invdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and postinginaccount = true "
-            s2 = "select sum(debit.prodtax) as billtot from  debit where creditdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and postinginaccount = true "
+            s1 = "select sum(transferout.prodwisetax) as billtot from  transferout where invdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and postinginaccount = true "
+            s2 = "select sum(debit.prodtax) as billtot from  debit where creditdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and postinginaccount = true "
             ' UNION ALL keeps subtotals that happen to be equal, which plain UNION would merge.
             sSql = "select sum(billtot) as billtot2 from (" & sSql & " union all " & s1 & " union all " & s2 & ")"
             rsd1 = Nothing
@@ -111,9 +110,9 @@ Partial Public Class PmsRenrevia4
             rsd1.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
 
 
-            sSql = "select sum(purchase.prodtax) as purtot from  purchase where sdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# "
-            s1 = "select sum(transferin.prodtax) as purtot from  transferin where sdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and postinginaccount = true "
-            s2 = "select sum(credit.prodtax) as purtot from  credit where creditdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and postinginaccount = true"
+            sSql = "select sum(purchase.prodtax) as purtot from  purchase where sdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# "
+            s1 = "select sum(transferin.prodtax) as purtot from  transferin where sdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and postinginaccount = true "
+            s2 = "select sum(credit.prodtax) as purtot from  credit where creditdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and postinginaccount = true"
             sSql = "select sum(purtot) as purtot2 from (" & sSql & " union all " & s1 & " union all " & s2 & ")"
             rsc8 = Nothing
             rsc8 = New ADODB.Recordset
@@ -121,9 +120,9 @@ Partial Public Class PmsRenrevia4
 
 
             'openning of party party table day book start
-            sSql = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
-            s1 = "select sum(voucherdetail.dramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
-            s2 = "select sum(journaldetail.dramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
+            sSql = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
+            s1 = "select sum(voucherdetail.dramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
+            s2 = "select sum(journaldetail.dramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
             ' Money entries add their credit side, and voucher and journal entries their debit
             ' side.
             sSql = "select sum(mfromtot) as mfromtot2 from (" & sSql & " union all " & s1 & " union all " & s2 & ")"
@@ -132,9 +131,9 @@ Partial Public Class PmsRenrevia4
             rsC9.Open(sSql, cnAdoCon6, CursorTypeEnum.adOpenStatic)
 
 
-            sSql = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
-            s1 = "select sum(voucherdetail.cramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
-            s2 = "select sum(journaldetail.cramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid$(yearfrom, 4, 2) & "-" & Mid$(yearfrom, 1, 2) & "-" & Mid$(yearfrom, 7, 4) & "# and #" & Mid$(qdt2, 4, 2) & "-" & Mid$(qdt2, 1, 2) & "-" & Mid$(qdt2, 7, 4) & "# and pcode in (" & accountlist & ")"
+            sSql = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
+            s1 = "select sum(voucherdetail.cramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
+            s2 = "select sum(journaldetail.cramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(yearfrom, "MM-dd-yyyy") & "# and #" & Format(qdt2, "MM-dd-yyyy") & "# and pcode in (" & accountlist & ")"
             ' The mirror of the query above: money debits plus voucher and journal credits.
             sSql = "select sum(mtotot) as mtotot2 from (" & sSql & " union all " & s1 & " union all " & s2 & ")"
             rsd2 = Nothing
@@ -150,8 +149,8 @@ Partial Public Class PmsRenrevia4
             If IsDBNull(rsd1.Fields("billtot2").Value) = True Then
                 sal1 = 0
             Else
-                ' Rounds to two decimals as text with no thousands separator, so Val below can
-                ' read it back.
+                ' Rounds to two decimals as text with no thousands separator, so CDbl below can
+                ' read it back in the same culture.
                 sal1 = Format(rsd1.Fields("billtot2").Value, "#########0.00")
             End If
             If IsDBNull(rsc8.Fields("purtot2").Value) = True Then
@@ -172,7 +171,7 @@ Partial Public Class PmsRenrevia4
             End If
             ' Purchase-side tax and mfrom amounts raise the balance; sales-side tax and mto
             ' amounts lower it. For example 1000 + 300 + 200 - (450 + 50) = 1000.
-            accttot = Val(op1) + Val(pur1) + Val(mfrom1) - (Val(sal1) + Val(mto2))
+            accttot = CDbl(op1) + CDbl(pur1) + CDbl(mfrom1) - (CDbl(sal1) + CDbl(mto2))
             If rsC9.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rsC9.Close()
             End If
