@@ -132,29 +132,19 @@ Partial Public Class PmsRenrevia4
         bst = 0
         cst = 0
 
-        ' The Mid calls assume a date converts to text as dd/mm/yyyy: characters 1-2 are the day,
-        ' 4-5 the month and 7-10 the year. They are rebuilt as a #mm-dd-yyyy# literal for the SQL.
-        ' Any other short date format gives wrong or invalid ranges. The sale and purchase totals
-        ' take every row in the range, while the transfer, debit and credit totals only count rows
-        ' with postinginaccount = true.
-        tempstr = "select sum(sale.prodwisetax) as billtot from  sale where invdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        ' The dates are written as #MM-dd-yyyy# literals, which Access reads month first. The sale
+        ' and purchase totals take every row in the range, while the transfer, debit and credit
+        ' totals only count rows with postinginaccount = true.
+        tempstr = "select sum(sale.prodwisetax) as billtot from  sale where invdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# "
         mytable = Nothing
         mytable = New ADODB.Recordset
         mytable.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         'c-form
-        tempstr = "select sum(transferout.prodwisetax) as billtot from  transferout where invdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(transferout.prodwisetax) as billtot from  transferout where invdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# and postinginaccount = true "
         mytable1 = Nothing
         mytable1 = New ADODB.Recordset
@@ -163,24 +153,16 @@ Partial Public Class PmsRenrevia4
 
         'purchase inv2500/////////////////////////////
 
-        tempstr = "select sum(debit.prodtax) as purtot from  debit where creditdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(debit.prodtax) as purtot from  debit where creditdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# and postinginaccount = true "
 
         mytable2 = Nothing
         mytable2 = New ADODB.Recordset
         mytable2.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        tempstr = "select sum(purchase.prodtax) as purtot from  purchase where sdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(purchase.prodtax) as purtot from  purchase where sdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# "
         mytable3 = Nothing
         mytable3 = New ADODB.Recordset
@@ -188,12 +170,8 @@ Partial Public Class PmsRenrevia4
 
 
         'stin-form
-        tempstr = "select sum(transferin.prodtax) as purtot from  transferin where sdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(transferin.prodtax) as purtot from  transferin where sdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# and postinginaccount = true "
         mytable4 = Nothing
         mytable4 = New ADODB.Recordset
@@ -201,12 +179,8 @@ Partial Public Class PmsRenrevia4
 
         '.................credit note
 
-        tempstr = "select sum(credit.prodtax) as purtot from  credit where creditdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(credit.prodtax) as purtot from  credit where creditdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "# and postinginaccount = true"
 
 
@@ -215,23 +189,15 @@ Partial Public Class PmsRenrevia4
         mytable19.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         '.............................money
-        tempstr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable13 = Nothing
         mytable13 = New ADODB.Recordset
         mytable13.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        tempstr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable14 = Nothing
@@ -239,46 +205,30 @@ Partial Public Class PmsRenrevia4
         mytable14.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         '...........................vouch
-        tempstr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable15 = Nothing
         mytable15 = New ADODB.Recordset
         mytable15.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        tempstr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable16 = Nothing
         mytable16 = New ADODB.Recordset
         mytable16.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         '////////////////////////jrnl
-        tempstr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable17 = Nothing
         mytable17 = New ADODB.Recordset
         mytable17.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        tempstr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(iyf, 4, 2) _
-                  & "-" & Mid(iyf, 1, 2) _
-                  & "-" & Mid(iyf, 7, 4) _
-                  & "# and #" & Mid(enddt, 4, 2) _
-                  & "-" & Mid(enddt, 1, 2) _
-                  & "-" & Mid(enddt, 7, 4) _
+        tempstr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(iyf, "MM-dd-yyyy") _
+                  & "# and #" & Format(enddt, "MM-dd-yyyy") _
                   & "#) and pcode in (select party.pcode from  party where accounttype=20)"
 
         mytable18 = Nothing
@@ -286,7 +236,7 @@ Partial Public Class PmsRenrevia4
         mytable18.Open(tempstr, Mycnn1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         ' An empty sum comes back as DBNull and is treated as 0. A non-empty sum is rounded to two
-        ' decimals as text without thousands separators, so Val below can read it back in full.
+        ' decimals as text without thousands separators, so CDbl below can read it back in full.
         If IsDBNull(mytable.Fields("billtot").Value) = True Then
             xtr = 0
         Else
@@ -371,13 +321,13 @@ Partial Public Class PmsRenrevia4
         ' Added: opening, purchase tax, transfer-in tax, credit-note tax, money credit, voucher
         ' debit and journal debit. Subtracted: sale tax, transfer-out tax, debit-note tax, money
         ' debit, voucher credit and journal credit. Example: opening 100, purchase tax 50, sale
-        ' tax 80 and everything else 0 gives 100 + 50 - 80 = 70. Val reads only a period as the
-        ' decimal separator, so this relies on Format writing one.
-        temp = (Val(op9) + Val(xtr2) +
-                        Val(xtr5) + Val(xtr6) + Val(xtr7) +
-                        Val(xtr10) + Val(xtr1)) - (Val(xtr) +
-                                        Val(xtr3) + Val(xtr4) +
-                                        Val(xtr8) + Val(xtr9) + Val(xtr11))
+        ' tax 80 and everything else 0 gives 100 + 50 - 80 = 70. CDbl reads the text in the
+        ' culture that Format wrote it in.
+        temp = (CDbl(op9) + CDbl(xtr2) +
+                        CDbl(xtr5) + CDbl(xtr6) + CDbl(xtr7) +
+                        CDbl(xtr10) + CDbl(xtr1)) - (CDbl(xtr) +
+                                        CDbl(xtr3) + CDbl(xtr4) +
+                                        CDbl(xtr8) + CDbl(xtr9) + CDbl(xtr11))
 
 
         If Mycnn1.State = ADODB.ObjectStateEnum.adStateOpen Then

@@ -415,10 +415,10 @@ Public Class AccountsTests
         Dim balances As New List(Of String)
         For Each culture In {"fr-FR", "en-US"}
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
-            balances.Add(String.Join("|", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 2), Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00")))
+            balances.Add(String.Join("|", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 2), Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"), Format(CDbl(report.MR_ReturnBalanceTaxSumm_ORG(con, 21, #6/1/2024#)), "0.00")))
         Next
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"368,65|368,65|-330,00|38,65", "368.65|368.65|-330.00|38.65"}, balances)
+        Assert.Equal({"368,65|368,65|-330,00|38,65|38,65", "368.65|368.65|-330.00|38.65|38.65"}, balances)
     End Sub
 
     ' Freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
