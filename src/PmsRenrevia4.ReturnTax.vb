@@ -96,15 +96,12 @@ Partial Public Class PmsRenrevia4
             ' mjournal entries. It adds the tax on sales, on transfers out and on debit notes, all
             ' of which are subtracted at the end.
             If DC = 2 Then
-                ' The range start is built by converting the Date to text and picking characters
-                ' by position. This assumes the current culture writes dates as dd/MM/yyyy. The
-                ' pieces are reordered month first for the Jet # literal, so 05/03/2024 becomes
-                ' #03-05-2024#. Any other short date format gives wrong or invalid dates. BETWEEN
-                ' includes both end dates.
+                ' The dates are written month first for the Jet # literal, so 5 March 2024
+                ' becomes #03-05-2024#. BETWEEN includes both end dates.
                 strQueryshow = "select sum(moneydetail.cramount) as mfromtot from " & _
                         " moneydetail where mno in (select [money].mno from " & " [money] where mdate" & _
-                        " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                        " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                        " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                        " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                         " and pcode = " & LTrim(Str(acc))
                 If tbfifteenm.State = 1 Then tbfifteenm.Close()
                 tbfifteenm = Nothing
@@ -114,8 +111,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(voucherdetail.cramount) as vfromtot from " & _
                                 " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate" & _
-                                " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                                " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                                " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                                " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                                 " and pcode = " & LTrim(Str(acc))
                 If tbseventeenm.State = 1 Then tbseventeenm.Close()
                 tbseventeenm = Nothing
@@ -125,8 +122,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(journaldetail.cramount) as vfromtot from " & _
                         " journaldetail where mno in (select journal.mno from " & " journal where mdate" & _
-                        " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                        " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                        " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                        " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                         " and pcode = " & LTrim(Str(acc))
                 If tbseventeenjm.State = 1 Then tbseventeenjm.Close()
                 tbseventeenjm = Nothing
@@ -136,8 +133,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(mjournaldetail.cramount) as vfromtot from " & _
                         " mjournaldetail where mno in (select mjournal.mno from " & " mjournal where mdate" & _
-                        " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                        " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                        " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                        " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                         " and pcode = " & LTrim(Str(acc))
                 If tbseventeenj.State = 1 Then tbseventeenj.Close()
                 tbseventeenj = Nothing
@@ -154,8 +151,8 @@ Partial Public Class PmsRenrevia4
                         "saledetail.freequantity,saledetail.mrp,saledetail.discountper,saledetail.taxper," & _
                         "saledetail.disfornet,saledetail.discountrs,saledetail.orgmrp " & _
                         " from " & " saledetail where invno in (select sale.invno " & " from " & " sale where " & _
-                        "invdate" & " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & _
-                        "# and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "# )" & _
+                        "invdate" & " between #" & Format(sacc, "MM-dd-yyyy") & _
+                        "# and #" & Format(sacc2, "MM-dd-yyyy") & "# )" & _
                         " and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
                 If rs12.State = 1 Then rs12.Close()
@@ -188,8 +185,8 @@ Partial Public Class PmsRenrevia4
                        "transferoutdetail.freequantity,transferoutdetail.mrp,transferoutdetail.discountper,transferoutdetail.taxper," & _
                        "transferoutdetail.disfornet,transferoutdetail.discountrs,transferoutdetail.orgmrp " & _
                        " from " & " transferoutdetail where invno in (select transferout.invno " & " from " & " transferout where " & _
-                       "invdate" & " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & _
-                       "# and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "# and postinginaccount=true)" & _
+                       "invdate" & " between #" & Format(sacc, "MM-dd-yyyy") & _
+                       "# and #" & Format(sacc2, "MM-dd-yyyy") & "# and postinginaccount=true)" & _
                        " and taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
                 If rs12.State = 1 Then rs12.Close()
@@ -220,7 +217,7 @@ Partial Public Class PmsRenrevia4
                 salerasum = 0
                 ' Debit notes store the tax name in taxtype rather than taxper. Only notes flagged
                 ' for posting are read.
-                strQueryshow = "select debitdetail.*  from " & " debitdetail where creditno in (select debit.creditno " & " from " & " debit where " & "creditdate" & " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "# and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
+                strQueryshow = "select debitdetail.*  from " & " debitdetail where creditno in (select debit.creditno " & " from " & " debit where " & "creditdate" & " between #" & Format(sacc, "MM-dd-yyyy") & "# and #" & Format(sacc2, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
@@ -255,9 +252,9 @@ Partial Public Class PmsRenrevia4
                         End If
                     End If
                     fqty11 = 0
-                    ' Going through ToString and Val turns a DBNull orgmrp into 0. A null original
-                    ' MRP then falls back to mrp instead of failing the assignment.
-                    fqty11 = Val(rs12!orgmrp.ToString)
+                    ' Going through invariant text and Val turns a DBNull orgmrp into 0. A null
+                    ' original MRP then falls back to mrp instead of failing the assignment.
+                    fqty11 = Val(Convert.ToString(rs12.Fields("orgmrp").Value, System.Globalization.CultureInfo.InvariantCulture))
 
                     If fqty11 <> 0 Then
                         mrp = fqty11
@@ -299,8 +296,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(moneydetail.dramount) as mtotot from " & _
                         " moneydetail where mno in (select [money].mno from " & " [money] where mdate" & _
-                        " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                        " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                        " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                        " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                         " and pcode = " & LTrim(Str(acc))
                 If tbseven.State = 1 Then tbseven.Close()
                 tbseven = Nothing
@@ -308,8 +305,8 @@ Partial Public Class PmsRenrevia4
                 tbseven.Open(strQueryshow, connInner, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 strQueryshow = "select sum(voucherdetail.dramount) as vtotot from " & _
                                 " voucherdetail where mno in (select voucher.mno from " & " voucher where mdate" & _
-                                " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                                " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                                " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                                " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                                 " and pcode = " & LTrim(Str(acc))
                 If tbsevenmj.State = 1 Then tbsevenmj.Close()
                 tbsevenmj = Nothing
@@ -318,8 +315,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(journaldetail.dramount) as vtotot from " & _
                       " journaldetail where mno in (select journal.mno from " & " journal where mdate" & _
-                      " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                      " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                      " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                      " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                       " and pcode = " & LTrim(Str(acc))
                 If tbfifteenmj.State = 1 Then tbfifteenmj.Close()
                 tbfifteenmj = Nothing
@@ -328,8 +325,8 @@ Partial Public Class PmsRenrevia4
 
                 strQueryshow = "select sum(mjournaldetail.dramount) as vtotot from " & _
                     " mjournaldetail where mno in (select mjournal.mno from " & " mjournal where mdate" & _
-                    " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "#" & _
-                    " and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "#)" & _
+                    " between #" & Format(sacc, "MM-dd-yyyy") & "#" & _
+                    " and #" & Format(sacc2, "MM-dd-yyyy") & "#)" & _
                     " and pcode = " & LTrim(Str(acc))
                 If tbsevent.State = 1 Then tbsevent.Close()
                 tbsevent = Nothing
@@ -339,7 +336,7 @@ Partial Public Class PmsRenrevia4
                 'for sales return in account account payabe
                 salerasum = 0
                 debittx = 0
-                strQueryshow = "select creditdetail.*  from " & " creditdetail where creditno in (select credit.creditno " & " from " & " credit where " & "creditdate" & " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "# and #" & Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
+                strQueryshow = "select creditdetail.*  from " & " creditdetail where creditno in (select credit.creditno " & " from " & " credit where " & "creditdate" & " between #" & Format(sacc, "MM-dd-yyyy") & "# and #" & Format(sacc2, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
                 If rs12.State = 1 Then rs12.Close()
                 rs12 = Nothing
                 rs12 = New ADODB.Recordset
@@ -387,8 +384,8 @@ Partial Public Class PmsRenrevia4
                 strQueryshow = "select purchasedetail.qtybilled,purchasedetail.qtyfree,purchasedetail.purchaserate,purchasedetail.discountper,purchasedetail.mrp,purchasedetail.excise,purchasedetail.CstSuffered,purchasedetail.taxper,purchasedetail.orgmrp" & _
                             " from " & " purchasedetail where sno in (select purchase.sno" & _
                             " from " & " purchase where sdate" & _
-                            " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "# and #" & _
-                            Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & _
+                            " between #" & Format(sacc, "MM-dd-yyyy") & "# and #" & _
+                            Format(sacc2, "MM-dd-yyyy") & _
                             "#) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
                 If rs12.State = 1 Then rs12.Close()
@@ -426,8 +423,8 @@ Partial Public Class PmsRenrevia4
                                "transferindetail.excise,transferindetail.CstSuffered,transferindetail.Taxper, Transferindetail.orgmrp" & _
                             " from " & " transferindetail where sno in (select transferin.sno" & _
                             " from " & " transferin where sdate" & _
-                            " between #" & Mid(sacc, 4, 2) & "-" & Mid(sacc, 1, 2) & "-" & Mid(sacc, 7, 4) & "# and #" & _
-                            Mid(sacc2, 4, 2) & "-" & Mid(sacc2, 1, 2) & "-" & Mid(sacc2, 7, 4) & _
+                            " between #" & Format(sacc, "MM-dd-yyyy") & "# and #" & _
+                            Format(sacc2, "MM-dd-yyyy") & _
                             "# and postinginaccount = true) and  taxper in (select distinct taxname from taxplan where account = " & LTrim(Str(acc)) & ")"
 
                 If rs12.State = 1 Then rs12.Close()

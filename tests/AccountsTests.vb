@@ -407,18 +407,21 @@ Public Class AccountsTests
 
     ' With a journal of 30.25 to the tax account (J9), the tax sides and balances keep their paise
     ' under a culture that writes decimals with a comma, and their period under one that writes
-    ' dates month first: debits 338.40 + 30.25, credits -330.00, balance 8.40 + 30.25.
+    ' dates month first: debits 338.40 + 30.25, credits -330.00, balance 8.40 + 30.25; with the
+    ' input tax on MRP, debit note DN1's MRP 12.50 on account 23.
     <Fact>
     Public Sub TaxBalances_UnderOtherCultures()
         Execute("insert into journal (mno, csno, mdate, type, narration) values ('J9', 9, '2024-04-20 00:00:00', 1, 'Tax')")
         Execute("insert into journaldetail (mno, mdate, type, pcode, acctype, dramount, cramount, paid, padjustment, autoinc) values ('J9', '2024-04-20 00:00:00', 'JRL', 21, 'Dr', 30.25, 0, 0, 0, 3), ('J9', '2024-04-20 00:00:00', 'JRL', 101, 'Cr', 0, 30.25, 0, 0, 4)")
+        Execute("update taxplan set taxonrate = 2 where account = 23")
+        Execute("update debitdetail set orgmrp = 12.5 where creditno = 'DN1'")
         Dim balances As New List(Of String)
         For Each culture In {"fr-FR", "en-US"}
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
-            balances.Add(String.Join("|", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 2), Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"), Format(CDbl(report.MR_ReturnBalanceTaxSumm_ORG(con, 21, #6/1/2024#)), "0.00")))
+            balances.Add(String.Join("|", report.MR_ReturnTaxSumm(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnTaxSumm_ORG(con, 21, #4/1/2024#, #5/31/2024#, 2), Format(CDbl(report.MR_ReturnBalanceTaxSumm(con, 21, #6/1/2024#)), "0.00"), Format(CDbl(report.MR_ReturnBalanceTaxSumm_ORG(con, 21, #6/1/2024#)), "0.00"), report.ReturnTax(23, #4/1/2024#, #5/31/2024#, 2, , , con)))
         Next
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"368,65|368,65|-330,00|38,65|38,65", "368.65|368.65|-330.00|38.65|38.65"}, balances)
+        Assert.Equal({"368,65|368,65|-330,00|38,65|38,65|-210,00", "368.65|368.65|-330.00|38.65|38.65|-210.00"}, balances)
     End Sub
 
     ' Freight 100 (M1) on the debit side and SA1's freight 50 on the credit side; round off
