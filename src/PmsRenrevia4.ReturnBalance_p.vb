@@ -7,9 +7,9 @@ Imports ADODB
 Partial Public Class PmsRenrevia4
     Inherits PmsRenrevia3
     ''' <summary>
-    ''' Returns the balance of account acc as of cdtt: the opening balance plus debit movements
-    ''' minus credit movements from the year start. The return type is undeclared, so it is an
-    ''' Object.
+    ''' Returns the balance of account acc at the start of cdtt: the opening balance plus debit
+    ''' movements minus credit movements from the year start up to the day before cdtt. The return
+    ''' type is undeclared, so it is an Object.
     ''' </summary>
     Function ReturnBalance_p(ByVal acc As Integer, ByVal cdtt As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "")
         ' Every failing statement is skipped and execution goes on. A failed query or a
@@ -70,9 +70,10 @@ Partial Public Class PmsRenrevia4
             Exit Function
         End If
         tt = rst0.Fields("accounttype").Value
-        ' The between tests are inclusive at both ends. Pushing the upper bound one day past
-        ' cdtt keeps rows stamped with a time of day on cdtt inside the range.
-        dd2 = DateAdd("d", 1, cdtt)
+        ' The between tests are inclusive at both ends, so the upper bound is the day before
+        ' cdtt and entries dated cdtt itself are left out: the result is the balance at the start
+        ' of cdtt, which a ledger from cdtt opens with before it lists that day's entries.
+        dd2 = DateAdd("d", -1, cdtt)
         ' The period always starts at yearfrom of the first company row, whatever the account.
         dd1 = CDate(rst11.Fields("yearfrom").Value)
         ' Debit openings count positive and credit openings negative. The whole result keeps

@@ -222,6 +222,30 @@ Public Class LedgerTests
         Assert.Equal("4.00 Cr.|1.00 Dr.|22.00 Dr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(2, "SALE-SA1", 5) & "|" & Cells(1, "TOTAL", 5))
     End Sub
 
+    ' A ledger from 10 April opens with the days before it alone: the sale SA1 of 10 April (1360 to
+    ' Alpha Traders, 1170 to Sales A/c) is listed in the period and not counted in the opening as
+    ' well, for a party and the sales account with and without product detail.
+    <Fact>
+    Public Sub LedgersOpenWithTheDaysBeforeTheirStart()
+        Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' else 'PURCHASE' end where groupaccno in (12, 13)")
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("500.00 Dr.|773.00 Dr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(1, "TOTAL", 5))
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("500.00 Dr.|773.00 Dr.", Cells(2, "OP BALANCE", 8) & "|" & Cells(2, "TOTAL", 9))
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"})
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00 Dr.|2610.00 Cr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(1, "TOTAL", 5))
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("0.00 Dr.|2610.00 Cr.", Cells(1, "OP BALANCE", 8) & "|" & Cells(1, "TOTAL", 8))
+    End Sub
+
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
     ' of the same amount: 500 + 1360 + 1360 - 67 - 1000.
     <Fact>
