@@ -105,12 +105,12 @@ Partial Public Class PmsRenrevia4
         Rs5.Open("select * from company", CN, 3)
 
         ' The opening balance covers the span from the first company record's yearfrom up to
-        ' p_dt11.
+        ' the day before p_dt11.
         On Error Resume Next
         mdt = Rs5.Fields("yearfrom").Value
         On Error GoTo 0
 
-        opb = ReturnFreightBalance_p(PC, mdt, p_dt11, Nothing, Constring)
+        opb = ReturnFreightBalance_p(PC, mdt, p_dt11.AddDays(-1), Nothing, Constring)
 
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True

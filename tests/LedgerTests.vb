@@ -223,8 +223,8 @@ Public Class LedgerTests
     End Sub
 
     ' A ledger from 10 April opens with the days before it alone: the sale SA1 of 10 April (1360 to
-    ' Alpha Traders, 1170 to Sales A/c) is listed in the period and not counted in the opening as
-    ' well, for a party and the sales account with and without product detail.
+    ' Alpha Traders, 1170 to Sales A/c, freight 50) is listed in the period and not counted in the
+    ' opening as well, for a party and the sales account with and without product detail, and freight.
     <Fact>
     Public Sub LedgersOpenWithTheDaysBeforeTheirStart()
         Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' else 'PURCHASE' end where groupaccno in (12, 13)")
@@ -244,6 +244,10 @@ Public Class LedgerTests
         DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"}, check1:=True)
         report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("0.00 Dr.|2610.00 Cr.", Cells(1, "OP BALANCE", 8) & "|" & Cells(1, "TOTAL", 8))
+        DialogAnswers.Dates("10/04/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Freight"}, grid2:={"By Invoice Date"}, check1:=True)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        Assert.Equal("|50.00 Dr.", Cells(1, "Op. Bal.", 8) & "|" & Cells(1, "TOTAL", 8))
     End Sub
 
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
