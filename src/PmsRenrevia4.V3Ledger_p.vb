@@ -80,10 +80,10 @@ Partial Public Class PmsRenrevia4
         Dim dp As Date
         ' yearfrom is read from the first row of the company table.
         dp = pd.Fields("yearfrom").Value
-        ' The opening balance runs from the company's yearfrom up to p_dt11. A positive result
-        ' is Dr and a negative one is Cr, and it becomes the running balance for every row
-        ' below.
-        openbalance = ReturnRoundBalance_p(PC, dp, p_dt11, Nothing, Constring)
+        ' The opening balance runs from the company's yearfrom up to the day before p_dt11. A
+        ' positive result is Dr and a negative one is Cr, and it becomes the running balance for
+        ' every row below.
+        openbalance = ReturnRoundBalance_p(PC, dp, p_dt11.AddDays(-1), Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True
         End If

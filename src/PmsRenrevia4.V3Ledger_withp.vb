@@ -83,7 +83,7 @@ Partial Public Class PmsRenrevia4
 
         Dim valueforbal As Double
 
-        valueforbal = ReturnRoundBalance_p(PC, CompFromDate, p_dt11, Nothing, Constring)
+        valueforbal = ReturnRoundBalance_p(PC, CompFromDate, p_dt11.AddDays(-1), Nothing, Constring)
 
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True

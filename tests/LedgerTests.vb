@@ -224,7 +224,8 @@ Public Class LedgerTests
 
     ' A ledger from 10 April opens with the days before it alone: the sale SA1 of 10 April (1360 to
     ' Alpha Traders, 1170 to Sales A/c, freight 50) is listed in the period and not counted in the
-    ' opening as well, for a party and the sales account with and without product detail, and freight.
+    ' opening as well, for a party and the sales account with and without product detail, freight,
+    ' and the round off of SA1 (0.40) with and without product detail.
     <Fact>
     Public Sub LedgersOpenWithTheDaysBeforeTheirStart()
         Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' else 'PURCHASE' end where groupaccno in (12, 13)")
@@ -248,6 +249,12 @@ Public Class LedgerTests
         DialogAnswers.PickGrids(grid1:={"Freight"}, grid2:={"By Invoice Date"}, check1:=True)
         report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
         Assert.Equal("|50.00 Dr.", Cells(1, "Op. Bal.", 8) & "|" & Cells(1, "TOTAL", 8))
+        For Each col As Integer In {5, 8}
+            DialogAnswers.Dates("10/04/2024", "31/05/2024")
+            DialogAnswers.PickGrids(grid1:={"Round Off"}, grid2:={"By Invoice Date"}, check1:=(col = 8))
+            report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+            Assert.Equal("|0.40 Cr.", Cells(1, "Op. Bal. :", col) & "|" & Cells(1, "TOTAL :", col))
+        Next
     End Sub
 
     ' The May ledger of Alpha Traders opens with both April bills, the sale SA1 and a transfer out
