@@ -11,9 +11,9 @@ Partial Public Class PmsRenrevia4
 	''' and company recordsets save one query each.
 	''' </summary>
 	Public Function MR_ReturnTaxBalance_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal xMypara328 As ADODB.Recordset, ByVal mytxpln2 As ADODB.Recordset, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-		' Any statement that raises an error is skipped and execution moves on, so a failed query
-		' or a missing field leaves the affected variable at its earlier value.
-		On Error Resume Next
+		' A connection or query that cannot open raises to the caller. A missing company row, a
+		' NULL opening or a NULL field of a bill line is skipped.
+		On Error GoTo 0
 		Dim clsPmsErrorLogobj As New clsPmsErrorLog
 		Dim db As New ADODB.Connection
 		db.Open(constring)
@@ -105,10 +105,12 @@ Partial Public Class PmsRenrevia4
 
 
 		df = cdtt2
+		On Error Resume Next
 		dt = CDate(rs17.Fields("yearfrom").value)
 		' The opening balance is signed as debit minus credit. For example, dropening 1500 and
 		' cropening 500 give 1000.
 		openingbal = rs16.Fields("dropening").value - rs16.Fields("cropening").value
+		On Error GoTo 0
 		' dt holds the company's year start only for this test. If the year starts after the end
 		' date, no movements are read and the opening balance alone is returned.
 		If dt > cdtt2 Then
@@ -130,16 +132,16 @@ Partial Public Class PmsRenrevia4
 		Dim dblMrp As Double
 		mpurch = 0
 		mexp = 0
-		' The Mid calls assume CDate renders as dd/mm/yyyy and rebuild it as #mm-dd-yyyy#, the
-		' literal form these queries use. Only detail lines whose tax name is mapped to this
-		' account in taxplan are counted.
-		mstring = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where " & "sdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		' Each date literal is written #mm-dd-yyyy#, whatever the machine's short date layout.
+		' Only detail lines whose tax name is mapped to this account in taxplan are counted.
+		mstring = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno from  purchase where " & "sdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs5.State = 1 Then
 			rs5.Close()
 		End If
 		rs5 = Nothing
 		rs5 = New Recordset
 		rs5.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		While rs5.EOF <> True
 			Dim mtaxpr As String
 			mtaxpr = rs5.Fields("taxper").value
@@ -161,13 +163,15 @@ Partial Public Class PmsRenrevia4
 		mexp = 0
 		' Transfers in count only when postinginaccount is true, and they add to the same purchase
 		' total as purchases.
-		mstring = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where " & "sdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount=true ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select transferindetail.* from  transferindetail where sno in (select transferin.sno from  transferin where " & "sdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "# and postinginaccount=true ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs5.State = 1 Then
 			rs5.Close()
 		End If
 		rs5 = Nothing
 		rs5 = New Recordset
+		On Error GoTo 0
 		rs5.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		While rs5.EOF <> True
 			Dim mtaxpr As String
 			mtaxpr = rs5.Fields("taxper").value
@@ -185,13 +189,15 @@ Partial Public Class PmsRenrevia4
 		mexp = 0
 		' Sales are selected by invdate and invno rather than sdate and sno. Their tax is
 		' collected in mstot, which is subtracted in the final balance.
-		mstring = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where " & "invdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where " & "invdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "# ) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
 		rs12 = Nothing
 		rs12 = New Recordset
+		On Error GoTo 0
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		While rs12.EOF <> True
 			morgmrp = 0
 			morgmrp = rs12.Fields("orgmrp").value
@@ -207,13 +213,15 @@ Partial Public Class PmsRenrevia4
 			rs12.MoveNext()
 		End While
 		mexp = 0
-		mstring = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where " & "invdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount=true) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where " & "invdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "# and postinginaccount=true) and " & " taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
 		rs12 = Nothing
 		rs12 = New Recordset
+		On Error GoTo 0
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		While rs12.EOF <> True
 			morgmrp = 0
 			morgmrp = rs12.Fields("orgmrp").value
@@ -237,13 +245,15 @@ Partial Public Class PmsRenrevia4
 		mgrettot = 0
 		mgrett12 = 0
 		' Credit and debit notes match the tax name through taxtype, not taxper.
-		mstring = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where " & "creditdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where " & "creditdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
 		rs12 = Nothing
 		rs12 = New Recordset
+		On Error GoTo 0
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		While rs12.EOF <> True
 			' For statuses F, B and E the per-unit rate is derived from the scheme. Status P uses
 			' the rate difference rate2 minus rate1.
@@ -293,13 +303,15 @@ Partial Public Class PmsRenrevia4
 		mgrett12 = 0
 		' Debit notes are read from the debit tables, but those tables use the creditno and
 		' creditdate column names.
-		mstring = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where " & "creditdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+		mstring = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where " & "creditdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 		If rs12.State = 1 Then
 			rs12.Close()
 		End If
 		rs12 = Nothing
 		rs12 = New Recordset
+		On Error GoTo 0
 		rs12.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		On Error Resume Next
 		mcount = 0
 		While rs12.EOF <> True
 			If rs12.Fields("status").value = "F" Or rs12.Fields("status").value = "B" Or rs12.Fields("status").value = "E" Then
@@ -353,59 +365,60 @@ Partial Public Class PmsRenrevia4
 		mscon = 0
 		msdonecom = 0
 		mvat = 0
+		On Error GoTo 0
 		' For money, voucher, journal and mjournal entries, cramount sums are treated as receipts
 		' and subtracted, and dramount sums as payments and added. Each sum has its own recordset,
 		' so the repeated vfromtot and vtotot aliases do not clash.
-		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs10.State = 1 Then
 			rs10.Close()
 		End If
 		rs10 = Nothing
 		rs10 = New Recordset
 		rs10.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs11.State = 1 Then
 			rs11.Close()
 		End If
 		rs11 = Nothing
 		rs11 = New Recordset
 		rs11.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs13.State = 1 Then
 			rs13.Close()
 		End If
 		rs13 = Nothing
 		rs13 = New Recordset
 		rs13.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs1.State = 1 Then
 			rs1.Close()
 		End If
 		rs1 = Nothing
 		rs1 = New Recordset
 		rs1.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs6.State = 1 Then
 			rs6.Close()
 		End If
 		rs6 = Nothing
 		rs6 = New Recordset
 		rs6.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs2.State = 1 Then
 			rs2.Close()
 		End If
 		rs2 = Nothing
 		rs2 = New Recordset
 		rs2.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs7.State = 1 Then
 			rs7.Close()
 		End If
 		rs7 = Nothing
 		rs7 = New Recordset
 		rs7.Open(mstring, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Mid(dt, 4, 2) & "-" & Mid(dt, 1, 2) & "-" & Mid(dt, 7, 4) & "# and #" & Mid(df, 4, 2) & "-" & Mid(df, 1, 2) & "-" & Mid(df, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+		mstring = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where " & "mdate between #" & Format(dt, "MM-dd-yyyy") & "# and #" & Format(df, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 		If rs8.State = 1 Then
 			rs8.Close()
 		End If
