@@ -9,10 +9,9 @@ Partial Public Class PmsRenrevia4
     ''' every other query.
     ''' </summary>
     Function ReturnTaxBalance(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional constring As String = "")
-        ' Any failing statement is skipped and execution carries on. A field that cannot be read
-        ' into a Double leaves that variable at its previous value, so totals can quietly omit
-        ' rows.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row, a
+        ' NULL opening or a NULL field of a bill line is skipped.
+        On Error GoTo 0
         Dim errLog As clsPmsErrorLog = New clsPmsErrorLog
         Dim clsConn As ADODB.Connection = New ADODB.Connection
         clsConn.Open(constring)
@@ -87,11 +86,13 @@ Partial Public Class PmsRenrevia4
             GoTo jump10
         Else
             ad = cdtt2
+            On Error Resume Next
             ' yearfrom is the start of the financial year, and the opening balances belong to it.
             yearfrom = datat2.Fields("yearfrom").Value
             ' Opening balance is debit minus credit. For example, dropening 500 and cropening 200
             ' give 300.
             prevtotaldramount1 = datat1.Fields("dropening").Value - datat1.Fields("cropening").Value
+            On Error GoTo 0
             ' If the financial year starts after the end date, no transactions can fall in range.
             ' Only the opening balance is returned.
             If yearfrom > cdtt2 Then
@@ -107,16 +108,17 @@ Partial Public Class PmsRenrevia4
             totalcramount = 0
             cashdis = 0
             cstextra = 0
-            ' Mid relies on the date converting to dd/mm/yyyy text. The pieces are reordered into
-            ' a mm-dd-yyyy # literal for the database. Only detail lines whose tax name maps to
-            ' this account in taxplan are included.
+            ' Each date literal is written #mm-dd-yyyy#, whatever the machine's short date
+            ' layout. Only detail lines whose tax name maps to this account in taxplan are
+            ' included.
             sql1 = "select purchasedetail.* from  purchasedetail where sno in (select purchase.sno " _
-            & "from  purchase where sdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            & "from  purchase where sdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             If datat22.State = 1 Then datat22.Close()
             datat22 = Nothing
             datat22 = New Recordset
             datat22.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             While datat22.EOF = False
                 taxper = datat22.Fields("taxper").Value
                 orgmrp = 0
@@ -136,12 +138,14 @@ Partial Public Class PmsRenrevia4
             cstextra = 0
             ' Unlike purchases, transfers in count only when postinginaccount is true.
             sql1 = "select transferindetail.* from  transferindetail where sno in (select transferin.sno " _
-            & "from  transferin where sdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount=true ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            & "from  transferin where sdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "# and postinginaccount=true ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             If datat22.State = 1 Then datat22.Close()
             datat22 = Nothing
             datat22 = New Recordset
+            On Error GoTo 0
             datat22.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             While datat22.EOF = False
                 taxper = datat22.Fields("taxper").Value
                 orgmrp = 0
@@ -162,13 +166,15 @@ Partial Public Class PmsRenrevia4
             ' Sales tax goes to the debit side, totaldramount, and is later subtracted from the
             ' balance.
             sql1 = "select saledetail.* from  saledetail where invno in (select sale.invno " _
-            & "from  sale where invdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            & "from  sale where invdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 
             If datat3.State = 1 Then datat3.Close()
             datat3 = Nothing
             datat3 = New Recordset
+            On Error GoTo 0
             datat3.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             While datat3.EOF = False
                 orgmrp = 0
                 orgmrp = datat3.Fields("orgmrp").Value
@@ -187,13 +193,15 @@ Partial Public Class PmsRenrevia4
             ' Transfers out count only when postinginaccount is true, and they add to the same
             ' debit total as sales.
             sql1 = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno " _
-            & "from  transferout where invdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            & "from  transferout where invdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 
             If datat3.State = 1 Then datat3.Close()
             datat3 = Nothing
             datat3 = New Recordset
+            On Error GoTo 0
             datat3.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             While datat3.EOF = False
                 orgmrp = 0
                 orgmrp = datat3.Fields("orgmrp").Value
@@ -212,12 +220,14 @@ Partial Public Class PmsRenrevia4
             ' included.
             sql1 = "select creditdetail.* " _
             & " from  creditdetail where creditno in (select credit.creditno " _
-            & " from  credit where creditdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            & " from  credit where creditdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             If datat3.State = 1 Then datat3.Close()
             datat3 = Nothing
             datat3 = New Recordset
+            On Error GoTo 0
             datat3.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             While datat3.EOF = False
                 ' For statuses F, B and E, the unit value comes from rate1 spread over the scheme.
                 ' Status P uses the difference rate2 minus rate1.
@@ -275,13 +285,15 @@ Partial Public Class PmsRenrevia4
             ' subtracted from the balance.
             sql1 = "select debitdetail.* " _
            & " from  debitdetail where creditno in (select debit.creditno " _
-           & " from  debit where creditdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-           & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+           & " from  debit where creditdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+           & VB.Format(cdtt2, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
 
             If datat3.State = 1 Then datat3.Close()
             datat3 = Nothing
             datat3 = New Recordset
+            On Error GoTo 0
             datat3.Open(sql1, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
+            On Error Resume Next
             jk = 0
 
             While datat3.EOF = False
@@ -328,19 +340,20 @@ Partial Public Class PmsRenrevia4
             End While
 
             totalcramount11 = 0 : totaldramount11 = 0 : totalcramount3 = 0
+            On Error GoTo 0
 
             'money
             mstringt = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno " _
-            & "from  [money] where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  [money] where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm1.State = 1 Then dm1.Close()
             dm1 = Nothing
             dm1 = New Recordset
             dm1.Open(mstringt, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
 
             mstringt = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno " _
-            & "from  [money] where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  [money] where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm2.State = 1 Then dm2.Close()
             dm2 = Nothing
             dm2 = New Recordset
@@ -348,16 +361,16 @@ Partial Public Class PmsRenrevia4
 
             'voucher
             mstringt = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno " _
-            & "from  voucher where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  voucher where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm3.State = 1 Then dm3.Close()
             dm3 = Nothing
             dm3 = New Recordset
             dm3.Open(mstringt, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
 
             mstringt = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno " _
-            & "from  voucher where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  voucher where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm4.State = 1 Then dm4.Close()
             dm4 = Nothing
             dm4 = New Recordset
@@ -365,16 +378,16 @@ Partial Public Class PmsRenrevia4
 
             'journal
             mstringt = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno " _
-            & "from  journal where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  journal where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm5.State = 1 Then dm5.Close()
             dm5 = Nothing
             dm5 = New Recordset
             dm5.Open(mstringt, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
 
             mstringt = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno " _
-            & "from  journal where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  journal where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm6.State = 1 Then dm6.Close()
             dm6 = Nothing
             dm6 = New Recordset
@@ -382,16 +395,16 @@ Partial Public Class PmsRenrevia4
 
             'mjournal
             mstringt = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno " _
-            & "from  mjournal where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  mjournal where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm7.State = 1 Then dm7.Close()
             dm7 = Nothing
             dm7 = New Recordset
             dm7.Open(mstringt, clsConn, ADODB.CursorTypeEnum.adOpenStatic)
 
             mstringt = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno " _
-            & "from  mjournal where mdate between #" & Mid(ad, 4, 2) & "-" & Mid(ad, 1, 2) & "-" & Mid(ad, 7, 4) & "# and #" _
-            & Mid(cdtt2, 4, 2) & "-" & Mid(cdtt2, 1, 2) & "-" & Mid(cdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            & "from  mjournal where mdate between #" & VB.Format(ad, "MM-dd-yyyy") & "# and #" _
+            & VB.Format(cdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             If dm8.State = 1 Then dm8.Close()
             dm8 = Nothing
             dm8 = New Recordset

@@ -338,6 +338,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRoundBalance_ORG(missing, 8, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance(23, missing, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance_ORG(missing, 23, #4/1/2024#, #5/31/2024#, Nothing, Nothing))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnTaxBalance(23, #4/1/2024#, #5/31/2024#, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnDiscountBalance_ORG(missing, 9, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() New PmsRenrevia4.clsReturnBalanceTable(missing, #5/1/2024#, "05/01/2024", "05/31/2024"))
@@ -449,7 +450,7 @@ Public Class AccountsTests
 
     ' The year-start discount balance (J1 20, here 20.25) keeps its period under a month-first
     ' culture and its paise under a decimal-comma culture; so does the GST12 input tax account's
-    ' balance (4.20 and a journal's 0.25), also as the group-wise trial balance takes it.
+    ' balance (4.20 and a journal's 0.25), also as the two trial balances take it.
     <Fact>
     Public Sub DiscountAndTaxBalances_UnderOtherCultures()
         Execute("update journaldetail set dramount = 20.25 where mno = 'J1' and pcode = 9")
@@ -457,6 +458,7 @@ Public Class AccountsTests
         Assert.Equal("20.25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
         Execute("insert into journaldetail (mno, pcode, dramount, cramount) values ('J1', 23, 0.25, 0)")
         Assert.Equal("4.45", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
+        Assert.Equal("4.45", report.ReturnTaxBalance(23, #4/1/2024#, #5/31/2024#, , , con))
         Dim cn As New ADODB.Connection
         cn.Open(con)
         Dim parameter As New ADODB.Recordset, taxplan As New ADODB.Recordset
