@@ -10,7 +10,9 @@ Partial Public Class PmsRenrevia4
     ''' constring is given, it opens its own connection. Otherwise it uses Con.
     ''' </summary>
     Function ReturnTaxBalance_p(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "")
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row or a
+        ' NULL field of a bill line is skipped.
+        On Error GoTo 0
         Dim lg As New clsPmsErrorLog
         Dim s, ai As Date
         Dim con1 As New ADODB.Connection
@@ -53,7 +55,9 @@ Partial Public Class PmsRenrevia4
         ' Only the first company row's yearfrom is read.
         rssp2.Open("select * from company", con1, 3, -1)
         ai = cdtt2
+        On Error Resume Next
         s = rssp2.Fields("yearfrom").Value
+        On Error GoTo 0
         ' When the company's year start is later than the end date, no query runs and the result
         ' is "0.00". saletot5 is still 0 here.
         If s > cdtt2 Then
@@ -82,11 +86,12 @@ Partial Public Class PmsRenrevia4
             ' The filters on purchase.sdate and taxplan.account drop rows the left joins leave
             ' unmatched. Only lines whose tax name maps to this account and whose bill falls in
             ' range are counted.
-            t1 = "select purchasedetail.* from  (purchasedetail left join purchase on purchase.sno=purchasedetail.sno)left join taxplan on taxplan.taxname=purchasedetail.taxper where purchase.sdate between # " & s & " # and # " & ai & "# and  taxplan.account = " & LTrim(Str(acc)) & " "
+            t1 = "select purchasedetail.* from  (purchasedetail left join purchase on purchase.sno=purchasedetail.sno)left join taxplan on taxplan.taxname=purchasedetail.taxper where purchase.sdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# and  taxplan.account = " & LTrim(Str(acc)) & " "
             rsfromsale = Nothing
             rsfromsale = New ADODB.Recordset
 
             rsfromsale.Open(t1, con1, 3, -1)
+            On Error Resume Next
             ' MoveFirst on an empty recordset raises an error, so it is guarded by RecordCount.
             ' That count is available because cursor type 3 is a static cursor.
             If rsfromsale.RecordCount > 0 Then
@@ -118,11 +123,13 @@ Partial Public Class PmsRenrevia4
             End If
             kj = 0
             ' Only transfers flagged as posted in accounts are counted, unlike purchases.
-            t1 = "select transferindetail.* from  (transferindetail left join transferin on transferin.sno=transferindetail.sno)left join taxplan on taxplan.taxname=transferindetail.taxper where transferin.sdate between # " & s & " # and # " & ai & "# and transferin.postinginaccount=true  and  taxplan.account = " & LTrim(Str(acc)) & " "
+            t1 = "select transferindetail.* from  (transferindetail left join transferin on transferin.sno=transferindetail.sno)left join taxplan on taxplan.taxname=transferindetail.taxper where transferin.sdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# and transferin.postinginaccount=true  and  taxplan.account = " & LTrim(Str(acc)) & " "
             rsfromsale = Nothing
             rsfromsale = New ADODB.Recordset
 
+            On Error GoTo 0
             rsfromsale.Open(t1, con1, 3, -1)
+            On Error Resume Next
             If rsfromsale.RecordCount > 0 Then
                 rsfromsale.MoveFirst()
             End If
@@ -152,10 +159,12 @@ Partial Public Class PmsRenrevia4
 
             ' Sales are matched by invoice date alone, with no posting flag. The tax name must
             ' belong to one of this account's tax plans.
-            t1 = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where invdate between # " & s & " # and # " & ai & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            t1 = "select saledetail.* from  saledetail where invno in (select sale.invno from  sale where invdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# ) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             rsstocki = Nothing
             rsstocki = New ADODB.Recordset
+            On Error GoTo 0
             rsstocki.Open(t1, con1, 3, -1)
+            On Error Resume Next
             If rsstocki.RecordCount > 0 Then
                 rsstocki.MoveFirst()
             End If
@@ -182,8 +191,10 @@ Partial Public Class PmsRenrevia4
             rsstocki = New ADODB.Recordset
             ' Transfers out are counted only when posted in accounts. They add to the same output
             ' total as sales.
-            t1 = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where invdate between # " & s & " # and # " & ai & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            t1 = "select transferoutdetail.* from  transferoutdetail where invno in (select transferout.invno from  transferout where invdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# and postinginaccount=true) and  taxper in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            On Error GoTo 0
             rsstocki.Open(t1, con1, 3, -1)
+            On Error Resume Next
             If rsstocki.RecordCount > 0 Then
                 rsstocki.MoveFirst()
             End If
@@ -210,10 +221,12 @@ Partial Public Class PmsRenrevia4
             saletot2 = 0
             ' Credit notes match on taxtype rather than taxper. Their tax goes into kk1, which is
             ' added to the balance.
-            t1 = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where creditdate between # " & s & " # and # " & ai & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            t1 = "select creditdetail.*  from  creditdetail where creditno in (select credit.creditno  from  credit where creditdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             rsstocki = Nothing
             rsstocki = New ADODB.Recordset
+            On Error GoTo 0
             rsstocki.Open(t1, con1, 3, -1)
+            On Error Resume Next
             If rsstocki.RecordCount > 0 Then
                 rsstocki.MoveFirst()
             End If
@@ -264,10 +277,12 @@ Partial Public Class PmsRenrevia4
             saletot2 = 0
             ' Debit notes are read from the debit tables but use the creditno and creditdate
             ' column names. Their tax goes into lll, which is subtracted.
-            t1 = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where creditdate between # " & s & " # and # " & ai & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
+            t1 = "select debitdetail.*  from  debitdetail where creditno in (select debit.creditno  from  debit where creditdate between # " & VB.Format(s, "MM-dd-yyyy") & " # and # " & VB.Format(ai, "MM-dd-yyyy") & "# and postinginaccount = true ) and taxtype in (select distinct taxplan.taxname from taxplan where account = " & LTrim(Str(acc)) & " )"
             rsstocki = Nothing
             rsstocki = New ADODB.Recordset
+            On Error GoTo 0
             rsstocki.Open(t1, con1, 3, -1)
+            On Error Resume Next
             If rsstocki.RecordCount > 0 Then
                 rsstocki.MoveFirst()
             End If
@@ -312,12 +327,12 @@ Partial Public Class PmsRenrevia4
             store1 = 0
             store2 = 0
             store3 = 0
+            On Error GoTo 0
             Dim dt1, dt2 As String
-            ' This reorders the date text from dd/mm/yyyy to mm-dd-yyyy for the # literal, reading
-            ' fixed character positions 1–2, 4–5 and 7–10. A date whose text is in any other shape
-            ' yields a wrong literal.
-            dt1 = Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4)
-            dt2 = Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4)
+            ' The # literals take the dates as mm-dd-yyyy, whatever the machine's short date
+            ' layout.
+            dt1 = VB.Format(s, "MM-dd-yyyy")
+            dt2 = VB.Format(ai, "MM-dd-yyyy")
             ' Money credits to this account over the range. They are subtracted in the final
             ' balance.
             t1 = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select mno from  [money] where mdate between #" & dt1 & "# and #" & dt2 & "#) and pcode = " & LTrim(Str(acc))
@@ -326,25 +341,25 @@ Partial Public Class PmsRenrevia4
             rstosale.Open(t1, con1, 3, -1)
 
             ' Money debits to this account over the range. They are added in the final balance.
-            t1 = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select mno from  [money] where mdate between #" & Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4) & "# and #" & Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            t1 = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select mno from  [money] where mdate between #" & VB.Format(s, "MM-dd-yyyy") & "# and #" & VB.Format(ai, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsstockir = Nothing
             rsstockir = New ADODB.Recordset
             rsstockir.Open(t1, con1, 3, -1)
-            t1 = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4) & "# and #" & Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            t1 = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & VB.Format(s, "MM-dd-yyyy") & "# and #" & VB.Format(ai, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsvoucher1 = Nothing
             rsvoucher1 = New ADODB.Recordset
             rsvoucher1.Open(t1, con1, 3, -1)
-            t1 = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4) & "# and #" & Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            t1 = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & VB.Format(s, "MM-dd-yyyy") & "# and #" & VB.Format(ai, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsvoucher2 = Nothing
             rsvoucher2 = New ADODB.Recordset
             rsvoucher2.Open(t1, con1, 3, -1)
             ' Journal totals reuse the voucher aliases vfromtot and vtotot. They are read from
             ' separate recordsets, so the names do not clash.
-            t1 = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4) & "# and #" & Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            t1 = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & VB.Format(s, "MM-dd-yyyy") & "# and #" & VB.Format(ai, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsindirect1 = Nothing
             rsindirect1 = New ADODB.Recordset
             rsindirect1.Open(t1, con1, 3, -1)
-            t1 = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(s, 4, 2) + "-" + Mid(s, 1, 2) + "-" + Mid(s, 7, 4) & "# and #" & Mid(ai, 4, 2) + "-" + Mid(ai, 1, 2) + "-" + Mid(ai, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            t1 = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & VB.Format(s, "MM-dd-yyyy") & "# and #" & VB.Format(ai, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsindirect2 = Nothing
             rsindirect2 = New ADODB.Recordset
             rsindirect2.Open(t1, con1, 3, -1)

@@ -204,6 +204,7 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Function() report.VLedger_withp(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 3, missing, 2))
         Assert.ThrowsAny(Of Exception)(Function() report.ledgerpartywise_Main_p(form, missing, False, Nothing, Nothing, 0, records, "admin"))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, missing))
     End Sub
 
     ' The discount ledger from 10 April opens with the purchase discount of 5 April alone; the sale
@@ -317,16 +318,23 @@ Public Class LedgerTests
     End Sub
 
     ' The tax account's opening that this ledger takes: with the input tax on MRP, debit note DN1's
-    ' MRP 12.50 keeps its paise under a culture that writes decimals with a comma.
+    ' MRP 12.50 keeps its paise under a culture that writes decimals with a comma; May alone
+    ' (from 01/05) leaves April's bills out, and a journal's 0.25 counts under a month-first
+    ' culture.
     <Fact>
-    Public Sub LedgerTaxOpening_MrpWithPaiseUnderDecimalCommaCulture()
+    Public Sub LedgerTaxOpening_MrpPaiseAndPeriodUnderEachCulture()
         Execute("update taxplan set taxonrate = 2 where account = 23")
         Execute("update debitdetail set orgmrp = 12.5 where creditno = 'DN1'")
         Dim balances As New List(Of String) From {report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, con)}
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
         balances.Add(report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, con))
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"109.50", "109,50"}, balances)
+        Execute("insert into journaldetail (mno, pcode, dramount, cramount) values ('J1', 23, 0.25, 0)")
+        balances.Add(report.ReturnTaxBalance_p(23, #5/1/2024#, #5/31/2024#, Nothing, con))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        balances.Add(report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, con))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal({"109.50", "109,50", "-7.25", "109.75"}, balances)
     End Sub
 
     ' The printed party ledger and the bank pass book, written to temp3.
