@@ -87,7 +87,7 @@ Partial Public Class PmsRenrevia4
         rset_journal = New ADODB.Recordset
         rset_journal.Open(cmd, conn, CursorTypeEnum.adOpenStatic)
 
-        ' Only the first company row is read. Its yearfrom is passed with p_dt11 to
+        ' Only the first company row is read. Its yearfrom is passed with the day before p_dt11 to
         ' ReturnTaxBalance_p to get the opening balance.
         rset_compdate.Open("select * from company", conn, CursorTypeEnum.adOpenStatic)
         Dim yearstartdate As Date
@@ -95,7 +95,7 @@ Partial Public Class PmsRenrevia4
         yearstartdate = rset_compdate.Fields("yearfrom").Value
         On Error GoTo 0
         Dim obal As Double
-        obal = ReturnTaxBalance_p(PC, yearstartdate, p_dt11, Nothing, Constring)
+        obal = ReturnTaxBalance_p(PC, yearstartdate, p_dt11.AddDays(-1), Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True
         End If

@@ -80,7 +80,7 @@ Partial Public Class PmsRenrevia4
         rsCompany.Open("select * from company", conn, ADODB.CursorTypeEnum.adOpenStatic)
         yrdate = rsCompany.Fields("yearfrom").Value
 
-        Dim opb As Double = ReturnTaxBalance_p(PC, yrdate, p_dt11, Nothing, Constring)
+        Dim opb As Double = ReturnTaxBalance_p(PC, yrdate, p_dt11.AddDays(-1), Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then
             myform.MSHFlexGrid1.Visible = True
         End If

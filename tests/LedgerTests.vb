@@ -226,10 +226,11 @@ Public Class LedgerTests
     ' A ledger from 10 April opens with the days before it alone: the sale SA1 of 10 April (1360 to
     ' Alpha Traders, 1170 to Sales A/c, freight 50) is listed in the period and not counted in the
     ' opening as well, for a party and the sales account with and without product detail, freight,
-    ' and the round off of SA1 (0.40) with and without product detail.
+    ' and the round off of SA1 (0.40) with and without product detail; Input CGST from 10 May opens
+    ' without P2's 45.60 of that day.
     <Fact>
     Public Sub LedgersOpenWithTheDaysBeforeTheirStart()
-        Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' else 'PURCHASE' end where groupaccno in (12, 13)")
+        Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' when 20 then 'DUTIES & TAXES' else 'PURCHASE' end where groupaccno in (12, 13, 20)")
         DialogAnswers.Dates("10/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"})
         report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
@@ -255,6 +256,10 @@ Public Class LedgerTests
             DialogAnswers.PickGrids(grid1:={"Round Off"}, grid2:={"By Invoice Date"}, check1:=(col = 8))
             report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
             Assert.Equal("|0.40 Cr.", Cells(1, "Op. Bal. :", col) & "|" & Cells(1, "TOTAL :", col))
+            DialogAnswers.Dates("10/05/2024", "31/05/2024")
+            DialogAnswers.PickGrids(grid1:={"Input CGST"}, grid2:={"By Invoice Date"}, check1:=(col = 8))
+            report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+            Assert.Equal("35.40 Dr.|4.20 Dr.", Cells(1, "OP BALANCE", col) & "|" & Cells(1, "TOTAL", col))
         Next
     End Sub
 
