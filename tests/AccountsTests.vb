@@ -465,6 +465,7 @@ Public Class AccountsTests
         parameter.Open("select * from parameter", cn, ADODB.CursorTypeEnum.adOpenStatic)
         taxplan.Open("select taxplan.* from taxplan  order by orderby", cn, ADODB.CursorTypeEnum.adOpenStatic)
         Assert.Equal("4.45", report.MR_ReturnTaxBalance_ORG(con, 23, #4/1/2024#, #5/31/2024#, parameter, taxplan))
+        cn.Close()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Assert.Equal("20,25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
         Assert.Equal("4,45", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))

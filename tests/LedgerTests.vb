@@ -100,6 +100,14 @@ Public Class LedgerTests
         Return rs
     End Function
 
+    ' The party ledger of one account from start to 31/05/2024, by invoice date, with or without
+    ' product detail, as the user picks it.
+    Private Sub PartyLedger(ByVal start As String, ByVal account As String, Optional ByVal detail As Boolean = False)
+        DialogAnswers.Dates(start, "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={account}, grid2:={"By Invoice Date"}, check1:=detail)
+        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+    End Sub
+
     ' The ledger bodies the caller runs by account kind: sales, purchase, tax, round off, discount,
     ' freight, stock. The tax ledger recomputes each bill's tax through the program's connection (ADOStrcnn).
     <Fact>
@@ -213,9 +221,7 @@ Public Class LedgerTests
     Public Sub DiscountLedgerOpensWithTheDaysBeforeItsStart()
         Execute("update sale set cashdiscount = 5")
         Execute("update purchase set cashdiscountamount = 4")
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Discount"}, grid2:={"By Invoice Date"}, check1:=True)
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Discount", True)
         Assert.Equal("4.00 Cr.|1.00 Dr.|22.00 Dr.", Cells(1, "Op. Bal.", 8) & "|" & Cells(2, "SALE-SA1", 8) & "|" & Cells(1, "TOTAL", 8))
         DialogAnswers.Dates("10/04/2024", "31/05/2024")
         DialogAnswers.PickGrids(grid1:={"Discount"}, grid2:={"By Invoice Date"})
@@ -231,34 +237,20 @@ Public Class LedgerTests
     <Fact>
     Public Sub LedgersOpenWithTheDaysBeforeTheirStart()
         Execute("update groupaccount set groupname = case groupaccno when 13 then 'SALE' when 20 then 'DUTIES & TAXES' else 'PURCHASE' end where groupaccno in (12, 13, 20)")
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"})
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Alpha Traders")
         Assert.Equal("500.00 Dr.|773.00 Dr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(1, "TOTAL", 5))
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Alpha Traders"}, grid2:={"By Invoice Date"}, check1:=True)
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Alpha Traders", True)
         Assert.Equal("500.00 Dr.|773.00 Dr.", Cells(2, "OP BALANCE", 8) & "|" & Cells(2, "TOTAL", 9))
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"})
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Sales A/c")
         Assert.Equal("0.00 Dr.|2610.00 Cr.", Cells(1, "OP BALANCE", 5) & "|" & Cells(1, "TOTAL", 5))
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Sales A/c"}, grid2:={"By Invoice Date"}, check1:=True)
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Sales A/c", True)
         Assert.Equal("0.00 Dr.|2610.00 Cr.", Cells(1, "OP BALANCE", 8) & "|" & Cells(1, "TOTAL", 8))
-        DialogAnswers.Dates("10/04/2024", "31/05/2024")
-        DialogAnswers.PickGrids(grid1:={"Freight"}, grid2:={"By Invoice Date"}, check1:=True)
-        report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+        PartyLedger("10/04/2024", "Freight", True)
         Assert.Equal("|50.00 Dr.", Cells(1, "Op. Bal.", 8) & "|" & Cells(1, "TOTAL", 8))
         For Each col As Integer In {5, 8}
-            DialogAnswers.Dates("10/04/2024", "31/05/2024")
-            DialogAnswers.PickGrids(grid1:={"Round Off"}, grid2:={"By Invoice Date"}, check1:=(col = 8))
-            report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+            PartyLedger("10/04/2024", "Round Off", col = 8)
             Assert.Equal("|0.40 Cr.", Cells(1, "Op. Bal. :", col) & "|" & Cells(1, "TOTAL :", col))
-            DialogAnswers.Dates("10/05/2024", "31/05/2024")
-            DialogAnswers.PickGrids(grid1:={"Input CGST"}, grid2:={"By Invoice Date"}, check1:=(col = 8))
-            report.ledgerpartywise_Main_p(form, con, False, Nothing, Nothing, 0, records, "admin")
+            PartyLedger("10/05/2024", "Input CGST", col = 8)
             Assert.Equal("35.40 Dr.|4.20 Dr.", Cells(1, "OP BALANCE", col) & "|" & Cells(1, "TOTAL", col))
         Next
     End Sub
