@@ -91,6 +91,15 @@ Public Class LedgerTests
         report.SK_AccountLedger_Main(form, con, False, Nothing, Nothing, 1, records, "admin")
         Assert.Equal("1360.00|1067.00|793.00 Dr.", Cells(0, "Apr 2024", 3, 4, 5))
         Assert.Equal("0.00|20.00|773.00 Dr.|1360.00|1087.00|773.00 Dr.", Cells(0, "May 2024", 3, 4, 5) & "|" & Cells(1, "Total", 3, 4, 5))
+
+        ' A tax account's journal entry names its contra account (not "To " alone: a period from
+        ' 10/05 read month first ran from 5 October).
+        Execute("insert into journal (mno, csno, mdate, type) values ('J2', 2, '2024-05-20', 1)")
+        Execute("insert into journaldetail (mno, mdate, pcode, acctype, dramount, cramount) values ('J2', '2024-05-20', 21, 'Dr', 5, 0), ('J2', '2024-05-20', 1, 'Cr', 0, 5)")
+        DialogAnswers.Dates("10/05/2024", "31/05/2024")
+        DialogAnswers.PickGrids(grid1:={"Output CGST"}, grid2:={"DAILY"})
+        report.SK_AccountLedger_Main(form, con, False, Nothing, Nothing, 2, records, "admin")
+        Assert.Equal("To Cash|5.00", Cells(2, "JRL-J2", 1, 3))
     End Sub
 
     ''' <summary>A table of the test's database as the caller hands it to a ledger body (the party or company recordset).</summary>
