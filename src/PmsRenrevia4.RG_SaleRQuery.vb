@@ -154,7 +154,7 @@ Partial Public Class PmsRenrevia4
 
         Dim Rs1 As New ADODB.Recordset
         For mCntR = LBound(P_Marray) To UBound(P_Marray)
-            mPrevamt = 0
+            mPrevamt = 0 : mDramt = 0 : mCramt = 0
             mTotRec = P_Marray(mCntR, 0)
             If Rs1.State = 1 Then Rs1.Close()
             Rs1.Open("Select Footerdetail.Cramount As Cramount, Footerdetail.Dramount As dramount From Footerdetail INNER JOIN Party On Footerdetail.Pcode = Party.Pcode Where Footerdetail.mno = '" & Replace(P_Mno & "", "'", "''") & "' And Footerdetail.Type = '" & Replace(P_Type & "", "'", "''") & "' And Party.Pname = '" & Replace(mTotRec & "", "'", "''") & "'", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)

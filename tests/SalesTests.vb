@@ -63,12 +63,17 @@ Public Class SalesTests
         Assert.Equal("135.00", Cell("GRAND TOTAL", "OUTPUT CGST 9%"))
     End Sub
 
-    ' The accounts posted through the bill footers are named in each array the register is handed.
+    ' The accounts posted through the bill footers are named in each array the register is handed,
+    ' and each account of a bill gets its own amount, one with no debit amount too.
     <Fact>
     Public Sub SalesRegisterFooterAccountNames()
+        Execute("update footerdetail set dramount = 15, cramount = 0")
+        Execute("insert into footerdetail (mno, mdate, type, pcode, dramount, cramount) values ('SA2', '2024-05-15 00:00:00', 'SALE', 31, NULL, 25)")
         Dim names, sman, gtot, day, tot As Object
         report.Sk_AcNameInFooterdetail(con, "'SALE','TOUT'", "05/01/2024", "05/31/2024", names, sman, gtot, day, tot)
         Assert.Equal("Packing Charges", gtot(0, 0))
+        report.Sk_AcValueInFooterdetail_SR(con, "SA2", "SALE", 1, gtot)
+        Assert.Equal({"15.00", "-25.00"}, {gtot(0, 1), gtot(1, 1)})
     End Sub
 
     ' The multi-discount register: sales and transfers out, tax per tax account; the second tax row of a
