@@ -20,7 +20,7 @@ Partial Public Class PmsRenrevia4
         Dim taxamt2, troundoff, tgstval1, tothadj, othadj, as_val3, totamt2, tadd As Double
         Dim process_check, abspos, pul_v_q, TDRR, maxrow, D_I, I, rows, taxrow, J, cent, k, medflag As Integer
         Dim pcode1, plantno, person1 As Long
-        Dim ttaxamt, tonamt, taxamt5, taxamt4 As Integer
+        Dim ttaxamt, tonamt, taxamt5, taxamt4 As Double
         Dim tgpurval As Double
         Dim db As New ADODB.Recordset
         Dim qd1 As New ADODB.Recordset

@@ -146,6 +146,10 @@ Public Class PurchaseTests
         Run("PurchaseRegisterParty", Sub() DialogAnswers.PickGrids(grid1:={"Rec Date"}, grid2:={"Net Purchase"}, grid3:={"Input CGST", "Input SGST"}, text1:="1200"))
         Assert.Equal("1218.00", Grid.TextMatrix(RowOf("Omega Suppliers, Pune"), ColOf("Gross Amt")))
         Assert.False(HasRow("Sigma Agencies, Satara"))
+        ' The register body of the tax accounts' form keeps the paise in Tax(T): Omega's 47.50.
+        Dim report As New PmsRenrevia4
+        report.PurchaseRegisterPartysub_g(Form, Constring, "06/01/2024", "06/30/2024", June1, June30, 0, "sdate", 2, "23,24", "admin")
+        Assert.Equal({"47.50", "1197.50"}, {Cell("Omega Suppliers, Pune", "Tax(T)"), Cell("Omega Suppliers, Pune", "On Amt+Tax")})
     End Sub
 
     ' On a database that cannot be opened the supplier-wise register raises, from its entry and from the
