@@ -30,10 +30,10 @@ Partial Public Class PmsRenrevia4
         Type1 = 99
         str = ""
         ' Each row is one tax plan applied to one sale line (RecPos). The loop depends on the
-        ' ORDER BY: all tax rows of a line arrive together, in Taxplan.orderby order. That way a
-        ' surcharge row comes after the tax it is based on. The dates go inside # delimiters, so
-        ' p_Dt1 and p_Dt2 must be in a date form the database reads.
-        str = "SELECT Batchno,Sale.invno, Sale.pcode, Sale.invdate, Saledetail.RecPos AS RecPos, product.ProdPack AS Pno1, Saledetail.taxper AS Taxper, Taxplan.account AS Accno, party_1.pname AS Accname, Taxplan.orderby AS Slno, Taxplan.TaxOnRate AS TaxOnRate, Taxplan.TaxOnFree AS TaxonFree, Sum(Saledetail.quantity) AS Qty, Sum(Saledetail.freequantity) AS Free, Saledetail.rate AS Rate, Saledetail.mrp AS Mrp, Sum(Saledetail.discount) AS Discount, Taxplan.percent AS [percent], Taxplan.afterbefore AS afterbefore, Taxplan.LessPerOnAmt AS LessPerOnAmt, Taxplan.CalculateOn AS CalculateOn, Taxplan.reimbursable AS reimbursable, Taxplan.taxsur AS taxsur, party.bstno, party_1.accountorder, party.pname, party.address1, party.phone1, Sale.gross FROM ((((Sale INNER JOIN party ON Sale.pcode = party.pcode) INNER JOIN Saledetail ON Sale.invno = Saledetail.invno) INNER JOIN Taxplan ON Saledetail.taxper = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode) LEFT JOIN product ON Saledetail.pno1 = product.pno1 WHERE (((Sale.invdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "#)) and product.ProdPack<> '' GROUP BY Batchno,Sale.invno, Sale.pcode, Sale.invdate, Saledetail.RecPos, product.ProdPack, Saledetail.taxper, Taxplan.account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, Saledetail.rate, Saledetail.mrp, Taxplan.percent, Taxplan.afterbefore, Taxplan.LessPerOnAmt, Taxplan.CalculateOn, Taxplan.reimbursable, Taxplan.taxsur, party.bstno, party_1.accountorder, party.pname, party.address1, party.phone1, Sale.gross ORDER BY Saledetail.RecPos, Saledetail.taxper, Taxplan.orderby"
+        ' ORDER BY: the lines of an invoice arrive together, and all tax rows of a line together,
+        ' in Taxplan.orderby order. That way a surcharge row comes after the tax it is based on.
+        ' The dates go inside # delimiters, so p_Dt1 and p_Dt2 must be in a date form the database reads.
+        str = "SELECT Batchno,Sale.invno, Sale.pcode, Sale.invdate, Saledetail.RecPos AS RecPos, product.ProdPack AS Pno1, Saledetail.taxper AS Taxper, Taxplan.account AS Accno, party_1.pname AS Accname, Taxplan.orderby AS Slno, Taxplan.TaxOnRate AS TaxOnRate, Taxplan.TaxOnFree AS TaxonFree, Sum(Saledetail.quantity) AS Qty, Sum(Saledetail.freequantity) AS Free, Saledetail.rate AS Rate, Saledetail.mrp AS Mrp, Sum(Saledetail.discount) AS Discount, Taxplan.percent AS [percent], Taxplan.afterbefore AS afterbefore, Taxplan.LessPerOnAmt AS LessPerOnAmt, Taxplan.CalculateOn AS CalculateOn, Taxplan.reimbursable AS reimbursable, Taxplan.taxsur AS taxsur, party.bstno, party_1.accountorder, party.pname, party.address1, party.phone1, Sale.gross FROM ((((Sale INNER JOIN party ON Sale.pcode = party.pcode) INNER JOIN Saledetail ON Sale.invno = Saledetail.invno) INNER JOIN Taxplan ON Saledetail.taxper = Taxplan.taxname) INNER JOIN party AS party_1 ON Taxplan.account = party_1.pcode) LEFT JOIN product ON Saledetail.pno1 = product.pno1 WHERE (((Sale.invdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "#)) and product.ProdPack<> '' GROUP BY Batchno,Sale.invno, Sale.pcode, Sale.invdate, Saledetail.RecPos, product.ProdPack, Saledetail.taxper, Taxplan.account, party_1.pname, Taxplan.orderby, Taxplan.TaxOnRate, Taxplan.TaxOnFree, Saledetail.rate, Saledetail.mrp, Taxplan.percent, Taxplan.afterbefore, Taxplan.LessPerOnAmt, Taxplan.CalculateOn, Taxplan.reimbursable, Taxplan.taxsur, party.bstno, party_1.accountorder, party.pname, party.address1, party.phone1, Sale.gross ORDER BY Sale.invno, Saledetail.RecPos, Saledetail.taxper, Taxplan.orderby"
 
         Prd_Rec = Nothing
         Prd_Rec = New ADODB.Recordset
@@ -470,9 +470,9 @@ Partial Public Class PmsRenrevia4
 
             Prd_Rec = Nothing
             Prd_Rec = New ADODB.Recordset
-            ' Subtotals are cut whenever Invno changes. This relies on all rows of one invoice
-            ' being returned together.
-            Prd_Rec.Open("SELECT * FROM Invtaxdetail where Type=99", Ucon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            ' Subtotals are cut whenever Invno changes, so all rows of one invoice are read
+            ' together, in Invno order.
+            Prd_Rec.Open("SELECT * FROM Invtaxdetail where Type=99 Order By Invno", Ucon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             Rowcnt = 0
             taxonamt5 = 0

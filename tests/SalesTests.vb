@@ -294,6 +294,11 @@ Public Class SalesTests
         Dim total = RowOf("GRAND TOTAL", 2)
         Assert.Equal("1600.00", Grid.TextMatrix(total, ColOf("TAXABLE GOODS")))
         Assert.Equal("288.00", Grid.TextMatrix(total, ColOf("VAT CHARGE")))
+        ' A line added to A002 after B001's stands under A002, whose gross counts once.
+        Execute("insert into saledetail (invno, pno1, batchno, recpos, quantity, rate, mrp, amount, taxper) values ('A002', 2001, 'B1', 15, 2, 100, 150, 200, 'GST 18%')")
+        report.RG_CommodityWiseSaler(form, con, "10/01/2024", "10/31/2024", #10/1/2024#, #10/31/2024#, "admin")
+        Assert.Equal("7", Grid.TextMatrix(RowOf("TOTAL : 2", 2), ColOf("QTY")))
+        Assert.Equal("1888.00", Grid.TextMatrix(RowOf("GRAND TOTAL", 2), ColOf("GROSS")))
     End Sub
 
     ' Points per party and product: points a case times the whole cases of each bill line.
