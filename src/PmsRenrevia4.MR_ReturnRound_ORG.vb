@@ -11,10 +11,9 @@ Partial Public Class PmsRenrevia4
     ''' already holds, so they are not queried again for each call.
     ''' </summary>
     Function MR_ReturnRound_ORG(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' Any failing statement is skipped and execution goes on. A query that fails to open
-        ' leaves its later field read failing too, so that assignment is skipped and the variable
-        ' keeps its earlier value.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance missing its totals
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim moneycr As Object
         Dim vouchercr As Object
@@ -85,7 +84,9 @@ Partial Public Class PmsRenrevia4
                 Exit Function
             End If
             xcdtt2 = cdtt2
+            On Error Resume Next
             xcdtt = lrstmysqlct.Fields("yearfrom").Value
+            On Error GoTo 0
             ' A period that starts before the financial year returns the opening amount. That
             ' amount is 0 in this function.
             If xcdtt > cdtt Then
@@ -101,29 +102,27 @@ Partial Public Class PmsRenrevia4
                 mybillroundedoff = "roundedoff"
             End If
             If DC = 2 Then
-                ' Each date is cut from the Date's string form by position: characters 4-5 are the
-                ' month, 1-2 the day and 7-10 the year. This assumes a dd/mm/yyyy short date and
-                ' rewrites it month first for the # literal. For example, 05/04/2024 becomes
-                ' #04-05-2024#. SUM over no matching rows gives Null, which the IsDBNull checks
-                ' below turn into 0.
-                strSQL = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                ' Each date is written month first for the # literal, whatever the culture. For
+                ' example, 5 April 2024 becomes #04-05-2024#. SUM over no matching rows gives Null,
+                ' which the IsDBNull checks below turn into 0.
+                strSQL = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 lrstmysqlm2 = Nothing
                 lrstmysqlm2 = New ADODB.Recordset
                 lrstmysqlm2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                strSQL = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 lrstmysqlv2 = Nothing
                 lrstmysqlv2 = New ADODB.Recordset
                 lrstmysqlv2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                strSQL = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 lrstmysqlj2 = Nothing
                 lrstmysqlj2 = New ADODB.Recordset
                 lrstmysqlj2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
                 ' The date filter here is on footerdetail's own mdate, not on a header table.
-                strSQL = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                strSQL = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 lrstmysqlb2 = Nothing
                 lrstmysqlb2 = New ADODB.Recordset
                 lrstmysqlb2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                strSQL = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 lrstmysqlmj2 = Nothing
                 lrstmysqlmj2 = New ADODB.Recordset
                 lrstmysqlmj2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
@@ -132,44 +131,44 @@ Partial Public Class PmsRenrevia4
                 ' with complementary conditions, so every row lands on exactly one side.
                 ' Zero-valued rows fall on the credit side for sale, purchase, transfers,
                 ' wholesale and credit notes.
-                strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >=0 "
+                strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " >=0 "
                 lrstmysqlp = Nothing
                 lrstmysqlp = New ADODB.Recordset
                 lrstmysqlp.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <=0 "
+                strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " <=0 "
                 lrstmysqlp2 = Nothing
                 lrstmysqlp2 = New ADODB.Recordset
                 lrstmysqlp2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
                 ' Transfers, credit notes and debit notes count only when postinginaccount is
                 ' true.
-                strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >=0 and postinginaccount = true"
+                strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " >=0 and postinginaccount = true"
                 lrstmysqlt = Nothing
                 lrstmysqlt = New ADODB.Recordset
                 lrstmysqlt.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <=0 and postinginaccount = true"
+                strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " <=0 and postinginaccount = true"
                 lrstmysqlm1 = Nothing
                 lrstmysqlm1 = New ADODB.Recordset
                 lrstmysqlm1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >= 0"
+                strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " >= 0"
                 lrstmysqlw = Nothing
                 lrstmysqlw = New ADODB.Recordset
                 lrstmysqlw.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
                 ' The summed column is always roundedoff, while the sign condition uses
                 ' mybillroundedoff.
-                strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "<= 0 and postinginaccount = true"
+                strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + "<= 0 and postinginaccount = true"
                 lrstmysqls = Nothing
                 lrstmysqls = New ADODB.Recordset
                 lrstmysqls.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
+                strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
                 lrstmysqlp1 = Nothing
                 lrstmysqlp1 = New ADODB.Recordset
                 lrstmysqlp1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
                 If IsDBNull(lrstmysqlm2.Fields("mfromtot").Value) Then
                     moneycr = 0
                 Else
-                    ' Format rounds to two decimals and returns text, and Val turns it back into a
-                    ' number for the total. For example, 1234.567 becomes "1234.57" and 0.5
-                    ' becomes "0.50".
+                    ' Format rounds to two decimals and returns text in the culture's decimal form,
+                    ' and CDbl turns it back into a number for the total in the same culture. For
+                    ' example, 1234.567 becomes "1234.57" and 0.5 becomes "0.50".
                     moneycr = Format(lrstmysqlm2.Fields("mfromtot").Value, "##########0.00")
                 End If
                 If IsDBNull(lrstmysqlv2.Fields("vfromtot").Value) Then
@@ -196,51 +195,51 @@ Partial Public Class PmsRenrevia4
 
             Else
                 If DC = 1 Then
-                    strSQL = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    strSQL = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     lrstmysqlm = Nothing
                     lrstmysqlm = New ADODB.Recordset
                     lrstmysqlm.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    strSQL = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     lrstmysqlv = Nothing
                     lrstmysqlv = New ADODB.Recordset
                     lrstmysqlv.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    strSQL = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     lrstmysqlj = Nothing
                     lrstmysqlj = New ADODB.Recordset
                     lrstmysqlj.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    strSQL = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     lrstmysqlb = Nothing
                     lrstmysqlb = New ADODB.Recordset
                     lrstmysqlb.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "# and #" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    strSQL = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(xcdtt, "MM-dd-yyyy") & "# and #" & Format(xcdtt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     lrstmysqlmj = Nothing
                     lrstmysqlmj = New ADODB.Recordset
                     lrstmysqlmj.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <0 "
+                    strSQL = "select sum(sale." + mybillroundedoff + ") as billtot from  sale where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " <0 "
                     lrstmysqlp = Nothing
                     lrstmysqlp = New ADODB.Recordset
                     lrstmysqlp.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " <0 and postinginaccount = true"
+                    strSQL = "select sum(transferout." + mybillroundedoff + ") as billtot from  transferout where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " <0 and postinginaccount = true"
                     lrstmysqlt = Nothing
                     lrstmysqlt = New ADODB.Recordset
                     lrstmysqlt.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " < 0"
+                    strSQL = "select sum(wholesale." + mybillroundedoff + ") as billtot from  wholesale where invdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " < 0"
                     lrstmysqlw = Nothing
                     lrstmysqlw = New ADODB.Recordset
                     lrstmysqlw.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
+                    strSQL = "select sum(credit.roundedoff) as purtot from  credit where creditdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + "> 0 and postinginaccount = true"
                     lrstmysqls = Nothing
                     lrstmysqls = New ADODB.Recordset
                     lrstmysqls.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >0 "
+                    strSQL = "select sum(purchase." + mybillroundedoff + ") as billtot from  purchase where sdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " >0 "
                     lrstmysqlp2 = Nothing
                     lrstmysqlp2 = New ADODB.Recordset
                     lrstmysqlp2.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + " >0 and postinginaccount = true"
+                    strSQL = "select sum(transferin." + mybillroundedoff + ") as billtot from  transferin where sdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + " >0 and postinginaccount = true"
                     lrstmysqlm1 = Nothing
                     lrstmysqlm1 = New ADODB.Recordset
                     lrstmysqlm1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
-                    strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Mid(xcdtt, 4, 2) & "-" & Mid(xcdtt, 1, 2) & "-" & Mid(xcdtt, 7, 4) & "#" & " and " & "#" & Mid(xcdtt2, 4, 2) & "-" & Mid(xcdtt2, 1, 2) & "-" & Mid(xcdtt2, 7, 4) & "# and " + mybillroundedoff + "< 0 and postinginaccount = true"
+                    strSQL = "select sum(debit." + mybillroundedoff + ") as purtot from  debit where creditdate between " & "#" & Format(xcdtt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(xcdtt2, "MM-dd-yyyy") & "# and " + mybillroundedoff + "< 0 and postinginaccount = true"
                     lrstmysqlp1 = Nothing
                     lrstmysqlp1 = New ADODB.Recordset
                     lrstmysqlp1.Open(strSQL, lcontyper, adOpenStatic, adLockUnspecified)
@@ -324,9 +323,9 @@ Partial Public Class PmsRenrevia4
             ' transfers-out and debit notes. Only the variables set by the branch that ran carry
             ' values. As a credit-side example: money 100, voucher 50, sale rounding 0.40 and
             ' purchase rounding -0.30 give -0.30 - (100 + 50 + 0.40) = -150.70.
-            ltobeadded = Val(moneydr) + Val(voucherdr) + Val(journaldr) + Val(footerdr) + Val(mjournaldr) _
-            + Val(tobptransferin) + Val(lw400001) + Val(lopening) + Val(credittot) _
-      + Val(purchasetot) + Val(transferintot) - (Val(moneycr) + Val(vouchercr) + Val(journalcr) + Val(footercr) + Val(mjournalcr) + Val(saletot) + Val(wholesaletot) + Val(transferouttot) + Val(ls350001) + Val(debittot))
+            ltobeadded = CDbl(moneydr) + CDbl(voucherdr) + CDbl(journaldr) + CDbl(footerdr) + CDbl(mjournaldr) _
+            + CDbl(tobptransferin) + CDbl(lw400001) + CDbl(lopening) + CDbl(credittot) _
+      + CDbl(purchasetot) + CDbl(transferintot) - (CDbl(moneycr) + CDbl(vouchercr) + CDbl(journalcr) + CDbl(footercr) + CDbl(mjournalcr) + CDbl(saletot) + CDbl(wholesaletot) + CDbl(transferouttot) + CDbl(ls350001) + CDbl(debittot))
             ' State 1 is an open connection. Only this line and the early returns close it.
             If lcontyper.State = 1 Then lcontyper.Close() : lcontyper = Nothing
             ' The result is text such as "-150.70", not a Double.

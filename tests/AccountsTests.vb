@@ -353,6 +353,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNT(missing, 15, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_INCOMEACNTOpng(missing, 15, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreightBalance_ORG(missing, 10, #4/1/2024#, #5/31/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRound_ORG(missing, 8, #4/1/2024#, #5/31/2024#, 1))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
@@ -472,22 +473,24 @@ Public Class AccountsTests
     End Sub
 
     ' Under a culture that writes decimals with a comma, the freight and round off balances keep
-    ' their paise: freight M1 100.50 (the debit side) less SA1's 50, round off -0.40.
+    ' their paise: freight M1 100.50 (the debit side) less SA1's 50, round off -0.40 (SA1's 0.40
+    ' on the debit side).
     <Fact>
     Public Sub FreightAndRoundOffBalances_DecimalCommaCulture()
         Execute("update mjournaldetail set dramount = 100.5 where mno = 'M1' and pcode = 10")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
-        Dim balances As String() = {report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#)}
+        Dim balances As String() = {report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)}
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"50,50", "100,50", "100,50", "-0,40", "100,50", "50,50"}, balances)
+        Assert.Equal({"50,50", "100,50", "100,50", "-0,40", "100,50", "50,50", "0,40"}, balances)
     End Sub
 
     ' Under a culture that writes dates month first without leading zeros, the freight side and
-    ' balances keep their period: M1 100 less SA1's 50.
+    ' balances keep their period: M1 100 less SA1's 50; so does the round off's debit side, 0.40.
     <Fact>
     Public Sub FreightBalances_UnderAMonthFirstCulture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("100.00|50.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, con)))
+        Assert.Equal("0.40", String.Join("|", report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
