@@ -18,9 +18,9 @@ Partial Public Class PmsRenrevia4
           Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing _
           ) As Object
 
-        ' With this in force, a failing Open or field read does not stop the function; execution
-        ' goes on at the next statement, so each total below keeps whatever value it already had.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no freight balance built from
+        ' zero totals is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim freightcol As Object
 
         Dim i As Double
@@ -105,7 +105,9 @@ Partial Public Class PmsRenrevia4
         If rs12.RecordCount <= 0 Then GoTo comeout
 
         cdtt1 = cdtt2
+        On Error Resume Next
         cdtf = rs14.Fields("yearfrom").Value
+        On Error GoTo 0
         ' If the company year starts after cdtt, the function returns 0 without querying.
         ' Otherwise the lower bound is cdtt itself, not the year start.
         If cdtf > cdtt Then
@@ -125,20 +127,18 @@ Partial Public Class PmsRenrevia4
             freightcol = "frieght"
         End If
         If DC = 2 Then
-            ' The date literal is cut from the date's text with Mid, so it relies on that text
-            ' being dd/mm/yyyy, and rearranges it to month-day-year inside #...#. For example,
-            ' 05/04/2023 gives Mid(4,2) = "04", Mid(1,2) = "05" and Mid(7,4) = "2023", which
-            ' becomes #04-05-2023#.
+            ' The date literal is written month-day-year inside #...#, whatever the culture. For
+            ' example, 5 April 2023 becomes #04-05-2023#.
             sqlstr = "select sum(moneydetail.cramount) as mfromtot from " & _
                     " moneydetail where mno in (select [money].mno from " & _
-                    " [money] where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                    " [money] where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                     " and pcode = " & LTrim(Str(acc))
             rs6 = Nothing
             rs6 = New ADODB.Recordset
             rs6.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
             sqlstr = "select sum(voucherdetail.cramount) as vfromtot from " & _
                            " voucherdetail where mno in (select voucher.mno from " & _
-                           " voucher where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                           " voucher where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                            " and pcode = " & LTrim(Str(acc))
 
             rs8 = Nothing
@@ -149,7 +149,7 @@ Partial Public Class PmsRenrevia4
             ' exact aliases. Renaming an alias means changing its matching read as well.
             sqlstr = "select sum(journaldetail.cramount) as vfromtot from " & _
                            " journaldetail where mno in (select journal.mno from " & _
-                           " journal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                           " journal where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                            " and pcode = " & LTrim(Str(acc))
 
             rs7 = Nothing
@@ -159,7 +159,7 @@ Partial Public Class PmsRenrevia4
             ' Footer lines are picked by the footer rows' own mdate, not by a header table.
             sqlstr = "select sum(footerdetail.cramount) as vfromtot from " & _
                          " footerdetail where mno in (select footerdetail.mno from " & _
-                         " footerdetail where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                         " footerdetail where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                          " and pcode = " & LTrim(Str(acc))
 
 
@@ -169,7 +169,7 @@ Partial Public Class PmsRenrevia4
 
             sqlstr = "select sum(mjournaldetail.cramount) as vfromtot from " & _
                 " mjournaldetail where mno in (select mjournal.mno from " & _
-                " mjournal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                " mjournal where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                 " and pcode = " & LTrim(Str(acc))
             rs4 = Nothing
             rs4 = New ADODB.Recordset
@@ -178,40 +178,40 @@ Partial Public Class PmsRenrevia4
             'sale
             sqlstr = "select sum(sale." & freightcol & ") as billtot from " & _
                             " sale where invdate between " & _
-                             "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0 "
+                             "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                             " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " >=0 "
             rs13 = Nothing
             rs13 = New ADODB.Recordset
             rs13.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             sqlstr = "select sum(purchase." & freightcol & ") as billtot from " & _
                                " purchase where sdate between " & _
-                               "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0"
+                               "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                               " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " < 0"
             rs2 = Nothing
             rs2 = New ADODB.Recordset
             rs2.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             sqlstr = "select sum(transferout." & freightcol & ") as billtot from " & _
                           " transferout where invdate between " & _
-                            "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0 and postinginaccount = true"
+                            "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                             " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " >=0 and postinginaccount = true"
             rs10 = Nothing
             rs10 = New ADODB.Recordset
             rs10.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             sqlstr = "select sum(transferin." & freightcol & ") as billtot from " & _
                                " transferin where sdate between " & _
-                               "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " <0" & " and postinginaccount = true"
+                               "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                               " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " <0" & " and postinginaccount = true"
             rs11 = Nothing
             rs11 = New ADODB.Recordset
             rs11.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             sqlstr = "select sum(wholesale." & freightcol & ") as billtot from " & _
                             " wholesale where invdate between " & _
-                             "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                             " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " >=0"
+                             "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                             " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " >=0"
             rs9 = Nothing
             rs9 = New ADODB.Recordset
             rs9.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
@@ -219,13 +219,13 @@ Partial Public Class PmsRenrevia4
             ' Credit notes always use the freight column and debit notes always use otheradj,
             ' whatever freightcol holds. Only rows with postinginaccount = true count.
             sqlstr = "select sum(credit.freight) as purtot from " & _
-                                " credit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and freight < 0 and postinginaccount = true "
+                                " credit where creditdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "# and freight < 0 and postinginaccount = true "
             rs18 = Nothing
             rs18 = New ADODB.Recordset
             rs18.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
             sqlstr = "select sum(debit.otheradj) as purtot from " & _
-                                " debit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+                                " debit where creditdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "# and otheradj > 0 and postinginaccount = true"
             rs5 = Nothing
             rs5 = New ADODB.Recordset
             rs5.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
@@ -242,7 +242,7 @@ Partial Public Class PmsRenrevia4
 
                 sqlstr = "select sum(moneydetail.dramount) as mtotot from " & _
                        " moneydetail where mno in (select [money].mno from " & _
-                       " [money] where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                       " [money] where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                        " and pcode = " & LTrim(Str(acc))
                 rs15 = Nothing
                 rs15 = New ADODB.Recordset
@@ -250,7 +250,7 @@ Partial Public Class PmsRenrevia4
 
                 sqlstr = "select sum(voucherdetail.dramount) as vtotot from " & _
                                " voucherdetail where mno in (select voucher.mno from " & _
-                               " voucher where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                               " voucher where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                                " and pcode = " & LTrim(Str(acc))
                 rs17 = Nothing
                 rs17 = New ADODB.Recordset
@@ -258,7 +258,7 @@ Partial Public Class PmsRenrevia4
 
                 sqlstr = "select sum(journaldetail.dramount) as vtotot from " & _
                                " journaldetail where mno in (select journal.mno from " & _
-                               " journal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                               " journal where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                                " and pcode = " & LTrim(Str(acc))
 
                 rs16 = Nothing
@@ -267,7 +267,7 @@ Partial Public Class PmsRenrevia4
 
                 sqlstr = "select sum(footerdetail.dramount) as vtotot from " & _
                             " footerdetail where mno in (select footerdetail.mno from " & _
-                            " footerdetail where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+                            " footerdetail where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                             " and pcode = " & LTrim(Str(acc))
 
                 rs23 = Nothing
@@ -276,7 +276,7 @@ Partial Public Class PmsRenrevia4
 
                 sqlstr = "select sum(mjournaldetail.dramount) as vtotot from " & _
                " mjournaldetail where mno in (select mjournal.mno from " & _
-               " mjournal where mdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "#)" & _
+               " mjournal where mdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "#)" & _
                " and pcode = " & LTrim(Str(acc))
 
                 rs3 = Nothing
@@ -287,46 +287,46 @@ Partial Public Class PmsRenrevia4
                 ' transfer-out, positive transfer-in and negative wholesale.
                 sqlstr = "select sum(sale." & freightcol & ") as billtot from " & _
                                " sale where invdate between " & _
-                               "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                               " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0 "
+                               "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                               " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " < 0 "
                 rs13 = Nothing
                 rs13 = New ADODB.Recordset
                 rs13.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 sqlstr = "select sum(purchase." & freightcol & ") as billtot from " & _
                      " purchase where sdate between " & _
-                     "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                     " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " > 0 "
+                     "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                     " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " > 0 "
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset
                 rs2.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 sqlstr = "select sum(transferout." & freightcol & ") as billtot from " & _
                      " transferout where invdate between " & _
-                        "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0 and postinginaccount = true"
+                        "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                         " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " < 0 and postinginaccount = true"
                 rs10 = Nothing
                 rs10 = New ADODB.Recordset
                 rs10.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 sqlstr = "select sum(transferin." & freightcol & ") as billtot from " & _
                      " transferin where sdate between " & _
-                        "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " > 0 and postinginaccount = true"
+                        "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                         " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " > 0 and postinginaccount = true"
                 rs11 = Nothing
                 rs11 = New ADODB.Recordset
                 rs11.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 sqlstr = "select sum(wholesale." & freightcol & ") as billtot from " & _
                      " wholesale where invdate between " & _
-                        "#" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "#" & _
-                         " and " & "#" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and " & freightcol & " < 0"
+                        "#" & Format(cdtf, "MM-dd-yyyy") & "#" & _
+                         " and " & "#" & Format(cdtt1, "MM-dd-yyyy") & "# and " & freightcol & " < 0"
                 rs9 = Nothing
                 rs9 = New ADODB.Recordset
                 rs9.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
 
                 sqlstr = "select sum(credit.freight) as purtot from " & _
-                      " credit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                      " credit where creditdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "# and freight > 0 and postinginaccount = true"
                 rs18 = Nothing
                 rs18 = New ADODB.Recordset
                 rs18.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
@@ -334,7 +334,7 @@ Partial Public Class PmsRenrevia4
                 ' otheradj <= 0 goes to this side, so a zero adjustment is counted here and never
                 ' on the credit side, where the filter is > 0.
                 sqlstr = "select sum(debit.otheradj) as purtot from " & _
-                     " debit where creditdate between #" & Mid(cdtf, 4, 2) & "-" & Mid(cdtf, 1, 2) & "-" & Mid(cdtf, 7, 4) & "# and #" & Mid(cdtt1, 4, 2) & "-" & Mid(cdtt1, 1, 2) & "-" & Mid(cdtt1, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                     " debit where creditdate between #" & Format(cdtf, "MM-dd-yyyy") & "# and #" & Format(cdtt1, "MM-dd-yyyy") & "# and otheradj <= 0 and postinginaccount = true"
                 rs5 = Nothing
                 rs5 = New ADODB.Recordset
                 rs5.Open(sqlstr, conn, CursorTypeEnum.adOpenStatic)
