@@ -11,10 +11,9 @@ Partial Public Class PmsRenrevia4
     ''' cdtt2 are added when cdtt2 is not before the financial year start.
     ''' </summary>
     Function ReturnFreightBalance(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional ByVal constring As String = "") As Object
-        ' Every error is skipped and execution moves on. A query that fails leaves its total at
-        ' its earlier value, which is 0 for these Doubles, so the result can quietly leave that
-        ' source out.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance that leaves a
+        ' source out is returned in its place. A missing company row or a NULL opening is skipped.
+        On Error GoTo 0
         Dim cm3 As New ADODB.Connection
         ' The connection is opened even when both recordsets are supplied, because every period
         ' total below is queried through it.
@@ -80,10 +79,12 @@ Partial Public Class PmsRenrevia4
         If rs1.RecordCount <= 0 Then cm3.Close() : Exit Function
         ddd = cdtt2
         ' Only the first company row's yearfrom is read.
+        On Error Resume Next
         s = rs11000.Fields("yearfrom").Value
         ' The opening balance is stored as separate debit and credit figures. For example,
         ' dropening 500 and cropening 200 give 300.
         frighttot = rs1.Fields("dropening").Value - rs1.Fields("cropening").Value
+        On Error GoTo 0
         ' When the financial year starts after the end date, nothing in the range lies inside the
         ' year, so only the opening balance is returned.
         If s > cdtt2 Then
@@ -104,17 +105,15 @@ Partial Public Class PmsRenrevia4
             End If
 
 
-            ' Mid picks characters 4-5, 1-2 and 7-10 of the date's text form and rebuilds it as
-            ' month-day-year for the # literal, which Access reads month first. This holds only
-            ' while the current culture formats dates as dd/mm/yyyy with two-digit day and month.
-            ' BETWEEN includes both end dates.
-            fldq = "select sum(sale." & amtfield & ") as billtot from  sale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
+            ' The dates are written month-day-year for the # literal, which Access reads month
+            ' first, whatever the culture. BETWEEN includes both end dates.
+            fldq = "select sum(sale." & amtfield & ") as billtot from  sale where invdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# "
             If rs333.State = 1 Then rs333.Close()
             rs333 = Nothing
             rs333 = New ADODB.Recordset
             rs333.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(purchase." & amtfield & ") as billtot from  purchase where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# "
+            fldq = "select sum(purchase." & amtfield & ") as billtot from  purchase where sdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# "
             If rsfr1.State = 1 Then rsfr1.Close()
             rsfr1 = Nothing
             rsfr1 = New ADODB.Recordset
@@ -122,32 +121,32 @@ Partial Public Class PmsRenrevia4
 
             ' Transfers, credit notes and debit notes count only when postinginaccount is true.
             ' Sale, purchase and wholesale freight count regardless of that flag.
-            fldq = "select sum(transferout." & amtfield & ") as billtot from  transferout where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(transferout." & amtfield & ") as billtot from  transferout where invdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# and postinginaccount = true"
             If rsfr3.State = 1 Then rsfr3.Close()
             rsfr3 = Nothing
             rsfr3 = New ADODB.Recordset
             rsfr3.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(transferin." & amtfield & ") as billtot from  transferin where sdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(transferin." & amtfield & ") as billtot from  transferin where sdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# and postinginaccount = true"
             If rsfr4.State = 1 Then rsfr4.Close()
             rsfr4 = Nothing
             rsfr4 = New ADODB.Recordset
             rsfr4.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(wholesale." & amtfield & ") as billtot from  wholesale where invdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#"
+            fldq = "select sum(wholesale." & amtfield & ") as billtot from  wholesale where invdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#"
             If rsfr7.State = 1 Then rsfr7.Close()
             rsfr7 = Nothing
             rsfr7 = New ADODB.Recordset
             rsfr7.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            fldq = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(credit.freight) as billtot from  credit where creditdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# and postinginaccount = true"
             If rsfr6.State = 1 Then rsfr6.Close()
             rsfr6 = Nothing
             rsfr6 = New ADODB.Recordset
             rsfr6.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "# and postinginaccount = true"
+            fldq = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "# and postinginaccount = true"
             If rsfr5.State = 1 Then rsfr5.Close()
             rsfr5 = Nothing
             rsfr5 = New ADODB.Recordset
@@ -200,40 +199,40 @@ Partial Public Class PmsRenrevia4
 
             ' Ledger totals are limited to this account's rows, with the header date picking the
             ' period. LTrim drops the leading space Str adds to non-negative numbers.
-            fldq = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsfr8.State = 1 Then rsfr8.Close()
             rsfr8 = Nothing
             rsfr8 = New ADODB.Recordset
             rsfr8.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            fldq = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsfr2.State = 1 Then rsfr2.Close()
             rsfr2 = Nothing
             rsfr2 = New ADODB.Recordset
             rsfr2.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            fldq = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsfr.State = 1 Then rsfr.Close()
             rsfr = Nothing
             rsfr = New ADODB.Recordset
             rsfr.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            fldq = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsfr0.State = 1 Then rsfr0.Close()
             rsfr0 = Nothing
             rsfr0 = New ADODB.Recordset
             rsfr0.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsjr3.State = 1 Then rsjr3.Close()
             rsjr3 = Nothing
             rsjr3 = New ADODB.Recordset
             rsjr3.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsjr4.State = 1 Then rsjr4.Close()
             rsjr4 = Nothing
             rsjr4 = New ADODB.Recordset
@@ -242,25 +241,25 @@ Partial Public Class PmsRenrevia4
 
             ' The date filter reads mdate from footerdetail itself, so footer rows must carry
             ' their own date.
-            fldq = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsf3.State = 1 Then rsf3.Close()
             rsf3 = Nothing
             rsf3 = New ADODB.Recordset
             rsf3.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             ' rsf is still the fresh recordset from its declaration, so it is opened without the
             ' close-and-recreate step used elsewhere.
             rsf.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
-            fldq = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsjr.State = 1 Then rsjr.Close()
             rsjr = Nothing
             rsjr = New ADODB.Recordset
             rsjr.Open(fldq, cm3, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            fldq = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(s, 4, 2) & "-" & Mid(s, 1, 2) & "-" & Mid(s, 7, 4) & "# and #" & Mid(ddd, 4, 2) & "-" & Mid(ddd, 1, 2) & "-" & Mid(ddd, 7, 4) & "#) and pcode = " & LTrim(Str(acc)) & ""
+            fldq = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(s, "MM-dd-yyyy") & "# and #" & Format(ddd, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc)) & ""
             If rsjr5.State = 1 Then rsjr5.Close()
             rsjr5 = Nothing
             rsjr5 = New ADODB.Recordset

@@ -355,6 +355,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreightBalance_ORG(missing, 10, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRound_ORG(missing, 8, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_ORG(missing, 10, #4/1/2024#, #5/31/2024#, 1))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , missing))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
@@ -491,7 +492,7 @@ Public Class AccountsTests
     Public Sub FreightBalances_UnderAMonthFirstCulture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("100.00|50.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, con)))
-        Assert.Equal("100.00|0.40", String.Join("|", report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)))
+        Assert.Equal("100.00|50.00|0.40", String.Join("|", report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , con), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
