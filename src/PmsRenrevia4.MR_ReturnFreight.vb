@@ -123,14 +123,13 @@ Partial Public Class PmsRenrevia4
         End If
 
         If DC = 2 Then
-            ' Dates go in as text, so the current culture's short date must be dd/mm/yyyy with
-            ' two-digit day and month. Mid swaps it to #mm-dd-yyyy#, the order the # literal
-            ' reads. Between includes both end days.
-            sqlt11 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-            sqlt20 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            sqlt3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-            sqlt4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            sqlt6 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            ' Dates go in as #mm-dd-yyyy# text, the order the # literal reads, whatever the
+            ' culture. Between includes both end days.
+            sqlt11 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            sqlt20 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            sqlt3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            sqlt4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            sqlt6 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
             ' Each inner select returns one sum, which is Null when nothing matches. The outer sum
             ' skips those Nulls and is Null only if every part is empty.
             sql = "select sum(mfromtot) as mfromtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & " union all " & sqlt6 & ")"
@@ -146,15 +145,15 @@ Partial Public Class PmsRenrevia4
             ' adjustments. The debit case below takes the rest (< 0 and <= 0), so each amount
             ' falls in only one case.
             sqlt11 = "select sum(sale." & dummy & ") as billtot from " & _
-                  " sale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0 "
+                  " sale where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " >=0 "
             ' Transfers and debit or credit notes count only when postinginaccount is true; sale,
             ' wholesale and purchase rows are not filtered on it.
             sqlt20 = "select sum(transferout." & dummy & ") as billtot from " & _
-                  " transferout where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0 and postinginaccount = true"
+                  " transferout where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " >=0 and postinginaccount = true"
             sqlt3 = "select sum(wholesale." & dummy & ") as billtot from " & _
-                  " wholesale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " >=0"
+                  " wholesale where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " >=0"
             sqlt4 = "select sum(debit.otheradj) as billtot from " & _
-                  " debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+                  " debit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and otheradj > 0 and postinginaccount = true"
 
             sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
 
@@ -168,11 +167,11 @@ Partial Public Class PmsRenrevia4
             ' The purchase side here takes negative values, and the debit case takes positive
             ' ones. Zero purchase rows fall in neither, which changes no total.
             sqlt11 = "select sum(purchase." & dummy & ") as billtot from " & _
-                           " purchase where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0"
+                           " purchase where sdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " < 0"
             sqlt20 = "select sum(transferin." & dummy & ") as billtot from " & _
-                           " transferin where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " <0 and postinginaccount = true"
+                           " transferin where sdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " <0 and postinginaccount = true"
             sqlt3 = "select sum(credit.freight) as billtot from " & _
-                           " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight < 0 and postinginaccount = true "
+                           " credit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and freight < 0 and postinginaccount = true "
 
             sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
             If rspurchaseside.State = 1 Then
@@ -192,11 +191,11 @@ Partial Public Class PmsRenrevia4
             ' A DC other than 1 or 2 runs no query, so every total below stays at its starting
             ' value or unread.
             If DC = 1 Then
-                sqlt11 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-                sqlt20 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-                sqlt3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-                sqlt4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-                sqlt6 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+                sqlt11 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+                sqlt20 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+                sqlt3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+                sqlt4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+                sqlt6 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
                 sql = "select sum(mtotot) as mtotot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & _
                     " union all " & sqlt6 & ")"
 
@@ -211,11 +210,11 @@ Partial Public Class PmsRenrevia4
                 ' In the debit case, purchase, transfer-in and credit-note freight above zero
                 ' count toward the purchase side.
                 sqlt11 = "select sum(purchase." & dummy & ") as billtot from " & _
-                         " purchase where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " > 0 "
+                         " purchase where sdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " > 0 "
                 sqlt20 = "select sum(transferin." & dummy & ") as billtot from " & _
-                           " transferin where sdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " > 0 and postinginaccount = true"
+                           " transferin where sdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " > 0 and postinginaccount = true"
                 sqlt3 = "select sum(credit.freight) as billtot from " & _
-                         " credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                         " credit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and freight > 0 and postinginaccount = true"
                 sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & ")"
 
                 If rspurchaseside.State = 1 Then
@@ -227,13 +226,13 @@ Partial Public Class PmsRenrevia4
                 rspurchaseside.Open(sql, mycn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 sqlt11 = "select sum(sale." & dummy & ") as billtot from " & _
-                      " sale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0 "
+                      " sale where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " < 0 "
                 sqlt20 = "select sum(transferout." & dummy & ") as billtot from " & _
-                      " transferout where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0 and postinginaccount = true"
+                      " transferout where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " < 0 and postinginaccount = true"
                 sqlt3 = "select sum(wholesale." & dummy & ") as billtot from " & _
-                      " wholesale where invdate between " & Chr(35) & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & Chr(35) & " and " & Chr(35) & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & Chr(35) & " and " & dummy & " < 0"
+                      " wholesale where invdate between " & Chr(35) & Format(fromdate, "MM-dd-yyyy") & Chr(35) & " and " & Chr(35) & Format(todate, "MM-dd-yyyy") & Chr(35) & " and " & dummy & " < 0"
                 sqlt4 = "select sum(debit.otheradj) as billtot from " & _
-                      " debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todate, 4, 2) & "-" & Mid(todate, 1, 2) & "-" & Mid(todate, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                      " debit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todate, "MM-dd-yyyy") & "# and otheradj <= 0 and postinginaccount = true"
                 sql = "select sum(billtot) as billtot2 from (" & sqlt11 & " union all " & sqlt20 & " union all " & sqlt3 & " union all " & sqlt4 & ")"
 
                 If rssaleside.State = 1 Then

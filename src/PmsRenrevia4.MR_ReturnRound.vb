@@ -121,15 +121,14 @@ Partial Public Class PmsRenrevia4
             End If
 
             If DC = 2 Then
-                ' Mid takes characters 1-2, 4-5 and 7-10 of the date's text. This assumes a
-                ' dd/mm/yyyy short date and reorders it into the #mm-dd-yyyy# literal that Access
-                ' SQL expects. money is bracketed because it is also a type name in Access SQL.
-                FnFromTot = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))   'credit 
-                FnToTot = "select sum(voucherdetail.cramount) as mfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))   'credit 
+                ' The dates are written as the #mm-dd-yyyy# literal that Access SQL expects,
+                ' whatever the culture. money is bracketed because it is also a type name in Access SQL.
+                FnFromTot = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))   'credit 
+                FnToTot = "select sum(voucherdetail.cramount) as mfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))   'credit 
 
-                fnMFromTot = "select sum(journaldetail.cramount) as mfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))   'credit 
-                FnMtoTot = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))   'credit 
-                FnMJournalTot = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))   'credit 
+                fnMFromTot = "select sum(journaldetail.cramount) as mfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))   'credit 
+                FnMtoTot = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))   'credit 
+                FnMJournalTot = "select sum(mjournaldetail.cramount) as mfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))   'credit 
 
                 ' union all keeps every sub-sum. Plain union would merge two sources whose sums
                 ' are equal and count that amount once.
@@ -142,12 +141,12 @@ Partial Public Class PmsRenrevia4
                 ' On the credit side, sales-type bills count when their rounding is zero or
                 ' positive, and purchase-type bills when it is zero or negative. The debit side
                 ' below uses the opposite signs. Zero rows add nothing either way.
-                FnFromTot = "select sum(sale." + FnRoundFrom + ") as billtot from  sale where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " >=0 " 'sale
+                FnFromTot = "select sum(sale." + FnRoundFrom + ") as billtot from  sale where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " >=0 " 'sale
                 ' Transfers, debit notes and credit notes count only when postinginaccount is
                 ' true. Sales, wholesale and purchases have no such filter.
-                FnToTot = "select sum(transferout." + FnRoundFrom + ") as billtot from  transferout where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " >=0 and postinginaccount = true"  'sale
-                fnMFromTot = "select sum(wholesale." + FnRoundFrom + ") as billtot from  wholesale where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " >= 0"  'sale
-                FnMtoTot = "select sum(debit." + FnRoundFrom + ") as billtot from  debit where creditdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + "> 0 and postinginaccount = true"  'sale
+                FnToTot = "select sum(transferout." + FnRoundFrom + ") as billtot from  transferout where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " >=0 and postinginaccount = true"  'sale
+                fnMFromTot = "select sum(wholesale." + FnRoundFrom + ") as billtot from  wholesale where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " >= 0"  'sale
+                FnMtoTot = "select sum(debit." + FnRoundFrom + ") as billtot from  debit where creditdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + "> 0 and postinginaccount = true"  'sale
 
                 sql = "select sum(billtot) as billtot2 from (" & FnFromTot & " union all " & FnToTot & " union all " & fnMFromTot & " union all " & FnMtoTot & ")"
                 If Rs11.State = 1 Then Rs11.Close()
@@ -155,11 +154,11 @@ Partial Public Class PmsRenrevia4
                 Rs11 = New ADODB.Recordset
                 Rs11.Open(sql, pCN1, ADODB.CursorTypeEnum.adOpenStatic)
 
-                FnFromTot = "select sum(purchase." + FnRoundFrom + ") as billtot from  purchase where sdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " <=0 " 'purchase
-                FnToTot = "select sum(transferin." + FnRoundFrom + ") as billtot from  transferin where sdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " <=0 and postinginaccount = true" 'purchase
+                FnFromTot = "select sum(purchase." + FnRoundFrom + ") as billtot from  purchase where sdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " <=0 " 'purchase
+                FnToTot = "select sum(transferin." + FnRoundFrom + ") as billtot from  transferin where sdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " <=0 and postinginaccount = true" 'purchase
                 ' The credit table always sums roundedoff directly, but its sign filter still uses
                 ' the rounding column name.
-                fnMFromTot = "select sum(credit.roundedoff) as billtot from  credit where creditdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + "<= 0 and postinginaccount = true"   'purchase
+                fnMFromTot = "select sum(credit.roundedoff) as billtot from  credit where creditdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + "<= 0 and postinginaccount = true"   'purchase
 
                 sql = "select sum(billtot) as billtot2 from (" & FnFromTot & " union all " & FnToTot & " union all " & fnMFromTot & ")"
                 If rs16.State = 1 Then rs16.Close()
@@ -179,12 +178,12 @@ Partial Public Class PmsRenrevia4
                 If DC = 1 Then
                     ' Debit side: vouchers sum dramount instead of cramount, and the bill sign
                     ' filters are reversed.
-                    FnFromTot = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
-                    FnToTot = "select sum(voucherdetail.dramount) as mtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    FnFromTot = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
+                    FnToTot = "select sum(voucherdetail.dramount) as mtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
-                    fnMFromTot = "select sum(journaldetail.dramount) as mtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
-                    FnMtoTot = "select sum(footerdetail.dramount) as mtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
-                    FnMJournalTot = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(INDATE, 4, 2) & "-" & Mid(INDATE, 1, 2) & "-" & Mid(INDATE, 7, 4) & "# and #" & Mid(OUTDATE, 4, 2) & "-" & Mid(OUTDATE, 1, 2) & "-" & Mid(OUTDATE, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    fnMFromTot = "select sum(journaldetail.dramount) as mtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
+                    FnMtoTot = "select sum(footerdetail.dramount) as mtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
+                    FnMJournalTot = "select sum(mjournaldetail.dramount) as mtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(INDATE, "MM-dd-yyyy") & "# and #" & Format(OUTDATE, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                     sql = "select sum(mtotot) as mtotot2 from (" & FnFromTot & " union all " & FnToTot & " union all " & fnMFromTot & " union all " & FnMtoTot & " union all " & FnMJournalTot & ")"
                     If Rs13.State = 1 Then Rs13.Close()
@@ -192,10 +191,10 @@ Partial Public Class PmsRenrevia4
                     Rs13 = New ADODB.Recordset
                     Rs13.Open(sql, pCN1, ADODB.CursorTypeEnum.adOpenStatic)
 
-                    FnFromTot = "select sum(sale." + FnRoundFrom + ") as billtot from  sale where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " <0 " 'sale
-                    FnToTot = "select sum(transferout." + FnRoundFrom + ") as billtot from  transferout where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " <0 and postinginaccount = true" 'sale
-                    fnMFromTot = "select sum(wholesale." + FnRoundFrom + ") as billtot from  wholesale where invdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " < 0"  'sale
-                    FnMtoTot = "select sum(debit." + FnRoundFrom + ") as billtot from  debit where creditdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + "< 0 and postinginaccount = true"  'sale
+                    FnFromTot = "select sum(sale." + FnRoundFrom + ") as billtot from  sale where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " <0 " 'sale
+                    FnToTot = "select sum(transferout." + FnRoundFrom + ") as billtot from  transferout where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " <0 and postinginaccount = true" 'sale
+                    fnMFromTot = "select sum(wholesale." + FnRoundFrom + ") as billtot from  wholesale where invdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " < 0"  'sale
+                    FnMtoTot = "select sum(debit." + FnRoundFrom + ") as billtot from  debit where creditdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + "< 0 and postinginaccount = true"  'sale
 
                     sql = "select sum(billtot) as billtot2 from (" & FnFromTot & " union all " & FnToTot & " union all " & fnMFromTot & " union all " & FnMtoTot & ")"
                     ' Unlike the credit branch, this one reopens Rs11 without closing it first.
@@ -203,9 +202,9 @@ Partial Public Class PmsRenrevia4
                     Rs11 = New ADODB.Recordset
                     Rs11.Open(sql, pCN1, ADODB.CursorTypeEnum.adOpenStatic)
 
-                    FnFromTot = "select sum(purchase." + FnRoundFrom + ") as billtot from  purchase where sdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " >0 " 'purchase
-                    FnToTot = "select sum(transferin." + FnRoundFrom + ") as billtot from  transferin where sdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + " >0 and postinginaccount = true" 'purchase
-                    fnMFromTot = "select sum(credit.roundedoff) as billtot from  credit where creditdate between " + "#" + Mid(INDATE, 4, 2) + "-" + Mid(INDATE, 1, 2) + "-" + Mid(INDATE, 7, 4) + "#" + " and " + "#" + Mid(OUTDATE, 4, 2) + "-" + Mid(OUTDATE, 1, 2) + "-" + Mid(OUTDATE, 7, 4) + "# and " + FnRoundFrom + "> 0 and postinginaccount = true" 'purchase
+                    FnFromTot = "select sum(purchase." + FnRoundFrom + ") as billtot from  purchase where sdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " >0 " 'purchase
+                    FnToTot = "select sum(transferin." + FnRoundFrom + ") as billtot from  transferin where sdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + " >0 and postinginaccount = true" 'purchase
+                    fnMFromTot = "select sum(credit.roundedoff) as billtot from  credit where creditdate between " + "#" + Format(INDATE, "MM-dd-yyyy") + "#" + " and " + "#" + Format(OUTDATE, "MM-dd-yyyy") + "# and " + FnRoundFrom + "> 0 and postinginaccount = true" 'purchase
 
                     sql = "select sum(billtot) as billtot2 from (" & FnFromTot & " union all " & FnToTot & " union all " & fnMFromTot & ")"
                     If rs16.State = 1 Then rs16.Close()

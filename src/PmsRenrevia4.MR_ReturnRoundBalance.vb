@@ -117,13 +117,13 @@ Partial Public Class PmsRenrevia4
         If acc = 8 Then
             roundedoff = "roundedoff"
         End If
-        ' The Mid calls read characters 4-5, 1-2 and 7-10 of the date's text form. This expects
-        ' day/month/year text and rebuilds it as month-day-year inside # delimiters for Access.
+        ' The dates are written month-day-year inside # delimiters for Access, whatever the
+        ' culture.
         ' BETWEEN includes both end dates.
-        sql1 = "select sum(purchase." & roundedoff & ") as billtot from  purchase where sdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# "
+        sql1 = "select sum(purchase." & roundedoff & ") as billtot from  purchase where sdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# "
 
-        sql2 = "select sum(transferin." & roundedoff & ") as billtot from  transferin where sdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and postinginaccount = true"
-        sql3 = "select sum(credit." & roundedoff & ") as billtot from credit where creditdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and postinginaccount = true"
+        sql2 = "select sum(transferin." & roundedoff & ") as billtot from  transferin where sdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# and postinginaccount = true"
+        sql3 = "select sum(credit." & roundedoff & ") as billtot from credit where creditdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# and postinginaccount = true"
         ' UNION ALL keeps two equal subtotals as separate rows so both are added. SUM skips null
         ' subtotals, and it gives null only when every part is empty.
         sqlstring = "select sum(billtot) as billtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & ")"
@@ -136,10 +136,10 @@ Partial Public Class PmsRenrevia4
         rspurchaseside.Open(sqlstring, Con, 3)
         ' Sales, transfers out, wholesale and debit notes make up the credit side of the bill
         ' totals.
-        sql1 = "select sum(sale." & roundedoff & ") as billtot from  sale where invdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# "
-        sql2 = "select sum(transferout." & roundedoff & ") as billtot from  transferout where invdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and postinginaccount = true"
-        sql3 = "select sum(wholesale." & roundedoff & ") as billtot from  wholesale where invdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "#"
-        sql4 = "select sum(debit." & roundedoff & ") as billtot from  debit where creditdate between " & "#" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "#" & " and " & "#" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and postinginaccount = true"
+        sql1 = "select sum(sale." & roundedoff & ") as billtot from  sale where invdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# "
+        sql2 = "select sum(transferout." & roundedoff & ") as billtot from  transferout where invdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# and postinginaccount = true"
+        sql3 = "select sum(wholesale." & roundedoff & ") as billtot from  wholesale where invdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "#"
+        sql4 = "select sum(debit." & roundedoff & ") as billtot from  debit where creditdate between " & "#" & Format(m3, "MM-dd-yyyy") & "#" & " and " & "#" & Format(m4, "MM-dd-yyyy") & "# and postinginaccount = true"
         sqlstring = "select sum(billtot) as billtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & " union all " & sql4 & ")"
         If rssaleside.State = 1 Then
             rssaleside.Close()
@@ -172,12 +172,12 @@ Partial Public Class PmsRenrevia4
         mdramt0 = 0
         ' The WHERE test on the detail line's pcode drops header rows that have no detail. Only
         ' lines posted to this party are counted.
-        sql1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-        sql2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-        sql3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-        sql5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+        sql1 = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+        sql2 = "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+        sql3 = "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+        sql5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
         ' Footer lines carry their own date, so no header table is joined.
-        sql4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+        sql4 = "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
         sqlstring = "select sum(mfromtot) as mfromtot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & " union all " & sql5 & " union all " & sql4 & ")"
 
         If rsledgercr.State = 1 Then
@@ -186,11 +186,11 @@ Partial Public Class PmsRenrevia4
         rsledgercr = Nothing
         rsledgercr = New ADODB.Recordset
         rsledgercr.Open(sqlstring, Con, 3)
-        sql1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-        sql2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-        sql3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-        sql5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
-        sql4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Mid(m3, 4, 2) & "-" & Mid(m3, 1, 2) & "-" & Mid(m3, 7, 4) & "# and #" & Mid(m4, 4, 2) & "-" & Mid(m4, 1, 2) & "-" & Mid(m4, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
+        sql1 = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+        sql2 = "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+        sql3 = "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+        sql5 = "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+        sql4 = "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between #" & Format(m3, "MM-dd-yyyy") & "# and #" & Format(m4, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
         sqlstring = "select sum(mtotot) as mtotot2 from (" & sql1 & " union all " & sql2 & " union all " & sql3 & " union all " & sql5 & " union all " & sql4 & ")"
         If rsledgerdr.State = 1 Then
             rsledgerdr.Close()

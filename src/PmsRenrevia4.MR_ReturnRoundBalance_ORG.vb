@@ -112,38 +112,37 @@ Partial Public Class PmsRenrevia4
         ' Only account 8 chooses a column (roundedoff) for the sale, purchase, transfer and
         ' wholesale sums.
         If acc = 8 Then stm = "roundedoff"
-        ' Mid expects the date's string form as dd/mm/yyyy with two-digit day and month, and
-        ' rearranges it to the #mm-dd-yyyy# literal form. For example, 05/03/2024 becomes
-        ' #03-05-2024#. BETWEEN includes both end dates. These document-table sums are not
+        ' The dates are written in the #mm-dd-yyyy# literal form, whatever the culture. For
+        ' example, 5 March 2024 becomes #03-05-2024#. BETWEEN includes both end dates. These document-table sums are not
         ' filtered by account.
-        strsql = "select sum(sale." + stm + ") as billtot from  sale where invdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# "
+        strsql = "select sum(sale." + stm + ") as billtot from  sale where invdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# "
         mtot21 = Nothing
         mtot21 = New ADODB.Recordset
         mtot21.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(purchase." + stm + ") as billtot from  purchase where sdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# "
+        strsql = "select sum(purchase." + stm + ") as billtot from  purchase where sdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# "
         mtot20 = Nothing
         mtot20 = New ADODB.Recordset
         mtot20.Open(strsql, scnn, adOpenStatic)
         ' Transfers and credit/debit notes count only when postinginaccount is true. Sales,
         ' purchases and wholesale have no such filter.
-        strsql = "select sum(transferout." + stm + ") as billtot from  transferout where invdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# and postinginaccount = true"
+        strsql = "select sum(transferout." + stm + ") as billtot from  transferout where invdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# and postinginaccount = true"
         mtot18a = Nothing
         mtot18a = New ADODB.Recordset
         mtot18a.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(transferin." + stm + ") as billtot from  transferin where sdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# and postinginaccount = true"
+        strsql = "select sum(transferin." + stm + ") as billtot from  transferin where sdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# and postinginaccount = true"
         mtot18 = Nothing
         mtot18 = New ADODB.Recordset
         mtot18.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(wholesale." + stm + ") as billtot from  wholesale where invdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "#"
+        strsql = "select sum(wholesale." + stm + ") as billtot from  wholesale where invdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "#"
         mtot17 = Nothing
         mtot17 = New ADODB.Recordset
         mtot17.Open(strsql, scnn, adOpenStatic)
         If acc = 8 Then stm = "roundedoff"
-        strsql = "select sum(credit." + stm + ") as purtot from credit where creditdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# and postinginaccount = true"
+        strsql = "select sum(credit." + stm + ") as purtot from credit where creditdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# and postinginaccount = true"
         mtot16 = Nothing
         mtot16 = New ADODB.Recordset
         mtot16.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(debit." + stm + ") as purtot from  debit where creditdate between " + "#" + Mid(dt1, 4, 2) + "-" + Mid(dt1, 1, 2) + "-" + Mid(dt1, 7, 4) + "#" + " and " + "#" + Mid(dt2, 4, 2) + "-" + Mid(dt2, 1, 2) + "-" + Mid(dt2, 7, 4) + "# and postinginaccount = true"
+        strsql = "select sum(debit." + stm + ") as purtot from  debit where creditdate between " + "#" + Format(dt1, "MM-dd-yyyy") + "#" + " and " + "#" + Format(dt2, "MM-dd-yyyy") + "# and postinginaccount = true"
         mtot15 = Nothing
         mtot15 = New ADODB.Recordset
         mtot15.Open(strsql, scnn, adOpenStatic)
@@ -195,44 +194,44 @@ Partial Public Class PmsRenrevia4
         extracr2 = 0
         ' Str puts a leading space before positive numbers, and LTrim removes it from the pcode
         ' literal.
-        strsql = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot14 = Nothing
         mtot14 = New ADODB.Recordset
         mtot14.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot13 = Nothing
         mtot13 = New ADODB.Recordset
         mtot13.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot12 = Nothing
         mtot12 = New ADODB.Recordset
         mtot12.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot11 = Nothing
         mtot11 = New ADODB.Recordset
         mtot11.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot10 = Nothing
         mtot10 = New ADODB.Recordset
         mtot10.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot9 = Nothing
         mtot9 = New ADODB.Recordset
         mtot9.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot8 = Nothing
         mtot8 = New ADODB.Recordset
         mtot8.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot7 = Nothing
         mtot7 = New ADODB.Recordset
         mtot7.Open(strsql, scnn, adOpenStatic)
 
-        strsql = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot6 = Nothing
         mtot6 = New ADODB.Recordset
         mtot6.Open(strsql, scnn, adOpenStatic)
-        strsql = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+        strsql = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
         mtot5 = Nothing
         mtot5 = New ADODB.Recordset
         mtot5.Open(strsql, scnn, adOpenStatic)

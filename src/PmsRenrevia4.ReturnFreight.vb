@@ -161,10 +161,8 @@ Partial Public Class PmsRenrevia4
                 If cl333.State = 1 Then cl333.Close() : cl333 = Nothing
                 ReturnFreight = rd2
             Else
-                ' Each query below builds Access date literals with Mid on the date's string form.
-                ' It takes the day from characters 1-2, the month from 4-5 and the year from 7-10,
-                ' and writes them as #month-day-year#. This holds only when the current culture
-                ' shows dates as two-digit day, two-digit month and four-digit year in that order.
+                ' Each query below writes its Access date literals as #month-day-year#, whatever
+                ' the culture.
                 ' BETWEEN includes both end dates.
                 tt1 = cdtt
 
@@ -179,19 +177,19 @@ Partial Public Class PmsRenrevia4
                 ' LTrim drops before the code is appended to the SQL.
                 If DC = 2 Then
                     'credit
-                    qqq = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g28.State = 1 Then g28.Close()
                     g28 = Nothing
                     g28 = New ADODB.Recordset
                     g28.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g26.State = 1 Then g26.Close()
                     g26 = Nothing
                     g26 = New ADODB.Recordset
                     g26.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g24.State = 1 Then g24.Close()
                     g24 = Nothing
                     g24 = New ADODB.Recordset
@@ -199,13 +197,13 @@ Partial Public Class PmsRenrevia4
 
                     ' Unlike the other ledger queries, this one takes mno from footerdetail
                     ' itself, filtered on footerdetail's own mdate.
-                    qqq = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g22.State = 1 Then g22.Close()
                     g22 = Nothing
                     g22 = New ADODB.Recordset
                     g22.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g12.State = 1 Then g12.Close()
                     g12 = Nothing
                     g12 = New ADODB.Recordset
@@ -215,32 +213,32 @@ Partial Public Class PmsRenrevia4
                     ' transfer-out and wholesale take rows at or above zero, and debit notes take
                     ' rows above zero. Purchase, transfer-in and credit notes take rows below
                     ' zero.
-                    qqq = "select sum(sale." & q1 & ") as billtot from  sale where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " >=0 "
+                    qqq = "select sum(sale." & q1 & ") as billtot from  sale where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " >=0 "
                     If g32.State = 1 Then g32.Close()
                     g32 = Nothing
                     g32 = New ADODB.Recordset
                     g32.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(purchase." & q1 & ") as billtot from  purchase where sdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " < 0"
+                    qqq = "select sum(purchase." & q1 & ") as billtot from  purchase where sdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " < 0"
                     If g311.State = 1 Then g311.Close()
                     g311 = Nothing
                     g311 = New ADODB.Recordset
                     g311.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                     ' Transfers and notes count only when posted to accounts.
-                    qqq = "select sum(transferout." & q1 & ") as billtot from  transferout where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " >=0 and postinginaccount = true"
+                    qqq = "select sum(transferout." & q1 & ") as billtot from  transferout where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " >=0 and postinginaccount = true"
                     If g31.State = 1 Then g31.Close()
                     g31 = Nothing
                     g31 = New ADODB.Recordset
                     g31.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(transferin." & q1 & ") as billtot from  transferin where sdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " <0 and postinginaccount = true"
+                    qqq = "select sum(transferin." & q1 & ") as billtot from  transferin where sdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " <0 and postinginaccount = true"
                     If g300.State = 1 Then g300.Close()
                     g300 = Nothing
                     g300 = New ADODB.Recordset
                     g300.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(wholesale." & q1 & ") as billtot from  wholesale where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " >=0"
+                    qqq = "select sum(wholesale." & q1 & ") as billtot from  wholesale where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " >=0"
                     If g30.State = 1 Then g30.Close()
                     g30 = Nothing
                     g30 = New ADODB.Recordset
@@ -249,14 +247,14 @@ Partial Public Class PmsRenrevia4
 
                     ' Credit notes are read from credit.freight and debit notes from
                     ' debit.otheradj. Both tables filter on a column named creditdate.
-                    qqq = "select sum(credit.freight) as purtot from  credit where creditdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and freight < 0 and postinginaccount = true "
+                    qqq = "select sum(credit.freight) as purtot from  credit where creditdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and freight < 0 and postinginaccount = true "
                     If g35.State = 1 Then g35.Close()
                     g35 = Nothing
                     g35 = New ADODB.Recordset
                     g35.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
-                    qqq = "select sum(debit.otheradj) as purtot from  debit where creditdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+                    qqq = "select sum(debit.otheradj) as purtot from  debit where creditdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and otheradj > 0 and postinginaccount = true"
                     If g36.State = 1 Then g36.Close()
                     g36 = Nothing
                     g36 = New ADODB.Recordset
@@ -296,31 +294,31 @@ Partial Public Class PmsRenrevia4
 
                 ElseIf DC = 1 Then
                     'debit
-                    qqq = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g27.State = 1 Then g27.Close()
                     g27 = Nothing
                     g27 = New ADODB.Recordset
                     g27.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g25.State = 1 Then g25.Close()
                     g25 = Nothing
                     g25 = New ADODB.Recordset
                     g25.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g23.State = 1 Then g23.Close()
                     g23 = Nothing
                     g23 = New ADODB.Recordset
                     g23.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g2.State = 1 Then g2.Close()
                     g2 = Nothing
                     g2 = New ADODB.Recordset
                     g2.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                    qqq = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                     If g11.State = 1 Then g11.Close()
                     g11 = Nothing
                     g11 = New ADODB.Recordset
@@ -329,44 +327,44 @@ Partial Public Class PmsRenrevia4
                     ' The debit side flips every sign filter of the credit branch, so each nonzero
                     ' row falls into exactly one branch. Zero-valued rows add nothing on either
                     ' side.
-                    qqq = "select sum(sale." & q1 & ") as billtot from  sale where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " < 0 "
+                    qqq = "select sum(sale." & q1 & ") as billtot from  sale where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " < 0 "
                     If g32.State = 1 Then g32.Close()
                     g32 = Nothing
                     g32 = New ADODB.Recordset
                     g32.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(purchase." & q1 & ") as billtot from  purchase where sdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " > 0 "
+                    qqq = "select sum(purchase." & q1 & ") as billtot from  purchase where sdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " > 0 "
                     If g311.State = 1 Then g311.Close()
                     g311 = Nothing
                     g311 = New ADODB.Recordset
                     g311.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(transferout." & q1 & ") as billtot from  transferout where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " < 0 and postinginaccount = true"
+                    qqq = "select sum(transferout." & q1 & ") as billtot from  transferout where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " < 0 and postinginaccount = true"
                     If g31.State = 1 Then g31.Close()
                     g31 = Nothing
                     g31 = New ADODB.Recordset
                     g31.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(transferin." & q1 & ") as billtot from  transferin where sdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " > 0 and postinginaccount = true"
+                    qqq = "select sum(transferin." & q1 & ") as billtot from  transferin where sdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " > 0 and postinginaccount = true"
                     If g300.State = 1 Then g300.Close()
                     g300 = Nothing
                     g300 = New ADODB.Recordset
                     g300.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(wholesale." & q1 & ") as billtot from  wholesale where invdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and " & q1 & " < 0"
+                    qqq = "select sum(wholesale." & q1 & ") as billtot from  wholesale where invdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and " & q1 & " < 0"
                     If g30.State = 1 Then g30.Close()
                     g30 = Nothing
                     g30 = New ADODB.Recordset
                     g30.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
-                    qqq = "select sum(credit.freight) as purtot from  credit where creditdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                    qqq = "select sum(credit.freight) as purtot from  credit where creditdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and freight > 0 and postinginaccount = true"
                     If g35.State = 1 Then g35.Close()
                     g35 = Nothing
                     g35 = New ADODB.Recordset
                     g35.Open(qqq, cl333, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
 
-                    qqq = "select sum(debit.otheradj) as purtot from  debit where creditdate between #" & Mid(tt1, 4, 2) & "-" & Mid(tt1, 1, 2) & "-" & Mid(tt1, 7, 4) & "# and #" & Mid(tt2, 4, 2) & "-" & Mid(tt2, 1, 2) & "-" & Mid(tt2, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                    qqq = "select sum(debit.otheradj) as purtot from  debit where creditdate between #" & Format(tt1, "MM-dd-yyyy") & "# and #" & Format(tt2, "MM-dd-yyyy") & "# and otheradj <= 0 and postinginaccount = true"
                     If g36.State = 1 Then g36.Close()
                     g36 = Nothing
                     g36 = New ADODB.Recordset

@@ -113,19 +113,17 @@ Partial Public Class PmsRenrevia4
             'Total of payment made from money
             '--------------------------------
             If rsmoneyout.State = 1 Then rsmoneyout.Close()
-            ' Each date is turned into text in the current culture and cut up by position, which
-            ' assumes a dd/mm/yyyy form. Mid takes the month (chars 4-5), day (1-2) and year
-            ' (7-10), so the literal reaches Jet as #mm-dd-yyyy#. A culture with another date
-            ' order would swap day and month. BETWEEN includes both end dates. The money table is
-            ' bracketed because MONEY is a reserved word in Jet SQL.
-            qrys = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            ' Each date reaches Jet as a #mm-dd-yyyy# literal, whatever the culture. BETWEEN
+            ' includes both end dates. The money table is bracketed because MONEY is a reserved
+            ' word in Jet SQL.
+            qrys = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
             rsmoneyout = Nothing
             rsmoneyout = New ADODB.Recordset
             rsmoneyout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
             'Total of payment made from voucher
             '--------------------------------
-            qrys = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            qrys = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
 
             If rsvout.State = 1 Then rsvout.Close()
@@ -135,7 +133,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of payment made from journal
             '--------------------------------
-            qrys = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            qrys = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             If rsjout.State = 1 Then rsjout.Close()
             rsjout = Nothing
@@ -144,7 +142,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of payment made from footer
             '--------------------------------
-            qrys = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            qrys = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             If rsfooterout.State = 1 Then rsfooterout.Close()
             rsfooterout = Nothing
@@ -153,7 +151,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of payment made from mjournal
             '--------------------------------
-            qrys = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+            qrys = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
             If rsmjout.State = 1 Then rsmjout.Close()
             rsmjout = Nothing
@@ -162,7 +160,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of sale
             '-------------
-            qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >=0 "
+            qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " >=0 "
             If rssaleout.State = 1 Then rssaleout.Close()
             rssaleout = Nothing
             rssaleout = New ADODB.Recordset
@@ -170,7 +168,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of purchase
             '-----------------
-            qrys = "select sum(purchase." & strrc & ") as billtot from  purchase where sdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " <=0 "
+            qrys = "select sum(purchase." & strrc & ") as billtot from  purchase where sdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " <=0 "
             If rspurout.State = 1 Then rspurout.Close()
             rspurout = Nothing
             rspurout = New ADODB.Recordset
@@ -178,7 +176,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of Transferout
             '----------------------------------
-            qrys = "select sum(transferout." & strrc & ") as billtot from  transferout where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >=0 and postinginaccount = true"
+            qrys = "select sum(transferout." & strrc & ") as billtot from  transferout where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " >=0 and postinginaccount = true"
             If rsbtoutout.State = 1 Then rsbtoutout.Close()
             rsbtoutout = Nothing
             rsbtoutout = New ADODB.Recordset
@@ -186,7 +184,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of transferin
             '-----------------
-            qrys = "select sum(transferin." & strrc & ") as billtot from  transferin where sdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " <=0 and postinginaccount = true"
+            qrys = "select sum(transferin." & strrc & ") as billtot from  transferin where sdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " <=0 and postinginaccount = true"
             If rsbtinout.State = 1 Then rsbtinout.Close()
             rsbtinout = Nothing
             rsbtinout = New ADODB.Recordset
@@ -195,7 +193,7 @@ Partial Public Class PmsRenrevia4
 
             'Total of wholesale
             '-------------
-            qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >= 0"
+            qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " >= 0"
             If rswholesaleout.State = 1 Then rswholesaleout.Close()
             rswholesaleout = Nothing
             rswholesaleout = New ADODB.Recordset
@@ -203,7 +201,7 @@ Partial Public Class PmsRenrevia4
             'Total of creditnote 
             '--------------------
 
-            qrys = "select sum(credit.roundedoff) as purtot from  credit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "<= 0 and postinginaccount = true"
+            qrys = "select sum(credit.roundedoff) as purtot from  credit where creditdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & "<= 0 and postinginaccount = true"
 
 
             If rscrncoutb.State = 1 Then rscrncoutb.Close()
@@ -214,7 +212,7 @@ Partial Public Class PmsRenrevia4
             'Total of debitnote 
             '--------------------
 
-            qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "> 0 and postinginaccount = true"
+            qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & "> 0 and postinginaccount = true"
 
 
             If rsdebitout.State = 1 Then rsdebitout.Close()
@@ -256,7 +254,7 @@ Partial Public Class PmsRenrevia4
             If DC = 1 Then
                 'Total of payment made from money
                 '--------------------------------
-                qrys = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                qrys = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                 If rsmoneyoutb.State = 1 Then rsmoneyoutb.Close()
                 rsmoneyoutb = Nothing
@@ -265,7 +263,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of payment made from voucher
                 '--------------------------------
-                qrys = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                qrys = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                 If rsvoutb.State = 1 Then rsvoutb.Close()
                 rsvoutb = Nothing
@@ -274,7 +272,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of payment made from journal
                 '--------------------------------
-                qrys = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                qrys = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                 If rsjoutb.State = 1 Then rsjoutb.Close()
                 rsjoutb = Nothing
@@ -283,7 +281,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of payment made from footer
                 '--------------------------------
-                qrys = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                qrys = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                 If rsfooteroutb.State = 1 Then rsfooteroutb.Close()
                 rsfooteroutb = Nothing
@@ -292,7 +290,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of payment made from mjournal
                 '--------------------------------
-                qrys = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                qrys = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
 
                 If rsmjoutb.State = 1 Then rsmjoutb.Close()
                 rsmjoutb = Nothing
@@ -301,7 +299,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of sale
                 '-------------
-                qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " <0 "
+                qrys = "select sum(sale." & strrc & ") as billtot from  sale where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " <0 "
 
                 If rssaleout.State = 1 Then rssaleout.Close()
                 rssaleout = Nothing
@@ -310,7 +308,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of transferout
                 '-----------------
-                qrys = "select sum(transferout." & strrc & ") as billtot from  transferout where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " <0 and postinginaccount = true"
+                qrys = "select sum(transferout." & strrc & ") as billtot from  transferout where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " <0 and postinginaccount = true"
 
                 If rsbtoutout.State = 1 Then rsbtoutout.Close()
                 rsbtoutout = Nothing
@@ -319,7 +317,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of wholesale
                 '-------------
-                qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " < 0"
+                qrys = "select sum(wholesale." & strrc & ") as billtot from  wholesale where invdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " < 0"
                 If rswholesaleout.State = 1 Then rswholesaleout.Close()
                 rswholesaleout = Nothing
                 rswholesaleout = New ADODB.Recordset
@@ -327,7 +325,7 @@ Partial Public Class PmsRenrevia4
                 'Total of creditnote 
                 '--------------------
 
-                qrys = "select sum(credit.roundedoff) as purtot from  credit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "> 0 and postinginaccount = true"
+                qrys = "select sum(credit.roundedoff) as purtot from  credit where creditdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & "> 0 and postinginaccount = true"
 
 
                 If rscrncoutb.State = 1 Then rscrncoutb.Close()
@@ -338,14 +336,14 @@ Partial Public Class PmsRenrevia4
 
                 'Total of Purchase
                 '----------------------------------
-                qrys = "select sum(purchase." & strrc & ") as billtot from  purchase where sdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >0 "
+                qrys = "select sum(purchase." & strrc & ") as billtot from  purchase where sdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " >0 "
 
                 If rspurout.State = 1 Then rspurout.Close()
                 rspurout = Nothing
                 rspurout = New ADODB.Recordset
                 rspurout.Open(qrys, csm1, 3, LockTypeEnum.adLockUnspecified)
 
-                qrys = "select sum(transferin." & strrc & ") as billtot from  transferin where sdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & " >0 and postinginaccount = true"
+                qrys = "select sum(transferin." & strrc & ") as billtot from  transferin where sdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & " >0 and postinginaccount = true"
                 If rsbtinout.State = 1 Then rsbtinout.Close()
                 rsbtinout = Nothing
                 rsbtinout = New ADODB.Recordset
@@ -353,7 +351,7 @@ Partial Public Class PmsRenrevia4
 
                 'Total of debitnote
                 '----------------------------------
-                qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Mid(constart, 4, 2) & "-" & Mid(constart, 1, 2) & "-" & Mid(constart, 7, 4) & "# and #" & Mid(exp, 4, 2) & "-" & Mid(exp, 1, 2) & "-" & Mid(exp, 7, 4) & "# and " & strrc & "< 0 and postinginaccount = true"
+                qrys = "select sum(debit." & strrc & ") as purtot from  debit where creditdate between #" & Format(constart, "MM-dd-yyyy") & "# and #" & Format(exp, "MM-dd-yyyy") & "# and " & strrc & "< 0 and postinginaccount = true"
 
 
                 If rsdebitout.State = 1 Then rsdebitout.Close()

@@ -89,15 +89,14 @@ Partial Public Class PmsRenrevia4
                 If acc = 8 Then
                     tname = "roundedoff"
                 End If
-                ' Each date is turned into text and cut with Mid, which assumes a dd/mm/yyyy
-                ' short-date form with two-digit day and month. The pieces are rearranged into a
-                ' #mm-dd-yyyy# literal for the query.
-                SqlStr = "select sum(sale." + tname + ") as billtot from  sale where invdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# "
+                ' Each date is written as a #mm-dd-yyyy# literal for the query, whatever the
+                ' culture.
+                SqlStr = "select sum(sale." + tname + ") as billtot from  sale where invdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# "
                 If rd.State = 1 Then rd.Close()
                 rd = Nothing
                 rd = New ADODB.Recordset
                 rd.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
-                SqlStr = "select sum(purchase." + tname + ") as billtot from  purchase where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# "
+                SqlStr = "select sum(purchase." + tname + ") as billtot from  purchase where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# "
                 If rd3.State = 1 Then rd3.Close()
                 rd3 = Nothing
                 rd3 = New ADODB.Recordset
@@ -105,19 +104,19 @@ Partial Public Class PmsRenrevia4
 
                 ' Only transfers flagged postinginaccount count here. Sale, purchase and wholesale
                 ' totals take every row in the range.
-                SqlStr = "select sum(transferout." + tname + ") as billtot from  transferout where invdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# and postinginaccount = true"
+                SqlStr = "select sum(transferout." + tname + ") as billtot from  transferout where invdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# and postinginaccount = true"
                 If rd2.State = 1 Then rd2.Close()
                 rd2 = Nothing
                 rd2 = New ADODB.Recordset
                 rd2.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
-                SqlStr = "select sum(transferin." + tname + ") as billtot from  transferin where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# and postinginaccount = true"
+                SqlStr = "select sum(transferin." + tname + ") as billtot from  transferin where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# and postinginaccount = true"
                 If rd11.State = 1 Then rd11.Close()
                 rd11 = Nothing
                 rd11 = New ADODB.Recordset
                 rd11.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
-                SqlStr = "select sum(wholesale." + tname + ") as billtot from  wholesale where invdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#"
+                SqlStr = "select sum(wholesale." + tname + ") as billtot from  wholesale where invdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#"
                 If rs.State = 1 Then rs.Close()
                 rs = Nothing
                 rs = New ADODB.Recordset
@@ -128,14 +127,14 @@ Partial Public Class PmsRenrevia4
                 If acc = 8 Then
                     tname = "roundedoff"
                 End If
-                SqlStr = "select sum(credit." + tname + ") as purtot from credit where creditdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# and postinginaccount = true"
+                SqlStr = "select sum(credit." + tname + ") as purtot from credit where creditdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# and postinginaccount = true"
                 If rd7.State = 1 Then rd7.Close()
                 rd7 = Nothing
                 rd7 = New ADODB.Recordset
                 rd7.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
                 ' Debit notes are dated by their creditdate column, the same column name as credit
                 ' notes.
-                SqlStr = "select sum(debit." + tname + ") as purtot from  debit where creditdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "# and postinginaccount = true"
+                SqlStr = "select sum(debit." + tname + ") as purtot from  debit where creditdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "# and postinginaccount = true"
                 If rd10.State = 1 Then rd10.Close()
                 rd10 = Nothing
                 rd10 = New ADODB.Recordset
@@ -197,7 +196,7 @@ Partial Public Class PmsRenrevia4
                 Payment1 = 0
 
                 'Money Receipt Start
-                SqlStr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(moneydetail.cramount) as mfromtot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 ' Detail rows are limited to this account by pcode, and to the range through the
                 ' mdate of the header row with the same mno.
                 If rd5.State = 1 Then rd5.Close()
@@ -205,7 +204,7 @@ Partial Public Class PmsRenrevia4
                 rd5 = New ADODB.Recordset
                 rd5.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
                 'Money Payment Start
-                SqlStr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(moneydetail.dramount) as mtotot from  moneydetail where mno in (select [money].mno from  [money] where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd6.State = 1 Then rd6.Close()
                 rd6 = Nothing
                 rd6 = New ADODB.Recordset
@@ -213,47 +212,47 @@ Partial Public Class PmsRenrevia4
                 'Money Payment End
 
                 'Voucher Receipt Start
-                SqlStr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(voucherdetail.cramount) as vfromtot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd333.State = 1 Then rd333.Close()
                 rd333 = Nothing
                 rd333 = New ADODB.Recordset
                 rd333.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
                 'Voucher Payment Start
-                SqlStr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(voucherdetail.dramount) as vtotot from  voucherdetail where mno in (select voucher.mno from  voucher where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd33.State = 1 Then rd33.Close()
                 rd33 = Nothing
                 rd33 = New ADODB.Recordset
                 rd33.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
                 'Voucher Payment End
                 'Journal Voucher Receipt Start
-                SqlStr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(journaldetail.cramount) as vfromtot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd9.State = 1 Then rd9.Close()
                 rd9 = Nothing
                 rd9 = New ADODB.Recordset
                 rd9.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
                 'Journal Voucher Payment Start
-                SqlStr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(journaldetail.dramount) as vtotot from  journaldetail where mno in (select journal.mno from  journal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd4.State = 1 Then rd4.Close()
                 rd4 = Nothing
                 rd4 = New ADODB.Recordset
                 rd4.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
                 'MJournal Voucher Receipt Start
-                SqlStr = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(mjournaldetail.cramount) as vfromtot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd44.State = 1 Then rd44.Close()
                 rd44 = Nothing
                 rd44 = New ADODB.Recordset
                 rd44.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
                 'MJournal Voucher Payment Start
-                SqlStr = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(mjournaldetail.dramount) as vtotot from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd77.State = 1 Then rd77.Close()
                 rd77 = Nothing
                 rd77 = New ADODB.Recordset
                 rd77.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
                 'Footer Voucher Receipt Start
-                SqlStr = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(footerdetail.cramount) as vfromtot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 ' Footer amounts are dated by footerdetail's own mdate, because the subquery reads
                 ' footerdetail and not a separate header table.
                 If rd55.State = 1 Then rd55.Close()
@@ -262,7 +261,7 @@ Partial Public Class PmsRenrevia4
                 rd55.Open(SqlStr, obcon, adOpenStatic, adLockUnspecified)
 
                 'Footer Voucher Payment Start
-                SqlStr = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt1Round, 4, 2) & "-" & Mid(dt1Round, 1, 2) & "-" & Mid(dt1Round, 7, 4) & "#) and pcode = " & LTrim(Str(acc))
+                SqlStr = "select sum(footerdetail.dramount) as vtotot from  footerdetail where mno in (select footerdetail.mno from  footerdetail where mdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt1Round, "MM-dd-yyyy") & "#) and pcode = " & LTrim(Str(acc))
                 If rd88.State = 1 Then rd88.Close()
                 rd88 = Nothing
                 rd88 = New ADODB.Recordset

@@ -487,12 +487,14 @@ Public Class AccountsTests
     End Sub
 
     ' Under a culture that writes dates month first without leading zeros, the freight side and
-    ' balances keep their period: M1 100 less SA1's 50; so does the round off's debit side, 0.40.
+    ' balances keep their period: M1 100 less SA1's 50; so do the round off's debit side, 0.40,
+    ' and balance, -0.40.
     <Fact>
     Public Sub FreightBalances_UnderAMonthFirstCulture()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("100.00|50.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, con)))
         Assert.Equal("100.00|50.00|0.40", String.Join("|", report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , con), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)))
+        Assert.Equal("0.40|100.00|-0.40|-0.40|100.00|0.40|-0.40", String.Join("|", report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnRoundBalance_ORG(con, 8, #4/1/2024#, #5/31/2024#), report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRound(8, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRoundBalance(8, #4/1/2024#, #5/31/2024#, , , con)))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
