@@ -6,9 +6,9 @@ Partial Public Class PmsRenrevia4
 
     Public Function MR_MonthlyExpense(ByVal constring As String) As Object
 
-        ' Every failing statement is skipped silently, so a failed query leaves its recordset
-        ' closed or empty and the run carries on with zero or missing values.
-        On Error Resume Next
+        ' A connection, query or insert that fails raises to the caller. A missing company row is
+        ' skipped, and so is the report query when nothing was chosen.
+        On Error GoTo 0
         Dim errlog As New clsPmsErrorLog
         Dim con As New ADODB.Connection
         Dim fdt, tdt
@@ -33,12 +33,14 @@ Partial Public Class PmsRenrevia4
             ' A missing date, or one that is only the default midnight value, falls back to
             ' the company's financial year.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
+                On Error Resume Next
                 cdt1 = rsdlc.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
                 cdt2 = rsdlc.Fields("yearto").Value
                 cdt1.AddDays(1)
                 h_cdt1 = rsdlc.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
+                On Error GoTo 0
             Else
                 cdt1 = fdt
                 cdt2 = tdt
@@ -209,9 +211,13 @@ Partial Public Class PmsRenrevia4
             selstr1 = "Select pcode,pname as party,mno,invdt,invdate,myear,mmonth,sum(pamt) as cramt from (" & selstr3 & ") group by pcode,pname,mno,invdt,invdate,myear,mmonth order by pname,myear,mmonth"
             rs2 = Nothing
             rs2 = New ADODB.Recordset
+            ' With neither a voucher type nor the journal chosen there is no query to run; it is
+            ' skipped and the statement stays empty.
+            On Error Resume Next
             rs2.Open(selstr1, con, CursorTypeEnum.adOpenStatic)
             Dim cmnt As Object
             cmnt = rs2.RecordCount
+            On Error GoTo 0
             ' When this returns True the function stops before temp1 is cleared, so the table
             ' keeps its earlier rows.
             If pmsProcessStatus(intcno, "") = True Then

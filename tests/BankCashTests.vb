@@ -550,6 +550,8 @@ Public Class BankCashTests
         Dim ret As ListDictionary = report.MR_MonthlyExpense(con)
         Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
         Assert.Equal(#4/1/2024#, ret("1"))
+        ' A database that cannot be opened is an error to the caller, not an empty statement.
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_MonthlyExpense(con.Replace("pms17.accdb", "missing.accdb")))
     End Sub
 
     ' Under a culture that writes decimals with a comma: the fractional expense and its payment are kept.
