@@ -241,18 +241,16 @@ Partial Public Class PmsRenrevia4
                 ' DC picks the side: 2 sums credit amounts and 1 sums debit amounts. Any other
                 ' value runs none of the queries.
                 If DC = 2 Then
-                    ' Mid$ slices the date's text form, which must be dd/mm/yyyy with a two-digit
-                    ' day and month. Characters 4-5 become the month, 1-2 the day and 7-10 the
-                    ' year, giving the month-first order that # literals in Access SQL read. Under
-                    ' any other short-date setting the pieces shift and the range comes out wrong.
-                    ' BETWEEN includes both end dates. The WHERE test on groupaccount.groupaccno
-                    ' drops rows with no matching party, so these left joins keep only postings of
-                    ' parties whose accounttype is acc.
-                    sql1 = "select sum(moneydetail.cramount) as mfromtot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                    ovoucher = "select sum(voucherdetail.cramount) as mfromtot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                    Sjournal = "select sum(journaldetail.cramount) as mfromtot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                    ofooter = "select sum(footerdetail.cramount) as mfromtot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                    Smjournal = "select sum(mjournaldetail.cramount) as mfromtot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                    ' The dates are written as MM-dd-yyyy, the month-first order that # literals in
+                    ' Access SQL read, whatever the machine's short date setting. BETWEEN includes
+                    ' both end dates. The WHERE test on groupaccount.groupaccno drops rows with no
+                    ' matching party, so these left joins keep only postings of parties whose
+                    ' accounttype is acc.
+                    sql1 = "select sum(moneydetail.cramount) as mfromtot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                    ovoucher = "select sum(voucherdetail.cramount) as mfromtot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                    Sjournal = "select sum(journaldetail.cramount) as mfromtot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                    ofooter = "select sum(footerdetail.cramount) as mfromtot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                    Smjournal = "select sum(mjournaldetail.cramount) as mfromtot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
                     ' Each inner SELECT returns one row even when nothing matches, and that row
                     ' holds Null. UNION ALL keeps equal totals from different books; plain UNION
                     ' would merge two books that both sum to 500.00 into one row. The outer SUM
@@ -265,17 +263,17 @@ Partial Public Class PmsRenrevia4
                     RS.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                     'NonSale
-                    sql1 = ("select sum(sale." + colname + ") as billtot from  sale where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " >=0 ")
+                    sql1 = ("select sum(sale." + colname + ") as billtot from  sale where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " >=0 ")
                     ' Only transfers with postinginaccount true count. Sale and wholesale rows
                     ' carry no such filter.
-                    ovoucher = ("select sum(transferout." + colname + ") as billtot from  transferout where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " >=0 and postinginaccount = true")
+                    ovoucher = ("select sum(transferout." + colname + ") as billtot from  transferout where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " >=0 and postinginaccount = true")
 
-                    Sjournal = ("select sum(wholesale." + colname + ") as billtot from  wholesale where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " >=0")
+                    Sjournal = ("select sum(wholesale." + colname + ") as billtot from  wholesale where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " >=0")
                     ' Sign filters split each book between the two sides. Here the credit side
                     ' takes sale, transfer-out and wholesale freight of zero or more, and other
                     ' adjustments above zero. The DC = 1 branch takes the opposite signs, so no
                     ' row lands on both sides.
-                    ofooter = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and otheradj > 0 and postinginaccount = true"
+                    ofooter = "select sum(debit.otheradj) as billtot from  debit where creditdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and otheradj > 0 and postinginaccount = true"
                     sql = ("select sum(billtot) as billtot2 from (" & sql1 & " union all " & ovoucher & " union all " & Sjournal & " union all " & ofooter & ")")
 
                     If rs31p1.State = 1 Then rs31p1.Close()
@@ -284,11 +282,11 @@ Partial Public Class PmsRenrevia4
                     rs31p1.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                     'NonPurc
-                    sql1 = ("select sum(purchase." + colname + ") as billtot from  purchase where sdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " < 0")
-                    ovoucher = ("select sum(transferin." + colname + ") as billtot from  transferin where sdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " <0 and postinginaccount = true")
+                    sql1 = ("select sum(purchase." + colname + ") as billtot from  purchase where sdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " < 0")
+                    ovoucher = ("select sum(transferin." + colname + ") as billtot from  transferin where sdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " <0 and postinginaccount = true")
                     ' Credit-note freight below zero counts on the credit side. The DC = 1 branch
                     ' takes freight above zero.
-                    Sjournal = ("select sum(credit.freight) as billtot from  credit where creditdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and freight < 0 and postinginaccount = true ")
+                    Sjournal = ("select sum(credit.freight) as billtot from  credit where creditdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and freight < 0 and postinginaccount = true ")
 
                     sql = ("select sum(billtot) as billtot2 from (" & sql1 & " union all " & ovoucher & " union all " & Sjournal & ")")
 
@@ -308,11 +306,11 @@ Partial Public Class PmsRenrevia4
                     If DC = 1 Then
                         ' Same books, joins and date handling as the credit branch, summing
                         ' dramount instead of cramount.
-                        sql1 = "select sum(moneydetail.dramount) as mtotot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                        ovoucher = "select sum(voucherdetail.dramount) as mtotot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                        Sjournal = "select sum(journaldetail.dramount) as mtotot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                        ofooter = "select sum(footerdetail.dramount) as mtotot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
-                        Smjournal = "select sum(mjournaldetail.dramount) as mtotot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                        sql1 = "select sum(moneydetail.dramount) as mtotot from (([money] left join moneydetail on [money].mno=moneydetail.mno)left join party on moneydetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where [money].mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                        ovoucher = "select sum(voucherdetail.dramount) as mtotot from ((voucher left join voucherdetail on voucher.mno=voucherdetail.mno)left join party on voucherdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where voucher.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                        Sjournal = "select sum(journaldetail.dramount) as mtotot from ((journal left join journaldetail on journal.mno=journaldetail.mno)left join party on journaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where journal.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                        ofooter = "select sum(footerdetail.dramount) as mtotot from  (footerdetail left join party on footerdetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where footerdetail.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
+                        Smjournal = "select sum(mjournaldetail.dramount) as mtotot from ((mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno)left join party on mjournaldetail.pcode=party.pcode)left join groupaccount on party.accounttype=groupaccount.groupaccno where mjournal.mdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and groupaccount.groupaccno = " & LTrim(Str$(acc)) & ""
 
                         sql = ("select sum(mtotot) as mtotot2 from (" & sql1 & " union all " & ovoucher & " union all " & Sjournal & " union all " & ofooter & " union all " & Smjournal & ")")
                         If rs331p1.State = 1 Then rs331p1.Close()
@@ -321,9 +319,9 @@ Partial Public Class PmsRenrevia4
                         rs331p1.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                         'NonPurc
-                        sql1 = ("select sum(purchase." + colname + ") as billtot from purchase where sdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " > 0 ")
-                        ovoucher = ("select sum(transferin." + colname + ") as billtot from transferin where sdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " > 0 and postinginaccount = true")
-                        Sjournal = "select sum(credit.freight) as billtot from credit where creditdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and freight > 0 and postinginaccount = true"
+                        sql1 = ("select sum(purchase." + colname + ") as billtot from purchase where sdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " > 0 ")
+                        ovoucher = ("select sum(transferin." + colname + ") as billtot from transferin where sdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " > 0 and postinginaccount = true")
+                        Sjournal = "select sum(credit.freight) as billtot from credit where creditdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and freight > 0 and postinginaccount = true"
                         sql = ("select sum(billtot) as billtot2 from (" & sql1 & " union all " & ovoucher & " union all " & Sjournal & ")")
 
                         If rs321p1.State = 1 Then rs321p1.Close()
@@ -332,12 +330,12 @@ Partial Public Class PmsRenrevia4
                         rs321p1.Open((sql), cnn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                         'NonSale
-                        sql1 = ("select sum(sale." + colname + ") as billtot from sale where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " < 0 ")
-                        ovoucher = ("select sum(transferout." + colname + ") as billtot from transferout where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " < 0 and postinginaccount = true")
-                        Sjournal = ("select sum(wholesale." + colname + ") as billtot from wholesale where invdate between " + "#" + Mid$(dat, 4, 2) + "-" + Mid$(dat, 1, 2) + "-" + Mid$(dat, 7, 4) + "#" + " and " + "#" + Mid$(daten, 4, 2) + "-" + Mid$(daten, 1, 2) + "-" + Mid$(daten, 7, 4) + "# and " + colname + " < 0")
+                        sql1 = ("select sum(sale." + colname + ") as billtot from sale where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " < 0 ")
+                        ovoucher = ("select sum(transferout." + colname + ") as billtot from transferout where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " < 0 and postinginaccount = true")
+                        Sjournal = ("select sum(wholesale." + colname + ") as billtot from wholesale where invdate between " + "#" + Format(dat, "MM-dd-yyyy") + "#" + " and " + "#" + Format(daten, "MM-dd-yyyy") + "# and " + colname + " < 0")
                         ' Other adjustments of zero fall on the debit side, matching the > 0
                         ' filter in the credit branch.
-                        ofooter = "select sum(debit.otheradj) as billtot from debit where creditdate between #" & Mid$(dat, 4, 2) & "-" & Mid$(dat, 1, 2) & "-" & Mid$(dat, 7, 4) & "# and #" & Mid$(daten, 4, 2) & "-" & Mid$(daten, 1, 2) & "-" & Mid$(daten, 7, 4) & "# and otheradj <= 0 and postinginaccount = true"
+                        ofooter = "select sum(debit.otheradj) as billtot from debit where creditdate between #" & Format(dat, "MM-dd-yyyy") & "# and #" & Format(daten, "MM-dd-yyyy") & "# and otheradj <= 0 and postinginaccount = true"
                         sql = ("select sum(billtot) as billtot2 from (" & sql1 & " union all " & ovoucher & " union all " & Sjournal & " union all " & ofooter & ")")
 
                         If rs31p1.State = 1 Then rs31p1.Close()

@@ -515,6 +515,9 @@ Public Class AccountsTests
         ' Group 8 sums the bills' round off too, as 15 does.
         Execute("insert into party (pcode, pname, accounttype, dropening, cropening, status) values (41, 'Other Income', 8, 0, 0, 'A')")
         Assert.Equal("-0.40", report.MR_INCOMEACNTOpng(con, 8, #4/1/2024#, #5/31/2024#))
+        ' Under a culture that writes dates month first, the expense groups keep their period.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Assert.Equal("370.00|-50.00|320.00|-20.00", String.Join("|", report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ExpenseDirect(con, 10, #4/1/2024#, #5/31/2024#, 2), report.MR_ExpenseDirectOpng(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ExpenseInDirectOpng(con, 11, #4/1/2024#, #5/31/2024#)))
     End Sub
 
     ' Without the caller's party rows, the indirect expense group is found by its account type,
