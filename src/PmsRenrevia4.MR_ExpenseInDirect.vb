@@ -12,9 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' cursor position is not moved.
     ''' </summary>
     Function MR_ExpenseInDirect(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As DateTime, ByVal cdtt2 As DateTime, ByVal DC As Object, Optional ByVal xMytablep333 As Recordset = Nothing, Optional ByVal xMytablec11000 As Recordset = Nothing) As Object
-        ' Errors do not stop the function. A failed Open or field read is skipped, and the
-        ' affected total keeps whatever value it already held.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no total built from partial sums
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim xsaledisc, xtran, s, xcdisp, xxa, xxb, xxc, xxd, xxe, xxf, xpurdisc, xdramt, xcramt, xtot1, xtot2, xtot3, xtot4, xtot5, xtot6 As Object
         Dim pt As New clsPmsErrorLog
         Dim cn9 As New ADODB.Connection
@@ -80,7 +80,9 @@ Partial Public Class PmsRenrevia4
         If rstb1.RecordCount > 0 Then
             xtdate = cdtt2
             ' Only the first company row supplies the financial-year start.
+            On Error Resume Next
             xdate = rsta1.Fields("yearfrom").Value
+            On Error GoTo 0
             ' A start date before the financial year returns 0 (xtran is still 0 here). A start
             ' date equal to the year start goes on to the full calculation.
             If xdate > cdtt Then
@@ -120,7 +122,7 @@ Partial Public Class PmsRenrevia4
                     rs10 = Nothing
                     rs10 = New Recordset
                     rs10.Open(s, cn9, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                    ' State 1 means the query opened. If it did not, the total is left as it was.
+                    ' State 1 means the query opened.
                     If rs10.State = 1 Then
                         If rs10.RecordCount > 0 Then
                             ' If no row in any table matches, the outer SUM is null, and the total
