@@ -6,9 +6,9 @@ Partial Public Class PmsRenrevia4
     ''' the party and company recordsets are cloned so the tables are not read again.
     ''' </summary>
     Public Function MR_ExpenseDirectOpng(ByVal constring As String, ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing) As Object
-        ' Errors are never raised. A failing step is skipped and later steps run with whatever
-        ' values were already set.
-        On Error Resume Next
+        ' A failing statement raises its error to the caller, so no total built from partial sums
+        ' is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim s As Object
         Dim my77, openingbal, my87, purchaseside, saleside, my8 As Object
         Dim objmyerror As New clsPmsErrorLog
@@ -70,7 +70,9 @@ Partial Public Class PmsRenrevia4
         todate = cdtt2
         ' Reads yearfrom from the current company row, which is the first row of a freshly opened
         ' or cloned recordset.
+        On Error Resume Next
         yfrom = Myrecordsetc.Fields("yearfrom").Value
+        On Error GoTo 0
         ' Opening balance is debit-positive: dropening minus cropening, summed over every party in
         ' the group. A null sum becomes 0 through Val.
         s = "select sum(dropening-cropening) as opng from party where accounttype=" & acc

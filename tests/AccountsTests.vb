@@ -336,6 +336,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirect(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirectOpng(missing, 11, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseInDirect(missing, 11, #4/1/2024#, #5/31/2024#, 2))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ExpenseDirectOpng(missing, 10, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRoundBalance_ORG(missing, 8, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance(23, missing, #4/1/2024#, #5/31/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnTaxBalance_ORG(missing, 23, #4/1/2024#, #5/31/2024#, Nothing, Nothing))
