@@ -10,9 +10,10 @@ Partial Public Class PmsRenrevia4
 	''' </summary>
 	Public Function MR_DateWiseExpenseDetail(ByVal constring As String) As Object
 		
-		' Any statement that raises an error is skipped and execution carries on with the next
-		' one. That includes field reads on an empty recordset.
-		On Error Resume Next
+		' A connection that cannot open raises to the caller. After it, any statement that raises
+		' an error is skipped and execution carries on with the next one. That includes field
+		' reads on an empty recordset.
+		On Error GoTo 0
 		
 		Dim sstr As String
 		Dim rate As Double
@@ -32,6 +33,7 @@ Partial Public Class PmsRenrevia4
         Dim objPmsErrorLog As clsPmsErrorLog = New clsPmsErrorLog
         Dim dbName As New ADODB.Connection
         dbName.Open(constring)
+        On Error Resume Next
 
         Dim companyname As String
 		Dim companyadd1 As String

@@ -20,10 +20,10 @@ Partial Public Class PmsRenrevia4
     ''' cbCheckReject is ticked, or when pmsProcessStatus returns True.
     ''' </summary>
     Function MR_IncomeExpenseDetail_G(ByVal constring As String)
-        ' With On Error Resume Next, a query or insert that fails is passed over and the next
-        ' statement runs. No step below reports a failure, so a broken step shows up only as
-        ' missing or zero rows in temp1.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. After it, a query or insert that
+        ' fails is passed over and the next statement runs. No later step reports a failure, so a
+        ' broken step shows up only as missing or zero rows in temp1.
+        On Error GoTo 0
 
         Dim dt1, dt2, db As Object
         Dim fromcdt1, tocdt2 As Object
@@ -50,6 +50,7 @@ Partial Public Class PmsRenrevia4
         'Open the Connection
         Dim objCon As ADODB.Connection = New ADODB.Connection
         objCon.Open(constring)
+        On Error Resume Next
         '--------------
 
 

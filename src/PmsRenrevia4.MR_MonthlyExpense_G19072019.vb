@@ -6,11 +6,13 @@ Partial Public Class PmsRenrevia4
     ''' returns Nothing.
     ''' </summary>
     Public Function MR_MonthlyExpense_G19072019(ByVal constring As String) As Object
-        ' With Resume Next a failing statement is skipped and the next one runs, so a query that
-        ' fails leaves its recordset closed rather than stopping the report.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. After it, a failing statement is
+        ' skipped and the next one runs, so a query that fails leaves its recordset closed rather
+        ' than stopping the report.
+        On Error GoTo 0
         Dim conn As New ADODB.Connection
         conn.Open(constring)
+        On Error Resume Next
         Dim strsql As String
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset

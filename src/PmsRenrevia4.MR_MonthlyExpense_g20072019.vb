@@ -5,14 +5,16 @@ Partial Public Class PmsRenrevia4
     ''' under keys "1" and "2". Any early exit returns Nothing, and temp1 is then left as it was.
     ''' </summary>
     Public Function MR_MonthlyExpense_g20072019(ByVal constring As String) As Object
-        ' From here on, a failing statement is skipped and the next one runs, so a failed query
-        ' leaves its recordset empty instead of stopping the report.
-        On Error Resume Next
+        ' A connection that cannot open raises to the caller. From there on, a failing statement
+        ' is skipped and the next one runs, so a failed query leaves its recordset empty instead of
+        ' stopping the report.
+        On Error GoTo 0
         Dim ocdt1 As Object
         Dim ocdt2 As Object
         Dim company As Object
         Dim cnn As New ADODB.Connection
         cnn.Open(constring)
+        On Error Resume Next
         Dim sSql As String
         Dim newd As Date
         Dim mrs As New ADODB.Recordset

@@ -440,6 +440,7 @@ Public Class BankCashTests
     <Fact>
     Public Sub IncomeAndExpenseDetail_DatabaseThatCannotOpen_Raises()
         Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpenseDetail(con.Replace("pms17.accdb", "missing.accdb")))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_IncomeExpenseDetail_G(con.Replace("pms17.accdb", "missing.accdb")))
     End Sub
 
     ' Under a culture that writes decimals with a comma, an opening cash balance with paise keeps
@@ -501,7 +502,8 @@ Public Class BankCashTests
         Assert.Equal({"100", "100"}, Query("select ddouble from temp1 where dstring like '%Expense Paid Against Bill'"))
     End Sub
 
-    ' The date-wise expense statement: one row per expense bill with what is still to pay.
+    ' The date-wise expense statement: one row per expense bill with what is still to pay; a
+    ' database that cannot be opened raises.
     <Fact>
     Public Sub DateWiseExpense()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
@@ -509,6 +511,7 @@ Public Class BankCashTests
         Dim ret As ListDictionary = report.MR_DateWiseExpenseDetail(con)
         Assert.Equal({"Delta Distributors|M1|Apr 24|Paid4|Freight bill|100|0|100"}, Query("select dstring, dstring3, dstring1, dstring2, dstring4, ddouble, ddouble1, pdouble1 from temp1"))
         Assert.Equal(#4/1/2024#, ret("1"))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_DateWiseExpenseDetail(con.Replace("pms17.accdb", "missing.accdb")))
     End Sub
 
     ' A bill with no payment shows no payment date, mode or number, not those of the paid bill before it.
@@ -569,13 +572,16 @@ Public Class BankCashTests
         Assert.Equal({"Delta Distributors|100.5|60.25"}, Query("select dstring, ddouble, ddouble1 from temp1"))
     End Sub
 
-    ' The dated copy of the monthly statement.
+    ' The dated copy of the monthly statement; a database that cannot be opened raises from both
+    ' dated copies.
     <Fact>
     Public Sub MonthlyExpense_DatedCopy()
         DialogAnswers.Dates("01/04/2024", "31/05/2024")
         DialogAnswers.PickGrids()
         report.MR_MonthlyExpense_g20072019(con)
         Assert.Equal({"Delta Distributors|Apr 24|Paid244|100|0"}, Query("select dstring, dstring1, dstring2, ddouble, ddouble1 from temp1"))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_MonthlyExpense_g20072019(con.Replace("pms17.accdb", "missing.accdb")))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_MonthlyExpense_G19072019(con.Replace("pms17.accdb", "missing.accdb")))
     End Sub
 
     ' On a machine whose numbers use a decimal comma: both dated monthly copies and the date-wise
