@@ -103,149 +103,149 @@ Partial Public Class PmsRenrevia4
         End If
         '*****************************
         If Gname = "" Then
-            Pur = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail inner join purchase on purchasedetail.sno = purchase.sno where purchase.sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and purchasedetail.pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            Pur = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail inner join purchase on purchasedetail.sno = purchase.sno where purchase.sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and purchasedetail.pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
 
-            purrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from creditdetail inner join credit on creditdetail.creditno = credit.creditno where credit.creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and creditdetail.pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            purrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from creditdetail inner join credit on creditdetail.creditno = credit.creditno where credit.creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and creditdetail.pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
             tin = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail inner join transferin on transferindetail.sno = transferin.sno where (sdate between #" _
-                    & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# ) " _
+                    & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# ) " _
                     & "and (pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            hold = "select '2' as Type1, sum(quantity+freequantity) as temp from holddetail inner join hold on holddetail.invno = hold.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            hold = "select '2' as Type1, sum(quantity+freequantity) as temp from holddetail inner join hold on holddetail.invno = hold.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            surp = "select '1' as Type1, sum(quantity+freequantity) as temp from surplusdetail inner join surplus on surplusdetail.invno = surplus.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            surp = "select '1' as Type1, sum(quantity+freequantity) as temp from surplusdetail inner join surplus on surplusdetail.invno = surplus.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            sal = "select '2' as Type1,sum(quantity+freequantity+repqty) as temp from saledetail inner join sale on saledetail.invno = sale.invno where sale.invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and saledetail.pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            sal = "select '2' as Type1,sum(quantity+freequantity+repqty) as temp from saledetail inner join sale on saledetail.invno = sale.invno where sale.invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and saledetail.pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            samp = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from sampledetail inner join sample on sampledetail.invno = sample.invno where (invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# ) and (pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            samp = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from sampledetail inner join sample on sampledetail.invno = sample.invno where (invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# ) and (pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            tout = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#  and (pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            tout = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "#  and (pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            Dr = "select '2' as Type1, sum(quantity+quantityfree) as temp from debitdetail inner join debit on debitdetail.creditno = debit.creditno where creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            Dr = "select '2' as Type1, sum(quantity+quantityfree) as temp from debitdetail inner join debit on debitdetail.creditno = debit.creditno where creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            sr = "select '2' as Type1, sum(quantity+quantityfree) as temp from purreturndetail where (creditno in (select purchase.sno from purchase where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
+            sr = "select '2' as Type1, sum(quantity+quantityfree) as temp from purreturndetail where (creditno in (select purchase.sno from purchase where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
 
-            tinrtn = "select '2' as Type1, sum(quantity+quantityfree) as temp from tinreturndetail where (creditno in (select transferin.sno from transferin where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
+            tinrtn = "select '2' as Type1, sum(quantity+quantityfree) as temp from tinreturndetail where (creditno in (select transferin.sno from transferin where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
 
-            breakd = "select '2' as Type1, sum(quantity+freequantity) as temp from breakagedetail inner join breakage on breakagedetail.invno = breakage.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            breakd = "select '2' as Type1, sum(quantity+freequantity) as temp from breakagedetail inner join breakage on breakagedetail.invno = breakage.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            [Short] = "select '2' as Type1, sum(quantity+freequantity) as temp from shortagedetail inner join shortage on shortagedetail.invno = shortage.invno  where ((invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            [Short] = "select '2' as Type1, sum(quantity+freequantity) as temp from shortagedetail inner join shortage on shortagedetail.invno = shortage.invno  where ((invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            repin = "select '1' as Type1,sum(quantity+quantityfree) as temp from replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno where creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
+            repin = "select '1' as Type1,sum(quantity+quantityfree) as temp from replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno where creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")" & WhereClause
 
-            repout = "select '2' as Type1, sum(quantity+freequantity) as temp from replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            repout = "select '2' as Type1, sum(quantity+freequantity) as temp from replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            releas = "select '1' as Type1, sum(quantity+freequantity) as temp from releasedetail inner join release on releasedetail.invno=release.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            releas = "select '1' as Type1, sum(quantity+freequantity) as temp from releasedetail inner join release on releasedetail.invno=release.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            pack = "select '2' as Type1, sum(quantity+freequantity+repqty-convqty) as temp from packdetail inner join pack on packdetail.invno = pack.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            pack = "select '2' as Type1, sum(quantity+freequantity+repqty-convqty) as temp from packdetail inner join pack on packdetail.invno = pack.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            challan = "select '1' as Type1,sum((qtybilled+qtyfree)-convqty) as temp from challandetail inner join challan on challandetail.sno = challan.sno where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
+            challan = "select '1' as Type1,sum((qtybilled+qtyfree)-convqty) as temp from challandetail inner join challan on challandetail.sno = challan.sno where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause
 
-            salret = "select '1' as Type1, sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
+            salret = "select '1' as Type1, sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
 
-            toutrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
+            toutrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
 
-            packret = "select '1' as Type1, sum(quantity+quantityfree) as temp from packreturndetail where (creditno in (select pack.invno from pack where (invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and convert=false) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
+            packret = "select '1' as Type1, sum(quantity+quantityfree) as temp from packreturndetail where (creditno in (select pack.invno from pack where (invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and convert=false) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & "))" & WhereClause
 
-            PROCESSINGOUT = "select '1' as Type1, sum(processingoutdetail.outpno1qty) as temp from processingoutdetail inner join processing on processingoutdetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and processingoutdetail.outpno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause3
+            PROCESSINGOUT = "select '1' as Type1, sum(processingoutdetail.outpno1qty) as temp from processingoutdetail inner join processing on processingoutdetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and processingoutdetail.outpno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause3
 
-            PROCESSINGIN = "select '2' as Type1, sum(processingindetail.inpno1qty) as temp from processingindetail inner join processing on processingindetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and processingindetail.INpno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause2
+            PROCESSINGIN = "select '2' as Type1, sum(processingindetail.inpno1qty) as temp from processingindetail inner join processing on processingindetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and processingindetail.INpno1 = " & RTrim(LTrim(Str(pco))) & "" & WhereClause2
         Else
-            Pur = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail inner join purchase on purchasedetail.sno = purchase.sno where purchase.sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and purchasedetail.pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            Pur = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail inner join purchase on purchasedetail.sno = purchase.sno where purchase.sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and purchasedetail.pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
 
-            purrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from creditdetail inner join credit on creditdetail.creditno = credit.creditno where credit.creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and creditdetail.pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            purrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from creditdetail inner join credit on creditdetail.creditno = credit.creditno where credit.creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and creditdetail.pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
             tin = "select '1' as Type1, sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail inner join transferin on transferindetail.sno = transferin.sno where (sdate between #" _
-                    & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# ) " _
+                    & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# ) " _
                     & "and (pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            hold = "select '2' as Type1, sum(quantity+freequantity) as temp from holddetail inner join hold on holddetail.invno = hold.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            hold = "select '2' as Type1, sum(quantity+freequantity) as temp from holddetail inner join hold on holddetail.invno = hold.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            surp = "select '1' as Type1, sum(quantity+freequantity) as temp from surplusdetail inner join surplus on surplusdetail.invno = surplus.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            surp = "select '1' as Type1, sum(quantity+freequantity) as temp from surplusdetail inner join surplus on surplusdetail.invno = surplus.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            sal = "select '2' as Type1,sum(quantity+freequantity+repqty) as temp from saledetail inner join sale on saledetail.invno = sale.invno where sale.invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and saledetail.pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            sal = "select '2' as Type1,sum(quantity+freequantity+repqty) as temp from saledetail inner join sale on saledetail.invno = sale.invno where sale.invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and saledetail.pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            samp = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from sampledetail inner join sample on sampledetail.invno = sample.invno where (invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# ) and (pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            samp = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from sampledetail inner join sample on sampledetail.invno = sample.invno where (invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# ) and (pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            tout = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#  and (pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            tout = "select '2' as Type1, sum(quantity+freequantity+repqty) as temp from transferoutdetail inner join transferout on transferoutdetail.invno = transferout.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "#  and (pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            Dr = "select '2' as Type1, sum(quantity+quantityfree) as temp from debitdetail inner join debit on debitdetail.creditno = debit.creditno where creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            Dr = "select '2' as Type1, sum(quantity+quantityfree) as temp from debitdetail inner join debit on debitdetail.creditno = debit.creditno where creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            sr = "select '2' as Type1, sum(quantity+quantityfree) as temp from purreturndetail where (creditno in (select purchase.sno from purchase where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
+            sr = "select '2' as Type1, sum(quantity+quantityfree) as temp from purreturndetail where (creditno in (select purchase.sno from purchase where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
 
-            tinrtn = "select '2' as Type1, sum(quantity+quantityfree) as temp from tinreturndetail where (creditno in (select transferin.sno from transferin where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
+            tinrtn = "select '2' as Type1, sum(quantity+quantityfree) as temp from tinreturndetail where (creditno in (select transferin.sno from transferin where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
 
-            breakd = "select '2' as Type1, sum(quantity+freequantity) as temp from breakagedetail inner join breakage on breakagedetail.invno = breakage.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            breakd = "select '2' as Type1, sum(quantity+freequantity) as temp from breakagedetail inner join breakage on breakagedetail.invno = breakage.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            [Short] = "select '2' as Type1, sum(quantity+freequantity) as temp from shortagedetail inner join shortage on shortagedetail.invno = shortage.invno  where ((invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            [Short] = "select '2' as Type1, sum(quantity+freequantity) as temp from shortagedetail inner join shortage on shortagedetail.invno = shortage.invno  where ((invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            repin = "select '1' as Type1,sum(quantity+quantityfree) as temp from replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno where creditdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
+            repin = "select '1' as Type1,sum(quantity+quantityfree) as temp from replaceindetail inner join replacein on replaceindetail.creditno=replacein.creditno where creditdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ") And godownname='" & Gname & "'" & WhereClause
 
-            repout = "select '2' as Type1, sum(quantity+freequantity) as temp from replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            repout = "select '2' as Type1, sum(quantity+freequantity) as temp from replaceoutdetail inner join replaceout on replaceoutdetail.invno = replaceout.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            releas = "select '1' as Type1, sum(quantity+freequantity) as temp from releasedetail inner join release on releasedetail.invno=release.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            releas = "select '1' as Type1, sum(quantity+freequantity) as temp from releasedetail inner join release on releasedetail.invno=release.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            pack = "select '2' as Type1, sum(quantity+freequantity+repqty-convqty) as temp from packdetail inner join pack on packdetail.invno = pack.invno where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            pack = "select '2' as Type1, sum(quantity+freequantity+repqty-convqty) as temp from packdetail inner join pack on packdetail.invno = pack.invno where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            challan = "select '1' as Type1,sum((qtybilled+qtyfree)-convqty) as temp from challandetail inner join challan on challandetail.sno = challan.sno where sdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
+            challan = "select '1' as Type1,sum((qtybilled+qtyfree)-convqty) as temp from challandetail inner join challan on challandetail.sno = challan.sno where sdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "# and pno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause
 
-            salret = "select '1' as Type1, sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
+            salret = "select '1' as Type1, sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
 
-            toutrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-                    & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
+            toutrtn = "select '1' as Type1, sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+                    & Format(tdt, "MM-dd-yyyy") & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
 
-            packret = "select '1' as Type1, sum(quantity+quantityfree) as temp from packreturndetail where (creditno in (select pack.invno from pack where (invdate between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and convert=false) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
+            packret = "select '1' as Type1, sum(quantity+quantityfree) as temp from packreturndetail where (creditno in (select pack.invno from pack where (invdate between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "#) and convert=false) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) And godownname='" & Gname & "'" & WhereClause
 
-            PROCESSINGOUT = "select '1' as Type1, sum(processingoutdetail.outpno1qty) as temp from processingoutdetail inner join processing on processingoutdetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and processingoutdetail.outpno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause3
+            PROCESSINGOUT = "select '1' as Type1, sum(processingoutdetail.outpno1qty) as temp from processingoutdetail inner join processing on processingoutdetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and processingoutdetail.outpno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause3
 
-            PROCESSINGIN = "select '2' as Type1, sum(processingindetail.inpno1qty) as temp from processingindetail inner join processing on processingindetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Mid(fyr, 4, 2) & "-" & Mid(fyr, 1, 2) & "-" & Mid(fyr, 7, 4) & "# and #" _
-            & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and processingindetail.INpno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause2
+            PROCESSINGIN = "select '2' as Type1, sum(processingindetail.inpno1qty) as temp from processingindetail inner join processing on processingindetail.processingname = PROCESSING.processingname where Processing.dateofprocessing between #" & Format(fyr, "MM-dd-yyyy") & "# and #" _
+            & Format(tdt, "MM-dd-yyyy") & "# and processingindetail.INpno1 = " & RTrim(LTrim(Str(pco))) & " And godownname='" & Gname & "'" & WhereClause2
         End If
 
         If proc = True Then

@@ -675,6 +675,11 @@ Public Class StockTaxTests
     Public Sub OpeningStockOfAProduct()
         Assert.Equal(300.0, CDbl(report.ReturnOpeningStock(1, #5/1/2024#, con)))
         Assert.Equal(100.0, CDbl(report.ReturnOpeningStock(1, #4/1/2024#, con)))
+        ' The same under a culture that writes dates month first.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Dim monthFirst As Object = report.ReturnOpeningStock(1, #5/1/2024#, con)
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal(300.0, CDbl(monthFirst))
     End Sub
 
     ' A database that cannot be opened is an error to the caller, not an opening stock of 0.
