@@ -9,9 +9,9 @@ Partial Public Class PmsRenrevia4
     ''' callers pass already loaded party and company tables so those two queries are skipped.
     ''' </summary>
     Function MR_ReturnBalance(ByVal constring As String, ByRef acc As Integer, ByRef cdtt As Date, Optional ByRef showsale As Object = 1, Optional ByRef showtout As Object = 1, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing)
-        ' With Resume Next, a failed open or field read is skipped silently. The affected total
-        ' keeps its current value, which is 0 for any total not yet set.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row or a
+        ' NULL opening is skipped.
+        On Error GoTo 0
         Dim sqlstr1, sqlstr2, sqlstr3, sqlstr4, sqlstr5 As Object
         Dim errlogObj As New clsPmsErrorLog
         Dim Mycn As New ADODB.Connection
@@ -89,6 +89,7 @@ Partial Public Class PmsRenrevia4
         If RsPrimary.RecordCount <= 0 Then
             GoTo closeall
         End If
+        On Error Resume Next
         acttype = RsPrimary.Fields!accounttype.Value
         ' Sums run up to the day before cdtt, so the result is the balance at the start of cdtt.
         ' BETWEEN includes both ends, so entries dated dtfrom count and entries dated cdtt do not.
@@ -98,6 +99,7 @@ Partial Public Class PmsRenrevia4
 
         ' A positive value is a debit opening and a negative value a credit opening.
         openingbalance = RsPrimary.Fields!dropening.Value - RsPrimary.Fields!cropening.Value
+        On Error GoTo 0
         ' Account code 4 also carries the opening stock value, (quantity + quantityfree) *
         ' purchaserate summed over all products. For example, 10 + 2 free at 5.00 adds 60.00.
         If acc = 4 Then
@@ -128,11 +130,9 @@ Partial Public Class PmsRenrevia4
                 If rst1.State = 1 Then rst1.Close()
                 rst1 = Nothing
                 rst1 = New ADODB.Recordset
-                ' Access date literals are month first. The Date is converted to text, cut by
-                ' position on the assumption of a dd/mm/yyyy form, and rebuilt as #mm-dd-yyyy#, so
-                ' 05/04/yyyy becomes #04-05-yyyy#. Every date filter below relies on the same
-                ' short-date format.
-                rst1.Open("Select sum(sale.gross) As billtot from sale where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# And pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                ' Access date literals are month first, so every date filter below writes its
+                ' dates #mm-dd-yyyy#, whatever the machine's short date layout.
+                rst1.Open("Select sum(sale.gross) As billtot from sale where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# And pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Else
                 If rst1.State = 1 Then rst1.Close()
                 rst1 = Nothing
@@ -145,7 +145,7 @@ Partial Public Class PmsRenrevia4
                 If rst2.State = 1 Then rst2.Close()
                 rst2 = Nothing
                 rst2 = New ADODB.Recordset
-                rst2.Open("select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rst2.Open("select sum(transferout.gross) as billtot from transferout where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Else
                 If rst2.State = 1 Then rst2.Close()
                 rst2 = Nothing
@@ -155,19 +155,19 @@ Partial Public Class PmsRenrevia4
             If rst3.State = 1 Then rst3.Close()
             rst3 = Nothing
             rst3 = New ADODB.Recordset
-            rst3.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rst3.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If rst4.State = 1 Then rst4.Close()
             rst4 = Nothing
             rst4 = New ADODB.Recordset
-            rst4.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true " & "and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rst4.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true " & "and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If rct2pur.State = 1 Then rct2pur.Close()
             rct2pur = Nothing
             rct2pur = New ADODB.Recordset
-            rct2pur.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct2pur.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If rct2pur2.State = 1 Then rct2pur2.Close()
             rct2pur2 = Nothing
             rct2pur2 = New ADODB.Recordset
-            rct2pur2.Open("select sum(debit.gross) as purtot from debit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct2pur2.Open("select sum(debit.gross) as purtot from debit where creditdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             ' SUM over no matching rows returns NULL, which is taken as 0 here and in the checks
             ' that follow.
             If IsDBNull(rst1.Fields!billtot.Value) Then
@@ -215,7 +215,7 @@ Partial Public Class PmsRenrevia4
             rct2slr2 = New ADODB.Recordset
             ' Net purchase value per bill is total + exciseamt + kotamt - proddis; its sum is
             ' added to the balance as purchaseactot.
-            rct2slr2.Open("select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct2slr2.Open("select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2slr2.Fields!puractot.Value) Then
             Else
                 purchaseactot = Format(rct2slr2.Fields!puractot.Value, "#########0.00")
@@ -223,7 +223,7 @@ Partial Public Class PmsRenrevia4
             If rct2tin.State = 1 Then rct2tin.Close()
             rct2tin = Nothing
             rct2tin = New ADODB.Recordset
-            rct2tin.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct2tin.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2tin.Fields!puractot.Value) Then
             Else
                 tinactot = Format(rct2tin.Fields!puractot.Value, "#########0.00")
@@ -233,7 +233,7 @@ Partial Public Class PmsRenrevia4
             If rct3.State = 1 Then rct3.Close()
             rct3 = Nothing
             rct3 = New ADODB.Recordset
-            rct3.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct3.Open("select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct3.Fields!puractot.Value) Then
             Else
                 others = CDbl(Format(rct3.Fields!puractot.Value, "#########0.00"))
@@ -246,7 +246,7 @@ Partial Public Class PmsRenrevia4
             If others = 0 Then
                 rct3 = Nothing
                 rct3 = New ADODB.Recordset
-                rct3.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rct3.Open("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If IsDBNull(rct3.Fields!puractot.Value) Then
                 Else
                     ' The sign is dropped, so otheradj is always subtracted as a non-negative
@@ -263,7 +263,7 @@ Partial Public Class PmsRenrevia4
             If rct2cr.State = 1 Then rct2cr.Close()
             rct2cr = Nothing
             rct2cr = New ADODB.Recordset
-            rct2cr.Open("select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rct2cr.Open("select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If IsDBNull(rct2cr.Fields!saleactot.Value) = False Then
                 creditactot = Format(rct2cr.Fields!saleactot.Value, "#########0.00")
             End If
@@ -274,12 +274,12 @@ Partial Public Class PmsRenrevia4
                 If rct1.State = 1 Then rct1.Close()
                 rct1 = Nothing
                 rct1 = New ADODB.Recordset
-                rct1.Open("select 0 as saleactot from sale where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rct1.Open("select 0 as saleactot from sale where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Else
                 If rct1.State = 1 Then rct1.Close()
                 rct1 = Nothing
                 rct1 = New ADODB.Recordset
-                rct1.Open("select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rct1.Open("select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             End If
             If IsDBNull(rct1.Fields!saleactot.Value) = False Then
                 salesactot = Format(rct1.Fields!saleactot.Value, "#########0.00")
@@ -288,12 +288,12 @@ Partial Public Class PmsRenrevia4
                 If rct2slr.State = 1 Then rct2slr.Close()
                 rct2slr = Nothing
                 rct2slr = New ADODB.Recordset
-                rct2slr.Open("select 0 as saleactot from transferout where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rct2slr.Open("select 0 as saleactot from transferout where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Else
                 If rct2slr.State = 1 Then rct2slr.Close()
                 rct2slr = Nothing
                 rct2slr = New ADODB.Recordset
-                rct2slr.Open("select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rct2slr.Open("select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "# and postinginaccount = true ", Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             End If
             If IsDBNull(rct2slr.Fields!saleactot.Value) = False Then
                 toutactot = Format(rct2slr.Fields!saleactot.Value, "#########0.00")
@@ -309,12 +309,12 @@ Partial Public Class PmsRenrevia4
 
         ' A detail row with no matching header has a NULL mdate, fails the date test and is not
         ' counted, so the left join behaves as an inner join here.
-        sqlstr1 = "select sum(moneydetail.cramount) as mfromtot from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
-        sqlstr2 = "select sum(voucherdetail.cramount) as mfromtot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
-        sqlstr3 = "select sum(journaldetail.cramount) as mfromtot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+        sqlstr1 = "select sum(moneydetail.cramount) as mfromtot from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+        sqlstr2 = "select sum(voucherdetail.cramount) as mfromtot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+        sqlstr3 = "select sum(journaldetail.cramount) as mfromtot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
         ' footerdetail carries its own mdate, so it needs no header join.
-        sqlstr4 = "select sum(footerdetail.cramount) as mfromtot from footerdetail where (mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
-        sqlstr5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+        sqlstr4 = "select sum(footerdetail.cramount) as mfromtot from footerdetail where (mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+        sqlstr5 = "select sum(mjournaldetail.cramount) as mfromtot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
         ' UNION ALL keeps equal subtotals from different ledgers. Plain UNION would drop
         ' duplicates, so two ledgers each summing 100.00 would count once. The outer SUM skips
         ' NULL subtotals from ledgers with no entries. If all five are NULL the result is NULL and
@@ -325,11 +325,11 @@ Partial Public Class PmsRenrevia4
 
         ' This mirrors the cramount query above using dramount. Both must list the same five
         ' ledgers so the two totals cover the same entries.
-        sqlstr1 = "select sum(moneydetail.dramount) as mtotot from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
-        sqlstr2 = "select sum(voucherdetail.dramount) as mtotot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
-        sqlstr3 = "select sum(journaldetail.dramount) as mtotot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
-        sqlstr4 = "select sum(footerdetail.dramount) as mtotot from footerdetail where (mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
-        sqlstr5 = "select sum(mjournaldetail.dramount) as mtotot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dtfrom, 4, 2) & "-" & Mid(dtfrom, 1, 2) & "-" & Mid(dtfrom, 7, 4) & "# and #" & Mid(dtdate, 4, 2) & "-" & Mid(dtdate, 1, 2) & "-" & Mid(dtdate, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+        sqlstr1 = "select sum(moneydetail.dramount) as mtotot from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+        sqlstr2 = "select sum(voucherdetail.dramount) as mtotot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+        sqlstr3 = "select sum(journaldetail.dramount) as mtotot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+        sqlstr4 = "select sum(footerdetail.dramount) as mtotot from footerdetail where (mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+        sqlstr5 = "select sum(mjournaldetail.dramount) as mtotot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(dtfrom, "MM-dd-yyyy") & "# and #" & Format(dtdate, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
         sqlstr = "select sum(mtotot) as mtotot2 from (" & sqlstr1 & " union all " & sqlstr2 & " union all " & sqlstr3 & " union all " & sqlstr4 & " union all " & sqlstr5 & ")"
         rct2miscret.Open(sqlstr, Mycn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 

@@ -72,20 +72,19 @@ Partial Public Class PmsRenrevia4
         ' debit notes raise the balance. Purchases, transfers in and credit notes lower it.
         If (rsEmp.Fields("accounttype").Value = 1 Or rsEmp.Fields("accounttype").Value = 2) Then
             Dim rsMsale As New ADODB.Recordset
-            ' Each date is split with Mid on its default string form, which assumes a dd/mm/yyyy
-            ' layout. It is rebuilt as an mm-dd-yyyy literal between # signs. For example,
-            ' 05/04/yyyy becomes #04-05-yyyy#.
-            rsMsale.Open("select sum(sale.gross) as billtot from sale where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            ' Each date is written as an mm-dd-yyyy literal between # signs, whatever the
+            ' machine's short date layout.
+            rsMsale.Open("select sum(sale.gross) as billtot from sale where invdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rstrans1out As New ADODB.Recordset
-            rstrans1out.Open("select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rstrans1out.Open("select sum(transferout.gross) as billtot from transferout where invdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMpurchase As New ADODB.Recordset
-            rsMpurchase.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMpurchase.Open("select sum(purchase.invamt) as purtot from purchase where sdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMtransin As New ADODB.Recordset
-            rsMtransin.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMtransin.Open("select sum(transferin.invamt) as purtot from transferin where sdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMcredit As New ADODB.Recordset
-            rsMcredit.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMcredit.Open("select sum(credit.gross) as purtot from credit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true", cn1, ADODB.CursorTypeEnum.adOpenStatic)
             Dim rsMcshdr As New ADODB.Recordset
-            rsMcshdr.Open("select sum(debit.gross) as purtot from debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMcshdr.Open("select sum(debit.gross) as purtot from debit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & LTrim(Str(acc)), cn1, ADODB.CursorTypeEnum.adOpenStatic)
             ' SUM over no matching rows gives NULL, which is taken as 0.
             If IsDBNull(rsMsale.Fields("billtot").Value) Then
                 ctrtot = 0
@@ -127,21 +126,21 @@ Partial Public Class PmsRenrevia4
         ' plus kot less product discount.
         If acc = 2 Then
             Dim rsMpuract As New ADODB.Recordset
-            db1 = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#"
+            db1 = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#"
             rsMpuract.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMpuract.Fields("puractot").Value) Then
             Else
                 purextot = Format(rsMpuract.Fields("puractot").Value, "#########0.00")
             End If
             Dim rsMtransinout As New ADODB.Recordset
-            rsMtransinout.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true ", cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMtransinout.Open("select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true ", cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMtransinout.Fields("puractot").Value) Then
             Else
                 transindbtot = Format(rsMtransinout.Fields("puractot").Value, "#########0.00")
             End If
         ElseIf acc = 6 Then
             Dim rsMpuract As New ADODB.Recordset
-            db1 = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true "
+            db1 = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true "
             rsMpuract.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMpuract.Fields("puractot").Value) Then
             Else
@@ -149,7 +148,7 @@ Partial Public Class PmsRenrevia4
             End If
             rsMpuract = Nothing
             rsMpuract = New ADODB.Recordset
-            db1 = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# "
+            db1 = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# "
             rsMpuract.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
             ' The otheradj sum counts only when the period has no debit note, as in
             ' MR_ReturnBalance. It is used as a positive amount whatever its sign. For example,
@@ -165,7 +164,7 @@ Partial Public Class PmsRenrevia4
             End If
         ElseIf acc = 7 Then
             Dim rsMsaleact As New ADODB.Recordset
-            db1 = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true"
+            db1 = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true"
             rsMsaleact.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMsaleact.Fields("saleactot").Value) Then
             Else
@@ -173,14 +172,14 @@ Partial Public Class PmsRenrevia4
             End If
         ElseIf acc = 3 Then
             Dim rsMsaleact As New ADODB.Recordset
-            db1 = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#"
+            db1 = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#"
             rsMsaleact.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMsaleact.Fields("saleactot").Value) Then
             Else
                 difftot = Format(rsMsaleact.Fields("saleactot").Value, "#########0.00")
             End If
             Dim rsMtranout As New ADODB.Recordset
-            rsMtranout.Open("select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "# and postinginaccount = true ", cn1, ADODB.CursorTypeEnum.adOpenStatic)
+            rsMtranout.Open("select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "# and postinginaccount = true ", cn1, ADODB.CursorTypeEnum.adOpenStatic)
             If IsDBNull(rsMtranout.Fields("saleactot").Value) Then
             Else
                 transoutcrtot = Format(rsMtranout.Fields("saleactot").Value, "#########0.00")
@@ -190,35 +189,35 @@ Partial Public Class PmsRenrevia4
         ' party lower the balance and the debit amounts raise it. The date test is on the header
         ' table, so a detail row whose header is missing does not match.
         Dim rsMfromtot As New ADODB.Recordset
-        db1 = "select sum(moneydetail.cramount) as mfromtot from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(moneydetail.cramount) as mfromtot from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
         rsMfromtot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsMtotot As New ADODB.Recordset
-        db1 = "select sum(moneydetail.dramount) as mtotot from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and moneydetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(moneydetail.dramount) as mtotot from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & LTrim(Str(acc))
         rsMtotot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsVfromtot As New ADODB.Recordset
-        db1 = "select sum(voucherdetail.cramount) as vfromtot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(voucherdetail.cramount) as vfromtot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
         rsVfromtot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsVtotot As New ADODB.Recordset
-        db1 = "select sum(voucherdetail.dramount) as vtotot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(voucherdetail.dramount) as vtotot from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & LTrim(Str(acc))
         rsVtotot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsJfromtot As New ADODB.Recordset
-        db1 = "select sum(journaldetail.cramount) as vfromtot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(journaldetail.cramount) as vfromtot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
         rsJfromtot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsJtotot As New ADODB.Recordset
-        db1 = "select sum(journaldetail.dramount) as vtotot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(journaldetail.dramount) as vtotot from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & LTrim(Str(acc))
         rsJtotot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
 
         Dim rsffrom As New ADODB.Recordset
-        db1 = "select sum(footerdetail.cramount) as vfromtot from footerdetail where (mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(footerdetail.cramount) as vfromtot from footerdetail where (mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
         rsffrom.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsftot As New ADODB.Recordset
-        db1 = "select sum(footerdetail.dramount) as vtotot from footerdetail where (mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(footerdetail.dramount) as vtotot from footerdetail where (mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & LTrim(Str(acc))
         rsftot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsMJfromtot As New ADODB.Recordset
-        db1 = "select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(mjournaldetail.cramount) as vfromtot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
         rsMJfromtot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         Dim rsMJtotot As New ADODB.Recordset
-        db1 = "select sum(mjournaldetail.dramount) as vtotot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(fromdate, 4, 2) & "-" & Mid(fromdate, 1, 2) & "-" & Mid(fromdate, 7, 4) & "# and #" & Mid(todt1, 4, 2) & "-" & Mid(todt1, 1, 2) & "-" & Mid(todt1, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
+        db1 = "select sum(mjournaldetail.dramount) as vtotot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Format(fromdate, "MM-dd-yyyy") & "# and #" & Format(todt1, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
         rsMJtotot.Open(db1, cn1, ADODB.CursorTypeEnum.adOpenStatic)
         If IsDBNull(rsMfromtot.Fields("mfromtot").Value) Then
             mreceipttot = 0

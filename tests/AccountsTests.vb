@@ -324,6 +324,11 @@ Public Class AccountsTests
         ' A party without a name still has its balance.
         Execute("update party set pname = NULL where pcode = 3")
         Assert.Equal(-2610.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#)))
+        ' Under a culture that writes dates month first, the party's balance keeps its period.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Dim monthFirst As String = String.Join("|", report.MR_ReturnBalance(con, 101, #5/1/2024#), report.ReturnBalance(101, #5/1/2024#, con), report.MR_ReturnBalance_Org(101, #5/1/2024#, 1, 1, con))
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Assert.Equal("793|793|793", monthFirst)
     End Sub
 
     ' Balances asked of a database that cannot be opened are an error to the caller, not a total
@@ -358,6 +363,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnRound_ORG(missing, 8, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_ORG(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalance(missing, 101, #5/1/2024#))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
