@@ -17,9 +17,9 @@ Partial Public Class PmsRenrevia4
     ''' </summary>
     Public Function MR_ReturnBalanceAccntGrp(ByVal constring As String, ByRef acc As Integer, ByRef cdtt As Date, Optional ByRef showsale As Object = 1, Optional ByRef showtout As Object = 1, Optional ByVal xMytablep333 As Recordset = Nothing, Optional ByVal xMytablec11000 As Recordset = Nothing) As Object
 
-        ' Any failing statement is skipped, so a failed Open or field read leaves the affected
-        ' total at its earlier value, which is 0 for most totals.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row is
+        ' skipped.
+        On Error GoTo 0
         Dim str56, astr56, astr57, str5, astr5 As Object
 
         Dim clspmserr As New clsPmsErrorLog
@@ -136,7 +136,9 @@ Partial Public Class PmsRenrevia4
         xmydate2 = cdtt.AddDays(-1)
 
 
+        On Error Resume Next
         xmydate1 = rsc11000.Fields("yearfrom").Value
+        On Error GoTo 0
         If acc = 4 Then
         End If
 

@@ -364,6 +364,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnFreight_ORG(missing, 10, #4/1/2024#, #5/31/2024#, 1))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalance(missing, 101, #5/1/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceAccntGrp(missing, 1, #6/1/2024#))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
