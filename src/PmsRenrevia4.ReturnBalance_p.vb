@@ -12,10 +12,9 @@ Partial Public Class PmsRenrevia4
     ''' type is undeclared, so it is an Object.
     ''' </summary>
     Function ReturnBalance_p(ByVal acc As Integer, ByVal cdtt As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "")
-        ' Every failing statement is skipped and execution goes on. A failed query or a
-        ' missing field leaves its total at zero instead of raising, and the returned balance
-        ' is built from whatever succeeded.
-        On Error Resume Next
+        ' A connection or query that cannot open raises to the caller. A missing company row or a
+        ' NULL opening is skipped.
+        On Error GoTo 0
         Dim t As New clsPmsErrorLog
         Dim dd1, dd2 As Date
         Dim DCon1 As New ADODB.Connection
@@ -59,8 +58,7 @@ Partial Public Class PmsRenrevia4
             ReturnBalance_p = 0
             Exit Function
         End If
-        ' Under Resume Next a failed open leaves the recordset closed; this case also returns
-        ' 0.
+        ' A party recordset left closed also returns 0.
         If rst0.State = 0 Then
             If DCon1.State = 1 Then
                 DCon1.Close()
@@ -69,6 +67,7 @@ Partial Public Class PmsRenrevia4
             ReturnBalance_p = 0
             Exit Function
         End If
+        On Error Resume Next
         tt = rst0.Fields("accounttype").Value
         ' The between tests are inclusive at both ends, so the upper bound is the day before
         ' cdtt and entries dated cdtt itself are left out: the result is the balance at the start
@@ -79,6 +78,7 @@ Partial Public Class PmsRenrevia4
         ' Debit openings count positive and credit openings negative. The whole result keeps
         ' that sign, so a debit balance is above zero.
         bopn = rst0.Fields("dropening").Value - rst0.Fields("cropening").Value
+        On Error GoTo 0
         ' Account 4 also carries the value of opening stock, with free quantity priced at the
         ' purchase rate. A null sum, as with no stock rows, adds nothing.
         If acc = 4 Then
@@ -109,15 +109,13 @@ Partial Public Class PmsRenrevia4
         ' when nothing matched.
         If (rst0.Fields("accounttype").Value = 1 Or rst0.Fields("accounttype").Value = 2) Then 'sale of same acc
 
-            ' Dates are turned into text with the current culture and then cut by position.
-            ' This assumes dd/MM/yyyy with a two-digit day and month. The pieces are
-            ' rearranged into the #MM-dd-yyyy# literal the query reads, so 05/04/YYYY becomes
-            ' #04-05-YYYY#. Any other regional date format builds a different range.
-            q = "select sum(sale.gross) as billtot from sale where invdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and pcode = " & VB.LTrim(Str(acc)) & ""
+            ' Dates are written as the #MM-dd-yyyy# literal the query reads, whatever the
+            ' machine's short date layout.
+            q = "select sum(sale.gross) as billtot from sale where invdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and pcode = " & VB.LTrim(Str(acc)) & ""
 
-            tt = "select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
+            tt = "select sum(transferout.gross) as billtot from transferout where invdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
 
-            q0 = "select sum(debit.gross) as billtot from debit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
+            q0 = "select sum(debit.gross) as billtot from debit where creditdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
             q = q + " UNION ALL " & tt + " UNION ALL " & q0
 
             rstc = Nothing
@@ -143,11 +141,11 @@ Partial Public Class PmsRenrevia4
 
             'again for Pur
 
-            q = "select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and pcode = " & VB.LTrim(Str(acc)) & ""
+            q = "select sum(purchase.invamt) as purtot from purchase where sdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and pcode = " & VB.LTrim(Str(acc)) & ""
 
-            tt = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
+            tt = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true and pcode = " & VB.LTrim(Str(acc)) & ""
 
-            q0 = "select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and pcode = " & VB.LTrim(Str(acc)) & " and postinginaccount = true"
+            q0 = "select sum(credit.gross) as purtot from credit where creditdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and pcode = " & VB.LTrim(Str(acc)) & " and postinginaccount = true"
             q = q + " UNION ALL " & tt + " UNION ALL " & q0
 
             rstc = Nothing
@@ -184,7 +182,7 @@ Partial Public Class PmsRenrevia4
         If acc = 2 Then
             rst1 = Nothing
             rst1 = New ADODB.Recordset
-            q = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#"
+            q = "select sum(purchase.total+purchase.exciseamt+purchase.kotamt-purchase.proddis) as puractot from purchase where sdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#"
             rst1.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst1.Fields("puractot").Value) = False Then
                 pp = rst1.Fields("puractot").Value
@@ -200,7 +198,7 @@ Partial Public Class PmsRenrevia4
 
             rst10 = Nothing
             rst10 = New ADODB.Recordset
-            q = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true "
+            q = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true "
             rst10.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst10.Fields("puractot").Value) = False Then
                 pr = rst10.Fields("puractot").Value
@@ -217,7 +215,7 @@ Partial Public Class PmsRenrevia4
             ' Code 6 fills ss, which is subtracted in the final sum.
             rst2 = Nothing
             rst2 = New ADODB.Recordset
-            q = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true "
+            q = "select sum(debit.amount-debit.lessdiscount) as puractot from debit where creditdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true "
             rst2.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst2.Fields("puractot").Value) = False Then
                 ss = rst2.Fields("puractot").Value
@@ -232,7 +230,7 @@ Partial Public Class PmsRenrevia4
 
             rst2 = Nothing
             rst2 = New ADODB.Recordset
-            q = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# "
+            q = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# "
             rst2.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             ' The otheradj total counts only when the period has no debit note, as in
             ' MR_ReturnBalance. Only its magnitude is kept, so subtracting ss always
@@ -255,7 +253,7 @@ Partial Public Class PmsRenrevia4
             ' Code 7 adds posted credit notes, net of discount, as a debit.
             rst3 = Nothing
             rst3 = New ADODB.Recordset
-            q = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true"
+            q = "select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true"
             rst3.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst3.Fields("saleactot").Value) = False Then
                 ssup = rst3.Fields("saleactot").Value
@@ -273,7 +271,7 @@ Partial Public Class PmsRenrevia4
             ' credits (sr and ssr).
             rst4 = Nothing
             rst4 = New ADODB.Recordset
-            q = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#"
+            q = "select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#"
             rst4.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst4.Fields("saleactot").Value) = False Then
                 sr = rst4.Fields("saleactot").Value
@@ -288,7 +286,7 @@ Partial Public Class PmsRenrevia4
 
             rst5 = Nothing
             rst5 = New ADODB.Recordset
-            q = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "# and postinginaccount = true "
+            q = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "# and postinginaccount = true "
             rst5.Open(q, DCon1, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             If IsDBNull(rst5.Fields("saleactot").Value) = False Then
                 ssr = rst5.Fields("saleactot").Value
@@ -306,11 +304,11 @@ Partial Public Class PmsRenrevia4
         ' Credits to the account from money, voucher, journal, footer and mjournal entries all
         ' add to trcr. The where clause tests the header date, so detail rows with no matching
         ' header are not counted. footerdetail is filtered on its own mdate.
-        q1 = "select sum(moneydetail.cramount) as mf1 from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and moneydetail.pcode = " & VB.LTrim(Str(acc)) & ""
-        tt = "select sum(voucherdetail.cramount) as mf1 from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and voucherdetail.pcode = " & VB.LTrim(Str(acc)) & ""
-        q0 = "select sum(journaldetail.cramount) as mf1 from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and journaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
-        q2 = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and footerdetail.pcode = " & VB.LTrim(Str(acc)) & ""
-        q3 = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and mjournaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
+        q1 = "select sum(moneydetail.cramount) as mf1 from moneydetail left join [money] on moneydetail.mno = [money].mno where ([money].mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & VB.LTrim(Str(acc)) & ""
+        tt = "select sum(voucherdetail.cramount) as mf1 from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & VB.LTrim(Str(acc)) & ""
+        q0 = "select sum(journaldetail.cramount) as mf1 from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
+        q2 = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & VB.LTrim(Str(acc)) & ""
+        q3 = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & VB.LTrim(Str(acc)) & ""
         q = q1 + " UNION ALL " & tt + " UNION ALL " & q0 + " UNION ALL " & q2 + " UNION ALL " & q3
         rstc = Nothing
         rstc = New ADODB.Recordset
@@ -335,13 +333,13 @@ Partial Public Class PmsRenrevia4
 
         ' The same five sources give the debits in trdr. Str above and Val here give the same
         ' bare number once LTrim strips the leading space Str puts before positive values.
-        q1 = "select sum(moneydetail.dramount) as mt from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and moneydetail.pcode = " & VB.LTrim(Val(acc)) & ""
+        q1 = "select sum(moneydetail.dramount) as mt from moneydetail left join [money] on moneydetail.mno = [money].mno  where ([money].mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and moneydetail.pcode = " & VB.LTrim(Val(acc)) & ""
 
-        tt = "select sum(voucherdetail.dramount) as mt from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and voucherdetail.pcode = " & VB.LTrim(Val(acc)) & ""
+        tt = "select sum(voucherdetail.dramount) as mt from voucherdetail left join voucher on voucherdetail.mno = voucher.mno where (voucher.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and voucherdetail.pcode = " & VB.LTrim(Val(acc)) & ""
 
-        q0 = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and journaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
-        q2 = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and footerdetail.pcode = " & VB.LTrim(Val(acc)) & ""
-        q3 = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dd1, 4, 2) & "-" & Mid(dd1, 1, 2) & "-" & Mid(dd1, 7, 4) & "# and #" & Mid(dd2, 4, 2) & "-" & Mid(dd2, 1, 2) & "-" & Mid(dd2, 7, 4) & "#) and mjournaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
+        q0 = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and journaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
+        q2 = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and footerdetail.pcode = " & VB.LTrim(Val(acc)) & ""
+        q3 = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & VB.Format(dd1, "MM-dd-yyyy") & "# and #" & VB.Format(dd2, "MM-dd-yyyy") & "#) and mjournaldetail.pcode = " & VB.LTrim(Val(acc)) & ""
         q = q1 + " UNION ALL " & tt + " UNION ALL " & q0 + " UNION ALL " & q2 + " UNION ALL " & q3
 
         rstc = Nothing

@@ -326,9 +326,9 @@ Public Class AccountsTests
         Assert.Equal(-2610.0, CDbl(report.MR_ReturnSalePurchaseBalance_17122019(con, 3, #4/1/2024#, #5/31/2024#)))
         ' Under a culture that writes dates month first, the party's balance keeps its period.
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
-        Dim monthFirst As String = String.Join("|", report.MR_ReturnBalance(con, 101, #5/1/2024#), report.ReturnBalance(101, #5/1/2024#, con), report.MR_ReturnBalance_Org(101, #5/1/2024#, 1, 1, con))
+        Dim monthFirst As String = String.Join("|", report.MR_ReturnBalance(con, 101, #5/1/2024#), report.ReturnBalance_p(101, #5/1/2024#, Nothing, con), report.ReturnBalance(101, #5/1/2024#, con), report.MR_ReturnBalance_Org(101, #5/1/2024#, 1, 1, con))
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal("793|793|793", monthFirst)
+        Assert.Equal("793|793|793|793", monthFirst)
     End Sub
 
     ' Balances asked of a database that cannot be opened are an error to the caller, not a total
@@ -365,6 +365,7 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , missing))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalance(missing, 101, #5/1/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceAccntGrp(missing, 1, #6/1/2024#))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnBalance_p(101, #5/1/2024#, Nothing, missing))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
