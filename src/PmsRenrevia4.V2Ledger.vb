@@ -12,10 +12,10 @@ Partial Public Class PmsRenrevia4
 	''' </summary>
 	Public Sub V2Ledger(ByVal myform As Object, ByVal Constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByRef PC As Integer, ByVal xMytablep3 As ADODB.Recordset, ByVal xMytable11000 As ADODB.Recordset)
 		Dim part10 As String = ""
-		' This covers the whole method. A failing statement is skipped and the next one runs. So a
-		' missing column, a failed query or a closed recordset leaves the affected variable at its
-		' earlier value instead of stopping the report.
-		On Error Resume Next
+		' A connection or ledger query that cannot open raises to the caller. A missing company
+		' row is skipped, and so are a failing opening read (no entries before the period, or a
+		' code that is not a tax account) and a failing step while the grid is filled.
+		On Error GoTo 0
 		Dim openparty, salestr, transferoutstr, creditstr, purchasestr, transferinstr, debitstr As Object
 		Dim moneycr, vouchercr, journalcr, footercr, mjournalcr As Object
 		Dim moneydr, voucherdr, journaldr, footerdr, mjournaldr As Object
@@ -62,7 +62,9 @@ Partial Public Class PmsRenrevia4
 		Dim xMytablep5 As New ADODB.Recordset
 		Dim ab(7) As String
 		' The yearfrom of the first company row is where the opening sums start.
+		On Error Resume Next
 		eDate = xMytablep2.Fields.Item("yearfrom").Value
+		On Error GoTo 0
 		Dim UpToAmt As Double
 		Dim partycode As Long, Startdate As Long, EndDate As Long
 		Dim partname As String = ""
@@ -279,6 +281,7 @@ Partial Public Class PmsRenrevia4
 		If JK_Modprogress.JK_ReSetProgressbar("Ledger ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
 		' Sign rule for the balance throughout: positive is Dr, negative is Cr.
 		UpToAmt = 0
+		On Error Resume Next
 		If bt = False Then
 			If xMytableopening.State = 1 Then
 				' The opening recordset has a single row with one column per tax account, named by
@@ -327,7 +330,9 @@ Partial Public Class PmsRenrevia4
 		xMytableparty = New ADODB.Recordset
 		' part10 stays empty when no party has code PC. xMytableparty is also read inside the loop
 		' to compare party names.
+		On Error GoTo 0
 		Call xMytableparty.Open("select pname from party where pcode = " & LTrim(Str(Val(CStr(PC)))), cnmst, CursorTypeEnum.adOpenStatic)
+		On Error Resume Next
 		m1 = 0 : m1 = xMytableparty.RecordCount
 		If m1 > 0 Then
 			part10 = CStr(xMytableparty.Fields.Item("pname").Value)
