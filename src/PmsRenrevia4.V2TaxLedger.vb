@@ -9,10 +9,10 @@ Partial Public Class PmsRenrevia4
     ''' a single running balance that starts from the opening balance.
     ''' </summary>
     Sub V2TaxLedger(ByVal myform As Object, ByVal Constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByRef PC As Integer, ByVal xMytablep3 As Recordset, ByVal xMytable11000 As Recordset)
-        ' With On Error Resume Next, any statement that fails is skipped and the next one runs. A
-        ' missing field, an empty lookup or a failed query therefore leaves cells blank or
-        ' variables holding earlier values instead of stopping the report.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row is skipped, and so is a failing step while the grid is filled (a missing field or an
+        ' empty lookup leaves cells blank or variables holding earlier values).
+        On Error GoTo 0
         Dim MyConnection1 As New ADODB.Connection
         MyConnection1.Open(Constring)
         Dim MyDataSet As New ADODB.Recordset
@@ -138,7 +138,9 @@ Partial Public Class PmsRenrevia4
 
         ' yearfrom is read from the first company row and marks where the brought-forward balance
         ' starts.
+        On Error Resume Next
         cdt1or = MyDataSetcomp.Fields("yearfrom").Value
+        On Error GoTo 0
 
         ' The opening balance is asked for from the year start up to the day before cdt1. So a
         ' range starting on the 10th brings forward everything through the 9th.
@@ -330,6 +332,7 @@ Partial Public Class PmsRenrevia4
         MyDataSet11 = New ADODB.Recordset
         ' If the party is not found, cname stays empty and the title shows only the dates.
         MyDataSet11.Open("select pname from party where pcode = " & LTrim(Str(Val(PC))), MyConnection1, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         cntr1 = 0
         cntr1 = MyDataSet11.RecordCount
         If cntr1 > 0 Then cname = MyDataSet11.Fields("pname").Value
