@@ -80,12 +80,12 @@ Partial Public Class PmsRenrevia4
             fdt = cdtt
             ' disccol names the column summed in the three sale-side queries.
             disccol = "cashdiscount"
-            ' The Mid positions expect the date to convert to text as dd/mm/yyyy. For example,
-            ' 25/03/2024 becomes #03-25-2024#, the month-first literal form Access reads.
-            unionsql = "select sum(sale." & disccol & ") as billtot from  sale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
+            ' Each date literal is written #mm-dd-yyyy#, the month-first form Access reads,
+            ' whatever the machine's short date layout. For example, 25/03/2024 becomes #03-25-2024#.
+            unionsql = "select sum(sale." & disccol & ") as billtot from  sale where invdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# "
             ' Transfers count only when postinginaccount is true.
-            unionsql = unionsql + " union all " + "select sum(transferout." & disccol & ") as billtot from  transferout where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
-            unionsql = unionsql + " union all " + "select sum(wholesale." & disccol & ") as billtot from  wholesale where invdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#"
+            unionsql = unionsql + " union all " + "select sum(transferout." & disccol & ") as billtot from  transferout where invdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and postinginaccount = true"
+            unionsql = unionsql + " union all " + "select sum(wholesale." & disccol & ") as billtot from  wholesale where invdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "#"
             ' Each branch sums one table. The outer SUM ignores NULL branches, so it is NULL only
             ' when every table has no rows in range.
             xquery = "select sum(billtot) as billtot2 from (" + unionsql + ")"
@@ -94,10 +94,10 @@ Partial Public Class PmsRenrevia4
             rssaledisc = New ADODB.Recordset
             rssaledisc.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-            unionsql = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# "
-            unionsql = unionsql + " union all " + "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
+            unionsql = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# "
+            unionsql = unionsql + " union all " + "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and postinginaccount = true"
 
-            unionsql = unionsql + " union all " + "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true"
+            unionsql = unionsql + " union all " + "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and postinginaccount = true"
             xquery = "select sum(billtot) as billtot2 from (" + unionsql + ")"
 
             If rspurdisc.State = 1 Then rspurdisc.Close()
@@ -127,13 +127,13 @@ Partial Public Class PmsRenrevia4
 
             ' Credits to this account from five ledgers. Because the WHERE clause filters on
             ' detail pcode, the left join keeps only matched detail rows.
-            unionsql = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            unionsql = "select sum(moneydetail.cramount) as mfromtot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
 
-            unionsql = unionsql + " union all " + "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(voucherdetail.cramount) as mfromtot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(journaldetail.cramount) as mfromtot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
             ' footerdetail carries its own mdate, so it needs no header join.
-            unionsql = unionsql + " union all " + "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(footerdetail.cramount) as mfromtot from  footerdetail where footerdetail.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(mjournaldetail.cramount) as mfromtot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
             xquery = "select sum(mfromtot) as mfromtot2 from (" + unionsql + ")"
             If rsledgercr.State = 1 Then rsledgercr.Close()
@@ -141,11 +141,11 @@ Partial Public Class PmsRenrevia4
             rsledgercr = New ADODB.Recordset
             rsledgercr.Open(xquery, cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             ' The same five ledgers again, this time summing debits.
-            unionsql = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and moneydetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and voucherdetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and footerdetail.pcode = " & LTrim(Str(acc))
-            unionsql = unionsql + " union all " + "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Mid(fdt, 4, 2) & "-" & Mid(fdt, 1, 2) & "-" & Mid(fdt, 7, 4) & "#" & " and " & "#" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = "select sum(moneydetail.dramount) as mtotot from [money] left join moneydetail on [money].mno=moneydetail.mno where [money].mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and moneydetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(voucherdetail.dramount) as mtotot from voucher left join voucherdetail on voucher.mno=voucherdetail.mno where voucher.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and voucherdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(journaldetail.dramount) as mtotot from journal left join journaldetail on journal.mno=journaldetail.mno where journal.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and journaldetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(footerdetail.dramount) as mtotot from  footerdetail where footerdetail.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and footerdetail.pcode = " & LTrim(Str(acc))
+            unionsql = unionsql + " union all " + "select sum(mjournaldetail.dramount) as mtotot from mjournal left join mjournaldetail on mjournal.mno=mjournaldetail.mno where mjournal.mdate between " & "#" & Format(fdt, "MM-dd-yyyy") & "#" & " and " & "#" & Format(tdt, "MM-dd-yyyy") & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
 
 
             xquery = "select sum(mtotot) as mtotot2 from (" + unionsql + ")"

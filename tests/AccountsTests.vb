@@ -469,6 +469,7 @@ Public Class AccountsTests
         Execute("update journaldetail set dramount = 20.25 where mno = 'J1' and pcode = 9")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("20.25", report.MR_ReturnDiscountBalance_ORG(con, 9, #4/1/2024#, #5/31/2024#))
+        Assert.Equal("20.25", report.MR_ReturnDiscountBalance(con, 9, #4/1/2024#, #5/31/2024#))
         Execute("insert into journaldetail (mno, pcode, dramount, cramount) values ('J1', 23, 0.25, 0)")
         Assert.Equal("4.45", report.MR_ReturnTaxBalance(23, con, #4/1/2024#, #5/31/2024#))
         Assert.Equal("4.45", report.ReturnTaxBalance(23, #4/1/2024#, #5/31/2024#, , , con))
