@@ -1,9 +1,10 @@
 Partial Public Class PmsRenrevia4
 
     Public Sub V4Ledger(ByVal myform As Object, ByVal Constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByRef PC As Integer, ByVal xMytablep3 As ADODB.Recordset, ByVal xMytable11000 As ADODB.Recordset)
-        ' Any failing statement is skipped and the next one runs. For example, a missing party or
-        ' field leaves a cell blank instead of stopping the ledger.
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row or a Null field of the party is skipped, and so is a failing step while the grid is
+        ' filled (a missing party or field leaves a cell blank).
+        On Error GoTo 0
         Dim xconn As New ADODB.Connection
         xconn.Open(Constring)
         Dim m4c, m2c As New ADODB.Recordset
@@ -50,14 +51,18 @@ Partial Public Class PmsRenrevia4
         p1c.Open(p, xconn, ADODB.CursorTypeEnum.adOpenStatic)
         ' An unknown party code ends the method before the form is shown or the grid is changed.
         If p1c.RecordCount > 0 Then
+            On Error Resume Next
             pname = p1c.Fields("pname").Value
             ptype = p1c.Fields("accounttype").Value
+            On Error GoTo 0
         Else
             MsgBox("party Not Found")
             xconn.Close()
             Exit Sub
         End If
+        On Error Resume Next
         mdt = xMytable11000.Fields("yearfrom").Value
+        On Error GoTo 0
         ' The opening balance covers the financial year start up to the day before cdt1. A
         ' positive value is shown as Dr. and a negative one as Cr.
         rbal = MR_ReturnDiscountBalance(Constring, PC, mdt, cdt1.AddDays(-1), xMytablep3, xMytable11000)
@@ -248,6 +253,7 @@ Partial Public Class PmsRenrevia4
         vev2rc = Nothing
         vev2rc = New ADODB.Recordset
         vev2rc.Open("select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Str(PC)) & ") and  mdate between #" & Mid(sdt1, 4, 2) & "-" & Mid(sdt1, 1, 2) & "-" & Mid(sdt1, 7, 4) & "# and #" & Mid(sdt2, 4, 2) & "-" & Mid(sdt2, 1, 2) & "-" & Mid(sdt2, 7, 4) & "#) order by [mdate],val(mno)", xconn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         If vev2rc.RecordCount > 0 Then
             vev2rc.MoveFirst()
         End If

@@ -224,6 +224,7 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnTaxBalance_p(23, #4/1/2024#, #5/31/2024#, Nothing, missing))
         Assert.ThrowsAny(Of Exception)(Sub() report.V2Ledger(form, missing, #4/1/2024#, #5/31/2024#, 21, Nothing, Nothing))
         Assert.ThrowsAny(Of Exception)(Sub() report.V2TaxLedger(form, missing, #4/1/2024#, #5/31/2024#, 21, Nothing, Nothing))
+        Assert.ThrowsAny(Of Exception)(Sub() report.V4Ledger(form, missing, #4/1/2024#, #5/31/2024#, 9, Nothing, Nothing))
     End Sub
 
     ' The discount ledger from 10 April opens with the purchase discount of 5 April alone; the sale
