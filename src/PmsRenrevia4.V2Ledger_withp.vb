@@ -5,8 +5,9 @@ Partial Public Class PmsRenrevia4
 
     Public Function V2Ledger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer) As Object
 
-
-        On Error Resume Next
+        ' A connection or ledger query that cannot open raises to the caller. A missing company
+        ' row is skipped, and so is a failing step while the grid is filled.
+        On Error GoTo 0
         p_Dt1 = Replace(p_Dt1, "#", "")
         p_Dt2 = Replace(p_Dt2, "#", "")
         Dim errlog As New clsPmsErrorLog
@@ -78,7 +79,9 @@ Partial Public Class PmsRenrevia4
         rsCompany = Nothing
         rsCompany = New ADODB.Recordset
         rsCompany.Open("select * from company", conn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         yrdate = rsCompany.Fields("yearfrom").Value
+        On Error GoTo 0
 
         Dim opb As Double = ReturnTaxBalance_p(PC, yrdate, p_dt11.AddDays(-1), Nothing, Constring)
         If myform.MSHFlexGrid1.Visible = False Then
@@ -302,6 +305,7 @@ Partial Public Class PmsRenrevia4
         Rs = Nothing
         Rs = New ADODB.Recordset
         Rs.Open(t1, conn, ADODB.CursorTypeEnum.adOpenStatic)
+        On Error Resume Next
         Dim n As Integer = 0
         n = Rs.RecordCount
         If n > 0 Then

@@ -225,6 +225,7 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Sub() report.V2Ledger(form, missing, #4/1/2024#, #5/31/2024#, 21, Nothing, Nothing))
         Assert.ThrowsAny(Of Exception)(Sub() report.V2TaxLedger(form, missing, #4/1/2024#, #5/31/2024#, 21, Nothing, Nothing))
         Assert.ThrowsAny(Of Exception)(Sub() report.V4Ledger(form, missing, #4/1/2024#, #5/31/2024#, 9, Nothing, Nothing))
+        Assert.ThrowsAny(Of Exception)(Function() report.V2Ledger_withp(form, "04/01/2024", "05/31/2024", #4/1/2024#, #5/31/2024#, 21, missing, 2))
     End Sub
 
     ' The discount ledger from 10 April opens with the purchase discount of 5 April alone; the sale
