@@ -288,9 +288,10 @@ Partial Public Class PmsRenrevia4
         End If
         ' Debit side minus credit side. Debits are opening, credit notes, purchases, transfers in,
         ' and all dramount totals. Credits are sales, wholesale, transfers out, debit notes, and
-        ' all cramount totals. For example, opening 100 + purchases 50 - sales 30 = 120. Val turns
-        ' the formatted strings back into numbers.
-        uptodate = (Val(mtotot) + Val(vtotot) + Val(vttot) + Val(vtotot1) + Val(vtotot2) + Val(extradr1) + Val(extradr2) + Val(openingbal) + Val(creditamt) + Val(purchaseamt) + Val(trintot)) - (Val(mfromtot) + Val(vfromtot) + Val(vftot) + Val(vfromtot1) + Val(vfromtot2) + Val(saleamt) + Val(wholesaleamt) + Val(trouttot) + Val(troutamt) + Val(debitamt))
+        ' all cramount totals. For example, opening 100 + purchases 50 - sales 30 = 120. CDbl turns
+        ' the formatted strings back into numbers in the same culture, so a decimal comma keeps
+        ' the paise.
+        uptodate = (CDbl(mtotot) + CDbl(vtotot) + CDbl(vttot) + CDbl(vtotot1) + CDbl(vtotot2) + CDbl(extradr1) + CDbl(extradr2) + CDbl(openingbal) + CDbl(creditamt) + CDbl(purchaseamt) + CDbl(trintot)) - (CDbl(mfromtot) + CDbl(vfromtot) + CDbl(vftot) + CDbl(vfromtot1) + CDbl(vfromtot2) + CDbl(saleamt) + CDbl(wholesaleamt) + CDbl(trouttot) + CDbl(troutamt) + CDbl(debitamt))
         ' State 1 is adStateOpen.
         If scnn.State = 1 Then
             scnn.Close()

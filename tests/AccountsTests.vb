@@ -492,9 +492,9 @@ Public Class AccountsTests
     Public Sub FreightAndRoundOffBalances_DecimalCommaCulture()
         Execute("update mjournaldetail set dramount = 100.5 where mno = 'M1' and pcode = 10")
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
-        Dim balances As String() = {report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)}
+        Dim balances As String() = {report.MR_ReturnFreightBalance(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance_ORG(con, 8, #4/1/2024#, #5/31/2024#)}
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Assert.Equal({"50,50", "100,50", "100,50", "-0,40", "100,50", "50,50", "0,40"}, balances)
+        Assert.Equal({"50,50", "100,50", "100,50", "-0,40", "100,50", "50,50", "0,40", "-0,40"}, balances)
     End Sub
 
     ' Under a culture that writes dates month first without leading zeros, the freight side and
