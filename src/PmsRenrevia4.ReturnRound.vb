@@ -6,10 +6,9 @@ Partial Public Class PmsRenrevia4
     ''' those two lookups. constring opens the connection used for every other query.
     ''' </summary>
     Public Function ReturnRound(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, ByVal DC As Object, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional ByVal constring As String = "")
-        ' With errors resumed, a failed open or a missing field does not stop the function. The
-        ' total it feeds keeps its earlier value, 0 at start, so a failing query shows up in the
-        ' balance rather than as an exception.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance missing those
+        ' totals is returned in its place. A missing company row is skipped.
+        On Error GoTo 0
         Dim csm1 As New ADODB.Connection
         ' Every total query runs on this connection, so it is opened even when both recordsets are
         ' passed in.
@@ -88,7 +87,9 @@ Partial Public Class PmsRenrevia4
         exp = cdtt2
         ' yearfrom is read from the current row of the company recordset; no filter is applied to
         ' it.
+        On Error Resume Next
         constart = rscom.Fields("yearfrom").Value
+        On Error GoTo 0
         ' A start date before the company's yearfrom returns 0 as a Double and runs no total
         ' queries. Otherwise the range used is cdtt to cdtt2.
         If constart > cdtt Then

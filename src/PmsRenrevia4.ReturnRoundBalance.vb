@@ -8,9 +8,9 @@ Partial Public Class PmsRenrevia4
     ''' constring is still needed for the sum queries.
     ''' </summary>
     Function ReturnRoundBalance(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal xMytablep333 As ADODB.Recordset = Nothing, Optional ByVal xMytablec11000 As ADODB.Recordset = Nothing, Optional ByVal constring As String = "")
-        ' Every error falls through to the next statement, so a failed open or field read leaves
-        ' the variable holding whatever it had before.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance missing those
+        ' totals is returned in its place. A missing company row or a NULL opening is skipped.
+        On Error GoTo 0
         Dim obcon As New ADODB.Connection
         ' This connection is opened even when both recordsets are passed in, because every total
         ' below is queried through it.
@@ -62,10 +62,12 @@ Partial Public Class PmsRenrevia4
         ' When no party row matches, nothing is assigned and the function returns Nothing.
         If dtAcc.RecordCount > 0 Then
             dt1Round = cdtt2
+            On Error Resume Next
             yearfrom = dtCompany.Fields("yearfrom").Value
             ' The opening balance is debit minus credit, so dropening 500 and cropening 200 give
             ' 300.
             totbal2 = dtAcc.Fields("dropening").Value - dtAcc.Fields("cropening").Value
+            On Error GoTo 0
             ' A range ending before the financial year begins has no postings to add, so the
             ' opening balance alone is returned.
             If yearfrom > cdtt2 Then

@@ -24,9 +24,9 @@ Partial Public Class PmsRenrevia4
     ''' before returning.
     ''' </summary>
     Function ReturnRoundBalance_p(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "")
-        ' Errors do not stop the function; execution carries on with whatever totals were already
-        ' gathered.
-        On Error Resume Next
+        ' A failed open or query raises its error to the caller, so no balance missing those
+        ' totals is returned in its place. A missing company row or a NULL opening is skipped.
+        On Error GoTo 0
         Dim ferr As New clsPmsErrorLog
         Dim kf, kt As Date
         Dim mf1, mf2, mf3, mt1, rb As Double
@@ -63,10 +63,12 @@ Partial Public Class PmsRenrevia4
         kt = cdtt2
         ' The financial year start is read only to decide whether the range lies before the
         ' current year.
+        On Error Resume Next
         kf = tms3("yearfrom").Value
         mbal1 = tms("dropening").Value - tms("cropening").Value
         kt = cdtt2
         kf = tms3("yearfrom").Value
+        On Error GoTo 0
         ' If the year starts after the end date, only the opening balance is returned and no
         ' period totals are added.
         If kf > cdtt2 Then
@@ -82,14 +84,13 @@ Partial Public Class PmsRenrevia4
             If acc = 8 Then
                 ki1 = "roundedoff"
             End If
-            ' Mid relies on the dates converting to dd/mm/yyyy text. The parts are rearranged into
-            ' #mm-dd-yyyy# for the Access date literal, so dd/mm/yyyy becomes #mm-dd-yyyy#.
-            sq1 = "Select sum(sale." & ki1 & ") As billtot from  sale where invdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# "
+            ' Each date is written as a #mm-dd-yyyy# literal for Access, whatever the culture.
+            sq1 = "Select sum(sale." & ki1 & ") As billtot from  sale where invdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# "
             ' Transfers and notes count only when postinginaccount is true; sales and wholesale
             ' count regardless.
-            tq1 = "Select sum(transferout." & ki1 & ") As billtot from  transferout where invdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
-            rq1 = "Select sum(wholesale." & ki1 & ") As billtot from  wholesale where invdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "#"
-            cq1 = "Select sum(debit." & ki1 & ") As billtot from  debit where creditdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
+            tq1 = "Select sum(transferout." & ki1 & ") As billtot from  transferout where invdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And postinginaccount = True"
+            rq1 = "Select sum(wholesale." & ki1 & ") As billtot from  wholesale where invdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "#"
+            cq1 = "Select sum(debit." & ki1 & ") As billtot from  debit where creditdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And postinginaccount = True"
             ' Each branch returns one summed row. The rows are added together below to give the
             ' sale-side rounding total mf1.
             mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1
@@ -116,9 +117,9 @@ Partial Public Class PmsRenrevia4
             End If
 
 
-            sq1 = "Select sum(purchase." & ki1 & ") As billtot from  purchase where sdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# "
-            tq1 = "Select sum(transferin." & ki1 & ") As billtot from  transferin where sdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
-            rq1 = "Select sum(credit." & ki1 & ") As billtot from  credit where creditdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And postinginaccount = True"
+            sq1 = "Select sum(purchase." & ki1 & ") As billtot from  purchase where sdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# "
+            tq1 = "Select sum(transferin." & ki1 & ") As billtot from  transferin where sdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And postinginaccount = True"
+            rq1 = "Select sum(credit." & ki1 & ") As billtot from  credit where creditdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And postinginaccount = True"
             ' Purchase-side rounding (mf2) is added to the balance, opposite in sign to mf1.
             mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1
 
@@ -145,11 +146,11 @@ Partial Public Class PmsRenrevia4
             End If
             ' Credit amounts posted to acc in cash, voucher, journal, mjournal and footer entries
             ' make up mf3.
-            sq1 = "Select sum(moneydetail.cramount) As mf1 from  (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
-            tq1 = "Select sum(voucherdetail.cramount) As mf1 from(voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And voucherdetail.pcode = " & LTrim(Str(acc)) & ""
-            rq1 = "Select sum(journaldetail.cramount) As mf1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
-            cq1 = "Select sum(mjournaldetail.cramount) As mf1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
-            sq2 = "Select sum(footerdetail.cramount) As mf1 from  footerdetail  where mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And pcode = " & LTrim(Str(acc)) & ""
+            sq1 = "Select sum(moneydetail.cramount) As mf1 from  (moneydetail left join [money] On money.mno=moneydetail.mno) where money.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
+            tq1 = "Select sum(voucherdetail.cramount) As mf1 from(voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And voucherdetail.pcode = " & LTrim(Str(acc)) & ""
+            rq1 = "Select sum(journaldetail.cramount) As mf1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
+            cq1 = "Select sum(mjournaldetail.cramount) As mf1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
+            sq2 = "Select sum(footerdetail.cramount) As mf1 from  footerdetail  where mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And pcode = " & LTrim(Str(acc)) & ""
             mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1 & " UNION ALL " & sq2
             sr = Nothing
             sr = New ADODB.Recordset
@@ -172,11 +173,11 @@ Partial Public Class PmsRenrevia4
                 sr = Nothing
             End If
             ' Debit amounts from the same five sources make up mt1.
-            sq1 = "Select sum(mjournaldetail.dramount) As mt1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
-            tq1 = "Select sum(moneydetail.dramount) As mt1 from ( moneydetail left join [money] On money.mno=moneydetail.mno)where moneydetail.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
-            rq1 = "Select sum(voucherdetail.dramount) As mt1 from  (voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And voucherdetail.pcode = " & LTrim(Str(acc)) & ""
-            cq1 = "Select sum(journaldetail.dramount) As mt1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
-            sq2 = "Select sum(footerdetail.dramount) As mt1 from  footerdetail  where mdate between #" & Mid(kf, 4, 2) & "-" & Mid(kf, 1, 2) & "-" & Mid(kf, 7, 4) & "# And #" & Mid(kt, 4, 2) & "-" & Mid(kt, 1, 2) & "-" & Mid(kt, 7, 4) & "# And pcode = " & LTrim(Str(acc)) & ""
+            sq1 = "Select sum(mjournaldetail.dramount) As mt1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And mjournaldetail.pcode = " & LTrim(Str(acc)) & ""
+            tq1 = "Select sum(moneydetail.dramount) As mt1 from ( moneydetail left join [money] On money.mno=moneydetail.mno)where moneydetail.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And moneydetail.pcode = " & LTrim(Str(acc)) & ""
+            rq1 = "Select sum(voucherdetail.dramount) As mt1 from  (voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And voucherdetail.pcode = " & LTrim(Str(acc)) & ""
+            cq1 = "Select sum(journaldetail.dramount) As mt1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And journaldetail.pcode = " & LTrim(Str(acc)) & ""
+            sq2 = "Select sum(footerdetail.dramount) As mt1 from  footerdetail  where mdate between #" & Format(kf, "MM-dd-yyyy") & "# And #" & Format(kt, "MM-dd-yyyy") & "# And pcode = " & LTrim(Str(acc)) & ""
             mf11 = sq1 & " UNION ALL " & tq1 & " UNION ALL " & rq1 & " UNION ALL " & cq1 & " UNION ALL " & sq2
             sr = Nothing
             sr = New ADODB.Recordset

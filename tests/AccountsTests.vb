@@ -366,6 +366,9 @@ Public Class AccountsTests
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalance(missing, 101, #5/1/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.MR_ReturnBalanceAccntGrp(missing, 1, #6/1/2024#))
         Assert.ThrowsAny(Of Exception)(Function() report.ReturnBalance_p(101, #5/1/2024#, Nothing, missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnRound(8, #4/1/2024#, #5/31/2024#, 1, , , missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnRoundBalance(8, #4/1/2024#, #5/31/2024#, , , missing))
+        Assert.ThrowsAny(Of Exception)(Function() report.ReturnRoundBalance_p(8, #4/1/2024#, #5/31/2024#, Nothing, missing))
     End Sub
 
     ' Under a culture that writes decimals with a comma, the balances keep their paise: round off
@@ -505,7 +508,7 @@ Public Class AccountsTests
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Assert.Equal("100.00|50.00|50.00", String.Join("|", report.MR_ReturnFreight_17122019_g22022020(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreightBalance_ORG(con, 10, #4/1/2024#, #5/31/2024#), report.ReturnFreightBalance_p(10, #4/1/2024#, #5/31/2024#, Nothing, con)))
         Assert.Equal("100.00|50.00|0.40", String.Join("|", report.MR_ReturnFreight_ORG(con, 10, #4/1/2024#, #5/31/2024#, 1), report.ReturnFreightBalance(10, #4/1/2024#, #5/31/2024#, , , con), report.MR_ReturnRound_ORG(con, 8, #4/1/2024#, #5/31/2024#, 1)))
-        Assert.Equal("0.40|100.00|-0.40|-0.40|100.00|0.40|-0.40", String.Join("|", report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnRoundBalance_ORG(con, 8, #4/1/2024#, #5/31/2024#), report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRound(8, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRoundBalance(8, #4/1/2024#, #5/31/2024#, , , con)))
+        Assert.Equal("0.40|100.00|-0.40|-0.40|100.00|0.40|-0.40|-0.40", String.Join("|", report.MR_ReturnRound(con, 8, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnFreight(con, 10, #4/1/2024#, #5/31/2024#, 1), report.MR_ReturnRoundBalance(con, 8, #4/1/2024#, #5/31/2024#), report.MR_ReturnRoundBalance_ORG(con, 8, #4/1/2024#, #5/31/2024#), report.ReturnFreight(10, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRound(8, #4/1/2024#, #5/31/2024#, 1, , , con), report.ReturnRoundBalance(8, #4/1/2024#, #5/31/2024#, , , con), report.ReturnRoundBalance_p(8, #4/1/2024#, #5/31/2024#, Nothing, con)))
     End Sub
 
     ' Asked for a day before the books start, the round off balance is its opening alone, as text.
